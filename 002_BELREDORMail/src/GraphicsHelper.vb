@@ -1,0 +1,6 @@
+''' <summary>
+''' Visible only inside this assembly, and no class can inherit it.
+''' </summary>
+Friend NotInheritable Class GraphicsHelper
+
+End Class

@@ -1,0 +1,56 @@
+Partial Class frmAddMail
+    Inherits BELREDOR.Plugin.Details
+
+    Friend WithEvents lblReply As System.Windows.Forms.Label
+    Friend WithEvents PnlToUsers As System.Windows.Forms.Panel
+    Friend WithEvents PnlccToUsers As System.Windows.Forms.Panel
+    Friend WithEvents pnlrrUsers As System.Windows.Forms.Panel
+    Friend WithEvents pnlccUsers As System.Windows.Forms.Panel
+    Friend WithEvents lblAttach As System.Windows.Forms.Label
+    Friend WithEvents pnlTopAttach As System.Windows.Forms.Panel
+    Friend WithEvents pnlLsvAttach As System.Windows.Forms.Panel
+    Friend WithEvents lsvAttach As ListViewEx
+    Friend WithEvents lblSto As System.Windows.Forms.Label
+    Friend WithEvents lblccSto As System.Windows.Forms.Label
+    Friend WithEvents pnlLineFiles As System.Windows.Forms.Panel
+    Friend WithEvents lblSAttach As System.Windows.Forms.Label
+    Friend WithEvents pnlto As System.Windows.Forms.Panel
+    Friend WithEvents pnltxtto As System.Windows.Forms.Panel
+    Friend WithEvents txtMailUsers As System.Windows.Forms.TextBox
+    Friend WithEvents lblSend As System.Windows.Forms.Label
+    Friend WithEvents lblTo As System.Windows.Forms.Label
+    Friend WithEvents mnuCopyMail As System.Windows.Forms.ContextMenuStrip
+    Friend WithEvents mnuPasteMail As System.Windows.Forms.ContextMenuStrip
+    Friend WithEvents mnuCopyUsers As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents pnlSubject As System.Windows.Forms.Panel
+    Friend WithEvents pnlTxSub As System.Windows.Forms.Panel
+    Friend WithEvents txtSubject As System.Windows.Forms.TextBox
+    Friend WithEvents lblSubject As System.Windows.Forms.Label
+    Friend WithEvents pnlCC As System.Windows.Forms.Panel
+    Friend WithEvents pnltxtcc As System.Windows.Forms.Panel
+    Friend WithEvents txtCCusers As System.Windows.Forms.TextBox
+    Friend WithEvents lblCc As System.Windows.Forms.Label
+    Friend WithEvents pnlAnnline As System.Windows.Forms.Panel
+    Friend WithEvents lblViewLog As System.Windows.Forms.Label
+    Friend WithEvents pnlphotocenter As System.Windows.Forms.Panel
+    Friend WithEvents pnlDUsername As System.Windows.Forms.Panel
+    Friend WithEvents lblSender As System.Windows.Forms.Label
+    Friend WithEvents lblSenton1 As System.Windows.Forms.Label
+    Friend WithEvents lblPhoto As System.Windows.Forms.Label
+    Friend WithEvents lblSubjd As System.Windows.Forms.Label
+    Friend WithEvents pnllsvrusers As System.Windows.Forms.Panel
+    Friend WithEvents pnllsvccusers As System.Windows.Forms.Panel
+    Friend WithEvents ToolTip1 As System.Windows.Forms.ToolTip
+    Friend WithEvents mnuHistory As System.Windows.Forms.ContextMenuStrip
+    Friend WithEvents mnuToday As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuYesterday As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuLast3days As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuLast7Days As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuLast1Month As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuLast3Months As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuAllHistory As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuPresetMsg As System.Windows.Forms.ContextMenuStrip
+    Friend WithEvents pnlLine As System.Windows.Forms.Panel
+    Friend WithEvents pnlccLine As System.Windows.Forms.Panel
+    Friend WithEvents dgvUsers As System.Windows.Forms.DataGridView
+End Class

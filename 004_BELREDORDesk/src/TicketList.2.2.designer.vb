@@ -1,0 +1,4 @@
+Partial Class TicketList
+    Inherits System.Windows.Forms.Form
+
+End Class

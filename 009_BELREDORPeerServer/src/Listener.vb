@@ -1,0 +1,11 @@
+Imports System.Net
+
+Friend MustInherit Class Listener
+
+    Public Delegate Function ValidateDeligate(ByVal ip As EndPoint) As Boolean
+    Public Delegate Sub ResetDeligate()
+
+    Public MustOverride Sub StartListen(ByVal ipEndPt As IPEndPoint, ByVal processAnonymousData As OMConnection.ProcessAnonymousDataDeligate)
+    Public MustOverride Sub EndListen()
+
+End Class

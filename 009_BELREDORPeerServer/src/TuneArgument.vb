@@ -1,0 +1,12 @@
+''' <summary>
+''' Pairs an element with a validity flag. The constructor always overwrites the default Valid
+''' of True.
+''' </summary>
+Friend Class TuneArgument
+	Sub New(ByVal ele As BELREDOR.Packet.protocol.Element, ByVal isValid As Boolean)
+		Element = ele
+		Valid = isValid
+	End Sub
+	Public Element As BELREDOR.Packet.protocol.Element
+	Public Valid As Boolean = True
+End Class

@@ -1,0 +1,51 @@
+Partial Class frmAddNote
+    Inherits BELREDOR.Plugin.Details
+
+    Friend WithEvents pnlTopNotes As System.Windows.Forms.Panel
+    Friend WithEvents pnlBottomNotes As System.Windows.Forms.Panel
+    Friend WithEvents lblSubject As System.Windows.Forms.Label
+    Friend WithEvents lblFont As System.Windows.Forms.Label
+    Friend WithEvents lblStickynotes As System.Windows.Forms.Label
+    Friend WithEvents PnlLine As System.Windows.Forms.Panel
+    Friend WithEvents txtSubject As TextBoxEllipsis
+    Friend WithEvents ToolTip1 As System.Windows.Forms.ToolTip
+    Friend WithEvents mnuNotes As System.Windows.Forms.ContextMenuStrip
+    Friend WithEvents mnuSendNotes As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents tstripSendToSep As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents mnuShareNote As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents tstripShareNoteSep As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents mnucut As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuCopy As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuPaste As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator3 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents mnuselectall As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents pnltxtSubject As System.Windows.Forms.Panel
+    Friend WithEvents pnlBottom As System.Windows.Forms.Panel
+    Friend WithEvents pnlSearch As System.Windows.Forms.Panel
+    Friend WithEvents lblSearchCount As System.Windows.Forms.Label
+    Friend WithEvents txtSearchLog As System.Windows.Forms.TextBox
+    Friend WithEvents lblCloseSearch As System.Windows.Forms.Label
+    Friend WithEvents lblSearchUp As System.Windows.Forms.Label
+    Friend WithEvents lblSearchDown As System.Windows.Forms.Label
+    Friend WithEvents lblSearchLog As System.Windows.Forms.Label
+    Public WithEvents lblnotifyRemind As System.Windows.Forms.Label
+    Friend WithEvents lblSavingStatus As BELREDOR.Common.StatusLabel
+    Friend WithEvents lblShare As System.Windows.Forms.Label
+    Friend WithEvents lblStar As System.Windows.Forms.Label
+    Friend WithEvents lblMoreMenu As System.Windows.Forms.Label
+    Friend WithEvents pnlHistory As System.Windows.Forms.Panel
+    Friend WithEvents pnlNotesDetails As System.Windows.Forms.Panel
+    Friend WithEvents mnuNotesMoreMenus As System.Windows.Forms.ContextMenuStrip
+    Friend WithEvents mnuStickyNotes As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuNotesHistory As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents webNote As WebBrowserExUndo
+    Friend WithEvents webPrint As BELREDOR.Common.WebBrowserEx
+    Friend WithEvents mnuprintnotes As ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator1 As ToolStripSeparator
+    Friend WithEvents mnuOrderedList As ToolStripMenuItem
+    Friend WithEvents mnuCheckedList As ToolStripMenuItem
+    Friend WithEvents pnlHeader As System.Windows.Forms.Panel
+    Friend WithEvents lblHeaderImage As System.Windows.Forms.Label
+    Friend WithEvents lblHeaderTitle As System.Windows.Forms.Label
+    Friend WithEvents lblHeaderClose As System.Windows.Forms.Label
+End Class

@@ -1,0 +1,4 @@
+Partial Class ImageEditor
+    Inherits BELREDOR.Common.frmBorder
+
+End Class

@@ -1,0 +1,4 @@
+Public Enum FileType
+    Send = 0
+    Receive = 1
+End Enum

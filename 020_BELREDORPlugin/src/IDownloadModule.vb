@@ -1,0 +1,26 @@
+Namespace BELREDOR.Plugin
+Public Interface IDownloadModule
+    Function NeedApache() As Boolean
+    Function NeedMySQL() As Boolean
+    Function NeedObo() As Boolean
+    Function IsDownloaded() As Boolean
+    Function NewVersionAvailable() As Boolean
+    Function NewVersionMessage() As String
+    Sub Download()
+    Sub EnablePlugin()
+    Sub DisablePlugin()
+    Sub UpdateNow()
+
+    Event StatusChange(ByVal text As String)
+    Event ErrorMessage(ByVal err As String)
+    ''' <summary>
+    ''' Progress values are Short, so they cannot exceed 32767. A 100,000-byte download must be
+    ''' scaled, for example to percent 0 to 100.
+    ''' </summary>
+    Event SetMaxProgressValue(ByVal val As Short)
+    Event SetMinProgressValue(ByVal val As Short)
+    Event SetProgressValue(ByVal val As Short)
+    Event Completed()
+
+End Interface
+End Namespace

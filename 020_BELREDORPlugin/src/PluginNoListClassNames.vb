@@ -1,0 +1,5 @@
+Namespace BELREDOR.Plugin
+Public Class PluginNoListClassNames
+    Public Const OUTPUT_OBO As String = "OM.Report.TempList"
+End Class
+End Namespace

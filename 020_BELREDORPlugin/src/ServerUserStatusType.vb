@@ -1,0 +1,13 @@
+Namespace BELREDOR.Plugin
+''' <summary>
+''' Online is 0, so an unset ServerUserStatusType reads as Online.
+''' </summary>
+Public Enum ServerUserStatusType
+    Online = 0
+    IDLE = 1
+    SteppedOut = 2
+    Lunch = 3
+    Meeting = 4
+    Busy = 5
+End Enum
+End Namespace

@@ -1,0 +1,11 @@
+''' <summary>
+''' Which fields matter depends on SqlType: ColumnName for AddColumn, IndexName for CreateIndex.
+''' </summary>
+Public Class NewSqlChanges
+    Public TableName As String
+    Public ColumnName As String
+    Public IndexName As String
+    Public Sql As String
+    Public Version As Integer
+    Public SqlType As SQLType
+End Class

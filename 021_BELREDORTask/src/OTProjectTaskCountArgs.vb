@@ -1,0 +1,9 @@
+Public Class OTProjectTaskCountArgs
+    Public ProjectID As Long
+    Public ProjectName As String
+    Public TaskCount As Integer
+
+    Public Source As String
+    Public RoomKey As String
+
+End Class

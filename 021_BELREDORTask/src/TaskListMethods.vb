@@ -1,0 +1,4 @@
+Partial Public Class TaskList
+    Inherits BELREDOR.Plugin.List
+
+End Class

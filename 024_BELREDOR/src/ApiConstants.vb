@@ -1,0 +1,11 @@
+Friend NotInheritable Class ApiConstants
+    Public Const NOTIFY As String = "notify"
+    Public Const COLOR As String = "color"
+    Public Const OTR As String = "otr"
+    Public Const REPLYID As String = "rid"
+    ''' <summary>
+    ''' Shared fields rather than Const, so their values can change at run time.
+    ''' </summary>
+    Public Shared ALERT As String = "alert"
+    Public Shared APITITLE As String = "apititle"
+End Class

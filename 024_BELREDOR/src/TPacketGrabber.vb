@@ -1,0 +1,23 @@
+Public Class TPacketGrabber
+    ''' <summary>
+    ''' Maps each key to the tracker entry its subclass stores. Each subclass chooses its own key.
+    ''' </summary>
+    Friend m_grabbing As Hashtable = New Hashtable()
+    Friend m_connection As TXMPPClient = Nothing
+
+    Public Sub New()
+    End Sub
+
+    Public Sub Clear()
+        SyncLock Me
+            m_grabbing.Clear()
+        End SyncLock
+    End Sub
+
+    Public Sub Remove(ByVal id As String)
+        If m_grabbing.ContainsKey(id) Then
+            m_grabbing.Remove(id)
+        End If
+    End Sub
+
+End Class

@@ -1,0 +1,195 @@
+Imports BELREDOR
+Imports BELREDOR.Packet
+Imports BELREDOR.Plugin
+
+Public Class SSLFileRouter
+    Implements IFileRouter
+
+    Public XMPPCON As XMPPClient
+
+    Protected _cSocket As ClientSocket
+
+    Private _hash As String
+    Private _isFullSSL As Boolean
+    Private _isAnonymousConnection As Boolean
+
+    Public Event Connected As IFileRouter.ConnectedEventHandler Implements IFileRouter.Connected
+    Public Event Disconnected As IFileRouter.DisconnectedEventHandler Implements IFileRouter.Disconnected
+    Public Event ErrorConnection As IFileRouter.ErrorConnectionEventHandler Implements IFileRouter.ErrorConnection
+    Public Event Received As IFileRouter.ReceivedEventHandler Implements IFileRouter.Received
+    Public Event Sent As IFileRouter.SentEventHandler Implements IFileRouter.Sent
+    Public Sub New()
+    End Sub
+
+    Public Sub New(ByVal xConnection As XMPPClient, ByVal isFullSSL As Boolean)
+        Me.XMPPCON = xConnection
+        _isFullSSL = isFullSSL
+    End Sub
+
+    Public Sub InitializeSocket() Implements IFileRouter.InitializeSocket
+        Try
+
+        Catch ex As Exception
+            DebugLog.Write(ex)
+        End Try
+    End Sub
+
+    Public Sub CloseConnection() Implements IFileRouter.CloseConnection
+        Try
+            If _cSocket Is Nothing Then Exit Sub
+            Me._cSocket.CloseConnection()
+            Me.RemoveHandlers()
+            Me._cSocket = Nothing
+        Catch ex As Exception
+            DebugLog.Write(ex)
+        End Try
+    End Sub
+
+    Public Sub ConnectToServerByReceiver(ByVal server As String, ByVal port As Integer, ByVal hash As String) Implements IFileRouter.ConnectToServerByReceiver
+        Try
+            If Not _cSocket Is Nothing Then
+                CloseConnection()
+            End If
+
+            _hash = hash
+            _cSocket = New ClientSocket
+
+            AddHandler _cSocket.Connected, AddressOf RaiseEvent_Connected
+
+            AddHandler _cSocket.Received_Anonymous, AddressOf Received_Anonymous
+            AddHandler _cSocket.Received, AddressOf RaiseEvent_Received
+            AddHandler _cSocket.Disconnected, AddressOf RaiseEvent_Disconnected
+            AddHandler _cSocket.ErrorConnection, AddressOf RaiseEvent_ErrorConnection
+
+            _cSocket.Connect(server, port, Nothing)
+        Catch ex As Exception
+            DebugLog.Write(ex)
+        End Try
+    End Sub
+
+    Public Sub ConnectToServerBySender(ByVal server As String, ByVal port As Integer, ByVal hash As String) Implements IFileRouter.ConnectToServerBySender
+        Try
+            If Not _cSocket Is Nothing Then
+                CloseConnection()
+            End If
+
+            _hash = hash
+            _cSocket = New ClientSocket
+
+            AddHandler _cSocket.Sent, AddressOf RaiseEvent_Sent
+            AddHandler _cSocket.Connected, AddressOf RaiseEvent_Connected
+            AddHandler _cSocket.Received, AddressOf Received_Anonymous
+            AddHandler _cSocket.Disconnected, AddressOf RaiseEvent_Disconnected
+
+            server = Me.XMPPCON.StreamHost
+
+            If String.IsNullOrEmpty(server) Then
+                server = XMPPCON.ServerIP
+            End If
+
+            _cSocket.Connect(server, Me.XMPPCON.StreamPort, Nothing)
+
+        Catch ex As Exception
+            DebugLog.Write(ex)
+        End Try
+    End Sub
+
+    Public Sub Send(ByVal m As Message) Implements IFileRouter.Send
+        _cSocket.Send(m)
+    End Sub
+
+    Public Sub SetConnection(ByVal c As OMConnection) Implements IFileRouter.SetConnection
+        Try
+            If Not _cSocket Is Nothing Then
+                c.Authenticated = False
+                Exit Sub
+            End If
+
+            _cSocket = c
+            AddHandler _cSocket.Received, AddressOf RaiseEvent_Received
+            AddHandler _cSocket.Disconnected, AddressOf RaiseEvent_Disconnected
+            AddHandler _cSocket.ErrorConnection, AddressOf RaiseEvent_ErrorConnection
+            AddHandler _cSocket.Sent, AddressOf RaiseEvent_Sent
+        Catch ex As Exception
+            DebugLog.Write(ex)
+        End Try
+    End Sub
+
+    Protected Sub RaiseEvent_Connected(ByVal s As OMConnection)
+        s.Send(_hash)
+    End Sub
+
+    Protected Sub Received_Anonymous(ByVal s As OMConnection, ByVal b As Byte())
+        Try
+            ProcessAnonymous(b)
+        Catch ex As Exception
+
+        End Try
+    End Sub
+
+    Private Sub ProcessAnonymous(ByVal b As Byte())
+        Try
+            If _cSocket.Authenticated Then Exit Sub
+
+            If Not _isFullSSL Then
+                _cSocket.StartTLS()
+            End If
+
+            _cSocket.Authenticated = True
+            RaiseEvent Connected(_cSocket)
+        Catch ex As Exception
+            DebugLog.Write(ex)
+        End Try
+    End Sub
+
+    Protected Sub RaiseEvent_Received(ByVal s As OMConnection, ByVal b As Byte())
+        If s.Authenticated Then
+            RaiseEvent Received(s, b)
+        Else
+            ProcessAnonymous(b)
+        End If
+    End Sub
+
+    Protected Sub RaiseEvent_Sent(ByVal s As OMConnection, ByVal length As Integer)
+        If Not s.Authenticated Then Exit Sub
+        RaiseEvent Sent(s, length)
+    End Sub
+
+    Protected Sub RaiseEvent_ReceivedActSent(ByVal s As OMConnection, ByVal b As Byte())
+        RaiseEvent Sent(s, 0)
+    End Sub
+
+    Protected Sub RaiseEvent_ErrorConnection(ByVal s As Object, ByVal e As System.EventArgs)
+        RaiseEvent ErrorConnection(s, e)
+    End Sub
+
+    Protected Sub RaiseEvent_Disconnected(ByVal s As Object, ByVal e As System.EventArgs)
+        RaiseEvent Disconnected(s, e)
+    End Sub
+
+    Public Function HasConnection() As Boolean Implements IFileRouter.HasConnection
+        Return _cSocket IsNot Nothing
+    End Function
+
+    Public Sub Dispose() Implements IFileRouter.Dispose
+
+    End Sub
+
+    Private Sub RemoveHandlers()
+
+        Try
+            If _cSocket Is Nothing Then Exit Sub
+
+            RemoveHandler _cSocket.Connected, AddressOf RaiseEvent_Connected
+
+            RemoveHandler _cSocket.Received_Anonymous, AddressOf Received_Anonymous
+            RemoveHandler _cSocket.Received, AddressOf RaiseEvent_Received
+            RemoveHandler _cSocket.Sent, AddressOf RaiseEvent_Sent
+            RemoveHandler _cSocket.Disconnected, AddressOf RaiseEvent_Disconnected
+            RemoveHandler _cSocket.ErrorConnection, AddressOf RaiseEvent_ErrorConnection
+        Catch ex As Exception
+
+        End Try
+
+    End Sub
+End Class
