@@ -1,4 +1,4 @@
-Namespace EVDANIA
+Namespace OMDB
 ''' <summary>
 ''' Contails the Common Functions of all Classes.
 ''' </summary>

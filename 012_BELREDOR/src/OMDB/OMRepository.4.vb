@@ -79,7 +79,7 @@ Namespace OMDB
                         sb.Append(chars.Substring(index, 1))
                     Next
                 End SyncLock
-                sb.Append(Now.ToString("yyyyMMddHHmmss", Globalization.CultureInfo.InvariantCulture))
+                sb.Append(Now.ToString("yyyyMMddHHmmss", System.Globalization.CultureInfo.InvariantCulture))
                 Return sb.ToString()
             Catch ex As Exception
                 DebugLog.LogData(ex)

@@ -1,4 +1,4 @@
-Namespace EVDANIA.DTO
+Namespace OMDB.DTO
 ''' <summary>
 ''' Settings for one AI chat provider. The nullable numeric and flag fields start at 10 history
 ''' messages, temperature 0.7, 4096 tokens, and active.

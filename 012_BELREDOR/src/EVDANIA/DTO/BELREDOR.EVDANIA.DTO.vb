@@ -1,4 +1,4 @@
-Namespace EVDANIA.DTO
+Namespace OMDB.DTO
     Public Class StarredMessages
         Public Property CreatedTime As Date
         Public Property UserID As Long

@@ -1,6 +1,6 @@
-Imports BELREDOR.EVDANIA.Model
+Imports BELREDOR.OMDB.Model
 
-Namespace EVDANIA.DTO
+Namespace OMDB.DTO
 ''' <summary>
 ''' Chat room data. A non-empty NewChatRoomKey or NewChatRoomName takes the place of the original
 ''' value when read through GetRoomKey and GetRoomName.

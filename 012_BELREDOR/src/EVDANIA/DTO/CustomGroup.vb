@@ -1,6 +1,6 @@
-Imports BELREDOR.EVDANIA.Model
+Imports BELREDOR.OMDB.Model
 
-Namespace EVDANIA.DTO
+Namespace OMDB.DTO
 ''' <summary>
 ''' Contact group with a local ID and a separate server ID. The member rows in ICustomGroupUsers are
 ''' visible only inside this assembly.

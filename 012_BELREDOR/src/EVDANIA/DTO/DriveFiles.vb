@@ -1,4 +1,4 @@
-Namespace EVDANIA.DTO
+Namespace OMDB.DTO
 ''' <summary>
 ''' Holds one shared drive file row. The ids and FileSize read 0 until set, and the strings read
 ''' Nothing.

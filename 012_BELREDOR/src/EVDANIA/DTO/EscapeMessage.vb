@@ -1,4 +1,4 @@
-Namespace EVDANIA.DTO
+Namespace OMDB.DTO
 ''' <summary>
 ''' Pairs an id with a message string. EscapeMsg is Nothing until assigned.
 ''' </summary>

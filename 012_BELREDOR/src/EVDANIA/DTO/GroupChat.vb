@@ -1,4 +1,4 @@
-Namespace EVDANIA.DTO
+Namespace OMDB.DTO
 ''' <summary>
 ''' Every String property here starts as String.Empty rather than Nothing, so reading one on a new
 ''' instance needs no null check. A setter can still store Nothing.

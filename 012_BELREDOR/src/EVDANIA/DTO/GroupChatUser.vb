@@ -1,4 +1,4 @@
-Namespace EVDANIA.DTO
+Namespace OMDB.DTO
 ''' <summary>
 ''' Uses public fields, not properties. GroupKey is Nothing and GroupNotification is False until
 ''' assigned.

@@ -1,4 +1,4 @@
-Namespace EVDANIA.DTO
+Namespace OMDB.DTO
 ''' <summary>
 ''' FilterId and UserId read 0 until set, so 0 cannot mark a real id apart from an unset one.
 ''' GroupName starts as Nothing.

@@ -1,6 +1,6 @@
 Imports System.Data.Entity
 
-Namespace EVDANIA.DTO
+Namespace OMDB.DTO
     ''' <summary>
     ''' Indicates the state of the leave application 
     ''' </summary>

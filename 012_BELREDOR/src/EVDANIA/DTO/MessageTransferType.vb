@@ -1,4 +1,4 @@
-Namespace EVDANIA.DTO
+Namespace OMDB.DTO
 ''' <summary>
 ''' Each code must stay distinct from every other. Const values are copied into calling code at
 ''' compile time, so changing one requires rebuilding its callers.

@@ -1,4 +1,4 @@
-Namespace EVDANIA.DTO
+Namespace OMDB.DTO
 ''' <summary>
 ''' Holds one note or sticky note. Most flags are Nullable(Of Boolean), where Nothing means "not
 ''' set" and is distinct from False.

@@ -1,4 +1,4 @@
-Namespace EVDANIA.DTO
+Namespace OMDB.DTO
 ''' <summary>
 ''' Records a message read. ReadMessageID is a Long, while MessageID is a String.
 ''' </summary>

@@ -1,4 +1,4 @@
-Namespace EVDANIA.DTO
+Namespace OMDB.DTO
 ''' <summary>
 ''' UserID and ServerUserID are separate Longs, and both read 0 until set. Copying one into the
 ''' other is never done here.

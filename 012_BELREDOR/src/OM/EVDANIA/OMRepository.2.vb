@@ -3,12 +3,12 @@ Imports System.Data
 Imports System.Data.Entity
 Imports System.Linq
 Imports System.Collections.Generic
-Imports OM.EVDANIA.Entity
-Imports OM.EVDANIA.Model
+Imports BELREDOR.OMDB.Entity
+Imports BELREDOR.OMDB.Model
 Imports OM.EVDANIA.Utility
-Imports OM.EVDANIA.DTO
+Imports BELREDOR.OMDB.DTO
 
-Namespace Global.OM.EVDANIA
+Namespace OMDB
 Partial Public Class OMRepository
 
 #Region "Variables"
@@ -16,11 +16,11 @@ Partial Public Class OMRepository
 
 #Region "NotesUser"
 
-    Function AddNotesUser(ByVal noteID As Long, ByVal notesUserList As List(Of BELREDOR.EVDANIA.DTO.NotesUser), Optional ByVal isstar As Boolean = False, Optional ByVal currentuserID As Long = 0) As Boolean
+    Function AddNotesUser(ByVal noteID As Long, ByVal notesUserList As List(Of BELREDOR.OMDB.DTO.NotesUser), Optional ByVal isstar As Boolean = False, Optional ByVal currentuserID As Long = 0) As Boolean
         Try
-            Dim notesUserDB As BELREDOR.EVDANIA.Model.om_notes_user
+            Dim notesUserDB As BELREDOR.OMDB.Model.om_notes_user
 
-            Using db = New BELREDOR.EVDANIA.Entity.OMEntities(_connectionString)
+            Using db = New BELREDOR.OMDB.Entity.OMEntities(_connectionString)
 
                 ' All rows of the note are first marked inactive and saved. Rows named in the list
                 ' are then reactivated or set from the list, and every row still inactive at the
@@ -41,14 +41,14 @@ Partial Public Class OMRepository
                     For Each note_user In notesUserList
                         ' A row matches by user ID only when that ID is above zero, otherwise by a
                         ' non-empty display name. Users with ID 0 are found by name alone.
-                        Dim user As BELREDOR.EVDANIA.Model.om_notes_user = (From g In db.om_notes_user
+                        Dim user As BELREDOR.OMDB.Model.om_notes_user = (From g In db.om_notes_user
                         Where g.note_id = noteID AndAlso ((g.user_id > 0 AndAlso g.user_id = note_user.UserID) OrElse (String.IsNullOrEmpty(g.user_display_name) = False AndAlso g.user_display_name = note_user.UserDisplayName))).FirstOrDefault()
                         If user Is Nothing Then
                             ' The star is set only on new rows. Existing rows keep their star, and
                             ' only the current user's new row takes isstar.
                             If note_user.IsStar Is Nothing Then note_user.IsStar = False
                             If note_user.UserID = currentuserID Then note_user.IsStar = isstar
-                            notesUserDB = New BELREDOR.EVDANIA.Model.om_notes_user With {.note_id = noteID, .user_id = note_user.UserID, .role = note_user.Role, .is_active = note_user.IsActive, .is_star = note_user.IsStar, .user_display_name = note_user.UserDisplayName}
+                            notesUserDB = New BELREDOR.OMDB.Model.om_notes_user With {.note_id = noteID, .user_id = note_user.UserID, .role = note_user.Role, .is_active = note_user.IsActive, .is_star = note_user.IsStar, .user_display_name = note_user.UserDisplayName}
                             db.AddToom_notes_user(notesUserDB)
                         Else
                             user.role = note_user.Role
@@ -81,7 +81,7 @@ Partial Public Class OMRepository
 
     Function DeleteNotesUser(ByVal noteID As Long) As Boolean
         Using db As OMEntities = New OMEntities(_connectionString)
-            Dim notesUserList As List(Of BELREDOR.EVDANIA.Model.om_notes_user) = (From u In db.om_notes_user
+            Dim notesUserList As List(Of BELREDOR.OMDB.Model.om_notes_user) = (From u In db.om_notes_user
             Where u.note_id = noteID).ToList()
 
             If notesUserList IsNot Nothing Then
@@ -102,13 +102,13 @@ Partial Public Class OMRepository
             ' Entries are separated by ";" and look like "id|role" or "id|role|name". Every entry
             ' needs at least the id and role parts.
             Dim uRoleIDArr As String() = userIDs.Split(";")
-            Dim chatRoomUser As BELREDOR.EVDANIA.Model.om_chatroom_user
+            Dim chatRoomUser As BELREDOR.OMDB.Model.om_chatroom_user
             Dim _3arr() As String
-            Using db = New BELREDOR.EVDANIA.Entity.OMEntities(_connectionString)
+            Using db = New BELREDOR.OMDB.Entity.OMEntities(_connectionString)
                 Dim chatroomuserlist_db = (From g In db.om_chatroom_user
                         Where g.chatroom_id = chatRoomID).ToList()
                 If chatroomuserlist_db IsNot Nothing AndAlso chatroomuserlist_db.Count > 0 Then
-                    For Each usr As BELREDOR.EVDANIA.Model.om_chatroom_user In chatroomuserlist_db
+                    For Each usr As BELREDOR.OMDB.Model.om_chatroom_user In chatroomuserlist_db
                         usr.is_active = False
                         db.Entry(usr).State = EntityState.Modified
                     Next
@@ -127,10 +127,10 @@ Partial Public Class OMRepository
                     If isRemoteServer AndAlso _3arr.Length > 2 Then userDisplayName = _3arr(2)
                     If serverUserId = 0 AndAlso String.IsNullOrEmpty(userDisplayName) Then Continue For
                     ' Existing members are matched by server user ID only.
-                    Dim existingChatRoomUser As BELREDOR.EVDANIA.Model.om_chatroom_user = (From g In db.om_chatroom_user
+                    Dim existingChatRoomUser As BELREDOR.OMDB.Model.om_chatroom_user = (From g In db.om_chatroom_user
                             Where g.chatroom_id = chatRoomID AndAlso g.server_user_id = serverUserId).FirstOrDefault()
                     If existingChatRoomUser Is Nothing Then
-                        chatRoomUser = New BELREDOR.EVDANIA.Model.om_chatroom_user With {.chatroom_id = chatRoomID, .server_user_id = serverUserId, .role = role, .is_active = True, .user_display_name = userDisplayName}
+                        chatRoomUser = New BELREDOR.OMDB.Model.om_chatroom_user With {.chatroom_id = chatRoomID, .server_user_id = serverUserId, .role = role, .is_active = True, .user_display_name = userDisplayName}
                         db.AddToom_chatroom_user(chatRoomUser)
                     Else
                         existingChatRoomUser.role = role
@@ -142,7 +142,7 @@ Partial Public Class OMRepository
                 db.SaveChanges()
 
 
-                Dim removeUserList As List(Of BELREDOR.EVDANIA.Model.om_chatroom_user) = (From g In db.om_chatroom_user
+                Dim removeUserList As List(Of BELREDOR.OMDB.Model.om_chatroom_user) = (From g In db.om_chatroom_user
                         Where g.chatroom_id = chatRoomID And g.is_active = False).ToList()
                 If removeUserList IsNot Nothing AndAlso removeUserList.Count > 0 Then
                     For Each usr In removeUserList
@@ -159,8 +159,8 @@ Partial Public Class OMRepository
     End Function
 
     Function UpdateChatRoomUserRole(ByVal chatRoomID As Integer, ByVal userID As String, ByVal role As String) As Boolean
-        Using db = New BELREDOR.EVDANIA.Entity.OMEntities(_connectionString)
-            Dim chatRoomUser As BELREDOR.EVDANIA.Model.om_chatroom_user = (From g In db.om_chatroom_user
+        Using db = New BELREDOR.OMDB.Entity.OMEntities(_connectionString)
+            Dim chatRoomUser As BELREDOR.OMDB.Model.om_chatroom_user = (From g In db.om_chatroom_user
                 Where g.chatroom_id = chatRoomID And g.server_user_id = userID).FirstOrDefault()
             If chatRoomUser Is Nothing = False Then
                 chatRoomUser.role = role
@@ -171,8 +171,8 @@ Partial Public Class OMRepository
 
     Function UpdateChatRoomNotification(ByVal chatRoomID As Integer, ByVal notification As Boolean) As Boolean
         Try
-            Using db = New BELREDOR.EVDANIA.Entity.OMEntities(_connectionString)
-                Dim chatRoom As BELREDOR.EVDANIA.Model.om_chatroom = (From g In db.om_chatroom
+            Using db = New BELREDOR.OMDB.Entity.OMEntities(_connectionString)
+                Dim chatRoom As BELREDOR.OMDB.Model.om_chatroom = (From g In db.om_chatroom
                 Where g.chatroom_id = chatRoomID).FirstOrDefault()
                 If chatRoom IsNot Nothing Then
                     chatRoom.chatroom_Notification = notification
@@ -185,8 +185,8 @@ Partial Public Class OMRepository
     End Function
 
     Function UpdateChatRoomNotificationByRoomKey(ByVal roomKey As String, ByVal notification As Boolean) As Boolean
-        Using db = New BELREDOR.EVDANIA.Entity.OMEntities(_connectionString)
-            Dim chatRoom As BELREDOR.EVDANIA.Model.om_chatroom = (From g In db.om_chatroom
+        Using db = New BELREDOR.OMDB.Entity.OMEntities(_connectionString)
+            Dim chatRoom As BELREDOR.OMDB.Model.om_chatroom = (From g In db.om_chatroom
                 Where g.chatroom_key = roomKey OrElse g.chatroom_new_key = roomKey).FirstOrDefault()
             If chatRoom IsNot Nothing Then
                 chatRoom.chatroom_Notification = notification

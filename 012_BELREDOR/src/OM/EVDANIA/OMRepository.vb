@@ -1,12 +1,11 @@
 Imports BELREDOR
-Imports OM.EVDANIA.Entity
-Imports OM.EVDANIA.DTO
-Imports OM.EVDANIA.Model
+Imports BELREDOR.OMDB.Entity
+Imports BELREDOR.OMDB.DTO
+Imports BELREDOR.OMDB.Model
 Imports System.Linq.Expressions
 
-Namespace Global.OM.EVDANIA
+Namespace OMDB
 Partial Public Class OMRepository
-    Private Shared _connectionString As String
 
 #Region "Photo"
     ''' <summary>

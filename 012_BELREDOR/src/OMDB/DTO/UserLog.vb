@@ -98,6 +98,7 @@ Public Class LimitedUserLog
 End Class
 
 Public Class LastChatRoomLog
+    Public Property RoomID As Long
     Public Property MessageID As String = String.Empty
     Public Property MessageIDs As String = String.Empty
     Public Property GroupChatKey As String = String.Empty

@@ -85,7 +85,11 @@ Public Class OMEntities : Inherits DbContext : Implements INewSQL, IDisposable
     ''' Only the change to Open is acted on; closing and other transitions pass through.
     ''' </summary>
     Private Sub ConnectionStateChange(sender As Object, e As System.Data.StateChangeEventArgs)
-        If e.CurrentState = Data.ConnectionState.Open Then Me.Database.Connection.CreateCommand.CommandText = "PRAGMA journal_mode = WAL"
+        If e.CurrentState = Data.ConnectionState.Open Then
+            Dim command = Me.Database.Connection.CreateCommand
+            command.CommandText = "PRAGMA journal_mode = WAL"
+            command.ExecuteNonQuery()
+        End If
     End Sub
 
 #End Region

@@ -95,6 +95,7 @@ Public Class OMLogEntities
         If e.CurrentState = ConnectionState.Open Then
             Dim command = Database.Connection.CreateCommand()
             command.CommandText = "PRAGMA journal_mode = WAL"
+            command.ExecuteNonQuery()
         End If
     End Sub
 

@@ -1,5 +1,5 @@
 Imports BELREDOR
-Namespace Global.OM.EVDANIA.DTO
+Namespace OMDB.DTO
 ''' <summary>
 ''' No constructor sets defaults, so every string here starts as Nothing.
 ''' </summary>

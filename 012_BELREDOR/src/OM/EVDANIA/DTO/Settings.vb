@@ -1,5 +1,5 @@
 Imports BELREDOR
-Namespace Global.OM.EVDANIA.DTO
+Namespace OMDB.DTO
 Public Class Settings
 
 #Region "Property"

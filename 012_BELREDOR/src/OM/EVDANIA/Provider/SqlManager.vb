@@ -1,11 +1,11 @@
 Imports BELREDOR
-Imports OM.EVDANIA.Entity
+Imports BELREDOR.OMDB.Entity
 Imports System.Text
 Imports System.Data
 Imports System.Data.Common
 Imports System.Data.Entity
 Imports System.Data.SQLite
-Namespace Global.OM.EVDANIA.Provider
+Namespace OMDB.Provider
     Public Class SqlManager
         Private Shared Function CheckTable(context As DbContext, tableName As String) As Boolean
 
