@@ -249,4 +249,14 @@ Public Class UserServices
     Public Shared Function GetDepartmentImagePath() As String
         Return _host.GetDepartmentImagePath()
     End Function
+
+    ''' <summary>True when text is the user's display name, the form a sender is shown in.</summary>
+    Public Shared Function IsMatchFrom(ByVal user As UserInfo, ByVal text As String) As Boolean
+        Return user IsNot Nothing AndAlso String.Equals(user.DisplayName, text, StringComparison.OrdinalIgnoreCase)
+    End Function
+
+    ''' <summary>True when text is the user's key, the form a recipient is addressed by.</summary>
+    Public Shared Function IsMatchTo(ByVal user As UserInfo, ByVal text As String) As Boolean
+        Return user IsNot Nothing AndAlso String.Equals(user.Key, text, StringComparison.OrdinalIgnoreCase)
+    End Function
 End Class

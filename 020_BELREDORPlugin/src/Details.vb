@@ -33,7 +33,7 @@ Public Class Details : Inherits frmBorder : Implements IPlugin
     Public Property CreatedDate As Date Implements IPlugin.CreatedDate
     Public Property IsPopupView As Boolean Implements IPlugin.IsPopupView
 
-    Private Property _host As BELREDOR.Plugin.IPluginHost Implements BELREDOR.Plugin.IPlugin.Host
+    Protected Property _host As BELREDOR.Plugin.IPluginHost Implements BELREDOR.Plugin.IPlugin.Host
 #End Region
 
 #Region "Declaration"
@@ -88,6 +88,10 @@ Public Class Details : Inherits frmBorder : Implements IPlugin
         RaiseEvent CloseTabValidator(args)
         Return args.IsValid
     End Function
+    ''' <summary>Closes this window's tab in the client program.</summary>
+    Public Sub CloseTab()
+        _host.CloseTab(Key, False)
+    End Sub
     Public Sub SetMeActive()
         Try
             If WindowState = FormWindowState.Minimized Then

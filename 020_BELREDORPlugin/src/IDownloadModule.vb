@@ -10,6 +10,15 @@ Public Interface IDownloadModule
     Sub EnablePlugin()
     Sub DisablePlugin()
     Sub UpdateNow()
+    Function NeedExecuteDB() As Boolean
+    Function GetDownloadsPath() As String
+    Sub Init(Optional needStartService As Boolean = True)
+    Sub Init(server As String, port As String, database As String, username As String, passw As String, Optional needStartService As Boolean = True)
+    Sub StartServices()
+    Sub UpdateDbConfig(server As String, port As String, database As String, username As String, passw As String)
+    Sub UpdateWallConfig()
+    Sub UpdateApplicationConfig()
+    Sub ExecuteSQL(server As String, port As String, database As String, username As String, passw As String)
 
     Event StatusChange(ByVal text As String)
     Event ErrorMessage(ByVal err As String)

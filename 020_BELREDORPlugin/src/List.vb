@@ -45,7 +45,7 @@ Public Class List
     ''' <summary>
     ''' Private, so the host is reachable only through the Packet.IPlugin interface.
     ''' </summary>
-    Private Property _host As Packet.IPluginHost Implements Packet.IPlugin.Host
+    Protected Property _host As Packet.IPluginHost Implements Packet.IPlugin.Host
 
     Protected Property _defaultView As Boolean
 

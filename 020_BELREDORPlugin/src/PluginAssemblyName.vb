@@ -4,14 +4,14 @@ Namespace BELREDOR.Plugin
 ''' dot.
 ''' </summary>
 Public Class PluginAssemblyName
-    Public Const TASK As String = "OM.Task"
-    Public Const REMINDER As String = "OM.Reminders"
-    Public Const DRIVE As String = "OM.Drive"
-    Public Const LEAVE_ADMIN As String = "OM.Leave.Admin"
-    Public Const NOTES As String = "OM.Notes"
-    Public Const REPORT As String = "OM.Report"
-    Public Const MAIL As String = "OM.Mail"
-    Public Const OBO As String = "OM.Obo"
-    Public Const DESK As String = "OM.Desk"
+    Public Const TASK As String = "BELREDOR.Task"
+    Public Const REMINDER As String = "BELREDOR.Reminders"
+    Public Const DRIVE As String = "BELREDOR.Drive"
+    Public Const LEAVE_ADMIN As String = "BELREDOR.Leave.Admin"
+    Public Const NOTES As String = "BELREDOR.Notes"
+    Public Const REPORT As String = "BELREDOR.Report"
+    Public Const MAIL As String = "BELREDOR.Mail"
+    Public Const OBO As String = "BELREDOR.Obo"
+    Public Const DESK As String = "BELREDOR.Desk"
 End Class
 End Namespace

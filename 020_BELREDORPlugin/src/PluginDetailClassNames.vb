@@ -3,11 +3,11 @@ Namespace BELREDOR.Plugin
 ''' Each value starts with the matching PluginAssemblyName value followed by a type name.
 ''' </summary>
 Public Class PluginDetailClassNames
-    Public Const NOTES As String = "OM.Notes.frmAddNote"
-    Public Const MAIL As String = "OM.Mail.frmMailCompose"
-    Public Const DESK As String = "OM.Desk.TicketDetail"
-    Public Const TASK As String = "OM.Task.TaskDetail"
-    Public Const REMINDER As String = "OM.Reminders.AddMeeting"
-    Public Const OBO As String = "OM.Obo.OboChat"
+    Public Const NOTES As String = "BELREDOR.Notes.frmAddNote"
+    Public Const MAIL As String = "BELREDOR.Mail.frmMailCompose"
+    Public Const DESK As String = "BELREDOR.Desk.TicketDetail"
+    Public Const TASK As String = "BELREDOR.Task.TaskDetail"
+    Public Const REMINDER As String = "BELREDOR.Reminders.AddMeeting"
+    Public Const OBO As String = "BELREDOR.Obo.OboChat"
 End Class
 End Namespace

@@ -4,11 +4,11 @@ namespace BELREDOR.Plugin
 {
     public enum PluginType
     {
-        CHAT,                       // Chat Object 전송
-        CLOSE_CHAT,                 // Close Chat Object 전송
-        TYPING_MESSAGE,             // Typing Message 전송
-        FILE,                       // 파일 전송
-        ADD_USER,                   // 회원 추가
+        Message,                    // Chat Object 전송
+        CloseChat,                  // Close Chat Object 전송
+        Typing,                     // Typing Message 전송
+        SendFile,                   // 파일 전송
+        InviteAgent,                // 회원 추가
         CHAT_ROOM,                  // 그룹 채팅방
         NONE                        // 없음
     }

@@ -9,5 +9,6 @@ Public Enum ServerUserStatusType
     Lunch = 3
     Meeting = 4
     Busy = 5
+    Disable = 6
 End Enum
 End Namespace

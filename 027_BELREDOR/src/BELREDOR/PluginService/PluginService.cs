@@ -19,11 +19,11 @@ namespace BELREDOR.PluginService
     /// An add-in handler must match this exact parameter list and return void to be bound by
     /// GetMethod.
     /// </summary>
-    public delegate void ReceivedMessageDelegate(string pluginID, Plugin.PluginType pluginType, string groupChatKey, long serverUserID, string msg);
+    public delegate void ReceivedMessageDelegate(string pluginID, string groupChatKey, long serverUserID, long parentServerUserID, long serverID, Packet.protocol.Element ele);
 
     public sealed class PluginServices
     {
-        private static string[] _exceptionList = new string[] { "OM.Plugin.dll" };
+        private static string[] _exceptionList = new string[] { "BELREDOR.Plugin.Server.dll" };
 
         public static List<PluginPathInfo> ReadPlugins(string pluginPath)
         {
