@@ -1,6 +1,6 @@
 Imports OM.Packet.protocol.client
 
-Public Delegate Sub MessageCB(ByVal sender As Object, ByVal msg As Message, ByVal data As Object)
+Public Delegate Sub MessageCB(ByVal sender As Object, ByVal msg As Packet.protocol.client.Message, ByVal data As Object)
 
 ''' <summary>
 ''' Routes incoming messages to a callback registered under the sender's bare JID. Each key holds at
@@ -45,7 +45,7 @@ Public Class MessageGrabber
         End SyncLock
     End Sub
 
-    Private Sub m_connection_OnMessage(ByVal sender As Object, ByVal msg As Message)
+    Private Sub m_connection_OnMessage(ByVal sender As Object, ByVal msg As Packet.protocol.client.Message)
         Try
             If msg Is Nothing Then Return
             SyncLock m_grabbing

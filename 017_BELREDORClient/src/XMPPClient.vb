@@ -80,6 +80,10 @@ Public Class XMPPClient
     Public Property IsADSSO As Boolean
     Public Property IsKeepMeSignedIn As Boolean
     Public Property PersonalMessage As String
+    ''' <summary>
+    ''' The server's Kerberos name (krbspn) once it is trusted, for single sign-on tickets.
+    ''' </summary>
+    Public Property KerberosSpn As String
 
     Public Property Resource As String = "om"
     Public Property ServerJId As Jid
@@ -186,7 +190,7 @@ Public Class XMPPClient
     ''' <summary>
     ''' The state is stored before the event fires, so handlers read the new XmppConnectionState.
     ''' </summary>
-    Friend Sub ChangeXmppConnectionState(ByVal state As ConnectionState, ByVal details As String)
+    Friend Sub ChangeXmppConnectionState(ByVal state As ConnectionState, Optional ByVal details As String = "")
         Try
             Me.XmppConnectionState = state
             RaiseEvent ServerStatusChange(Me, state, details)

@@ -32,14 +32,6 @@ Namespace Packet.protocol.advanced
                 SetAttribute("profile", value)
             End Set
         End Property
-        Public Property MimeType As String
-            Get
-                Return GetAttribute("mime-type")
-            End Get
-            Set(value As String)
-                SetAttribute("mime-type", value)
-            End Set
-        End Property
         Public Property File As File
             Get
                 Return SelectSingleElement(Of File)()

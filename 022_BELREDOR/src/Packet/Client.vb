@@ -306,15 +306,9 @@ Namespace Packet.protocol.client
 
     ''' <summary>Legacy numeric error codes.</summary>
     Public Enum ErrorCode
-        BadRequest = 400
-        Unauthorized = 401
         Forbidden = 403
         ItemNotFound = 404
-        NotAllowed = 405
         NotAcceptable = 406
-        Conflict = 409
-        InternalServerError = 500
-        ServiceUnavailable = 503
     End Enum
 
     ''' <summary>Error conditions; the element name is the member name with "_" as "-".</summary>

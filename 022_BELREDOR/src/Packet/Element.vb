@@ -2,12 +2,9 @@ Imports System.Reflection
 
 Namespace Packet.protocol
     Public Enum NodeType
-        Document
         Element
         Text
         Cdata
-        Comment
-        Declaration
     End Enum
 
     ''' <summary>A node of the element tree: an element or a piece of text.</summary>

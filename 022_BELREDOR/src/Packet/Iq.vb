@@ -57,9 +57,6 @@ Namespace Packet.protocol.iq
             End Get
         End Property
 
-        Public Sub AddRosterItem(r As RosterItem)
-            AddChild(r)
-        End Sub
     End Class
 
     Public Class RosterItem
@@ -189,22 +186,6 @@ Namespace Packet.protocol.iq
         Public Function GetFeatures() As DiscoFeature()
             Return SelectElements(Of DiscoFeature)().ToArray()
         End Function
-        Public Function GetIdentities() As DiscoIdentity()
-            Return SelectElements(Of DiscoIdentity)().ToArray()
-        End Function
-        Public Function AddFeature(var As String) As DiscoFeature
-            Dim f As New DiscoFeature With {.[Namespace] = Nothing, .Var = var}
-            AddChild(f)
-            Return f
-        End Function
-        Public Function AddIdentity(category As String, type As String, name As String) As DiscoIdentity
-            Dim i As New DiscoIdentity With {.[Namespace] = Nothing, .Category = category, .Type = type, .Name = name}
-            AddChild(i)
-            Return i
-        End Function
-        Public Function HasFeature(var As String) As Boolean
-            Return GetFeatures().Any(Function(f) f.Var = var)
-        End Function
     End Class
 
     Public Class DiscoFeature
@@ -289,11 +270,6 @@ Namespace Packet.protocol.iq
         End Property
         Public Function GetDiscoItems() As DiscoItem()
             Return SelectElements(Of DiscoItem)().ToArray()
-        End Function
-        Public Function AddDiscoItem() As DiscoItem
-            Dim i As New DiscoItem With {.[Namespace] = Nothing}
-            AddChild(i)
-            Return i
         End Function
     End Class
 
@@ -415,9 +391,6 @@ Namespace Packet.protocol.iq
         Public Sub AddSubscription(s As Subscriber)
             AddChild(s)
         End Sub
-        Public Function GetSubscriptions() As Subscriber()
-            Return SelectElements(Of Subscriber)().ToArray()
-        End Function
     End Class
 
     Public Class Subscriber
@@ -473,14 +446,6 @@ Namespace Packet.protocol.iq
             End Get
             Set(value As String)
                 SetTag("version", value)
-            End Set
-        End Property
-        Public Property Os As String
-            Get
-                Return GetTag("os")
-            End Get
-            Set(value As String)
-                SetTag("os", value)
             End Set
         End Property
     End Class
@@ -585,14 +550,6 @@ Namespace Packet.protocol.iq
                 SetAttribute("jid", value)
             End Set
         End Property
-        Public Property Nickname As String
-            Get
-                Return GetAttribute("nick")
-            End Get
-            Set(value As String)
-                SetAttribute("nick", value)
-            End Set
-        End Property
     End Class
 
     ''' <summary>A room member: jid, nick, role, affiliation and the actor.</summary>
@@ -616,14 +573,6 @@ Namespace Packet.protocol.iq
             End Get
             Set(value As Jid)
                 SetAttribute("jid", value)
-            End Set
-        End Property
-        Public Property Nickname As String
-            Get
-                Return GetAttribute("nick")
-            End Get
-            Set(value As String)
-                SetAttribute("nick", value)
             End Set
         End Property
         Public Property Role As RoomRole

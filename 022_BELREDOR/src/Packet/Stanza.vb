@@ -34,11 +34,6 @@ Namespace Packet.protocol
             End Get
         End Property
 
-        Public ReadOnly Property HasFrom As Boolean
-            Get
-                Return HasAttribute("from")
-            End Get
-        End Property
 
         Public Property Id As String
             Get

@@ -37,14 +37,6 @@ Namespace Packet.protocol
             End Set
         End Property
 
-        Public Property StreamId As String
-            Get
-                Return Id
-            End Get
-            Set(value As String)
-                Id = value
-            End Set
-        End Property
 
         Public Property Features As stream.Features
             Get
@@ -101,6 +93,15 @@ Namespace Packet.protocol
     End Class
 End Namespace
 
+Namespace Packet.protocol
+    Public Class PlainMechanism
+        Inherits Mechanism
+        Public Sub New()
+            MechanismType = stream.MechanismType.PLAIN
+        End Sub
+    End Class
+End Namespace
+
 Namespace Packet.protocol.client
     Public Class Stream
         Inherits BaseStream
@@ -135,6 +136,7 @@ Namespace Packet.Store
         Public Shared Function GetMechanism(name As String) As protocol.Mechanism
             Dim t As protocol.stream.MechanismType = protocol.stream.Mechanism.GetMechanismType(name)
             If t = protocol.stream.MechanismType.NONE Then Return Nothing
+            If t = protocol.stream.MechanismType.PLAIN Then Return New protocol.PlainMechanism()
             Return New protocol.Mechanism With {.MechanismType = t}
         End Function
     End Class
@@ -203,15 +205,6 @@ Namespace Packet.protocol.stream
             End Set
         End Property
 
-        Public Property SupportsSession As Boolean
-            Get
-                Return HasTag("session")
-            End Get
-            Set(value As Boolean)
-                RemoveTag("session")
-                If value Then AddChild(New iq.Session())
-            End Set
-        End Property
 
         Public Property SupportsStartTls As Boolean
             Get

@@ -186,14 +186,6 @@ Namespace Packet.protocol.x
                 SetFlag("offline", value)
             End Set
         End Property
-        Public Property Composing As Boolean
-            Get
-                Return GetFlag("composing")
-            End Get
-            Set(value As Boolean)
-                SetFlag("composing", value)
-            End Set
-        End Property
         Public Property ServerDelivered As Boolean
             Get
                 Return GetFlag("serverdelivered")

@@ -1,0 +1,102 @@
+''' <summary>
+''' The client's main window: loads the plug-ins, signs in, then shows the signed-in user, a tab per plug-in with its
+''' list form and notification count, and the users of the roster. It drives the host's second timer and the
+''' plug-ins' activation events.
+''' </summary>
+Public Class frmMain
+    Inherits Form
+
+    Private WithEvents _host As New PluginHost
+    Private ReadOnly lblUser As New Label With {.Dock = DockStyle.Top, .Height = 24, .TextAlign = ContentAlignment.MiddleLeft}
+    Private WithEvents tabs As New TabControl With {.Dock = DockStyle.Fill}
+    Private ReadOnly lstUsers As New ListBox With {.Dock = DockStyle.Fill}
+    Private ReadOnly tabUsers As New TabPage("Users")
+    Private WithEvents tmrToDo As New Timer With {.Interval = 1000}
+
+    Public Sub New()
+        Text = "BELREDOR"
+        Size = New Size(800, 600)
+        tabUsers.Controls.Add(lstUsers)
+        Controls.Add(tabs)
+        Controls.Add(lblUser)
+    End Sub
+
+    Private Sub frmMain_Load(sender As Object, e As EventArgs) Handles Me.Load
+        _host.MainForm = Me
+        _host.LoadPlugins(Application.StartupPath)
+        Using dlg As New frmSignIn(_host)
+            If dlg.ShowDialog() <> DialogResult.OK Then
+                Close()
+                Return
+            End If
+        End Using
+        lblUser.Text = String.Format("Signed in as {0} to {1}", _host.CurrentUser.DisplayName, _host.Client.ServerIP)
+        For Each p In _host.Plugins
+            tabs.TabPages.Add(New TabPage(TabTitle(p)) With {.Tag = p})
+        Next
+        tabs.TabPages.Add(tabUsers)
+        ShowUsers()
+        tmrToDo.Start()
+        If tabs.SelectedTab IsNot tabUsers Then tabs_SelectedIndexChanged(tabs, EventArgs.Empty)
+    End Sub
+
+    Private Sub frmMain_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
+        tmrToDo.Stop()
+        _host.SignOff()
+    End Sub
+
+    Private Shared Function TabTitle(p As PluginHost.LoadedPlugin) As String
+        Return If(p.Notifications > 0, String.Format("{0} ({1})", p.Name, p.Notifications), p.Name)
+    End Function
+
+    Private Sub tabs_SelectedIndexChanged(sender As Object, e As EventArgs) Handles tabs.SelectedIndexChanged
+        Dim p = TryCast(tabs.SelectedTab?.Tag, PluginHost.LoadedPlugin)
+        If p IsNot Nothing Then _host.OpenListForm(p.Name)
+    End Sub
+
+    Private Function TabOf(p As PluginHost.LoadedPlugin) As TabPage
+        Return tabs.TabPages.Cast(Of TabPage)().FirstOrDefault(Function(t) t.Tag Is p)
+    End Function
+
+    Private Sub _host_ListFormShown(p As PluginHost.LoadedPlugin) Handles _host.ListFormShown
+        Dim page = TabOf(p)
+        If page Is Nothing Then Return
+        If p.ListForm.Parent IsNot page Then
+            p.ListForm.TopLevel = False
+            p.ListForm.FormBorderStyle = FormBorderStyle.None
+            p.ListForm.Dock = DockStyle.Fill
+            page.Controls.Add(p.ListForm)
+            p.ListForm.Show()
+        End If
+        tabs.SelectedTab = page
+    End Sub
+
+    Private Sub _host_NotificationChanged(p As PluginHost.LoadedPlugin) Handles _host.NotificationChanged
+        Dim page = TabOf(p)
+        If page IsNot Nothing Then page.Text = TabTitle(p)
+    End Sub
+
+    Private Sub _host_UsersChanged() Handles _host.UsersChanged
+        If IsHandleCreated Then BeginInvoke(New Action(AddressOf ShowUsers))
+    End Sub
+
+    Private Sub ShowUsers()
+        lstUsers.DataSource = _host.GetUserList().Select(Function(u) String.Format("{0} ({1})", u.DisplayName, u.Groupname)).ToList()
+    End Sub
+
+    Private Sub _host_UserListShown() Handles _host.UserListShown
+        tabs.SelectedTab = tabUsers
+    End Sub
+
+    Private Sub tmrToDo_Tick(sender As Object, e As EventArgs) Handles tmrToDo.Tick
+        _host.OnSecond()
+    End Sub
+
+    Private Sub frmMain_Activated(sender As Object, e As EventArgs) Handles Me.Activated
+        Plugin.PluginServices.RaiseEvent_OnApplicationActivated()
+    End Sub
+
+    Private Sub frmMain_Deactivate(sender As Object, e As EventArgs) Handles Me.Deactivate
+        Plugin.PluginServices.RaiseEvent_OnApplicationDeactivated()
+    End Sub
+End Class

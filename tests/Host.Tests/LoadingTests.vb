@@ -1,0 +1,41 @@
+Imports BELREDOR.Host
+Imports Xunit
+
+Namespace Global.BELREDOR.Report
+    ''' <summary>Stand in, under the names 020's constants give, for the module and list of the report plug-in (not in the repo).</summary>
+    Public Class ReportModule
+        Inherits BELREDOR.Tests.RecordingModule
+    End Class
+
+    Public Class TempList
+        Inherits Plugin.List
+        Public ReadOnly Property HostSet As Plugin.IPluginHost
+            Get
+                Return _host
+            End Get
+        End Property
+    End Class
+End Namespace
+
+Public Class LoadingTests
+    <Fact>
+    Public Sub LoadsThePluginNamedByTheContractsConstantsAndOpensItsListWithTheHost()
+        Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())
+        IO.Directory.CreateDirectory(folder)
+        IO.File.Copy(GetType(LoadingTests).Assembly.Location, IO.Path.Combine(folder, "BELREDOR.Report.dll"))
+        Dim host As New PluginHost
+        host.LoadPlugins(folder)
+        Dim p = Assert.Single(host.Plugins)
+        Assert.Equal("BELREDOR.Report.ReportModule", p.Module.GetType().FullName)
+        Assert.Equal({"Report"}, p.Names)
+        Assert.Same(host, CType(p.Module, RecordingModule).Host)
+
+        Dim shown As PluginHost.LoadedPlugin = Nothing
+        AddHandler host.ListFormShown, Sub(x) shown = x
+        host.ChangeReportListTab()
+        Assert.Same(p, shown)
+        Dim list = host.GetListForm()
+        Assert.Equal("BELREDOR.Report.TempList", list.GetType().FullName)
+        Assert.Same(host, CObj(list).HostSet)
+    End Sub
+End Class
