@@ -185,7 +185,7 @@ Partial Public Class AddMeeting
                 ' Task icons replace the meeting icons only for TASK or OMTASK reminders opened
                 ' from another plugin.
                 Select Case _reminderType
-                    Case CalendarType.TASK, CalendarType.OMTASK
+                    Case ModRemind.ReminderType.Task, ModRemind.ReminderType.OwnTask
                         Me.TabImage = My.Resources.tab_n_task
                         If Not PHost.GetDefaultView Then
                             lblOMicon.Image = My.Resources.task_20
@@ -210,7 +210,7 @@ Partial Public Class AddMeeting
 
             If IsFromOtherPlugin Then
                 Select Case _reminderType
-                    Case CalendarType.TASK, CalendarType.OMTASK
+                    Case ModRemind.ReminderType.Task, ModRemind.ReminderType.OwnTask
                         fileName = String.Format("{0}.png", "Task")
 
                 End Select

@@ -78,8 +78,8 @@ Partial Public Class AddMeeting
             ' Both flags start False and at most one is set. Every other reminder type leaves the
             ' discussion icon eligible.
             Select Case _reminderType
-                Case GlobalEnums.ReminderType.ContactListRequest : IsContactListOwner = True
-                Case GlobalEnums.ReminderType.GroupChatRequest : IsGroupChatOwner = True
+                Case ModRemind.ReminderType.ContactListRequest : IsContactListOwner = True
+                Case ModRemind.ReminderType.GroupChatRequest : IsGroupChatOwner = True
             End Select
 
             With sbHTML

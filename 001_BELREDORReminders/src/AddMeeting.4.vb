@@ -692,4 +692,15 @@ Partial Public Class AddMeeting
 #End Region
 
 
+#Region "Set toggleediteventicon"
+    Private Sub ToggleEditEventIcon(ByVal val As Boolean)
+        Try
+            webMeeting.Document.InvokeScript("toggleediteventicon", New String() {CBit(val)})
+        Catch ex As Exception
+            LogData(ex)
+        End Try
+    End Sub
+#End Region
+
+
 End Class

@@ -92,16 +92,6 @@ Partial Public Class AddMeeting
 
 #End Region
 
-    Public Sub UpdateStatus(ByVal msg As String)
-        Try
-            Me.BeginInvoke(Sub()
-                           End Sub)
-
-        Catch ex As Exception
-            LogData(ex)
-        End Try
-    End Sub
-
     Private Sub RequestDeniedUser(ByVal userIDs() As Long, Optional ByVal isManager As Boolean = False)
         Try
             userIDs = (From u In userIDs Distinct).ToArray()
@@ -124,12 +114,7 @@ Partial Public Class AddMeeting
     Private Sub AddDeniedUser(ByVal m As Message)
         Try
             If Me.IsDisposed Then Exit Sub
-            Me.BeginInvoke(Sub()
-                               Dim uInfo = UserServices.GetUser(m.UserId)
-                               If uInfo IsNot Nothing Then
-                                   mirc.AddDeniedUser(uInfo.Name, uInfo.UserId, GetUserPhotoPath(uInfo))
-                               End If
-                           End Sub)
+            Me.BeginInvoke(Sub() OnUserLeave(m))
         Catch ex As Exception
             LogData(ex)
         End Try
@@ -522,7 +507,7 @@ Partial Public Class AddMeeting
             webMeeting.Document.InvokeScript("setleavetypeoptions", {sba.ToString})
 
             If _eventArg IsNot Nothing Then
-                If _reminderType = ReminderType.Leave Then
+                If _reminderType = ModRemind.ReminderType.Leave Then
                     ' Leave options are preselected only while nothing is completed and the
                     ' request is new or the current user created it. The Exit Sub skips the
                     ' ShowEventDisplay at the end, so a new request is never shown in display
@@ -532,8 +517,8 @@ Partial Public Class AddMeeting
                         Dim fEnd As Short
                         Dim moreThanOneDay As Boolean
                         Select Case _eventArg.Duration
-                            Case LeaveDuration.Day
-                            Case LeaveDuration.HalfDay
+                            Case LeaveDuration.PERMISSION
+                            Case LeaveDuration.Leave
                                 ' Year 1900 marks an unset date. Copying the other date makes a
                                 ' half day with only one date compare as a single day. If both are
                                 ' unset, they still compare equal.

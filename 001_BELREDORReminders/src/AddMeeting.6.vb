@@ -449,7 +449,7 @@ Inherits Plugin.Details
             _isEditEvent = True
 
             Select Case _reminderType
-                Case PShell.ReminderType.LeaveEvent
+                Case ModRemind.ReminderType.LeaveEvent
                     LoadLeaveDetailsAfterUserSettings()
             End Select
         Catch ex As Exception

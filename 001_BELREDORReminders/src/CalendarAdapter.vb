@@ -92,6 +92,10 @@ Public Class DailyCalendar
         End Try
     End Sub
 
+    Public Sub UpdateReminder(frm As frmAddReminder) Implements ICalendar.UpdateReminder
+        frm.UpdateReminder()
+    End Sub
+
     Public Sub ClearEventCompleted() Implements ICalendar.ClearEventCompleted
         Try
             ' Reloads the project menus for the form's current TaskKey once a clear has
@@ -254,6 +258,10 @@ Public Class WeeklyCalendar
         Catch ex As Exception
             LogData(ex)
         End Try
+    End Sub
+
+    Public Sub UpdateReminder(frm As frmAddReminder) Implements ICalendar.UpdateReminder
+        frm.UpdateReminderInWeeklyCalendar()
     End Sub
 
     Public Sub ClearEventCompleted() Implements ICalendar.ClearEventCompleted

@@ -66,7 +66,7 @@ Public Class EventFileWorker
             ' The event is added only once every queued file has been handled. After this
             ' _filesQueue is Nothing, which DeleteAllFiles checks for.
             If _filesQueue.Count = 0 Then
-                AddEvent(_pTaskArg)
+                ReminderActions.AddEvent(_pTaskArg)
                 _filesQueue = Nothing
                 Return
             End If

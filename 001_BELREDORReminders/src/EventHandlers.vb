@@ -17,6 +17,7 @@ Public Class EventHandlers
     Public Shared Event UserLeave(eDetail As OTProjectTaskArgs)
     Public Shared Event RefreshMonthEvents()
     Public Shared Event ToggleOtherCalendarImage(key As String, val As Boolean, errorMessage As String)
+    Public Shared Event ModuleReady()
 
     Public Shared Sub RaiseNewReminder(reminder As Reminder)
         Try
@@ -87,6 +88,14 @@ Public Class EventHandlers
     Public Shared Sub RaiseToggleOtherCalendarImage(key As String, val As Boolean, Optional errorMessage As String = "")
         Try
             RaiseEvent ToggleOtherCalendarImage(key, val, errorMessage)
+        Catch ex As Exception
+            BELREDOR.Common.Func.LogData(ex)
+        End Try
+    End Sub
+
+    Public Shared Sub RaiseModuleReady()
+        Try
+            RaiseEvent ModuleReady()
         Catch ex As Exception
             BELREDOR.Common.Func.LogData(ex)
         End Try

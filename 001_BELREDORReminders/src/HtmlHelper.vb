@@ -129,7 +129,7 @@ Partial Public Class HtmlHelper
 
         ' The common theme rules are appended after these, so they override any rule here with the
         ' same selector and specificity.
-        Return xe.Value & GetCommonThemeCSS()
+        Return xe.Value & Common.Func.GetCommonThemeCSS()
     End Function
 
     Public Shared Function GetWeeklyDarkThemeCss() As String

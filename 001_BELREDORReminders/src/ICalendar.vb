@@ -32,4 +32,5 @@ Public Interface ICalendar
     Sub FocusList()
 
     Sub DismissEvent(eventID As Long, eventType As String, Optional remoteServerID As Long = 0)
+    Sub UpdateReminder(frm As frmAddReminder)
 End Interface

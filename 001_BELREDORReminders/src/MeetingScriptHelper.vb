@@ -138,7 +138,7 @@ Public NotInheritable Class MeetingScriptHelper
             ' A task saved at 100 percent whose status type is "O" or "R" is switched to the "C"
             ' status and marked closed. Other status types keep the status the page chose.
             If Conversion.Val(percentageCompleted) = 100 AndAlso
-                (tReminderType = 8 OrElse tReminderType = ModRemind.PROJECT_TASK_CONST) Then
+                (tReminderType = 8 OrElse tReminderType = ModRemind.ReminderType.OwnTask) Then
                 Dim taskStatus As New OTTaskStatus
                 Select Case taskStatusType
                     Case "O", "R"
@@ -172,7 +172,7 @@ Public NotInheritable Class MeetingScriptHelper
             ' Every other type is saved as a plain reminder and returns early, without the
             ' after-add event.
             Select Case tReminderType
-                Case ModRemind.CALENDAR_MEETING_CONST
+                Case ModRemind.ReminderType.Meeting
                     _meetingDetail.Source = TaskActions.PLUGIN_IDENTIFIER
 
                     If PHost.IsTaskEnabled() AndAlso containsoumtask.Equals("0") Then
@@ -184,12 +184,12 @@ Public NotInheritable Class MeetingScriptHelper
                     ' A new type 8 task gets an empty source, which the key check below pairs with
                     ' the "OT" prefix.
                     If _meetingDetail.ServerMeetingID = 0 Then _meetingDetail.Source = String.Empty
-                Case ModRemind.PROJECT_TASK_CONST
+                Case ModRemind.ReminderType.OwnTask
                     If _meetingDetail.ServerMeetingID = 0 Then _meetingDetail.Source = ModRemind.OT_PLUGIN_ID
                     ' Project tasks are saved under the project tool's user ID rather than the
                     ' messenger user's ID.
                     currentUserID = ModRemind.OT_USER_ID
-                Case ModRemind.REQUEST_LEAVE_CONST
+                Case ModRemind.ReminderType.Leave
                     Dim isApprover As Boolean
                     _meetingDetail.Source = TaskActions.LE_PLUGIN_ID
                     projectID = 0
@@ -223,7 +223,7 @@ Public NotInheritable Class MeetingScriptHelper
                         percentageCompleted = 1
                     End If
                 Case Else
-                    If tReminderType = ModRemind.REMINDER_CONST AndAlso String.IsNullOrEmpty(followers) Then
+                    If tReminderType = ModRemind.ReminderType.Reminder AndAlso String.IsNullOrEmpty(followers) Then
                         ' A reminder with no followers goes to its creator. The bare ID has no
                         ' "||" suffix.
                         followers = currentUserID
@@ -326,7 +326,7 @@ Public NotInheritable Class MeetingScriptHelper
             tProjectTaskArgs.NotifyMessage = notifyMsg
 
             Select Case tReminderType
-                Case 8, ModRemind.PROJECT_TASK_CONST
+                Case 8, ModRemind.ReminderType.OwnTask
                     reminderTime = reminderTime.Trim
                     If Not String.IsNullOrEmpty(reminderTime) Then _
                                     tProjectTaskArgs.ReminderDate = Modcommon.ConvertDateString(ModRemind.DATE_CONVERTOR.GetCultureInfo, reminderTime)
@@ -335,12 +335,12 @@ Public NotInheritable Class MeetingScriptHelper
                             tProjectTaskArgs.Notes = submissionComment
                         End If
                     End If
-                Case ModRemind.REQUEST_LEAVE_CONST
+                Case ModRemind.ReminderType.Leave
                     ' The property is passed ByRef through a copy, so text that does not parse as
                     ' a Long sets Duration to 0, replacing the all-day bit.
                     Long.TryParse(duration, tProjectTaskArgs.Duration)
                     tProjectTaskArgs.TaskName = String.Empty
-                Case ModRemind.CALENDAR_MEETING_CONST
+                Case ModRemind.ReminderType.Meeting
                     ' For meetings the percentage argument carries the reminder lead time in
                     ' minutes. It is applied only when the start has a time of day, so all-day
                     ' meetings get no reminder. Start 10:30 with 15 gives a reminder at 10:15.
@@ -397,7 +397,7 @@ Public NotInheritable Class MeetingScriptHelper
         Try
             ' Month view is switched off before the meeting window opens.
             ModRemind.PHost.SetCalendarMonthView(False)
-            ReminderActions.OpenMeeting(0, ModRemind.CALENDAR_MEETING_CONST, _calendar.TaskMode, _calendar.TaskKey, False, _calendar.CalendarInterface.GetSelReminderDate, Nothing, False, 0, 0, "", 0, "", False, Nothing, 0)
+            ReminderActions.OpenMeeting(0, ModRemind.ReminderType.Meeting, _calendar.TaskMode, _calendar.TaskKey, False, _calendar.CalendarInterface.GetSelReminderDate, Nothing, False, 0, 0, "", 0, "", False, Nothing, 0)
         Catch ex As Exception
             Func.LogData(ex)
         End Try
@@ -476,7 +476,7 @@ Public NotInheritable Class MeetingScriptHelper
             _meetingDetail.webMeeting.Document.InvokeScript("clearassigneeuserlist", New String() {})
             If String.IsNullOrEmpty(searchVal) OrElse _meetingDetail.IsRemoteServerSingleUserEvent Then Exit Sub
             searchVal = searchVal.ToLower()
-            If eType = ModRemind.PROJECT_TASK_CONST Then
+            If eType = ModRemind.ReminderType.OwnTask Then
                 NewSearchOTUser(searchVal, excludeUsers, projectname, "addassigneesearchusertolist")
                 Exit Sub
             End If
@@ -540,7 +540,7 @@ Public NotInheritable Class MeetingScriptHelper
             End If
 
             If listForAssigneeUser IsNot Nothing AndAlso listForAssigneeUser.Count > 0 Then
-                For Each user In listForAssigneeUser
+                For Each user As UserInfo In listForAssigneeUser
 
                     _meetingDetail.webMeeting.Document.InvokeScript("addassigneesearchusertolist", New String() {ModRemind.EscapeSingleQuotes(user.Name),
                                                                                                 user.UserId,
@@ -567,7 +567,7 @@ Public NotInheritable Class MeetingScriptHelper
             Dim eType As Int16 = Conversion.Val(eventType)
             _meetingDetail.webMeeting.Document.InvokeScript("clearfolloweruserlist", New String() {})
             If String.IsNullOrEmpty(searchVal) OrElse _meetingDetail.IsRemoteServerSingleUserEvent Then Exit Sub
-            If eType = ModRemind.PROJECT_TASK_CONST Then
+            If eType = ModRemind.ReminderType.OwnTask Then
                 NewSearchOTUser(searchVal, excludeUsers, projectname, "addfollowersearchusertolist")
                 Exit Sub
             End If
@@ -629,7 +629,7 @@ Public NotInheritable Class MeetingScriptHelper
                                                             AndAlso u.Name.ToLower().StartsWith(searchVal))
                 Dim listForFollowerUser As UserInfo() = filteredUsers.OrderBy(Function(u) u.Name).Select(Function(u) u).Take(10).ToArray()
                 If listForFollowerUser IsNot Nothing AndAlso listForFollowerUser.Count > 0 Then
-                    For Each user In listForFollowerUser
+                    For Each user As UserInfo In listForFollowerUser
 
                         _meetingDetail.webMeeting.Document.InvokeScript("addfollowersearchusertolist", New String() {ModRemind.EscapeSingleQuotes(user.Name),
                                                                                                     user.UserId,
@@ -682,7 +682,7 @@ Public NotInheritable Class MeetingScriptHelper
                                                         AndAlso u.assignee_name.ToLower().StartsWith(searchVal))
             Dim projectUsers As ProjectUserArg() = filteredUsers.OrderBy(Function(u) u.assignee_name).Select(Function(u) u).Take(10).ToArray()
             If projectUsers IsNot Nothing Then
-                For Each user In projectUsers
+                For Each user As ProjectUserArg In projectUsers
                     _meetingDetail.webMeeting.Document.InvokeScript(jsFuncName, New String() {ModRemind.EscapeSingleQuotes(user.assignee_name),
                                                                                              user.user_id,
                                                                                              ModRemind.ToAbsolutePath(UserServices.GetUserPhotoPath(Nothing, user.assignee_name)), "OT"})
@@ -995,22 +995,22 @@ Public NotInheritable Class MeetingScriptHelper
                     Dim diffDays As Integer = DateDiff(DateInterval.Day, sDate, eDate)
                     Dim monthDays As Int16 = DateTime.DaysInMonth(sDate.Year, sDate.Month)
                     Select Case Conversion.Val(repeatAction)
-                        Case Every_Day
+                        Case RepeatOptions.Daily
                             If diffDays > 0 Then eDate = sDate
-                        Case Every_Week
+                        Case RepeatOptions.Weekly
                             If diffDays > 6 Then eDate = DateAdd(DateInterval.Day, 6, sDate)
-                        Case Every_Month
+                        Case RepeatOptions.Monthly
                             If diffDays >= monthDays Then
                                 diffDays = DateDiff(DateInterval.Month, sDate, eDate)
                                 ' A start of 10 March with an end of 20 April becomes 9 April.
                                 If diffDays > 0 Then eDate = DateAdd(DateInterval.Day, -1, DateAdd(DateInterval.Month, 1, sDate))
                             End If
-                        Case Every_Year
+                        Case RepeatOptions.Yearly
                             If diffDays > 364 Then
                                 diffDays = DateDiff(DateInterval.Year, sDate, eDate)
                                 If diffDays > 0 Then eDate = DateAdd(DateInterval.Day, -1, DateAdd(DateInterval.Year, 1, sDate))
                             End If
-                        Case Every_Weekdays
+                        Case RepeatOptions.WorkingDays
                             If diffDays > 0 Then eDate = sDate
 
                     End Select
@@ -1072,16 +1072,16 @@ Public NotInheritable Class MeetingScriptHelper
                     Dim diffDays As Integer = DateDiff(DateInterval.Day, eDate, sDate)
                     Dim monthDays As Int16 = DateTime.DaysInMonth(sDate.Year, sDate.Month) * -1
                     Select Case Conversion.Val(repeatAction)
-                        Case Every_Day, Every_Weekdays
+                        Case RepeatOptions.Daily, RepeatOptions.WorkingDays
                             If diffDays < 0 Then sDate = eDate
-                        Case Every_Week
+                        Case RepeatOptions.Weekly
                             If diffDays < -6 Then sDate = DateAdd(DateInterval.Day, -6, eDate)
-                        Case Every_Month
+                        Case RepeatOptions.Monthly
                             If diffDays <= monthDays Then
                                 diffDays = DateDiff(DateInterval.Month, eDate, sDate)
                                 If diffDays < 0 Then sDate = DateAdd(DateInterval.Day, 1, DateAdd(DateInterval.Month, -1, eDate))
                             End If
-                        Case Every_Year
+                        Case RepeatOptions.Yearly
                             If diffDays < -364 Then
                                 diffDays = DateDiff(DateInterval.Year, eDate, sDate)
                                 If diffDays < 0 Then sDate = DateAdd(DateInterval.Day, 1, DateAdd(DateInterval.Year, -1, eDate))

@@ -43,6 +43,13 @@ Public Module ModRemind
     Public ISYNC_SERVER As ISyncServer
     Public I_SYNC_TASK As ITaskSync
     Public APP_TEMP_PATH As String
+    ' Year 1900 stands for "no date" throughout the calendar.
+    Public ReadOnly MINDATE As Date = New Date(1900, 1, 1)
+    ' Source of OutputTime project tasks ("mt" meetings, "le" leaves, "" built-in tasks).
+    Public Const OT_PLUGIN_ID As String = "ot"
+    ' Date keys (DateKeyFormat) separate their parts with a space.
+    Public Const Seperator_Space As String = " "
+
     Public APP_DATA_PATH As String
     Public IS_MODULE_READY As Boolean
 #End Region
@@ -170,7 +177,7 @@ Public Module ModRemind
     ''' </summary>
     Public Function ToDateTime(ByVal dt As String) As Date
         Try
-            Return Convert.ToDateTime(dt, CultureInfo.InvariantCulture)
+            Return System.Convert.ToDateTime(dt, CultureInfo.InvariantCulture)
         Catch ex As Exception
         End Try
         Try
@@ -400,11 +407,11 @@ Public Module ModRemind
         ' Any type not listed below, Reminder included, maps to "mt".
         Dim eSource As String = "mt"
         Select Case eType
-            Case otSyncTaskType.General
+            Case ReminderType.General
                 eSource = String.Empty
-            Case otSyncTaskType.OneTrust
+            Case ReminderType.OneTrust
                 eSource = "ot"
-            Case otSyncTaskType.WorkLeave
+            Case ReminderType.WorkLeave
                 eSource = "le"
         End Select
 
@@ -413,14 +420,14 @@ Public Module ModRemind
 
     Public Function ConvertSourceToType(ByVal source As String) As Short
         ' A source that is not recognised, including an empty one, maps to General.
-        Dim eType As Short = otSyncTaskType.General
+        Dim eType As Short = ReminderType.General
         Select Case source
             Case "mt"
-                eType = otSyncTaskType.Reminder
+                eType = ReminderType.Meeting
             Case "ot"
-                eType = otSyncTaskType.OneTrust
+                eType = ReminderType.OneTrust
             Case "le"
-                eType = otSyncTaskType.WorkLeave
+                eType = ReminderType.WorkLeave
         End Select
         Return eType
     End Function
@@ -528,7 +535,61 @@ Public Module ModRemind
         Monthly
         Yearly
         WorkingDays
+        Weekdays = WorkingDays
     End Enum
+
+    ''' <summary>
+    ''' The one event/reminder type of the calendar: the stored codes are those of
+    ''' BELREDOR.OMDB.DTO.ReminderType (0-11); the other names are the ones the screens use for them.
+    ''' </summary>
+    Public Enum ReminderType As Short
+        Reminder = BELREDOR.OMDB.DTO.ReminderType.REMIND_ME
+        Message = BELREDOR.OMDB.DTO.ReminderType.REMIND_USER
+        RunApp = BELREDOR.OMDB.DTO.ReminderType.RUN_APPLICATION
+        Application = RunApp
+        RunWebsite = BELREDOR.OMDB.DTO.ReminderType.OPEN_WEBSITE
+        Url = RunWebsite
+        LogOffComputer = BELREDOR.OMDB.DTO.ReminderType.LOG_OFF_COMPUTER
+        ShutdownComputer = BELREDOR.OMDB.DTO.ReminderType.SHUT_DOWN_COMPUTER
+        RebootComputer = BELREDOR.OMDB.DTO.ReminderType.REBOOT_COMPUTER
+        Meeting = BELREDOR.OMDB.DTO.ReminderType.MEETING
+        [Event] = Meeting
+        Holiday = Meeting
+        QuickEvent = Meeting
+        Task = BELREDOR.OMDB.DTO.ReminderType.TASK
+        TaskComment = Task
+        General = Task
+        OwnTask = BELREDOR.OMDB.DTO.ReminderType.OUTPUT_TASK
+        ProjectTaskComment = OwnTask
+        Work = OwnTask
+        OneTrust = OwnTask
+        Leave = BELREDOR.OMDB.DTO.ReminderType.LEAVE
+        ProjectTask = Leave
+        LeaveEvent = Leave
+        WorkLeave = Leave
+        OtherCalendar = BELREDOR.OMDB.DTO.ReminderType.OTHER_CALENDAR
+        OtherCalendarEvents = OtherCalendar
+        OwnCalendar = OtherCalendar
+        ' Requests that open an event from a contact list or a group chat (no stored reminder has them).
+        ContactListRequest = 12
+        GroupChatRequest = 13
+    End Enum
+
+    ''' <summary>Start hours of the two halves of a half-day leave.</summary>
+    ''' <summary>Display order of a day's all-day events (Reminder.SortOrder): the user's own before
+    ''' others', events ending at midnight on a second line after them.</summary>
+    Public Enum SortOrder
+        CreatedByOwnerAllDayEvent = 1
+        CreatedByOtherUserAllDayEvent = 2
+        CreatedByOwnerAllDayEventSecondLine = 3
+        CreatedByOtherUserAllDayEventSecondLine = 4
+    End Enum
+
+    Public Enum LeaveDayTime
+        Morning = 9
+        Afternoon = 15
+    End Enum
+
 
 
     Public NotInheritable Class OtherCalendarDetails

@@ -175,7 +175,7 @@ Public Class OtherCalendars
             ' This key is raised with True before parsing and with False once reading ends or
             ' finds no occurrences.
             EventHandlers.RaiseToggleOtherCalendarImage(key, True, "")
-            clndr = iCalendar.LoadFromFile(clndrFile)
+            clndr = DDay.iCal.iCalendar.LoadFromFile(clndrFile)
             ' ClearEvents may have emptied the list while the download ran; the loaded calendar is
             ' then discarded.
             If OTHER_CALENDAR_EVENTS Is Nothing Then Return Nothing
@@ -232,7 +232,7 @@ Public Class OtherCalendars
                 otherEvents.Add(New Reminder() With {
                     .ReminderID = -1, .StartTime = i.Period.StartTime.Local, .EndTime = dateEnd,
                     .Key = String.Format("{0}_{1}", icomp.UID, ConvertDateWithoutSeparator(.StartTime)),
-                    .Type = ReminderType.OtherCalendarEvents, .Repeat = ReminderRepeat.None,
+                    .Type = ReminderType.OtherCalendarEvents, .Repeat = "0",
                     .Title = icomp.Summary, .Details = icomp.Description, .ReminderTime = dateCreated, .ReminderUserName = organizer,
                     .Application = color, .HostIp = key
                 })

@@ -318,7 +318,7 @@ Partial Friend Class ReminderActions
 
             ' Leave is compared by whole days, and marking it same-day skips the past-date check
             ' below, so leave may be entered for earlier days.
-            If (evtType = EventType.Leave) Then
+            If (evtType = ReminderType.Leave) Then
                 startDate = startDate.Date
                 finishDate = finishDate.Date
                 isAddingSameDayLeave = True
@@ -340,9 +340,9 @@ Partial Friend Class ReminderActions
 
             ' Tasks and work items may have no dates at all; every other type needs at least a
             ' start or a finish date.
-            If evtType <> EventType.Task AndAlso evtType <> EventType.Work Then
+            If evtType <> ReminderType.Task AndAlso evtType <> ReminderType.Work Then
                 If startDate.Year <= 1900 AndAlso finishDate.Year <= 1900 Then
-                    If evtType = EventType.Leave AndAlso dur = 1 Then
+                    If evtType = ReminderType.Leave AndAlso dur = 1 Then
                         errorMessage = ChangeLanguageForText("Please fill date of the event!")
                     Else
                         errorMessage = ChangeLanguageForText("Please fill start date of the event!")
@@ -359,17 +359,17 @@ Partial Friend Class ReminderActions
             description = description.Trim
 
             Select Case evtType
-                Case EventType.Event, EventType.Holiday, EventType.QuickEvent
+                Case ReminderType.Event, ReminderType.Holiday, ReminderType.QuickEvent
                     If title.Trim.Length = 0 Then
                         errorMessage = ChangeLanguageForText("Please fill title of the event!")
                         isValid = False
                     End If
-                Case EventType.Task, EventType.Work
+                Case ReminderType.Task, ReminderType.Work
                     If title.Trim.Length = 0 Then
                         errorMessage = ChangeLanguageForText("Please fill task name of the event!")
                         isValid = False
                     End If
-                Case EventType.Leave
+                Case ReminderType.Leave
                     ' Duration 1 is time off, which needs explicit start and end times; midnight
                     ' (00:00) counts as no time given.
                     If dur = 1 AndAlso olstDate.Hour = 0 AndAlso olstDate.Minute = 0 Then
@@ -395,7 +395,7 @@ Partial Friend Class ReminderActions
                         End If
                         isValid = False
                     End If
-                Case EventType.Application
+                Case ReminderType.Application
                     If description.Trim.Length = 0 Then
                         errorMessage = ChangeLanguageForText("Please select any one application!")
                         isValid = False
@@ -403,7 +403,7 @@ Partial Friend Class ReminderActions
                         errorMessage = ChangeLanguageForText("File doesn't exist")
                         isValid = False
                     End If
-                Case EventType.Url
+                Case ReminderType.Url
                     If description.Trim.Length = 0 Then
                         errorMessage = ChangeLanguageForText("Please specify any website address!")
                         isValid = False

@@ -45,7 +45,7 @@ Partial Class ReminderActions
                 Dim isEventRepeated As Boolean
 
                 For Each [rem] In rl
-                    If Val([rem].Type) = clsMyApi.omEvents.TaskDeadline Then
+                    If Val([rem].Type) = ReminderType.Task Then
 
                         ' A deadline with no start time, or whose reminder time has passed, is
                         ' moved to its end time when it ends later today with a time of day. The
@@ -182,11 +182,11 @@ Partial Class ReminderActions
                         ' Meetings and task deadlines are sent as "id||outputID" strings, and
                         ' leave approvals as bare IDs.
                         Select Case [rem].Type
-                            Case CStr(clsMyApi.omEvents.MeetingReminder) : meetingIDs.Add($"{ToMeetingID([rem].Key, outputID)}||{outputID}")
+                            Case CStr(ReminderType.Meeting) : meetingIDs.Add($"{ToMeetingID([rem].Key, outputID)}||{outputID}")
 
-                            Case CStr(clsMyApi.omEvents.TaskDeadline) : taskIDs.Add($"{ToMeetingID([rem].Key, outputID)}||{outputID}")
+                            Case CStr(ReminderType.Task) : taskIDs.Add($"{ToMeetingID([rem].Key, outputID)}||{outputID}")
 
-                            Case CStr(clsMyApi.omEvents.LeaveApprove)
+                            Case CStr(ReminderType.Leave)
                                 outputTaskIDs.Add(ToMeetingID([rem].Key, outputID))
 
                             Case Else
@@ -311,7 +311,7 @@ Partial Class ReminderActions
         Try
             ' forceMessage always selects cmd 134 with USERLEAVES; command 153 is used only when
             ' both PHost checks pass.
-            Dim serverCheck As Boolean = Not forceMessage AndAlso PHost.IsLatestServer(2, 0, 70) AndAlso IsServerPortOpen(PHost.GetServerIpOnly, PHost.GetFilePort)
+            Dim serverCheck As Boolean = Not forceMessage AndAlso PHost.IsLatestServer(2, 0, 70) AndAlso Common.Func.IsServerPortOpen(PHost.GetServerIpOnly, PHost.GetFilePort)
             Dim msg As Packet.protocol.client.Message = New client.Message With {.Type = MessageType.normal_message}
             msg.Id = GetUniqueAlphaNumericID()
             msg.From = UserServices.GetCurrentUser.JKey
@@ -323,7 +323,7 @@ Partial Class ReminderActions
                 msg.SetAttribute("leavemode", "USERLEAVES")
             End If
             msg.SetAttribute("pluginid", PLUGIN_ID)
-            msg.SetAttribute("tz", GetCurrentOffset)
+            msg.SetAttribute("tz", Common.Func.GetCurrentOffset)
             msg.Body = Newtonsoft.Json.JsonConvert.SerializeObject(New RequestUserLeavesArg With {.sdate = ConvertDate(startDate), .edate = ConvertDate(endDate), .ckey = roomKey})
             UserServices.SendMessage(msg)
         Catch ex As Exception
@@ -481,17 +481,18 @@ Partial Class ReminderActions
 
         ' Leaves are raised as non-repeating reminders at their start time. With Repeat "0", the
         ' repeat handling in SnoozeReminders never treats them as repeated.
-        EventHandlers.RaiseUserLeaves(larg.Select(Function(r) New ListArg With {
-                                                            .Key = r.Key,
-                                                            .CreatedDate = r.CreatedDate,
-                                                            .ModuleType = clsMyApi.omEvents.LeaveApprove,
-                                                            .ReminderTime = r.ReminderStart,
-                                                            .StartTime = r.ReminderStart,
-                                                            .EndTime = r.ReminderEnd,
+        EventHandlers.RaiseUserLeaves(larg.Select(Function(r) New Reminder With {
+                                                            .ReminderID = r.task_id,
+                                                            .Key = CStr(r.task_id),
+                                                            .Type = CStr(ReminderType.Leave),
+                                                            .ReminderTime = ToDateTime(r.start_date),
+                                                            .StartTime = ToDateTime(r.start_date),
+                                                            .EndTime = ToDateTime(r.finish_date),
                                                             .RemoteServerID = remoteServerID,
-                                                            .LeaveType = r.LeaveType,
-                                                            .Name = r.Name,
-                                                            .Repeat = "0", .Message = r.Message}).ToList, isCompleted)
+                                                            .Duration = r.duration,
+                                                            .Title = r.name,
+                                                            .CreatedBy = r.created_by,
+                                                            .Repeat = "0"}).ToList, isCompleted)
     End Sub
 
     Private Shared Sub ProcessUserLeave(msg As client.Message)

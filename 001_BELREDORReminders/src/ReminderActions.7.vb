@@ -495,7 +495,7 @@ Partial Friend Class ReminderActions
                     ' the leave directly.
                     If currentSequence = "popup" Then
                         eventArg.CreatedBy = UserServices.GetCurrentUserID
-                        OpenMeeting(0, AppTaskType.Leave,
+                        OpenMeeting(0, ReminderType.Leave,
                                     "", "", False, String.Empty,
                                     Nothing, False,
                                     0, 0,

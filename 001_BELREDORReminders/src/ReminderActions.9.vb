@@ -469,7 +469,7 @@ Partial Class ReminderActions
         Try
             ' When the file port is closed, tasks are synced through MeetingSyncActions instead of
             ' requesting the file.
-            If Not IsServerPortOpen(PHost.GetServerIpOnly(), PHost.GetFilePort()) Then
+            If Not Common.Func.IsServerPortOpen(PHost.GetServerIpOnly(), PHost.GetFilePort()) Then
                 MeetingSyncActions.ThreadSyncTasks(-1)
                 Return
             End If

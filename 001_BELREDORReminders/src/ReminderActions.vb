@@ -186,7 +186,7 @@ Partial Friend Class ReminderActions
             Dim r As New Reminder
             r.Key = GetUniqueAlphaNumericID()
             r.Users = rcvduser.UserId
-            r.Type = CStr(ReminderDTOType.UFILE)
+            r.Type = CStr(ReminderType.Message)
             r.Title = title
             r.Details = msg.Body
             r.ReminderTime = rtime
@@ -209,19 +209,19 @@ Partial Friend Class ReminderActions
             Dim currnetUserID As Long = UserServices.GetCurrentUserID()
             Dim rtype As Short
 
-            If String.IsNullOrEmpty(itmx.Type) Then itmx.Type = CStr(ReminderDTOType.USER)
+            If String.IsNullOrEmpty(itmx.Type) Then itmx.Type = CStr(ReminderType.Reminder)
             Short.TryParse(itmx.Type, rtype)
 
             Select Case rtype
 
-                Case ReminderDTOType.USER, ReminderDTOType.TASK_Asignee, _
-                     ReminderDTOType.TASK_END, ReminderDTOType.TASK_START
+                Case ReminderType.Reminder, ReminderType.OwnTask, _
+                     ReminderType.Task, ReminderType.Meeting
                     usr = UserServices.GetCurrentUser()
                     If usr.UserStatus = UserStatus.Offline OrElse _
-                                (Not DISPLAY_MOBILE_STATUS_ONLINE AndAlso usr.UserStatus = UserStatus.Online) Then
+                                (Not ReminderModule.DISPLAY_MOBILE_STATUS_ONLINE AndAlso usr.UserStatus = UserStatus.Online) Then
                         Return
                     End If
-                Case ReminderDTOType.UFILE
+                Case ReminderType.Message
                     If Not itmx.Users.Contains(";") Then itmx.Users += ";"
                     Dim razer As String() = Split(itmx.Users, ";")
                     For j As Integer = 0 To UBound(razer)
@@ -239,7 +239,7 @@ Partial Friend Class ReminderActions
                             If rcvduser.UserStatus = UserStatus.Offline Then
                                 Continue For
                             Else
-                                If Not DISPLAY_MOBILE_STATUS_ONLINE AndAlso rcvduser.UserStatus = UserStatus.Online Then
+                                If Not ReminderModule.DISPLAY_MOBILE_STATUS_ONLINE AndAlso rcvduser.UserStatus = UserStatus.Online Then
                                     Continue For
                                 End If
 
@@ -249,7 +249,7 @@ Partial Friend Class ReminderActions
                                     Dim newr As New Reminder
                                     CopyTo(itmx, newr)
 
-                                    newr.Type = CStr(ReminderDTOType.USER)
+                                    newr.Type = CStr(ReminderType.Reminder)
                                     newr.Users = currnetUserID
                                     EventHandlers.RaiseNewReminder(newr)
                                 Else
@@ -263,9 +263,9 @@ Partial Friend Class ReminderActions
 
                         End If
                     Next
-                Case ReminderDTOType.WEBSITE
+                Case ReminderType.RunApp
                     System.Diagnostics.Process.Start(itmx.Details)
-                Case ReminderDTOType.FILE
+                Case ReminderType.RunWebsite
                     Dim rstr As String = itmx.Details
                     If (InStr(UCase(rstr), "HTTP://") = 0 AndAlso InStr(UCase(rstr), "HTTPS://") = 0) Then
                         rstr = "http://" + rstr
@@ -277,9 +277,9 @@ Partial Friend Class ReminderActions
             OMDB.UpdateIsSentInReminder(itmx.Key)
             Dim rtyp As String = itmx.Type
             Select Case rtype
-                Case ReminderDTOType.USER, 4, 5, 6, _
-                    ReminderDTOType.TASK_Asignee, _
-                    ReminderDTOType.TASK_END, ReminderDTOType.TASK_START
+                Case ReminderType.Reminder, 4, 5, 6, _
+                    ReminderType.OwnTask, _
+                    ReminderType.Task, ReminderType.Meeting
                     OpenReminderNotificationPopup()
                     EventHandlers.RaiseNewReminder(itmx)
             End Select
@@ -304,21 +304,21 @@ Partial Friend Class ReminderActions
             reminderDay = TaskActions.CheckAndConvertToLastMonthDay(reminderTime, currentTime.Year, currentTime.Month)
 
             Select Case repeatOpt
-                Case ReminderDTOReccur.Daily
+                Case RepeatOptions.Daily
                     currentTimeStr = ConvertDateWithoutSeparator(Now)
                     reminderTimeStr = currentTimeStr
-                Case ReminderDTOReccur.Weekly
+                Case RepeatOptions.Weekly
                     currentTimeStr = Threading.Thread.CurrentThread.CurrentUICulture.DateTimeFormat.GetDayName(Now.DayOfWeek)
                     reminderTimeStr = Threading.Thread.CurrentThread.CurrentUICulture.DateTimeFormat.GetDayName(reminderTime.DayOfWeek)
-                Case ReminderDTOReccur.Monthly
+                Case RepeatOptions.Monthly
                     currentTimeStr = Now.Day
                     reminderTimeStr = reminderDay
-                Case ReminderDTOReccur.Yearly
+                Case RepeatOptions.Yearly
                     currentTimeStr = Now.ToString("MMdd", Globalization.CultureInfo.InvariantCulture)
                     reminderTimeStr = reminderTime.ToString("MM", Globalization.CultureInfo.InvariantCulture) _
                      & reminderDay.ToString("00")
 
-                Case ReminderDTOReccur.Weekdays
+                Case RepeatOptions.Weekdays
 
                     currentTimeStr = ConvertDateWithoutSeparator(currentTime)
                     reminderTimeStr = currentTimeStr
@@ -370,7 +370,7 @@ Partial Friend Class ReminderActions
 
             For Each ritem In reminders
 
-                If Val(ritem.Type) = ReminderDTOType.TASK_END Then
+                If Val(ritem.Type) = ReminderType.Task Then
                     If (ritem.StartTime.Year <= 1900 OrElse ((ritem.StartTime.Hour = 0 AndAlso ritem.StartTime.Minute = 0) OrElse (ritem.ReminderTime < currentTime))) Then
                         If ritem.EndTime.Date = today Then
                             If (ritem.EndTime.Hour > 0 OrElse ritem.EndTime.Minute > 0) Then
@@ -437,23 +437,23 @@ Partial Friend Class ReminderActions
                 Integer.TryParse(ritem.Repeat_option, recurrOption)
 
                 Select Case recurrOption
-                    Case ReminderDTOReccur.Daily
+                    Case RepeatOptions.Daily
                         EndDT = ConvertDateWithoutSeparator(ReminderDateTime)
                         If isRepeatable Then
                             StartDT = EndDT
                         Else
                             StartDT = ConvertDateWithoutSeparator(ritem.ReminderTime)
                         End If
-                    Case ReminderDTOReccur.Weekly
+                    Case RepeatOptions.Weekly
                         StartDT = Threading.Thread.CurrentThread.CurrentUICulture.DateTimeFormat.GetDayName(ritem.ReminderTime.DayOfWeek)
                         EndDT = Threading.Thread.CurrentThread.CurrentUICulture.DateTimeFormat.GetDayName(ReminderDateTime.DayOfWeek)
-                    Case ReminderDTOReccur.Monthly
+                    Case RepeatOptions.Monthly
                         StartDT = currMonthDay
                         EndDT = ReminderDateTime.Day
-                    Case ReminderDTOReccur.Yearly
+                    Case RepeatOptions.Yearly
                         StartDT = ritem.ReminderTime.ToString("MM", Globalization.CultureInfo.InvariantCulture) & currMonthDay.ToString("00")
                         EndDT = ReminderDateTime.ToString("MMdd", Globalization.CultureInfo.InvariantCulture)
-                    Case ReminderDTOReccur.Weekdays
+                    Case RepeatOptions.Weekdays
                         EndDT = ConvertDateWithoutSeparator(ReminderDateTime)
                         StartDT = EndDT
                         Dim workingDayCount As Integer = LeaveActions.Weekdays(CalendarSettings, ReminderDateTime, ReminderDateTime, False, False, New Date(1900, 1, 1), New Date(1900, 1, 1))

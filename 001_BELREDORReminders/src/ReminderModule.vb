@@ -142,7 +142,7 @@ Public Class ReminderModule
     End Sub
 #End Region
 
-    Private Sub OnSyncCompleted() Implements BELREDOR.Plugin.IModule.OnSyncCompleted
+    Private Sub OnSyncCompleted()
         Try
             ReminderScheduler.StartTimer()
         Catch ex As Exception
@@ -287,7 +287,7 @@ Public Class ReminderModule
                         If meetingid = 0 Then Exit Sub
 
                         Dim statusID As Long : Long.TryParse(msg.GetAttribute("statusid"), statusID)
-                        LeaveActions.UpdateLeaveStatusAndComments(OTDB, PLUGIN_ID, CType(StartupItemType.OT, Short), CType(BELREDOR.Packet.protocol.ServiceType.UserLeaves, Short), meetingid, statusID, msg.Body, rsid)
+                        LeaveActions.UpdateLeaveStatusAndComments(OTDB, PLUGIN_ID, CType(ModPacket.MessageType.OutMessage, Short), CType(BELREDOR.Packet.protocol.ServiceType.UserLeaves, Short), meetingid, statusID, msg.Body, rsid)
                     ElseIf msg.HasAttribute("openleave") Then
                         Dim reminderId As Long : Long.TryParse(msg.Id, reminderId)
 
@@ -303,14 +303,14 @@ Public Class ReminderModule
                             Dim reminderPopUp As Boolean = msg.HasAttribute("popupview")
                             Dim originatedLeave As Boolean = msg.HasAttribute("originatedleave")
                             PHost.SetCalendarMonthView(reminderPopUp)
-                            ReminderActions.OpenMeeting(reminderId, CType(ReminderTypeEnum.TYPE_LEAVE, Short), "", "", False, "", Nothing, reminderPopUp, aId, 0, "", rsid, "", originatedLeave, Nothing, 0)
+                            ReminderActions.OpenMeeting(reminderId, CType(ReminderType.Leave, Short), "", "", False, "", Nothing, reminderPopUp, aId, 0, "", rsid, "", originatedLeave, Nothing, 0)
                         End If
                     ElseIf msg.HasAttribute("newreminder") Then
                         Dim ruid As Long
                         If msg.HasAttribute("ruid") Then Long.TryParse(msg.GetAttribute("ruid"), ruid)
 
                         PHost.SetCalendarMonthView(False)
-                        ReminderActions.OpenMeeting(0L, CType(ReminderTypeEnum.TYPE_MEETING, Short), "", "", False, "", Nothing, False, 0, ruid, "", 0, "", False, Nothing, 0)
+                        ReminderActions.OpenMeeting(0L, CType(ReminderType.Meeting, Short), "", "", False, "", Nothing, False, 0, ruid, "", 0, "", False, Nothing, 0)
                     ElseIf msg.HasAttribute("quickleave") Then
                         ReminderActions.ProcessQuickLeave(msg)
                     ElseIf msg.HasAttribute("openseparatewindow") Then

@@ -433,7 +433,7 @@ Partial Public Class frmReminder
             ' The month view is switched off before the editor opens. Each new item uses the date
             ' selected in the calendar and the current filter's mode and key.
             PHost.SetCalendarMonthView(False)
-            ReminderActions.OpenMeeting(0, EventTypeID.Meeting, TaskMode, TaskKey, False, _iCalendar.GetSelReminderDate, Nothing, False, 0, 0, "", 0, "", False, Nothing, 0)
+            ReminderActions.OpenMeeting(0, ReminderType.Meeting, TaskMode, TaskKey, False, _iCalendar.GetSelReminderDate, Nothing, False, 0, 0, "", 0, "", False, Nothing, 0)
         Catch ex As Exception
             LogData(ex)
         End Try
@@ -446,7 +446,7 @@ Partial Public Class frmReminder
     Private Sub mnuTaskNew_Click(sender As Object, e As EventArgs)
         Try
             PHost.SetCalendarMonthView(False)
-            ReminderActions.OpenMeeting(0, EventTypeID.Task, TaskMode, TaskKey, False, _iCalendar.GetSelReminderDate, Nothing, False, 0, 0, "", 0, "", False, Nothing, 0)
+            ReminderActions.OpenMeeting(0, ReminderType.Task, TaskMode, TaskKey, False, _iCalendar.GetSelReminderDate, Nothing, False, 0, 0, "", 0, "", False, Nothing, 0)
         Catch ex As Exception
             LogData(ex)
         End Try
@@ -456,7 +456,7 @@ Partial Public Class frmReminder
         Try
             PHost.SetCalendarMonthView(False)
             ' Leave and time-off differ only in this last argument, 2 here and 1 for time-off.
-            ReminderActions.OpenMeeting(0, EventTypeID.Leave, TaskMode, TaskKey, False, _iCalendar.GetSelReminderDate, Nothing, False, 0, 0, "", 0, "", False, Nothing, 2)
+            ReminderActions.OpenMeeting(0, ReminderType.Leave, TaskMode, TaskKey, False, _iCalendar.GetSelReminderDate, Nothing, False, 0, 0, "", 0, "", False, Nothing, 2)
         Catch ex As Exception
             LogData(ex)
         End Try
@@ -465,7 +465,7 @@ Partial Public Class frmReminder
     Private Sub mnuTimeOffNew_Click(sender As Object, e As EventArgs)
         Try
             PHost.SetCalendarMonthView(False)
-            ReminderActions.OpenMeeting(0, EventTypeID.Leave, TaskMode, TaskKey, False, _iCalendar.GetSelReminderDate, Nothing, False, 0, 0, "", 0, "", False, Nothing, 1)
+            ReminderActions.OpenMeeting(0, ReminderType.Leave, TaskMode, TaskKey, False, _iCalendar.GetSelReminderDate, Nothing, False, 0, 0, "", 0, "", False, Nothing, 1)
         Catch ex As Exception
             LogData(ex)
         End Try

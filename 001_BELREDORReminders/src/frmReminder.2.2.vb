@@ -74,8 +74,8 @@ Partial Public Class frmReminder
             AddHandler MyBase.OpenCalendarMonthView, AddressOf Me.OnOpenCalendarMonthView
             AddHandler MyBase.AddReminderFromChat, AddressOf Me.OnAddReminderFromChat
 
-            AddHandler DTO.ReminderActions.DuplicateReminderEvent, AddressOf OnDuplicateReminderEvent
-            AddHandler DTO.ReminderActions.AddReminderEvent, AddressOf OnAddReminderEvent
+            AddHandler ReminderActions.DuplicateReminderEvent, AddressOf OnDuplicateReminderEvent
+            AddHandler ReminderActions.AddReminderEvent, AddressOf OnAddReminderEvent
         Catch ex As Exception
             Common.Func.LogData(ex)
         End Try

@@ -464,7 +464,7 @@ Partial Public Class frmReminder
         Return New Point(x, y)
     End Function
 
-    Private Sub frmReminder_Load(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub frmReminder_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Try
             If Not ModRemind.IS_MODULE_READY Then
                 ' Loading waits for ModuleReady; _loadPending lets FormClosed cancel it.

@@ -515,7 +515,7 @@ Partial Public Class frmReminder
     End Sub
 
 
-    Private Sub lblDeleteReminder_Click(sender As Object, e As System.EventArgs)
+    Private Sub lblDeleteReminder_Click(sender As Object, e As System.EventArgs) Handles lblDeleteReminder.Click
         Try
             Dim eventId = _iCalendar.GetEventID()
             Dim remoteServerId = _iCalendar.GetRemoteServerID()
@@ -564,7 +564,7 @@ Partial Public Class frmReminder
     ''' <summary>
     ''' Right Mouse click event handler to show context menu - recurrence reminder event
     ''' </summary>
-    Private Sub dgvReminder_MouseDown(sender As Object, e As System.Windows.Forms.MouseEventArgs)
+    Private Sub dgvReminder_MouseDown(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles dgvReminder.MouseDown
         Try
             Dim isCommentAdded As Boolean = False
 

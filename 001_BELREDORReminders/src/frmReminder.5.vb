@@ -281,7 +281,7 @@ Partial Public Class frmReminder
         ' with BeginInvoke.
         Dim _ptrOnDismissNotification As New MethodInvoker(
             Sub()
-                Me.ToggleReminders(eventID, eventType, remoteServerID, False)
+                Me._iCalendar.DismissEvent(eventID, eventType, remoteServerID)
                 LoadProjectMenus(TaskKey)
             End Sub)
 

@@ -303,7 +303,7 @@ Partial Public Class frmReminder
     Private Sub mnuNewMeeting_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         Try
             PHost.SetCalendarMonthView(False)
-            ReminderActions.OpenMeeting(0, MeetingType.Meeting, TaskMode, TaskKey, False, _iCalendar.GetSelReminderDate, Nothing, False, 0, 0, "", 0, "", False, Nothing, 0)
+            ReminderActions.OpenMeeting(0, ReminderType.Meeting, TaskMode, TaskKey, False, _iCalendar.GetSelReminderDate, Nothing, False, 0, 0, "", 0, "", False, Nothing, 0)
         Catch ex As Exception
             LogData(ex)
         End Try
@@ -432,7 +432,7 @@ Partial Public Class frmReminder
             ' throws and the exception is logged.
             Me.BeginInvoke(New MethodInvoker(Sub()
                                                  Try
-                                                     _iCalendar.AddMonthly(eveList)
+                                                     _iCalendar.AddMeetings(eveList)
                                                  Catch ex As Exception
                                                      LogData(ex)
                                                  End Try
@@ -447,28 +447,8 @@ Partial Public Class frmReminder
             If Me.IsHandleCreated Then
                 Me.BeginInvoke(New MethodInvoker(Sub()
                                                      Try
-                                                         Dim tempEveList As Generic.List(Of BELREDOR.OMDB.DTO.Reminder)
-                                                         Dim taskCompareResult As CompareTaskResult
-
-                                                         ' An empty calendar takes the list as is.
-                                                         If _iCalendar.GetEventCount = 0 Then
-                                                             _iCalendar.AddReminders(eveList, remoteServerID)
-                                                         Else
-                                                             If remoteServerID > 0 Then
-                                                                 tempEveList = eveList
-                                                                 taskCompareResult = CompareTask(tempEveList, eveList)
-
-                                                                 For Each ev In taskCompareResult.ToBeRemoved
-                                                                     _iCalendar.DeleteReminder(ev.EventID, ev.EventType, ev.RemoteServerID)
-                                                                 Next
-                                                                 _iCalendar.AddReminders(eveList, remoteServerID)
-                                                             End If
-                                                         End If
-
-                                                         ' Sort order is relative to the date currently
-                                                         ' selected in the calendar.
-                                                         AssignEventSortOrder(_iCalendar.GetDateSelected.Date, eveList)
-                                                         _iCalendar.AddReminders(eveList, remoteServerID)
+                                                         ' The week page is rebuilt from the database, which now holds these events.
+                                                         LoadWeeklyEvents(False)
 
                                                          'end calendar update
                                                          Dim remoteServerEventID As String = PHost.GetActiveWindowKey()
@@ -510,16 +490,16 @@ Partial Public Class frmReminder
             Dim remindKey = PHost.GetActiveWindowKey()
             Dim TaskKey1 As Long
 
-            ' Meeting keys always select as MeetingType.Meeting. A reminder's type must come from
+            ' Meeting keys always select as ReminderType.Meeting. A reminder's type must come from
             ' eveList, and if the reminder is not in the list, nothing is selected.
             If remindKey.Contains("Reminder_") Or remindKey.Contains("Meeting_") Then
                 TaskKey1 = TaskActions.TrimTaskKey(remindKey, Nothing)
                 If TaskKey1 <> 0 Then
                     Dim eventType As String
                     If remindKey.Contains("Meeting_") Then
-                        eventType = MeetingType.Meeting
+                        eventType = ReminderType.Meeting
                     Else
-                        Dim remindKey2 = eveList.Where(Function(r) r.EventID = TaskKey1).FirstOrDefault()
+                        Dim remindKey2 = eveList.Where(Function(r) r.ReminderID = TaskKey1).FirstOrDefault()
                         If remindKey2 Is Nothing Then Exit Sub
 
                         eventType = remindKey2.Type

@@ -72,18 +72,15 @@ Partial Class frmReminder
     Private _parentPluginKeyTime As Date
 
 
-    Private _opacityDeleteReminder As Boolean
     Private _disabledColor As Color
     ''' <summary>
     ''' A Windows Forms timer raises Tick on the UI thread, so its handler can touch the grid and
     ''' scrollbar directly, without Invoke.
     ''' </summary>
     Private _scrollbarTimer As System.Windows.Forms.Timer
-    Private _scrollbarToggleValue As Short
     Private _slimScrollDay As BELREDOR.Common.SlimGridScrollBar
 
 
-    Private _calendarScript As MeetingScriptHelper
     Private _wcStartDate As Date
     Private _wcEndDate As Date
     Private _htmlDocument As mshtml.IHTMLDocument2
@@ -123,7 +120,6 @@ Partial Class frmReminder
     ''' form, so reads and writes of _dvLastTick need no locking.
     ''' </summary>
     Private _dvClockTimer As System.Windows.Forms.Timer
-    Private _dvLastTick As Date
 
     'Form overrides dispose to clean up the component list.
     <System.Diagnostics.DebuggerNonUserCode()> _

@@ -118,7 +118,7 @@ Public Class frmReminderDisplay
         End Try
     End Sub
 
-    Protected Overloads Overrides Function ProcessCmdKey(ByRef msg As Message, ByVal keyData As Keys) As Boolean
+    Protected Overloads Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, ByVal keyData As Keys) As Boolean
         Try
             If keyData = Keys.Escape Then
                 CloseReminderDisplay()
@@ -159,14 +159,21 @@ Public Class frmReminderDisplay
         If btnYes.Tag = "4" Then 'Log off
             lblTime.Text = ChangeLanguageForText("Logging off") & "..."
             ' The Windows shutdown switches are /l to log off, /s to shut down and /r to restart.
-            System.Diagnostics.Process.Start("Shutdown", "/l")
+            StartShutdown("/l")
         ElseIf btnYes.Tag = "5" Then 'shut down
             lblTime.Text = ChangeLanguageForText("Shutting down") & "..."
-            System.Diagnostics.Process.Start("Shutdown", "/s")
+            StartShutdown("/s")
         Else
             lblTime.Text = ChangeLanguageForText("Rebooting") & "..."
-            System.Diagnostics.Process.Start("Shutdown", "/r")
+            StartShutdown("/r")
         End If
+    End Sub
+
+    ' The switches are Windows ones; on any other system the command is not run, so a run here
+    ' cannot log off, shut down or restart the machine.
+    Private Sub StartShutdown(ByVal switch As String)
+        If Environment.OSVersion.Platform <> PlatformID.Win32NT Then Exit Sub
+        System.Diagnostics.Process.Start("Shutdown", switch)
     End Sub
 
     Private Sub btnYes_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnYes.Click

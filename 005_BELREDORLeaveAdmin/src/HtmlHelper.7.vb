@@ -5,7 +5,7 @@ Partial Public Class HtmlHelper
     ''' Builds the default calendar and time picker sheet. The result is bare CSS text with no
     ''' surrounding tag.
     ''' </summary>
-    Private Shared Function GetRomeCss()
+    Public Shared Function GetRomeCss()
         ' The result goes inside url('...') in the .rd-time-selected::before rule, so it must be
         ' usable as a URL and contain no single quote.
         Dim esconsImg = EmbedImageToSourcePath(My.Resources.Resources.clock_16, "timeim1.png")
@@ -262,10 +262,10 @@ color:#d7d7d7;
     ''' Reads the template colours on every call, so a template change shows on the next call.
     ''' </summary>
     Public Shared Function GetRomeDarkThemeCss() As String
-        Dim bgColor = Modcommon.FromColor(Template.TEMPLATE_COLORS(Template.TEMPLATE_COLOR_INDEX, 0))
-        Dim headForeColor = Modcommon.FromColor(Template.HEADER_FORE_COLOR)
-        Dim panelSplitColor = Modcommon.FromColor(Template.PANEL_SPLIT_COLOR)
-        Dim bgDisabled = Modcommon.FromColor(Template.DISABLED_COLOR)
+        Dim bgColor = Common.Modcommon.FromColor(Template.TEMPLATE_COLORS(Template.TEMPLATE_COLOR_INDEX, 0))
+        Dim headForeColor = Common.Modcommon.FromColor(Template.HEADER_FORE_COLOR)
+        Dim panelSplitColor = Common.Modcommon.FromColor(Template.PANEL_SPLIT_COLOR)
+        Dim bgDisabled = Common.Modcommon.FromColor(Template.DISABLED_COLOR)
         ' Every rule is scoped under body.dark-theme, so none of them apply until the body carries
         ' that class. The extra class makes these rules beat the default ones, but the !important
         ' rules there still win. The prev/next month rules with nth-last-child are repeated

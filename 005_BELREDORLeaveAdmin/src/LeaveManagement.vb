@@ -659,12 +659,12 @@ Public Class LeaveManagement
             html.Add(ChangeLanguageForText("Approved"))
             html.Add(New XCData("</option>
             <option value="""))
-            html.Add(CInt(LeaveStatus.Declined))
+            html.Add(CInt(LeaveStatus.DENIED))
             html.Add(New XCData(""">"))
             html.Add(ChangeLanguageForText("Declined"))
             html.Add(New XCData("</option>
             <option value="""))
-            html.Add(CInt(LeaveStatus.Cancelled))
+            html.Add(CInt(LeaveStatus.CANCEL_REQUEST))
             html.Add(New XCData(""">"))
             html.Add(ChangeLanguageForText("Cancelled"))
             html.Add(New XCData("</option>
@@ -783,7 +783,7 @@ Public Class LeaveManagement
                 .Append("<span class='lreq-btns'>")
                 ' updateleavestatus receives the server task id, the numeric LeaveStatus value to
                 ' set and the leave's RemoteServerID.
-                .AppendFormat("<span class='mgmt-btn no decline noselect' onclick='updateleavestatus({0}, {1}, {2})'><i class='mico'></i>{3}</span>", leaveArg.ServerTaskID, CInt(LeaveStatus.Declined), leaveArg.RemoteServerID, ChangeLanguageForText("Decline"))
+                .AppendFormat("<span class='mgmt-btn no decline noselect' onclick='updateleavestatus({0}, {1}, {2})'><i class='mico'></i>{3}</span>", leaveArg.ServerTaskID, CInt(LeaveStatus.DENIED), leaveArg.RemoteServerID, ChangeLanguageForText("Decline"))
                 .AppendFormat("<span class='mgmt-btn ok accept noselect' onclick='updateleavestatus({0}, {1}, {2})'><i class='mico'></i>{3}</span>", leaveArg.ServerTaskID, CInt(LeaveStatus.Approved), leaveArg.RemoteServerID, ChangeLanguageForText("Accept"))
                 .Append("</span>")
                 .Append("<div class='approver-comments-box'>")
@@ -1260,7 +1260,7 @@ Public Class LeaveManagement
                 If followers IsNot Nothing AndAlso followers.Count > 0 Then
                     Dim followerUsers() As UserInfo = UserServices.GetAllUsers().Where(Function(u) followers.Contains(u.UserId)).Select(Function(u) u).ToArray()
                     If followerUsers IsNot Nothing AndAlso followerUsers.Count > 0 Then
-                        For Each user In followerUsers
+                        For Each user As UserInfo In followerUsers
                             webLeave.Document.InvokeScript("addfollowertolist", New String() {user.Name, user.UserId, UserServices.GetUserPhotoPath(user, ""), String.Empty, suffix})
                         Next
                     End If
@@ -1486,7 +1486,7 @@ Public Class LeaveManagement
                 ' Duration gives "^;{Leave}^Leave;{TimeOff}^Time Off" with the numeric
                 ' LeaveDuration values and no trailing ";".
                 sb.AppendFormat("{1}^{0};", ChangeLanguageForText("Leave"), CInt(LeaveDuration.Leave))
-                sb.AppendFormat("{1}^{0}", ChangeLanguageForText("Time Off"), CInt(LeaveDuration.TimeOff))
+                sb.AppendFormat("{1}^{0}", ChangeLanguageForText("Time Off"), CInt(LeaveDuration.PERMISSION))
                 webLeave.Document.InvokeScript("loadreportselectbox", New String() {"cboduration", sb.ToString})
             End If
         Catch ex As Exception
@@ -1774,7 +1774,7 @@ Public Class LeaveManagement
             ' For time off, the figure returned in totalWorkingDays is reported as totPermission,
             ' and the days field is emptied.
             Select Case detailArg.Duration
-                Case LeaveDuration.TimeOff
+                Case LeaveDuration.PERMISSION
                     totPermission = totalWorkingDays
                     totalWorkingDays = String.Empty
             End Select
@@ -1805,9 +1805,9 @@ Public Class LeaveManagement
             Select Case percentageComplete
                 Case LeaveStatus.Approved
                     Return ChangeLanguageForText("Approved")
-                Case LeaveStatus.Declined
+                Case LeaveStatus.DENIED
                     Return ChangeLanguageForText("Declined")
-                Case LeaveStatus.Cancelled
+                Case LeaveStatus.CANCEL_REQUEST
                     Return ChangeLanguageForText("Cancelled")
                 Case Else
                     Return ChangeLanguageForText("Pending")
