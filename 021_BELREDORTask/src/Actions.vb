@@ -1356,7 +1356,7 @@ Public Class Actions
         End Try
     End Sub
 
-    Public Shared Sub CloseDiscussionChat(aTaskID() As Long, source As String, remoteServerID As Long)
+    Public Shared Sub CloseDiscussionChat(aTaskID() As Long, source As String, Optional remoteServerID As Long = 0)
         Try
             BELREDOR.Plugin.TaskActions.CloseDiscussionChat(PLUGIN_HOST, OTDB, aTaskID, source)
 

@@ -1,3 +1,4 @@
+Namespace Global.BELREDOR
 Public Class DbCommon
 
     Public Shared Function ConvertFullDate(dt As DateTime) As String
@@ -11,6 +12,15 @@ Public Class DbCommon
     Public Shared Function ConvertFullDateToSystemFormat(dt As DateTime) As String
         Dim dateTimeFormat As String = String.Format("{0} {1}", Globalization.CultureInfo.CurrentCulture.DateTimeFormat.ShortDatePattern, Globalization.CultureInfo.CurrentCulture.DateTimeFormat.ShortTimePattern)
         Return dt.ToString(dateTimeFormat, System.Globalization.CultureInfo.InvariantCulture)
+    End Function
+
+    Public Shared Function ConvertFullDateEmptyHours(dt As DateTime) As String
+        Return dt.ToString("yyyy\-MM\-dd 00:00:00", System.Globalization.CultureInfo.InvariantCulture)
+    End Function
+
+    ' "1"/"true" (any case) as sent in the sync JSON.
+    Public Shared Function CStrBoolean(val As String) As Boolean
+        Return val = "1" OrElse String.Equals(val, "true", StringComparison.OrdinalIgnoreCase)
     End Function
 
     Public Shared Function ConvertDate(dt As DateTime) As String
@@ -37,3 +47,4 @@ Public Class DbCommon
         Return IIf(val.Value = 1, True, False)
     End Function
 End Class
+End Namespace

@@ -1,7 +1,8 @@
+Namespace Global.BELREDOR
 ''' <summary>
 ''' Which fields matter depends on SqlType: ColumnName for AddColumn, IndexName for CreateIndex.
 ''' </summary>
-Public Class NewSqlChanges
+Public Class OTNewSqlChanges
     Public TableName As String
     Public ColumnName As String
     Public IndexName As String
@@ -9,3 +10,4 @@ Public Class NewSqlChanges
     Public Version As Integer
     Public SqlType As SQLType
 End Class
+End Namespace

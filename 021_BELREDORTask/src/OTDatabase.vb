@@ -1,7 +1,8 @@
 Imports System.Data.SqlClient
 Imports System.Data.SQLite
+Namespace Global.BELREDOR.OMDB
 
-Public Class OTDatabase
+Partial Public Class OTDatabase
     Private _connectionString As String
     Private ReadOnly _lock As New Object
 
@@ -102,3 +103,4 @@ Public Class OTDatabase
         Return o
     End Function
 End Class
+End Namespace

@@ -1,3 +1,4 @@
+Namespace Global.BELREDOR
 ''' <summary>
 ''' Followers starts as Nothing, so a list must be assigned before adding to it. AssigneeName
 ''' and Source start as String.Empty, and the other strings start as Nothing.
@@ -47,6 +48,26 @@ Public Class OTProjectTaskArgs
     Public IsAssigneeChangedAndTaskNotAvailable As Boolean
     Public IsStatusChagned As Boolean
     Public OldStatus As String
+    Public OldStatusType As String
+    ' Columns of the newer schema (Data\SQLiteManager.vb) and the values the callers carry with a task.
+    Public CreatedByName As String
+    Public ModifiedByName As String
+    Public ReminderDate As DateTime
+    Public AttachmentFiles As String
+    Public RemoteServerID As Long
+    Public OriginatedBy As Long
+    Public OriginatedByName As String
+    Public NotifyMessage As String
+    Public IsWorkflow As Boolean
+    Public IsApprovalRequested As Boolean
+    Public TempFollowers As String
+    Public DuplicateGroupChatKey As String
+    ' What the calendar (001) carries with an event.
+    Public LeaveTypeID As Long
+    Public StatusType As String
+    Public UserRole As String
+    Public IsModified As Boolean
+    Public IsPercentageChanged As Boolean
 
 End Class
 
@@ -104,3 +125,4 @@ End Class
 Public Class TaskSource
     Public Const OutputTime = "ot"
 End Class
+End Namespace

@@ -1,3 +1,4 @@
+Namespace Global.BELREDOR
 Public Class OTProjectTaskCountArgs
     Public ProjectID As Long
     Public ProjectName As String
@@ -5,5 +6,7 @@ Public Class OTProjectTaskCountArgs
 
     Public Source As String
     Public RoomKey As String
+    Public RemoteServerID As Long
 
 End Class
+End Namespace

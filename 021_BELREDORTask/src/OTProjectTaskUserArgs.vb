@@ -1,3 +1,4 @@
+Namespace Global.BELREDOR
 Public Class OTProjectTaskUserArgs
     Public ProjectTaskUserID As Long
 
@@ -20,3 +21,4 @@ Public Class TaskUserType
     Public Const OUTPUT_TIME As String = "OT"
     Public Const USER As String = "U"
 End Class
+End Namespace

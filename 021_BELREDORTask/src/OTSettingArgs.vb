@@ -1,4 +1,5 @@
-Public Class OTSettings
+Namespace Global.BELREDOR
+Partial Public Class OTSettings
 
     Public Sub New()
 
@@ -20,7 +21,7 @@ Public Class OTSettings
     ''' Counting first and then choosing INSERT or UPDATE keeps a single row per type when the
     ''' value is saved again.
     ''' </summary>
-    Public Sub AddSetting(ByVal type As String, ByVal value As String)
+    Public Sub AddSetting(ByVal OTDB As OTDatabase, ByVal type As String, ByVal value As String)
         Dim sqlQuery As String = String.Format("select count(*) from om_task_settings where type='{0}'", EscapeSql(type))
         Dim count As Object = OTDB.ExecuteScalar(sqlQuery, DataType.[integer])
 
@@ -37,8 +38,8 @@ Public Class OTSettings
     ''' One lookup covers every type, and all writes go out as one semicolon-separated batch in
     ''' a single Execute call. An empty list runs no write.
     ''' </summary>
-    Public Sub AddSettings(ByVal settings As List(Of OTSettingArgs))
-        Dim results As List(Of OTSettingArgs) = Me.GetSettingValues(settings.Select(Function(s) s.Type).ToArray())
+    Public Sub AddSettings(ByVal OTDB As OTDatabase, ByVal settings As List(Of OTSettingArgs))
+        Dim results As List(Of OTSettingArgs) = Me.GetSettingValues(OTDB, settings.Select(Function(s) s.Type).ToArray())
         Dim sb As New System.Text.StringBuilder()
         Dim newSettings As OTSettingArgs
         For Each setting As OTSettingArgs In settings
@@ -55,7 +56,7 @@ Public Class OTSettings
         End If
 
     End Sub
-    Public Sub DeleteSetting(ByVal type As String)
+    Public Sub DeleteSetting(ByVal OTDB As OTDatabase, ByVal type As String)
 
         Dim sqlQuery As String = String.Format("DELETE FROM om_task_settings where type='{0}'", EscapeSql(type))
         OTDB.Execute(sqlQuery)
@@ -66,7 +67,7 @@ Public Class OTSettings
     ''' Only the first matching row is read. A missing row or a Nothing result returns
     ''' defaultValue.
     ''' </summary>
-    Public Function GetSettingValue(ByVal type As String, ByVal defaultValue As String) As String
+    Public Function GetSettingValue(ByVal OTDB As OTDatabase, ByVal type As String, ByVal defaultValue As String) As String
 
         Dim value As String
 
@@ -82,14 +83,14 @@ Public Class OTSettings
         Return value
     End Function
 
-    Public Function GetSettingValue(ByVal type As String) As String
+    Public Function GetSettingValue(ByVal OTDB As OTDatabase, ByVal type As String) As String
 
-        Return GetSettingValue(type, "")
+        Return GetSettingValue(OTDB, type, "")
 
     End Function
 
 
-    Public Function GetSettingValues(ByVal types As String()) As List(Of OTSettingArgs)
+    Public Function GetSettingValues(ByVal OTDB As OTDatabase, ByVal ParamArray types As String()) As List(Of OTSettingArgs)
 
         ' Builds the IN list, so {"url", "sync_date"} becomes 'url','sync_date'.
         Dim typeValue As String = String.Format("'{0}'", String.Join("','", types.Select(Function(t) EscapeSql(t)).ToArray()))
@@ -131,3 +132,4 @@ Public Class TaskSettingsType
     Public Const OT_TOKEN As String = "ot_token"
 
 End Class
+End Namespace

@@ -1,3 +1,4 @@
+Namespace Global.BELREDOR
 ''' <summary>
 ''' SystemDefined starts as String.Empty, while Source and the other strings start as Nothing.
 ''' </summary>
@@ -16,5 +17,7 @@ Public Class OTTaskStatusArgs
     Public SystemDefined As String = String.Empty
     Public ModifiedDate As DateTime
     Public Source As String
+    Public RemoteServerID As Long
 
 End Class
+End Namespace

@@ -13,7 +13,7 @@ Public Class ServiceModule
     ''' </summary>
     ''' <param name="pluginHost">Host object to access OM functionality.</param>
     ''' <param name="pluginID">Loading plugin ID.</param>
-    Public Sub Init(ByVal pluginHost As IPluginServiceHost, ByVal pluginID As String) Implements IDisplayModule.ModuleInitialize
+    Public Sub Init(ByVal pluginHost As IPluginServiceHost, ByVal pluginID As String) Implements IDisplayModule.Init
         ' The host and ID globals are set before ModCommon.Init runs.
         Try
             PLUGIN_SERVICE_HOST = pluginHost
@@ -27,7 +27,7 @@ Public Class ServiceModule
     ''' <summary>
     ''' This function will be called when plugin is unloading from memory, all required cleanups should be placed and called in this event.
     ''' </summary>
-    Public Sub Reset() Implements IDisplayModule.ModuleReset
+    Public Sub Reset() Implements IDisplayModule.Reset
     End Sub
 
     ''' <summary>

@@ -1,5 +1,6 @@
+Namespace Global.BELREDOR
 Public MustInherit Class SqlManager
-    Public MustOverride Function GetSqlChanges() As List(Of NewSqlChanges)
+    Public MustOverride Function GetSqlChanges() As List(Of OTNewSqlChanges)
 
     Protected Friend MustOverride Function CheckTable(db As OTDatabase, tableName As String) As Boolean
     Protected Friend MustOverride Function CheckColumn(db As OTDatabase, tableName As String, columnName As String, sqlQuery As String) As Boolean
@@ -17,25 +18,26 @@ Public MustInherit Class SqlManager
         ' A Nothing list means there is nothing to apply.
         If changes Is Nothing Then Return
 
-        For Each change As NewSqlChanges In changes
+        For Each change As OTNewSqlChanges In changes
             Select Case change.SqlType
-                Case Task.SQLType.AddColumn
+                Case SQLType.AddColumn
                     If CheckColumn(db, change.TableName, change.ColumnName, change.Sql) = False Then
                         db.Execute(change.Sql)
                     End If
-                Case Task.SQLType.CreateTable
+                Case SQLType.CreateTable
                     If CheckTable(db, change.TableName) = False Then
                         db.Execute(change.Sql)
                     End If
-                Case Task.SQLType.Update
+                Case SQLType.Update
                     db.Execute(change.Sql)
-                Case Task.SQLType.CreateIndex
+                Case SQLType.CreateIndex
                     If CheckIndex(db, change.TableName, change.IndexName) = False Then
                         db.Execute(change.Sql)
                     End If
-                Case Task.SQLType.Other
+                Case SQLType.Other
             End Select
         Next
     End Sub
 
 End Class
+End Namespace

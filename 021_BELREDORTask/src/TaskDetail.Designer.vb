@@ -23,7 +23,7 @@ Partial Class TaskDetail
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
         Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(TaskDetail))
-        Me.webTask = New BELREDOR.Task.WebBrowserEx()
+        Me.webTask = New BELREDOR.Common.WebBrowserEx()
         Me.pnlTitlebar.SuspendLayout
         Me.SuspendLayout
         '
@@ -64,5 +64,5 @@ Partial Class TaskDetail
         Me.ResumeLayout(false)
 
 End Sub
-    Friend WithEvents webTask As BELREDOR.Task.WebBrowserEx
+    Friend WithEvents webTask As BELREDOR.Common.WebBrowserEx
 End Class

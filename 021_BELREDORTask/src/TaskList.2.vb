@@ -21,10 +21,10 @@ Partial Public Class TaskList
             ' Keeps the full room list, because chatRooms is replaced by a filtered list below and
             ' the branch without a user ID still joins against every room.
             Dim tempActiveRoom = chatRooms
-            Dim img = String.Format("<img src=""{0}"">", EmbedImageToSourcePath(My.Resources.ot_16_g, "ot_16_g.png"))
-            Dim img_util = String.Format("<img src=""{0}"">", EmbedImageToSourcePath(My.Resources.ot_room_16_g, "ot_room_16_g.png"))
-            Dim img_w = EmbedImageToSourcePath(My.Resources.ot_16_w, "ot_16_w.png")
-            Dim img_util_w = EmbedImageToSourcePath(My.Resources.ot_room_16_w, "ot_room_16_w.png")
+            Dim img = String.Format("<img src=""{0}"">", HtmlHelper.EmbedImageToSourcePath(My.Resources.ot_16_g, "ot_16_g.png"))
+            Dim img_util = String.Format("<img src=""{0}"">", HtmlHelper.EmbedImageToSourcePath(My.Resources.ot_room_16_g, "ot_room_16_g.png"))
+            Dim img_w = HtmlHelper.EmbedImageToSourcePath(My.Resources.ot_16_w, "ot_16_w.png")
+            Dim img_util_w = HtmlHelper.EmbedImageToSourcePath(My.Resources.ot_room_16_w, "ot_room_16_w.png")
 
             Dim matchedRooms = (From p In sortedprojectList Join c In chatRooms On p.ProjectName.Trim().ToLower() Equals c.ChatRoomName.Trim().ToLower() Select c).ToArray()
 

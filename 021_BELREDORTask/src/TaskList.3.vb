@@ -77,7 +77,7 @@ Partial Public Class TaskList
                 candrag = String.Empty
                 ' The name is HTML-encoded before it goes into the page.
                 t.TaskName = HttpHtmlEncode(t.TaskName)
-                Dim taskStatus As OTTaskStatusArgs = taskStatusList.Where(Function(st) st.StatusID = t.TaskStatusID _
+                Dim taskStatus As OTTaskStatusArgs = taskStatusList.Where(Function(st) st.TaskStatusId = t.TaskStatusID _
                                                                                    AndAlso (st.Source = "any" OrElse st.Source = t.Source)).FirstOrDefault
                 If taskStatus IsNot Nothing Then
                     system_defined = taskStatus.SystemDefined
@@ -305,7 +305,7 @@ Partial Public Class TaskList
                 candrag = String.Empty
                 meetingIcon = String.Empty
                 t.TaskName = HttpHtmlEncode(t.TaskName)
-                Dim taskStatus As OTTaskStatusArgs = taskStatusList.Where(Function(st) st.StatusID = t.TaskStatusID _
+                Dim taskStatus As OTTaskStatusArgs = taskStatusList.Where(Function(st) st.TaskStatusId = t.TaskStatusID _
                                                                                    AndAlso (st.Source = "any" OrElse st.Source = t.Source)).FirstOrDefault
                 If taskStatus IsNot Nothing Then
                     system_defined = taskStatus.SystemDefined

@@ -25,7 +25,7 @@ Public Class TaskModule : Implements IModule
             ' Reset here so that only a later MoreDelayExecute marks the delayed work as done.
             IS_MORE_DELAY_EXECUTION_DONE = False
 
-            Init(appDataPath)
+            ModCommon.Init(appDataPath)
             OM_DB_PATH = omDBPath
             AddHandlers()
 
@@ -86,7 +86,7 @@ Public Class TaskModule : Implements IModule
         Try
             ' For example, "C:\Data" gives "C:\Data\Temp".
             APP_TEMP_PATH = IO.Path.Combine(appDataPath, "Temp")
-            Init(appDataPath)
+            ModCommon.Init(appDataPath)
 
             ' A missing URL becomes empty, so OT_URL and the value passed to SaveOTUrl are never
             ' Nothing.

@@ -241,6 +241,20 @@ Partial Public Class OMRepository
             adapter.Fill(dt)
             Return dt
         End Function
+
+        ''' <summary>Runs a statement (used by the task database OTDatabase).</summary>
+        Public Function Execute(sql As String) As Integer
+            cmd.CommandText = sql
+            Return cmd.ExecuteNonQuery()
+        End Function
+
+        ''' <summary>First column of the first row as T; the default of T when there is none.</summary>
+        Public Function ExecuteScalar(Of T)(sql As String) As T
+            cmd.CommandText = sql
+            Dim o As Object = cmd.ExecuteScalar()
+            If o Is Nothing OrElse IsDBNull(o) Then Return Nothing
+            Return CType(o, T)
+        End Function
     End Class
 
     ''' <summary>

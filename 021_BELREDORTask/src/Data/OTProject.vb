@@ -1,6 +1,7 @@
 Imports System.Collections.Generic
 Imports System.Linq
 Imports System.Text
+Namespace Global.BELREDOR
 
 Public Class OTProject
 
@@ -59,7 +60,7 @@ Public Class OTProject
                                                      End Function).ToList
     End Function
 
-    Public Function GetProjectSource(ByVal OTDB As OTDatabase, ByVal projectname As String, ByVal exceptSources As String()) As String
+    Public Function GetProjectSource(ByVal OTDB As OTDatabase, ByVal projectname As String, ByVal ParamArray exceptSources As String()) As String
         Dim sWhere = String.Format(" and source not in ('{0}')", String.Join("','", exceptSources))
 
         Dim sql = String.Format("select source from om_project where project_name='{0}' {1} order by source desc", DbCommon.ToSQL(projectname), sWhere)
@@ -177,3 +178,4 @@ Public Class OTProject
     End Sub
 
 End Class
+End Namespace

@@ -1,5 +1,6 @@
 Imports System.Data.SqlClient
 Imports System.Text
+Namespace Global.BELREDOR
 
 Public Class OTTaskStatus
     ''' <summary>
@@ -154,3 +155,4 @@ Public Class OTTaskStatus
         OTDB.Execute(strSQL)
     End Sub
 End Class
+End Namespace

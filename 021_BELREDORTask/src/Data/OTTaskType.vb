@@ -1,5 +1,6 @@
 Imports System.Data.SqlClient
 Imports System.Text
+Namespace Global.BELREDOR
 
 Public Class OTTaskType
     ''' <summary>
@@ -94,3 +95,4 @@ Public Class OTTaskType
         OTDB.Execute(strSQL)
     End Sub
 End Class
+End Namespace

@@ -1,4 +1,4 @@
-Namespace OMDB.SqlManagers
+Namespace Global.BELREDOR.OMDB.SqlManagers
 ''' <summary>
 ''' SQLite form of SqlManager. It supplies the schema change list and the checks for existing
 ''' tables, indexes and columns.
