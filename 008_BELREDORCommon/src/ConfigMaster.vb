@@ -18,18 +18,17 @@ Public Class ConfigMaster
         Dim OValue As String = defaultValue
         Try
             If File.Exists(ConfigMaster.GetPath) Then
-                Dim O As Object = CreateObject("Msxml2.DOMDocument")
-                O.resolveExternals = False
+                Dim O As New Xml.XmlDocument With {.XmlResolver = Nothing}
                 O.Load(ConfigMaster.GetPath)
 
-                Dim NODE As Object = O.selectSingleNode("ConfigOpt")
+                Dim NODE As Xml.XmlNode = O.SelectSingleNode("ConfigOpt")
                 If Not NODE Is Nothing Then
-                    Dim OPTVALUE As Object
+                    Dim OPTVALUE As Xml.XmlNode
                     ' The name is evaluated as XPath relative to the root, so a plain name
                     ' matches only a direct child element.
-                    OPTVALUE = NODE.selectSingleNode(name)
+                    OPTVALUE = NODE.SelectSingleNode(name)
                     If Not OPTVALUE Is Nothing Then
-                        OValue = OPTVALUE.Text
+                        OValue = OPTVALUE.InnerText
                     End If
                 End If
             End If

@@ -11,8 +11,18 @@ Public Class SlimScrollPanel
     Private Const SB_BOTH As Integer = 3
     Private Const WM_NCCALCSIZE As Integer = &H83
 
-    <DllImport("user32.dll")>
+    <DllImport("user32.dll", EntryPoint:="ShowScrollBar")>
+    Private Shared Function NativeShowScrollBar(hWnd As IntPtr, wBar As Integer, bShow As Boolean) As Boolean
+    End Function
+
+    ''' <summary> Where user32 lacks ShowScrollBar (Mono), the native bars are left as they are. </summary>
     Private Shared Function ShowScrollBar(hWnd As IntPtr, wBar As Integer, bShow As Boolean) As Boolean
+        Try
+            Return NativeShowScrollBar(hWnd, wBar, bShow)
+        Catch ex As EntryPointNotFoundException
+        Catch ex As DllNotFoundException
+        End Try
+        Return False
     End Function
 
 #End Region

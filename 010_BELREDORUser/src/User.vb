@@ -18,6 +18,7 @@ Public Enum UserStatus
     <Description("Online")> Online = 6
     <Description("Offline")> Offline = 7
     <Description("Offline")> Mobile = 8
+    <Description("Inactive")> Inactive = 9
 End Enum
 
 

@@ -1,0 +1,112 @@
+Imports System.Reflection
+Imports BELREDOR.Common
+Imports BELREDOR.Packet.protocol
+Imports BELREDOR.User
+Imports Xunit
+
+Public Class SelectUsersTests
+
+    ''' <summary>
+    ''' The user picker lists the host's users by department (leaving out the current user), ticks
+    ''' the users and departments it was given, and OK reports the ticked names and keys.
+    ''' </summary>
+    <Fact>
+    Public Sub SelectUsers_TicksGivenUsersAndDepartmentsAndReportsThem()
+        UserServices.Init(New TestUserHost())
+        Dim names As String = Nothing, keys As String = Nothing
+        Using f As New frmSelectUsers("Ann;Support (2)", 0, "", False)
+            AddHandler f.OnSelectedUsers, Sub(s, n, k)
+                                              names = n
+                                              keys = k
+                                          End Sub
+            f.Show()
+            Application.DoEvents()
+            GetType(frmSelectUsers).GetMethod("OkClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(f, Nothing)
+        End Using
+        Assert.Equal("Ann;Bob;Carl", names)
+        Assert.Equal("ann@srv;bob@srv;carl@srv", keys)
+    End Sub
+
+    Private Class TestUserHost
+        Implements IUserHost
+
+        Private ReadOnly _users As New List(Of UserInfo) From {
+            New UserInfo With {.UserId = 1, .Key = "zed@srv", .Name = "Zed", .Groupname = "Sales", .UserStatus = UserStatus.Online},
+            New UserInfo With {.UserId = 2, .Key = "ann@srv", .Name = "Ann", .Groupname = "Sales", .UserStatus = UserStatus.Online},
+            New UserInfo With {.UserId = 3, .Key = "bob@srv", .Name = "Bob", .Groupname = "Support", .UserStatus = UserStatus.Offline},
+            New UserInfo With {.UserId = 4, .Key = "carl@srv", .Name = "Carl", .Groupname = "Support", .UserStatus = UserStatus.Idle},
+            New UserInfo With {.UserId = 5, .Key = "dan@srv", .Name = "Dan", .Groupname = "Sales", .UserStatus = UserStatus.Offline}}
+
+        Public Function GetUserList() As List(Of UserInfo) Implements IUserHost.GetUserList, IUserHost.GetAllUsers
+            Return _users
+        End Function
+        Public Function GetCurrentUser() As UserInfo Implements IUserHost.GetCurrentUser
+            Return _users(0)
+        End Function
+        Public Function GetUser(userID As Long) As UserInfo Implements IUserHost.GetUser
+            Return _users.Find(Function(u) u.UserId = userID)
+        End Function
+
+        ' The picker reads nothing else of the host.
+        Public Function GetLanguageList() As Hashtable Implements IUserHost.GetLanguageList
+            Return Nothing
+        End Function
+        Public Function GetUserByName(usern As String) As UserInfo Implements IUserHost.GetUserByName
+            Return Nothing
+        End Function
+        Public Function GetCurrentUserFullDetails() As UserFullInfo Implements IUserHost.GetCurrentUserFullDetails
+            Return Nothing
+        End Function
+        Public Function IsFalse() As Boolean Implements IUserHost.IsAmAdmin, IUserHost.IsAmManager, IUserHost.IsAmManagerForAll, IUserHost.IsServerConnected, IUserHost.IsEnabledIPRange, IUserHost.IsMobileStatusOnline
+            Return False
+        End Function
+        Public Function NoGroups() As List(Of GroupInfo) Implements IUserHost.GetGroupList, IUserHost.GetUserGroupsOnly, IUserHost.GetManagerUserGroupsOnly, IUserHost.GetCustomGroups
+            Return New List(Of GroupInfo)
+        End Function
+        Public Function GetGroup(gname As String) As GroupInfo Implements IUserHost.GetGroup
+            Return Nothing
+        End Function
+        Public Function GetUserBigPhoto(userID As Integer, stat As UserStatus, Optional loadPhoto As Boolean = True, Optional isBigPhoto As Boolean = False, Optional displayName As String = "") As Image Implements IUserHost.GetUserBigPhoto
+            Return Nothing
+        End Function
+        Public Function GetUserPhoto(user As UserInfo, Optional displayName As String = "") As Image Implements IUserHost.GetUserPhoto
+            Return Nothing
+        End Function
+        Public Function GetUserPhotoPath(user As UserInfo, Optional displayName As String = "") As String Implements IUserHost.GetUserPhotoPath
+            Return ""
+        End Function
+        Public Function GetMobileStatusImageCommon() As Image Implements IUserHost.GetMobileStatusImageCommon
+            Return Nothing
+        End Function
+        Public Function UserID() As Long Implements IUserHost.UserID
+            Return 1
+        End Function
+        Public Function NoText() As String Implements IUserHost.UserServer, IUserHost.UserDisplayName, IUserHost.GetDepartmentImagePath
+            Return ""
+        End Function
+        Public Sub SendMessage(e As Element) Implements IUserHost.SendMessage
+        End Sub
+        Public Function GetChatRoomList() As List(Of ChatRoomInfo) Implements IUserHost.GetChatRoomList
+            Return New List(Of ChatRoomInfo)
+        End Function
+        Public Function GetAdminChatRoomKeys(keys As String()) As String() Implements IUserHost.GetAdminChatRoomKeys
+            Return New String() {}
+        End Function
+        Public Function GetChatRoomName(key As String) As String Implements IUserHost.GetChatRoomName
+            Return ""
+        End Function
+        Public Function IsCurrentUserChatroomAdmin(key As String) As Boolean Implements IUserHost.IsCurrentUserChatroomAdmin
+            Return False
+        End Function
+        Public Function GetChatRoomUserList(roomIDs As Long()) As List(Of Long) Implements IUserHost.GetChatRoomUserList
+            Return New List(Of Long)
+        End Function
+        Public Function GetChatRoomFullUserList(roomIDs As Long()) As List(Of ChatRoomUserInfo) Implements IUserHost.GetChatRoomFullUserList
+            Return New List(Of ChatRoomUserInfo)
+        End Function
+        Public Function GetChatRoomFullUserList(roomKey As String) As List(Of ChatRoomUserInfo) Implements IUserHost.GetChatRoomFullUserList
+            Return New List(Of ChatRoomUserInfo)
+        End Function
+    End Class
+
+End Class
