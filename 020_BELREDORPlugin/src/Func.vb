@@ -3,8 +3,22 @@ Imports System.Runtime.InteropServices
 Imports Newtonsoft.Json
 
 Namespace BELREDOR.Plugin
-''' <summary>Helpers of the plug-in library (Plugin.Func.X, or unqualified inside BELREDOR.Plugin).</summary>
-Public Module Func
+''' <summary>The plug-in library's namespace-level helpers (Plugin.ConvertApostrophe, Plugin.ConvertExpandDisplayLeaveDate).</summary>
+Public Module PluginFunctions
+    ''' <summary>The date of a leave or event as shown beside its times: "12 Jan" short, else "Mon, 12 Jan 2026".</summary>
+    Public Function ConvertExpandDisplayLeaveDate(dt As Date, Optional isShort As Boolean = False) As String
+        Return dt.ToString(If(isShort, "dd MMM", "ddd, dd MMM yyyy"), CultureInfo.InvariantCulture)
+    End Function
+
+    Public Function ConvertApostrophe(str As String) As String
+        Return str.Replace("'", "&#39;")
+    End Function
+End Module
+
+Namespace Func
+''' <summary>Helpers reached as Plugin.Func.X. Func is a namespace, so that it does not clash with BELREDOR.Common.Func
+''' in the files that import both BELREDOR.Plugin and BELREDOR.Common.</summary>
+Public Module PluginFunc
     Public Function CBit(val As Boolean?) As Integer
         If Not val.HasValue Then Return 0
         Return IIf(val, 1, 0)
@@ -20,11 +34,6 @@ Public Module Func
         Dim dt As Date
         If Date.TryParse(sdt, culture, DateTimeStyles.None, dt) Then Return dt
         Return ConvertDateString(sdt)
-    End Function
-
-    ''' <summary>The date of a leave or event as shown beside its times: "12 Jan" short, else "Mon, 12 Jan 2026".</summary>
-    Public Function ConvertExpandDisplayLeaveDate(dt As Date, Optional isShort As Boolean = False) As String
-        Return dt.ToString(If(isShort, "dd MMM", "ddd, dd MMM yyyy"), CultureInfo.InvariantCulture)
     End Function
 
     Public Function ConvertSystemTime(dt As Date) As String
@@ -60,7 +69,7 @@ Public Module Func
     End Function
 
     Public Function ConvertApostrophe(str As String) As String
-        Return str.Replace("'", "&#39;")
+        Return PluginFunctions.ConvertApostrophe(str)
     End Function
 
     Public Function ConvertDoubleQuotes(str As String) As String
@@ -116,4 +125,5 @@ Public Module Func
         End Try
     End Sub
 End Module
+End Namespace
 End Namespace

@@ -31,6 +31,7 @@ Module modCommon
     Public gCLIENTUPDATEPATH As String
     Public gTEMPPATH As String
     Public gPLUGINPATH As String
+    Public gPLUGINPHYSICALPATH As String
     Public gCOMMON_APPLICATION_DATA As String
 
     Public gDRIVEPATH As String

@@ -2,7 +2,7 @@ Imports System.Security.Cryptography
 Imports System.Text
 Imports System.IO
 
-Module modSettingEnc
+Public Module modSettingEnc
 
     Sub Main()
 

@@ -45,7 +45,7 @@ Partial Public Class LSDb
                 ' whose group row is missing.
                 Dim users =
                     (From uu In (If(companyID > 0,
-                                    From u In _db.om_user_master Join cu In _db.om_company_user On u.user_id Equals cu.user_id Where cu.company_id = companyID Select u,
+                                    (From u In _db.om_user_master Join cu In _db.om_company_user On u.user_id Equals cu.user_id Where cu.company_id = companyID Select u),
                                     _db.om_user_master)
                                  )
                      Join g In _db.om_group_master On uu.group_id Equals g.group_id

@@ -53,7 +53,7 @@ Partial Friend Class SyncNotes
                     .IsStar = n.is_star,
                     .OwnerName = "",
                     .INotesUser = n.NotesUser,
-                    .UserCount = n.NotesUser.Count(Function(nu) nu.is_active = True)
+                    .UserCount = n.NotesUser.Where(Function(nu) nu.is_active = True).Count()
                 }).ToArray()
             ' Owner names are filled in after ToArray, in memory. Only active entries with role
             ' "O" count. Two owners become "A, B", and a note with no active owner keeps "".

@@ -171,7 +171,7 @@ Partial Friend Class SyncNotes
 
                         ' Age uses the last modified date, or the created date when that is
                         ' missing. Both are compared as dates against the cutoff, inclusive.
-                        notesToDelete = notesToDelete.Where(Function(n) (Not n.lastmodifieddate Is Nothing AndAlso n.lastmodifieddate.Value.Date <= deleteDate) OrElse (n.lastmodifieddate Is Nothing AndAlso Nullable.Compare(n.createddate.Value.Date, deleteDate) <= 0)).ToList()
+                        notesToDelete = notesToDelete.Where(Function(n) (Not n.lastmodifieddate Is Nothing AndAlso n.lastmodifieddate.Value.Date <= deleteDate) OrElse (n.lastmodifieddate Is Nothing AndAlso Nullable.Compare(n.created_date.Value.Date, deleteDate) <= 0)).ToList()
 
                         If Not notesToDelete Is Nothing AndAlso notesToDelete.Count > 0 Then
 

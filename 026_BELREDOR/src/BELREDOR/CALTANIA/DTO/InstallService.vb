@@ -26,9 +26,14 @@ Public Class InstallService
     ''' name or login already exists.
     ''' </summary>
     Public Sub InstallDefaultData(context As JalriVia)
-        ' Must run before any rows are inserted, and the constraint names must not already exist.
-        context.Database.ExecuteSqlCommand("ALTER TABLE om_user_master ADD CONSTRAINT uc_loginname UNIQUE(login_name)")
-        context.Database.ExecuteSqlCommand("ALTER TABLE om_group_master ADD CONSTRAINT uc_groupname UNIQUE(name)")
+        ' Must run before any rows are inserted. A second run finds the constraints made, and SQLite
+        ' has no ADD CONSTRAINT; the default rows below still go in then.
+        Try
+            context.Database.ExecuteSqlCommand("ALTER TABLE om_user_master ADD CONSTRAINT uc_loginname UNIQUE(login_name)")
+            context.Database.ExecuteSqlCommand("ALTER TABLE om_group_master ADD CONSTRAINT uc_groupname UNIQUE(name)")
+        Catch ex As Exception
+            DebugLog.Write(ex)
+        End Try
         Dim groupMaster As om_group_master
         Dim userMaster As om_user_master
         groupMaster = context.om_group_master.Where(Function(g) g.name = "Administration").FirstOrDefault()

@@ -30,7 +30,7 @@ Public Class JalriVia : Inherits DbContext : Implements IDisposable
     Protected Overrides Sub OnModelCreating(modelBuilder As DbModelBuilder)
         ' Table and key mappings come from these configuration classes, not from attributes or
         ' naming conventions on the model types.
-        modelBuilder.Configurations.Add(New [Map].om_client_settings_map())
+        modelBuilder.Configurations.Add(New DTO.om_client_settings_map())
         modelBuilder.Configurations.Add(New [Map].om_group_master_map())
         modelBuilder.Configurations.Add(New [Map].om_user_master_map())
         modelBuilder.Configurations.Add(New [Map].om_group_restriction_map())

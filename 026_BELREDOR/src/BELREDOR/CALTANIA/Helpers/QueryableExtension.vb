@@ -2,16 +2,14 @@ Imports System.Linq.Expressions
 Imports System.Reflection
 
 Namespace BELREDOR.CALTANIA.Helpers
-    Public Class QueryableExtension
-        'Purposely Not Defined to prevent instantiation
-        Private Sub New()
-        End Sub
+    Public Module QueryableExtension
 
         ''' <summary>
         ''' Builds OrderBy(p =&gt; p.propertyName) at run time. The name must match a public
         ''' property exactly; otherwise propInfo is Nothing and MakeMemberAccess throws.
         ''' </summary>
-        Public Shared Function OrderBy(Of T)(ByVal source As IQueryable(Of T), ByVal propertyName As String, ByVal asc As Boolean) As IQueryable(Of T)
+        <System.Runtime.CompilerServices.Extension>
+        Public Function OrderBy(Of T)(ByVal source As IQueryable(Of T), ByVal propertyName As String, ByVal asc As Boolean) As IQueryable(Of T)
             Dim entityType = GetType(T)
             Dim propInfo = entityType.GetProperty(propertyName)
             Dim parameter = Expression.Parameter(entityType, "p")
@@ -22,5 +20,5 @@ Namespace BELREDOR.CALTANIA.Helpers
             Dim resultExp = Expression.[Call](GetType(Queryable), If(asc, "OrderBy", "OrderByDescending"), New Type() {entityType, propInfo.PropertyType}, source.Expression, Expression.Quote(orderByExp))
             Return source.Provider.CreateQuery(Of T)(resultExp)
         End Function
-    End Class
+    End Module
 End Namespace

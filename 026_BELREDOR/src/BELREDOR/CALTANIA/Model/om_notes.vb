@@ -17,7 +17,7 @@ Public Class om_notes
 
     Public Property revision As Integer
 
-    Public Property lastmodifieddate As Date
+    Public Property lastmodifieddate As Date?
 
     Public Property last_modifiedby As Integer
 

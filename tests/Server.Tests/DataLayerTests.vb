@@ -1,0 +1,94 @@
+Imports System.Data.Entity
+Imports System.Data.SQLite
+Imports System.Reflection
+Imports BELREDOR.CALTANIA
+Imports Xunit
+
+''' <summary>
+''' The server's data layer (026): ls.cfg, the SQLite database with its schema and default data,
+''' companies and users, and the licence validators.
+''' </summary>
+Public Class DataLayerTests
+
+    Private Shared Function NewDatabase(Optional olderTable As String = Nothing) As LSDb
+        Database.SetInitializer(Of Entity.JalriVia)(New Provider.SQLiteCreateTablesIfNotExist(Of Entity.JalriVia))
+        Dim cs = LSDb.SQLiteConnectionString(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".db3"))
+        ' Opening the connection makes the file, which the initializer expects.
+        Assert.True(LSDb.TestConnection(ServerDatabaseType.SQLITE, cs))
+        If olderTable IsNot Nothing Then
+            Using con As New SQLiteConnection(cs)
+                con.Open()
+                Call New SQLiteCommand(olderTable, con).ExecuteNonQuery()
+            End Using
+        End If
+        Return New LSDb(cs)
+    End Function
+
+    <Fact>
+    Public Sub ConfigOpt_ReadsShippedLsCfg()
+        ConfigOpt.Initialize(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ls.cfg"))
+        Assert.Equal("D", ConfigOpt.GetOption("DatabaseType", "M"))
+        Assert.Equal("True", ConfigOpt.GetOption("NonSSL", "False"))
+        Assert.Equal("127.0.0.1", ConfigOpt.GetOption("LocalIPAddress", ""))
+        Assert.Equal("fallback", ConfigOpt.GetOption("NoSuchOption", "fallback"))
+        Assert.Equal(Path.Combine(Environment.CurrentDirectory, "DraleZa.db3"), Config.GetSQLitePath())
+    End Sub
+
+    <Fact>
+    Public Sub NewDatabase_GetsSchemaAndDefaultAdmin()
+        Dim db = NewDatabase()
+        Dim admin = db.GetUserList(0).Single(Function(u) u.LoginName = "admin")
+        Assert.Equal("Administration", admin.GroupName)
+        Assert.Equal("A", admin.Role)
+        Assert.Equal(2, db.GetGroupsCount())
+    End Sub
+
+    <Fact>
+    Public Sub OlderDatabase_GetsTheColumnsItLacks()
+        Dim db = NewDatabase("CREATE TABLE om_settings (setting_id integer PRIMARY KEY AUTOINCREMENT NOT NULL, company_id integer NOT NULL, type nvarchar(10) NULL)")
+        Assert.Equal(0, db.GetFirstCompanyID())
+        ' Saving a setting twice keeps one row per company and big type.
+        db.SaveSettings(1, String.Empty, "2026-01-01", "PluginProcessDate", String.Empty)
+        db.SaveSettings(1, String.Empty, "2026-02-02", "PluginProcessDate", String.Empty)
+        Assert.Equal("2026-02-02", db.GetSettingsByBigType(1, "PluginProcessDate").Value)
+        Assert.Null(db.GetSettings(1, "E1"))
+    End Sub
+
+    <Fact>
+    Public Sub CreateCompanyAndUser_MakesCompanyDepartmentAndLinkedUser()
+        Dim db = NewDatabase()
+        Dim create = GetType(LSDb).GetMethod("CreateCompanyAndUser", BindingFlags.NonPublic Or BindingFlags.Instance)
+        Assert.True(CBool(create.Invoke(db, New Object() {"alice", "Acme", "Sales", "alice@acme.test"})))
+        Assert.True(CBool(create.Invoke(db, New Object() {"bob", "ACME", "sales", "bob@acme.test"})))
+        Dim companyID = db.GetFirstCompanyID()
+        Assert.True(companyID > 0)
+        Dim users = db.GetUserList(companyID)
+        Assert.Equal({"alice", "bob"}, users.Select(Function(u) u.LoginName).OrderBy(Function(n) n).ToArray())
+        Assert.All(users, Sub(u) Assert.Equal("Sales", u.GroupName))
+        Assert.True(db.CheckEmailExists("BOB@acme.test"))
+        ' Sign-in reads the user with the company it belongs to.
+        Dim alice = db.GetUser("ALICE")
+        Assert.Equal(companyID, alice.CompanyID)
+        Assert.Equal("Acme", db.GetCompany(alice.CompanyID.Value).CompanyName)
+        ' The same department name again in the same company is refused.
+        Assert.Throws(Of Exception)(Function() db.AddGroup(New DTO.Group With {.CompanyID = companyID, .GroupName = "SALES"}))
+    End Sub
+
+    <Fact>
+    Public Sub CalendarDatabase_RecordsDeletedTasksOncePerUser()
+        modCommon.OpenCalendarDBConnection(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".db3"))
+        Dim deleted As New OutputCalendar.OTDeletedTask()
+        deleted.AddDeletedTask(New Long() {6, 5}, 7)
+        deleted.AddDeletedTask(New Long() {5}, 7)
+        Assert.Equal(New Long() {5, 6}, deleted.GetDeletedTasks(7))
+        Assert.Empty(deleted.GetDeletedTasks(8))
+    End Sub
+
+    <Fact>
+    Public Sub KeyValidators_RefuseWithoutAKey()
+        For Each kv As ILSKeyValidation In {New OMProKeyValidation(), New OMTrialKeyValidation(), New OMPartialKeyValidation()}
+            Assert.False(kv.IsRegistrationValid("Acme", ""))
+            Assert.False(kv.IsRegistrationValid("Acme", "NOT-A-REAL-KEY-0000"))
+        Next
+    End Sub
+End Class
