@@ -110,7 +110,7 @@ Class FileRouter
         End Set
     End Property
 
-    Public ReadOnly Property ContainsToUser(ByVal toKey) As Boolean
+    Default Public ReadOnly Property ContainsToUser(ByVal toKey) As Boolean
         Get
             Return _toUsers.ContainsKey(toKey)
         End Get

@@ -4,7 +4,6 @@ Imports BELREDOR.Packet
 Imports BELREDOR.Packet.protocol
 Imports BELREDOR.Packet.protocol.advanced
 Imports BELREDOR.PeerServer.ModCommon
-Imports BELREDOR.Common.Modcommon
 Imports BELREDOR.Common.Func
 
 Friend Class LSActions
@@ -18,7 +17,7 @@ Friend Class LSActions
             If e.[GetType]() = GetType(client.Message) Then
                 Dim m As client.Message = DirectCast(e, client.Message)
                 Select Case m.Type
-                    Case client.MessageType.normal
+                    Case client.MessageType.normal, client.MessageType.chat
                         LogMessage(m)
                         Exit Select
                     Case client.MessageType.raw

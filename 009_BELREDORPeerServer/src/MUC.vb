@@ -29,7 +29,7 @@ Friend Class MUC
         Try
             Dim invite As Presence = New Presence
             Dim x_Element As Element = New Element("x")
-            Dim admin_item As New iq.AdminItem
+            Dim admin_item As New protocol.iq.AdminItem
             Dim super As String = String.Empty
 
             Dim gKey As String = (CType(pre, XElement)).To.BareJid.ToString
@@ -62,7 +62,7 @@ Friend Class MUC
             CType(inviteMsg, XElement).To = uJid
             Dim mucElement As Element = New Element("x") With {.Namespace = "http://jabber.org/protocol/muc#user"}
 
-            Dim invite As iq.Invite = New iq.Invite() With {.To = uJid, .Reason = String.Empty}
+            Dim invite As protocol.iq.Invite = New protocol.iq.Invite() With {.To = uJid, .Reason = String.Empty}
             mucElement.AddChild(invite)
             inviteMsg.AddChild(mucElement)
             user.Send(inviteMsg)
@@ -86,9 +86,9 @@ Friend Class MUC
                         CType(mPre, XElement).To = uJid
                         Dim x As Element = CType(mPre, Element).SelectSingleElement("x")
                         x.Namespace = "http://jabber.org/protocol/muc#user"
-                        Dim admin_item As New iq.AdminItem
-                        admin_item.Affiliation = iq.RoomAffiliation.member
-                        admin_item.Role = iq.RoomRole.participant
+                        Dim admin_item As New protocol.iq.AdminItem
+                        admin_item.Affiliation = protocol.iq.RoomAffiliation.member
+                        admin_item.Role = protocol.iq.RoomRole.participant
                         x.AddChild(admin_item)
                         If c IsNot Nothing Then CType(mPre, Element).SetAttribute("sid", c.SessionId)
                         newUser.Send(mPre)
@@ -115,9 +115,9 @@ Friend Class MUC
                 CType(invite, XElement).From = CType(pre, XElement).To
                 Dim x As Element = CType(invite, Element).SelectSingleElement("x")
                 x.Namespace = "http://jabber.org/protocol/muc#user"
-                Dim admin_item As New iq.AdminItem
-                admin_item.Affiliation = iq.RoomAffiliation.member
-                admin_item.Role = iq.RoomRole.participant
+                Dim admin_item As New protocol.iq.AdminItem
+                admin_item.Affiliation = protocol.iq.RoomAffiliation.member
+                admin_item.Role = protocol.iq.RoomRole.participant
                 x.AddChild(admin_item)
                 For Each eUser As MUCUser In exsitingUsers
                     Try
@@ -132,8 +132,8 @@ Friend Class MUC
                 Next
                 If newUser IsNot Nothing Then
                     CType(invite, XElement).To = newUserJid
-                    Dim newItem As New iq.Status
-                    newItem.Code = iq.RoomStatus.SelfPresence
+                    Dim newItem As New protocol.iq.Status
+                    newItem.Code = protocol.iq.RoomStatus.SelfPresence
                     x.AddChild(newItem)
                     If c IsNot Nothing Then CType(invite, Element).SetAttribute("sid", c.SessionId)
                     newUser.Send(CType(invite, Element))
@@ -283,9 +283,9 @@ Friend Class MUC
             Dim updatedPre As Presence = CType(CType(pre, Element).Clone, Presence)
             Dim x As Element = New Element("x")
             x.Namespace = "http://jabber.org/protocol/muc#user"
-            Dim item As New iq.AdminItem
-            item.Affiliation = iq.RoomAffiliation.member
-            item.Role = iq.RoomRole.none
+            Dim item As New protocol.iq.AdminItem
+            item.Affiliation = protocol.iq.RoomAffiliation.member
+            item.Role = protocol.iq.RoomRole.none
             item.Jid = uJid
             x.AddChild(item)
             updatedPre.AddChild(x)
@@ -306,8 +306,8 @@ Friend Class MUC
                     End Try
                 Next
                 CType(updatedPre, XElement).To = uJid
-                Dim newItem As New iq.Status
-                newItem.Code = iq.RoomStatus.SelfPresence
+                Dim newItem As New protocol.iq.Status
+                newItem.Code = protocol.iq.RoomStatus.SelfPresence
                 x.AddChild(newItem)
                 If sender_user IsNot Nothing Then
                     sender_user.Send(CType(updatedPre, Element))
@@ -332,12 +332,12 @@ Friend Class MUC
             Dim gc As MUCGroupChat = GetGroupChat(gJId.Bare)
 
             Dim user As PeerUser = CType(GetUser(ModCommon.UserID(uJid.Bare)), PeerUser)
-            Dim invite As iq.Invite = CType(CType(msg, Element).SelectSingleElement("x").SelectSingleElement(GetType(iq.Invite)), iq.Invite)
-            Dim to_Jid As Jid = CType(invite, XElement).To
-            Dim to_User As String = CType(invite, XElement).To.Bare.ToString
+            Dim invite As protocol.iq.Invite = CType(CType(msg, Element).SelectSingleElement("x").SelectSingleElement(GetType(protocol.iq.Invite)), protocol.iq.Invite)
+            Dim to_Jid As Jid = invite.To
+            Dim to_User As String = invite.To.Bare.ToString
             CType(msg, XElement).From = gJId
             CType(msg, XElement).To = to_Jid
-            CType(invite, XElement).From = uJid
+            invite.From = uJid
             CType(invite, Element).RemoveAttribute("to")
             Dim recUser As XUser = CType(GetUser(ModCommon.UserID(to_User)), XUser)
             If gc Is Nothing AndAlso user IsNot Nothing Then
@@ -398,7 +398,7 @@ Friend Class MUC
             item.Actor.Jid = uJid
             x.Namespace = "http://jabber.org/protocol/muc#user"
             x.AddChild(item)
-            Dim selfItem As New protocol.iq.Status(307)
+            Dim selfItem As New protocol.iq.Status With {.Code = 307}
             x.AddChild(selfItem)
             newUser.AddChild(x)
             targetUser.Send(CType(newUser, Element))

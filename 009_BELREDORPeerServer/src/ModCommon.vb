@@ -65,6 +65,11 @@ Module ModCommon
     End Function
 #End Region
 
+    ''' <summary>yyyy-MM-dd HH:m:s text to a date (as 024's modCommon); dt stays unchanged when the text is no date.</summary>
+    Public Sub ConvertDateTimeStringAndAssign(ByVal sdt As String, ByRef dt As DateTime)
+        DateTime.TryParse(sdt, CultureInfo.InvariantCulture, DateTimeStyles.None, dt)
+    End Sub
+
     Public Function ToStandardDateString(ByVal dt As Date) As String
         Return dt.ToString("s", CultureInfo.InvariantCulture)
     End Function
@@ -92,56 +97,6 @@ Module ModCommon
 #End Region
 
 End Module
-
-Friend Class AnonymousConnections
-
-    Private Shared _anonymousConnections As SafeDictionary(Of Integer, OMConnection)
-    Private Shared _anonymousConnectionId As Integer
-
-    Public Shared Sub Init()
-        _anonymousConnectionId = 0
-        _anonymousConnections = New SafeDictionary(Of Integer, OMConnection)()
-    End Sub
-
-    Public Shared Sub Add(ByVal c As OMConnection)
-        Try
-            Interlocked.CompareExchange(_anonymousConnectionId, 0, 35000)
-            c.AnonymousConnectionId = Interlocked.Increment(_anonymousConnectionId)
-            _anonymousConnections.Add(c.AnonymousConnectionId, c)
-        Catch ex As Exception
-            LogData("*** Error in Add AnonymousConnections: " & ex.Message)
-        End Try
-    End Sub
-
-    Public Shared Function Item(ByVal anonymousConnectionId As Long) As OMConnection
-        Return _anonymousConnections(CInt(anonymousConnectionId))
-    End Function
-
-    Public Shared Sub Remove(ByVal anonymousConnectionId As Long)
-        If anonymousConnectionId <> 0 AndAlso _anonymousConnections.ContainsKey(CInt(anonymousConnectionId)) Then
-            _anonymousConnections.Remove(CInt(anonymousConnectionId))
-        End If
-    End Sub
-
-    Public Shared Function Count() As Integer
-        Return _anonymousConnections.Count()
-    End Function
-
-    Public Shared Sub Dispose()
-        Dim c As OMConnection = Nothing
-        For Each c In _anonymousConnections.Copy()
-            Try
-                If c IsNot Nothing Then
-                    c.CloseConnection()
-                    c = Nothing
-                End If
-            Catch
-            End Try
-        Next
-        _anonymousConnections.Clear()
-    End Sub
-
-End Class
 
 Module Constants
     Public LOCAL_IP_ADDRESS As String

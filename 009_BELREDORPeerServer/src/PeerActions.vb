@@ -17,6 +17,7 @@ Friend Class PeerActions
         Try
 
             Dim pUser = New PeerUser()
+            uConnection.SessionId = uConnection.CreateSessionId()
             uConnection.Authenticated = True
 
             AnonymousConnections.Remove(uConnection.AnonymousConnectionId)
@@ -49,7 +50,7 @@ Friend Class PeerActions
                 c.Jid = e.To
                 stream.Features.Mechanisms = New BELREDOR.Packet.protocol.stream.Mechanisms()
 
-                stream.Features.Mechanisms.AddChild(New BELREDOR.Packet.protocol.stream.Mechanism(BELREDOR.Packet.protocol.stream.MechanismType.ANONYMOUS, True))
+                stream.Features.Mechanisms.AddChild(New BELREDOR.Packet.protocol.stream.Mechanism(BELREDOR.Packet.protocol.stream.MechanismType.CUSTOM_AUTH))
 
 
                 stream.Features.Register = New BELREDOR.Packet.protocol.stream.Register()
@@ -73,7 +74,7 @@ Friend Class PeerActions
     Public Shared Sub ProcessAuthElement(u As XUser, c As XmppConnection, e As protocol.stream.Auth)
         Try
             Select Case e.MechanismType
-                Case protocol.stream.MechanismType.ANONYMOUS
+                Case protocol.stream.MechanismType.CUSTOM_AUTH
                     u.Authenticated = True
                     c.Authenticated = True
 
@@ -140,7 +141,7 @@ Friend Class PeerActions
                 c.Binded = True
             End If
 
-            e.Query = New protocol.iq.Bind(pUser.JID)
+            CType(e, protocol.client.IQ).Query = New protocol.iq.Bind(pUser.JID)
             c.Send(e.ToResult)
         Catch ex As Exception
             Func.LogData(ex)
@@ -316,9 +317,9 @@ Friend Class PeerActions
                         iq.Type = protocol.client.IqType.result
                         iq.To = u.JID
                         Dim host As New protocol.advanced.StreamHost()
-                        host.Host = BELREDOR.Common.Constants.LOCAL_IP_ADDRESS
+                        host.Host = Constants.LOCAL_IP_ADDRESS
                         host.Jid = New Jid(ServiceDiscoItems.Streamer)
-                        host.Port = BELREDOR.Common.Constants.PEER_FILE_SERVER_PORT
+                        host.Port = Constants.PEER_FILE_SERVER_PORT
 
                         iq.Query.AddChild(host)
                     Else
@@ -405,7 +406,7 @@ Friend Class PeerActions
                             End If
 
                             toUser.Send(iq)
-                        ElseIf iq.[To].Server = ServiceDiscoItems.Streamer AndAlso iq.Query.HasTag(GetType(advanced.Activate)) Then
+                        ElseIf iq.[To].Server = ServiceDiscoItems.Streamer AndAlso iq.Query.HasTag("activate") Then
                             iq.Query = Nothing
                             c.Send(iq.ToResult)
                         End If
@@ -417,9 +418,9 @@ Friend Class PeerActions
                             iq.Type = protocol.client.IqType.result
                             iq.[To] = u.JID
                             Dim host As New protocol.advanced.StreamHost()
-                            host.Host = BELREDOR.Common.Constants.LOCAL_IP_ADDRESS
+                            host.Host = Constants.LOCAL_IP_ADDRESS
                             host.Jid = New Jid(ServiceDiscoItems.Streamer)
-                            host.Port = BELREDOR.Common.Constants.PEER_FILE_SERVER_PORT
+                            host.Port = Constants.PEER_FILE_SERVER_PORT
 
                             iq.Query.AddChild(host)
                         Else
@@ -825,7 +826,7 @@ Friend Class PeerActions
 
                     Dim sIp As String = item.ToString()
                     If sIp <> "0.0.0.0" AndAlso sIp <> "127.0.0.1" Then
-                        BELREDOR.Common.Constants.LOCAL_IP_ADDRESS = sIp
+                        Constants.LOCAL_IP_ADDRESS = sIp
                         Exit For
                     End If
 
@@ -833,11 +834,11 @@ Friend Class PeerActions
 
             Next
 
-            If String.IsNullOrEmpty(BELREDOR.Common.Constants.LOCAL_IP_ADDRESS) Then
+            If String.IsNullOrEmpty(Constants.LOCAL_IP_ADDRESS) Then
                 For Each item As IPAddress In ha
                     If item.AddressFamily = System.Net.Sockets.AddressFamily.InterNetwork Then
                         Dim sIp As String = item.ToString()
-                        BELREDOR.Common.Constants.LOCAL_IP_ADDRESS = item.ToString()
+                        Constants.LOCAL_IP_ADDRESS = item.ToString()
                         Exit For
                     End If
                 Next
@@ -1269,13 +1270,11 @@ Friend Class PeerActions
     Public Shared Sub RequestOfflineMessage(uJid As Jid)
         Try
             Dim reqMsg As New protocol.client.Message()
-            reqMsg.Type = protocol.client.MessageType.offline
+            reqMsg.Type = protocol.client.MessageType.custom
+            reqMsg.From = uJid
+            reqMsg.SetAttribute("mt", MESSAGE_TYPE.SEND_LOG_MESSAGE)
 
-            reqMsg.SetAttribute("mt", MESSAGE_TYPE.ADMIN)
-            reqMsg.SetAttribute("cmd", CAD.UPLOAD_OFFLINE_MESSAGE)
-            reqMsg.SetAttribute("dest", uJid)
-
-            SSActions.ProcessData(Nothing, reqMsg)
+            LSActions.ProcessData(PeerUserCollection.GetUser(uJid.User), reqMsg)
         Catch ex As Exception
             Func.LogData("RequestOfflineMessage", ex)
         End Try

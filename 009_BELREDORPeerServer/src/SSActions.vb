@@ -257,7 +257,7 @@ Friend Class SSActions
                     FileCollection.Add(regHash, rFileRouter)
                     isNewFileRouter = True
                 Else
-                    If rFileRouter.FileType = File_TYPE.Unknown Then
+                    If rFileRouter.FileType = File_TYPE.None Then
                         If isNewFileRouter Then
                             uConnection.Authenticated = False
                             Exit Sub
@@ -544,7 +544,7 @@ Friend Class SSActions
     Private Shared Function GroupFileCallback(s As User, from As User, dest As String, fileKey As String, ByVal trans_event As FileRouter.Transfer_Event, companyID As Integer) As Boolean
         Dim eFileRouter As ExFileRouter = FileCollection.GetFile(fileKey)
 
-        If trans_event = FileRouter.Transfer_Event.ALLOWED Then
+        If trans_event = FileRouter.Transfer_Event.SEND_START Then
             If eFileRouter IsNot Nothing Then
                 If eFileRouter.ResponseMessage IsNot Nothing Then
                     eFileRouter.FileType = File_TYPE.FromUser
@@ -805,7 +805,7 @@ Friend Class SSActions
 
     Private Shared Function SingleFileCallback(s As User, from As User, dest As String, fileKey As String, ByVal trans_event As FileRouter.Transfer_Event, companyID As Integer) As Boolean
         Dim eFileRouter As ExFileRouter = FileCollection.GetFile(fileKey)
-        If trans_event = FileRouter.Transfer_Event.ALLOWED Then
+        If trans_event = FileRouter.Transfer_Event.SEND_START Then
             If eFileRouter IsNot Nothing Then
                 eFileRouter.FileType = File_TYPE.FromUser
             End If
@@ -1040,7 +1040,7 @@ Friend Class SSActions
 
     Private Shared Sub SendUsedStreamHost(user As User, iq As IQ)
         Try
-            Dim m As New ByteStreamIq(IqType.result, iq.From)
+            Dim m As New ByteStreamIq(IqType.result)
             Dim sHostjid As New Jid(ServiceDiscoItems.Streamer)
             ' The reply keeps the request id and swaps the ends, naming the server's streamer as
             ' the host used.

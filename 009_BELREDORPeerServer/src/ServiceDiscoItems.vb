@@ -13,7 +13,7 @@ Friend Class ServiceDiscoItems
     ''' to the local IP address.
     ''' </summary>
     Public Shared Sub Init()
-        Conference = String.Format("conrerence.{0}", Constants.LOCAL_IP_ADDRESS)
+        Conference = String.Format("conference.{0}", Constants.LOCAL_IP_ADDRESS)
         Streamer = String.Format("streamer.{0}", Constants.LOCAL_IP_ADDRESS)
     End Sub
 End Class

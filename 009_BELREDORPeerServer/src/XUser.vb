@@ -113,7 +113,7 @@ Partial Friend MustInherit Class XUser
     ''' </summary>
     Public Function CorrectType(ByVal s As XmppConnection, ByVal element As [Element]) As [Element]
         Try
-            Dim ciq = TryCast(element, IQ)
+            Dim ciq = TryCast(element, client.IQ)
             If ciq IsNot Nothing Then
                 If ciq.SelectSingleElement(Of Bind)() IsNot Nothing Then Return New BindIq(ciq)
                 If ciq.SelectSingleElement(Of Pubsub)() IsNot Nothing Then Return New PubsubIq(ciq)
@@ -122,7 +122,7 @@ Partial Friend MustInherit Class XUser
                 If TypeOf ciq.SelectSingleElement("vCard") Is Vcard Then Return New VcardIq(ciq)
                 If ciq.SelectSingleElement(Of DiscoInfo)() IsNot Nothing Then Return New DiscoInfoIq(ciq)
                 If ciq.SelectSingleElement(Of DiscoItems)() IsNot Nothing Then Return New DiscoItemsIq(ciq)
-                If ciq.SelectSingleElement(Of Version)() IsNot Nothing Then Return New VersionIq(ciq)
+                If ciq.SelectSingleElement(Of protocol.iq.Version)() IsNot Nothing Then Return New VersionIq(ciq)
                 If ciq.SelectSingleElement(Of [Private])() IsNot Nothing Then Return New PrivateIq(ciq)
                 If ciq.SelectSingleElement(Of Roster)() IsNot Nothing Then Return New RosterIq(ciq)
                 If ciq.SelectSingleElement(Of Ping)() IsNot Nothing Then Return New PingIq(ciq)

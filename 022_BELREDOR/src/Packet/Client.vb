@@ -222,13 +222,11 @@ Namespace Packet.protocol.client
             End Set
         End Property
 
-        ''' <summary>A result reply to this IQ: same id, to and from exchanged, no payload.</summary>
+        ''' <summary>This IQ made the result reply: to and from exchanged; id, attributes and the payload its callers set are kept.</summary>
         Public Function ToResult() As IQ
-            Dim r As New IQ(IqType.result)
-            r.Id = Id
-            r.To = From
-            r.From = [To]
-            Return r
+            Swap()
+            Type = IqType.result
+            Return Me
         End Function
     End Class
 
