@@ -57,7 +57,7 @@ Public Class Roundedcombobox
         End Get
         Set(ByVal value As Color)
             _flatBackColor = value
-            CBox.BackColor = value
+            If value.A = 255 Then CBox.BackColor = value
             Invalidate()
         End Set
     End Property

@@ -20,7 +20,7 @@ Partial Public Class ImageEditor
 
 #Region "Form_Events"
 
-    Private Sub ImageEditor_Load(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ImageEditor_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Try
             KeyPreview = True
 
@@ -197,6 +197,7 @@ Partial Public Class ImageEditor
             For Each c As Control In PnlLeftTools.Controls
                 If c.Name.Equals(MiscGraphics.SELECTED_LABEL) Then
                     m_SelectedToolButton = MiscGraphics.SELECTED_LABEL.Replace("lbl", "")
+                    Selectedlabel.Tag = Nothing
                     Selectedlabel = DirectCast(c, Label)
                     Selectedlabel.Tag = "S"
                     ' Eraser and Pointer need their own setup beyond being marked as selected.

@@ -207,7 +207,7 @@ Partial Public Class ImageEditor
         End Try
 
     End Sub
-    Private Sub lblSend_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub lblSend_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lblSend.Click
         Try
             send(True)
         Catch ex As Exception
@@ -215,7 +215,7 @@ Partial Public Class ImageEditor
         End Try
     End Sub
 
-    Private Sub lblNewSnip_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub lblNewSnip_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lblNewSnip.Click
         Try
             HideTextBox()
             ' Pending messages are processed so the text box is hidden before the new capture or
@@ -317,10 +317,10 @@ Partial Public Class ImageEditor
         Try
 
         
-        If m_SelectedToolButton.Equals("Rotate") OrElse m_SelectedToolButton.Equals("Resize") Then
+        If m_SelectedToolButton.Equals("Rotate") OrElse m_SelectedToolButton.Equals("Resize") OrElse m_SelectedToolButton.Equals("GrayScale") Then
 
-            ' Rotate and resize work on the saved file, so the drawables are dropped and the image
-            ' is reloaded from Tag.
+            ' Rotate, resize and grayscale work on the saved file, so the drawables are dropped and
+            ' the image is reloaded from Tag.
             m_Picture.ClearDrawables(m_Picture)
             If m_SelectedToolButton.Equals("Rotate") Then
                 saverotate = True
@@ -351,7 +351,7 @@ Partial Public Class ImageEditor
         End Try
     End Sub
 
-    Private Sub lblSave_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub lblSave_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lblSave.Click
         savee()
     End Sub
     Private Sub savee()
@@ -390,7 +390,7 @@ Partial Public Class ImageEditor
         e.Graphics.DrawImage(PicImage.Image, 0, 0)
     End Sub
 
-    Private Sub lblPrint_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub lblPrint_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lblPrint.Click
         Try
 
         

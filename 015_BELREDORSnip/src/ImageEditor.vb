@@ -239,4 +239,10 @@ Partial Public Class ImageEditor
 
     Private _reseatingFontFamily As Boolean
     Private _reseatingFontSize As Boolean
+
+    ' From ImageEditor.5.vb, which is left out of the build.
+    Public UserNote As String
+    Private _hasUnsavedChanges As Boolean
+    Private ResizeWidth As Integer
+    Private ResizeHeight As Integer
 End Class

@@ -162,6 +162,8 @@ Public Class ScreenClipper : Inherits Form
             Return scale
         Catch ex As Exception
             Func.LogData(ex)
+            ' gdi32 is Windows-only: without it the screen is taken at its logical size.
+            Return New MonitorScale With {.ScaleX = 1, .ScaleY = 1}
         End Try
     End Function
     ''' <summary>

@@ -5,7 +5,7 @@ Imports BELREDOR
 Imports BELREDOR.OMDB
 Imports BELREDOR.Common
 Partial Public Class ImageEditor
-    Inherits BELREDOR.Snip.frmBorder
+    Inherits frmBorder
 #Region " Delegate and Events "
     Public Delegate Sub SaveEventHandler()
     Public Delegate Sub SendImageEventHandler(ByVal filename As String, ByVal chatkey As String, ByVal send As Boolean)
@@ -45,7 +45,7 @@ Partial Public Class ImageEditor
 
 #Region "PicImageEvents"
 
-    Private Sub PicImage_MouseClick(sender As Object, e As MouseEventArgs)
+    Private Sub PicImage_MouseClick(sender As Object, e As MouseEventArgs) Handles PicImage.MouseClick
         ' Right-click opens the crop menu only while the Crop tool is selected. Every other
         ' click falls through to the text-box check.
         If e.Button = MouseButtons.Right AndAlso m_SelectedToolButton = "Crop" Then
@@ -71,11 +71,11 @@ Partial Public Class ImageEditor
 #End Region
 
 #Region "mnuCrop Events"
-    Private Sub mnuOkCrop_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuOkCrop.Click
+    Private Sub mnuOkCrop_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuOkCrop.Click, lblOk.Click
         OKCrop()
     End Sub
 
-    Private Sub mnuCancelCrop_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuCancelCrop.Click
+    Private Sub mnuCancelCrop_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuCancelCrop.Click, lblCancel.Click
         CancelCrop()
     End Sub
 
@@ -159,55 +159,55 @@ Partial Public Class ImageEditor
 #End Region
 
 #Region "Tooltip"
-    Private Sub lblText_MouseHover(sender As Object, e As EventArgs)
+    Private Sub lblText_MouseHover(sender As Object, e As EventArgs) Handles lblText.MouseHover
         lblText.Image = My.Resources.add_textbox_sel_blue
     End Sub
 
-    Private Sub lblPointer_MouseHover(sender As Object, e As EventArgs)
+    Private Sub lblPointer_MouseHover(sender As Object, e As EventArgs) Handles lblPointer.MouseHover
         lblPointer.Image = My.Resources.selection_tool_sel_blue
     End Sub
 
-    Private Sub lblPointer_MouseLeave(sender As Object, e As EventArgs)
+    Private Sub lblPointer_MouseLeave(sender As Object, e As EventArgs) Handles lblPointer.MouseLeave
         lblPointer.Image = My.Resources.selection_tool_sel
     End Sub
 
-    Private Sub lblRectangle_MouseHover(sender As Object, e As EventArgs)
+    Private Sub lblRectangle_MouseHover(sender As Object, e As EventArgs) Handles lblRectangle.MouseHover
         lblRectangle.Image = My.Resources.draw_rectangle_sel_blue
     End Sub
 
-    Private Sub lblRectangle_MouseLeave(sender As Object, e As EventArgs)
+    Private Sub lblRectangle_MouseLeave(sender As Object, e As EventArgs) Handles lblRectangle.MouseLeave
         lblRectangle.Image = My.Resources.draw_rectangle_sel
     End Sub
 
-    Private Sub lblEllipse_MouseHover(sender As Object, e As EventArgs)
+    Private Sub lblEllipse_MouseHover(sender As Object, e As EventArgs) Handles lblEllipse.MouseHover
         lblEllipse.Image = My.Resources.draw_circle_sel_blue
     End Sub
 
-    Private Sub lblEllipse_MouseLeave(sender As Object, e As EventArgs)
+    Private Sub lblEllipse_MouseLeave(sender As Object, e As EventArgs) Handles lblEllipse.MouseLeave
         lblEllipse.Image = My.Resources.draw_circle_sel
     End Sub
 
-    Private Sub lblStar_MouseHover(sender As Object, e As EventArgs)
+    Private Sub lblStar_MouseHover(sender As Object, e As EventArgs) Handles lblStar.MouseHover
         lblStar.Image = My.Resources.star_sel_blue
     End Sub
 
-    Private Sub lblStar_MouseLeave(sender As Object, e As EventArgs)
+    Private Sub lblStar_MouseLeave(sender As Object, e As EventArgs) Handles lblStar.MouseLeave
         lblStar.Image = My.Resources.star_sel
     End Sub
 
-    Private Sub lblLine_MouseHover(sender As Object, e As EventArgs)
+    Private Sub lblLine_MouseHover(sender As Object, e As EventArgs) Handles lblLine.MouseHover
         lblLine.Image = My.Resources.line_sel_1_blue
     End Sub
 
-    Private Sub lblLine_MouseLeave(sender As Object, e As EventArgs)
+    Private Sub lblLine_MouseLeave(sender As Object, e As EventArgs) Handles lblLine.MouseLeave
         lblLine.Image = My.Resources.line_sel_1
     End Sub
 
-    Private Sub lblArrow_MouseHover(sender As Object, e As EventArgs)
+    Private Sub lblArrow_MouseHover(sender As Object, e As EventArgs) Handles lblArrow.MouseHover
         lblArrow.Image = My.Resources.arrow_sel_blue
     End Sub
 
-    Private Sub lblArrow_MouseLeave(sender As Object, e As EventArgs)
+    Private Sub lblArrow_MouseLeave(sender As Object, e As EventArgs) Handles lblArrow.MouseLeave
         lblArrow.Image = My.Resources.arrow_sel
     End Sub
 
@@ -219,7 +219,7 @@ Partial Public Class ImageEditor
         lblFreeHand.Image = My.Resources.FreeHand2
     End Sub
 
-    Private Sub lblText_MouseLeave(sender As Object, e As EventArgs)
+    Private Sub lblText_MouseLeave(sender As Object, e As EventArgs) Handles lblText.MouseLeave
         lblText.Image = My.Resources.add_textbox_sel
     End Sub
 
@@ -239,35 +239,35 @@ Partial Public Class ImageEditor
         lblHighlighter.Image = My.Resources.highlight_sel
     End Sub
 
-    Private Sub lblCrop_MouseHover(sender As Object, e As EventArgs)
+    Private Sub lblCrop_MouseHover(sender As Object, e As EventArgs) Handles lblCrop.MouseHover
         lblCrop.Image = My.Resources.crop_sel_blue
     End Sub
 
-    Private Sub lblCrop_MouseLeave(sender As Object, e As EventArgs)
+    Private Sub lblCrop_MouseLeave(sender As Object, e As EventArgs) Handles lblCrop.MouseLeave
         lblCrop.Image = My.Resources.crop_sel
     End Sub
 
-    Private Sub lblEraser_MouseHover(sender As Object, e As EventArgs)
+    Private Sub lblEraser_MouseHover(sender As Object, e As EventArgs) Handles lblEraser.MouseHover
         lblEraser.Image = My.Resources.eraser_sel_blue
     End Sub
 
-    Private Sub lblEraser_MouseLeave(sender As Object, e As EventArgs)
+    Private Sub lblEraser_MouseLeave(sender As Object, e As EventArgs) Handles lblEraser.MouseLeave
         lblEraser.Image = My.Resources.eraser_sel
     End Sub
 
-    Private Sub lblNewSnip_MouseHover(sender As Object, e As EventArgs)
+    Private Sub lblNewSnip_MouseHover(sender As Object, e As EventArgs) Handles lblNewSnip.MouseHover
         lblNewSnip.Image = My.Resources.snip2_blue_2_
     End Sub
 
-    Private Sub lblNewSnip_MouseLeave(sender As Object, e As EventArgs)
+    Private Sub lblNewSnip_MouseLeave(sender As Object, e As EventArgs) Handles lblNewSnip.MouseLeave
         lblNewSnip.Image = My.Resources.snip2
     End Sub
 
-    Private Sub lblSave_MouseHover(sender As Object, e As EventArgs)
+    Private Sub lblSave_MouseHover(sender As Object, e As EventArgs) Handles lblSave.MouseHover
         lblSave.Image = My.Resources.save_sel_blue
     End Sub
 
-    Private Sub lblSave_MouseLeave(sender As Object, e As EventArgs)
+    Private Sub lblSave_MouseLeave(sender As Object, e As EventArgs) Handles lblSave.MouseLeave
         lblSave.Image = My.Resources.save_sel
     End Sub
 
@@ -298,27 +298,27 @@ Partial Public Class ImageEditor
         End If
     End Sub
 
-    Private Sub lblPaint_MouseHover(sender As Object, e As EventArgs)
+    Private Sub lblPaint_MouseHover(sender As Object, e As EventArgs) Handles lblPaint.MouseHover
         lblPaint.Image = My.Resources.paint_sel_1_blue
     End Sub
 
-    Private Sub lblPaint_MouseLeave(sender As Object, e As EventArgs)
+    Private Sub lblPaint_MouseLeave(sender As Object, e As EventArgs) Handles lblPaint.MouseLeave
         lblPaint.Image = My.Resources.paint_sel_1
     End Sub
 
-    Private Sub lblFill_MouseHover(sender As Object, e As EventArgs)
+    Private Sub lblFill_MouseHover(sender As Object, e As EventArgs) Handles lblFill.MouseHover
         lblFill.Image = My.Resources.fill_color_sel_blue
     End Sub
 
-    Private Sub lblFill_MouseLeave(sender As Object, e As EventArgs)
+    Private Sub lblFill_MouseLeave(sender As Object, e As EventArgs) Handles lblFill.MouseLeave
         lblFill.Image = My.Resources.fill_color_sel
     End Sub
 
-    Private Sub lblLineColor_MouseHover(sender As Object, e As EventArgs)
+    Private Sub lblLineColor_MouseHover(sender As Object, e As EventArgs) Handles lblLineColor.MouseHover
         lblLineColor.Image = My.Resources.line_color_sels_blue
     End Sub
 
-    Private Sub lblLineColor_MouseLeave(sender As Object, e As EventArgs)
+    Private Sub lblLineColor_MouseLeave(sender As Object, e As EventArgs) Handles lblLineColor.MouseLeave
         lblLineColor.Image = My.Resources.line_color_sels
     End Sub
 
@@ -347,7 +347,7 @@ Partial Public Class ImageEditor
         lblFontUnderline.Image = My.Resources.underline2_blue
     End Sub
 
-    Private Sub lblSendWithCaption_Click(sender As Object, e As EventArgs)
+    Private Sub lblSendWithCaption_Click(sender As Object, e As EventArgs) Handles lblSendWithCaption.Click
         send(False)
     End Sub
 
@@ -491,7 +491,7 @@ Public Class GrabScreen
             ' Windows file names cannot contain "/" or ":", so the current time is made
             ' file-safe: a time of 10:05:07 becomes 10.05.07. Names only change once per
             ' second, so two captures in the same second get the same file name.
-            fileName = _filepath & "\" & Replace(Now.ToString.Replace("/", "-"), ":", ".") & ".png"
+            fileName = Path.Combine(_filepath, Replace(Now.ToString.Replace("/", "-"), ":", ".") & ".png")
 
             ' The PNG is written to disk before the form hides and before the editor is asked
             ' to load it, so LoadImage always finds the file present.
