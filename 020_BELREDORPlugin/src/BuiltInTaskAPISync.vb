@@ -423,7 +423,7 @@ Public Class BuiltInTaskAPISync
     ''' Returns Nothing when the HTTP status is not successful or an exception occurs, so callers
     ''' must check for Nothing.
     ''' </summary>
-    Public Function GetOTUsers(gKey As String, otUsers As String) As List(Of Long)
+    Public Function GetOTUsers(gKey As String, otUsers As String) As List(Of Long) Implements ITaskSync.GetOTUsers
         Try
             Dim requestUrl As String = String.Format("{0}/oapi/outputtask", PluginHost.GetServerIpPort())
             Dim param As String = String.Empty
@@ -446,7 +446,7 @@ Public Class BuiltInTaskAPISync
     ''' Returns Nothing when the HTTP status is not successful or an exception occurs, so callers
     ''' must check for Nothing.
     ''' </summary>
-    Public Function GetOTOUMUsers(messageID As String, otUsers As String) As List(Of String)
+    Public Function GetOTOUMUsers(messageID As String, otUsers As String) As List(Of String) Implements ITaskSync.GetOTOUMUsers
         Try
             Dim requestUrl As String = String.Format("{0}/oapi/outputtask", PluginHost.GetServerIpPort())
             Dim param As String = String.Empty

@@ -125,7 +125,7 @@ Public Interface IPluginHost
     Sub AddPluginReplaceMessage(key As String, pattern As String, callback As PluginReplaceMessageDelegate)
     Sub RemovePluginReplaceMessage(key As String)
     Sub RequestDeniedUser(userID As String, callback As PluginArgDelegate, Optional approverID As String = "")
-    Function GetNewRecentUserKeys() As List(Of String)
+    Function GetNewRecentUserKeys() As String()
     ' Mail, announcements, notes, reminders
     Sub Saveofflinemsg(ParamArray args As Object())
     Sub AddAnnouncementToRecentGrid(messageID As String, isRead As Boolean)

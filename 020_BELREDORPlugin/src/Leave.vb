@@ -46,7 +46,7 @@ Namespace BELREDOR.Plugin
         ''' <summary>
         ''' Holds weekday names that Weekdays leaves out of working-day counts.
         ''' </summary>
-        Public NonWorkingDays As String()
+        Public Property NonWorkingDays As String()
         Public IsViewDepartmentLeaveOnly As Boolean
         Public DeleteLeave As Short
         ''' <summary>
@@ -81,6 +81,8 @@ Namespace BELREDOR.Plugin
     Public Class NotifyUsersArgs
         Public ID As Long
         Public Users As String
+        Public ReminderType As Short
+        Public AppliedApprovers As List(Of Long) = New List(Of Long)()
     End Class
 
 End Namespace

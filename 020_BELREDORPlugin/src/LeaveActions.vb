@@ -37,7 +37,7 @@ Namespace BELREDOR.Plugin
                         If isLightDisplay Then
                             taskTitle = String.Format("{0} - {1}", Func.ConvertSystemTime(st), Func.ConvertSystemTime(ft))
                         Else
-                            taskTitle = String.Format("{0} - {1}, {2}", Func.ConvertSystemTime(st), Func.ConvertSystemTime(ft), Func.ConvertExpandDisplayLeaveDate(st, False))
+                            taskTitle = String.Format("{0} - {1}, {2}", Func.ConvertSystemTime(st), Func.ConvertSystemTime(ft), ConvertExpandDisplayLeaveDate(st, False))
                         End If
 
                         ' Hours and Minutes ignore any whole-day part of the span, so this only
@@ -98,7 +98,7 @@ Namespace BELREDOR.Plugin
                                 End If
                             Else
                                 ' Format order is the icon, then the label, then the date.
-                                taskTitle = String.Format("{1} {2}{0}", Func.ConvertExpandDisplayLeaveDate(st, False), img, leaveDuration)
+                                taskTitle = String.Format("{1} {2}{0}", ConvertExpandDisplayLeaveDate(st, False), img, leaveDuration)
                                 totalWorkingDays = String.Format("{0} day", totDays)
                             End If
                         Else
@@ -116,9 +116,9 @@ Namespace BELREDOR.Plugin
                             End If
 
                             If isLightDisplay Then
-                                taskTitle = String.Format("{1}{0}", Func.ConvertExpandDisplayLeaveDate(st, True), leaveDuration.Replace(", ", " "))
+                                taskTitle = String.Format("{1}{0}", ConvertExpandDisplayLeaveDate(st, True), leaveDuration.Replace(", ", " "))
                             Else
-                                taskTitle = String.Format("{1} {2}{0}", Func.ConvertExpandDisplayLeaveDate(st, False), img, leaveDuration)
+                                taskTitle = String.Format("{1} {2}{0}", ConvertExpandDisplayLeaveDate(st, False), img, leaveDuration)
                             End If
 
                             img = String.Empty
@@ -160,9 +160,9 @@ Namespace BELREDOR.Plugin
                             End If
 
                             If isLightDisplay Then
-                                taskTitle = String.Format("{0} - {2}{1}", taskTitle, Func.ConvertExpandDisplayLeaveDate(ft, True), leaveDuration.Replace(", ", " "))
+                                taskTitle = String.Format("{0} - {2}{1}", taskTitle, ConvertExpandDisplayLeaveDate(ft, True), leaveDuration.Replace(", ", " "))
                             Else
-                                taskTitle = String.Format("{0} - {2} {3}{1}", taskTitle, Func.ConvertExpandDisplayLeaveDate(ft, False), img, leaveDuration)
+                                taskTitle = String.Format("{0} - {2} {3}{1}", taskTitle, ConvertExpandDisplayLeaveDate(ft, False), img, leaveDuration)
                             End If
 
                             totalWorkingDays = String.Format("{0} days", totalDays)

@@ -33,7 +33,7 @@ Public Class OTTaskSync
     End Property
 
     Private _OTUrl As String
-    Public Property OTUrl() As String
+    Public Property OTUrl() As String Implements ITaskSync.OTUrl
         Get
             Return _OTUrl
         End Get
@@ -43,7 +43,7 @@ Public Class OTTaskSync
     End Property
 
     Private _OTToken As String
-    Public Property OTToken() As String
+    Public Property OTToken() As String Implements ITaskSync.OTToken
         Get
             Return _OTToken
         End Get
@@ -53,7 +53,7 @@ Public Class OTTaskSync
     End Property
 
     Private _OTUserID As Long
-    Public Property OTUserID() As Long
+    Public Property OTUserID() As Long Implements ITaskSync.OTUserID
         Get
             Return _OTUserID
         End Get
@@ -682,7 +682,7 @@ Public Class OTTaskSync
     ''' <summary>
     ''' An empty source sends nothing. Only followers recorded for this source are notified.
     ''' </summary>
-    Public Sub SendSyncToUsers(db As OTDB, projectID As Long, taskID As Long, source As String) Implements ITaskSync.SendSyncToUsers
+    Public Sub SendSyncToUsers(db As OTDB, projectID As Long, taskID As Long, source As String)
         Try
             If String.IsNullOrEmpty(source) Then Exit Sub
 
@@ -702,11 +702,11 @@ Public Class OTTaskSync
         End Try
     End Sub
 
-    Public Function GetOTUsers(gKey As String, otUsers As String) As List(Of Long)
+    Public Function GetOTUsers(gKey As String, otUsers As String) As List(Of Long) Implements ITaskSync.GetOTUsers
         Return TaskActions.GetBuiltInSyncTask(PluginHost, PluginID).GetOTUsers(gKey, otUsers)
     End Function
 
-    Public Function GetOTOUMUsers(messageID As String, otUsers As String) As List(Of String)
+    Public Function GetOTOUMUsers(messageID As String, otUsers As String) As List(Of String) Implements ITaskSync.GetOTOUMUsers
         Return TaskActions.GetBuiltInSyncTask(PluginHost, PluginID).GetOTOUMUsers(messageID, otUsers)
     End Function
 

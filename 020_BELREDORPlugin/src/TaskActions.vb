@@ -7,7 +7,9 @@ Imports BELREDOR.OMDB
 
 Namespace BELREDOR.Plugin
 Public Class TaskActions
-
+    ' Sources of the calendar's meetings and leaves (tasks: "" built-in, "ot" external), as MakeTaskKey and CreateGroupChatKey read them.
+    Public Const PLUGIN_IDENTIFIER As String = "mt"
+    Public Const LE_PLUGIN_ID As String = "le"
 
     Public Shared Function GetBuiltInSyncTask(pluginHost As IPluginHost, pluginID As String) As ITaskSync
         Dim sTask As New BuiltInTaskSocketSync()

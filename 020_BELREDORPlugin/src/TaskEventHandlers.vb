@@ -179,7 +179,7 @@ Public Class TaskEventHandlers
         End Try
     End Sub
 
-    Public Shared Sub RaiseSelectTab(taskID As Long, [remoteServerID] As Long, arg1 As String)
+    Public Shared Sub RaiseSelectTab(taskID As Long, Optional [remoteServerID] As Long = 0, Optional arg1 As String = "")
         Try
             RaiseEvent SelectTab(taskID, [remoteServerID], arg1)
         Catch ex As Exception
@@ -187,7 +187,7 @@ Public Class TaskEventHandlers
         End Try
     End Sub
 
-    Public Shared Sub RaiseUnselectTab(taskID As Long, [remoteServerID] As Long, arg1 As String)
+    Public Shared Sub RaiseUnselectTab(taskID As Long, Optional [remoteServerID] As Long = 0, Optional arg1 As String = "")
         Try
             RaiseEvent UnselectTab(taskID, [remoteServerID], arg1)
         Catch ex As Exception

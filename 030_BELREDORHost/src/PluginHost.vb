@@ -533,8 +533,8 @@ Public Class PluginHost
     End Sub
     Public Sub RequestDeniedUser(userID As String, callback As Plugin.PluginArgDelegate, Optional approverID As String = "") Implements Plugin.IPluginHost.RequestDeniedUser
     End Sub
-    Public Function GetNewRecentUserKeys() As List(Of String) Implements Plugin.IPluginHost.GetNewRecentUserKeys
-        Return New List(Of String)
+    Public Function GetNewRecentUserKeys() As String() Implements Plugin.IPluginHost.GetNewRecentUserKeys
+        Return New String() {}
     End Function
     ' The offline store is the chat window's.
     Public Sub Saveofflinemsg(ParamArray args As Object()) Implements Plugin.IPluginHost.Saveofflinemsg

@@ -3,13 +3,23 @@ Imports Newtonsoft.Json
 Imports BELREDOR.Packet.Protocol
 Imports BELREDOR.Packet.protocol.client
 Imports MessageType = BELREDOR.Packet.protocol.client.MessageType
-Imports BELREDOR.Task.Common
-Imports BELREDOR.Task.Managers
 Imports BELREDOR.User
-Imports BELREDOR.Common.Func
 
+Namespace BELREDOR.Plugin
+''' <summary>The built-in task sync over chat messages to the server (mt=5, cmd=118, tasktype ...). The answers are read by the
+''' task plug-in (021 TaskSyncActions.ProcessMessage).</summary>
 Public Class BuiltInTaskSocketSync
     Implements ITaskSync
+
+    Public Property PluginHost As IPluginHost Implements ITaskSync.PluginHost
+
+    Public Property PluginID As String Implements ITaskSync.PluginID
+
+    Public Property OTUrl As String Implements ITaskSync.OTUrl
+
+    Public Property OTToken As String Implements ITaskSync.OTToken
+
+    Public Property OTUserID As Long Implements ITaskSync.OTUserID
 
     Public Sub Login(ByVal arg As LoginRequestArg) Implements ITaskSync.Login
     End Sub
@@ -25,7 +35,11 @@ Public Class BuiltInTaskSocketSync
         ShowLogin = False
     End Function
 
-    Public Sub AddTask(ByVal userid As Long, ByRef taskid As Long, ByVal source As String, ByVal taskname As String, ByVal startdate As String, ByVal enddate As String, ByVal taskstatusid As Long, ByVal assigneeid As Long, ByVal followers As String, ByVal projectid As Long, ByVal projectname As String, ByVal percentageCompleted As Short, ByVal taskPriority As Short, ByVal description As String, ByVal isClosed As Short, ByRef errorMessage As String, Optional assigneename As String = "") Implements ITaskSync.AddTask
+    Public Sub AddTask(OTDB As OTDatabase, userid As Long, ByRef taskid As Long, source As String, taskname As String, startdate As String, enddate As String,
+                       taskstatusid As Long, assigneeid As Long, followers As String, projectid As Long, projectname As String, percentageCompleted As Short,
+                       taskPriority As Short, description As String, isClosed As Short, ByRef errorMessage As String, Optional assigneename As String = "", Optional groupchatkey As String = "",
+                       Optional attachmentfiles As String = "", Optional repeat As String = "", Optional duration As Long = 0,
+                       Optional reminderdate As String = "", Optional duplicategroupchatkey As String = "", Optional remoteServerID As Long = 0, Optional createdBy As Long = 0, Optional notifyMsg As String = "", Optional notes As String = "") Implements ITaskSync.AddTask
 
         Try
             Dim ptaskArg As New PostTaskArg
@@ -66,6 +80,13 @@ Public Class BuiltInTaskSocketSync
             ptaskArg.isclosed = isClosed
             ptaskArg.source = source
             ptaskArg.assigneename = assigneename
+            ptaskArg.groupchatkey = groupchatkey
+            ptaskArg.repeat = repeat
+            ptaskArg.duration = duration
+            ptaskArg.reminderdate = reminderdate
+            ptaskArg.notifymsg = notifyMsg
+            ptaskArg.notes = notes
+            ptaskArg.createdby = createdBy
 
             ' A positive taskid marks an existing task. Its group chat membership update is queued
             ' on the thread pool before validation and is not awaited, so it runs even if the task
@@ -73,12 +94,16 @@ Public Class BuiltInTaskSocketSync
             If taskid > 0 Then
 
                 Dim addDeleteUserInGroupArg As New AddDeleteUserInGroupArgs
-                Dim oTProjectTaskUsers As New DataTier.OTProjectTaskUsers
+                Dim oTProjectTaskUsers As New OTProjectTaskUsers
 
-                addDeleteUserInGroupArg.ProjectTaskUserArg = oTProjectTaskUsers.GetProjectTaskUsers(New Long() {ptaskArg.taskid}, ptaskArg.source)
+                addDeleteUserInGroupArg.ProjectTaskUserArg = oTProjectTaskUsers.GetProjectTaskUsers(OTDB, New Long() {ptaskArg.taskid}, ptaskArg.source, remoteServerID)
                 addDeleteUserInGroupArg.PTaskArg = ptaskArg
+                addDeleteUserInGroupArg.ProjectID = projectid
+                addDeleteUserInGroupArg.OTDB = OTDB
+                addDeleteUserInGroupArg.PluginHost = Me.PluginHost
+                addDeleteUserInGroupArg.ISyncTask = Me
 
-                ThreadPool.QueueUserWorkItem(AddressOf SyncServer.AddDeleteUserInGroupChat, addDeleteUserInGroupArg)
+                ThreadPool.QueueUserWorkItem(AddressOf TaskActions.AddDeleteUserInGroupChat, addDeleteUserInGroupArg)
 
             End If
 
@@ -89,7 +114,7 @@ Public Class BuiltInTaskSocketSync
             End If
 
         Catch ex As Exception
-            LogData(ex)
+            DebugLog.Write(ex)
         End Try
     End Sub
 
@@ -107,42 +132,42 @@ Public Class BuiltInTaskSocketSync
                 Dim eDate As Date = CDate(pTaskArg.enddate)
 
                 If sDate.Year > 1900 AndAlso eDate.Year > 1900 AndAlso sDate > eDate Then
-                    validationMessage = ModCommon.ChangeLanguageForText("Due date should not be lower than Start date")
+                    validationMessage = PluginHost.ConvertTextLanguage("Due date should not be lower than Start date")
                     result = False
                 End If
             End If
 
 
             If result = False AndAlso Not String.IsNullOrEmpty(validationMessage) Then
-                EventHandlers.RaiseAddResponse(False, Nothing, validationMessage)
+                TaskEventHandlers.RaiseAddResponse(False, Nothing, validationMessage)
             End If
         Catch ex As Exception
-            LogData(ex)
+            DebugLog.Write(ex)
         End Try
 
         Return result
     End Function
 
-    Public Sub UpdateTaskStatus(ByVal pTaskArg As PutTaskStatusArg) Implements ITaskSync.UpdateTaskStatus
+    Public Sub UpdateTaskStatus(OTDB As OTDatabase, pTaskArg As PutTaskStatusArg, Optional remoteServerID As Long = 0) Implements ITaskSync.UpdateTaskStatus
         Try
             SendTaskMessage("UPDATETASKSTATUS", JsonConvert.SerializeObject(pTaskArg))
 
         Catch ex As Exception
-            LogData(ex)
+            DebugLog.Write(ex)
         End Try
     End Sub
 
-    Public Sub UpdateTaskSortOrder(ByVal pTaskArg As PutTaskSortOrderArg) Implements ITaskSync.UpdateTaskSortOrder
+    Public Sub UpdateTaskSortOrder(pTaskArg As PutTaskSortOrderArg, Optional remoteServerID As Long = 0) Implements ITaskSync.UpdateTaskSortOrder
 
         Try
             SendTaskMessage("UPDATESORTORDER", JsonConvert.SerializeObject(pTaskArg))
 
         Catch ex As Exception
-            LogData(ex)
+            DebugLog.Write(ex)
         End Try
     End Sub
 
-    Public Sub DeleteTask(userID As Long, deleteTasks As String, source As String, ByVal projectID As Long, Optional groupchatKey As String = "") Implements ITaskSync.DeleteTask
+    Public Sub DeleteTask(OTDB As OTDatabase, userID As Long, deleteTasks As String, source As String, projectID As Long, Optional groupchatKey As String = "", Optional remoteServerID As Long = 0) Implements ITaskSync.DeleteTask
         Try
             Dim taskDeleteArg = New TaskDeleteArg()
             taskDeleteArg.userid = userID
@@ -155,64 +180,63 @@ Public Class BuiltInTaskSocketSync
             SendTaskMessage("DELETETASK", JsonConvert.SerializeObject(taskDeleteArg))
 
         Catch ex As Exception
-            BELREDOR.Common.Func.LogData(ex)
+            DebugLog.Write(ex)
         End Try
     End Sub
 
-    Public Sub SyncTasks() Implements ITaskSync.SyncTasks
-        SyncServer.SyncTasksBySource(String.Empty)
+    Public Sub SyncTasks(OTDB As OTDatabase, Optional remoteServerID As Long = 0) Implements ITaskSync.SyncTasks
+        SyncTasksBySource(OTDB, String.Empty, remoteServerID)
     End Sub
 
-    Public Sub SyncTasksBySource(source As String) Implements ITaskSync.SyncTasksBySource
+    Public Sub SyncTasksBySource(OTDB As OTDatabase, source As String, Optional remoteServerID As Long = 0) Implements ITaskSync.SyncTasksBySource
         Try
-            Actions.UpdateSyncStatus(ChangeLanguageForText("Sync") & "...")
+            RaiseUpdateSyncStatus(PluginHost.ConvertTextLanguage("Sync") & "...")
 
-            Dim otProject = New DataTier.OTProject()
-            Dim otProjectTask = New DataTier.OTProjectTask()
+            Dim otProject = New OTProject()
 
-            ' Cancels any pending interval sync for this source, for example "TASKSYNC_" when the
-            ' source is empty, before a new request is sent.
-            ToDoIntervalTask.RemoveTask(String.Format("TASKSYNC_{0}", source))
+            ' Cancels any pending interval sync for this source and server, for example "TASKSYNC__0"
+            ' when the source is empty, before a new request is sent.
+            RaiseBeforeSyncTasks(String.Format("TASKSYNC_{0}_{1}", source, remoteServerID))
 
-            Dim taskLastModifiedDate = otProject.GetLastModifiedDate(source)
+            Dim taskLastModifiedDate = otProject.GetLastModifiedDate(OTDB, source, remoteServerID)
 
-            Dim syncTaskArg = New SyncTaskArg With {.TaskLastModifiedDate = taskLastModifiedDate, .Source = source}
+            Dim syncTaskArg = New SyncTaskArg With {.TaskLastModifiedDate = taskLastModifiedDate, .Source = source, .OTDB = OTDB, .RemoteServerID = remoteServerID}
 
             ' Only the project request is sent here. Task and deleted-task requests are sent by
             ' SyncTasksExceptProjects.
-            SyncProjectsWithServer(syncTaskArg)
+            SyncProjectsWithServer(syncTaskArg, remoteServerID)
         Catch ex As Exception
-            LogData(ex)
+            DebugLog.Write(ex)
         End Try
     End Sub
 
-    Public Sub SyncTasksExceptProjects(source As String) Implements ITaskSync.SyncTasksExceptProjects
+    Public Sub SyncTasksExceptProjects(OTDB As OTDatabase, source As String, Optional remoteServerID As Long = 0) Implements ITaskSync.SyncTasksExceptProjects
         Try
-            Actions.UpdateSyncStatus(ChangeLanguageForText("Sync") & "...")
+            RaiseUpdateSyncStatus(PluginHost.ConvertTextLanguage("Sync") & "...")
 
-            Dim otSettings As New DataTier.OTSettings
-            Dim lastTasksyncValue As String = otSettings.GetSettingValue(ModCommon.GetSyncKey(source))
+            Dim otSettings As New OTSettings
+            Dim lastTasksyncValue As String = otSettings.GetSettingValue(OTDB, GetSyncKey(source, remoteServerID))
             Dim taskLastModifiedDate As Date
 
-            Dim otProjectTask As New DataTier.OTProjectTask
+            Dim otProjectTask As New OTProjectTask
             ' A stored sync setting takes precedence. Without one, the newest local task
             ' modification date is used.
             taskLastModifiedDate = #1/1/1900#
             If Not String.IsNullOrEmpty(lastTasksyncValue) Then
                 taskLastModifiedDate = CDate(lastTasksyncValue)
             Else
-                taskLastModifiedDate = otProjectTask.GetLastModifiedDate(source)
+                taskLastModifiedDate = otProjectTask.GetLastModifiedDate(OTDB, source, remoteServerID)
             End If
-            Dim syncTaskArg As New SyncTaskArg With {.TaskLastModifiedDate = taskLastModifiedDate, .Source = source}
-            ModCommon.I_SYNC_TASK.SyncTasksWithServer(syncTaskArg)
-            ModCommon.I_SYNC_TASK.SyncDeleteTasksWithServer(source)
+            Dim syncTaskArg As New SyncTaskArg With {.TaskLastModifiedDate = taskLastModifiedDate, .Source = source, .OTDB = OTDB, .RemoteServerID = remoteServerID}
+            SyncTasksWithServer(syncTaskArg, remoteServerID)
+            SyncDeleteTasksWithServer(OTDB, source, remoteServerID)
 
         Catch ex As Exception
-            LogData(ex)
+            DebugLog.Write(ex)
         End Try
     End Sub
 
-    Public Function SyncProjectsWithServer(ByVal sTaskArg As SyncTaskArg) As Boolean Implements ITaskSync.SyncProjectsWithServer
+    Public Function SyncProjectsWithServer(sTaskArg As SyncTaskArg, Optional remoteServerID As Long = 0) As Boolean Implements ITaskSync.SyncProjectsWithServer
         Try
             If sTaskArg.Source Is Nothing Then
                 sTaskArg.Source = String.Empty
@@ -232,14 +256,14 @@ Public Class BuiltInTaskSocketSync
             SendTaskMessage("PROJECT", JsonConvert.SerializeObject(syncFinalTaskArg))
 
         Catch ex As Exception
-            LogData(ex)
+            DebugLog.Write(ex)
         End Try
     End Function
 
-    Public Sub SyncTasksWithServer(ByVal sTaskArg As SyncTaskArg) Implements ITaskSync.SyncTasksWithServer
+    Public Sub SyncTasksWithServer(sTaskArg As SyncTaskArg, Optional remoteServerID As Long = 0) Implements ITaskSync.SyncTasksWithServer
         Try
             ' Does nothing while the plugin host is not authenticated.
-            If Not PLUGIN_HOST.IsAuthenticated() Then Return
+            If Not PluginHost.IsAuthenticated() Then Return
 
             If sTaskArg.Source Is Nothing Then
                 sTaskArg.Source = String.Empty
@@ -258,7 +282,7 @@ Public Class BuiltInTaskSocketSync
             SendTaskMessage("TASK", JsonConvert.SerializeObject(syncFinalTaskArg))
 
         Catch ex As Exception
-            LogData(ex)
+            DebugLog.Write(ex)
         End Try
     End Sub
 
@@ -266,11 +290,11 @@ Public Class BuiltInTaskSocketSync
 
     End Function
 
-    Public Sub SyncDeleteTasksWithServer(Optional ByVal source As String = "") Implements ITaskSync.SyncDeleteTasksWithServer
+    Public Sub SyncDeleteTasksWithServer(OTDB As OTDatabase, Optional source As String = "", Optional remoteServerID As Long = 0) Implements ITaskSync.SyncDeleteTasksWithServer
 
         Try
-            Dim otSettings As New DataTier.OTSettings
-            Dim lastDeletedTasksyncValue As String = otSettings.GetSettingValue(ModCommon.GetDeleteSyncKey(source))
+            Dim otSettings As New OTSettings
+            Dim lastDeletedTasksyncValue As String = otSettings.GetSettingValue(OTDB, GetDeleteSyncKey(source, remoteServerID))
 
             ' Null values become empty strings, so the JSON carries "" instead of null.
             If lastDeletedTasksyncValue Is Nothing Then lastDeletedTasksyncValue = String.Empty
@@ -282,7 +306,7 @@ Public Class BuiltInTaskSocketSync
             syncFinalTaskArg.userid = BELREDOR.User.UserServices.GetCurrentUser().UserId
             SendTaskMessage("DELETEDTASK", JsonConvert.SerializeObject(syncFinalTaskArg))
         Catch ex As Exception
-            LogData(ex)
+            DebugLog.Write(ex)
         End Try
     End Sub
 
@@ -307,7 +331,7 @@ Public Class BuiltInTaskSocketSync
         Return New List(Of String)
     End Function
 
-    Public Sub UpdateTokenToServer() Implements ITaskSync.UpdateTokenToServer
+    Public Sub UpdateTokenToServer(OT_USER_ID As Long, OT_TOKEN As String) Implements ITaskSync.UpdateTokenToServer
         Dim syncFinalTaskArg As New SyncFinalTaskArg()
         syncFinalTaskArg.userid = BELREDOR.User.UserServices.GetCurrentUserID()
         ' The user id goes in arg1 as a string and the token goes in arg2.
@@ -332,34 +356,33 @@ Public Class BuiltInTaskSocketSync
     ''' carries the same mt, cmd and pluginid attributes and differs only in tasktype, body and the
     ''' optional gkey.
     ''' </summary>
-    Private Shared Sub SendTaskMessage(type As String, content As String, Optional gKey As String = "", Optional ByVal messageID As String = "")
+    Private Sub SendTaskMessage(type As String, content As String, Optional gKey As String = "", Optional ByVal messageID As String = "")
         Try
             Dim message As New Message()
             message.Type = MessageType.PLUGIN
             ' When the caller passes a message id, that id is kept so the reply can be matched to
             ' the caller's own request. Otherwise a fresh unique id is generated.
             If String.IsNullOrEmpty(messageID) Then
-                messageID = BELREDOR.Common.Func.GetUniqueAlphaNumericID()
+                messageID = Func.GetUniqueAlphaNumericID()
             End If
             message.Id = messageID
             message.SetAttribute("mt", 5I)
             message.SetAttribute("cmd", 118I)
-            message.SetAttribute("pluginid", PLUGIN_ID)
+            message.SetAttribute("pluginid", PluginID)
             message.SetAttribute("tasktype", type)
             If Not String.IsNullOrEmpty(gKey) Then
                 message.SetAttribute("gkey", gKey)
             End If
             message.From = BELREDOR.User.UserServices.GetCurrentUser().JKey
             message.Body = content
-            Select Case type
-                Case "ADDTASK"
-                    ToDoTask.Add(message.Id, message)
-            End Select
+            ' The plug-ins keep the ADDTASK request to match its answer (021 Actions/001 ReminderActions.OnBeforeSendMessage).
+            RaiseBeforeTaskSendMessage(PluginID, type, message)
 
             BELREDOR.User.UserServices.SendMessage(message)
         Catch ex As Exception
-            BELREDOR.Common.Func.LogData(ex)
+            DebugLog.Write(ex)
         End Try
     End Sub
 
 End Class
+End Namespace

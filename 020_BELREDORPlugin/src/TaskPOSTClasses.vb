@@ -2,6 +2,8 @@ Imports BELREDOR.OMDB
 Imports Newtonsoft.Json
 Imports System.Data.SQLite
 
+Namespace BELREDOR.Plugin
+
 ''' <summary>
 ''' Every builder is created with the instance, so text can be appended for a user without first
 ''' checking for Nothing.
@@ -9,6 +11,12 @@ Imports System.Data.SQLite
 Public Class NotificationUser
     Public UserID As Long
     Public RoomKey As String
+    Public GroupChatKey As String
+    Public ServerTaskID As Long
+    Public oTaskArg As OTProjectTaskArgs
+    Public RemoteServerID As Long
+    Public CreatedByName As String
+    Public StatusSystemDefined As String
     Public NewTasksHtml As New System.Text.StringBuilder
     Public NewTaskAddedHtml As New System.Text.StringBuilder
     Public NewTaskAssignedHtml As New System.Text.StringBuilder
@@ -50,6 +58,13 @@ Public Class PostTaskArg
     Public description As String
     Public isclosed As Short
     Public assigneename As String
+    Public groupchatkey As String
+    Public repeat As String
+    Public duration As Long
+    Public reminderdate As String
+    Public notifymsg As String
+    Public notes As String
+    Public createdby As Long
 
 End Class
 
@@ -57,6 +72,9 @@ Public Class AddDeleteUserInGroupArgs
     Public PTaskArg As PostTaskArg
     Public ProjectTaskUserArg As List(Of OTProjectTaskUserArgs)
     Public ProjectID As Long
+    Public OTDB As OTDatabase
+    Public PluginHost As IPluginHost
+    Public ISyncTask As ITaskSync
 End Class
 
 Public Class PutTaskStatusArg
@@ -66,6 +84,8 @@ Public Class PutTaskStatusArg
     Public taskstatusid As Long
     Public isclosed As Short
     Public projectid As Long
+    Public notes As String
+    Public RemoteServerID As Long
 End Class
 
 Public Class TaskDeleteArg
@@ -84,6 +104,7 @@ Public Class PutTaskSortOrderArg
     Public source As String
     Public arg1 As String
     Public projectid As Long
+    Public RemoteServerID As Long
 End Class
 
 Public Class TaskAcknowledgedArg
@@ -112,6 +133,8 @@ Public Class SyncTaskArg
     ''' </summary>
     Public TaskLastModifiedDate As DateTime
     Public Source As String
+    Public OTDB As OTDatabase
+    Public RemoteServerID As Long
 End Class
 
 Public Class TaskDeletedResponse
@@ -177,10 +200,22 @@ Public Class ProjectTaskDeletedResponse
     Public source As String = String.Empty
 End Class
 
-Class OTTaskStatusArg
+Public Class OTTaskStatusArg
     Public task_id As Long
     Public task_status_id As Long
     Public is_closed As Int16
+End Class
+
+''' <summary>A save request to the external task service: the tasks of one project (OTTaskSync.AddTask).</summary>
+Public Class OTPostTaskArg
+    Public project_id As Long
+    Public items As New List(Of OTTaskArg)
+End Class
+
+''' <summary>A status change sent through the same save request (OTTaskSync.UpdateTaskStatus).</summary>
+Public Class PostTaskStatusArg
+    Public project_id As Long
+    Public items As New List(Of OTTaskStatusArg)
 End Class
 
 ''' <summary>
@@ -241,3 +276,4 @@ Public Class TaskResponseAttributes
     Public Const order_id As String = "order_id"
     Public Const available_tasks As String = "available_tasks"
 End Class
+End Namespace
