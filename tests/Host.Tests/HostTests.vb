@@ -100,7 +100,7 @@ Public Class HostTests
     ''' <summary>Starts the host's sign-in and accepts its connection; returns once the client's stream header is read.</summary>
     Private Sub StartSignIn(password As String)
         Dim port = CType(_listener.LocalEndpoint, IPEndPoint).Port
-        _signIn = Task.Run(Function() _host.SignIn("127.0.0.1", port, "ann", password))
+        _signIn = Threading.Tasks.Task.Run(Function() _host.SignIn("127.0.0.1", port, "ann", password))
         _tcp = _listener.AcceptTcpClient()
         _net = _tcp.GetStream()
         Dim parser As New PacketStream()
