@@ -1,3 +1,4 @@
+Namespace BELREDOR.CALTANIA
 Public Class Config
     Public Shared Function GetSqlCePath() As String
         Dim sDB_fp As String = ConfigOpt.GetOption("DBPath", "")
@@ -19,3 +20,4 @@ Public Class Config
         Return IO.Path.Combine(sDB_fp, "DraleZa.db3")
     End Function
 End Class
+End Namespace

@@ -58,6 +58,21 @@ Public Class OTDatabase
     End Function
 
     ''' <summary>
+    ''' Runs a statement whose values are given as parameters @p0, @p1, ...
+    ''' </summary>
+    Public Sub Execute(query As String, ParamArray values() As Object)
+        Using conn = New SQLiteConnection(_connectionString)
+            Using cmd = New SQLiteCommand(query, conn)
+                For i = 0 To values.Length - 1
+                    cmd.Parameters.AddWithValue("@p" & i, values(i))
+                Next
+                conn.Open()
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' Errors from the query are swallowed, so the result is Nothing when the query fails.
     ''' </summary>
     Public Function [Select](query As String) As DataTable

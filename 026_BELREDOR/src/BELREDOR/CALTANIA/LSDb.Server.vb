@@ -229,8 +229,15 @@ Partial Public Class LSDb
     End Function
 
     Private Function GetUser(match As Linq.Expressions.Expression(Of Func(Of Model.om_user_master, Boolean))) As User
+        Return GetUsers(match).FirstOrDefault()
+    End Function
+
+    ''' <summary>
+    ''' The users that match, with group, company and photo.
+    ''' </summary>
+    Private Function GetUsers(match As Linq.Expressions.Expression(Of Func(Of Model.om_user_master, Boolean))) As User()
         Using db As New JalriVia(_connectionString)
-            Dim user = (From u In db.om_user_master.Where(match)
+            Dim users = (From u In db.om_user_master.Where(match)
                         Group Join g In db.om_group_master On u.group_id Equals g.group_id Into gs = Group
                         From g In gs.DefaultIfEmpty()
                         Select New User With {
@@ -241,12 +248,14 @@ Partial Public Class LSDb
                             .Status = u.status, .PersonalMessage = u.personal_message, .Photo = u.photo, .HideOffline = u.hideoffline,
                             .IsActiveDirectoryUser = u.is_activedirectoryuser, .ADDomainName = u.ad_domain_name,
                             .RemoteServerID = u.remote_server_id, .RemoteUserID = u.remote_user_id,
-                            .ICompanyUser = u.CompanyUser, .IUserPhoto = u.UserPhoto}).FirstOrDefault()
-            If user IsNot Nothing Then
+                            .ICompanyUser = u.CompanyUser, .IUserPhoto = u.UserPhoto,
+                            .UpdatedDate = u.updated_date, .NetworkID = u.network_id, .ClientKey = u.client_key, .LastLoggedIn = If(u.last_logged_in, New Date(1900, 1, 1)),
+                            .IsManagerForAll = u.central_log_all_users, .CustomDepartments = u.custom_departments, .Title = u.notes}).ToArray()
+            For Each user In users
                 AssignCompany(user)
                 AssignPhoto(user)
-            End If
-            Return user
+            Next
+            Return users
         End Using
     End Function
 
