@@ -55,6 +55,9 @@ Public Class Details : Inherits frmBorder : Implements IPlugin
     Public Sub RaiseDeactivePluginForm(ByVal key As String)
         RaiseEvent DeactivePluginForm(key)
     End Sub
+    Public Sub RaiseEvent_Initiate()
+        RaiseEvent Initiate()
+    End Sub
     Public Sub RaiseSetMoveTabNotification(ByVal className As String, ByVal newTabCount As Integer, ByVal containsMoreTab As Boolean, ByVal containsNewTab As Boolean)
         RaiseEvent SetMoveTabNotification(className, newTabCount, containsMoreTab, containsNewTab)
     End Sub

@@ -63,6 +63,9 @@ Public Class List
     Public Sub RaiseEvent_SearchPlugins(ByVal str1 As String)
         RaiseEvent SearchPlugins(str1)
     End Sub
+    Public Sub RaiseEvent_Initiate()
+        RaiseEvent Initiate()
+    End Sub
 
     Public Sub RaiseEvent_OpenCalendarMonthView(ByVal st As Boolean)
         RaiseEvent OpenCalendarMonthView(st)
