@@ -137,7 +137,7 @@ Partial Public Class AddMeeting
                 ' This call passes False as the second argument, while the parameterless overload
                 ' at the end of the class passes True. The two calls do not produce the same
                 ' options.
-                .Append(GetActionSelectBoxHtml(LeaveActions.Entry, False))
+                .Append(GetActionSelectBoxHtml(_reminderType, False))
                 .Append("</select>")
                 .Append("</div>")
                 .Append("</div>")
@@ -431,7 +431,7 @@ Partial Public Class AddMeeting
     Private Function GetActionSelectBoxHtml() As String
         Dim sHTML As String
         Try
-            sHTML = GetActionSelectBoxHtml(LeaveActions.Entry, True)
+            sHTML = GetActionSelectBoxHtml(_reminderType, True)
         Catch ex As Exception
             ' Logged only; the caller receives Nothing.
             Func.LogData(ex)

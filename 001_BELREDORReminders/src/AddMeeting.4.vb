@@ -34,7 +34,7 @@ Partial Public Class AddMeeting
         Try
             Dim html = New StringBuilder
 
-            Dim editIcon As String = GetResourceImage("edit2", "edit1")
+            Dim editIcon As Image = GetResourceImage("edit2", "edit1")
             HtmlHelper.EmbedImageToSourcePath(editIcon, ModRemind.GetTemplateValue("edit2.png", "edit1.png"), True)
 
             ' The display view is switched on before its HTML is filled in further down.
@@ -236,7 +236,7 @@ Partial Public Class AddMeeting
             End If
             webMeeting.Document.InvokeScript("setheaderimg", New String() {icon})
 
-            ModRemind.PHost.ChangeTabImage(Key, icon)
+            ModRemind.PHost.ChangeTabImage(Key, Image.FromFile(Func.ConvertFileUriToLocalPath(icon)))
             ModRemind.PHost.ChangeTabTitle(Key, Me.Text(), Key, Me)
             SetTabImage()
             ' The action row is toggled only for new entries.
@@ -677,7 +677,7 @@ Partial Public Class AddMeeting
             End If
             ' FirstOrDefault gives Nothing when the creator is not among the project users. The
             ' created-by line then shows no name.
-            Dim assigneeName = _projectUsers.Where(Function(u As ProjectUserArg) u.assignee_id = createdBy).Select(Function(u As ProjectUserArg) u.assignee_name).FirstOrDefault
+            Dim assigneeName = _projectUsers.Where(Function(u As ProjectUserArg) u.user_id = createdBy).Select(Function(u As ProjectUserArg) u.assignee_name).FirstOrDefault
 
             Dim createdByHtml As String = CStr(GetCreatedByHtml(assigneeName, eventArg.CreatedDate))
             ' This method runs on a thread pool thread from EditValues, so the browser update is

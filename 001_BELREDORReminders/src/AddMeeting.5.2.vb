@@ -118,7 +118,7 @@ Partial Public Class AddMeeting
             ' The creator line is built only for sources that are not OT tasks. Remote events use
             ' the name carried on the argument, and local ones look up the user. An unknown user
             ' or a server meeting ID of 0 leaves the line empty.
-            If Not IsOTTask(pTaskArg.Source) Then
+            If Not ModRemind.IsOTTask(pTaskArg.Source) Then
                 If Me._remoteServerID > 0 Then
                     mCreatedByName = pTaskArg.CreatedByName
                 Else

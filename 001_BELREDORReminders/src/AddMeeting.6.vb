@@ -74,7 +74,7 @@ Inherits Plugin.Details
 
     Private Function GetEventFacePhoto(userID As Long, displayName As String) As String
         Try
-            If IsOTTask(_source) OrElse _remoteServerID > 0 Then Return UserServices.GetUserPhotoPath(Nothing, displayName)
+            If ModRemind.IsOTTask(_source) OrElse _remoteServerID > 0 Then Return UserServices.GetUserPhotoPath(Nothing, displayName)
             Return UserServices.GetUserPhotoPath(UserServices.GetUser(userID), "")
         Catch ex As Exception
             LogData(ex)
@@ -189,7 +189,7 @@ Inherits Plugin.Details
             Dim name As String
             ' OT tasks and remote servers have no local user record. For them the photo is looked
             ' up by display name.
-            If IsOTTask(source) OrElse remoteServerID > 0 Then
+            If ModRemind.IsOTTask(source) OrElse remoteServerID > 0 Then
                 name = displayName
                 imagePath = UserServices.GetUserPhotoPath(Nothing, name)
             Else
@@ -414,15 +414,8 @@ Inherits Plugin.Details
             ' because the web document is touched only there.
             If IsDisposed Then Exit Sub
 
-            BeginInvoke(New MethodInvoker(Sub()
-                                              Dim deptPath As String = UserServices.GetDepartmentImagePath()
-                                              Dim reasonText As String = eDetail.Reason
-
-                                              webMeeting.Document.InvokeScript("addmeetingattendee",
-                                                                               {String.Empty, deptPath, eDetail.Mandatory, reasonText, eDetail.Key,
-                                                                                "D", eDetail.Level, eDetail.ReminderMinutes, eDetail.Acknowledge,
-                                                                                eDetail.HasCalendarReminder, eDetail.ShowAs})
-                                          End Sub))
+            ' The leave requested in LoadMeeting() has come: it is shown as a stored one is.
+            BeginInvoke(New MethodInvoker(Sub() LoadMeeting(eDetail)))
         Catch ex As Exception
             LogData(ex)
         End Try

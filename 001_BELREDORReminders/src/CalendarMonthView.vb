@@ -6,7 +6,6 @@ Imports System.Threading
 Imports System.Xml.Serialization
 Imports BELREDOR.Common
 Imports BELREDOR.Common.Commands
-Imports BELREDOR.File
 Imports OM.Packet.protocol
 Imports BELREDOR.Plugin
 Imports BELREDOR.User
@@ -1105,7 +1104,7 @@ Partial Public Class CalendarMonthView
                                 repeatdate = repeatdate.AddDays(1)
                                 ' Weekdays returns 0 for a day the leave calendar treats as
                                 ' non-working. This path needs _uLeaveSettings to be loaded.
-                                If LeaveActions.Weekdays(_uLeaveSettings.Calendar, mStartDate, mStartDate, False, False, #1/1/1900#, #1/1/1900#) = 0 Then isdaterepeat = False
+                                If Plugin.LeaveActions.Weekdays(_uLeaveSettings.Calendar, mStartDate, mStartDate, False, False, #1/1/1900#, #1/1/1900#) = 0 Then isdaterepeat = False
                             Case 1 : repeatdate = repeatdate.AddDays(7)
                             Case 2 : repeatdate = repeatdate.AddMonths(1)
                             Case 3 : repeatdate = repeatdate.AddYears(1)

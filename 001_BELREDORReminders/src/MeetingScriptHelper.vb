@@ -2,7 +2,6 @@ Imports System.Runtime.InteropServices
 Imports Microsoft.VisualBasic
 Imports System
 Imports BELREDOR.Common
-Imports BELREDOR.File
 Imports BELREDOR.User
 Imports OM.Packet
 Imports BELREDOR.OMDB
@@ -1551,7 +1550,7 @@ Public NotInheritable Class MeetingScriptHelper
     Public Sub UpdateLeaveStatusAndComments(statusID As String, comments As String)
         Try
             Dim sID As Long = Conversion.Val(statusID)
-            LeaveActions.UpdateLeaveStatusAndComments(ModRemind.OTDB, ModRemind.PLUGIN_ID, 5, 134, _meetingDetail.ServerMeetingID, sID, comments, _meetingDetail.RemoteServerID)
+            Plugin.LeaveActions.UpdateLeaveStatusAndComments(ModRemind.OTDB, ModRemind.PLUGIN_ID, 5, 134, _meetingDetail.ServerMeetingID, sID, comments, _meetingDetail.RemoteServerID)
         Catch ex As Exception
             Func.LogData(ex)
         End Try
@@ -1560,7 +1559,7 @@ Public NotInheritable Class MeetingScriptHelper
         Try
             ' Without leave settings this returns 0 and leaves both holiday flags as they were.
             If _meetingDetail.ULeaveSettings IsNot Nothing Then
-                Return LeaveActions.Weekdays(_meetingDetail.ULeaveSettings.Calendar, startDate, endDate, isStartDateHoliday, isEndDateHoliday, ModRemind.MINDATE, ModRemind.MINDATE)
+                Return Plugin.LeaveActions.Weekdays(_meetingDetail.ULeaveSettings.Calendar, startDate, endDate, isStartDateHoliday, isEndDateHoliday, ModRemind.MINDATE, ModRemind.MINDATE)
             End If
         Catch ex As Exception
             Func.LogData(ex)

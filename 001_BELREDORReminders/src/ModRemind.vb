@@ -337,7 +337,7 @@ Public Module ModRemind
         Dim absPath As String = fPath
         ' Convert relative full path to full absolute path in case URI name contain relative link
         ' for eg: <img alt="" src="../Resources/22939_65_3.jpg" style="width: 148px; height: 152px" />
-        If Not String.IsNullOrEmpty(fPath) Then absPath = ConvertApostrophe(New Uri(CStr(fPath), True).AbsoluteUri)
+        If Not String.IsNullOrEmpty(fPath) Then absPath = Plugin.ConvertApostrophe(New Uri(CStr(fPath), True).AbsoluteUri)
         If Not String.IsNullOrEmpty(absPath) Then
             '' - replace the sql query text to normal
             If absPath.Contains("'") OrElse absPath.Contains("%E2%80%99") OrElse absPath.Contains("’") Then
@@ -573,6 +573,14 @@ Public Module ModRemind
         ' Requests that open an event from a contact list or a group chat (no stored reminder has them).
         ContactListRequest = 12
         GroupChatRequest = 13
+    End Enum
+
+    ''' <summary>The event types frmReminder's menus tell apart, by their ReminderType codes.</summary>
+    Public Enum TaskTypes As Short
+        EventMeetings = ReminderType.Meeting
+        EventLeaves = ReminderType.Task
+        EventOKR = ReminderType.OwnTask
+        EventLeavesApplication = ReminderType.Leave
     End Enum
 
     ''' <summary>Start hours of the two halves of a half-day leave.</summary>

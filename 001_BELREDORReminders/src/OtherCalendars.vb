@@ -117,16 +117,16 @@ Public Class OtherCalendars
             ' gets stored with the collection.
             color = ConvertColorToClass(color)
             Dim clndrFile As String = Path.Combine(APP_TEMP_PATH, String.Format("{0}.ics", key))
-            If File.Exists(clndrFile) Then
+            If IO.File.Exists(clndrFile) Then
                 ' The cached copy expires after one day; a file written 25 hours ago is deleted
                 ' and downloaded again.
                 If New FileInfo(clndrFile).LastWriteTime < DateAdd(DateInterval.Day, -1, Now) Then
-                    File.Delete(clndrFile)
+                    IO.File.Delete(clndrFile)
                 End If
             End If
 
             Dim clndr As IICalendarCollection
-            If Not File.Exists(clndrFile) Then
+            If Not IO.File.Exists(clndrFile) Then
                 Try
                     'keep url temporary
                     Dim dlUrl As String = url
@@ -167,7 +167,7 @@ Public Class OtherCalendars
 
                 ' If no file exists after the download attempt, the calendar is not recorded and
                 ' gives no events.
-                If Not File.Exists(clndrFile) Then
+                If Not IO.File.Exists(clndrFile) Then
                     Return Nothing
                 End If
             End If
@@ -270,7 +270,7 @@ Public Class OtherCalendars
             ' Deleting the cached file forces a fresh download; an inactive calendar only loses
             ' its cache.
             Dim clndrFile As String = Path.Combine(APP_TEMP_PATH, String.Format("{0}.ics", calendarArg.Key))
-            If File.Exists(clndrFile) Then File.Delete(clndrFile)
+            If IO.File.Exists(clndrFile) Then IO.File.Delete(clndrFile)
             If Not calendarArg.IsActive Then Exit Sub
             ThreadProcessICSFile(calendarArg)
         Catch ex As Exception

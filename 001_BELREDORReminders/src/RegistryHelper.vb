@@ -6,7 +6,7 @@ Friend NotInheritable Class RegistryHelper
     ''' application name and section.
     ''' </summary>
     Private Shared _currentUserRegKey As String = "SOFTWARE\vb and vba program settings"
-    Private Shared _outputmessengerRegKey As String = String.Format("SOFTWARE\vb and vba program settings\{0}", GetExeName())
+    Private Shared _outputmessengerRegKey As String = String.Format("SOFTWARE\vb and vba program settings\{0}", Func.GetExeName())
     Private Shared _currentVersionRegKey As String = "SOFTWARE\Microsoft\Windows\CurrentVersion\Run"
 
     ''' <summary>
@@ -84,7 +84,7 @@ Friend NotInheritable Class RegistryKeyword
     ''' The application name is the executable name, so renaming the executable leaves previously
     ''' saved values behind.
     ''' </summary>
-    Public Shared Property OUTPUTMESSENGER As String = GetExeName()
+    Public Shared Property OUTPUTMESSENGER As String = Func.GetExeName()
     Public Shared Property ReminderNotificationLocationX As String = "RNLOCATIONX"
     Public Shared Property ReminderNotificationLocationY As String = "RNLOCATIONY"
 End Class

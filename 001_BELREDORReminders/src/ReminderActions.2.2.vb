@@ -637,7 +637,7 @@ Partial Friend Class ReminderActions
 
         ' Followers are matched by TaskArrtributeID against ServerTaskID. This overwrites
         ' Followers on the passed item.
-        Dim meetingFollowers As List(Of OTProjectTaskUserArgs) = meetingUsers.Where(Function(u) u.TaskArrtributeID = n.ServerTaskID).ToList()
+        Dim meetingFollowers As List(Of OTProjectTaskUserArgs) = meetingUsers.Where(Function(u) u.ServerTaskID = n.ServerTaskID).ToList()
         n.Followers = meetingFollowers
         Return ConvertToReminder(n, curUID, 0)
     End Function

@@ -6,7 +6,6 @@ Imports BELREDOR.User
 Imports BELREDOR.File
 Imports BELREDOR.Common
 Imports BELREDOR.Common.Func
-Imports BELREDOR.Common.Modcommon
 Imports BELREDOR.Common.Translation
 Imports BELREDOR.Common.Language.CalendarLanguage
 Imports System.IO

@@ -2,7 +2,6 @@ Imports BELREDOR.OMDB
 Imports BELREDOR.Common.File
 Imports DDay.iCal
 Imports BELREDOR.Leave.Admin
-Imports System.Windows.Forms
 Imports System.Drawing.Color
 Imports System.Xml
 Imports System.Linq
@@ -455,7 +454,7 @@ Partial Class ReminderActions
                         ' only creators known locally get a message.
                         If otProjectTaskArgs.AssigneeID = userID Then
                             receiverKey = TaskActions.MakeUserKey(otProjectTaskArgs.CreatedBy)
-                            Dim user As BELREDOR.User.UserArgs = UserServices.GetUser(otProjectTaskArgs.CreatedBy)
+                            Dim user As UserInfo = UserServices.GetUser(otProjectTaskArgs.CreatedBy)
                             If user IsNot Nothing Then
                                 Dim m As Message = FormLeaveMessage(otProjectTaskArgs.ServerTaskID, receiverKey, fullJID, ChangeLanguageForText("Leave Deleted"), True, False, True)
                                 If m IsNot Nothing Then

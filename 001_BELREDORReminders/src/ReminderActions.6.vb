@@ -281,8 +281,8 @@ Partial Class ReminderActions
             Dim otSet As OTSettings = New OTSettings
             Dim st As List(Of OTSettingArgs) = otSet.GetSettingValues(OTDB, New String() {syncdateKey, calendarSettingsKey})
 
-            Dim syncdate As String = st.Where(Function(s) s.Key = syncdateKey).Select(Function(s) s.Value).FirstOrDefault
-            Dim sval As String = st.Where(Function(s) s.Key = calendarSettingsKey).Select(Function(s) s.Value).FirstOrDefault
+            Dim syncdate As String = st.Where(Function(s) s.Type = syncdateKey).Select(Function(s) s.Value).FirstOrDefault
+            Dim sval As String = st.Where(Function(s) s.Type = calendarSettingsKey).Select(Function(s) s.Value).FirstOrDefault
 
             ' When the cached settings are missing or have no ApprovedUsers, an empty syncdate is
             ' sent instead of the stored one.

@@ -119,7 +119,7 @@ Partial Class ReminderActions
 
             Select Case eType
                 Case 8, 9 '9-Event, 8-Reminder
-                    Return taskStatusList.Where(Function(l) l.ID = taskStatusID AndAlso l.IsHold = True).Count > 0
+                    Return taskStatusList.Where(Function(l) l.TaskStatusId = taskStatusID AndAlso l.SystemDefined = "H").Count > 0
                 Case Else
                     Return False
             End Select
@@ -493,7 +493,7 @@ Partial Class ReminderActions
 
     Public Shared Sub ProcessEventsFile(fPath As String)
         Try
-            Dim json As String = File.ReadAllText(fPath, Encoding.UTF8)
+            Dim json As String = IO.File.ReadAllText(fPath, Encoding.UTF8)
 
             ' An empty file returns before the timer is restarted.
             If String.IsNullOrEmpty(json) Then Return
@@ -526,7 +526,7 @@ Partial Class ReminderActions
     ''' </summary>
     Public Shared Sub ProcessUserLeavesFile(fPath As String, Optional isCompleted As Boolean = True)
         Try
-            Dim json As String = File.ReadAllText(fPath, Encoding.UTF8)
+            Dim json As String = IO.File.ReadAllText(fPath, Encoding.UTF8)
 
             If String.IsNullOrWhiteSpace(json) Then Return
 

@@ -322,7 +322,7 @@ Partial Friend Class ReminderActions
 
                     currentTimeStr = ConvertDateWithoutSeparator(currentTime)
                     reminderTimeStr = currentTimeStr
-                    Dim workingDayCount As Integer = LeaveActions.Weekdays(CalendarSettings, currentTime, currentTime, False, False, New Date(1900, 1, 1), New Date(1900, 1, 1))
+                    Dim workingDayCount As Integer = Plugin.LeaveActions.Weekdays(CalendarSettings, currentTime, currentTime, False, False, New Date(1900, 1, 1), New Date(1900, 1, 1))
                     If workingDayCount = 0 Then
                         reminderTimeStr = String.Empty
                     End If
@@ -456,7 +456,7 @@ Partial Friend Class ReminderActions
                     Case RepeatOptions.Weekdays
                         EndDT = ConvertDateWithoutSeparator(ReminderDateTime)
                         StartDT = EndDT
-                        Dim workingDayCount As Integer = LeaveActions.Weekdays(CalendarSettings, ReminderDateTime, ReminderDateTime, False, False, New Date(1900, 1, 1), New Date(1900, 1, 1))
+                        Dim workingDayCount As Integer = Plugin.LeaveActions.Weekdays(CalendarSettings, ReminderDateTime, ReminderDateTime, False, False, New Date(1900, 1, 1), New Date(1900, 1, 1))
                         If workingDayCount = 0 Then Continue For
                     Case Else
                         EndDT = ConvertDateWithoutSeparator(ReminderDateTime)

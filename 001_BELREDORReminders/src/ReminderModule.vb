@@ -90,7 +90,7 @@ Public Class ReminderModule
             Dim intervalKey As String = "DELETEFINISHEDMEETINGS"
             ' Deleting finished meetings is queued under a fixed key with a delay of 10, rather
             ' than started during Init.
-            ToDoIntervalTask.Add(intervalKey, AddressOf ReminderDeleteTimer.StartTimer, 10S)
+            Common.ToDoIntervalTask.Add(intervalKey, AddressOf ReminderDeleteTimer.StartTimer, 10S)
 
             ' These are only defaults. LoadDefaultSettings below can replace IS_PERSIAN_CALENDAR
             ' from the saved user_calendars setting.
@@ -217,13 +217,13 @@ Public Class ReminderModule
                         If userId = User.UserServices.GetCurrentUserID() Then
                             MeetingSyncActions.ThreadSyncTasksBySource(source, rsid)
                         Else
-                            ToDoIntervalTask.Add(key, AddressOf MeetingSyncActions.ThreadSyncTasksBySource, 30, source, CStr(rsid))
+                            Common.ToDoIntervalTask.Add(key, AddressOf MeetingSyncActions.ThreadSyncTasksBySource, 30, source, CStr(rsid))
                         End If
                     Else
                         If userId = User.UserServices.GetCurrentUserID() OrElse isLeaveType Then
                             MeetingSyncActions.ThreadSyncTasksExceptProjects(source, rsid)
                         Else
-                            ToDoIntervalTask.Add(key, AddressOf MeetingSyncActions.ThreadSyncTasksExceptProjects, 30, source, CStr(rsid))
+                            Common.ToDoIntervalTask.Add(key, AddressOf MeetingSyncActions.ThreadSyncTasksExceptProjects, 30, source, CStr(rsid))
                         End If
                     End If
 
@@ -333,8 +333,8 @@ Public Class ReminderModule
 
                 ' A FileCompleted handler is attached only when a transfer is already registered
                 ' under this hash. If none is registered, the request is ignored.
-                If FileForms.ContainsKey(cHash) Then
-                    Dim fTransfer As FileTransfer = CType(FileForms.Item(cHash), FileTransfer)
+                If Util.FileForms.ContainsKey(cHash) Then
+                    Dim fTransfer As FileTransfer = CType(Util.FileForms.Item(cHash), FileTransfer)
                     AddFileHandlers(fTransfer)
                 End If
             ElseIf iq.HasAttribute("downloadcalendarfile") Then
@@ -549,8 +549,8 @@ Public Class ReminderModule
         Try
             ' The interval and task queues are disposed before the timers stop, so no queued sync
             ' starts during sign-off.
-            ToDoIntervalTask.Dispose()
-            ToDoTask.Dispose()
+            Common.ToDoIntervalTask.Dispose()
+            Common.ToDoTask.Dispose()
 
             ReminderScheduler.EndTimer()
             ReminderDeleteTimer.StopTimer()

@@ -716,7 +716,7 @@ Public Class frmAddReminder
 
             ' A single column showing a status image and the user name. Its cells are
             ' PlainTextAndImageCell, which the painting and selection code casts to.
-            Dim pUser As New TextAndImageColumn(TextAndImageType.OnlinUserType)
+            Dim pUser As New TextAndImageColumn(TextAndImageType.Plain)
             pUser.Image = My.Resources.useronline1
 
             pUser.DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleLeft
@@ -1927,7 +1927,7 @@ Public Class frmAddReminder
         If Not String.IsNullOrEmpty(users) Then
             _sendipList = users.Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries).ToList()
 
-            For Each userID In _sendipList
+            For Each userID As String In _sendipList
                 Dim theUser As UserInfo = UserServices.GetUser(userID)
                 If Not theUser Is Nothing Then
                     _sendUsersList.Add(theUser.Name)

@@ -383,7 +383,7 @@ Partial Public Class frmReminder
             If _taskStatusList Is Nothing Then Return False
             Select Case eType
                 Case 8, 9
-                    Dim taskStatusCount = (From ts In _taskStatusList Where ts.IsClosed AndAlso ts.EventTypeID = eType AndAlso ts.Id = taskStatusID).Count
+                    Dim taskStatusCount = (From ts In _taskStatusList Where ts.IsClosed AndAlso ts.Source = ModRemind.ConvertTypeToSource(eType) AndAlso ts.TaskStatusId = taskStatusID).Count
                     Return taskStatusCount > 0
             End Select
             Return False

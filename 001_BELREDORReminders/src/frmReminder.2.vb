@@ -522,7 +522,7 @@ Partial Public Class frmReminder
             dgvReminder.Columns(0).DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleRight
 
             dgvReminder.Tag = "R"
-            Dim typeColumn = New TextAndImageColumn(TextAndImageType.ReminderSecond)
+            Dim typeColumn = New TextAndImageColumn(TextAndImageType.Reminder)
             typeColumn.DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleLeft
             typeColumn.ReadOnly = True
             typeColumn.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill

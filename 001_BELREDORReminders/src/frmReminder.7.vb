@@ -370,7 +370,7 @@ Partial Public Class frmReminder
                 ' Option 4 overrides the range result above. The event shows only if the converted
                 ' span contains at least one working day under CalendarSettings.
                 If repeat_option = 4 Then
-                  Dim cnt = LeaveActions.Weekdays(CalendarSettings, startDate, endDate, False, False, #1/1/1900#, #1/1/1900#)
+                  Dim cnt = Plugin.LeaveActions.Weekdays(CalendarSettings, startDate, endDate, False, False, #1/1/1900#, #1/1/1900#)
                   If cnt > 0 Then
                     b = True
                   Else
@@ -406,7 +406,7 @@ Partial Public Class frmReminder
                   Case 3
                     If cEvent.ReminderTime.Day = currentDate.Day AndAlso cEvent.ReminderTime.Month = currentDate.Month Then b = True
                   Case 4
-                    Dim cnt = LeaveActions.Weekdays(CalendarSettings, currentDate, currentDate, False, False, #1/1/1900#, #1/1/1900#)
+                    Dim cnt = Plugin.LeaveActions.Weekdays(CalendarSettings, currentDate, currentDate, False, False, #1/1/1900#, #1/1/1900#)
                     If cnt > 0 Then
                       b = True
                     Else

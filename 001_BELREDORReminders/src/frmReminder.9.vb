@@ -129,10 +129,10 @@ Partial Public Class frmReminder
                 ' Meetings can be deleted only when permission is "1". A leave application can
                 ' also be deleted when selfapproval is "1". Other types keep Delete visible.
                 Select Case eventType
-                    Case Modcommon.TaskTypes.EventMeetings
+                    Case TaskTypes.EventMeetings
                         Dim bIsAdmin As Boolean = GetElementAttribute(tElement, "permission").Equals("1")
                         mnuDeleteEvent.Visible = bIsAdmin
-                    Case Modcommon.TaskTypes.EventLeavesApplication
+                    Case TaskTypes.EventLeavesApplication
                         'self approval also is shown delete menu item
                         If Not GetElementAttribute(tElement, "selfapproval").Equals("1") Then
                             Dim bIsAdmin As Boolean = GetElementAttribute(tElement, "permission").Equals("1")
@@ -295,7 +295,7 @@ Partial Public Class frmReminder
         Try
             ' The day index counts from Monday = 0. For example, Wednesday (DayOfWeek 3) passes 2,
             ' and Sunday passes -1.
-            webWeekCalendar.Document.InvokeScript("updateeventdismissed", New String() {GetEventDivID(eventID, eventType, remoteServerID), Now.DayOfWeek - 1})
+            webWeekCalendar.Document.InvokeScript("updateeventdismissed", New String() {GetEventDivID(eventID, CShort(eventType), remoteServerID), Now.DayOfWeek - 1})
         Catch ex As Exception
             LogData(ex)
         End Try

@@ -1,7 +1,6 @@
 Imports BELREDOR.Common.Modcommon
 Imports BELREDOR.OMDB.DTO
 Imports BELREDOR.Reminders.ModRemind
-Imports BELREDOR.Common.Func
 
 Public Class frmReminderDisplay
     Public MSender As String

@@ -35,7 +35,7 @@ Public NotInheritable Class ChatScriptHelper
     Private Sub OpenFile(filename As String, Optional showFolder As Boolean = False)
         Dim decoded_filename As String = Common.Func.ConvertFileUriToLocalPath(filename)
         Try
-            If File.Exists(decoded_filename) Then
+            If IO.File.Exists(decoded_filename) Then
                 If showFolder = True Then
                     Dim arg As String = "/select, " + decoded_filename
                     Process.Start("explorer.exe", arg)
@@ -50,7 +50,7 @@ Public NotInheritable Class ChatScriptHelper
 
     Public Function getStorge() As String
         Try
-            If File.Exists(RECENTEMOJIPATH) = True Then
+            If IO.File.Exists(RECENTEMOJIPATH) = True Then
                 Using streamReader As StreamReader = New StreamReader(RECENTEMOJIPATH)
                     Return streamReader.ReadToEnd()
                 End Using
@@ -62,6 +62,6 @@ Public NotInheritable Class ChatScriptHelper
     End Function
 
     Public Sub setStorge(str As String)
-        File.WriteAllText(RECENTEMOJIPATH, str)
+        IO.File.WriteAllText(RECENTEMOJIPATH, str)
     End Sub
 End Class

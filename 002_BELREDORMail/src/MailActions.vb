@@ -21,8 +21,8 @@ Public Class MailActions
             mObj.Type = Packet.protocol.client.MessageType.chat
             mObj.Id = messageID
             mObj.To = fromJID
-            mObj.SetAttribute("mt", Packet.protocol.MessageType.FileTransfer)
-            mObj.SetAttribute("cmd", FileTransferCmd.Download_FileRequest)
+            mObj.SetAttribute("mt", Common.Commands.MESSAGE_TYPE.OTHER_MESSAGE)
+            mObj.SetAttribute("cmd", Common.Commands.CAD.CAD_DOWNLOADFILE)
             mObj.SetAttribute("filename", fileName)
             mObj.SetAttribute("pluginid", PLUGIN_ID)
 

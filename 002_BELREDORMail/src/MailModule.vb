@@ -31,20 +31,21 @@ Public Class MailModule
     End Sub
 
 
-    Public Sub Init(appDataPath As String, omDBPath As String, omLogDBPath As String, emojipath As String, savechatlog As Boolean, savelogclient As Boolean, tempAppdataPath As String, isEnableLogAndFileStorage As Boolean)
+    Public Sub Init(appDataPath As String, omDBPath As String, omLogDBPath As String, emojipath As String, savechatlog As Boolean, savelogclient As Boolean, tempAppdataPath As String, isEnableLogAndFileStorage As Boolean) Implements IModule.Init
         Try
             ' The folders are created under appDataPath. When local storage is off, the paths are
             ' redirected afterwards, and the folders under tempAppdataPath are not created here.
             MAIL_INBOX_PATH = Path.Combine(appDataPath, "MailInbox")
             MAIL_SENT_PATH = Path.Combine(appDataPath, "MailSent")
             EMOJIIMGPATH = emojipath
-            CreateDir(MAIL_INBOX_PATH)
-            CreateDir(MAIL_SENT_PATH)
+            Common.Func.CreateDir(MAIL_INBOX_PATH)
+            Common.Func.CreateDir(MAIL_SENT_PATH)
 
             OM_DB_PATH = omDBPath
             OM_LOG_DB_PATH = omLogDBPath
             OM_APP_PATH = appDataPath
             OM_TEMP_PATH = Path.Combine(appDataPath, "Temp")
+            ServerManager.EmojiMenuFolders.TEMP_PATH = OM_TEMP_PATH
             CHATLOG_SAVE = savechatlog
             ' This uses OM_TEMP_PATH, so it must stay after that is set.
             RECENTEMOJIPATH = OM_TEMP_PATH + "\emoji-recent3.txt"
@@ -57,7 +58,7 @@ Public Class MailModule
                 MAIL_SENT_PATH = Path.Combine(TEMP_APPDATA_PATH, "MailSent")
             End If
         Catch ex As Exception
-            LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
 
@@ -91,7 +92,7 @@ Public Class MailModule
                 ProcessIQ(iq)
             End If
         Catch ex As Exception
-            LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
 
@@ -154,7 +155,7 @@ Public Class MailModule
                     End If
             End Select
         Catch ex As Exception
-            LogData("MailModule-ProcessData", ex)
+            Common.Func.LogData("MailModule-ProcessData", ex)
         End Try
     End Sub
 
@@ -185,7 +186,7 @@ Public Class MailModule
             If users.Length > 0 Then users.Remove(users.Length - 1, 1)
             result = users.ToString()
         Catch ex As Exception
-            LogData(ex)
+            Common.Func.LogData(ex)
         End Try
 
         Return result
@@ -485,7 +486,7 @@ Public Class MailModule
 
 
         Catch ex As Exception
-            LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
 
@@ -537,7 +538,7 @@ Public Class MailModule
 
             End If
         Catch ex As Exception
-            LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
     Private Shared Sub createNode(node As String, value As String, writer As XmlTextWriter)

@@ -48,7 +48,7 @@ Module ModCommon
             End If
 
         Catch ex As Exception
-            Func.LogData("IsWindowsXP", ex)
+            Common.Func.LogData("IsWindowsXP", ex)
         End Try
     End Function
 
@@ -63,7 +63,7 @@ Module ModCommon
                 Return str
             End If
         Catch ex As Exception
-            Func.LogData("ChangeLanguageForText", ex)
+            Common.Func.LogData("ChangeLanguageForText", ex)
         End Try
     End Function
 
@@ -92,11 +92,11 @@ Module ModCommon
         Try
             ' Null or empty content has no text to inspect, so the no-argument Func.IsRTL decides.
             If String.IsNullOrEmpty(content) Then
-                t = Func.IsRTL
+                t = Common.Func.IsRTL
             ElseIf isFullRTL Then
-                t = Func.IsFullRTL(content)
+                t = Common.Func.IsFullRTL(content)
             Else
-                t = Func.IsRTL(content)
+                t = Common.Func.IsRTL(content)
             End If
 
             If t Then
@@ -158,7 +158,28 @@ Module ModCommon
                 Return Nothing
             End If
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Function
+    ' The list form's calls on the host (as Notes' Actions).
+    Public Sub SetDetailActiveWindow(ByVal key As String)
+        PLUGIN_HOST.SetDetailActiveWindow(key)
+    End Sub
+
+    Public Sub ShowDetailScreen(ByVal frm As Details, Optional ByVal isBlink As Boolean = False)
+        PLUGIN_HOST.ShowDetailForm(frm, isBlink, False)
+    End Sub
+
+    Public Sub EditDetailScreen(ByVal oldKey As String, ByVal frm As Details)
+        PLUGIN_HOST.EditDetailScreen(oldKey, frm)
+    End Sub
+
+    Public Sub RemoveAlertIcon(ByVal pluginName As String)
+        PLUGIN_HOST.RemoveAlertIcon(pluginName, False)
+    End Sub
+
+    ' Takes back the tray icon that MailModule sets for a new mail.
+    Public Sub RemoveSystemTrayIcon()
+        PLUGIN_HOST.SetSystemTrayIcon(Nothing)
+    End Sub
 End Module

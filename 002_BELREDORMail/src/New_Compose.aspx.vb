@@ -63,7 +63,7 @@ Partial Public Class frmMailCompose
                                 _userStatus = userList.Where(Function(u) u.Key = _tu).FirstOrDefault().UserStatus
                                 ' Away and do-not-send users are marked "F" and every other status
                                 ' is marked "O".
-                                If _userStatus = User.UserStatus.ShowAway OrElse _userStatus = User.UserStatus.DoNotSendMessage Then
+                                If _userStatus = User.UserStatus.SteppedOut OrElse _userStatus = User.UserStatus.Busy Then
                                     buddyStatus = "F"
                                 Else
                                     buddyStatus = "O"
@@ -319,9 +319,9 @@ Partial Public Class frmMailCompose
                         If mUser.uname.Equals(username) Then
                             ' Reverses AddMailUserBox: the user moves from _removeEmails back to
                             ' _Emails.
-                            Dim _u As MailUser = _removeEmails.Find(Function(_email) _email.UserName = username)
+                            Dim _u As MailUser = _removeEmails.Find(Function(_email) _email.name = username)
                             If Not _u Is Nothing Then _Emails.Add(_u)
-                            _removeEmails.RemoveAll(Function(_email) _email.UserName = username)
+                            _removeEmails.RemoveAll(Function(_email) _email.name = username)
                             ' Mailusers is the guard AddMailUserBox checks, so removing the name
                             ' lets it be added again.
                             Mailusers.Remove(username)
@@ -417,9 +417,9 @@ Partial Public Class frmMailCompose
                 flp.Controls.Add(txt)
 
                 Mailusers.Add(username, username)
-                Dim _u As MailUser = _Emails.Find(Function(_email) _email.UserName = username)
+                Dim _u As MailUser = _Emails.Find(Function(_email) _email.name = username)
                 If Not _u Is Nothing Then _removeEmails.Add(_u)
-                _Emails.RemoveAll(Function(_email) _email.UserName = username)
+                _Emails.RemoveAll(Function(_email) _email.name = username)
                 For Each txt2 As Control In flp.Controls
                     If TypeOf txt2 Is FlatTextBox Then
                         txt2.Size = New Size(100, 24)

@@ -94,7 +94,7 @@ Public Class frmFont
             If _def = True Then Exit Sub
             ' The size text is implicitly converted to Single, and the current style is kept so
             ' bold, italic and underline survive a font change; a bad name or size is only logged.
-            _txtbox.Font = New Font(cboFont.CBox.Text, cboFontSize.CBox.Text, _txtbox.Font.Style)
+            _txtbox.Font = New Font(cboFont.CBox.Text, CSng(cboFontSize.CBox.Text), _txtbox.Font.Style)
         Catch ex As Exception
             Func.LogData(ex)
         End Try
@@ -103,7 +103,7 @@ Public Class frmFont
     Private Sub cboFont_SelectedValueChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
         Try
             If _def = True Then Exit Sub
-            _txtbox.Font = New Font(cboFont.CBox.Text, cboFontSize.CBox.Text, _txtbox.Font.Style)
+            _txtbox.Font = New Font(cboFont.CBox.Text, CSng(cboFontSize.CBox.Text), _txtbox.Font.Style)
         Catch ex As Exception
             Func.LogData(ex)
         End Try

@@ -31,7 +31,7 @@ Partial Public Class frmMail
                 dgvMailSent.AllowUserToAddRows = False
 
                 'Add an image/text column to dgv(the only column)
-                Dim col2 As New BELREDOR.Common.TextAndImageColumn(BELREDOR.Common.TextAndImageType.MailTextAndImage)
+                Dim col2 As New BELREDOR.Common.TextAndImageColumn(BELREDOR.Common.TextAndImageType.Mail)
                 col2.DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleLeft
                 col2.ReadOnly = True
                 col2.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
@@ -125,7 +125,7 @@ Partial Public Class frmMail
                 dgvMailInbox.AllowUserToAddRows = False
 
                 'Add an image/text column to dgv(the only column)
-                Dim col2 As New BELREDOR.Common.TextAndImageColumn(BELREDOR.Common.TextAndImageType.MailTextAndImage)
+                Dim col2 As New BELREDOR.Common.TextAndImageColumn(BELREDOR.Common.TextAndImageType.Mail)
                 col2.DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleLeft
                 col2.ReadOnly = True
                 col2.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
@@ -179,7 +179,7 @@ Partial Public Class frmMail
                 dgvFilterMail.AllowUserToAddRows = False
 
                 'Add an image/text column to dgv(the only column)
-                Dim col2 As New BELREDOR.Common.TextAndImageColumn(BELREDOR.Common.TextAndImageType.MailTextAndImage)
+                Dim col2 As New BELREDOR.Common.TextAndImageColumn(BELREDOR.Common.TextAndImageType.Mail)
                 col2.DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleLeft
                 col2.ReadOnly = True
                 col2.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
@@ -227,7 +227,7 @@ Partial Public Class frmMail
                 dgvFilterMail.AllowUserToAddRows = False
 
                 'Add an image/text column to dgv(the only column)
-                Dim col2 As New BELREDOR.Common.TextAndImageColumn(BELREDOR.Common.TextAndImageType.MailTextAndImage)
+                Dim col2 As New BELREDOR.Common.TextAndImageColumn(BELREDOR.Common.TextAndImageType.Mail)
                 col2.DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleLeft
                 col2.ReadOnly = True
                 col2.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
@@ -358,7 +358,7 @@ Partial Public Class frmMail
             Dim readusers As String = String.Empty
             Dim Priority As String = String.Empty
             If mailLogLst Is Nothing OrElse mailLogLst.Count = 0 Then Exit Sub
-            For Each entity In mailLogLst
+            For Each entity As UserLog In mailLogLst
 
                 Dim id As Long
                 sent = entity.CreatedTime

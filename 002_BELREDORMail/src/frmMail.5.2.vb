@@ -45,7 +45,7 @@ Partial Public Class frmMail
                 CType(dgvMailInbox.Item(0, rowindex), BELREDOR.Common.MailTextAndImageCell).mbold = False
             End If
         Catch ex As Exception
-            LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
 
@@ -93,7 +93,7 @@ Partial Public Class frmMail
                 ShowDetailScreen(frm, False)
             End If
         Catch ex As Exception
-            LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
 
@@ -156,7 +156,7 @@ Partial Public Class frmMail
             End If
 
         Catch ex As Exception
-            LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
 
@@ -184,7 +184,7 @@ Partial Public Class frmMail
                                 End If
                             Next
                         Catch exs As Exception
-                            LogData(exs)
+                            Common.Func.LogData(exs)
                         End Try
                     End If
                     ' The record is removed through the cell's tablename and the row Tag, which is
@@ -280,7 +280,7 @@ Partial Public Class frmMail
 
             End If
         Catch ex As Exception
-            LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
 
@@ -312,7 +312,7 @@ Partial Public Class frmMail
             SelectRow()
 
         Catch ex As Exception
-            LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
 
@@ -338,7 +338,7 @@ Partial Public Class frmMail
             SelectRow()
 
         Catch ex As Exception
-            LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
 
@@ -354,7 +354,7 @@ Partial Public Class frmMail
                 DeleteMail(dgvMailInbox, _mailInboxPath)
             End If
         Catch ex As Exception
-            LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
 
@@ -369,7 +369,7 @@ Partial Public Class frmMail
                 ClickMailToView(_rowindex, dgvMailInbox, False, False, False, False, False)
             End If
         Catch ex As Exception
-            LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
 
@@ -398,7 +398,7 @@ Partial Public Class frmMail
                 pnlMailbtn.Width = lblMailSent.GetPreferredWidth()
             End If
         Catch ex As Exception
-            LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
 
@@ -413,7 +413,7 @@ Partial Public Class frmMail
             Next
             dgv.Refresh()
         Catch ex As Exception
-            LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
 
@@ -427,7 +427,7 @@ Partial Public Class frmMail
             Next
             dgv.Refresh()
         Catch ex As Exception
-            LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
 
@@ -458,7 +458,7 @@ Partial Public Class frmMail
                 ClickMailToView(rowindex, dgvMailSent, newtab, False, False, False, False)
             End If
         Catch ex As Exception
-            LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
 
@@ -478,7 +478,7 @@ Partial Public Class frmMail
             ClickMailToView(e.RowIndex, dgvFilterMail, False, False, False, False, False)
             filtermail = True
         Catch ex As Exception
-            LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
 

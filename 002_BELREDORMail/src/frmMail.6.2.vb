@@ -170,7 +170,7 @@ Partial Public Class frmMail
                 End Select
             End If
         Catch ex As Exception
-            ex.LogData
+            Common.Func.LogData(ex)
         End Try
     End Sub
     Private Sub dgvMails_MouseClick(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles dgvMailSent.MouseClick
@@ -258,7 +258,7 @@ Partial Public Class frmMail
             End Select
 
         Catch ex As Exception
-            ex.LogData
+            Common.Func.LogData(ex)
         End Try
     End Sub
     Private Sub dgvFilterMail_MouseClick(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles dgvFilterMail.MouseClick
@@ -295,7 +295,7 @@ Partial Public Class frmMail
                 _rindex = -1
             End If
         Catch ex As Exception
-            ex.LogData
+            Common.Func.LogData(ex)
         End Try
     End Sub
     ''' <summary>
@@ -326,7 +326,7 @@ Partial Public Class frmMail
                 ToolStripSeparator2.Visible = True
             End If
         Catch ex As Exception
-            ex.LogData
+            Common.Func.LogData(ex)
         End Try
     End Sub
     Private Sub dgvFilterMail_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles dgvFilterMail.MouseDown
@@ -350,7 +350,7 @@ Partial Public Class frmMail
                 _rindex = -1
             End If
         Catch ex As Exception
-            ex.LogData
+            Common.Func.LogData(ex)
         End Try
     End Sub
     Private Sub dgvMail_CellMouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellMouseEventArgs) Handles dgvMailInbox.CellMouseClick

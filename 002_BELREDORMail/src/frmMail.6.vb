@@ -8,7 +8,6 @@ Partial Public Class frmMail
     Inherits List
 #Region "declaration"
     
-    Private Const CARD_INSET_RIGHT As Int32 = 16
 #End Region
 
 #Region "Show More Labels"
@@ -29,7 +28,7 @@ Partial Public Class frmMail
                 ToggleMoreLabel(False)
             End If
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
     Private Sub lblMore_Click(sender As Object, e As EventArgs) Handles lblMore.Click
@@ -38,7 +37,7 @@ Partial Public Class frmMail
             ToggleLoadingLabel(True)
             StartPreviousMailTimer()
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
     Private Sub dgvMailInbox_SizeChanged(sender As Object, e As EventArgs) Handles dgvMailInbox.SizeChanged, dgvMailSent.SizeChanged, dgvFilterMail.SizeChanged
@@ -48,7 +47,7 @@ Partial Public Class frmMail
             If Not Me.Created Then Return
             CheckRowsAndShowMoreLabel()
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
 #End Region
@@ -65,7 +64,7 @@ Partial Public Class frmMail
                 ClickMailToView(_rowindex, dgvMailInbox, True, False, False, False, False)
             End If
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
     Private Sub mnuReplymail_Click(sender As Object, e As EventArgs) Handles mnuReplymail.Click
@@ -78,7 +77,7 @@ Partial Public Class frmMail
                 ClickMailToView(_rowindex, dgvMailInbox, False, True, False, False, False)
             End If
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
     Private Sub mnuReplyAllMail_Click(sender As Object, e As EventArgs) Handles mnuReplyAllMail.Click
@@ -91,7 +90,7 @@ Partial Public Class frmMail
                 ClickMailToView(_rowindex, dgvMailInbox, False, False, True, False, False)
             End If
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
     Private Sub mnuForwardMail_Click(sender As Object, e As EventArgs) Handles mnuForwardMail.Click
@@ -104,7 +103,7 @@ Partial Public Class frmMail
                 ClickMailToView(_rowindex, dgvMailInbox, False, False, False, True, False)
             End If
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
     Private Sub mnuPrintMail_Click(sender As Object, e As EventArgs) Handles mnuPrintMail.Click
@@ -117,7 +116,7 @@ Partial Public Class frmMail
                 ClickMailToView(_rowindex, dgvMailInbox, False, False, False, False, True)
             End If
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
 
@@ -135,7 +134,7 @@ Partial Public Class frmMail
                 End If
             Next
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
         Return -1
     End Function
@@ -146,7 +145,7 @@ Partial Public Class frmMail
             Dim dgv As DataGridView = If(dgvMailSent.Visible, dgvMailSent, If(dgvFilterMail.Visible, dgvFilterMail, dgvMailInbox))
             Return dgv
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
         Return Nothing
     End Function
@@ -158,7 +157,7 @@ Partial Public Class frmMail
             If PLUGIN_HOST Is Nothing Then Return
             SelectRow(TrimKey(PLUGIN_HOST.GetActiveWindowKey()))
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
     Private Sub SelectRow(key As String)
@@ -174,7 +173,7 @@ Partial Public Class frmMail
                 dgv.Refresh()
             End If
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
     Private Sub UnselectRow(key As String)
@@ -187,7 +186,7 @@ Partial Public Class frmMail
                 dgv.Refresh()
             End If
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
     Private Sub AddHandlers()
@@ -210,7 +209,7 @@ Partial Public Class frmMail
             AddHandler dgvMailSent.Controls(1).VisibleChanged, AddressOf ShowScrollBars
             AddHandler dgvFilterMail.Controls(1).VisibleChanged, AddressOf ShowScrollBars
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
     Private Sub RemoveHandlers()
@@ -232,7 +231,7 @@ Partial Public Class frmMail
             If dgvMailSent.Controls.Count > 1 Then RemoveHandler dgvMailSent.Controls(1).VisibleChanged, AddressOf ShowScrollBars
             If dgvFilterMail.Controls.Count > 1 Then RemoveHandler dgvFilterMail.Controls(1).VisibleChanged, AddressOf ShowScrollBars
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
     Private Sub OnThemeChange()
@@ -242,7 +241,7 @@ Partial Public Class frmMail
             ' change.
             SetSearchBorderColor()
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
     Private Sub SetSearchBorderColor()
@@ -253,7 +252,7 @@ Partial Public Class frmMail
                 pnlSearch.BackColor = BELREDOR.Common.Template.PLUGIN_SEARCH_BOX_BORDER_COLOR
             End If
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
 #End Region
@@ -263,7 +262,7 @@ Partial Public Class frmMail
         Try
             ToggleHideScrollbarControl(False)
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
     Private Sub dgvMailInbox_MouseLeave(sender As Object, e As EventArgs) Handles dgvMailInbox.MouseLeave, dgvMailSent.MouseLeave, dgvFilterMail.MouseLeave, lblHideScrollbar.MouseLeave
@@ -279,7 +278,7 @@ Partial Public Class frmMail
                 ToggleHideScrollbarControl(True)
             End If
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
     ''' <summary>
@@ -308,7 +307,7 @@ Partial Public Class frmMail
             _scrollbarTimer.Interval = interval
             AddHandler _scrollbarTimer.Tick, New EventHandler(AddressOf ScrollbarTimerElapsed)
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
     Public Sub EndScrollbarTimer()
@@ -318,7 +317,7 @@ Partial Public Class frmMail
             _scrollbarTimer.Enabled = False
             _scrollbarTimer = Nothing
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
     Private Sub ThreadScrollbarTimerElapsed()
@@ -359,7 +358,7 @@ Partial Public Class frmMail
                 EndScrollbarTimer()
             End If
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
 
@@ -370,7 +369,7 @@ Partial Public Class frmMail
             _slimScrollFilter = NewSlimScrollBar(dgvFilterMail)
             lblHideScrollbar.Visible = False
         Catch ex As Exception
-            Func.LogData("InitSlimScrollBars", ex)
+            Common.Func.LogData("InitSlimScrollBars", ex)
         End Try
     End Sub
     Private Function NewSlimScrollBar(dgv As System.Windows.Forms.DataGridView) As BELREDOR.Common.SlimGridScrollBar
@@ -386,7 +385,7 @@ Partial Public Class frmMail
             If _slimScrollSent IsNot Nothing Then _slimScrollSent.ApplyTheme()
             If _slimScrollFilter IsNot Nothing Then _slimScrollFilter.ApplyTheme()
         Catch ex As Exception
-            Func.LogData("ApplySlimScrollBarTheme", ex)
+            Common.Func.LogData("ApplySlimScrollBarTheme", ex)
         End Try
     End Sub
     Private Sub ToggleHideScrollbarControl(val As Boolean, Optional useTimer As Boolean = True)
@@ -410,7 +409,7 @@ Partial Public Class frmMail
                 Me.StartScrollbarTimer(val)
             End If
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
     Private Sub ShowScrollBars(sender As Object, e As EventArgs)
@@ -418,7 +417,7 @@ Partial Public Class frmMail
             Dim dgv As DataGridView = GetActiveGrid()
             CheckMouseInsideGrid()
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
     Private Sub CheckMouseInsideGrid()
@@ -443,7 +442,7 @@ Partial Public Class frmMail
                 End If
             End If
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
 #End Region
@@ -471,7 +470,7 @@ Partial Public Class frmMail
             frm.Show()
             frm.BringToFront()
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
 #End Region
@@ -572,7 +571,7 @@ Partial Public Class frmMail
                 End Select
             End If
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
     Public Class CDataGridViewComparer
@@ -605,7 +604,7 @@ Partial Public Class frmMail
                     Return 0
                 End If
             Catch ex As Exception
-                Func.LogData(ex)
+                Common.Func.LogData(ex)
             End Try
             Return 0
         End Function

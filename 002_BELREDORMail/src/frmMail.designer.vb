@@ -44,7 +44,7 @@ Partial Class frmMail
     Me.lblDeleteMail = New System.Windows.Forms.Label()
     Me.lblAddMail = New System.Windows.Forms.Label()
     Me.picBottomLoading = New System.Windows.Forms.PictureBox()
-    Me.txtSearch = New BELREDOR.Mail.FlatTextBox()
+    Me.txtSearch = New BELREDOR.Common.FlatTextBox()
     Me.pnlTop.SuspendLayout()
     Me.tlpMail.SuspendLayout()
     Me.pnlMailbtn.SuspendLayout()

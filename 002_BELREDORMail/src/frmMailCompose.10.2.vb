@@ -359,7 +359,7 @@ Partial Public Class frmMailCompose
     End Sub
 
 
-    Public Function GetHtmlHeaderStyle() As String
+    Public Function GetHtmlHeaderStyle() As String Implements Plugin.IMailForm.GetHtmlHeaderStyle
         Try
             ' The "p {...}" rule is passed as an argument because literal braces in a format
             ' string would need escaping. On an exception the function returns Nothing.

@@ -10,12 +10,16 @@ Imports System.Text.RegularExpressions
 Partial Public Class frmMailCompose
     Inherits BELREDOR.Plugin.Details
     Implements BELREDOR.Plugin.IMailForm
+    ' Column indexes of dgvUsers (one TextAndImage column).
+    Private Enum Col
+        TextBefore
+    End Enum
     ''' <summary>
     ''' Escape closes only when CanCloseMe(True) allows it. Enter is swallowed so the recipient box
     ''' neither beeps nor takes a new line. Down hands focus to the suggestion grid. Any exception
     ''' is logged, not raised.
     ''' </summary>
-    Private Sub txtMailUsers_KeyDown(sender As Object, e As KeyEventArgs)
+    Private Sub txtMailUsers_KeyDown(sender As Object, e As KeyEventArgs) Handles txtMailUsers.KeyDown
         Try
             If e.KeyCode = Keys.Escape Then
                 If Not CanCloseMe(True) Then
@@ -40,7 +44,7 @@ Partial Public Class frmMailCompose
             LogData(ex)
         End Try
     End Sub
-    Private Sub txtMailUsers_LostFocus(sender As Object, e As EventArgs)
+    Private Sub txtMailUsers_LostFocus(sender As Object, e As EventArgs) Handles txtMailUsers.LostFocus
         ' While the suggestion grid is showing, focus has usually gone to the grid, so the typed
         ' text is not resolved yet. Empty text is never resolved.
         If dgvUsers.Visible Then Return
@@ -48,11 +52,11 @@ Partial Public Class frmMailCompose
             GetMailuserskey()
         End If
     End Sub
-    Private Sub txtMailUsers_TextChanged(sender As Object, e As EventArgs)
+    Private Sub txtMailUsers_TextChanged(sender As Object, e As EventArgs) Handles txtMailUsers.TextChanged
 
     End Sub
 
-    Private Sub txtSubject_GotFocus(sender As Object, e As EventArgs)
+    Private Sub txtSubject_GotFocus(sender As Object, e As EventArgs) Handles txtSubject.GotFocus
         dgvUsers.Visible = False
     End Sub
 
@@ -122,7 +126,7 @@ Partial Public Class frmMailCompose
             dgvUsers.AllowUserToAddRows = False
 
             ' The image-and-text column is inserted at index 0, ahead of any designer columns.
-            Dim textImageColumn As TextAndImageColumn = New TextAndImageColumn(TextAndImageType.TextBefore)
+            Dim textImageColumn As TextAndImageColumn = New TextAndImageColumn(TextAndImageType.Plain)
             textImageColumn.Image = My.Resources.useronline1
             textImageColumn.DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleLeft
             textImageColumn.ReadOnly = True
@@ -254,7 +258,7 @@ Partial Public Class frmMailCompose
             LogData(ex)
         End Try
     End Sub
-    Private Sub tbrPresetMsg_Click(sender As Object, e As EventArgs)
+    Private Sub tbrPresetMsg_Click(sender As Object, e As EventArgs) Handles tbrPresetMsg.Click
         ShowPresetMsgInMenu()
         Me.mnuPresetMsg.Show(tsMailCompose, New Point(0, 30))
     End Sub
@@ -318,7 +322,7 @@ Partial Public Class frmMailCompose
         End Try
     End Sub
 
-    Private Sub tbrEmotion_Click(sender As Object, e As EventArgs)
+    Private Sub tbrEmotion_Click(sender As Object, e As EventArgs) Handles tbrEmotion.Click
         Me.Focus()
         emo = New Emoji(Me)
         emo.Show()
@@ -338,7 +342,7 @@ Partial Public Class frmMailCompose
         End Try
     End Sub
 
-    Private Sub pnlAnnline_Paint(sender As Object, e As PaintEventArgs) Handles pnlToolStripLine.Paint
+    Private Sub pnlAnnline_Paint(sender As Object, e As PaintEventArgs) Handles pnlToolStripLine.Paint, pnlAttach.Paint, pnlSubject.Paint, pnlto.Paint, pnlCC.Paint
         Try
             Dim pnl As Panel = CType(sender, Panel)
             DrawLine(pnl, e)
@@ -359,11 +363,11 @@ Partial Public Class frmMailCompose
         End Try
 
     End Sub
-    Private Sub pnlCC_MouseEnter(sender As Object, e As EventArgs)
+    Private Sub pnlCC_MouseEnter(sender As Object, e As EventArgs) Handles pnlCC.MouseEnter
 
     End Sub
 
-    Private Sub pnlcenter_Paint(sender As Object, e As PaintEventArgs)
+    Private Sub pnlcenter_Paint(sender As Object, e As PaintEventArgs) Handles pnlcenter.Paint
 
         If Me.Text.Equals("Announcement") Then
             DrawLine(pnlcenter, e)
@@ -519,7 +523,7 @@ Partial Public Class frmMailCompose
         End Try
     End Sub
 
-    Private Sub txtSubject_KeyDown(sender As Object, e As KeyEventArgs)
+    Private Sub txtSubject_KeyDown(sender As Object, e As KeyEventArgs) Handles txtSubject.KeyDown
         Try
             ' Ctrl+Alt is excluded so AltGr combinations, which report both keys, still type
             ' characters.
@@ -560,7 +564,7 @@ Partial Public Class frmMailCompose
         End Try
     End Sub
 
-    Private Sub lblTo_Paint(sender As Object, e As PaintEventArgs)
+    Private Sub lblTo_Paint(sender As Object, e As PaintEventArgs) Handles lblTo.Paint
         Try
             Using drawFont As New Drawing.Font(lblTo.Font.Name, lblTo.Font.Size, FontStyle.Regular)
                 ' Tag "MD" draws btn_sel2 and "MH" draws btn_unsel2. Any other value, including ""
@@ -598,7 +602,7 @@ Partial Public Class frmMailCompose
             LogData(ex)
         End Try
     End Sub
-    Private Sub lblCc_Paint(sender As Object, e As PaintEventArgs)
+    Private Sub lblCc_Paint(sender As Object, e As PaintEventArgs) Handles lblCc.Paint
         Try
             Using drawFont As New Drawing.Font(lblCc.Font.Name, lblCc.Font.Size, FontStyle.Regular)
                 If lblCc.Tag = "MD" Then

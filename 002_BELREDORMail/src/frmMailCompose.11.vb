@@ -8,7 +8,7 @@ Imports System.Text.RegularExpressions
 
 Partial Public Class frmMailCompose
     Inherits BELREDOR.Plugin.Details
-    Implements Plugin.IMailForm
+    Implements Plugin.IMailForm, Plugin.IDetailCommon
 
 
 #Region "Control Event"
@@ -168,7 +168,7 @@ Partial Public Class frmMailCompose
         End Try
     End Sub
 
-    Private Sub mnuCopyUsers_Click(sender As System.Object, e As System.EventArgs)
+    Private Sub mnuCopyUsers_Click(sender As System.Object, e As System.EventArgs) Handles mnuCopyUsers.Click
         Try
             Dim result As String
 
@@ -232,12 +232,12 @@ Partial Public Class frmMailCompose
                 fileName = String.Format("{0}{1}", newFilename, ext)
             End If
 
-            If File.Exists(Path.Combine(MAIL_SENT_PATH, fileName)) Then
+            If IO.File.Exists(Path.Combine(MAIL_SENT_PATH, fileName)) Then
                 ' A trailing "(n)" is stripped before numbering. A clash on "report(2).pdf"
                 ' then tries "report(1).pdf", "report(2).pdf" and so on, not
                 ' "report(2)(1).pdf". Only the base name is matched; the extension is kept
                 ' apart.
-                Dim regEx As Match = Regex.Match(newFilename, "^(?<Filename>.*)\((?<Number>\d*)\)$", RegexOptions.IgnoreCase)
+                Dim regEx As Match = System.Text.RegularExpressions.Regex.Match(newFilename, "^(?<Filename>.*)\((?<Number>\d*)\)$", RegexOptions.IgnoreCase)
                 If regEx.Success Then
                     newFilename = regEx.Groups("Filename").Value
                 End If
@@ -253,7 +253,7 @@ Partial Public Class frmMailCompose
                     Else
                         fileName = String.Format("{0}({1}){2}", newFilename, cnt, ext)
                     End If
-                Loop While File.Exists(Path.Combine(MAIL_SENT_PATH, fileName))
+                Loop While IO.File.Exists(Path.Combine(MAIL_SENT_PATH, fileName))
             End If
             ' With no clash, the original name is used, or the truncated one if the base was
             ' over 50 characters.
@@ -261,7 +261,7 @@ Partial Public Class frmMailCompose
 
             ' File.Copy does not overwrite. A file created between the existence check and
             ' this call makes the copy fail, and then the source path is returned instead.
-            File.Copy(sourceFullPath, result)
+            IO.File.Copy(sourceFullPath, result)
         Catch ex As Exception
             Call LogData(ex)
             result = sourceFullPath
@@ -638,11 +638,11 @@ Partial Public Class frmMailCompose
         mnuMail.AutoClose = True
     End Sub
 
-    Private Sub ParentContextMenu_MouseEnter(sender As Object, e As EventArgs)
+    Private Sub ParentContextMenu_MouseEnter(sender As Object, e As EventArgs) Handles mnuToGroup.MouseEnter, mnuChatGroups.MouseEnter
         mnuMail.AutoClose = False
     End Sub
 
-    Private Sub ParentContextMenu_MouseLeave(sender As Object, e As EventArgs)
+    Private Sub ParentContextMenu_MouseLeave(sender As Object, e As EventArgs) Handles mnuToGroup.MouseLeave, mnuChatGroups.MouseLeave
         mnuMail.AutoClose = True
     End Sub
     ''' <summary>

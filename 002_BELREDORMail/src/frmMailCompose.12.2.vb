@@ -81,7 +81,7 @@ Partial Class frmMailCompose
         End Try
     End Sub
 
-    Private Sub mnuRemoveFile_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuRemoveFile_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuRemoveFile.Click
         Try
             lsvAttach.Items.Remove(_lvw)
             ' Once the last attachment is removed, hide the attachment panel and recompute the top
@@ -138,7 +138,7 @@ Partial Class frmMailCompose
         End Try
     End Sub
 
-    Private Sub txtMail_DragDrop(ByVal sender As Object, ByVal e As DragEventArgs)
+    Private Sub txtMail_DragDrop(ByVal sender As Object, ByVal e As DragEventArgs) Handles txtMail.DragDrop
         ' Drops are ignored while the host blocks files.
         If _host.IsFileBlock Then Return
         Dim files() As String
@@ -173,11 +173,11 @@ Partial Class frmMailCompose
 
     End Sub
 
-    Private Sub txtMail_GotFocus(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub txtMail_GotFocus(ByVal sender As Object, ByVal e As EventArgs) Handles txtMail.GotFocus
         dgvUsers.Visible = False
     End Sub
 
-    Private Sub txtMail_KeyDown(ByVal sender As Object, ByVal e As KeyEventArgs)
+    Private Sub txtMail_KeyDown(ByVal sender As Object, ByVal e As KeyEventArgs) Handles txtMail.KeyDown
         Try
             If e.Alt = True Then
 
@@ -212,7 +212,7 @@ Partial Class frmMailCompose
         End Try
     End Sub
 
-    Private Sub txtMail_MouseDown(ByVal sender As Object, ByVal e As MouseEventArgs)
+    Private Sub txtMail_MouseDown(ByVal sender As Object, ByVal e As MouseEventArgs) Handles txtMail.MouseDown
         Try
             If e.Button = Windows.Forms.MouseButtons.Right Then
                 mnuCopySend.Visible = True
@@ -228,6 +228,7 @@ Partial Class frmMailCompose
         Catch ex As System.Exception
         End Try
     End Sub
+    Private strTooLong As Boolean
 
     Private Sub CheckLength()
         Try
@@ -281,7 +282,7 @@ Partial Class frmMailCompose
         End Try
     End Sub
 
-    Private Sub txtMail_PreviewKeyDown(ByVal sender As Object, ByVal e As PreviewKeyDownEventArgs)
+    Private Sub txtMail_PreviewKeyDown(ByVal sender As Object, ByVal e As PreviewKeyDownEventArgs) Handles txtMail.PreviewKeyDown
         Try
             If e.Alt = True Then
 
@@ -367,7 +368,7 @@ Partial Class frmMailCompose
         End Try
     End Sub
 
-    Private Sub mnuDeleteSend_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuDeleteSend_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuDeleteSend.Click
         txtMail.SelectedText = ""
     End Sub
 
@@ -423,7 +424,7 @@ Partial Class frmMailCompose
         End Try
     End Sub
 
-    Private Sub txtMail_TextChanged(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub txtMail_TextChanged(ByVal sender As Object, ByVal e As EventArgs) Handles txtMail.TextChanged, txtMail.Resize
         Try
             If Not Me.Created Then Return
 
@@ -445,7 +446,7 @@ Partial Class frmMailCompose
                 Dim usr As UserInfo = UserServices.GetUser(_uid)
                 ' When files are not kept on the server, the sender must be online to serve the
                 ' file. An unknown user (Nothing) does not block the request.
-                If usr IsNot Nothing AndAlso (usr.UserStatus = UserStatus.OfflineUser OrElse usr.UserStatus = UserStatus.NeverLogin) Then
+                If usr IsNot Nothing AndAlso (usr.UserStatus = UserStatus.Offline OrElse usr.UserStatus = UserStatus.Inactive) Then
                     MessageBox.Show(String.Format("{0} " & ChangeLanguageForText("is not online! Try again later"), usr.Name), PRODUCT_NAME)
                     Exit Sub
                 End If

@@ -21,9 +21,6 @@ Partial Public Class frmMailCompose
 
 #End Region
 
-    <System.Runtime.InteropServices.DllImport("shell32.dll", EntryPoint:="ExtractAssociatedIcon", CharSet:=System.Runtime.InteropServices.CharSet.Auto)> _
-    Public Shared Function ExtractAssociatedIcon(ByVal hInst As IntPtr, ByVal iconPath As System.Text.StringBuilder, ByRef index As Short) As IntPtr
-    End Function
 
     Private Sub ControlsDoubleBuffered()
         Try

@@ -90,7 +90,7 @@ Partial Public Class frmMailCompose : Inherits Details : Implements IMailForm
                         If groupUserList IsNot Nothing Then
                             ' A member row with a GroupName stands for a nested group and
                             ' contributes that name; otherwise it contributes its ServerUserID.
-                            _usersKey = (From cgu In groupUserList Select IIf(String.IsNullOrEmpty(cgu.GroupName), cgu.ServerUserID, cgu.GroupName).ToString).ToList
+                            _usersKey = (From cgu In groupUserList Select key = IIf(String.IsNullOrEmpty(cgu.GroupName), cgu.ServerUserID, cgu.GroupName).ToString).ToList
                             count = _usersKey.Count
                         End If
                         Dim mUser As New MailUser

@@ -86,7 +86,7 @@ Partial Public Class frmMailCompose
           ' An entry is handled as a group when it contains "(" or matches no user.
           If arrUser(i).Contains("(") OrElse username.Count = 0 Then
             If UserServices.GetGroup(arrUser(i)) Is Nothing Then
-              cgName = Func.ConvertToGroupName(arrUser(i))
+              cgName = Common.Func.ConvertToGroupName(arrUser(i))
             Else
               cgName = arrUser(i)
             End If
@@ -325,7 +325,7 @@ Partial Public Class frmMailCompose
       End If
 
       ' The body is HTML-encoded before it is written to the log.
-      replyformat = Func.HttpHtmlEncode(txtMail.Text.Trim())
+      replyformat = Common.Func.HttpHtmlEncode(txtMail.Text.Trim())
 
 
 
@@ -522,7 +522,7 @@ Partial Public Class frmMailCompose
 
     pk.Type = MessageType.Plugin
     pk.Body = mail
-    pk.Id = Func.GetUniqueAlphaNumericID()
+    pk.Id = Common.Func.GetUniqueAlphaNumericID()
     pk.SetAttribute(Command.cmd, 8)
     pk.SetAttribute("messageid", _messageId)
     pk.SetAttribute(Command.pluginid, PLUGIN_ID)

@@ -20,9 +20,6 @@ Imports System.Runtime.InteropServices
 Partial Public Class frmMailCompose
     Inherits BELREDOR.Plugin.Details
 
-    <DllImport("shell32.dll", CharSet:=CharSet.Auto)> _
-    Public Shared Function ExtractAssociatedIcon(ByVal hInst As IntPtr, ByVal iconPath As StringBuilder, ByRef index As Short) As IntPtr
-    End Function
 
 #Region "Public Functions"
     ''' <summary>

@@ -44,7 +44,7 @@ Partial Public Class frmMailCompose
             BELREDOR.Common.Func.LogData(ex)
         End Try
     End Sub
-    Private Sub TtextChanged(ByVal txtb As BELREDOR.Mail.FlatTextBox)
+    Private Sub TtextChanged(ByVal txtb As BELREDOR.Common.FlatTextBox)
         Try
             Dim cnt As Integer = 0
             Dim sval As String = Trim(txtb.TBox.Text)

@@ -10,7 +10,6 @@ Partial Public Class frmMailDisplay
     Inherits BELREDOR.Plugin.Details
 
 #Region "Declaration"
-    Dim TogUsers As String
 
 #End Region
 

@@ -132,7 +132,7 @@ Partial Public Class frmMailDisplay
 
                 msgmail = ReplaceEmojiSymbolToImage(msgmail)
                 Me.LoadWebrMailforDisplayMail()
-                webrMail.Document.Body.InnerHtml = "<div  style='" & txtformat & "'>" & msgmail & "</div><br />"
+                If webrMail.Document?.Body IsNot Nothing Then webrMail.Document.Body.InnerHtml = "<div  style='" & txtformat & "'>" & msgmail & "</div><br />"
                 _messageId = messageid
 
                 If mail.FilesAttached Is Nothing Then mail.FilesAttached = ""
@@ -271,7 +271,7 @@ Partial Public Class frmMailDisplay
                 msgmail = msgmail.ReplaceRegisteredSign()
 
                 Me.LoadWebrMailforDisplayMail()
-                webrMail.Document.Body.InnerHtml = "<div style='" & txtformat & "'>" & msgmail & "</div><br />"
+                If webrMail.Document?.Body IsNot Nothing Then webrMail.Document.Body.InnerHtml = "<div style='" & txtformat & "'>" & msgmail & "</div><br />"
 
                 If mail.FilesAttached Is Nothing Then mail.FilesAttached = ""
 

@@ -24,17 +24,11 @@ Partial Public Class frmMailDisplay
 
     Dim _ctxt As FlatTextBox
 
-    Dim _cgname As String
-    Dim _chatgroupusers As String
-    Dim _chatgroup As String
-    Dim _ccchatgroup As String
 
     Dim _fMail As BELREDOR.Mail.frmMail
     Dim _currentUser As UserInfo
     Dim _mldate As DateTime
     Dim _mailreadusers As String
-    Dim _files As String ''Filename to send
-    Dim _messageId As String
     Dim _mailServersList As VB.Collection
     Dim _touserkey As String
     Private Sub GetUserkeys()
@@ -81,7 +75,7 @@ Partial Public Class frmMailDisplay
                         ' A name that is not a known group is first converted through
                         ' Func.ConvertToGroupName.
                         If UserServices.GetGroup(selUserInfoArray(kk)) Is Nothing Then
-                            Gupname = Func.ConvertToGroupName(selUserInfoArray(kk))
+                            Gupname = Common.Func.ConvertToGroupName(selUserInfoArray(kk))
                         Else
                             Gupname = selUserInfoArray(kk)
                         End If
@@ -91,7 +85,7 @@ Partial Public Class frmMailDisplay
 
                         Try
                         Catch ex As Exception
-                            Func.LogData(ex)
+                            Common.Func.LogData(ex)
                         End Try
 
                         If ccgroups.Contains(Gupname) AndAlso Not ccnames.Contains(Gupname) Then
@@ -229,7 +223,7 @@ Partial Public Class frmMailDisplay
                 _cgname &= _ccchatgroupusers
             End If
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
     ''' <summary>
@@ -255,7 +249,7 @@ Partial Public Class frmMailDisplay
     ''' Relies on a "getemojicode" script in the loaded page. It returns the input unchanged when
     ''' there is no document, the script returns empty, or the call throws.
     ''' </summary>
-    Public Function ReplaceEmojiToCode(htm As String) As String
+    Public Function ReplaceEmojiToCode(htm As String) As String Implements IMailForm.ReplaceEmojiToCode
         Dim rhtm As String = htm
         Try
             If webrMail.Document IsNot Nothing Then
@@ -273,7 +267,7 @@ Partial Public Class frmMailDisplay
     ''' <summary>
     ''' Same contract as ReplaceEmojiToCode, using the page's "getemojiunicode" script.
     ''' </summary>
-    Public Function ReplaceEmojiCodeToUniCode(htm As String) As String
+    Public Function ReplaceEmojiCodeToUniCode(htm As String) As String Implements IMailForm.ReplaceEmojiCodeToUniCode
         Dim rhtm As String = htm
         Try
             If webrMail.Document IsNot Nothing Then
@@ -310,7 +304,7 @@ Partial Public Class frmMailDisplay
 
             SendMail()
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
             UpdateErrorStatus(ex.Message)
         End Try
     End Sub
@@ -409,7 +403,7 @@ Partial Public Class frmMailDisplay
 
             UserServices.SendMessage(omsg)
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
     Private Sub SendMail()
@@ -464,7 +458,7 @@ Partial Public Class frmMailDisplay
                             UStatus = alluserinfos.Where(Function(x) x.Key = toUserKey).FirstOrDefault().UserStatus
                             ' Invisible is reported the same as Offline. An entry reads "key|F"
                             ' for offline users or "key|O" otherwise.
-                            If UStatus = UserStatus.Offline OrElse UStatus = UserStatus.Invisible Then
+                            If UStatus = UserStatus.Offline OrElse UStatus = UserStatus.Inactive Then
                                 _uStatus = "F"
                             Else
                                 _uStatus = "O"
@@ -493,7 +487,7 @@ Partial Public Class frmMailDisplay
             ToDoTask.Add(_currentUser.Key, _mailServersList, _files, GetXmppMessage(), _messageId)
             SendMailToUser()
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
             UpdateErrorStatus(ex.Message)
         End Try
     End Sub
@@ -529,7 +523,7 @@ Partial Public Class frmMailDisplay
                     ' VB.Collection is 1-based, so vdata(1) is the first user key. Every key in
                     ' the group shares one server, so the first stands for all.
                     toServerKey = ModCommon.ServerKey(vdata(1).ToString())
-                    For Each mail In vdata
+                    For Each mail As Object In vdata
                         If Not String.IsNullOrEmpty(mail) AndAlso Not mail.Equals(_currentUser.Key) Then
                             xmlsends.AppendFormat("{0};", ModCommon.UserID(mail.ToString))
                         End If
@@ -552,7 +546,7 @@ Partial Public Class frmMailDisplay
             Next
             CloseMe()
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
             UpdateErrorStatus(ex.Message)
         End Try
     End Sub
@@ -577,7 +571,7 @@ Partial Public Class frmMailDisplay
             mdate = mdate.Replace(" ", "")
             Return mdate
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Function
 
@@ -593,7 +587,7 @@ Partial Public Class frmMailDisplay
             txt.TBox.Clear()
             txt.Focus()
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
     Private Sub lstUsers_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
@@ -608,7 +602,7 @@ Partial Public Class frmMailDisplay
         Try
 
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
     ''' <summary>
@@ -667,7 +661,7 @@ Partial Public Class frmMailDisplay
             If Not IsVScrollVisible(pContent.Handle) Then pnlTop.Height = GetComposeHeight(False)
             pContent.ResumeLayout()
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
 End Class

@@ -86,7 +86,7 @@ Partial Public Class frmMailDisplay
             End If
             WebPrint.ShowPrintDialog()
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
 #End Region
@@ -133,7 +133,7 @@ Partial Public Class frmMailDisplay
                 IO.File.WriteAllText(sfdAnnounce.FileName, sRTF.ToString)
             End If
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
 #End Region
@@ -154,7 +154,7 @@ Partial Public Class frmMailDisplay
                 _host.ShowDetailForm(frmMC, False, False)
             End If
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
 #End Region
@@ -174,7 +174,7 @@ Partial Public Class frmMailDisplay
                 _host.ShowDetailForm(frmMC, False, False)
             End If
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
 #End Region
@@ -200,7 +200,7 @@ Partial Public Class frmMailDisplay
                                 ' into {"a.txt","b.pdf",""} and k runs 0 to 1.
                                 For k As Integer = 0 To UBound(filelist) - 1
                                     If Not filelist(k).Trim.Equals("") Then
-                                        DeleteFile(mpath + "\" + filelist(k))
+                                        Common.Func.DeleteFile(mpath + "\" + filelist(k))
                                     End If
                                 Next
                             End If
@@ -213,7 +213,7 @@ Partial Public Class frmMailDisplay
                 _host.CloseTab("M_" + _msgid, False)
             End If
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
 
@@ -227,7 +227,7 @@ Partial Public Class frmMailDisplay
                 DeleteMail(_fMail.dgvMailInbox, _mailInboxPath)
             End If
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
 #End Region
@@ -264,7 +264,7 @@ Partial Public Class frmMailDisplay
             ' Opens the menu 20 pixels below the top-left of the arrow label.
             mnuToolBar.Show(lblDArrow, New Point(0, 20))
         Catch ex As Exception
-            Func.LogData(ex)
+            Common.Func.LogData(ex)
         End Try
     End Sub
 
@@ -286,7 +286,7 @@ Partial Public Class frmMailDisplay
                     ' For announcements the copy is a move: the source file is deleted once
                     ' copied.
                     If Not IsMail() Then
-                        DeleteFile(filePath)
+                        Common.Func.DeleteFile(filePath)
                     End If
                 Catch ex As Exception
                     LogData(ex)
@@ -532,10 +532,10 @@ Partial Public Class frmMailDisplay
 
             ' A non-zero _clickcc sends the chosen group to the CC list instead of the To list.
             If _clickcc = 0 Then
-                strUsers = AddMailUserBox(menutemp.Text, isCC)
+                AddMailUserBox(menutemp.Text, isCC)
             Else
                 isCC = True
-                strUsers = AddMailUserBox(menutemp.Text, isCC)
+                AddMailUserBox(menutemp.Text, isCC)
             End If
             ' The check mark shows that this group has already been added.
             menutemp.Checked = True

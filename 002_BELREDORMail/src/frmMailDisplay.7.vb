@@ -50,7 +50,7 @@ Partial Public Class frmMailDisplay
 
             Me.AllowDrop = True
 
-            Dim tindex As New TextAndImageColumn(TextAndImageType.Icon)
+            Dim tindex As New TextAndImageColumn(TextAndImageType.Plain)
             tindex.Image = My.Resources.useronline1
 
             tindex.DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleLeft
@@ -576,7 +576,7 @@ Partial Public Class frmMailDisplay
                 Dim wayfmUser As UserInfo = UserServices.GetUser(_uid)
                 If wayfmUser IsNot Nothing Then
                     Dim status As UserStatus = wayfmUser.UserStatus
-                    If status = UserStatus.Offline OrElse status = UserStatus.OffLineNA Then
+                    If status = UserStatus.Offline OrElse status = UserStatus.Inactive Then
                         MessageBox.Show(String.Format("{0} " & ModCommon.ChangeLanguageForText("is not online! Try again later"), wayfmUser.Name), BELREDOR.Common.Modcommon.PRODUCT_NAME)
                         Exit Sub
                     End If

@@ -138,7 +138,7 @@ Partial Public Class frmMailDisplay
                 fileName = String.Format("{0}{1}", fileNameWithOutExt, fileExt)
             End If
 
-            If File.Exists(Path.Combine(MAIL_SENT_PATH, fileName)) Then
+            If IO.File.Exists(Path.Combine(MAIL_SENT_PATH, fileName)) Then
                 ' A name that already ends in "(n)" loses that suffix before numbering, so
                 ' "report(3)" retries as "report(1)", "report(2)" and so on rather than
                 ' "report(3)(1)".
@@ -156,10 +156,10 @@ Partial Public Class frmMailDisplay
                     Else
                         fileName = String.Format("{0}({1}){2}", fileNameWithOutExt, intReturn, fileExt)
                     End If
-                Loop Until Not File.Exists(Path.Combine(MAIL_SENT_PATH, fileName))
+                Loop Until Not IO.File.Exists(Path.Combine(MAIL_SENT_PATH, fileName))
             End If
             destinationFull = Path.Combine(MAIL_SENT_PATH, fileName)
-            File.Copy(sourceFullPath, destinationFull)
+            IO.File.Copy(sourceFullPath, destinationFull)
         Catch ex As Exception
             Func.LogData(ex)
             ' On any failure the source path is returned, so callers always get a usable path,
@@ -473,7 +473,7 @@ Partial Public Class frmMailDisplay
                     _lvw = localItem.Item
                     ' The menu opens only for attachments already on disk. _lvw keeps the clicked
                     ' item for the menu handlers.
-                    If File.Exists(_lvw.Tag) Then
+                    If IO.File.Exists(_lvw.Tag) Then
                         If Not ENABLE_LOG_AND_FILE_STORAGE_IN_LOCAL Then
                             ' Open Folder is only ever hidden here, never shown again, when local
                             ' file storage is disabled.
@@ -493,7 +493,7 @@ Partial Public Class frmMailDisplay
             ' SelectedItems(0) throws when nothing is selected; that exception is logged.
             Dim fullPath As String = lsvFiles.SelectedItems(0).Tag
             Dim fileName As String = Path.GetFileName(fullPath)
-            If File.Exists(fullPath) Then
+            If IO.File.Exists(fullPath) Then
                 System.Diagnostics.Process.Start(fullPath)
             Else
                 ' A file that is not on disk is downloaded by name instead of opened.
@@ -509,7 +509,7 @@ Partial Public Class frmMailDisplay
         Try
             Dim fullPath As String = lsvFiles.SelectedItems(0).Tag
             Dim fileName As String = Path.GetFileName(fullPath)
-            If File.Exists(fullPath) Then
+            If IO.File.Exists(fullPath) Then
                 ' Explorer's /select opens the folder with the file highlighted. The path is
                 ' quoted so spaces survive.
                 Dim argument As String = "/select, """ & fullPath & """"
@@ -635,19 +635,19 @@ Partial Public Class frmMailDisplay
                     Dim ext = Path.GetExtension(filePath).ToLower()
                     If Array.IndexOf(audioExtensions, ext) >= 0 Then
                         ' Ensure file exists
-                        If Not String.IsNullOrEmpty(tagPath) AndAlso Not File.Exists(tagPath) Then
+                        If Not String.IsNullOrEmpty(tagPath) AndAlso Not IO.File.Exists(tagPath) Then
                             ' Try the folder in the list's Tag
                             Dim tagFolder = If(lsvFiles.Tag IsNot Nothing, lsvFiles.Tag.ToString(), "")
                             If Not String.IsNullOrEmpty(tagFolder) Then
                                 Dim folderCombine = Path.Combine(tagFolder, Path.GetFileName(tagPath))
-                                If File.Exists(folderCombine) Then
+                                If IO.File.Exists(folderCombine) Then
                                     tagPath = folderCombine
                                 End If
                             End If
                         End If
 
                         ' Add to queue if file exists
-                        If Not String.IsNullOrEmpty(tagPath) AndAlso File.Exists(tagPath) Then
+                        If Not String.IsNullOrEmpty(tagPath) AndAlso IO.File.Exists(tagPath) Then
                             _audioQueue.Add(tagPath)
                         End If
                     End If

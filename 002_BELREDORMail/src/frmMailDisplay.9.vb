@@ -142,12 +142,12 @@ Partial Public Class frmMailDisplay
 
             Dim filePath As String = _audioQueue(index)
             If Not System.IO.File.Exists(filePath) Then
-                LogData("Audio file not found on disk: " & filePath)
+                Common.Func.LogData("Audio file not found on disk: " & filePath)
                 StopAudioPlayback()
                 Return
             End If
 
-            LogData("PlayAudio[" & index & "]: " & filePath)
+            Common.Func.LogData("PlayAudio[" & index & "]: " & filePath)
 
             ' Try DirectShow first, then fall back to NAudio if DirectShow fails
             If Not TryPlayWithDirectShow(filePath, index) Then
@@ -203,7 +203,7 @@ Partial Public Class frmMailDisplay
             StartAudioTimer()
             Return True
         Catch ex As Exception
-            LogData("NAudio failed: " & ex.Message)
+            Common.Func.LogData("NAudio failed: " & ex.Message)
             CleanupNAudio()
             Return False
         End Try
@@ -218,7 +218,7 @@ Partial Public Class frmMailDisplay
             ' exception, which sends playback to the NAudio fallback.
             Dim t As Type = Type.GetTypeFromCLSID(New Guid("E436EBB3-524F-11CE-9F53-0020AF0BA770"), False)
             If t Is Nothing Then
-                LogData("DS: quartz.dll FilterGraph not registered")
+                Common.Func.LogData("DS: quartz.dll FilterGraph not registered")
                 Return False
             End If
             step_ = "CreateInstance"
@@ -246,7 +246,7 @@ Partial Public Class frmMailDisplay
             Return True
         Catch ex As Exception
             ' The HRESULT is written as 8 hex digits, so negative codes print without a sign.
-            LogData("DS failed at [" & step_ & "]: " & ex.Message & " (0x" & Marshal.GetHRForException(ex).ToString("X8") & ")")
+            Common.Func.LogData("DS failed at [" & step_ & "]: " & ex.Message & " (0x" & Marshal.GetHRForException(ex).ToString("X8") & ")")
             ' Any partly built graph is released, so the NAudio attempt and later tracks start
             ' clean.
             CleanupDirectShow()

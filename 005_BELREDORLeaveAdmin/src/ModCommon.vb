@@ -148,6 +148,11 @@ Module ModCommon
         Public Const CUSTOM As String = "CU"
     End Class
 
+    ' The plug-in message type (mt) of a leave status packet; the calendar sends the same call with 5.
+    Friend Enum CPLType As Short
+        Comment = 5
+    End Enum
+
 #End Region
 
 End Module

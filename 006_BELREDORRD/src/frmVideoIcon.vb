@@ -11,14 +11,35 @@ Imports System.Drawing.Imaging
 ''' </summary>
 Public Class frmVideoIcon
 
-    <DllImport("user32.dll")> _
-    Protected Shared Function ShowWindow(ByVal hWnd As IntPtr, ByVal flags As Integer) As Boolean
+    <DllImport("user32.dll", EntryPoint:="ShowWindow")> _
+    Private Shared Function ShowWindowNative(ByVal hWnd As IntPtr, ByVal flags As Integer) As Boolean
     End Function
-    <DllImport("user32.dll")> _
-    Protected Shared Function SetWindowPos(ByVal hWnd As IntPtr, ByVal hWndInsertAfter As Integer, _
+    <DllImport("user32.dll", EntryPoint:="SetWindowPos")> _
+    Private Shared Function SetWindowPosNative(ByVal hWnd As IntPtr, ByVal hWndInsertAfter As Integer, _
                                            ByVal X As Integer, ByVal Y As Integer, _
                                            ByVal cx As Integer, ByVal cy As Integer, _
                                            ByVal uFlags As UInteger) As Boolean
+    End Function
+
+    ' Where user32 is missing (Mono), the form itself is shown, or placed topmost.
+    Protected Shared Function ShowWindow(ByVal hWnd As IntPtr, ByVal flags As Integer) As Boolean
+        Try
+            Return ShowWindowNative(hWnd, flags)
+        Catch ex As TypeLoadException
+            Control.FromHandle(hWnd).Visible = True
+            Return True
+        End Try
+    End Function
+    Protected Shared Function SetWindowPos(ByVal hWnd As IntPtr, ByVal hWndInsertAfter As Integer, ByVal X As Integer, ByVal Y As Integer, _
+                                           ByVal cx As Integer, ByVal cy As Integer, ByVal uFlags As UInteger) As Boolean
+        Try
+            Return SetWindowPosNative(hWnd, hWndInsertAfter, X, Y, cx, cy, uFlags)
+        Catch ex As TypeLoadException
+            Dim frm = CType(Control.FromHandle(hWnd), Form)
+            frm.TopMost = True
+            frm.SetBounds(X, Y, cx, cy)
+            Return True
+        End Try
     End Function
 
     ''' <summary>

@@ -184,7 +184,7 @@ Public Class Func
             i += 1
             filePath = Path.Combine(folder, String.Format("{0} ({1}){2}", name, i, ext))
         End While
-        Return filePath
+        Return Path.GetFileName(filePath)
     End Function
 
     Public Shared Function ConvertFileUriToLocalPath(ByVal fileUri As String) As String

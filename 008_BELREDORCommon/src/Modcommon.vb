@@ -73,6 +73,7 @@ Public Module Modcommon
 
 #Region "Image"
     Public Function ChangeOpacity(ByVal img As Image, ByVal opacity As Single) As Bitmap
+        If img Is Nothing Then Return Nothing
         Dim bmp As New Bitmap(img.Width, img.Height)
         Using g As Graphics = Graphics.FromImage(bmp)
             Dim matrix As New ColorMatrix() With {.Matrix33 = opacity}

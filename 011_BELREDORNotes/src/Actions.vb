@@ -16,7 +16,7 @@ Public Class Actions
     ''' </summary>
     Public Shared Sub ProcessNotesFile(ByVal fPath As String)
         Try
-            Plugin.NotesActions.ProcessNotesFile(OMDB, fPath)
+            Plugin.NotesActions.ProcessNotesFile(NotesModule.OMDB, fPath)
 
             'check if editing the same note
             Dim frmList = PLUGIN_HOST.GetListForm()
@@ -58,7 +58,7 @@ Public Class Actions
             ' this session's id is skipped, but the event below is raised in both cases.
             If m.GetAttribute("sessionid") <> PLUGIN_HOST.GetSessionID Then
                 'save star note / share note in database
-                SaveStarNotesInDb(OMDB, m.Id, isStar)
+                SaveStarNotesInDb(NotesModule.OMDB, m.Id, isStar)
             End If
 
             EventHandlers.RaiseChangedStarNote(m.Id, isStar)
@@ -91,7 +91,7 @@ Public Class Actions
             Optional ByVal shareNotesUsers As List(Of BELREDOR.OMDB.DTO.NotesUser) = Nothing, Optional ByVal fAddNote As frmAddNote = Nothing)
         Try
             Dim key = ModCommon.GetNotesKey(messageID)
-            Dim note As BELREDOR.OMDB.DTO.Notes = OMDB.GetNoteByMessageID(messageID)
+            Dim note As BELREDOR.OMDB.DTO.Notes = NotesModule.OMDB.GetNoteByMessageID(messageID)
             Dim noteID As Long
             If note IsNot Nothing Then
                 noteID = note.NoteID
@@ -107,7 +107,7 @@ Public Class Actions
             ' check runs.
             Dim fShareNotes As New ShareNotes(noteID, shareNotesUsers)
             If noteID > 0 Then
-                Dim r = OMDB.GetRoleOfNotes(noteID, User.UserServices.GetCurrentUser().UserId, User.UserServices.GetCurrentUser().Name)
+                Dim r = NotesModule.OMDB.GetRoleOfNotes(noteID, User.UserServices.GetCurrentUser().UserId, User.UserServices.GetCurrentUser().Name)
                 ' A note with a remote server id never gets the OK button, whatever the role.
                 ' Owners and unrecognised roles get it, W and R do not.
                 If note.RemoteServerID > 0 Then
@@ -174,10 +174,10 @@ Public Class Actions
             note.Revision = -1
             note.LastModifiedDate = Now
             note.LastModifiedBy = User.UserServices.GetCurrentUser().UserId
-            OMDB.UpdateNote(note)
+            NotesModule.OMDB.UpdateNote(note)
             ' Notes users are only written for notes with RemoteServerID 0.
             If note.RemoteServerID = 0 Then
-                OMDB.AddNotesUser(note.NoteID, shareNotesUsers, isStar, User.UserServices.GetCurrentUser().UserId)
+                NotesModule.OMDB.AddNotesUser(note.NoteID, shareNotesUsers, isStar, User.UserServices.GetCurrentUser().UserId)
             End If
 
             'sync with isync
@@ -194,7 +194,7 @@ Public Class Actions
         Try
             Dim key = ModCommon.GetNotesKey(messageID)
             Dim note As BELREDOR.OMDB.DTO.Notes
-            note = OMDB.GetNoteByMessageID(messageID)
+            note = NotesModule.OMDB.GetNoteByMessageID(messageID)
 
             If note Is Nothing Then Exit Sub
             Dim defaultView = PLUGIN_HOST.GetDefaultView
@@ -250,11 +250,11 @@ Public Class Actions
         End Try
     End Sub
 
-    Private Shared Sub SetDetailActiveWindow(ByVal key As String)
+    Friend Shared Sub SetDetailActiveWindow(ByVal key As String)
         PLUGIN_HOST.SetDetailActiveWindow(key)
     End Sub
 
-    Private Shared Sub ShowDetailScreen(ByVal frm As Plugin.Details, Optional ByVal isBlink As Boolean = False)
+    Friend Shared Sub ShowDetailScreen(ByVal frm As Plugin.Details, Optional ByVal isBlink As Boolean = False)
         PLUGIN_HOST.ShowDetailForm(frm, isBlink, False)
     End Sub
 

@@ -138,4 +138,31 @@ Module ModCommon
         End If
         Return val1
     End Function
+
+    ''' <summary>
+    ''' Saves img once as fileName in the folder path and returns its file URI for a page; "" when it
+    ''' fails. An existing file of that name is reused.
+    ''' </summary>
+    Public Function EmbedImageToSourcePath(ByVal path As String, ByVal img As System.Drawing.Image, ByVal fileName As String) As String
+        Try
+            Dim fullPath As String = IO.Path.Combine(path, fileName)
+            If Not IO.File.Exists(fullPath) Then img.Save(fullPath)
+            Return New Uri(fullPath, True).AbsoluteUri
+        Catch ex As Exception
+            Return ""
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' An img tag showing img, saved as by EmbedImageToSourcePath. needApostropheConvert makes the
+    ''' source safe inside a single-quoted script string.
+    ''' </summary>
+    Public Function EmbedImageToHtmlImage(ByVal path As String, ByVal img As System.Drawing.Image, ByVal fileName As String, Optional ByVal title As String = "", Optional ByVal align As String = "", Optional ByVal size As Integer = 0, Optional ByVal needApostropheConvert As Boolean = False) As String
+        Dim src As String = EmbedImageToSourcePath(path, img, fileName)
+        If needApostropheConvert Then src = BELREDOR.Plugin.Func.ConvertApostrophe(src)
+        Dim tag As String = String.Format("<img src='{0}' title='{1}'", src, title)
+        If align <> "" Then tag &= String.Format(" align='{0}'", align)
+        If size > 0 Then tag &= String.Format(" width='{0}' height='{0}'", size)
+        Return tag & " />"
+    End Function
 End Module

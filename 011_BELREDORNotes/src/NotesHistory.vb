@@ -32,6 +32,14 @@ Public Class NotesHistory
             LogData(ex)
         End Try
     End Sub
+    Private Sub AddHandlers()
+        AddHandler BELREDOR.Plugin.EventHandlers.ReadNotesHistory, AddressOf ThreadLoadNotesHistory
+    End Sub
+
+    Private Sub RemoveHandlers()
+        RemoveHandler BELREDOR.Plugin.EventHandlers.ReadNotesHistory, AddressOf ThreadLoadNotesHistory
+    End Sub
+
     Private Sub ThreadLoadNotesHistory(nHistory As NotesHistoryResponse)
         Try
             If (Me.IsDisposed) Then
@@ -53,7 +61,7 @@ Public Class NotesHistory
             Dim closeimage = EmbedImageToHtmlImage(OM_TEMP_PATH, My.Resources.closegc, "closegc.png", , , , True)
             Dim backimage = EmbedImageToHtmlImage(OM_TEMP_PATH, My.Resources.arrow_back3, "arrow_back3.png", , , , True)
             Dim isCurrentNotesSelected As Boolean
-            Dim currentNotes = OMDB.GetNoteByMessageID(_messageID)
+            Dim currentNotes = NotesModule.OMDB.GetNoteByMessageID(_messageID)
 
             If (currentNotes IsNot Nothing) Then
                 'append history header like back text

@@ -157,7 +157,7 @@ Public Class NotesModule
         End Try
     End Sub
 
-    Sub ProcessIQ(ByVal iq As client.IQ) Implements IModule.ProcessIQ
+    Sub ProcessIQ(ByVal iq As BELREDOR.Packet.protocol.client.IQ)
         Try
             ' Only IQs marked notesasfile are handled here.
             If (Not iq.HasAttribute("notesasfile")) Then
@@ -235,7 +235,7 @@ Public Class NotesModule
     Private Sub AddHandlers()
         Try
             RemoveHandlers()
-            AddHandler EventHandlers.UpdateNotes, AddressOf OnUpdateNotes
+            AddHandler BELREDOR.Plugin.EventHandlers.UpdateNotes, AddressOf OnUpdateNotes
         Catch ex As Exception
             LogData(ex)
         End Try
@@ -243,7 +243,7 @@ Public Class NotesModule
 
     Private Sub RemoveHandlers()
         Try
-            RemoveHandler EventHandlers.UpdateNotes, AddressOf OnUpdateNotes
+            RemoveHandler BELREDOR.Plugin.EventHandlers.UpdateNotes, AddressOf OnUpdateNotes
         Catch ex As Exception
             LogData(ex)
         End Try

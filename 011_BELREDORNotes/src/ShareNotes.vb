@@ -141,7 +141,7 @@ Public Class ShareNotes
             dgvShareNotes.Columns.Clear()
             dgvShareNotes.Tag = "S"
             dgvShareNotes.RowTemplate.Height = 46
-            Dim txtcolumn2 As New TextAndImageColumn(TextAndImageType.PLAINTEXT)
+            Dim txtcolumn2 As New TextAndImageColumn(TextAndImageType.Plain)
             txtcolumn2.HeaderText = "User"
             txtcolumn2.Name = "UserName"
             txtcolumn2.Width = 310
@@ -188,7 +188,7 @@ Public Class ShareNotes
                 dgvShareNotes.Columns.Add(dgvimg)
             Else
 
-                Dim txtcolumn As New TextAndImageColumn(TextAndImageType.PLAINTEXT)
+                Dim txtcolumn As New TextAndImageColumn(TextAndImageType.Plain)
                 txtcolumn.DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleCenter
                 txtcolumn.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
                 txtcolumn.HeaderText = ""
@@ -221,7 +221,7 @@ Public Class ShareNotes
             dgvRole.BorderStyle = BorderStyle.None
             AddHandler dgvRole.Paint, AddressOf DgvRole_Paint
 
-            Dim txtcolumn As New TextAndImageColumn(TextAndImageType.PLAINTEXT)
+            Dim txtcolumn As New TextAndImageColumn(TextAndImageType.Plain)
             txtcolumn.Name = "RoleName"
             txtcolumn.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
             txtcolumn.ReadOnly = True
@@ -319,7 +319,7 @@ Public Class ShareNotes
 
             lblAdd.Text = ChangeLanguageForText("Add")
             dgvUsers.AllowUserToAddRows = False
-            Dim txtcolumn2 As New TextAndImageColumn(TextAndImageType.PLAINTEXT)
+            Dim txtcolumn2 As New TextAndImageColumn(TextAndImageType.Plain)
             txtcolumn2.Image = My.Resources.useronline1
             txtcolumn2.DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleLeft
             txtcolumn2.ReadOnly = True

@@ -13,7 +13,7 @@ Public Class StickyHelper
                           ByVal color As String, ByVal islockedsticky As Boolean)
         ' Failures are logged, not rethrown, so callers cannot tell whether the save happened.
         Try
-            OMDB.UpdateStickyNotes(ToMessageID(key), isSticky, x, y, w, h, color, islockedsticky)
+            NotesModule.OMDB.UpdateStickyNotes(ToMessageID(key), isSticky, x, y, w, h, color, islockedsticky)
         Catch ex As Exception
             LogData(ex)
         End Try
@@ -22,7 +22,7 @@ Public Class StickyHelper
     Shared Function GetNotesMessage(ByVal msgid As String) As String
         ' Any exception returns Nothing without logging.
         Try
-            Return OMDB.GetNoteByMessageID(msgid).Description
+            Return NotesModule.OMDB.GetNoteByMessageID(msgid).Description
         Catch ex As Exception
         End Try
     End Function
@@ -30,7 +30,7 @@ Public Class StickyHelper
 
     Shared Sub SaveStickyMessage(ByVal key As String, ByVal description As String)
         Try
-            OMDB.UpdateStickyNotesMessage(ToMessageID(key), description)
+            NotesModule.OMDB.UpdateStickyNotesMessage(ToMessageID(key), description)
         Catch ex As Exception
             LogData(ex)
         End Try
@@ -78,9 +78,9 @@ Public Class StickyHelper
         Try
             Dim usr As UserInfo = UserServices.GetCurrentUser
             If usr Is Nothing Then Return False
-            Dim lst As List(Of Notes) = OMDB.GetNotesList(usr.UserId, "", usr.Name)
+            Dim lst As List(Of OMDB.DTO.Notes) = NotesModule.OMDB.GetNotesList(usr.UserId, "", usr.Name)
             If lst IsNot Nothing Then
-                For Each item As Notes In lst
+                For Each item As OMDB.DTO.Notes In lst
                     If item.IsStickyNotes = True Then Return True
                 Next
             End If
@@ -95,9 +95,9 @@ Public Class StickyHelper
         Try
             Dim usr As UserInfo = UserServices.GetCurrentUser
             If usr Is Nothing Then Exit Sub
-            Dim lst As List(Of Notes) = OMDB.GetNotesList(usr.UserId, "", usr.Name)
+            Dim lst As List(Of OMDB.DTO.Notes) = NotesModule.OMDB.GetNotesList(usr.UserId, "", usr.Name)
             If lst IsNot Nothing Then
-                For Each item As Notes In lst
+                For Each item As OMDB.DTO.Notes In lst
                     ' A note whose IsStickyNotes is unset counts as sticky here. CheckStickyNotes
                     ' needs an explicit True, so such a note opens a window but does not by itself
                     ' bring up the task bar.

@@ -660,6 +660,16 @@ Partial Public Class StickyNotes
             LogData(ex)
         End Try
     End Sub
+    ''' <summary>Writes the note's document, gives it its styles and scripts, and keeps its DOM document.</summary>
+    Private Sub LoadWebbrowser()
+        BrowserDocumentWrite()
+        LoadStyleSheet(webNote)
+        _htmlDocument = TryCast(webNote.Document?.DomDocument, IHTMLDocument2)
+    End Sub
+
+    Private Sub RemoveWebbrowserControlHandler()
+        _htmlDocument = Nothing
+    End Sub
     Private Sub BrowserDocumentWriteOnly()
         Try
             If webNote.Document IsNot Nothing AndAlso webNote.Document.Body Is Nothing Then

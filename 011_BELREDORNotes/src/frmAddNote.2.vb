@@ -23,7 +23,7 @@ Partial Public Class frmAddNote
             If NoteID = 0 Then
                 Return
             End If
-            Dim note As BELREDOR.OMDB.DTO.Notes = OMDB.GetNote(NoteID)
+            Dim note As BELREDOR.OMDB.DTO.Notes = NotesModule.OMDB.GetNote(NoteID)
             ' A personal note (UserID > 0), or one that cannot be found, keeps full rights and no
             ' role lookup is made.
             If note Is Nothing OrElse note.UserID > 0 Then
@@ -31,7 +31,7 @@ Partial Public Class frmAddNote
                 Return
             End If
             Dim user As BELREDOR.User.UserInfo = UserServices.GetCurrentUser()
-            NotesRole = OMDB.GetRoleOfNotes(NoteID, CInt(user.UserId), user.Name)
+            NotesRole = NotesModule.OMDB.GetRoleOfNotes(NoteID, CInt(user.UserId), user.Name)
             ' "O" may share and edit, "W" may edit but not share, and any other role is read-only.
             Select Case NotesRole
                 Case "O"
@@ -60,7 +60,7 @@ Partial Public Class frmAddNote
                     _havePermission = False
             End Select
 
-            _sharedUserList = OMDB.GetNotesUserList(NoteID)
+            _sharedUserList = NotesModule.OMDB.GetNotesUserList(NoteID)
             ' One user or fewer means only the current user, so the note is treated as not shared.
             If _sharedUserList.Count <= 1 Then
                 lblShare.Image = My.Resources.user3
@@ -307,7 +307,7 @@ Partial Public Class frmAddNote
                 note.IsStickyNotes = _isSticky
                 note.IsLockedStickyNotes = _islockedSticky
                 note.MessageID = GetUniqueAlphaNumericID()
-                note.NoteID = OMDB.AddNote(note)
+                note.NoteID = NotesModule.OMDB.AddNote(note)
                 Me.NoteID = note.NoteID
                 _noteMessageID = note.MessageID
 
@@ -333,7 +333,7 @@ Partial Public Class frmAddNote
                     StickyHelper.ShowStickyNotes(note.MessageID, _islockedSticky, _sharedNote, note.MsgFormat)
                 End If
 
-                OMDB.AddNotesUser(note.NoteID, _sharedUserList, _isStar, UserServices.GetCurrentUser().UserId)
+                NotesModule.OMDB.AddNotesUser(note.NoteID, _sharedUserList, _isStar, UserServices.GetCurrentUser().UserId)
                 If _fNotes IsNot Nothing Then
                     _fNotes.AddNotesToGrid(note.Title, note.Description, _fNotes.dgvNotes.RowCount, note.MessageID, Nothing, False, note.LastModifiedDate, True, 0, note.IsStar.Value)
                 End If
@@ -342,7 +342,7 @@ Partial Public Class frmAddNote
             Else
 
                 If Not String.IsNullOrEmpty(_noteMessageID) Then
-                    note = OMDB.GetNoteByMessageID(_noteMessageID)
+                    note = NotesModule.OMDB.GetNoteByMessageID(_noteMessageID)
                     note.Title = txtSubject.FullText
                     note.Description = webNote.Document.Body.InnerHtml
                     note.LastModifiedDate = Now()
@@ -362,11 +362,11 @@ Partial Public Class frmAddNote
                         note.IsStar = _isStar
                     End If
 
-                    OMDB.UpdateNote(note)
+                    NotesModule.OMDB.UpdateNote(note)
                     ' Sharers are only written back for a shared note that has no remote server
                     ' ID.
                     If _remoteServerID = 0 AndAlso _sharedNote AndAlso _sharedUserList IsNot Nothing Then
-                        OMDB.AddNotesUser(note.NoteID, _sharedUserList, _isStar, UserServices.GetCurrentUser().UserId)
+                        NotesModule.OMDB.AddNotesUser(note.NoteID, _sharedUserList, _isStar, UserServices.GetCurrentUser().UserId)
                     End If
 
 
@@ -745,7 +745,7 @@ Partial Public Class frmAddNote
             ' The shared user list is loaded only when CheckRole has not already filled it.
             ' ResetValues sets it to Nothing.
             If _sharedUserList Is Nothing Then
-                _sharedUserList = OMDB.GetNotesUserList(NoteID)
+                _sharedUserList = NotesModule.OMDB.GetNotesUserList(NoteID)
             End If
 
             Actions.OpenSharedNotesPopup(_noteMessageID, _isStar, _sharedUserList, Me)

@@ -136,9 +136,9 @@ Partial Public Class frmAddNote
 
             Dim isRtl As Boolean
             If String.IsNullOrEmpty(content) Then
-                isRtl = Func.IsRTL()
+                isRtl = Common.Func.IsRTL()
             Else
-                isRtl = If(isFullRTL, Func.IsFullRTL(content), Func.IsRTL(content))
+                isRtl = If(isFullRTL, Common.Func.IsFullRTL(content), Common.Func.IsRTL(content))
             End If
 
             If isRtl Then
@@ -159,9 +159,9 @@ Partial Public Class frmAddNote
         Try
             Dim isRtl As Boolean
             If String.IsNullOrEmpty(content) Then
-                isRtl = Func.IsRTL()
+                isRtl = Common.Func.IsRTL()
             Else
-                isRtl = If(isFullRTL, Func.IsFullRTL(content), Func.IsRTL(content))
+                isRtl = If(isFullRTL, Common.Func.IsFullRTL(content), Common.Func.IsRTL(content))
             End If
             Return isRtl
         Catch ex As Exception
@@ -224,7 +224,7 @@ Partial Public Class frmAddNote
                 ' The database and the list use the trimmed id, while the tab and NotesCollection
                 ' use the full Key.
                 Dim noteid As String = TrimNotesKey(Key)
-                OMDB.DeleteNote(noteid, UserServices.GetCurrentUser().UserId, 0L, "")
+                NotesModule.OMDB.DeleteNote(noteid, UserServices.GetCurrentUser().UserId, 0L, "")
                 _host.CloseTab(Key, False)
                 If _host.NotesCollection.ContainsKey(Key) Then
                     _host.NotesCollection.Remove(Key)
@@ -244,7 +244,7 @@ Partial Public Class frmAddNote
     Private Function GetNotesMessage(ByVal msgid As String) As String
         Dim msg As String
         Try
-            Dim note As OMNote = OMDB.GetNoteByMessageID(msgid)
+            Dim note As OMDB.DTO.Notes = NotesModule.OMDB.GetNoteByMessageID(msgid)
             msg = HTMLToText(note.Description)
         Catch ex As Exception
 

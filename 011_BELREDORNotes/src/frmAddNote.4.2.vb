@@ -42,7 +42,7 @@ Partial Public Class frmAddNote
         End Try
     End Sub
 
-    Private Sub PnlLine_Paint(ByVal sender As Object, ByVal e As PaintEventArgs)
+    Private Sub PnlLine_Paint(ByVal sender As Object, ByVal e As PaintEventArgs) Handles PnlLine.Paint
         Using pen As New Pen(Template.CONTROL_SEP_COLOR, 1.0F)
             ' Height - 1 is the last pixel row inside the panel. For a height of 10 the line is
             ' drawn at y = 9; y = 10 would fall outside.
@@ -63,7 +63,7 @@ Partial Public Class frmAddNote
     End Function
 
     Private Sub webNote_PreviewKeyDown(ByVal sender As Object, _
-    ByVal e As PreviewKeyDownEventArgs)
+    ByVal e As PreviewKeyDownEventArgs) Handles webNote.PreviewKeyDown
         Try
             If e.Alt Then 'windows shortcuts
                 Select Case e.KeyCode
@@ -197,7 +197,7 @@ Partial Public Class frmAddNote
         End Try
     End Sub
 
-    Private Sub mnuprintnotes_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuprintnotes_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuprintnotes.Click
         Try
             Dim printContent As New StringBuilder
             ' The product name is upper-cased for the print header.
@@ -237,7 +237,7 @@ Partial Public Class frmAddNote
     End Sub
 
     Private Sub mnuOrderedList_Click(ByVal sender As Object, _
-    ByVal e As EventArgs)
+    ByVal e As EventArgs) Handles mnuOrderedList.Click
         Try
             webNote.Document.ExecCommand("insertUnorderedList", False, Nothing)
         Catch ex As Exception
@@ -247,7 +247,7 @@ Partial Public Class frmAddNote
     End Sub
 
     Private Sub mnuCheckedList_Click(ByVal sender As Object, _
-    ByVal e As EventArgs)
+    ByVal e As EventArgs) Handles mnuCheckedList.Click
         Try
             webNote.Document.ExecCommand("insertCheckList", False, Nothing)
         Catch ex As Exception
@@ -362,7 +362,7 @@ Partial Public Class frmAddNote
         End Try
     End Sub
 
-    Private Sub webNote_DocumentCompleted(ByVal sender As Object, ByVal e As System.Windows.Forms.WebBrowserDocumentCompletedEventArgs)
+    Private Sub webNote_DocumentCompleted(ByVal sender As Object, ByVal e As System.Windows.Forms.WebBrowserDocumentCompletedEventArgs) Handles webNote.DocumentCompleted
         Try
             ' Sets the baseline once loading finishes, so the first key press is compared against
             ' the loaded text.
@@ -398,61 +398,61 @@ Partial Public Class frmAddNote
         End Try
     End Sub
 
-    Private Sub lblStar_MouseHover(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub lblStar_MouseHover(ByVal sender As Object, ByVal e As EventArgs) Handles lblStar.MouseHover
         If Not _isStar Then
             lblStar.Image = My.Resources.Resources.stary_b
         End If
     End Sub
 
-    Private Sub lblStar_MouseLeave(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub lblStar_MouseLeave(ByVal sender As Object, ByVal e As EventArgs) Handles lblStar.MouseLeave
         If Not _isStar Then
             lblStar.Image = My.Resources.Resources.stary_g
         End If
     End Sub
 
-    Private Sub lblShare_MouseHover(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub lblShare_MouseHover(ByVal sender As Object, ByVal e As EventArgs) Handles lblShare.MouseHover
         If Not _sharedNote Then
             lblShare.Image = My.Resources.Resources.user3_blue
 
         End If
     End Sub
 
-    Private Sub lblShare_MouseLeave(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub lblShare_MouseLeave(ByVal sender As Object, ByVal e As EventArgs) Handles lblShare.MouseLeave
         If Not _sharedNote Then
             lblShare.Image = My.Resources.Resources.user3
 
         End If
     End Sub
 
-    Private Sub lblMoreMenu_MouseHover(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub lblMoreMenu_MouseHover(ByVal sender As Object, ByVal e As EventArgs) Handles lblMoreMenu.MouseHover
         lblMoreMenu.Image = My.Resources.Resources.downarrow2_blue
     End Sub
 
-    Private Sub lblMoreMenu_MouseLeave(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub lblMoreMenu_MouseLeave(ByVal sender As Object, ByVal e As EventArgs) Handles lblMoreMenu.MouseLeave
         lblMoreMenu.Image = My.Resources.Resources.downarrow2
     End Sub
 
-    Private Sub lblCloseSearch_MouseHover(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub lblCloseSearch_MouseHover(ByVal sender As Object, ByVal e As EventArgs) Handles lblCloseSearch.MouseHover
         lblCloseSearch.Image = My.Resources.Resources.closegc1
     End Sub
 
-    Private Sub lblCloseSearch_MouseLeave(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub lblCloseSearch_MouseLeave(ByVal sender As Object, ByVal e As EventArgs) Handles lblCloseSearch.MouseLeave
         lblCloseSearch.Image = My.Resources.Resources.closegc
     End Sub
 
-    Private Sub lblSearchDown_MouseHover(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub lblSearchDown_MouseHover(ByVal sender As Object, ByVal e As EventArgs) Handles lblSearchDown.MouseHover
         lblSearchDown.Image = My.Resources.Resources.downarrow2_blue
     End Sub
 
-    Private Sub lblSearchDown_MouseLeave(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub lblSearchDown_MouseLeave(ByVal sender As Object, ByVal e As EventArgs) Handles lblSearchDown.MouseLeave
         lblSearchDown.Image = My.Resources.Resources.downarrow2
     End Sub
 
-    Private Sub lblSearchUp_MouseHover(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub lblSearchUp_MouseHover(ByVal sender As Object, ByVal e As EventArgs) Handles lblSearchUp.MouseHover
         lblSearchUp.Image = My.Resources.Resources.uparrow2_blue
     End Sub
 
-    Private Sub lblSearchUp_MouseLeave(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub lblSearchUp_MouseLeave(ByVal sender As Object, ByVal e As EventArgs) Handles lblSearchUp.MouseLeave
         lblSearchUp.Image = My.Resources.Resources.uparrow2
     End Sub
 
@@ -476,7 +476,7 @@ Partial Public Class frmAddNote
         Return Clipboard.ContainsText(TextDataFormat.Text)
     End Function
 
-    Private Sub lblStar_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub lblStar_Click(ByVal sender As Object, ByVal e As EventArgs) Handles lblStar.Click
         Try
             ' The flag flips first, so the database and the broadcast receive the new value. For a
             ' new note it changes only locally here.
@@ -574,7 +574,7 @@ Partial Public Class frmAddNote
 
 #Region "Header"
 
-    Private Sub lblHeaderClose_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub lblHeaderClose_Click(ByVal sender As Object, ByVal e As EventArgs) Handles lblHeaderClose.Click
         Try
             CloseNotes(True)
 
@@ -583,7 +583,7 @@ Partial Public Class frmAddNote
         End Try
     End Sub
 
-    Private Sub lblHeaderClose_MouseHover(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub lblHeaderClose_MouseHover(ByVal sender As Object, ByVal e As EventArgs) Handles lblHeaderClose.MouseHover
         Try
             lblHeaderClose.Image = My.Resources.Resources.close_18_red
         Catch ex As Exception
@@ -591,7 +591,7 @@ Partial Public Class frmAddNote
         End Try
     End Sub
 
-    Private Sub lblHeaderClose_MouseLeave(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub lblHeaderClose_MouseLeave(ByVal sender As Object, ByVal e As EventArgs) Handles lblHeaderClose.MouseLeave
         Try
             SetHeaderCloseImage()
         Catch ex As Exception

@@ -67,7 +67,7 @@ Partial Public Class frmAddNote
             MyBase.Key = kkey
             SetTabImage()
             ModCommon.GetNotesKey(kkey)
-            Dim notes As BELREDOR.OMDB.DTO.Notes = OMDB.GetNoteByMessageID(kkey)
+            Dim notes As BELREDOR.OMDB.DTO.Notes = NotesModule.OMDB.GetNoteByMessageID(kkey)
             ' When no note matches kkey, the fields keep their defaults and _noteMessageID
             ' stays unset.
             If notes IsNot Nothing Then
@@ -156,6 +156,24 @@ Partial Public Class frmAddNote
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Writes the editor and print documents, gives them their styles and scripts, and keeps the
+    ''' editor's DOM document. The page's links call ChatScriptHelper through window.external.
+    ''' </summary>
+    Public Sub LoadWebbrowser()
+        BrowserDocumentWrite()
+        webNote.ObjectForScripting = New ChatScriptHelper(Me)
+        LoadStyleSheet(webNote)
+        LoadStyleSheet(webPrint)
+        AppendStyleSheet(webNote)
+        AppendStyleSheet(webPrint)
+        _htmlDocument = TryCast(webNote.Document?.DomDocument, mshtml.IHTMLDocument2)
+    End Sub
+
+    Private Sub RemoveWebbrowserControlHandler()
+        _htmlDocument = Nothing
+    End Sub
+
     Private Sub BrowserDocumentWriteOnly()
         Try
             ' Covers a document that exists but has no body yet.
@@ -210,7 +228,7 @@ Partial Public Class frmAddNote
                     If _host.NotesCollection().ContainsKey(ModCommon.GetNotesKey(mmm)) Then
                         Dim notesKey As String = ModCommon.GetNotesKey(mmm)
                         If notesKey.Equals(Me.Key) Then
-                            Dim notes As BELREDOR.OMDB.DTO.Notes = OMDB.GetNoteByMessageID(mmm)
+                            Dim notes As BELREDOR.OMDB.DTO.Notes = NotesModule.OMDB.GetNoteByMessageID(mmm)
                             ' Unsaved local edits (IsEditnote) trigger a confirmation first.
                             ' Choosing Cancel keeps the local text.
                             If IsEditnote AndAlso MsgBox(String.Format("Your update on '{0}' conflicts. Need to update anyway?", Me.lblTitle.Text), MsgBoxStyle.OkCancel, My.Application.Info.Title) = MsgBoxResult.Cancel Then

@@ -257,7 +257,7 @@ Public Class frmNotes
 
             ' Every cast to NotesTextAndImageCell in this class depends on column 0 being this
             ' column type, in both grids.
-            Dim col As TextAndImageColumn = New TextAndImageColumn(TextAndImageType.NotesText)
+            Dim col As TextAndImageColumn = New TextAndImageColumn(TextAndImageType.Notes)
             col.DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleLeft
             col.ReadOnly = True
             col.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
@@ -270,7 +270,7 @@ Public Class frmNotes
 
             dgvFilterNotes.Tag = "N"
             dgvFilterNotes.CellBorderStyle = DataGridViewCellBorderStyle.SingleHorizontal
-            Dim col1 As TextAndImageColumn = New TextAndImageColumn(TextAndImageType.NotesText)
+            Dim col1 As TextAndImageColumn = New TextAndImageColumn(TextAndImageType.Notes)
             col1.DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleLeft
             col1.ReadOnly = True
             col1.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
@@ -383,8 +383,8 @@ Public Class frmNotes
                     note.UserID = UserServices.GetCurrentUser.UserId
                     ' Each imported note gets a new message ID. The grid and all lookups identify
                     ' notes by this ID.
-                    note.MessageID = GetUniqueAlphaNumericID()
-                    note.NoteID = OMDB.AddNote(note)
+                    note.MessageID = NotesModule.GetUniqueAlphaNumericID()
+                    note.NoteID = NotesModule.OMDB.AddNote(note)
                     AddNotesToGrid(title, description, dgvNotes.RowCount, note.MessageID, , note.IsStickyNotes.Value, , , , note.IsStar.Value)
                 End If
             Next
@@ -396,7 +396,7 @@ Public Class frmNotes
                     DeleteFile(file.FullName)
                 End If
             Next
-            OMDB.UpdateMessageIdForNotes(UserServices.GetCurrentUser.UserId)
+            NotesModule.OMDB.UpdateMessageIdForNotes(UserServices.GetCurrentUser.UserId)
             ' Checked again because the form can close while the import runs on the pool thread.
             If IsDisposed Then Exit Sub
             ReloadNotes()
@@ -420,7 +420,7 @@ Public Class frmNotes
                 ' session. When the local database has no notes, they are requested as a file
                 ' instead of synced.
                 AM_NEW_USER = False
-                Dim count As Integer = OMDB.GetNotesCount
+                Dim count As Integer = NotesModule.OMDB.GetNotesCount
                 If count = 0 Then
                     RequestNotesAsFile()
                     Exit Sub
@@ -484,7 +484,7 @@ Public Class frmNotes
                 End If
 
                 Dim currentUser As UserInfo = UserServices.GetCurrentUser()
-                Dim lst As List(Of OMDB.DTO.Notes) = OMDB.GetNotesList(currentUser.UserId, "", currentUser.Name)
+                Dim lst As List(Of OMDB.DTO.Notes) = NotesModule.OMDB.GetNotesList(currentUser.UserId, "", currentUser.Name)
                 If lst IsNot Nothing Then
                     For Each ns1 As OMDB.DTO.Notes In lst
                         AddNotesToGrid(ns1.Title, ns1.Description, dgvNotes.RowCount, ns1.MessageID, arrmodifiednotes, ns1.IsStickyNotes.Value, ns1.LastModifiedDate, False, ns1.RemoteServerID.Value, ns1.IsStar.Value)
@@ -557,8 +557,8 @@ Public Class frmNotes
             CType(dgvNotes(0, notesc), NotesTextAndImageCell).NotesTitle = notesdetail
             dgvNotes.Rows(notesc).Selected = False
             dgvNotes.Item(0, notesc).Tag = notesid
-            Dim dbNoteId As Integer = OMDB.GetNoteidByMessageID(notesid)
-            Dim lstNotesUser As List(Of NotesUser) = OMDB.GetNotesUserList(dbNoteId)
+            Dim dbNoteId As Integer = NotesModule.OMDB.GetNoteidByMessageID(notesid)
+            Dim lstNotesUser As List(Of NotesUser) = NotesModule.OMDB.GetNotesUserList(dbNoteId)
             ' For a note with more than one user, the star comes from the current user's own
             ' NotesUser entry, and the isstarnote argument is overridden. A single-user note keeps
             ' the argument.
@@ -934,13 +934,13 @@ Public Class frmNotes
 
             'Title (excludes star).
             Dim titleFlags As TextFormatFlags = TextFormatFlags.EndEllipsis Or TextFormatFlags.NoPrefix Or TextFormatFlags.SingleLine
-            If Func.IsRTL(title) Then titleFlags = titleFlags Or TextFormatFlags.RightToLeft Or TextFormatFlags.Right
+            If Common.Func.IsRTL(title) Then titleFlags = titleFlags Or TextFormatFlags.RightToLeft Or TextFormatFlags.Right
             Dim titleRect As New Rectangle(r.X + pad, r.Y + 6, r.Width - pad * 2 - starInset, 19)
             TextRenderer.DrawText(e.Graphics, title, _cardTitleFont, titleRect, NotesCardStyle.TitleColor, Color.Transparent, titleFlags)
 
             'Detail (wrapped preview).
             Dim detailFlags As TextFormatFlags = TextFormatFlags.EndEllipsis Or TextFormatFlags.NoPrefix Or TextFormatFlags.WordBreak
-            If Func.IsRTL(detail) Then detailFlags = detailFlags Or TextFormatFlags.RightToLeft Or TextFormatFlags.Right
+            If Common.Func.IsRTL(detail) Then detailFlags = detailFlags Or TextFormatFlags.RightToLeft Or TextFormatFlags.Right
             Dim metaBandTop As Integer = r.Bottom - 21
             Dim detailTop As Integer = r.Y + 26
             Dim detailHeight As Integer = Math.Max(0, metaBandTop - detailTop - 1)
@@ -998,7 +998,7 @@ Public Class frmNotes
                     ' MultiSelect is False on both grids, so the loop sees at most one row, and
                     ' title and index hold that row afterwards.
                     For Each row In dgv.SelectedRows
-                        OMDB.DeleteNote(dgv(0, row.Index).Tag, currentUserId, 0, "")
+                        NotesModule.OMDB.DeleteNote(dgv(0, row.Index).Tag, currentUserId, 0, "")
                         title = dgv(0, row.Index).Tag
                         index = row.Index
                         key = GetNotesKey(dgv(0, row.Index).Tag)
@@ -1065,7 +1065,7 @@ Public Class frmNotes
             Dim idList As New List(Of Long)()
             Dim currentUserId As Long = UserServices.GetCurrentUser().UserId
             For Each row In dgv.SelectedRows
-                OMDB.DeleteNote(dgv(0, row.Index).Tag, currentUserId, 0, "")
+                NotesModule.OMDB.DeleteNote(dgv(0, row.Index).Tag, currentUserId, 0, "")
                 title = dgv(0, row.Index).Tag
                 index = row.Index
                 key = GetNotesKey(dgv(0, row.Index).Tag)
@@ -1134,7 +1134,7 @@ Public Class frmNotes
             Else
                 dgv = dgvFilterNotes
             End If
-            Return HTMLToText(OMDB.GetNoteByMessageID(dgv(0, rowindex).Tag).Description)
+            Return HTMLToText(NotesModule.OMDB.GetNoteByMessageID(dgv(0, rowindex).Tag).Description)
         Catch ex As Exception
         End Try
     End Function
@@ -1322,9 +1322,9 @@ Public Class frmNotes
             Else
                 msgId = dgvNotes(0, dgvNotes.CurrentRow.Index).Tag
             End If
-            Dim objNotes As OMDB.DTO.Notes = OMDB.GetNoteByMessageID(msgId)
+            Dim objNotes As OMDB.DTO.Notes = NotesModule.OMDB.GetNoteByMessageID(msgId)
             If objNotes IsNot Nothing Then
-                Dim lst As List(Of NotesUser) = OMDB.GetNotesUserList(objNotes.NoteID)
+                Dim lst As List(Of NotesUser) = NotesModule.OMDB.GetNotesUserList(objNotes.NoteID)
                 If lst IsNot Nothing AndAlso lst.Count = 1 AndAlso lst(0).Role = "R" Then
                     Return True
                 End If
@@ -1349,7 +1349,7 @@ Public Class frmNotes
                 msgId = dgvNotes(0, dgvNotes.CurrentRow.Index).Tag
             End If
             Dim userInfo As UserInfo = UserServices.GetCurrentUser()
-            Return OMDB.CheckOwnerRoleOfNotes(msgId, userInfo.UserId, userInfo.Name)
+            Return NotesModule.OMDB.CheckOwnerRoleOfNotes(msgId, userInfo.UserId, userInfo.Name)
         Catch ex As Exception
             LogData(ex)
         End Try
@@ -1915,7 +1915,7 @@ Public Class frmNotes
 
     Private Function LoadViewMode() As String
         Try
-            Dim saved As String = OMDB.GetSettingsValue("NotesView", VIEW_LIST, False)
+            Dim saved As String = NotesModule.OMDB.GetSettingsValue("NotesView", VIEW_LIST, False)
             ' Only "grid" selects grid view, ignoring case and surrounding spaces, so " Grid "
             ' counts. A missing or unknown value, or a read error, gives list view.
             If Not String.IsNullOrEmpty(saved) AndAlso saved.Trim.ToLower = VIEW_GRID Then Return VIEW_GRID
@@ -1927,7 +1927,7 @@ Public Class frmNotes
 
     Private Sub SaveViewMode()
         Try
-            OMDB.SaveSettingstoDB("NotesView", _viewMode)
+            NotesModule.OMDB.SaveSettingstoDB("NotesView", _viewMode)
         Catch ex As Exception
             LogData("SaveViewMode", ex)
         End Try
@@ -2424,8 +2424,8 @@ Public Class frmNotes
     Public Sub ToggleStarNote()
         Try
             If String.IsNullOrEmpty(_messageid) Then Exit Sub
-            Dim notes As OMDB.DTO.Notes = OMDB.GetNoteByMessageID(_messageid)
-            Dim lstnotesuser As List(Of NotesUser) = OMDB.GetNotesUserList(notes.NoteID)
+            Dim notes As OMDB.DTO.Notes = NotesModule.OMDB.GetNoteByMessageID(_messageid)
+            Dim lstnotesuser As List(Of NotesUser) = NotesModule.OMDB.GetNotesUserList(notes.NoteID)
             Dim isStar As Boolean = False
             Dim isSharedNote As Boolean
             If lstnotesuser IsNot Nothing AndAlso lstnotesuser.Count > 1 Then
@@ -2442,7 +2442,7 @@ Public Class frmNotes
                 isStar = Not notes.IsStar.Value
                 isSharedNote = False
             End If
-            SaveStarNotesInDb(OMDB, _messageid, isStar)
+            SaveStarNotesInDb(NotesModule.OMDB, _messageid, isStar)
             UpdateStarNotesInGrid(_messageid, isStar)
             SendStarNotes(_messageid, isStar, isSharedNote)
             RefreshTileView()
@@ -2548,7 +2548,7 @@ Public Class frmNotes
             End If
             Dim objStickynotes As StickyNotes = CType(Util.StickyNotesForms(messageID), StickyNotes)
             If objStickynotes Is Nothing Then
-                Dim objnotes As OMDB.DTO.Notes = OMDB.GetNoteByMessageID(TrimNotesKey(messageID))
+                Dim objnotes As OMDB.DTO.Notes = NotesModule.OMDB.GetNoteByMessageID(TrimNotesKey(messageID))
                 objStickynotes = New StickyNotes(messageID, False, objnotes.IsLockedStickyNotes.Value, "")
                 If STICKY_NOTES_TASK Is Nothing Then ShowSticky(True)
                 objStickynotes.Show()

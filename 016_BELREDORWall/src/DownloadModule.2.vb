@@ -705,6 +705,9 @@ Partial Public Class DownloadModule
 
             startInfo.WindowStyle = ProcessWindowStyle.Hidden
             startInfo.FileName = filename
+            ' Mono: a .bat runs nowhere here; sh runs its command line, with / for \ and the bundled tool (its .exe,
+            ' unzipped without an execute bit) as a script.
+            If Environment.OSVersion.Platform = PlatformID.Unix Then startInfo.FileName = "/bin/sh" : startInfo.Arguments = "-c ""eval sh $(tr '\134' / < \""$0\"")"" """ & filename.Replace("\", "/") & """" : startInfo.UseShellExecute = False
 
             myProcess.StartInfo = startInfo
 

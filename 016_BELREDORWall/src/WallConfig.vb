@@ -332,7 +332,7 @@ Public Class WallConfig
             Me.lstUsers.Columns.Clear()
             Me.lstUsers.Columns.Add("Group", Me.lstUsers.Width - 24, HorizontalAlignment.Left)
             ' No sorting, so the list keeps the GroupName order from the query.
-            Me.lstUsers.Sorting = SortOrder.None
+            Me.lstUsers.Sorting = Windows.Forms.SortOrder.None
             Me.lstUsers.Items.Clear()
 
             For Each grInfo In groups

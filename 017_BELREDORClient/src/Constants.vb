@@ -8,6 +8,7 @@ End Module
 
 Public Enum KnownFolder
     RoamingAppData
+    LocalAppDataLow
 End Enum
 
 Public NotInheritable Class KnownFolders

@@ -8,7 +8,7 @@ Imports OM.Packet
 ''' </summary>
 Public Class DBHelper
     Public Shared OMDB As OMDB.OMRepository
-    Private Shared OMLOGDB As OMDB.OMLogRepository
+    Public Shared OMLOGDB As OMDB.OMLogRepository
     Public Shared Sub Init()
         OMDB = New OMDB.OMRepository(OM_DB_PATH)
         OMLOGDB = New OMDB.OMLogRepository(OM_LOG_DB_PATH)
@@ -100,6 +100,30 @@ Public Class DBHelper
                 ' reaches inserts.
                 OMLOGDB.UpdateFileLogMessage(tableName, filehash, filemode, isOffline, filename, filepath, filesize, imageWidth, imageHeight, errorMessage)
             End If
+        Catch ex As Exception
+            BELREDOR.Common.Func.LogData(ex)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Records a sent ("S") or received ("R") mail (002) in the month table of its date. The typed
+    ''' recipients (usersText) and the priority have no column there and are not kept.
+    ''' </summary>
+    Public Shared Sub SaveMailLog(createdTime As Date, userID As Long, type As String, toName As String, fromName As String, messageID As String, message As String, filesAttached As String, filesAttachedPath As String, subject As String, ccName As String, usersText As String, msgFormat As String, readUsers As String, isUnread As Boolean, remoteServerID As Long, Optional priority As String = "")
+        Try
+            OMLOGDB.InsertFileTable(CStr(GetTableName(createdTime)), New UserLog With {.CreatedTime = ToStandardDateString(createdTime), .UserID = userID, .Type = type, .ToName = toName, .FromName = fromName, .MessageID = messageID, .Message = message, .FilesAttached = filesAttached, .Files_Attached_Path = filesAttachedPath, .Subject = subject, .CCname = ccName, .MsgFormat = msgFormat, .readusers = readUsers, .IsUnread = isUnread, .IsMail = True, .RemoteServerID = remoteServerID})
+        Catch ex As Exception
+            BELREDOR.Common.Func.LogData(ex)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Records an announcement (002) like a mail; a notification sent through the API keeps its color
+    ''' and title. usersText and isLatestAnnouncement are not kept.
+    ''' </summary>
+    Public Shared Sub SaveAnnouncementLog(createdTime As Date, userID As Long, type As String, toName As String, fromName As String, messageID As String, message As String, filesAttached As String, filesAttachedPath As String, usersText As String, isApiNotify As Boolean, apiColor As String, apiTitle As String, msgFormat As String, remoteServerID As Long, isLatestAnnouncement As Boolean)
+        Try
+            OMLOGDB.InsertFileTable(CStr(GetTableName(createdTime)), New UserLog With {.CreatedTime = ToStandardDateString(createdTime), .UserID = userID, .Type = type, .ToName = toName, .FromName = fromName, .MessageID = messageID, .Message = message, .FilesAttached = filesAttached, .Files_Attached_Path = filesAttachedPath, .IsApiNotify = isApiNotify, .ApiColor = apiColor, .ApiTitle = apiTitle, .MsgFormat = msgFormat, .IsAnnouncement = True, .RemoteServerID = remoteServerID})
         Catch ex As Exception
             BELREDOR.Common.Func.LogData(ex)
         End Try
@@ -216,7 +240,7 @@ End Class
 ''' </summary>
 Public Class MessageFileCollection
     Private Shared _hasMessageFile As Boolean
-    Private Shared _messageFileDict As New BELREDOR.Client.SafeDictionary(Of String, MessageFile)
+    Private Shared _messageFileDict As New BELREDOR.ValvaTec.SafeDictionary(Of String, MessageFile)
 
     Public Shared ReadOnly Property HasUsers As Boolean
         Get

@@ -1596,7 +1596,7 @@ Public Class FileTransfer
     Private Sub SendStreamHostUsedResponse(ByVal sh As StreamHost, ByVal iq As protocol.client.IQ)
 
         Try
-            Dim siIq As New advanced.ByteStreamIq(protocol.client.IqType.result, _from)
+            Dim siIq As New advanced.ByteStreamIq(protocol.client.IqType.result) With {.To = _from}
             siIq.ID = iq.ID
             siIq.Query.StreamHostUsed = New StreamHostUsed(sh.Jid)
             siIq.SetAttribute("hash", _hash)

@@ -32,6 +32,8 @@ Public Interface IPlugin
     Property CreatedDate As Date
     Property IsPopupView As Boolean
     Property Host As IPluginHost
+    ''' <summary>The client's data folder, under which the detail form keeps its files.</summary>
+    Property RootPath As String
 End Interface
 
 ''' <summary>Notes sync with the server, over its HTTP API (ApiSyncServer) or over chat messages (SocketSyncServer).</summary>

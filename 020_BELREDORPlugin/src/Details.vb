@@ -118,7 +118,7 @@ Public Class Details : Inherits frmBorder : Implements IPlugin
 #Region "Props"
     Protected Property _listForm As List
     Protected Property _defaultView As Boolean
-    Protected Property _rootPath As String
+    Protected Property _rootPath As String Implements IPlugin.RootPath
 #End Region
 
     Sub New()

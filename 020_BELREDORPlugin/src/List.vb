@@ -49,7 +49,7 @@ Public Class List
 
     Protected Property _defaultView As Boolean
 
-    Protected Property _rootPath As String
+    Protected Property _rootPath As String Implements Packet.IPlugin.RootPath
 
     Public Sub New()
         InitializeComponent()

@@ -10,6 +10,8 @@ Public Interface IPlugin
     Property AlertDarkIcon As Image
     Property SelectedAlertIcon As Image
     Property Host As IPluginHost
+    ''' <summary>The client's data folder, under which the list form keeps its files.</summary>
+    Property RootPath As String
 End Interface
 
 ''' <summary>The client program as a plug-in list window sees it: the list forms call the client host's members.</summary>

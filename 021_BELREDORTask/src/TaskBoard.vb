@@ -1225,7 +1225,7 @@ Public Class TaskBoard
             Dim dueStatusReturnValue As String
             Dim preTaskStatus As String
             Dim currentUserID As Long = UserServices.GetCurrentUserID()
-            Dim recentUserKeys As List(Of String) = PLUGIN_HOST.GetNewRecentUserKeys()
+            Dim recentUserKeys As String() = PLUGIN_HOST.GetNewRecentUserKeys()
             Dim currentDate As String = Now.Date.ToString("yyyyMMdd")
 
             Dim addTaskCountValue() As String = Nothing

@@ -151,7 +151,7 @@ Public Class TaskDetail
         Try
             ' Unregistered so the key can be reused by another window.
             CollectionHelper.DeleteTask(Key)
-            TaskEventHandlers.RaiseUnselectTab(ServerTaskID, "")
+            TaskEventHandlers.RaiseUnselectTab(ServerTaskID)
             RemoveHandlers()
         Catch ex As Exception
             LogData(ex)

@@ -24,6 +24,7 @@ Public Class TaskModule : Implements IModule
         Try
             ' Reset here so that only a later MoreDelayExecute marks the delayed work as done.
             IS_MORE_DELAY_EXECUTION_DONE = False
+            APP_TEMP_PATH = tempAppdataPath
 
             ModCommon.Init(appDataPath)
             OM_DB_PATH = omDBPath

@@ -646,7 +646,7 @@ Friend NotInheritable Class APIActions
             SIHandler.WriteFileLog(gCOMPANYID, fromObjectConnection, fromUser, toObj, siIQ, isToChatRoom, isConference, False, filedesc, toServerIsNothing, False, userID, fromDisplayName)
 
         Catch ex As Exception
-            AppendFile(ex)
+            BELREDOR.ValvaTec.Func.AppendFile(ex)
         End Try
     End Sub
 
@@ -665,7 +665,7 @@ Friend NotInheritable Class APIActions
 
         Catch ex As Exception
             ' On failure the name is returned unchanged.
-            AppendFile(ex)
+            BELREDOR.ValvaTec.Func.AppendFile(ex)
         End Try
 
         Return filename

@@ -1147,7 +1147,7 @@ Public Class ASActions
             Dim svr As BELREDOR.OMUser.User = RemoteASCollection.GetApplicationServer(serverKey)
 
             If svr IsNot Nothing Then
-                CType(svr, RemoteAS).Send(msg)
+                CType(svr, BELREDOR.VelneLix.RemoteAS).Send(msg)
             ElseIf msg.GetType.Equals(GetType(protocol.client.Message)) Then
                 StoreOfflineMessage(u, msg)
             End If
@@ -1186,7 +1186,7 @@ Public Class ASActions
             Dim vals As String() = Strings.Split(msg.Body, "^")
             Dim port As String = vals(0)
             Dim serverKey As String = vals(1)
-            Dim svr As New RemoteAS(raddress, port, serverKey)
+            Dim svr As New BELREDOR.VelneLix.RemoteAS(raddress, port, serverKey)
 
             Func.AppendFile(String.Format("{0} {1} {2} - Login Success.", raddress, port, serverKey))
 

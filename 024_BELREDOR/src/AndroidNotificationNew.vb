@@ -32,12 +32,12 @@ Class AndroidNotificationNew
             ' Options are read on every send, so changed values apply without a restart. An empty
             ' option keeps the previous value, which is Shared across all instances and later
             ' calls.
-            Dim tmp = GetOption("AndroidServerKey", "")
+            Dim tmp = ConfigOpt.GetOption("AndroidServerKey", "")
             If tmp <> "" Then
                 ApiKey = tmp
             End If
 
-            tmp = GetOption("AndroidSenderID", "")
+            tmp = ConfigOpt.GetOption("AndroidSenderID", "")
             If tmp <> "" Then
                 ApiSenderID = tmp
             End If
@@ -45,7 +45,7 @@ Class AndroidNotificationNew
             Dim request As HttpWebRequest = HttpWebRequest.Create("https://fcm.googleapis.com/fcm/send")
             ' A proxy is set only when the WebProxy option is non-empty; otherwise the request
             ' keeps its default proxy.
-            Dim tmps = GetOption("WebProxy", "")
+            Dim tmps = ConfigOpt.GetOption("WebProxy", "")
             If Not String.IsNullOrEmpty(tmps) Then
                 Dim proxy = New WebProxy(tmps)
                 request.Proxy = proxy

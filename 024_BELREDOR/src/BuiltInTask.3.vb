@@ -41,7 +41,7 @@ Partial Public Class BuiltInTask
                 }).ToList()
         Return WebAPIHelper.SerializeObjectToString(otMapUsers)
     End Function
-    Public Function GetLeaveListByTodayTomorrow(Optional grantUsers() As Long = Nothing, Optional nextWorkingDay As Date = Nothing, Optional clientTimeZone As String = "") As List(Of OutputCalendar.UserLeaveArgs) Implements ITask.GetLeaveListByTodayTomorrow
+    Public Function GetLeaveListByTodayTomorrow(Optional grantUsers() As Long = Nothing, Optional nextWorkingDay As Date = #1/1/1900#, Optional clientTimeZone As String = "") As List(Of OutputCalendar.UserLeaveArgs) Implements ITask.GetLeaveListByTodayTomorrow
         Dim oTProjectTask As New OutputCalendar.OTProjectTask
         Dim res = oTProjectTask.GetLeaveListByTodayTomorrow(grantUsers, nextWorkingDay, clientTimeZone)
         Return res
@@ -117,7 +117,7 @@ Partial Public Class BuiltInTask
 
 #Region "ASSIGNEES_RESPONSIBLES"
 
-    Public Function GetDeletedTasks(userID As Long, source As String, Optional syncDate As Date = Nothing) As String Implements ITask.GetDeletedTasks
+    Public Function GetDeletedTasks(userID As Long, source As String, Optional syncDate As Date = #1/1/1900#) As String Implements ITask.GetDeletedTasks
         Dim otDeletedTask As New OutputCalendar.OTDeletedTask()
         Dim otProjectTask As New OutputCalendar.OTProjectTask()
         Dim dtoPT As New OutputCalendar.ProjectTaskDeletedResponse()

@@ -71,7 +71,7 @@ Partial Public Class BuiltInTask
 
         Dim oProject As New OutputCalendar.OTProject
         Dim oProjectArg As OutputCalendar.OTProjectArgs
-        Dim dtoRoom As ChatRoom
+        Dim dtoRoom As BELREDOR.CALTANIA.DTO.ChatRoom
         Dim projectName = String.Empty
 
         oTaskArg = oTask.GetExportProjectTask(taskID)
@@ -103,7 +103,7 @@ Partial Public Class BuiltInTask
     ''' <summary>
     ''' A Nothing room becomes an empty room name.
     ''' </summary>
-    Private Function AssignExportTaskArg(ByVal t As OutputCalendar.OTProjectTaskArgs, ByVal assignee As String, ByVal oTaskUserArgs As List(Of OutputCalendar.OTProjectTaskUserArgs), ByVal dtoRoom As ChatRoom) As Object
+    Private Function AssignExportTaskArg(ByVal t As OutputCalendar.OTProjectTaskArgs, ByVal assignee As String, ByVal oTaskUserArgs As List(Of OutputCalendar.OTProjectTaskUserArgs), ByVal dtoRoom As BELREDOR.CALTANIA.DTO.ChatRoom) As Object
         Dim roomName As String = String.Empty
         If dtoRoom IsNot Nothing Then
             roomName = dtoRoom.RoomName

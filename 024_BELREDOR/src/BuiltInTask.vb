@@ -269,7 +269,7 @@ Partial Public Class BuiltInTask
         End Try
     End Function
 
-    Public Function GetCalendarTasks(pluginID As String, createdBy As Long, source As String, Optional taskMode As String = "", Optional taskKey As String = "", Optional userID As Long = 0, Optional startDate As Date = #1/1/1900#, Optional finishDate As Date = #1/1/1900#, Optional reminderDate As Date = #1/1/1900#, Optional roomKey As String = "", Optional needTodayClosedTasks As Boolean = True, Optional duration As Short = 0, Optional allcount As String = "0", Optional mycount As String = "0", Optional remindercount As String = "0") As String
+    Public Function GetCalendarTasks(pluginID As String, createdBy As Long, source As String, Optional taskMode As String = "", Optional taskKey As String = "", Optional userID As Long = 0, Optional startDate As Date = #1/1/1900#, Optional finishDate As Date = #1/1/1900#, Optional reminderDate As Date = #1/1/1900#, Optional roomKey As String = "", Optional needTodayClosedTasks As Boolean = True, Optional duration As Short = 0, Optional allcount As String = "0", Optional mycount As String = "0", Optional remindercount As String = "0") As String Implements ITask.GetCalendarTasks
         Dim result As CalendarTaskResponse = New CalendarTaskResponse()
         Dim t As New OutputCalendar.OTProjectTask
         Dim tu As New OutputCalendar.OTProjectTaskUsers

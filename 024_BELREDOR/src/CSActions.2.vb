@@ -69,10 +69,10 @@ Partial Public Class CSActions
         End Try
     End Function
 
-    Private Shared Sub SendExpireNotification(user As User, m As Message)
+    Private Shared Sub SendExpireNotification(user As BELREDOR.OMUser.User, m As BELREDOR.Packet.protocol.client.Message)
         Try
             Dim cid As Int64 = gCOMPANYID
-            Dim rm As New Message
+            Dim rm As New BELREDOR.Packet.protocol.client.Message
             ' Body is Mode^Text[^Version], and Mode "A" sends to administrators while anything
             ' else goes to all users. With fewer than two fields, reading s(1) throws and the
             ' exception is logged without sending.

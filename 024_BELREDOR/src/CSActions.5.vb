@@ -23,7 +23,7 @@ Partial Public Class CSActions
             Dim UserID As Integer = modCommon.UserID(vIQ.To)
 
             Dim viq2 As New BELREDOR.Packet.protocol.iq.VcardIq
-            Dim node As Packet.protocol.Element
+            Dim node As BELREDOR.Packet.protocol.Element
             Dim u As BELREDOR.CALTANIA.DTO.User
             Dim photoPath As String
             Dim photofile As String = String.Empty
@@ -50,7 +50,7 @@ Partial Public Class CSActions
             viq2.Id = vIQ.Id
             viq2.To = vIQ.From
             viq2.From = vIQ.To
-            viq2.Type = Packet.protocol.client.IqType.result
+            viq2.Type = BELREDOR.Packet.protocol.client.IqType.result
             If vIQ.HasAttribute("sid") Then
                 viq2.SetAttribute("sid", vIQ.GetAttribute("sid"))
             End If
@@ -84,7 +84,7 @@ Partial Public Class CSActions
             ' field out of the reply, so only missing fields are sent.
             node = vIQ.Vcard.FirstChild
             If node IsNot Nothing Then
-                For Each item As Packet.protocol.Element In node.ChildNodes
+                For Each item As BELREDOR.Packet.protocol.Element In node.ChildNodes
                     Select Case item.TagName
                         Case "NICKNAME"
                             hasNickName = True
@@ -126,52 +126,52 @@ Partial Public Class CSActions
                 ' Photos are stored per company, for example CompanyID 12 with PhotoKey "ab" gives
                 ' gPROFILEPATH\Photos\12\ab.jpg.
                 photoPath = Path.Combine(gPROFILEPATH, String.Format("Photos\{0}", u.CompanyID))
-                viq2.Type = Packet.protocol.client.IqType.result
+                viq2.Type = BELREDOR.Packet.protocol.client.IqType.result
                 If Not hasNickName Then
-                    node = New Packet.protocol.Element("NICKNAME")
+                    node = New BELREDOR.Packet.protocol.Element("NICKNAME")
                     node.Value = u.DisplayName
                     viq2.Vcard.AddChild(node)
                 End If
                 If Not hasGender Then
-                    node = New Packet.protocol.Element("GENDER")
+                    node = New BELREDOR.Packet.protocol.Element("GENDER")
                     node.Value = u.Gender
                     viq2.Vcard.AddChild(node)
                 End If
                 If Not hasGroupName Then
-                    node = New Packet.protocol.Element("GROUPNAME")
+                    node = New BELREDOR.Packet.protocol.Element("GROUPNAME")
                     node.Value = u.GroupName
                     viq2.Vcard.AddChild(node)
                 End If
                 ' Optional text fields are added only when they hold a value, so the client never
                 ' receives empty elements for them.
                 If Not hasMobilePhone AndAlso u.MobilePhone IsNot Nothing AndAlso u.MobilePhone.Length > 0 Then
-                    node = New Packet.protocol.Element("MOBILE_PHONE")
+                    node = New BELREDOR.Packet.protocol.Element("MOBILE_PHONE")
                     node.Value = u.MobilePhone
                     viq2.Vcard.AddChild(node)
                 End If
                 If Not hasEmail AndAlso u.Email IsNot Nothing AndAlso u.Email.Length > 0 Then
-                    node = New Packet.protocol.Element("EMAIL")
+                    node = New BELREDOR.Packet.protocol.Element("EMAIL")
                     node.Value = u.Email
                     viq2.Vcard.AddChild(node)
                 End If
                 If Not hasNotes AndAlso u.Notes IsNot Nothing AndAlso u.Notes.Length > 0 Then
-                    node = New Packet.protocol.Element("TITLE")
+                    node = New BELREDOR.Packet.protocol.Element("TITLE")
                     node.Value = u.Notes
                     viq2.Vcard.AddChild(node)
                 End If
                 If Not hasSystemUserName AndAlso Not String.IsNullOrEmpty(u.SystemUserName) Then
-                    node = New Packet.protocol.Element("USERNAME")
+                    node = New BELREDOR.Packet.protocol.Element("USERNAME")
                     node.Value = u.SystemUserName
                     viq2.Vcard.AddChild(node)
                 End If
                 If Not hasHostName AndAlso Not String.IsNullOrEmpty(u.HostName) Then
-                    node = New Packet.protocol.Element("HOSTNAME")
+                    node = New BELREDOR.Packet.protocol.Element("HOSTNAME")
                     node.Value = u.HostName
                     viq2.Vcard.AddChild(node)
                 End If
 
                 If hasUserStatus AndAlso Not u.IsOnline Then
-                    node = New Packet.protocol.Element("USERSTATUS")
+                    node = New BELREDOR.Packet.protocol.Element("USERSTATUS")
                     node.Value = "F"
                     viq2.Vcard.AddChild(node)
                 End If
@@ -180,7 +180,7 @@ Partial Public Class CSActions
                     ' otherwise. HOSTIP4 always carries the IPv4 address when known, so a client
                     ' with both gets both.
                     If Not String.IsNullOrEmpty(u.HostIP) OrElse Not String.IsNullOrEmpty(u.HostIP6) Then
-                        node = New Packet.protocol.Element("HOSTIP")
+                        node = New BELREDOR.Packet.protocol.Element("HOSTIP")
                         If Not String.IsNullOrEmpty(u.HostIP6) Then
                             node.Value = u.HostIP6
                         Else
@@ -188,14 +188,14 @@ Partial Public Class CSActions
                         End If
                         viq2.Vcard.AddChild(node)
                         If Not String.IsNullOrEmpty(u.HostIP) Then
-                            node = New Packet.protocol.Element("HOSTIP4")
+                            node = New BELREDOR.Packet.protocol.Element("HOSTIP4")
                             node.Value = u.HostIP
                             viq2.Vcard.AddChild(node)
                         End If
                     End If
                 End If
                 If Not hasPhotoKey AndAlso u.UserPhoto IsNot Nothing AndAlso Not String.IsNullOrEmpty(u.UserPhoto.PhotoKey) Then
-                    node = New Packet.protocol.Element("PHOTOKEY")
+                    node = New BELREDOR.Packet.protocol.Element("PHOTOKEY")
                     node.Value = u.UserPhoto.PhotoKey
                     viq2.Vcard.AddChild(node)
                 End If
@@ -206,7 +206,7 @@ Partial Public Class CSActions
                 ' The photo is embedded only when its file exists on disk and the client did not
                 ' already list PHOTO.
                 If Not hasUserStatus AndAlso Not hasPhoto AndAlso IO.File.Exists(photofile) Then
-                    Dim photo As New Packet.protocol.iq.Photo
+                    Dim photo As New BELREDOR.Packet.protocol.iq.Photo
                     Dim imgFormat As ImageFormat = Nothing
                     ' The stored format is matched by substring. A format that matches nothing, or
                     ' a missing format, falls back to JPEG.
@@ -320,7 +320,7 @@ Partial Public Class CSActions
                         Dim strData As String = String.Empty
                         ' The search runs against the online-user snapshot taken once above.
                         ' Offline users match Nothing.
-                        mUser = (From u As MultiUser In mUsers Where u.UserID = item.UserID).FirstOrDefault
+                        mUser = (From u As MultiUser In mUsers Where u.User_Id = item.UserID).FirstOrDefault
                         strData = gOnlineUser.GetOnlineUserStatus(mUser, item)
                         .Append(sPacketIDs(0)).Append("^")
                         .Append(sPacketIDs(3)).Append("^")
@@ -336,7 +336,7 @@ Partial Public Class CSActions
                     For Each item As BELREDOR.CALTANIA.DTO.User In listUserStatus
                         Dim mUser As MultiUser
                         Dim strData As String = String.Empty
-                        mUser = (From u As MultiUser In mUsers Where u.UserID = item.UserID).FirstOrDefault
+                        mUser = (From u As MultiUser In mUsers Where u.User_Id = item.UserID).FirstOrDefault
                         strData = gOnlineUser.GetOnlineUserStatus(mUser, item)
 
                         .Append(sPacketIDs(0)).Append("^")

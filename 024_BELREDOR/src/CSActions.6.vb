@@ -23,7 +23,7 @@ Partial Public Class CSActions
 
 #Region "Plugin"
 
-    Public Shared Sub SendPluginDetails(aServer As ApplicationServer, msg As Message)
+    Public Shared Sub SendPluginDetails(aServer As ApplicationServer, msg As BELREDOR.Packet.protocol.client.Message)
         Try
 
             Dim pluginListName As String = msg.Body
@@ -91,7 +91,7 @@ Partial Public Class CSActions
 
             msg.Swap() : aServer.Send(msg)
         Catch ex As Exception
-            AppendFile("*** Error in FavoriteUsers: ", ex)
+            BELREDOR.ValvaTec.Func.AppendFile("*** Error in FavoriteUsers: ", ex)
         End Try
     End Sub
 
@@ -113,7 +113,7 @@ Partial Public Class CSActions
             Next
             user.Send(iq.ToResult)
         Catch ex As Exception
-            AppendFile("*** Error in SendFavouriteUsers: " & ex.Message)
+            BELREDOR.ValvaTec.Func.AppendFile("*** Error in SendFavouriteUsers: " & ex.Message)
         End Try
     End Sub
 
@@ -133,14 +133,14 @@ Partial Public Class CSActions
             Dim multiUsers As MultiUser() = LSUserCollection.GetMultiUsers
             For Each lu In users
                 listStatus = String.Empty
-                Dim u = multiUsers.Where(Function(ou) ou.UserKey = lu.UserKey OrElse ou.UserId = lu.UserID).FirstOrDefault
+                Dim u = multiUsers.Where(Function(ou) ou.Key = lu.UserKey OrElse ou.User_Id = lu.UserID).FirstOrDefault
                 listStatus = gOnlineUser.GetOnlineUserStatus(u, lu)
                 listStr.Append(lu.UserID).Append("^").Append(lu.UserKey).Append("^").Append(lu.DisplayName).Append("^").Append(lu.GroupName).Append("^").Append(listStatus).Append(vbLf)
             Next
 
             If listStr.Length > 0 Then SendMessgeByBatch(user, MESSAGE_TYPE.USERS, Convert.ToChar(CInt(flag)) & additionalData, destUserKey, listStr.ToString, ";", 30)
         Catch ex As Exception
-            AppendFile("*** Error in SendUsers: " & ex.Message)
+            BELREDOR.ValvaTec.Func.AppendFile("*** Error in SendUsers: " & ex.Message)
         End Try
     End Sub
 
@@ -213,7 +213,7 @@ Partial Public Class CSActions
                 SaveUserStatus(currentUserId, status, , networkID, deviceID, isMobile)
             End If
         Catch ex As Exception
-            AppendFile("ChangeStatus", ex)
+            BELREDOR.ValvaTec.Func.AppendFile("ChangeStatus", ex)
         End Try
     End Sub
 
@@ -230,11 +230,11 @@ Partial Public Class CSActions
 
             SaveUserStatus(currentUserId, status, , networkID, deviceID, isMobile)
         Catch ex As Exception
-            AppendFile(ex)
+            BELREDOR.ValvaTec.Func.AppendFile(ex)
         End Try
     End Sub
 
-    Private Shared Sub UpdateNetworkID(user As User, m As Message)
+    Private Shared Sub UpdateNetworkID(user As User, m As BELREDOR.Packet.protocol.client.Message)
         Dim networkID As Short
         Dim deviceID As String = String.Empty
         Try
@@ -248,7 +248,7 @@ Partial Public Class CSActions
             SendOnlineUserToAll(user, m.From, lsUser, "", True, m.GetAttribute("nsid"), False)
 
         Catch ex As Exception
-            AppendFile("ChangeStatus", ex)
+            BELREDOR.ValvaTec.Func.AppendFile("ChangeStatus", ex)
         End Try
     End Sub
 
@@ -261,7 +261,7 @@ Partial Public Class CSActions
                 .UserStatusId = 0, .UserID = userId, .Status = status, .StatusDate = ToStandardDateString(sTime), .NetworkID = networkID, .DeviceID = deviceID, .IsMobile = isMobile}
             gLS.AddUserStatus(us)
         Catch ex As Exception
-            AppendFile("*** Error in SaveUserStatus: " & ex.Message)
+            BELREDOR.ValvaTec.Func.AppendFile("*** Error in SaveUserStatus: " & ex.Message)
         End Try
     End Sub
 
@@ -294,7 +294,7 @@ Partial Public Class CSActions
                 gLS.UpdateClientKey(data(0), data(1))
             End If
         Catch ex As Exception
-            AppendFile("UpdateClientKey", ex)
+            BELREDOR.ValvaTec.Func.AppendFile("UpdateClientKey", ex)
         End Try
     End Sub
 
@@ -303,7 +303,7 @@ Partial Public Class CSActions
             Dim parts = data.Split("^"c)
             gLS.UpdatePassword(UserID(parts(0)), parts(1))
         Catch ex As Exception
-            AppendFile("*** Error in ChangeUserPassword: " & ex.Message)
+            BELREDOR.ValvaTec.Func.AppendFile("*** Error in ChangeUserPassword: " & ex.Message)
         End Try
     End Sub
 
@@ -330,7 +330,7 @@ Partial Public Class CSActions
             End If
 
         Catch ex As Exception
-            AppendFile("ChangeUserPassword", ex)
+            BELREDOR.ValvaTec.Func.AppendFile("ChangeUserPassword", ex)
         End Try
     End Sub
 
@@ -368,7 +368,7 @@ Partial Public Class CSActions
             m.Body = str.ToString
             m.Swap() : aServer.Send(m)
         Catch ex As Exception
-            AppendFile(ex)
+            BELREDOR.ValvaTec.Func.AppendFile(ex)
         End Try
 
     End Sub
@@ -409,7 +409,7 @@ Partial Public Class CSActions
 
     End Function
 
-    Private Shared Sub SaveRegisterKey(m As Message)
+    Private Shared Sub SaveRegisterKey(m As BELREDOR.Packet.protocol.client.Message)
         Dim registerKey As String
         Dim operatingSystem As String
         Dim voiceRegisterKey As String
@@ -449,7 +449,7 @@ Partial Public Class CSActions
         End Try
     End Sub
 
-    Private Shared Sub ProcessPushNotificationState(msg As Message)
+    Private Shared Sub ProcessPushNotificationState(msg As BELREDOR.Packet.protocol.client.Message)
         Try
 
             Dim userID As Long
@@ -459,16 +459,16 @@ Partial Public Class CSActions
             Dim isOnline = (msg.GetAttribute("online").Equals("1"))
             gLS.UpdateOnlinePushNotification(New DTO.PushNotification() With {.UserID = userID, .RegisterKey = registerKey, .IsOnline = isOnline})
         Catch ex As Exception
-            AppendFile(ex)
+            BELREDOR.ValvaTec.Func.AppendFile(ex)
         End Try
 
     End Sub
 
-    Private Shared Sub UpdateUserToAll(user As User, m As Message)
+    Private Shared Sub UpdateUserToAll(user As User, m As BELREDOR.Packet.protocol.client.Message)
         Try
             UpdateUserToAll(user, m.Body, True)
         Catch ex As Exception
-            AppendFile("UpdateUserToAll", ex)
+            BELREDOR.ValvaTec.Func.AppendFile("UpdateUserToAll", ex)
         End Try
     End Sub
     Public Shared Sub UpdateUserToAll(user As User, details As String, Optional sendToRemoteServer As Boolean = False)
@@ -479,7 +479,7 @@ Partial Public Class CSActions
 
             Dim iqRosterUpdated As RosterIq = New RosterIq
             iqRosterUpdated.Type = client.IqType.set
-            Dim iRosterUpdated As RosterItem = New RosterItem
+            Dim iRosterUpdated As BELREDOR.Packet.protocol.iq.RosterItem = New BELREDOR.Packet.protocol.iq.RosterItem
             iRosterUpdated.Name = d(0)
             iRosterUpdated.Subscription = SubscriptionType.from
             iRosterUpdated.Jid = CreateJID(d(1))
@@ -511,7 +511,7 @@ Partial Public Class CSActions
             'Send to denied users, so already logged in users not see removed or deivced users
             iqRosterUpdated = New RosterIq
             iqRosterUpdated.Type = client.IqType.set
-            iRosterUpdated = New RosterItem
+            iRosterUpdated = New BELREDOR.Packet.protocol.iq.RosterItem
             iRosterUpdated.Subscription = SubscriptionType.remove
             iRosterUpdated.Jid = CreateJID(d(1))
             iqRosterUpdated.Query.AddChild(iRosterUpdated)
@@ -533,7 +533,7 @@ Partial Public Class CSActions
             End If
 
         Catch ex As Exception
-            AppendFile("UpdateUserToAll", ex)
+            BELREDOR.ValvaTec.Func.AppendFile("UpdateUserToAll", ex)
         End Try
     End Sub
 

@@ -18,7 +18,7 @@ Partial Public Class CSActions
       Dim selApp As ApplicationServer = ASCollection.GetApplicationServer(toJid.Server)
       ' No application server for that domain means no notice is sent.
       If selApp Is Nothing Then Return
-      Dim pres As New Message With {.Type = MessageType.headline, .to = toJid}
+      Dim pres As New BELREDOR.Packet.protocol.client.Message With {.Type = MessageType.headline, .to = toJid}
       pres.SetAttribute("mt", Commands.MESSAGE_TYPE.NOTIFICATION)
       pres.SetAttribute("cmd", Commands.NO_SIGNOFF_INACTIVE_USER)
       If Not String.IsNullOrEmpty(sessionID) Then pres.SetAttribute("sid", sessionID)
@@ -31,7 +31,7 @@ Partial Public Class CSActions
 #End Region
 
 #Region "Event Roster"
-  Private Shared Sub DeleteUserToAll(ByVal user As OMUser.User, ByVal m As Message)
+  Private Shared Sub DeleteUserToAll(ByVal user As OMUser.User, ByVal m As BELREDOR.Packet.protocol.client.Message)
     Try
 
       ' Body is a "^"-separated list of user IDs. Each one is added as a roster removal and also
@@ -42,7 +42,7 @@ Partial Public Class CSActions
       Dim roster As New RosterIq With {.Type = BELREDOR.Packet.protocol.client.IqType.set}
 
       For Each sUID As String In tmp
-        Dim s As New iq.RosterItem With {.Subscription = iq.SubscriptionType.remove}
+        Dim s As New BELREDOR.Packet.protocol.iq.RosterItem With {.Subscription = BELREDOR.Packet.protocol.iq.SubscriptionType.remove}
         s.Jid = CreateJID(sUID)
         roster.Query.AddChild(s)
         SendSignoffInactiveUser(s.Jid)
@@ -54,7 +54,7 @@ Partial Public Class CSActions
     End Try
   End Sub
 
-  Private Shared Sub UpdateGroupToAll(ByVal user As OMUser.User, ByVal m As Message)
+  Private Shared Sub UpdateGroupToAll(ByVal user As OMUser.User, ByVal m As BELREDOR.Packet.protocol.client.Message)
     Try
       Dim gID As Long
       Integer.TryParse(m.Body, gID)
@@ -68,7 +68,7 @@ Partial Public Class CSActions
 
       Dim roster As New RosterIq With {.Type = BELREDOR.Packet.protocol.client.IqType.set}
       For Each sUs As DTO.User In tmpList
-        Dim s As New iq.RosterItem With {.Name = sUs.DisplayName, .Subscription = iq.SubscriptionType.both}
+        Dim s As New BELREDOR.Packet.protocol.iq.RosterItem With {.Name = sUs.DisplayName, .Subscription = BELREDOR.Packet.protocol.iq.SubscriptionType.both}
         ' Falls back to UserID when the user has no UserKey.
         s.Jid = CreateJID(IIf(String.IsNullOrEmpty(sUs.UserKey), sUs.UserID, sUs.UserKey), "om")
         s.AddGroup(sUs.GroupName)
@@ -243,8 +243,8 @@ Partial Public Class CSActions
                 CType(args.Data, Presence).To = New Jid(sKey)
               ElseIf objType = GetType(VcardIq) Then
                 CType(args.Data, VcardIq).To = New Jid(sKey)
-              ElseIf objType = GetType(Message) Then
-                CType(args.Data, Message).To = New Jid(sKey)
+              ElseIf objType = GetType(BELREDOR.Packet.protocol.client.Message) Then
+                CType(args.Data, BELREDOR.Packet.protocol.client.Message).To = New Jid(sKey)
               ElseIf objType = GetType(RosterIq) Then
                 CType(args.Data, RosterIq).To = New Jid(sKey)
               End If
@@ -348,7 +348,7 @@ Partial Public Class CSActions
     Dim d As DirectoryInfo
     Dim buf() As Byte
     Dim xstr As String
-    Dim esM As Message
+    Dim esM As BELREDOR.Packet.protocol.client.Message
     Dim rtr As Match
     Dim lengthFile As Long
     Try
@@ -373,7 +373,7 @@ Partial Public Class CSActions
               If esM.Type = MessageType.error Then
                 Dim usID As String = esM.From.Bare.ToString
                 Dim FromApp As ApplicationServer = ASCollection.GetApplicationServer(ServerKey(usID))
-                Dim mackMsg As New Message With {.From = esM.To, .To = esM.From, .XEvent = New BELREDOR.Packet.protocol.x.Event With {.Delivered = True, .Id = esM.Id}}
+                Dim mackMsg As New BELREDOR.Packet.protocol.client.Message With {.From = esM.To, .To = esM.From, .XEvent = New BELREDOR.Packet.protocol.x.Event With {.Delivered = True, .Id = esM.Id}}
                 mackMsg.SetAttribute("ut", CStr(Now.ToUniversalTime))
                 FromApp.Send(XmppPack(Commands.MESSAGE_TYPE.MESSAGE, usID, mackMsg))
               End If
@@ -391,7 +391,7 @@ Partial Public Class CSActions
   End Sub
 #End Region
 
-  Public Shared Function UserLastStatus(ByVal user As ApplicationServer, ByVal m As Message) As Boolean
+  Public Shared Function UserLastStatus(ByVal user As ApplicationServer, ByVal m As BELREDOR.Packet.protocol.client.Message) As Boolean
     Try
       Dim uid As Long = UserID(m.To.Bare)
       Dim uss As DTO.UserStatus = gLS.GetUserLastStatus(uid)
@@ -402,7 +402,7 @@ Partial Public Class CSActions
           result = String.Format("{0}^{1}", UTCFormatDate(uss.StatusDate.Value.ToLocalTime.ToUniversalTime), uss.Status)
         End If
       End If
-      Dim cmr As New Message With {.Type = MessageType.headline}
+      Dim cmr As New BELREDOR.Packet.protocol.client.Message With {.Type = MessageType.headline}
       cmr.SetAttribute("mt", Commands.MESSAGE_TYPE.NOTIFICATION)
       cmr.SetAttribute("cmd", Commands.NO_RECOVER_LAST_STATUS)
       cmr.From = m.To

@@ -49,18 +49,18 @@ Public Class ApplicationServer
     Protected Friend IPAddress As String
     Protected Friend Port As String
     Public IsTempServer As Boolean
-    Protected Overrides Sub OnStreamStart(ByVal sender As OMSockets.OMConnection, ByVal e As BELREDOR.Packet.protocol.Node)
+    Protected Overrides Sub OnStreamStart(ByVal sender As BELREDOR.OMSockets.OMConnection, ByVal e As BELREDOR.Packet.protocol.Node)
 
     End Sub
-    Protected Overrides Sub OnStreamError(ByVal sender As OMSockets.OMConnection, ByVal ex As System.Exception)
+    Protected Overrides Sub OnStreamError(ByVal sender As BELREDOR.OMSockets.OMConnection, ByVal ex As System.Exception)
 
     End Sub
-    Protected Overrides Sub OnStreamEnd(ByVal sender As OMSockets.OMConnection, ByVal e As BELREDOR.Packet.protocol.Node)
+    Protected Overrides Sub OnStreamEnd(ByVal sender As BELREDOR.OMSockets.OMConnection, ByVal e As BELREDOR.Packet.protocol.Node)
 
     End Sub
 
 
-    Protected Overrides Sub OnStreamElement(ByVal sender As OMSockets.OMConnection, ByVal e As BELREDOR.Packet.protocol.Node)
+    Protected Overrides Sub OnStreamElement(ByVal sender As BELREDOR.OMSockets.OMConnection, ByVal e As BELREDOR.Packet.protocol.Node)
         Try
             ' Each element is handled on a thread-pool thread, so elements from one link can be
             ' processed concurrently and not in arrival order.
@@ -77,14 +77,14 @@ Public Class ApplicationServer
         End Try
     End Sub
 
-    Protected Overrides Sub OnReceived(ByVal s As OMSockets.OMConnection, ByVal b() As Byte)
+    Protected Overrides Sub OnReceived(ByVal s As BELREDOR.OMSockets.OMConnection, ByVal b() As Byte)
 
     End Sub
     ''' <summary>
     ''' The link is removed before the server is taken offline, and errors from either step are
     ''' written to the log file instead of propagating.
     ''' </summary>
-    Protected Overrides Sub onDisconnected(ByVal s As OMSockets.OMConnection, ByVal e As System.EventArgs)
+    Protected Overrides Sub onDisconnected(ByVal s As BELREDOR.OMSockets.OMConnection, ByVal e As System.EventArgs)
         Try
             System.Console.WriteLine("Fire AS onDisconnected : " + Key)
             Me.RemoveConnection(s)

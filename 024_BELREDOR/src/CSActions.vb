@@ -58,8 +58,8 @@ Partial Public Class CSActions
         Dim cmd As CAD
         Try
             Dim ut As Type = e.GetType()
-            If ut = GetType(Auth) Then
-                Call Login_Process(CType(user, ApplicationServer), DirectCast(e, Auth))
+            If ut = GetType(BELREDOR.Packet.protocol.stream.Auth) Then
+                Call Login_Process(CType(user, ApplicationServer), DirectCast(e, BELREDOR.Packet.protocol.stream.Auth))
 
             ElseIf ut = GetType(Presence) Then
                 Dim pre As Presence = TryCast(e, Presence)
@@ -97,19 +97,19 @@ Partial Public Class CSActions
                         ChangeStatus(user, pre)
                 End Select
 
-            ElseIf ut = GetType(IQ) OrElse ut = GetType(BindIq) OrElse ut = GetType(RosterIq) OrElse ut = GetType(PubsubIq) OrElse ut = GetType(VcardIq) OrElse ut = GetType(SIIq) Then
+            ElseIf ut = GetType(IQ) OrElse ut = GetType(BELREDOR.Packet.protocol.iq.BindIq) OrElse ut = GetType(BELREDOR.Packet.protocol.iq.RosterIq) OrElse ut = GetType(BELREDOR.Packet.protocol.iq.PubsubIq) OrElse ut = GetType(BELREDOR.Packet.protocol.iq.VcardIq) OrElse ut = GetType(BELREDOR.Packet.protocol.advanced.SIIq) Then
                 Dim iq As IQ = TryCast(e, IQ)
-                If iq.SelectSingleElement(Of Bind)() IsNot Nothing Then
+                If iq.SelectSingleElement(Of BELREDOR.Packet.protocol.iq.Bind)() IsNot Nothing Then
                     'bind connection
-                    UpdateUserResource(user, New BindIq(iq))
-                ElseIf iq.SelectSingleElement(Of Roster)() IsNot Nothing Then
+                    UpdateUserResource(user, New BELREDOR.Packet.protocol.iq.BindIq(iq))
+                ElseIf iq.SelectSingleElement(Of BELREDOR.Packet.protocol.iq.Roster)() IsNot Nothing Then
                     'get all user detail
-                    RosterUsers(user, New RosterIq(iq))
-                ElseIf iq.SelectSingleElement(Of Pubsub)() IsNot Nothing Then
+                    RosterUsers(user, New BELREDOR.Packet.protocol.iq.RosterIq(iq))
+                ElseIf iq.SelectSingleElement(Of BELREDOR.Packet.protocol.iq.Pubsub)() IsNot Nothing Then
                     'save user favorite
-                    SendClientFavouriteUsers(user, New PubsubIq(iq))
-                ElseIf iq.SelectSingleElement(Of Vcard)() IsNot Nothing Then
-                    Dim vcardRequest As New VcardIq(iq)
+                    SendClientFavouriteUsers(user, New BELREDOR.Packet.protocol.iq.PubsubIq(iq))
+                ElseIf iq.SelectSingleElement(Of BELREDOR.Packet.protocol.iq.Vcard)() IsNot Nothing Then
+                    Dim vcardRequest As New BELREDOR.Packet.protocol.iq.VcardIq(iq)
                     Select Case iq.Type
                         Case IqType.get
                             If vcardRequest.HasAttribute("dest") Then
@@ -137,13 +137,13 @@ Partial Public Class CSActions
                     End Select
 
                 Else
-                    If iq.GetType.Equals(GetType(SIIq)) OrElse iq.SelectSingleElement(Of SI)() IsNot Nothing Then
+                    If iq.GetType.Equals(GetType(BELREDOR.Packet.protocol.advanced.SIIq)) OrElse iq.SelectSingleElement(Of BELREDOR.Packet.protocol.advanced.SI)() IsNot Nothing Then
                         ChatRoom.SendFileRequestToSS(user, iq)
                     ElseIf iq.Query IsNot Nothing AndAlso iq.Query.Namespace = "jabber:iq:register" Then
                         'change password
                         ChangeUserPassword(user, iq)
                     Else
-                        If iq.Query IsNot Nothing AndAlso (iq.Query.GetType.Equals(GetType(ByteStream)) OrElse iq.Query.SelectSingleElement(Of StreamHost)() IsNot Nothing) Then
+                        If iq.Query IsNot Nothing AndAlso (iq.Query.GetType.Equals(GetType(BELREDOR.Packet.protocol.advanced.ByteStream)) OrElse iq.Query.SelectSingleElement(Of BELREDOR.Packet.protocol.advanced.StreamHost)() IsNot Nothing) Then
                             ChatRoom.SendStreamHostsToOccupants(iq)
                         ElseIf iq.HasTo AndAlso iq.Query IsNot Nothing AndAlso (iq.Query.Namespace = "http://jabber.org/protocol/muc#owner") Then
                             'get form data
@@ -158,14 +158,14 @@ Partial Public Class CSActions
                                     End If
                                 Case Else
                             End Select
-                        ElseIf iq.SelectSingleElement(Of [Error])() IsNot Nothing AndAlso iq.SelectSingleElement(Of [Error])().Type = ErrorType.cancel Then
+                        ElseIf iq.SelectSingleElement(Of BELREDOR.Packet.protocol.client.Error)() IsNot Nothing AndAlso iq.SelectSingleElement(Of BELREDOR.Packet.protocol.client.Error)().Type = ErrorType.cancel Then
                             ChatRoom.SendCancelFileToOccupants(iq)
                         End If
                     End If
                 End If
 
-            ElseIf ut = GetType(Message) Then
-                Dim msg As Message = DirectCast(e, Message)
+            ElseIf ut = GetType(BELREDOR.Packet.protocol.client.Message) Then
+                Dim msg As BELREDOR.Packet.protocol.client.Message = DirectCast(e, BELREDOR.Packet.protocol.client.Message)
                 Select Case msg.Type
                     Case MessageType.groupchat
                         ChatRoom.SendChatRoomMessage(msg, False)
@@ -191,7 +191,7 @@ Partial Public Class CSActions
         End Try
     End Sub
 
-    Public Shared Sub ProcessData(user As User, flag As UShort, dest As String, cmd As CAD, m As Message)
+    Public Shared Sub ProcessData(user As User, flag As UShort, dest As String, cmd As CAD, m As BELREDOR.Packet.protocol.client.Message)
         Dim sData As String
         Try
             If m.Body IsNot Nothing Then sData = m.Body

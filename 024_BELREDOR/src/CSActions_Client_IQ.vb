@@ -135,7 +135,7 @@ Partial Public Class CSActions
                 End If
             End If
 
-            arg.IQ.Query = New iq.Roster()
+            arg.IQ.Query = New BELREDOR.Packet.protocol.iq.Roster()
             Dim syncPersonalMessageDataTempl As String = ""
             If favoriteUsers IsNot Nothing Then
                 If isSyncPersonalMessage Then
@@ -146,7 +146,7 @@ Partial Public Class CSActions
 
                 For i As Short = 0 To favoriteUsers.Count - 1 Step 1
                     Dim _user As User = favoriteUsers(i)
-                    Dim olUser = allUser.Where(Function(u) u.UserID = _user.UserID AndAlso u.CompanyID = _user.CompanyID).FirstOrDefault
+                    Dim olUser = allUser.Where(Function(u) u.User_Id = _user.UserID AndAlso u.C_Id = _user.CompanyID).FirstOrDefault
 
                     Dim _add As Boolean = False
                     If Not isFullRefresh Then
@@ -175,9 +175,9 @@ Partial Public Class CSActions
                     ' always in the "om" domain.
                     Dim olJID As Jid = CreateJID(IIf(String.IsNullOrEmpty(_user.UserKey), _user.UserID, _user.UserKey), "om")
 
-                    Dim item As iq.RosterItem
+                    Dim item As BELREDOR.Packet.protocol.iq.RosterItem
                     If _add Then
-                        item = New iq.RosterItem()
+                        item = New BELREDOR.Packet.protocol.iq.RosterItem()
                         item.Name = _user.DisplayName
                         item.Subscription = SubscriptionType.both
                         item.Jid = olJID
@@ -253,7 +253,7 @@ Partial Public Class CSActions
 
             'Update status
             data.AppendFormat("{0}{1}", jf, "^")
-            Dim cUser = allUser.Where(Function(u) u.UserID = curUser.UserID AndAlso u.CompanyID = curUser.CompanyID).FirstOrDefault
+            Dim cUser = allUser.Where(Function(u) u.User_Id = curUser.UserID AndAlso u.C_Id = curUser.CompanyID).FirstOrDefault
             Dim cstt As String = gOnlineUser.GetOnlineUserStatus(cUser, curUser) 'online status
             If Not String.IsNullOrEmpty(cstt) Then
                 data.Append(cstt)
@@ -423,7 +423,7 @@ Partial Public Class CSActions
     ''' Builds the same status list as RosterUsers, without roster items, IP range fields or
     ''' personal message sync, and then announces the user's presence.
     ''' </summary>
-    Public Shared Sub SendPresence(ByVal aServer As ApplicationServer, ByVal from As BELREDOR.Packet.Jid, ByVal curUser As User, ByVal e As iq.BindIq)
+    Public Shared Sub SendPresence(ByVal aServer As ApplicationServer, ByVal from As BELREDOR.Packet.Jid, ByVal curUser As User, ByVal e As BELREDOR.Packet.protocol.iq.BindIq)
         Try
 
 
@@ -443,7 +443,7 @@ Partial Public Class CSActions
             If favoriteUsers IsNot Nothing Then
                 For i As Short = 0 To favoriteUsers.Count - 1 Step 1
                     Dim _user As User = favoriteUsers(i)
-                    Dim olUser = allUser.Where(Function(u) u.UserID = _user.UserID AndAlso u.CompanyID = _user.CompanyID).FirstOrDefault
+                    Dim olUser = allUser.Where(Function(u) u.User_Id = _user.UserID AndAlso u.C_Id = _user.CompanyID).FirstOrDefault
                     ' Contacts that are offline and have no valid push registration are left out
                     ' of the status list.
                     If gOnlineUser.IsOfflineUser(olUser, _user) AndAlso (_user.PushNotifications Is Nothing OrElse Not IsValidRegisterKey(_user.UserID, _user.PushNotifications)) Then 'offline
@@ -463,7 +463,7 @@ Partial Public Class CSActions
             End If
             'Update status
             data.AppendFormat("{0}{1}", jf, "^")
-            Dim cUser = allUser.Where(Function(u) u.UserID = curUser.UserID AndAlso u.CompanyID = curUser.CompanyID).FirstOrDefault
+            Dim cUser = allUser.Where(Function(u) u.User_Id = curUser.UserID AndAlso u.C_Id = curUser.CompanyID).FirstOrDefault
             Dim cstt As String = gOnlineUser.GetOnlineUserStatus(cUser, curUser) 'online status
             If Not String.IsNullOrEmpty(cstt) Then
                 data.Append(cstt)

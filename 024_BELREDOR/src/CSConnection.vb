@@ -77,17 +77,17 @@ Public Class CSConnection
 
         End Try
     End Sub
-    Protected Overrides Sub OnStreamStart(sender As OMConnection, e As Packet.protocol.Node)
+    Protected Overrides Sub OnStreamStart(sender As OMConnection, e As BELREDOR.Packet.protocol.Node)
 
     End Sub
     Protected Overrides Sub OnStreamError(ByVal sender As BELREDOR.OMSockets.OMConnection, ByVal ex As System.Exception)
 
     End Sub
 
-    Protected Overrides Sub OnStreamEnd(sender As OMConnection, e As Packet.protocol.Node)
+    Protected Overrides Sub OnStreamEnd(sender As OMConnection, e As BELREDOR.Packet.protocol.Node)
 
     End Sub
-    Protected Overrides Sub OnStreamElement(sender As OMConnection, e As Packet.protocol.Node)
+    Protected Overrides Sub OnStreamElement(sender As OMConnection, e As BELREDOR.Packet.protocol.Node)
         Try
             ' Each element is handled on a thread-pool thread, so two elements that arrive close
             ' together may be processed in either order or at the same time.
@@ -100,7 +100,7 @@ Public Class CSConnection
     ''' Goes through the same thread-pool queue as elements from the socket, so the element is not
     ''' processed before this call returns.
     ''' </summary>
-    Public Sub ProcessStreamElement(e As Packet.protocol.Node)
+    Public Sub ProcessStreamElement(e As BELREDOR.Packet.protocol.Node)
         Try
             OnStreamElement(Nothing, e)
         Catch ex As Exception
@@ -155,21 +155,21 @@ Public Class CSConnection
 
                 ' Checks run in this order: thirduser, then file-transfer SI, then the dest
                 ' fan-out, then single delivery. An IQ with no To is dropped.
-                Case GetType(client.IQ), GetType(iq.RosterIq), GetType(iq.VcardIq), GetType(iq.PubsubIq), GetType(iq.BindIq)
+                Case GetType(client.IQ), GetType(BELREDOR.Packet.protocol.iq.RosterIq), GetType(BELREDOR.Packet.protocol.iq.VcardIq), GetType(BELREDOR.Packet.protocol.iq.PubsubIq), GetType(BELREDOR.Packet.protocol.iq.BindIq)
                     Dim iqEx As IQ = TryCast(e, IQ)
                     If iqEx.[To] IsNot Nothing Then
                         If iqEx.HasAttribute("thirduser") Then
                             PluginAction.SendInternalMessage(iqEx)
                             Return
                         End If
-                        If iqEx.SelectSingleElement(Of Packet.protocol.advanced.SI)() IsNot Nothing Then
+                        If iqEx.SelectSingleElement(Of BELREDOR.Packet.protocol.advanced.SI)() IsNot Nothing Then
                             ASActions.SendToSS(e)
                             Return
                         End If
                         If iqEx.HasAttribute("dest") Then
                             SendtoMultiUsers(iqEx.[To].ToString(), iqEx.GetAttribute("dest"), iqEx)
                         Else
-                            If iqEx.SelectSingleElement(Of iq.Vcard)() IsNot Nothing Then
+                            If iqEx.SelectSingleElement(Of BELREDOR.Packet.protocol.iq.Vcard)() IsNot Nothing Then
                                 If iqEx.HasAttribute("iname2") Then
                                     Dim userExist As Boolean = ASActions.CheckUserExists(iqEx.From.Bare)
                                     ' Set only when iname2 is present. It records whether the
@@ -351,7 +351,7 @@ Public Class CSConnection
                     SendtoMultiUsersWithLog(MESSAGE_TYPE.ChatWithInternalUsers, dest, m)
                 Case MESSAGE_TYPE.ChatWithMultiInternalUsersWithDestAttribute
 
-                    SendtoMultiUsers(DirectCast(m, Packet.protocol.client.Message).[To].ToString(), m.GetAttribute("dest"), m)
+                    SendtoMultiUsers(DirectCast(m, BELREDOR.Packet.protocol.client.Message).[To].ToString(), m.GetAttribute("dest"), m)
                 Case MESSAGE_TYPE.ChatWithMultiInternalUsersWithActivityLog
 
                     ' Despite its name, this flag delivers only to the single dest user.
@@ -603,16 +603,16 @@ Public Class CSConnection
                     ' "Available" or "F" becomes a subscribe presence. Any other value is parsed
                     ' as a ShowType name, case-sensitively. A value that fails to parse leaves
                     ' NONE.
-                    If sp(1) = Packet.protocol.client.ShowType.Available.ToString() OrElse sp(1).Equals("F") Then
-                        p.Type = Packet.protocol.client.PresenceType.subscribe
-                        p.Show = Packet.protocol.client.ShowType.Available
+                    If sp(1) = BELREDOR.Packet.protocol.client.ShowType.Available.ToString() OrElse sp(1).Equals("F") Then
+                        p.Type = BELREDOR.Packet.protocol.client.PresenceType.subscribe
+                        p.Show = BELREDOR.Packet.protocol.client.ShowType.Available
                     Else
-                        p.Type = Packet.protocol.client.PresenceType.available
-                        p.Show = Packet.protocol.client.ShowType.NONE
+                        p.Type = BELREDOR.Packet.protocol.client.PresenceType.available
+                        p.Show = BELREDOR.Packet.protocol.client.ShowType.NONE
                         Try
 
                             If Not String.IsNullOrEmpty(sp(1)) Then
-                                p.Show = System.Enum.Parse(GetType(Packet.protocol.client.ShowType), sp(1))
+                                p.Show = System.Enum.Parse(GetType(BELREDOR.Packet.protocol.client.ShowType), sp(1))
                             End If
                         Catch ex As Exception
                             'Do nothing.
@@ -722,10 +722,10 @@ Public Class CSConnection
             Dim dataArr() As String = Split(data, vbLf)
             Console.WriteLine("Remote LS: " & data)
             Dim singleData() As String
-            Dim rLS As RemoteAS
+            Dim rLS As BELREDOR.VelneLix.RemoteAS
             For Each d As String In dataArr
                 singleData = d.Split("^")
-                rLS = New RemoteAS(singleData(0), CInt(singleData(1)), singleData(2))
+                rLS = New BELREDOR.VelneLix.RemoteAS(singleData(0), CInt(singleData(1)), singleData(2))
 
                 RemoteASCollection.Add(rLS.Key, rLS)
                 rLS.Connect()
@@ -755,7 +755,7 @@ Public Class CSConnection
     ''' Returns True whenever the user is found, even if the user has no open connection. Returns
     ''' False on a null JID, an unknown user or an error.
     ''' </summary>
-    Public Shared Function SendtoSingleUser(ByVal toU As Jid, ByVal e As Packet.protocol.Element) As Boolean
+    Public Shared Function SendtoSingleUser(ByVal toU As Jid, ByVal e As BELREDOR.Packet.protocol.Element) As Boolean
         Try
             If toU Is Nothing Then Return False
             Dim usr As MultiUser = DirectCast(LSUserCollection.GetUser(toU.Bare.ToString), MultiUser)

@@ -138,7 +138,7 @@ Public Class CalendarActions
     Return gICalendar.GetDeletedTaskUsers(taskID, source, whichDate)
   End Function
 
-  Public Shared Function GetTaskDetails(pluginID As String, userID As Long, taskID As Long, source As String, projectID As Long, statusid As Long) As TaskInfo
+  Public Shared Function GetTaskDetails(pluginID As String, userID As Long, taskID As Long, source As String, projectID As Long, statusid As Long) As BELREDOR.Plugin.TaskInfo
     Return gICalendar.GetTaskDetails(userID, taskID, source, projectID, statusid)
   End Function
 

@@ -67,7 +67,7 @@ Public Class CatchFile
     ''' desktop, voice and video cleared when the user lacks the right. The other fields go only
     ''' into dtoClientSettings. The cached file is built on first use or when it is empty.
     ''' </summary>
-    Public Shared Function ReadClientSettings(companyID As Long, user As OMLSDB.DTO.User, ByRef dtoClientSettings As OMLSDB.DTO.ClientSettings) As String
+    Public Shared Function ReadClientSettings(companyID As Long, user As BELREDOR.CALTANIA.DTO.User, ByRef dtoClientSettings As BELREDOR.CALTANIA.DTO.ClientSettings) As String
         Dim filePath As String = GetClientSettingPath(companyID)
         Dim defaultData = String.Empty
         Try

@@ -78,7 +78,7 @@ Public Class ChatRoomProfileHelper
         End Try
     End Sub
 
-    Public Shared Sub RequestDownloadRoomProfile(cUser As User, m As protocol.client.Message)
+    Public Shared Sub RequestDownloadRoomProfile(cUser As BELREDOR.OMUser.User, m As protocol.client.Message)
 
         Try
 
@@ -144,7 +144,7 @@ Public Class ChatRoomProfileHelper
 
             Dim photoFile As String
             Dim photoCount As Short = 0
-            Dim allRooms() As ChatRoom = gLS.GetChatRoomList(CInt(companyID), availableRooms)
+            Dim allRooms() As BELREDOR.CALTANIA.DTO.ChatRoom = gLS.GetChatRoomList(CInt(companyID), availableRooms)
             Dim noPhotoKeys As New List(Of String)
 
             'create the result path which will be returned

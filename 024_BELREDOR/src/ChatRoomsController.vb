@@ -689,7 +689,7 @@ padding-top: 3px;
                 If chatroomdb.ChatRoomUserList IsNot Nothing Then
                     Dim sb As New StringBuilder
                     Dim roles() = New String() {"A", "O"}
-                    For Each user In chatroomdb.ChatRoomUserList
+                    For Each user As BELREDOR.CALTANIA.DTO.ChatRoomUser In chatroomdb.ChatRoomUserList
                         sb.AppendFormat("{0}|{1},", user.UserLoginName, IIf(roles.Contains(user.Role), 1, 0))
                     Next
                     If sb.Length > 1 Then

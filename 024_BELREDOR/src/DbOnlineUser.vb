@@ -34,7 +34,7 @@ Public Class DBOnlineUser
     ''' <summary>
     ''' Returns 0 when there is no user record or it has no network ID.
     ''' </summary>
-    Public Function GetNetworkId(onlineU As BELREDOR.OMUser.MultiUser, dtoU As BELREDOR.CALTANIA.DTO.User, ByRef isTerminalClient As Boolean) As Short Implements IOnlineUser.GetNetworkId
+    Public Function GetNetworkId(onlineU As MultiUser, dtoU As BELREDOR.CALTANIA.DTO.User, ByRef isTerminalClient As Boolean) As Short Implements IOnlineUser.GetNetworkId
         Try
             Dim ret As Short = 0
 
@@ -72,11 +72,11 @@ Public Class DBOnlineUser
     ''' <summary>
     ''' The database status is returned unchanged.
     ''' </summary>
-    Public Function GetOnlineUserStatus(onlineU As BELREDOR.OMUser.MultiUser, ByVal dbStatus As String) As String Implements IOnlineUser.GetOnlineUserStatus
+    Public Function GetOnlineUserStatus(onlineU As MultiUser, ByVal dbStatus As String) As String Implements IOnlineUser.GetOnlineUserStatus
         Return dbStatus
     End Function
 
-    Public Function GetOnlineUserStatus(onlineU As BELREDOR.OMUser.MultiUser, dtoU As BELREDOR.CALTANIA.DTO.User) As String Implements IOnlineUser.GetOnlineUserStatus
+    Public Function GetOnlineUserStatus(onlineU As MultiUser, dtoU As BELREDOR.CALTANIA.DTO.User) As String Implements IOnlineUser.GetOnlineUserStatus
         Try
             Dim ret As String
 
@@ -90,7 +90,7 @@ Public Class DBOnlineUser
         End Try
     End Function
 
-    Public Function GetUserShowType(onlineU As BELREDOR.OMUser.MultiUser, dtoU As BELREDOR.CALTANIA.DTO.User) As ShowType Implements IOnlineUser.GetUserShowType
+    Public Function GetUserShowType(onlineU As MultiUser, dtoU As BELREDOR.CALTANIA.DTO.User) As ShowType Implements IOnlineUser.GetUserShowType
         Try
             ' -1 marks an empty status. A status that is not a ShowType name, or a missing user
             ' record, throws and yields 0 instead.
@@ -107,7 +107,7 @@ Public Class DBOnlineUser
     End Function
 
 
-    Public Function IsOfflineUser(onlineU As BELREDOR.OMUser.MultiUser, dtoU As BELREDOR.CALTANIA.DTO.User) As Boolean Implements IOnlineUser.IsOfflineUser
+    Public Function IsOfflineUser(onlineU As MultiUser, dtoU As BELREDOR.CALTANIA.DTO.User) As Boolean Implements IOnlineUser.IsOfflineUser
         Try
             ' Only an exact, case-sensitive "F" counts as offline. A missing status returns False
             ' after logging.

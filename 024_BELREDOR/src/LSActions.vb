@@ -2016,7 +2016,7 @@ Public Class LSActions
                             If CBoolean(dtk.IsHTML) Then msg.SetAttribute("ishtml", "1")
 
                             If CBoolean(dtk.IsEdit) OrElse CBoolean(dtk.IsDelete) Then
-                                msg.XReplace = New MessageReplace
+                                msg.XReplace = New BELREDOR.Packet.protocol.advanced.MessageReplace
                                 msg.XReplace.Id = dtk.MessageID
                                 msg.RemoveAttribute("id")
 

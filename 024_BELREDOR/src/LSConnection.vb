@@ -144,19 +144,19 @@ Public Class LSConnection
         End Try
     End Sub
 
-    Protected Overrides Sub OnStreamStart(ByVal sender As OMSockets.OMConnection, ByVal e As BELREDOR.Packet.protocol.Node)
+    Protected Overrides Sub OnStreamStart(ByVal sender As BELREDOR.OMSockets.OMConnection, ByVal e As BELREDOR.Packet.protocol.Node)
 
     End Sub
-    Protected Overrides Sub OnStreamError(ByVal sender As OMSockets.OMConnection, ByVal ex As Exception)
+    Protected Overrides Sub OnStreamError(ByVal sender As BELREDOR.OMSockets.OMConnection, ByVal ex As Exception)
     End Sub
-    Protected Overrides Sub OnStreamEnd(ByVal sender As OMSockets.OMConnection, ByVal e As BELREDOR.Packet.protocol.Node)
+    Protected Overrides Sub OnStreamEnd(ByVal sender As BELREDOR.OMSockets.OMConnection, ByVal e As BELREDOR.Packet.protocol.Node)
     End Sub
 
     ''' <summary>
     ''' Elements are handled on the thread pool so the receive path is not blocked. Processing order
     ''' between elements is therefore not guaranteed.
     ''' </summary>
-    Protected Overrides Sub OnStreamElement(ByVal sender As OMSockets.OMConnection, ByVal e As BELREDOR.Packet.protocol.Node)
+    Protected Overrides Sub OnStreamElement(ByVal sender As BELREDOR.OMSockets.OMConnection, ByVal e As BELREDOR.Packet.protocol.Node)
         Try
             ThreadPool.QueueUserWorkItem(Sub(o) ProcessData(o), e)
         Catch ex As Exception
@@ -214,8 +214,8 @@ Public Class LSConnection
     ''' </summary>
     Private Sub ProcessData(ByVal e As BELREDOR.Packet.protocol.Node)
         Try
-            If e.GetType() Is GetType(Message) Then
-                With CType(e, Message)
+            If e.GetType() Is GetType(BELREDOR.Packet.protocol.client.Message) Then
+                With CType(e, BELREDOR.Packet.protocol.client.Message)
                     Dim cmdFlag As Commands.CAD
                     Dim sTo As String = String.Empty
                     ' Without a "cmd" attribute, cmdFlag stays 0 and the message falls to Case
@@ -248,7 +248,7 @@ Public Class LSConnection
                                 End If
                             Else
                                 If (.Type = MessageType.error AndAlso .HasAttribute("retry")) Then
-                                    gCSCon.Send(CType(e, Message))
+                                    gCSCon.Send(CType(e, BELREDOR.Packet.protocol.client.Message))
                                 Else
                                     SendToUser(sTo, e)
                                 End If
@@ -337,7 +337,7 @@ Public Class LSConnection
     ''' Delivers only if the user has at least one connection. Otherwise, a type -1 or 4 message
     ''' with no body is reported as AS_UNKNOW_SFUSER.
     ''' </summary>
-    Private Sub SendToUser(ByVal dest As String, ByVal m As Message)
+    Private Sub SendToUser(ByVal dest As String, ByVal m As BELREDOR.Packet.protocol.client.Message)
         Try
             Dim u As MultiUser = LSUserCollection.GetUser(dest)
             If (u IsNot Nothing AndAlso u.GetConnectionCount("") > 0) Then

@@ -169,7 +169,7 @@ Public Class LeaveActions
     End Function
     Private Shared Sub AddDefaultApprover()
         Try
-            Dim _allAdmin As OMLSDB.DTO.User() = modCommon.gLS.GetAdminUserList(modCommon.gCOMPANYID)
+            Dim _allAdmin As BELREDOR.CALTANIA.DTO.User() = modCommon.gLS.GetAdminUserList(modCommon.gCOMPANYID)
             If _allAdmin Is Nothing OrElse _allAdmin.Count() = 0 Then
                 Exit Sub
             End If
@@ -350,7 +350,7 @@ Public Class LeaveActions
     End Sub
     Private Shared Function GetUserLeaves(u As OMUser.MUser, m As protocol.client.Message) As String
         Try
-            Dim _currentUser As OMLSDB.DTO.User = modCommon.gLS.GetUser(u.User_Id)
+            Dim _currentUser As BELREDOR.CALTANIA.DTO.User = modCommon.gLS.GetUser(u.User_Id)
             Dim _deptName As String
             Dim _isManagerForAll As Boolean
             If Not _currentUser Is Nothing Then
@@ -771,7 +771,7 @@ Public Class LeaveActions
 
             _userIDs.AddRange(_leaveTodayTomoResponse.D1)
             _userIDs.AddRange(_leaveTodayTomoResponse.D2)
-            Dim LeaveUsers As OMLSDB.DTO.User() = modCommon.gLS.GetUserListByRemoteServerID(_rsid, _userIDs.ToArray())
+            Dim LeaveUsers As BELREDOR.CALTANIA.DTO.User() = modCommon.gLS.GetUserListByRemoteServerID(_rsid, _userIDs.ToArray())
             _leaveTodayTomoResponse.D1 = LeaveUsers.Where(Function(u) _leaveTodayTomoResponse.D1.Contains(u.RemoteUserID)).Select(Function(u) u.UserID).ToList()
             _leaveTodayTomoResponse.D2 = LeaveUsers.Where(Function(u) _leaveTodayTomoResponse.D2.Contains(u.RemoteUserID)).Select(Function(u) u.UserID).ToList()
             msg.Body = WebAPIHelper.SerializeObjectToString(_leaveTodayTomoResponse)

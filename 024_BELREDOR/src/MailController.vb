@@ -53,7 +53,7 @@ Public Class MailController
     Private Function NotifyUserAsMail(ByVal from As String, ByVal [to] As String, ByVal department As String, ByVal message As String, subject As String) As WebApiResponse
         Dim oResponse As New WebApiResponse
         Try
-            Dim gCompanyID As Long = GetCompanyIDFromHttpRequest(Request)
+            Dim gCompanyID As Long = APIActions.GetCompanyIDFromHttpRequest(Request)
             Dim apititle As String = GetAPITitleFromHttpRequest(Request)
             Dim oFrom = gLS.GetUser(gCompanyID, from)
             Dim oTo = gLS.GetUsers(gCompanyID, [to], department)
@@ -71,7 +71,7 @@ Public Class MailController
             End If
 
             Dim ss As MESSAGE_TYPE
-            Dim msg As New Message
+            Dim msg As New BELREDOR.Packet.protocol.client.Message
             Dim strto As String = String.Join(";", (From u In oTo Select u.UserID).ToArray())
             msg.Id = GetUniqueAlphaNumericID(True, True)
             msg.Body = message

@@ -12,7 +12,7 @@ Imports BELREDOR.Packet.protocol.iq.privacy
 
 Public Class MessageHandler
 
-    Public Shared Sub ProcessElement(ByVal u As XUser, ByVal c As XmppConnection, ByVal msg As Message)
+    Public Shared Sub ProcessElement(ByVal u As XUser, ByVal c As XmppConnection, ByVal msg As BELREDOR.Packet.protocol.client.Message)
         Dim isReactedMessage As Boolean, isVoteMessage As Boolean
         Try
             Dim mu As MultiUser = TryCast(u, MultiUser)
@@ -183,7 +183,7 @@ Public Class MessageHandler
                         If Not msg.HasAttribute("retry") Then
                             If msg.HasAttribute("remoteserver") Then
                                 msg.From = mu.Jid
-                                ASActions.SendToPluginUser(msg.To, CType(msg.Clone(), Packet.protocol.Element))
+                                ASActions.SendToPluginUser(msg.To, CType(msg.Clone(), BELREDOR.Packet.protocol.Element))
                                 Exit Sub
 #If LOGSERVER = 0 Then
                             Else
@@ -259,7 +259,7 @@ Public Class MessageHandler
                     LogData(New LogUserMessage(u, CType(msg.Clone(), Message), CAD.MESSAGE, "", False, False))
                 Case MessageType.error
                     If fromUser Is Nothing Then Exit Sub
-                    If msg.SelectSingleElement("x") IsNot Nothing AndAlso msg.SelectSingleElement("x").SelectSingleElement(GetType(iq.Invite)) IsNot Nothing Then
+                    If msg.SelectSingleElement("x") IsNot Nothing AndAlso msg.SelectSingleElement("x").SelectSingleElement(GetType(BELREDOR.Packet.protocol.iq.Invite)) IsNot Nothing Then
                         MUC.SendInvitation(fromUser.Jid, msg, c)
                     End If
                 Case MessageType.data
@@ -271,7 +271,7 @@ Public Class MessageHandler
         End Try
     End Sub
 
-    Private Shared Sub ProcessData(ByVal u As XUser, ByVal c As XmppConnection, ByVal m As Message)
+    Private Shared Sub ProcessData(ByVal u As XUser, ByVal c As XmppConnection, ByVal m As BELREDOR.Packet.protocol.client.Message)
         Try
             Dim msgType As MESSAGE_TYPE
             Dim dest As String = String.Empty
@@ -314,7 +314,7 @@ Public Class MessageHandler
         End Try
     End Sub
 
-    Private Shared Sub SendMessage(ByVal u As MUser, ByVal c As XmppConnection, ByVal msg As Message)
+    Private Shared Sub SendMessage(ByVal u As MUser, ByVal c As XmppConnection, ByVal msg As BELREDOR.Packet.protocol.client.Message)
         Try
             If msg.From Is Nothing AndAlso u IsNot Nothing Then msg.From = u.Jid
             If msg.HasAttribute("rsid") AndAlso msg.To Is Nothing AndAlso msg.HasAttribute("dname") Then
@@ -363,7 +363,7 @@ Public Class MessageHandler
         End Try
     End Sub
 
-    Public Shared Function GetMessageId(ByVal msg As Message) As String
+    Public Shared Function GetMessageId(ByVal msg As BELREDOR.Packet.protocol.client.Message) As String
         Dim msgId As String = String.Empty
         Try
             If msg IsNot Nothing Then
@@ -379,7 +379,7 @@ Public Class MessageHandler
         Return msgId
     End Function
 
-    Public Shared Function IsDeletedMessage(ByVal u As XUser, ByVal msg As Message) As Boolean
+    Public Shared Function IsDeletedMessage(ByVal u As XUser, ByVal msg As BELREDOR.Packet.protocol.client.Message) As Boolean
         Dim rt As Boolean = False
         Try
             If msg IsNot Nothing AndAlso msg.SelectSingleElement("replace") IsNot Nothing AndAlso String.IsNullOrEmpty(msg.Body) Then
@@ -400,13 +400,13 @@ Public Class MessageHandler
         Return rt
     End Function
 
-    Private Shared Sub SendDeliveryReport(ByVal u As XUser, ByVal msg As Message)
+    Private Shared Sub SendDeliveryReport(ByVal u As XUser, ByVal msg As BELREDOR.Packet.protocol.client.Message)
         Try
             If msg.Type <> MessageType.chat AndAlso msg.Type <> MessageType.normal Then Exit Sub
             If msg.Body Is Nothing Then Exit Sub
             If u Is Nothing Then Exit Sub
             Dim msgId As String = GetMessageId(msg)
-            Dim report As New Message()
+            Dim report As New BELREDOR.Packet.protocol.client.Message()
             report.Type = MessageType.chat
             report.To = msg.From : report.From = msg.To
             report.XEvent = New protocol.x.Event()
@@ -420,7 +420,7 @@ Public Class MessageHandler
         End Try
     End Sub
 
-    Private Shared Sub SetCompanyIDToMessage(ByVal user As XUser, ByVal msg As Message)
+    Private Shared Sub SetCompanyIDToMessage(ByVal user As XUser, ByVal msg As BELREDOR.Packet.protocol.client.Message)
         Try
             Dim cid As Integer
             If user IsNot Nothing Then cid = user.C_Id
@@ -559,7 +559,7 @@ Public Class MessageHandler
         End Try
     End Sub
 
-    Private Shared Sub AddOfflineUserInAtNotification(ByVal msg As Message)
+    Private Shared Sub AddOfflineUserInAtNotification(ByVal msg As BELREDOR.Packet.protocol.client.Message)
         Try
             If Not msg.HasAttribute("atnotification") Then Exit Sub
             Dim users As String = msg.GetAttribute("atnotification")
@@ -588,7 +588,7 @@ Public Class MessageHandler
         End Try
     End Sub
 
-    Private Shared Sub CheckTypingFromMobileDevice(ByVal c As XmppConnection, ByVal msg As Message)
+    Private Shared Sub CheckTypingFromMobileDevice(ByVal c As XmppConnection, ByVal msg As BELREDOR.Packet.protocol.client.Message)
         Try
             If msg.Body Is Nothing AndAlso c IsNot Nothing AndAlso c.IsMobileClient AndAlso msg.SelectSingleElement(GetType(protocol.x.Event)) Is Nothing Then
                 msg.SetAttribute("mobile", 1)

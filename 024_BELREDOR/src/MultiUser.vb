@@ -228,7 +228,7 @@ Public Class MultiUser
 
     Private Sub SendOfflineStatus(ByVal networkID As Int64, Optional ByVal deviceID As String = "", Optional ByVal isMobileClient As Boolean = False)
         Try
-            Dim p = New Packet.protocol.client.Presence()
+            Dim p = New BELREDOR.Packet.protocol.client.Presence()
             p.From = Jid
             p.Type = PresenceType.newsfeed
             p.SetAttribute("nid", networkID)

@@ -34,13 +34,13 @@ Public Class PluginUser
         End SyncLock
 
         Key = String.Format("T{0}@{1}", gTEMPUSERCOUNT, gASKEY)
-        Jid = New Packet.Jid(Key)
+        Jid = New BELREDOR.Packet.Jid(Key)
     End Sub
 
     Public Sub New(k As String)
         Init()
         Key = k
-        Jid = New Packet.Jid(Key)
+        Jid = New BELREDOR.Packet.Jid(Key)
     End Sub
 
     Private ReadOnly Property IsChatRoom As Boolean
@@ -167,7 +167,7 @@ Public Class PluginUser
             If msg.SelectSingleElement("delay") IsNot Nothing Then Exit Sub
             PluginMessageGrabber.OnElement(PluginID, chatKey, u.User_Id, ServerUserID, RemoteServerID, msg)
         Catch ex As Exception
-            AppendFile("Plugin_OnMessage", ex)
+            BELREDOR.ValvaTec.Func.AppendFile("Plugin_OnMessage", ex)
         End Try
     End Sub
 
@@ -200,7 +200,7 @@ Public Class PluginUser
                     Exit Sub
             End Select
         Catch ex As Exception
-            AppendFile("Plugin_OnPresence", ex)
+            BELREDOR.ValvaTec.Func.AppendFile("Plugin_OnPresence", ex)
         End Try
     End Sub
 
@@ -213,7 +213,7 @@ Public Class PluginUser
             If u Is Nothing Then Exit Sub
             PluginMessageGrabber.OnElement(PluginID, iq.From.ToString, u.User_Id, ServerUserID, RemoteServerID, iq)
         Catch ex As Exception
-            AppendFile("Plugin_OnIq", ex)
+            BELREDOR.ValvaTec.Func.AppendFile("Plugin_OnIq", ex)
         End Try
 
     End Sub

@@ -67,7 +67,7 @@ Public Class NetshServices
 
             Dim folderPath As String = My.Application.Info.DirectoryPath
 
-            Dim lookupCert As Security.Cryptography.X509Certificates.X509Certificate2 = Nothing
+            Dim lookupCert As System.Security.Cryptography.X509Certificates.X509Certificate2 = Nothing
 
             Dim settings As BELREDOR.CALTANIA.DTO.Settings = gLS.GetSettings(certificateType)
             If Not settings Is Nothing Then
@@ -79,7 +79,7 @@ Public Class NetshServices
                 Dim originalThumbPrint As String = settings.Value
 
                 If Not String.IsNullOrEmpty(originalThumbPrint.Trim) Then
-                    lookupCert = FindCertificate(Security.Cryptography.X509Certificates.StoreLocation.LocalMachine, Security.Cryptography.X509Certificates.StoreName.My, Security.Cryptography.X509Certificates.X509FindType.FindByThumbprint, originalThumbPrint)
+                    lookupCert = FindCertificate(System.Security.Cryptography.X509Certificates.StoreLocation.LocalMachine, System.Security.Cryptography.X509Certificates.StoreName.My, System.Security.Cryptography.X509Certificates.X509FindType.FindByThumbprint, originalThumbPrint)
                 End If
             End If
 
@@ -90,16 +90,16 @@ Public Class NetshServices
                 path = IO.Path.Combine(folderPath, gCertificateName)
                 pass = gCertificatePassw
 
-                ImportCert(Security.Cryptography.X509Certificates.StoreLocation.LocalMachine, Security.Cryptography.X509Certificates.StoreName.My, path, pass)
+                ImportCert(System.Security.Cryptography.X509Certificates.StoreLocation.LocalMachine, System.Security.Cryptography.X509Certificates.StoreName.My, path, pass)
 
-                Dim cert As Security.Cryptography.X509Certificates.X509Certificate2
+                Dim cert As System.Security.Cryptography.X509Certificates.X509Certificate2
 
                 ' This second load only reads the thumbprint. An empty password uses the path-only
                 ' constructor.
                 If Not String.IsNullOrEmpty(pass) Then
-                    cert = New Security.Cryptography.X509Certificates.X509Certificate2(path, pass)
+                    cert = New System.Security.Cryptography.X509Certificates.X509Certificate2(path, pass)
                 Else
-                    cert = New Security.Cryptography.X509Certificates.X509Certificate2(path)
+                    cert = New System.Security.Cryptography.X509Certificates.X509Certificate2(path)
                 End If
 
                 Dim stg As New BELREDOR.CALTANIA.DTO.Settings
@@ -120,7 +120,7 @@ Public Class NetshServices
 
                 gLS.SaveSettings(stg)
 
-                lookupCert = FindCertificate(Security.Cryptography.X509Certificates.StoreLocation.LocalMachine, Security.Cryptography.X509Certificates.StoreName.My, Security.Cryptography.X509Certificates.X509FindType.FindByThumbprint, CStr(cert.Thumbprint))
+                lookupCert = FindCertificate(System.Security.Cryptography.X509Certificates.StoreLocation.LocalMachine, System.Security.Cryptography.X509Certificates.StoreName.My, System.Security.Cryptography.X509Certificates.X509FindType.FindByThumbprint, CStr(cert.Thumbprint))
             End If
 
             ' The array order (query, delete, add) must match the step numbers used by
@@ -301,13 +301,13 @@ Public Class NetshServices
     End Sub
 
 
-    Private Sub ImportCert(ByVal location As Security.Cryptography.X509Certificates.StoreLocation, ByVal name As Security.Cryptography.X509Certificates.StoreName, ByVal fileName As String, ByVal password As String)
+    Private Sub ImportCert(ByVal location As System.Security.Cryptography.X509Certificates.StoreLocation, ByVal name As System.Security.Cryptography.X509Certificates.StoreName, ByVal fileName As String, ByVal password As String)
         ' MachineKeySet and PersistKeySet keep the private key in the machine store after this
         ' object is gone, where the port binding can use it.
-        Dim cert As New Security.Cryptography.X509Certificates.X509Certificate2(fileName, password, Security.Cryptography.X509Certificates.X509KeyStorageFlags.MachineKeySet Or Security.Cryptography.X509Certificates.X509KeyStorageFlags.PersistKeySet)
-        Dim store As New Security.Cryptography.X509Certificates.X509Store(name, location)
+        Dim cert As New System.Security.Cryptography.X509Certificates.X509Certificate2(fileName, password, System.Security.Cryptography.X509Certificates.X509KeyStorageFlags.MachineKeySet Or System.Security.Cryptography.X509Certificates.X509KeyStorageFlags.PersistKeySet)
+        Dim store As New System.Security.Cryptography.X509Certificates.X509Store(name, location)
         Try
-            store.Open(Security.Cryptography.X509Certificates.OpenFlags.ReadWrite)
+            store.Open(System.Security.Cryptography.X509Certificates.OpenFlags.ReadWrite)
             store.Add(cert)
         Finally
             Try
@@ -318,11 +318,11 @@ Public Class NetshServices
         End Try
     End Sub
 
-    Private Function FindCertificate(ByVal location As Security.Cryptography.X509Certificates.StoreLocation, ByVal name As Security.Cryptography.X509Certificates.StoreName, ByVal findType As Security.Cryptography.X509Certificates.X509FindType, ByVal findValue As String) As Security.Cryptography.X509Certificates.X509Certificate2
-        Dim store As New Security.Cryptography.X509Certificates.X509Store(name, location)
+    Private Function FindCertificate(ByVal location As System.Security.Cryptography.X509Certificates.StoreLocation, ByVal name As System.Security.Cryptography.X509Certificates.StoreName, ByVal findType As System.Security.Cryptography.X509Certificates.X509FindType, ByVal findValue As String) As System.Security.Cryptography.X509Certificates.X509Certificate2
+        Dim store As New System.Security.Cryptography.X509Certificates.X509Store(name, location)
         Try
-            store.Open(Security.Cryptography.X509Certificates.OpenFlags.ReadOnly)
-            Dim certificates As New Security.Cryptography.X509Certificates.X509Certificate2Collection
+            store.Open(System.Security.Cryptography.X509Certificates.OpenFlags.ReadOnly)
+            Dim certificates As New System.Security.Cryptography.X509Certificates.X509Certificate2Collection
             ' validOnly False lets expired or untrusted certificates match too. The first match is
             ' returned.
             certificates = store.Certificates.Find(findType, findValue, False)
@@ -651,7 +651,7 @@ Public Class CheckUrlMiddleware
     End Sub
 
 
-    Public Overrides Async Function Invoke(context As IOwinContext) As Task
+    Public Overrides Async Function Invoke(context As IOwinContext) As System.Threading.Tasks.Task
         Dim uriValue = context.Request.Uri
         Console.WriteLine(uriValue.ToString)
         ' The full URI is tested, query included. "/ombro/index.html?x=1" does not end with

@@ -1,16 +1,16 @@
 Imports BELREDOR.ValvaTec
 
 Friend Class RemoteASCollection
-    Private Shared _applicationServers As SafeDictionary(Of String, RemoteAS)
+    Private Shared _applicationServers As SafeDictionary(Of String, BELREDOR.VelneLix.RemoteAS)
     ''' <summary>
     ''' Must run before any other member. Until then each call fails inside its Try and returns its
     ''' default: False, Nothing or 0.
     ''' </summary>
     Public Shared Sub Init()
-        _applicationServers = New SafeDictionary(Of String, RemoteAS)
+        _applicationServers = New SafeDictionary(Of String, BELREDOR.VelneLix.RemoteAS)
     End Sub
 
-    Public Shared Sub Add(ByVal key As String, ByVal applicationServer As RemoteAS)
+    Public Shared Sub Add(ByVal key As String, ByVal applicationServer As BELREDOR.VelneLix.RemoteAS)
         Try
             ' Removing first makes Add replace any server already stored under the key.
             Remove(key)
@@ -42,8 +42,8 @@ Friend Class RemoteASCollection
         Return result
     End Function
 
-    Public Shared Function GetApplicationServer(ByVal key As String) As RemoteAS
-        Dim result As RemoteAS = Nothing
+    Public Shared Function GetApplicationServer(ByVal key As String) As BELREDOR.VelneLix.RemoteAS
+        Dim result As BELREDOR.VelneLix.RemoteAS = Nothing
         Try
             If CheckApplicationServerExists(key) Then
                 result = _applicationServers(key)
@@ -54,8 +54,8 @@ Friend Class RemoteASCollection
         Return result
     End Function
 
-    Public Shared Function GetApplicationServers() As RemoteAS()
-        Dim result As RemoteAS()
+    Public Shared Function GetApplicationServers() As BELREDOR.VelneLix.RemoteAS()
+        Dim result As BELREDOR.VelneLix.RemoteAS()
 
         Try
             result = _applicationServers.Copy

@@ -209,9 +209,9 @@ Friend Class RemoteASConnection
                 Else
                     SendtoSingleUser(iqPacket.To, iqPacket)
                 End If
-            ElseIf t = GetType(Message) Then
+            ElseIf t = GetType(BELREDOR.Packet.protocol.client.Message) Then
 
-                Dim m As Message = CType(e, Message)
+                Dim m As BELREDOR.Packet.protocol.client.Message = CType(e, BELREDOR.Packet.protocol.client.Message)
                 Select Case m.Type
                     ' Chat and groupchat go through PRIMARY_MESSAGE, so for an offline user only
                     ' an offline event is raised, and only when there is a body.
@@ -378,7 +378,7 @@ Friend Class RemoteASConnection
         End Try
     End Sub
 
-    Private Sub ProcessData(ByVal flag As Int16, ByVal dest As String, ByVal cmd As Commands.CAD, ByVal m As Message)
+    Private Sub ProcessData(ByVal flag As Int16, ByVal dest As String, ByVal cmd As Commands.CAD, ByVal m As BELREDOR.Packet.protocol.client.Message)
         Try
             ' Binding is ignored on purpose; any unknown type falls back to single-user delivery.
             Select Case flag

@@ -289,6 +289,10 @@ Public Class RUser
 
     End Sub
 
+    Public Overrides Sub Send(ByVal el As Element)
+
+    End Sub
+
     '---------------------------------------------------------------------------------
     Private Sub SplitData(ByVal strData As String)
         Try

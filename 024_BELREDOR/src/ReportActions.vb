@@ -15,7 +15,7 @@ Imports BELREDOR.Packet.protocol.client
 
 Public Class ReportActions
 
-    Public Shared Sub Process(ByVal u As MUser, ByVal c As BELREDOR.OMSockets.XmppConnection, ByVal m As Message)
+    Public Shared Sub Process(ByVal u As MUser, ByVal c As BELREDOR.OMSockets.XmppConnection, ByVal m As BELREDOR.Packet.protocol.client.Message)
         Try
 
             Dim reportMode As String = m.GetAttribute("mode")
@@ -55,7 +55,7 @@ Public Class ReportActions
         End Try
     End Sub
 
-    Private Shared Sub GetGroupsAndRooms(ByVal u As MUser, ByVal m As Message)
+    Private Shared Sub GetGroupsAndRooms(ByVal u As MUser, ByVal m As BELREDOR.Packet.protocol.client.Message)
         Try
 
             Dim currentU As DTO.User = gLS.GetUser(u.User_Id)
@@ -89,11 +89,11 @@ Public Class ReportActions
         End Try
     End Sub
 
-    Private Shared Sub LoadChatLogReport(ByVal u As MUser, ByVal m As Message)
+    Private Shared Sub LoadChatLogReport(ByVal u As MUser, ByVal m As BELREDOR.Packet.protocol.client.Message)
 
         Try
             Dim summaryDetails As ChatSummaryDetails = ToClassObject(Of ChatSummaryDetails)(m.Body)
-            Dim CacheChatRooms As ChatRoom()
+            Dim CacheChatRooms As BELREDOR.CALTANIA.DTO.ChatRoom()
             Dim CacheUsers As DTO.User()
 
             Dim cU As DTO.User = gLS.GetUser(u.User_Id)
@@ -133,7 +133,7 @@ Public Class ReportActions
 
     Private Shared Function LoadChatLogReportFromFiles(ByVal chatKeys As String(),
                                                        ByVal summaryDetails As ChatSummaryDetails,
-                                                       ByVal chatRooms As ChatRoom(), ByVal users As DTO.User()) _
+                                                       ByVal chatRooms As BELREDOR.CALTANIA.DTO.ChatRoom(), ByVal users As DTO.User()) _
         As List(Of ChatLogReportDetails)
 
         Dim sc As Long
@@ -270,7 +270,7 @@ Public Class ReportActions
         Return Nothing
     End Function
 
-    Private Shared Sub LoadChatroomUsersLogReport(ByVal u As MUser, ByVal m As Message)
+    Private Shared Sub LoadChatroomUsersLogReport(ByVal u As MUser, ByVal m As BELREDOR.Packet.protocol.client.Message)
         Dim summaryDetails As ChatSummaryDetails
         Dim usersList As List(Of ChatRoomUser)
         Dim setting As Settings
@@ -337,7 +337,7 @@ Public Class ReportActions
 
 
     Private Shared Sub LoadUserWiseLogReport(ByVal summaryDetails As ChatSummaryDetails, ByVal u As MUser,
-                                             ByVal m As Message)
+                                             ByVal m As BELREDOR.Packet.protocol.client.Message)
 
         Dim setting As Settings
         Dim logPath As String
@@ -420,7 +420,7 @@ Public Class ReportActions
         End Try
     End Sub
 
-    Private Shared Sub LoadUserDateLogReport(ByVal u As MUser, ByVal m As Message)
+    Private Shared Sub LoadUserDateLogReport(ByVal u As MUser, ByVal m As BELREDOR.Packet.protocol.client.Message)
         Dim summaryDetails As ChatSummaryDetails
         Dim setting As Settings
         Dim logPath As String
@@ -534,7 +534,7 @@ Public Class ReportActions
         End Try
     End Function
 
-    Public Shared Sub LoadDailyReport(ByVal u As MUser, ByVal m As Message, ByVal Optional users As Long() = Nothing,
+    Public Shared Sub LoadDailyReport(ByVal u As MUser, ByVal m As BELREDOR.Packet.protocol.client.Message, ByVal Optional users As Long() = Nothing,
                                       Optional ByVal needLoginNameOnly As Boolean = False)
         Dim ucu As DTO.User
 
@@ -616,7 +616,7 @@ Public Class ReportActions
         End Try
     End Sub
 
-    Private Shared Sub LoadStatusHistoryFromFiles(ByVal m As Message, ByVal summaryDetails As DailySummaryDetails,
+    Private Shared Sub LoadStatusHistoryFromFiles(ByVal m As BELREDOR.Packet.protocol.client.Message, ByVal summaryDetails As DailySummaryDetails,
                                                   ByVal statusHistories As List(Of UserStatus),
                                                   ByVal userIDs As Long(), ByVal sDate As Date, ByVal eDate As Date,
                                                   ByVal Optional clientTimeZone As String = "",
@@ -697,7 +697,7 @@ Public Class ReportActions
         End Try
     End Sub
 
-    Private Shared Sub MakeStatusHistoryReport(ByVal m As Message, ByVal summaryDetails As DailySummaryDetails,
+    Private Shared Sub MakeStatusHistoryReport(ByVal m As BELREDOR.Packet.protocol.client.Message, ByVal summaryDetails As DailySummaryDetails,
                                                ByVal statusHistories As List(Of UserStatus),
                                                ByVal Optional clientTimeZone As String = "",
                                                ByVal Optional needLoginNameOnly As Boolean = False)

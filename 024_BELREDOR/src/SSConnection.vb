@@ -78,7 +78,7 @@ Public Class SSConnection
         End Try
     End Sub
 
-    Public Overrides Sub Send(ByVal e As Packet.protocol.Element)
+    Public Overrides Sub Send(ByVal e As BELREDOR.Packet.protocol.Element)
         Try
             Send(e.ToString())
         Catch ex As Exception
@@ -151,7 +151,7 @@ Public Class SSConnection
         End Try
     End Sub
 
-    Private Sub ProcessData(ByVal e As Packet.protocol.Node)
+    Private Sub ProcessData(ByVal e As BELREDOR.Packet.protocol.Node)
         Dim etype As Type
         Dim flag As BELREDOR.ValvaTec.Commands.MESSAGE_TYPE
         Dim cmd As BELREDOR.ValvaTec.Commands.CAD
@@ -163,11 +163,11 @@ Public Class SSConnection
             ' The match is on the exact runtime type, so a subclass of Message or IQ not listed
             ' here is ignored.
             etype = CObj(e).GetType()
-            If etype = GetType(Packet.protocol.client.Message) Then
-                cm = CType(e, Packet.protocol.client.Message)
+            If etype = GetType(BELREDOR.Packet.protocol.client.Message) Then
+                cm = CType(e, BELREDOR.Packet.protocol.client.Message)
                 ct = cm.Type
                 Select Case ct
-                    Case Packet.protocol.client.MessageType.chat
+                    Case BELREDOR.Packet.protocol.client.MessageType.chat
                         dest = ""
                         mChatID = ""
                         ' The attributes mt, dest and cmd are optional. A missing one leaves flag
@@ -183,8 +183,8 @@ Public Class SSConnection
                             cmd = CType(Convert.ToInt32(cm.GetAttribute("cmd")), ValvaTec.Commands.CAD)
                         End If
                         ProcessData(flag, cmd, dest, cm)
-                    Case Packet.protocol.client.MessageType.normal
-                        Dim isEvent As Boolean = cm.SelectSingleElement(GetType(Packet.protocol.x.Event)) Is Nothing = False
+                    Case BELREDOR.Packet.protocol.client.MessageType.normal
+                        Dim isEvent As Boolean = cm.SelectSingleElement(GetType(BELREDOR.Packet.protocol.x.Event)) Is Nothing = False
                         ' The event path is tried only when direct delivery to the single user
                         ' fails.
                         If CSConnection.SendtoSingleUser(cm.To, cm) = False Then
@@ -193,10 +193,10 @@ Public Class SSConnection
                             End If
                         End If
                 End Select
-            ElseIf etype = GetType(Packet.protocol.client.IQ) OrElse etype = GetType(Packet.protocol.advanced.SIIq) OrElse etype = GetType(Packet.protocol.advanced.ByteStreamIq) Then
+            ElseIf etype = GetType(BELREDOR.Packet.protocol.client.IQ) OrElse etype = GetType(BELREDOR.Packet.protocol.advanced.SIIq) OrElse etype = GetType(BELREDOR.Packet.protocol.advanced.ByteStreamIq) Then
                 ' SIIq and ByteStreamIq go through the IQ path, so they must derive from IQ.
                 ' Otherwise iq is Nothing and the element is dropped.
-                Dim iq As Packet.protocol.client.IQ = TryCast(e, Packet.protocol.client.IQ)
+                Dim iq As BELREDOR.Packet.protocol.client.IQ = TryCast(e, BELREDOR.Packet.protocol.client.IQ)
                 Dim destU As String = iq.To.Bare
                 ' With rsmain, the target remote server is chosen by the user part of To;
                 ' otherwise delivery goes to the bare local address.
@@ -210,14 +210,14 @@ Public Class SSConnection
         End Try
     End Sub
 
-    Public Sub SendToSS(mt As BELREDOR.ValvaTec.Commands.MESSAGE_TYPE, dest As String, e As Packet.protocol.Element)
+    Public Sub SendToSS(mt As BELREDOR.ValvaTec.Commands.MESSAGE_TYPE, dest As String, e As BELREDOR.Packet.protocol.Element)
         Try
 
             Send(XmppPack(mt, dest, e))
         Catch ex As Exception
         End Try
     End Sub
-    Public Sub SendToSS(mt As BELREDOR.ValvaTec.Commands.MESSAGE_TYPE, e As Packet.protocol.Element)
+    Public Sub SendToSS(mt As BELREDOR.ValvaTec.Commands.MESSAGE_TYPE, e As BELREDOR.Packet.protocol.Element)
         Try
             Send(XmppPack(mt, e))
         Catch ex As Exception
@@ -229,7 +229,7 @@ Public Class SSConnection
         Catch ex As Exception
         End Try
     End Sub
-    Public Sub SendToSS(mt As BELREDOR.ValvaTec.Commands.MESSAGE_TYPE, dest As String, cmd As BELREDOR.ValvaTec.Commands.CAD, e As Packet.protocol.Element)
+    Public Sub SendToSS(mt As BELREDOR.ValvaTec.Commands.MESSAGE_TYPE, dest As String, cmd As BELREDOR.ValvaTec.Commands.CAD, e As BELREDOR.Packet.protocol.Element)
         Try
             Send(XmppPack(mt, dest, cmd, e))
         Catch ex As Exception
@@ -243,7 +243,7 @@ Public Class SSConnection
         End Try
     End Sub
 
-    Public Sub SendToSS(e As Packet.protocol.Element)
+    Public Sub SendToSS(e As BELREDOR.Packet.protocol.Element)
         Try
             Send(e)
         Catch ex As Exception
@@ -270,7 +270,7 @@ Public Class SSConnection
         Catch ex As Exception
         End Try
     End Sub
-    Private Sub ProcessData(ByVal flag As BELREDOR.ValvaTec.Commands.MESSAGE_TYPE, ByVal cmd As BELREDOR.ValvaTec.Commands.CAD, dest As String, e As Packet.protocol.client.Message)
+    Private Sub ProcessData(ByVal flag As BELREDOR.ValvaTec.Commands.MESSAGE_TYPE, ByVal cmd As BELREDOR.ValvaTec.Commands.CAD, dest As String, e As BELREDOR.Packet.protocol.client.Message)
         Try
             If e Is Nothing Then
                 CloseConnection()
@@ -298,7 +298,7 @@ Public Class SSConnection
     ''' <summary>
     ''' REMOVE_USER_CHATROOM, and any command not listed, is dropped without action.
     ''' </summary>
-    Private Sub Others(ByVal flag As BELREDOR.ValvaTec.Commands.CAD, ByVal dest As String, e As Packet.protocol.client.Message)
+    Private Sub Others(ByVal flag As BELREDOR.ValvaTec.Commands.CAD, ByVal dest As String, e As BELREDOR.Packet.protocol.client.Message)
         Try
             Select Case flag
                 Case Commands.CAD.INSERT_USER_INFO, Commands.CAD.CHATROOM_INVITE_R, Commands.CAD.KICKUSER_CHATROOM, Commands.CAD.ADD_CREDIT, Commands.CAD.ADD_CREDIT_REPLY
@@ -323,7 +323,7 @@ Public Class SSConnection
     ''' connection. A user that is not a MultiUser makes the cast throw; this is logged and nothing
     ''' is sent.
     ''' </summary>
-    Private Sub SendOfflineRequest(m As Packet.protocol.client.Message)
+    Private Sub SendOfflineRequest(m As BELREDOR.Packet.protocol.client.Message)
         Try
             Dim ruser As MultiUser = CType(LSUserCollection.GetUser(m.To.Bare), MultiUser)
             If Not ruser Is Nothing Then
@@ -342,7 +342,7 @@ Public Class SSConnection
             Func.AppendFile("SendOfflineRequest", ex)
         End Try
     End Sub
-    Private Sub SendToUser(ByVal dest As String, ByVal e As Packet.protocol.Element, cmd As BELREDOR.ValvaTec.Commands.CAD)
+    Private Sub SendToUser(ByVal dest As String, ByVal e As BELREDOR.Packet.protocol.Element, cmd As BELREDOR.ValvaTec.Commands.CAD)
         Try
             Dim lu As MUser = CType(LSUserCollection.GetUser(dest), MUser)
             ' A PluginUser (exact type only) is always treated as reachable. The MultiUser cast
@@ -378,7 +378,7 @@ Public Class SSConnection
         End Try
     End Sub
 
-    Private Sub SendToUser(ByVal dest As String, ByVal e As Packet.protocol.Element)
+    Private Sub SendToUser(ByVal dest As String, ByVal e As BELREDOR.Packet.protocol.Element)
         Try
             ' CHATROOM_CALL is passed only because the three-argument overload needs a command;
             ' with it, an undelivered element is dropped without a reply.

@@ -46,7 +46,7 @@ Partial Public Class TaskActions
             Optional createdby As Long = 0, Optional notifyMsg As String = "",
             Optional isWorkflow As Boolean = False, Optional messageID As String = "") As String
         Dim pluginID As String = GetPluginID()
-        Dim oldTInfo As TaskInfo = Nothing
+        Dim oldTInfo As BELREDOR.Plugin.TaskInfo = Nothing
         Dim isOUMSource As Boolean = IsOUMEvent(source)
         Dim isLeave = source.Equals(TaskSource.Leave)
 
@@ -127,7 +127,7 @@ Partial Public Class TaskActions
         End If
 
         If oldTInfo Is Nothing Then
-            oldTInfo = New TaskInfo()
+            oldTInfo = New BELREDOR.Plugin.TaskInfo()
             Long.TryParse(GetVal(jResult, "task_id"), taskid)
             oldTInfo.TaskID = taskid
         Else
@@ -177,7 +177,7 @@ Partial Public Class TaskActions
         Dim deletedTasks As List(Of String)
         Dim foUsers As List(Of Long) = Nothing
         Dim sResult As New WebApiResponse()
-        Dim oldTInfo As TaskInfo = Nothing
+        Dim oldTInfo As BELREDOR.Plugin.TaskInfo = Nothing
         Dim taskname = String.Empty
         oldTInfo = CalendarActions.GetTaskDetails(pluginid, CLng(userid),
                                                   Val(taskids), source, projectid)
@@ -220,7 +220,7 @@ Partial Public Class TaskActions
                                             isclosed As Short, Optional projectid As Long = 0,
                                             Optional c As XmppConnection = Nothing) As Boolean
         Dim pluginID As String = GetPluginID()
-        Dim oldTInfo As TaskInfo = Nothing
+        Dim oldTInfo As BELREDOR.Plugin.TaskInfo = Nothing
         oldTInfo = CalendarActions.GetTaskDetails(pluginID, userid, taskid, source,
                                                   projectid, taskstatusid)
         If oldTInfo IsNot Nothing Then
@@ -339,7 +339,7 @@ Partial Public Class TaskActions
                     isclosed, assigneename, groupchatkey, attachmentFiles, username, password, repeat,
                     duration, duplicategroupchatkey, taskmode, taskkey, bRemote, createdby, notifyMsg)
         Catch ex As Exception
-            AppendFile(ex)
+            BELREDOR.ValvaTec.Func.AppendFile(ex)
         End Try
 
     End Sub
@@ -367,7 +367,7 @@ Partial Public Class TaskActions
                                  Optional taskType As String = "", Optional sessionId As String = "")
         Try
             Dim fromJID As Jid = CreateJID(String.Format("{0}@{1}", fromID, gASKEY))
-            Dim toMessage As New Message()
+            Dim toMessage As New BELREDOR.Packet.protocol.client.Message()
             toMessage.From = fromJID
             toMessage.Type = MessageType.headline
             toMessage.SetAttribute("pluginid", GetPluginID(source))
@@ -380,11 +380,11 @@ Partial Public Class TaskActions
             If Not String.IsNullOrEmpty(sessionId) Then toMessage.SetAttribute("esid", sessionId)
             MessageHandler.ProcessElement(Nothing, Nothing, toMessage)
         Catch ex As Exception
-            AppendFile("*** Error in LogNotes: ", ex)
+            BELREDOR.ValvaTec.Func.AppendFile("*** Error in LogNotes: ", ex)
         End Try
     End Sub
 
-    Public Shared Sub SendNotificationMessageToGroupChat(tInfo As TaskInfo, userID As Long,
+    Public Shared Sub SendNotificationMessageToGroupChat(tInfo As BELREDOR.Plugin.TaskInfo, userID As Long,
                                                          Optional assigneeName As String = "",
                                                          Optional assigneeID As Integer = 0)
         Try
@@ -424,7 +424,7 @@ Partial Public Class TaskActions
                 SendNotificationMessage(userID, tInfo.GroupChatKey, notice)
             End If
         Catch ex As Exception
-            AppendFile(ex)
+            BELREDOR.ValvaTec.Func.AppendFile(ex)
         End Try
     End Sub
 
@@ -435,7 +435,7 @@ Partial Public Class TaskActions
             If fromUser Is Nothing Then
                 Exit Sub
             End If
-            Dim mes As New Message()
+            Dim mes As New BELREDOR.Packet.protocol.client.Message()
             Dim fromJid As String = String.Format("{0}@{1}", fromID, gASKEY)
             mes.Id = LSActions.GetUniqueAlphaNumericID(True)
             mes.Type = MessageType.groupchat
@@ -453,7 +453,7 @@ Partial Public Class TaskActions
                 ToDoIntervalTask.Add("TASKNOTIFICATION", AddressOf ToDoTask.DoTask, 5)
             End If
         Catch ex As Exception
-            AppendFile(ex)
+            BELREDOR.ValvaTec.Func.AppendFile(ex)
         End Try
     End Sub
 
@@ -464,7 +464,7 @@ Partial Public Class TaskActions
             Dim toUser As MultiUser = LSUserCollection.GetUserByID(assigneeID)
             If fromUser Is Nothing OrElse toUser Is Nothing Then Exit Sub
             If toUser.GetConnectionCount Then Exit Sub
-            Dim mes As New Message()
+            Dim mes As New BELREDOR.Packet.protocol.client.Message()
             Dim fromJid As String = String.Format("{0}@{1}", userID, gASKEY)
             mes.From = CreateJID(fromJid)
             mes.Type = MessageType.headline
@@ -473,11 +473,11 @@ Partial Public Class TaskActions
             toUser.Send(mes)
 
         Catch ex As Exception
-            AppendFile(ex)
+            BELREDOR.ValvaTec.Func.AppendFile(ex)
         End Try
     End Sub
 
-    Public Shared Sub AddReminderToAssignee(tInfo As TaskInfo)
+    Public Shared Sub AddReminderToAssignee(tInfo As BELREDOR.Plugin.TaskInfo)
         Try
             If tInfo Is Nothing OrElse tInfo.AssigneeID = 0 OrElse tInfo.TaskID = 0 Then
                 Exit Sub
@@ -553,7 +553,7 @@ Partial Public Class TaskActions
             End If
             CreateReminder(tInfo.AssigneeID, assigneeUser, modules, oldAssignee)
         Catch ex As Exception
-            AppendFile(ex)
+            BELREDOR.ValvaTec.Func.AppendFile(ex)
         End Try
     End Sub
 
@@ -566,7 +566,7 @@ Partial Public Class TaskActions
         syncNotes.notes = notesList
         Dim sResult As String = JsonConvert.SerializeObject(syncNotes)
         Dim fromJID As Jid = CreateJID(String.Format("{0}@{1}", userID, gASKEY))
-        Dim toMessage As New Message()
+        Dim toMessage As New BELREDOR.Packet.protocol.client.Message()
         toMessage.Type = MessageType.headline
         toMessage.Id = LSActions.GetUniqueAlphaNumericID(True)
         toMessage.SetAttribute("mt", PacketMessageType.notes)
@@ -581,7 +581,7 @@ Partial Public Class TaskActions
         NotesActions.ProcessNotesSteps(user, Nothing, toMessage)
     End Function
 
-    Private Shared Function CreateReminderAsNote(tInfo As TaskInfo, dt As Date, moduleType As String, Optional messageID As String = "") As Notes
+    Private Shared Function CreateReminderAsNote(tInfo As BELREDOR.Plugin.TaskInfo, dt As Date, moduleType As String, Optional messageID As String = "") As Notes
         Try
             tInfo.TaskName = tInfo.TaskName.Replace("&amp;", "&")
             If String.IsNullOrEmpty(messageID) Then
@@ -598,7 +598,7 @@ Partial Public Class TaskActions
                 .ModuleID = tInfo.TaskID
             }
         Catch ex As Exception
-            AppendFile(ex)
+            BELREDOR.ValvaTec.Func.AppendFile(ex)
         End Try
     End Function
 
@@ -635,7 +635,7 @@ Partial Public Class TaskActions
                     ownerPresence.To = toJID
                     ownerPresence.AddChild(New Element("x") With {.[Namespace] = "http://jabber.org/protocol/muc"})
                     MUC.CreateRoomOnly(ownerUser, ownerPresence)
-                    Dim toMessage As New Message()
+                    Dim toMessage As New BELREDOR.Packet.protocol.client.Message()
                     toMessage.Type = MessageType.headline
                     toMessage.To = toJID
                     toMessage.SetAttribute("mt", PacketMessageType.messageroom)
@@ -653,7 +653,7 @@ Partial Public Class TaskActions
             End If
             SendNotificationMessage(userID, groupChatKey, noticeText, True)
         Catch ex As Exception
-            AppendFile(ex)
+            BELREDOR.ValvaTec.Func.AppendFile(ex)
         End Try
     End Sub
 
@@ -673,7 +673,7 @@ Partial Public Class TaskActions
                              Select u.DisplayName & "||" & u.UserID & "@" & gASKEY).ToArray
             Dim hostUser As MultiUser = LSUserCollection.GetUserByID(userID)
             Dim toJid As Jid = CreateJID(groupChatKey, hostUser.Display_Name)
-            Dim toMessage As New Message()
+            Dim toMessage As New BELREDOR.Packet.protocol.client.Message()
             toMessage.Type = MessageType.headline
             toMessage.To = toJid
             toMessage.SetAttribute("mt", PacketMessageType.messageroom)
@@ -682,7 +682,7 @@ Partial Public Class TaskActions
             'Invited users by host.
             MUC.InviteUsersToMUC(hostUser, Nothing, toMessage)
         Catch ex As Exception
-            AppendFile(ex)
+            BELREDOR.ValvaTec.Func.AppendFile(ex)
         End Try
     End Sub
 
@@ -721,7 +721,7 @@ Partial Public Class TaskActions
                 SyncPlugin(0, String.Join(";", PluginAction.ConvertFollowersToUsers(pluginID, 0, foUsers.ToArray())), source)
             End If
         Catch ex As Exception
-            AppendFile(ex)
+            BELREDOR.ValvaTec.Func.AppendFile(ex)
         End Try
     End Sub
 
@@ -814,7 +814,7 @@ Partial Public Class TaskActions
         Return result
     End Function
 
-    Public Shared Sub RequestDownloadEventsAsFile(cUser As BELREDOR.OMUser.User, m As Message)
+    Public Shared Sub RequestDownloadEventsAsFile(cUser As BELREDOR.OMUser.User, m As BELREDOR.Packet.protocol.client.Message)
         Try
             Dim from = m.From.User, sFilePath = String.Empty
             Dim userID As Long 'Request calendar id when sharing calendar
@@ -841,7 +841,7 @@ Partial Public Class TaskActions
                                                                               .FileLength = fs.Length, .IsDownloadEventsAsFile = True, .CustomFolder = "Temp\Received Files", .SessionID = sID, .PluginID = m.GetAttribute("pluginid")})
             End Using
         Catch ex As Exception
-            AppendFile(ex)
+            BELREDOR.ValvaTec.Func.AppendFile(ex)
         End Try
     End Sub
 
@@ -862,7 +862,7 @@ Partial Public Class TaskActions
             IO.File.WriteAllText(sFilePath, allTasksInfo, System.Text.Encoding.UTF8)
             Return sFilePath
         Catch ex As Exception
-            AppendFile(ex)
+            BELREDOR.ValvaTec.Func.AppendFile(ex)
         End Try
         Return errorValue
     End Function
@@ -927,7 +927,7 @@ Partial Public Class TaskActions
                 SendSyncPlugin((From t In updateList Select t.TaskID).ToArray(), "")
             End If
         Catch ex As Exception
-            AppendFile(ex)
+            BELREDOR.ValvaTec.Func.AppendFile(ex)
         End Try
     End Sub
 
@@ -1031,7 +1031,7 @@ Partial Public Class TaskActions
                                           endDate.Hour, endDate.Minute, 0)
             End If
         Catch ex As Exception
-            AppendFile(ex)
+            BELREDOR.ValvaTec.Func.AppendFile(ex)
         End Try
     End Sub
 
@@ -1042,7 +1042,7 @@ Partial Public Class TaskActions
                                      sourceDate.Hour, sourceDate.Minute, 0)
             End If
         Catch ex As Exception
-            AppendFile(ex)
+            BELREDOR.ValvaTec.Func.AppendFile(ex)
         End Try
         Return finalDate
     End Function
@@ -1051,7 +1051,7 @@ Partial Public Class TaskActions
         Try
             Return CheckAndConvertToLastMonthDay(sourceDate, finalYear, sourceDate.Month)
         Catch ex As Exception
-            AppendFile(ex)
+            BELREDOR.ValvaTec.Func.AppendFile(ex)
         End Try
         Return sourceDate.Day
     End Function
@@ -1062,7 +1062,7 @@ Partial Public Class TaskActions
                 Return Date.DaysInMonth(finalYear, finalMonth)
             End If
         Catch ex As Exception
-            AppendFile(ex)
+            BELREDOR.ValvaTec.Func.AppendFile(ex)
         End Try
         Return sourceDate.Day
     End Function
@@ -1071,7 +1071,7 @@ Partial Public Class TaskActions
         Try
             Return sourceDate.Day = Date.DaysInMonth(sourceDate.Year, sourceDate.Month)
         Catch ex As Exception
-            AppendFile(ex)
+            BELREDOR.ValvaTec.Func.AppendFile(ex)
         End Try
     End Function
 

@@ -14,7 +14,7 @@ Public Class TaskController
         Dim oResponse As New WebApiSingleListResponse
         Dim errMsg As String = String.Empty
         Try
-            GetCompanyIDFromHttpRequest(Request)
+            APIActions.GetCompanyIDFromHttpRequest(Request)
             Dim oTask = gICalendar.GetExportTask(Val(id))
             If oTask IsNot Nothing Then
                 oResponse.row = oTask
@@ -37,7 +37,7 @@ Public Class TaskController
         Dim oResponse As New WebApiListResponse
         Dim errMsg As String = String.Empty
         Try
-            GetCompanyIDFromHttpRequest(Request)
+            APIActions.GetCompanyIDFromHttpRequest(Request)
             oResponse.rows = gICalendar.GetExportTaskList()
         Catch ex As Exception
             errMsg = ex.Message

@@ -57,7 +57,7 @@ Public Class UnauthUser
         _userConnection.Authenticated = False
 
         Dim era() As String = Split(data, "||")
-        Dim e As stream.SASLFailure
+        Dim e As BELREDOR.Packet.protocol.stream.SASLFailure
         Dim c As XmppConnection = _userConnection
         Select Case era(0)
             Case "CE"

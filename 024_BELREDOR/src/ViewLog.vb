@@ -42,7 +42,7 @@ Public Class ViewLog
             Dim s As Settings = gLS.GetSettings(companyID, "LP")
             If s Is Nothing OrElse String.IsNullOrEmpty(s.Value) OrElse chatroomID = 0 Then Return
 
-            Dim objChatRoom As ChatRoom = gLS.GetChatRoomByRoomID(chatroomID)
+            Dim objChatRoom As BELREDOR.CALTANIA.DTO.ChatRoom = gLS.GetChatRoomByRoomID(chatroomID)
 
             If objChatRoom Is Nothing Then Return
 
@@ -61,7 +61,7 @@ Public Class ViewLog
             Dim s As Settings = gLS.GetSettings(companyID, "LP")
             If s Is Nothing OrElse String.IsNullOrEmpty(s.Value) OrElse String.IsNullOrEmpty(chatroomKey) Then Return
 
-            Dim objChatRoom As ChatRoom = gLS.GetChatRoomByRoomKey(chatroomKey)
+            Dim objChatRoom As BELREDOR.CALTANIA.DTO.ChatRoom = gLS.GetChatRoomByRoomKey(chatroomKey)
 
             If objChatRoom Is Nothing Then Return
 

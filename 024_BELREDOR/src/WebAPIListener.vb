@@ -10,7 +10,6 @@ Imports BELREDOR.ValvaTec.Func
 <System.Reflection.Obfuscation(Feature:="renaming", Exclude:=True)>
 Public Class WebAPIListener
     Implements IListener
-    Private _webAPIServer As HttpSelfHostServer
     Private _netshServices As NetshServices = Nothing
 
     Private _webApp As IDisposable
@@ -57,13 +56,10 @@ Public Class WebAPIListener
                 isSSL = Not String.IsNullOrEmpty(SSLCertificateSetting.Value)
             End If
             gIsSSLWebApi = isSSL
-            Dim webApiBaseAddress As String = String.Format("{1}://localhost:{0}/", ListenWebAPIServerPort, IIf(isSSL, "https", "http"))
-            Dim config As HttpSelfHostConfiguration
-            If isSSL Then
-                config = New ExtendedHttpSelfHostConfiguration(webApiBaseAddress)
-            Else
-                config = New HttpSelfHostConfiguration(webApiBaseAddress)
-            End If
+            Dim webApiBaseAddress As String = String.Format("{1}://localhost:{0}/", LSConfigure.ListenWebAPIServerPort, IIf(isSSL, "https", "http"))
+            ' Hosted by OWIN (the Web API self-host is not to be had); an https address takes the
+            ' certificate netsh binds below.
+            Dim config As New HttpConfiguration()
             ' A per-route handler takes the place of the default dispatcher, so each inspector
             ' needs its own dispatcher as inner handler or requests never reach a controller.
             Dim tokenInspector As New TokenInspector With {
@@ -117,19 +113,13 @@ Public Class WebAPIListener
             ' for.
             config.Formatters.Remove(config.Formatters.XmlFormatter)
 
-            ' 1024 * 1024 * 1024 = 1,073,741,824 bytes, the largest request body accepted.
-            config.MaxReceivedMessageSize = 1024 * 1024 * 1024
-
             Console.WriteLine("Web API Server Started - {0}", webApiBaseAddress)
 
-            _webAPIServer = New HttpSelfHostServer(config)
-            ' Wait blocks until the server is listening. A failure arrives wrapped in an
-            ' AggregateException, which is why the inner exception is logged below.
-            _webAPIServer.OpenAsync().Wait()
+            _webApp = Microsoft.Owin.Hosting.WebApp.Start(webApiBaseAddress, Sub(app) Owin.WebApiAppBuilderExtensions.UseWebApi(app, config))
 
             If isSSL Then
                 _netshServices = New NetshServices()
-                _netshServices.ExecuteNetShCommand("0.0.0.0", ListenWebAPIServerPort, "APISSLCertificate")
+                _netshServices.ExecuteNetShCommand("0.0.0.0", LSConfigure.ListenWebAPIServerPort, "APISSLCertificate")
             End If
 
         Catch ex As Exception
@@ -142,34 +132,11 @@ Public Class WebAPIListener
 
     Public Sub StopListen() Implements IListener.StopListen
         Try
-            If _webAPIServer Is Nothing Then Exit Sub
-            _webAPIServer.CloseAsync()
-            _webAPIServer.Dispose()
-            _webAPIServer = Nothing
+            If _webApp Is Nothing Then Exit Sub
+            _webApp.Dispose()
+            _webApp = Nothing
         Catch ex As Exception
             AppendFile("WebAPIListener-StopListen: ", ex)
         End Try
     End Sub
 End Class
-#Region "Custom web api"
-''' <summary>
-''' Self-host configuration that turns on transport security for https base addresses.
-''' </summary>
-Public Class ExtendedHttpSelfHostConfiguration : Inherits HttpSelfHostConfiguration
-    Public Sub New(baseAddress As String)
-        MyBase.New(baseAddress)
-    End Sub
-
-    Public Sub New(baseAddress As Uri)
-        MyBase.New(baseAddress)
-    End Sub
-
-    Protected Overrides Function OnConfigureBinding(httpBinding As System.Web.Http.SelfHost.Channels.HttpBinding) As System.ServiceModel.Channels.BindingParameterCollection
-        ' The address is lower-cased first, so the scheme check ignores case.
-        If Me.BaseAddress.ToString.ToLower.Contains("https://") Then
-            httpBinding.Security.Mode = System.Web.Http.SelfHost.Channels.HttpBindingSecurityMode.Transport
-        End If
-        Return MyBase.OnConfigureBinding(httpBinding)
-    End Function
-End Class
-#End Region

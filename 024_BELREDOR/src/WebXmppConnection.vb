@@ -56,7 +56,7 @@ Public Class WebXmppConnection : Inherits XmppConnection
     Public Overrides Sub Send(e As Element)
         Try
             Select Case e.GetType
-                Case GetType(stream.Success)
+                Case GetType(BELREDOR.Packet.protocol.stream.Success)
                     RaiseEvent OnAuthSuccess(Me, e)
 
                     ' Sign-in continues without a client request. A bind with resource "om" is
@@ -69,7 +69,7 @@ Public Class WebXmppConnection : Inherits XmppConnection
                     c.Type = protocol.client.IqType.get
                     RosterHandler.ProcessElement(LSUserCollection.GetUser(Me.Jid.Bare), Me, c)
 
-                Case GetType(stream.SASLFailure)
+                Case GetType(BELREDOR.Packet.protocol.stream.SASLFailure)
                     RaiseEvent OnAuthError(Me, e)
                 ' RosterIq is listed beside IQ because exact-type matching would not route it here
                 ' otherwise.
@@ -100,7 +100,7 @@ Public Class WebXmppConnection : Inherits XmppConnection
                 Case GetType(Message)
                     RaiseEvent OnMessage(Me, e)
 
-                Case GetType(Packet.protocol.client.Presence)
+                Case GetType(BELREDOR.Packet.protocol.client.Presence)
                     RaiseEvent OnPresence(Me, e)
                 Case Else
                     Console.WriteLine(e.ToString)

@@ -8,16 +8,16 @@ Public Interface IListener
 End Interface
 
 Public Interface IOnlineUser
-    Function GetOnlineUserList(ByVal companyID As Long, ByVal userID As Long, onlineUserIDs() As Long) As OMLSDB.DTO.User()
+    Function GetOnlineUserList(ByVal companyID As Long, ByVal userID As Long, onlineUserIDs() As Long) As BELREDOR.CALTANIA.DTO.User()
     Function UpdateNetworkID(ByVal userID As Long, ByVal networkID As Short) As Boolean
     ''' <summary>
     ''' Returns the network id and also sets isTerminalClient through the ByRef argument.
     ''' </summary>
-    Function GetNetworkId(onlineU As MultiUser, dtoU As OMLSDB.DTO.User, ByRef isTerminalClient As Boolean) As Short
-    Function GetOnlineUserStatus(ByVal onlineU As MultiUser, dtoU As OMLSDB.DTO.User) As String
+    Function GetNetworkId(onlineU As MultiUser, dtoU As BELREDOR.CALTANIA.DTO.User, ByRef isTerminalClient As Boolean) As Short
+    Function GetOnlineUserStatus(ByVal onlineU As MultiUser, dtoU As BELREDOR.CALTANIA.DTO.User) As String
     Function GetOnlineUserStatus(ByVal onlineU As MultiUser, ByVal dbStatus As String) As String
-    Function GetUserShowType(ByVal onlineU As MultiUser, dtoU As OMLSDB.DTO.User) As client.ShowType
-    Function IsOfflineUser(ByVal onlineU As MultiUser, dtoU As OMLSDB.DTO.User) As Boolean
+    Function GetUserShowType(ByVal onlineU As MultiUser, dtoU As BELREDOR.CALTANIA.DTO.User) As client.ShowType
+    Function IsOfflineUser(ByVal onlineU As MultiUser, dtoU As BELREDOR.CALTANIA.DTO.User) As Boolean
     ReadOnly Property IsSaveToDB() As Boolean
 
     Sub UpdateOnline(ByVal userID As Long, ByVal userKey As String, ByVal isOnline As Boolean)

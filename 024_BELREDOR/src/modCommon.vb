@@ -504,7 +504,7 @@ Module modCommon
         Return xmlString
 
     End Function
-    Function ToClassObject(Of T)(ByVal s As String) As T
+    <Runtime.CompilerServices.Extension> Function ToClassObject(Of T)(ByVal s As String) As T
         Try
             Return JsonConvert.DeserializeObject(Of T)(s)
         Catch ex As Exception
@@ -707,8 +707,8 @@ Module modCommon
             ' Accept only certificates without policy errors
             Net.ServicePointManager.ServerCertificateValidationCallback =
             Function(ByVal senderX As Object,
-                    ByVal certificate As Security.Cryptography.X509Certificates.X509Certificate,
-                    ByVal chain As Security.Cryptography.X509Certificates.X509Chain,
+                    ByVal certificate As System.Security.Cryptography.X509Certificates.X509Certificate,
+                    ByVal chain As System.Security.Cryptography.X509Certificates.X509Chain,
                     ByVal sslPolicyErrors As Net.Security.SslPolicyErrors) sslPolicyErrors = Net.Security.SslPolicyErrors.None
         Catch ex As System.Exception
             BELREDOR.ValvaTec.Func.AppendFile(ex)

@@ -146,6 +146,13 @@ Public Class PluginHost
 
     Private Sub Client_OnLogin(sender As Object) Handles Client.OnLogin
         _secondsSignedIn = 0
+        ' 018 File gets the connection (its relay is the server's stream host) and the folders the plug-ins get;
+        ' this client runs no file listener of its own. The server is the current one (see IsLatestServer).
+        Dim appData = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), Constants.PRODUCT_FOLDER_NAME)
+        Dim fileSettings As New BELREDOR.File.Settings(Client, Nothing, 0, appData, IO.Path.Combine(appData, "om.db"), IO.Path.Combine(appData, "omlog.db"),
+                                                       IO.Path.Combine(appData, "Temp"), New Version(2, 0, 70), appData)
+        ' 006 (calls and remote desktop) gets this host, the OM database and the temp folder.
+        RD.RemoteDesktopSettings.Init(Me, IO.Path.Combine(appData, "om.db"), IO.Path.Combine(appData, "Temp"))
         _signedIn = True
         _signInDone.Set()
     End Sub
@@ -261,6 +268,9 @@ Public Class PluginHost
         Return MainForm.Width
     End Function
 
+    ''' <summary>The client's data folder: the plug-ins' databases, files and temporary files live under it.</summary>
+    Public Shared ReadOnly AppDataPath As String = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), Constants.PRODUCT_FOLDER_NAME)
+
     ''' <summary>The list form of the plug-in shown last.</summary>
     Public Property ActiveList As LoadedPlugin
     Public Function GetListForm() As Plugin.List Implements Plugin.IPluginHost.GetListForm
@@ -274,14 +284,14 @@ Public Class PluginHost
         If p.ListForm Is Nothing OrElse p.ListForm.IsDisposed Then
             p.ListForm = CType(p.Assembly.CreateInstance(p.ListClassName), Plugin.List)
             CType(p.ListForm, Packet.IPlugin).Host = Me
+            CType(p.ListForm, Packet.IPlugin).RootPath = AppDataPath
             RaiseInitiate(p.ListForm)
         End If
         ActiveList = p
         RaiseEvent ListFormShown(p)
     End Sub
 
-    ''' <summary>List and Details raise Initiate (the form's start once its host is set) through a RaiseEvent_Initiate
-    ''' that 020 has yet to add; until then this does nothing.</summary>
+    ''' <summary>List and Details raise Initiate (the form's start once its host is set) through RaiseEvent_Initiate.</summary>
     Private Shared Sub RaiseInitiate(frm As Object)
         Try
             frm.RaiseEvent_Initiate()
@@ -294,6 +304,7 @@ Public Class PluginHost
         Dim d = TryCast(frm, Plugin.IPlugin)
         If d IsNot Nothing Then
             d.Host = Me
+            d.RootPath = AppDataPath
             If d.Key IsNot Nothing Then _details(d.Key) = frm
             RaiseInitiate(frm)
         End If

@@ -13,7 +13,7 @@ Public Class OtherCalendarsTests
         Directory.CreateDirectory(dir)
         Dim ics As String = Path.Combine(dir, "team.ics")
         Dim monday As Date = Date.Today.AddDays(-((Date.Today.DayOfWeek + 6) Mod 7))
-        File.WriteAllText(ics, String.Join(vbCrLf, "BEGIN:VCALENDAR", "BEGIN:VEVENT", "UID:standup-1",
+        IO.File.WriteAllText(ics, String.Join(vbCrLf, "BEGIN:VCALENDAR", "BEGIN:VEVENT", "UID:standup-1",
             "SUMMARY:Stand-up", "DESCRIPTION:Daily\, short", "ORGANIZER;CN=Ann Lee:mailto:ann@example.com",
             "DTSTART:" & monday.ToString("yyyyMMdd") & "T090000", "DTEND:" & monday.ToString("yyyyMMdd") & "T091500",
             "RRULE:FREQ=DAILY;COUNT=3", "END:VEVENT", "END:VCALENDAR", ""))

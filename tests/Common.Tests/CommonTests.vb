@@ -23,10 +23,10 @@ Public Class CommonTests
         Dim dir = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
         Func.CreateDir(dir)
         Dim target = Path.Combine(dir, "report.txt")
-        Assert.Equal(target, Func.CheckFilename(target))
+        Assert.Equal("report.txt", Func.CheckFilename(target))
         File.WriteAllText(target, "x")
         File.WriteAllText(Path.Combine(dir, "report (1).txt"), "x")
-        Assert.Equal(Path.Combine(dir, "report (2).txt"), Func.CheckFilename(target))
+        Assert.Equal("report (2).txt", Func.CheckFilename(target))
         Func.DeleteDir(dir)
         Assert.False(Directory.Exists(dir))
 

@@ -21,7 +21,7 @@ Public Class TaskDataTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         SQLiteConnection.ClearAllPools()
-        File.Delete(_path)
+        IO.File.Delete(_path)
     End Sub
 
     Private Sub Sync(ParamArray tasks() As OTProjectTaskArgs)

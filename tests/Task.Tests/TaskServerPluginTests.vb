@@ -14,7 +14,7 @@ Public Class TaskServerPluginTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         SQLiteConnection.ClearAllPools()
-        File.Delete(_path)
+        IO.File.Delete(_path)
     End Sub
 
     <Fact>

@@ -143,6 +143,11 @@ Namespace Global.BELREDOR
             Return If(t Is Nothing, String.Empty, t.GroupChatKey)
         End Function
 
+        ''' <summary>The chat keys of the tasks that are stored, for several task ids at once.</summary>
+        Public Function GetGroupChatKeyByTaskID(OTDB As OTDatabase, serverTaskIDs As Long(), source As String, Optional remoteServerID As Long = 0) As List(Of String)
+            Return (From id In serverTaskIDs Select GetGroupChatKeyByTaskID(OTDB, id, source, remoteServerID)).Where(Function(k) k <> String.Empty).ToList()
+        End Function
+
         ''' <summary>
         ''' The task list of a view: key "M" my tasks (assignee), "A" all held tasks, mode "C" a project or chat
         ''' room, mode "U" a user's tasks; a search text, "Closed Tasks" or "EXCEPT_CLOSED_TASKS" narrows it.

@@ -345,6 +345,36 @@ Namespace Packet.protocol.iq
         Public Sub New()
             MyBase.New("PHOTO")
         End Sub
+
+        ''' <summary>The picture's format by its TYPE (image/jpeg, image/png, image/gif, image/bmp), else Nothing.</summary>
+        Public ReadOnly Property ImageFormat As Drawing.Imaging.ImageFormat
+            Get
+                Select Case LCase(GetTag("TYPE"))
+                    Case "image/jpeg", "image/jpg" : Return Drawing.Imaging.ImageFormat.Jpeg
+                    Case "image/png" : Return Drawing.Imaging.ImageFormat.Png
+                    Case "image/gif" : Return Drawing.Imaging.ImageFormat.Gif
+                    Case "image/bmp" : Return Drawing.Imaging.ImageFormat.Bmp
+                End Select
+                Return Nothing
+            End Get
+        End Property
+
+        ''' <summary>The picture of BINVAL (base64), or Nothing when there is none.</summary>
+        Public ReadOnly Property Image As Drawing.Image
+            Get
+                Dim b64 As String = GetTag("BINVAL")
+                If String.IsNullOrEmpty(b64) Then Return Nothing
+                Return Drawing.Image.FromStream(New IO.MemoryStream(Convert.FromBase64String(b64)))
+            End Get
+        End Property
+
+        ''' <summary>Stores the picture in the format given as BINVAL and its TYPE.</summary>
+        Public Sub SetImage(img As Drawing.Image, format As Drawing.Imaging.ImageFormat)
+            Dim ms As New IO.MemoryStream
+            img.Save(ms, format)
+            SetTag("TYPE", "image/" & format.ToString().ToLowerInvariant())
+            SetTag("BINVAL", Convert.ToBase64String(ms.ToArray()))
+        End Sub
     End Class
 
     Public Class VcardIq

@@ -88,3 +88,12 @@ Namespace Packet
         End Operator
     End Class
 End Namespace
+
+Namespace Packet
+    ''' <summary>Ids for stanzas built apart from a Packet; one series with Packet.GenerateId.</summary>
+    Public Class Id
+        Public Shared Function GetNextId() As String
+            Return "om_" & Threading.Interlocked.Increment(protocol.Packet._idCounter).ToString()
+        End Function
+    End Class
+End Namespace

@@ -56,6 +56,7 @@ Namespace Packet.protocol
             Add("x", "jabber:x:data", GetType(x.Data))
             Add("field", "jabber:x:data", GetType(x.Field))
             Add("option", "jabber:x:data", GetType(x.Option))
+            Add("value", "jabber:x:data", GetType(x.Value))
             Add("x", "jabber:x:event", GetType(x.Event))
             Add("x", "vcard-temp:x:update", GetType(x.VcardUpdate))
         End Sub

@@ -65,7 +65,7 @@ Namespace Packet.protocol
     Public Class Packet
         Inherits XElement
 
-        Private Shared _idCounter As Long
+        Friend Shared _idCounter As Long
 
         Public Sub New()
         End Sub

@@ -140,6 +140,14 @@ Namespace Packet.protocol.x
         End Sub
     End Class
 
+    ''' <summary>A value of a data-form field; its text is the value.</summary>
+    Public Class Value
+        Inherits Element
+        Public Sub New()
+            MyBase.New("value")
+        End Sub
+    End Class
+
     ''' <summary>Message events (jabber:x:event): delivery, display and the product's own flags.</summary>
     Public Class [Event]
         Inherits Element
@@ -200,6 +208,14 @@ Namespace Packet.protocol.x
             End Get
             Set(value As Boolean)
                 SetFlag("acknowledge", value)
+            End Set
+        End Property
+        Public Property Acknowledged As Boolean
+            Get
+                Return GetFlag("acknowledged")
+            End Get
+            Set(value As Boolean)
+                SetFlag("acknowledged", value)
             End Set
         End Property
         Public Property Voted As Boolean

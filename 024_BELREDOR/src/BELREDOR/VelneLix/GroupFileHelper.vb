@@ -10,7 +10,7 @@ Namespace BELREDOR.VelneLix
                     Try
                         xUser = ASActions.GetXUser(item, False)
                         If xUser IsNot Nothing Then
-                            iq.To = VelneLix.modCommon.CreateJID(item)
+                            iq.To = modCommon.CreateJID(item)
                             xUser.Send(iq)
                         End If
                     Catch ex As Exception

@@ -20,13 +20,13 @@ Namespace BELREDOR.VelneLix
             Try
                 Dim sSettings As String = BELREDOR.VelneLix.SettingsHelper.GetSettingValue("SU")
                 If sSettings Is Nothing Then sSettings = String.Empty
-                Dim Message As Message = New BELREDOR.Packet.protocol.client.Message()
+                Dim Message As BELREDOR.Packet.protocol.client.Message = New BELREDOR.Packet.protocol.client.Message()
                 Message.Type = BELREDOR.Packet.protocol.client.MessageType.admin
                 'Request to sync user < mt = "5" cmd = "84" > < body />
                 Message.SetAttribute("mt", MESSAGE_TYPE.SYSTEM_COMMAND)
                 Message.SetAttribute("cmd", CAD.SYNC_USER)
                 Message.Body = sSettings
-                BELREDOR.VelneLix.modCommon.gCSCon.SendToCS(Message)
+                modCommon.gCSCon.SendToCS(Message)
             Catch ex As Exception
                 BELREDOR.ValvaTec.Func.AppendFile(ex)
             End Try
@@ -38,14 +38,14 @@ Namespace BELREDOR.VelneLix
                 arrUsers = m.Body.Split(CChar(vbLf))
                 Dim tUser As BELREDOR.CALTANIA.DTO.User
 
-                Dim intCompanyID As Long = BELREDOR.VelneLix.modCommon.gCOMPANYID
+                Dim intCompanyID As Long = modCommon.gCOMPANYID
                 For Each item As String In arrUsers
                     arrUser = item.Split("^"c)
                     tUser = New BELREDOR.CALTANIA.DTO.User()
                     tUser.CompanyID = intCompanyID
                     tUser.LoginName = arrUser(CInt(SyncUserDetail.LoginName))
-                    If BELREDOR.VelneLix.modCommon.gLS.CheckUserNameExists(tUser.LoginName) Then
-                        tUser = BELREDOR.VelneLix.modCommon.gLS.GetUser(tUser.LoginName)
+                    If modCommon.gLS.CheckUserNameExists(tUser.LoginName) Then
+                        tUser = modCommon.gLS.GetUser(tUser.LoginName)
                     End If
 
                     If Not String.IsNullOrEmpty(tUser.LoginName) Then
@@ -61,7 +61,7 @@ Namespace BELREDOR.VelneLix
                         tUser.MobilePhone = arrUser(CInt(SyncUserDetail.MobilePhone))
 
                         If Not String.IsNullOrEmpty(tUser.GroupName) Then
-                            Dim tGroup As BELREDOR.CALTANIA.DTO.Group = BELREDOR.VelneLix.modCommon.gLS.GetGroup(intCompanyID, tUser.GroupName)
+                            Dim tGroup As BELREDOR.CALTANIA.DTO.Group = modCommon.gLS.GetGroup(intCompanyID, tUser.GroupName)
                             If tGroup IsNot Nothing Then
                                 tUser.GroupId = tGroup.GroupID
                             Else
@@ -69,21 +69,21 @@ Namespace BELREDOR.VelneLix
                                 tGroup.GroupID = 0
                                 tGroup.CompanyID = intCompanyID
                                 tGroup.GroupName = tUser.GroupName
-                                tUser.GroupId = BELREDOR.VelneLix.modCommon.gLS.AddGroup(tGroup)
+                                tUser.GroupId = modCommon.gLS.AddGroup(tGroup)
                             End If
                         End If
 
-                        If Not BELREDOR.VelneLix.modCommon.gLS.CheckUserNameExists(tUser.LoginName) Then
+                        If Not modCommon.gLS.CheckUserNameExists(tUser.LoginName) Then
                             tUser.CreatedDate = Now
-                            If BELREDOR.VelneLix.modCommon.gLS.CheckEmailExists(tUser.Email) Then
+                            If modCommon.gLS.CheckEmailExists(tUser.Email) Then
                                 tUser.Email = String.Empty
                             End If
-                            BELREDOR.VelneLix.modCommon.gLS.AddUser(tUser)
+                            modCommon.gLS.AddUser(tUser)
                         Else
-                            If BELREDOR.VelneLix.modCommon.gLS.CheckEmailExists(tUser.LoginName, tUser.Email) Then
+                            If modCommon.gLS.CheckEmailExists(tUser.LoginName, tUser.Email) Then
                                 tUser.Email = String.Empty
                             End If
-                            BELREDOR.VelneLix.modCommon.gLS.UpdateUser(tUser, True)
+                            modCommon.gLS.UpdateUser(tUser, True)
                         End If
                     End If
                 Next
@@ -99,7 +99,7 @@ Namespace BELREDOR.VelneLix
                     dtLastUpdate = dtLastUpdate.ToLocalTime()
                     dtLastUpdate = dtLastUpdate.Date
                 End If
-                Dim users As BELREDOR.CALTANIA.DTO.User() = BELREDOR.VelneLix.modCommon.gLS.GetUserList(dtLastUpdate)
+                Dim users As BELREDOR.CALTANIA.DTO.User() = modCommon.gLS.GetUserList(dtLastUpdate)
                 Dim sb As StringBuilder = New StringBuilder()
                 For Each user As BELREDOR.CALTANIA.DTO.User In users
                     sb.Append(user.DisplayName).Append("^")
@@ -111,13 +111,13 @@ Namespace BELREDOR.VelneLix
                     sb.Append(user.Password).Append(vbLf)
                 Next
                 If sb.Length > 0 Then sb.Remove(sb.Length - 1, 1)
-                Dim Message As Message = New Message()
+                Dim Message As BELREDOR.Packet.protocol.client.Message = New BELREDOR.Packet.protocol.client.Message()
                 Message.Type = BELREDOR.Packet.protocol.client.MessageType.admin
                 'Response to sync user < mt = "5" cmd = "85" > < body />
                 Message.SetAttribute("mt", MESSAGE_TYPE.SYSTEM_COMMAND)
                 Message.SetAttribute("cmd", CAD.RES_SYNC_USER)
                 Message.Body = sb.ToString()
-                BELREDOR.VelneLix.modCommon.gCSCon.SendToCS(Message)
+                modCommon.gCSCon.SendToCS(Message)
             Catch ex As Exception
                 BELREDOR.ValvaTec.Func.AppendFile(ex)
             End Try

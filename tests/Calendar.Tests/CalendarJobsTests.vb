@@ -1,0 +1,146 @@
+Imports System.Collections.Concurrent
+Imports System.Data.SQLite
+Imports BELREDOR.Host
+Imports BELREDOR.OMDB.DTO
+Imports BELREDOR.Packet
+Imports BELREDOR.Packet.protocol.client
+Imports BELREDOR.Plugin
+Imports BELREDOR.Reminders
+Imports Xunit
+
+' The plug-ins keep their state in shared fields: one test at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' The calendar (001) and leave (005) plug-ins as the client program joins them: the host's AddPlugin (Init with the
+''' host and the user's folder, here a temp folder). The test plays the server: it takes the requests the plug-ins send
+''' and hands back the answers.
+''' </summary>
+Public Class CalendarJobsTests
+    Implements IDisposable
+
+    Private Const Me_ As Long = 7
+    Private ReadOnly _config As String = IO.Path.Combine(IO.Path.GetTempPath(), "calendar-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly _host As New PluginHost
+    Private ReadOnly _calendar As New ReminderModule
+    Private ReadOnly _leave As New Leave.Admin.LeaveModule
+    Private ReadOnly _sent As New BlockingCollection(Of Message)
+    Private ReadOnly _onSend As TaskEventHandlers.BeforeTaskSendMessageEventHandler = Sub(id, type, msg) _sent.Add(msg)
+
+    Public Sub New()
+        ' The user's folder (ApplicationData) is XDG_CONFIG_HOME under Mono.
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", _config)
+        _host.CurrentUser = New User.UserInfo With {.UserId = Me_, .Key = "7", .JKey = New Jid("7@srv"), .Name = "ann", .DisplayName = "Ann",
+                                                    .UserStatus = User.UserStatus.Busy}
+        AddHandler TaskEventHandlers.BeforeTaskSendMessage, _onSend
+        _host.AddPlugin(New PluginHost.LoadedPlugin With {.Names = {PluginNames.REMINDER, PluginNames.MEETING}, .Module = _calendar,
+                        .Assembly = GetType(ReminderModule).Assembly, .ListClassName = PluginListClassNames.REMINDER, .DetailClassName = PluginDetailClassNames.REMINDER})
+        _host.AddPlugin(New PluginHost.LoadedPlugin With {.Names = {PluginNames.LEAVE_ADMIN}, .Module = _leave, .Assembly = GetType(Leave.Admin.LeaveModule).Assembly})
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        RemoveHandler TaskEventHandlers.BeforeTaskSendMessage, _onSend
+        ReminderScheduler.EndTimer()
+        _calendar.SignOff()
+        SQLiteConnection.ClearAllPools()
+    End Sub
+
+    Private Function NextRequest(type As String) As Message
+        Dim m As Message = Nothing
+        Do
+            Assert.True(_sent.TryTake(m, 10000), "the plug-in sent no " & type)
+        Loop Until m.GetAttribute("tasktype") = type
+        Return m
+    End Function
+
+    Private Shared Function Uid() As Long
+        Return User.UserServices.GetCurrentUserID()
+    End Function
+
+    <Fact>
+    Public Sub ReminderSavedIsListedForItsDay()
+        Dim day = Today.AddDays(3)
+        ' What the reminder dialog saves (a new reminder: id 0).
+        ReminderActions.AddReminder("r1", 0, "Dentist", day.AddHours(10).ToString(ModRemind.DATE_CONVERTOR.GetCultureInfo()), "", "Check-up", "0", "0", "")
+
+        Assert.Equal({"Dentist"}, ReminderActions.OMDB.GetReminder(Uid(), day, day).Select(Function(r) r.Title))
+        Assert.Empty(ReminderActions.OMDB.GetReminder(Uid(), day.AddDays(1), day.AddDays(1)))
+    End Sub
+
+    <Fact>
+    Public Sub MeetingIsSentWithItsInviteesAndAnInviteesCopyIsStoredOnReceipt()
+        Dim day = Today.AddDays(2)
+        ' The organizer saves a meeting with two invitees: one request to the server carries them.
+        ReminderActions.AddEvent(New OTProjectTaskArgs With {.Source = "mt", .TaskName = "Planning", .StartDate = day.AddHours(9), .FinishDate = day.AddHours(10),
+                                 .TempFollowers = "8||;9||", .CreatedBy = Me_, .ReminderDate = New Date(1900, 1, 1)})
+        Dim posted = Newtonsoft.Json.JsonConvert.DeserializeObject(Of PostTaskArg)(NextRequest("ADDTASK").Body)
+        Assert.Equal({"Planning", "mt", "8||;9||"}, {posted.taskname, posted.source, posted.followers})
+
+        ' An invitee's client: the server's notice of a new meeting makes it ask for the meetings and store the answer.
+        _host.Client.Authenticated = True
+        Dim notice As New Message With {.From = New Jid("9@srv")}
+        notice.SetAttribute("cmd", 116)
+        notice.SetAttribute("source", "mt")
+        notice.SetAttribute("tasktype", "addtask")
+        _host.HandToPlugins(notice)
+        Dim request = NextRequest("TASK")
+        Dim r As New OutputCalendar.ProjectTaskResponse
+        r.tasks.Add(New OutputCalendar.ProjectTasks With {.task_id = 61, .task_number = 61, .name = "Planning", .source = "mt", .assignee_id = 9, .created_by = 9,
+                    .groupchat_key = "m61", .start_date = day.ToString("yyyy-MM-dd 09:00:00"), .finish_date = day.ToString("yyyy-MM-dd 10:00:00"),
+                    .created_date = Now.ToString("yyyy-MM-dd HH:mm:ss"), .followers = {}})
+        Dim answer As New Message With {.Id = request.Id, .Body = Newtonsoft.Json.JsonConvert.SerializeObject(r)}
+        answer.SetAttribute("cmd", 118)
+        answer.SetAttribute("pluginid", request.GetAttribute("pluginid"))
+        answer.SetAttribute("tasktype", "TASK")
+        answer.SetAttribute("source", "mt")
+        answer.SetAttribute("success", "true")
+        _host.HandToPlugins(answer)
+
+        ' The day view's query for the meeting's day.
+        Dim listed = ReminderActions.GetMeetingsForDate("", "", Uid(), day, day, New Date(1900, 1, 1), {"mt"})
+        Assert.Equal({"Planning"}, listed.Select(Function(x) x.Title))
+        Assert.Empty(ReminderActions.GetMeetingsForDate("", "", Uid(), day.AddDays(1), day.AddDays(1), New Date(1900, 1, 1), {"mt"}))
+    End Sub
+
+    <Fact>
+    Public Sub DueReminderIsFoundAtItsTime()
+        ' Not across a minute's turn: the check compares minutes.
+        If Now.Second > 50 Then Threading.Thread.Sleep((61 - Now.Second) * 1000)
+        Dim found As Reminder = Nothing
+        Dim onNew As Reminders.EventHandlers.NewReminderEventHandler = Sub(x) found = x
+        AddHandler Reminders.EventHandlers.NewReminder, onNew
+        Try
+            ReminderActions.AddReminder("r2", 0, "Call Bob", Now.AddMinutes(1).ToString(ModRemind.DATE_CONVERTOR.GetCultureInfo()), "", "", "0", "0", "")
+            ReminderActions.DoReminder()
+            Assert.Null(found)
+
+            ReminderActions.AddReminder("r3", 0, "Stand-up", Now.ToString(ModRemind.DATE_CONVERTOR.GetCultureInfo()), "", "", "0", "0", "")
+            ReminderActions.DoReminder()
+            Assert.Equal("Stand-up", found?.Title)
+        Finally
+            RemoveHandler Reminders.EventHandlers.NewReminder, onNew
+            ModRemind.REMINDER_NOTIFICATION?.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub LeaveAppliedIsApprovedByItsApprover()
+        Dim day = Today.AddDays(5)
+        ' The applicant's request for a day off.
+        ReminderActions.AddEvent(New OTProjectTaskArgs With {.Source = "le", .TaskName = "", .StartDate = day, .FinishDate = day, .AssigneeID = Me_,
+                                 .TaskStatusID = LeaveStatus.PENDING, .Duration = 2, .CreatedBy = 9, .ReminderDate = New Date(1900, 1, 1)})
+        Dim posted = Newtonsoft.Json.JsonConvert.DeserializeObject(Of PostTaskArg)(NextRequest("ADDTASK").Body)
+        Assert.Equal({"le", CStr(Me_)}, {posted.source, CStr(posted.assigneeid)})
+
+        ' The approver's copy of it (as the sync stores it) waits in the leave page's pending list ...
+        Call New OTProjectTask().AddProjectTask(ModRemind.OTDB, {New OTProjectTaskArgs With {.ServerTaskID = 71, .Source = "le", .StartDate = day, .FinishDate = day,
+            .AssigneeID = Me_, .CreatedBy = 9, .ModifiedBy = 9, .TaskStatusID = LeaveStatus.PENDING, .CreatedDate = Now, .ModifiedDate = Now,
+            .Followers = New List(Of OTProjectTaskUserArgs)}}.ToList(), "le", Nothing, Me_)
+        Assert.Equal({71L}, New OTProjectTask().GetLeavePendingList(ModRemind.OTDB, Me_, "Ann").Select(Function(x) x.ServerTaskID))
+
+        ' ... until the approver approves it there (the page's script call).
+        Call New Leave.Admin.LeaveScriptHelper().UpdateLeaveStatus("71", CStr(LeaveStatus.APPROVED))
+        Assert.Empty(New OTProjectTask().GetLeavePendingList(ModRemind.OTDB, Me_, "Ann"))
+        Assert.Equal(CLng(LeaveStatus.APPROVED), New OTProjectTask().GetProjectTask(ModRemind.OTDB, 71, "le").TaskStatusID)
+    End Sub
+End Class

@@ -1,0 +1,208 @@
+Imports System.Collections.Concurrent
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Threading
+Imports BELREDOR.Host
+Imports BELREDOR.Mail
+Imports BELREDOR.Packet
+Imports BELREDOR.Packet.protocol
+Imports BELREDOR.Packet.protocol.client
+Imports Xunit
+
+''' <summary>The mail plug-in in the client program, with its own databases, signed in as ann (7) to a socket on
+''' 127.0.0.1 where the test plays the server; bob (9) is in the user directory.</summary>
+Public Class MailTests
+    Implements IDisposable
+
+    Private ReadOnly _dir As String = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())
+    Private ReadOnly _listener As New TcpListener(IPAddress.Loopback, 0)
+    Private ReadOnly _received As New BlockingCollection(Of Node)
+    Private ReadOnly _host As New PluginHost
+    Private ReadOnly _module As New MailModule
+    Private _tcp As TcpClient
+    Private _net As NetworkStream
+
+    Public Sub New()
+        IO.Directory.CreateDirectory(_dir)
+        _listener.Start()
+        ' The main window: received elements reach the module on this (the test's) thread, as in the program.
+        _host.MainForm = New Form()
+        Assert.NotEqual(IntPtr.Zero, _host.MainForm.Handle)
+        _module.Init(_host, GetType(MailModule).FullName)
+        _module.Init(_dir, IO.Path.Combine(_dir, "om.db"), IO.Path.Combine(_dir, "omlog.db"), _dir, True, True, IO.Path.Combine(_dir, "Temp"), True)
+        _host.Plugins.Add(New PluginHost.LoadedPlugin With {.Names = {"Mail"}, .Module = _module, .Assembly = GetType(MailModule).Assembly,
+                          .ListClassName = Plugin.PluginListClassNames.MAIL, .DetailClassName = Plugin.PluginDetailClassNames.MAIL})
+        SignIn()
+        ' The mail store is 018's (DBHelper), kept in this test's folder as the program keeps it in its own.
+        Dim files As New BELREDOR.File.Settings(_host.Client, Nothing, 0, _dir, IO.Path.Combine(_dir, "om.db"), IO.Path.Combine(_dir, "omlog.db"),
+                                               IO.Path.Combine(_dir, "Temp"), New Version(2, 0, 70), _dir)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _host.Client.CloseConnection()
+        _tcp?.Close()
+        _listener.Stop()
+    End Sub
+
+    Private Sub Send(xml As String)
+        Dim b As Byte() = Text.Encoding.UTF8.GetBytes(xml)
+        _net.Write(b, 0, b.Length)
+    End Sub
+
+    ''' <summary>The next element the client sends; the program's timers (the mail queue) go on meanwhile.</summary>
+    Private Function NextNode() As Node
+        Dim n As Node = Nothing
+        Assert.True(Pump(Function() _received.TryTake(n, 20), 40000), "the client sent nothing")
+        Return n
+    End Function
+
+    Private Sub Answer(payload As String)
+        Dim iq As IQ
+        Do
+            iq = TryCast(NextNode(), IQ)
+        Loop While iq Is Nothing
+        Send(String.Format("<iq type=""result"" id=""{0}"">{1}</iq>", iq.Id, payload))
+    End Sub
+
+    Private Sub SendHeader(features As String)
+        NextNode()
+        Send("<stream:stream xmlns=""jabber:client"" xmlns:stream=""http://etherx.jabber.org/streams"" from=""srv"" id=""s1"">" &
+             "<stream:features>" & features & "</stream:features>")
+    End Sub
+
+    Private Sub SignIn()
+        Dim port = CType(_listener.LocalEndpoint, IPEndPoint).Port
+        Dim signIn = Threading.Tasks.Task.Run(Function() _host.SignIn("127.0.0.1", port, "ann", "pw"))
+        _tcp = _listener.AcceptTcpClient()
+        _net = _tcp.GetStream()
+        Dim parser As New PacketStream()
+        AddHandler parser.OnStreamStart, Sub(s, e) _received.Add(e)
+        AddHandler parser.OnStreamElement, Sub(s, e) _received.Add(e)
+        Dim reader As New Thread(Sub()
+                                     Dim buf(4095) As Byte
+                                     Try
+                                         Dim n As Integer = _net.Read(buf, 0, buf.Length)
+                                         While n > 0
+                                             parser.Push(buf, 0, n)
+                                             n = _net.Read(buf, 0, buf.Length)
+                                         End While
+                                     Catch ex As Exception
+                                     End Try
+                                 End Sub) With {.IsBackground = True}
+        reader.Start()
+        SendHeader("<mechanisms xmlns=""urn:ietf:params:xml:ns:xmpp-sasl""><mechanism>CUSTOM-AUTH</mechanism></mechanisms>")
+        NextNode()
+        Send("<success xmlns=""urn:ietf:params:xml:ns:xmpp-sasl"" Detail=""1^7^ann^0^Ann Smith""/>")
+        SendHeader("<bind xmlns=""urn:ietf:params:xml:ns:xmpp-bind""/>")
+        Answer("<bind xmlns=""urn:ietf:params:xml:ns:xmpp-bind""><jid>7@srv/om</jid></bind>")
+        Answer("")
+        Answer("<query xmlns=""http://jabber.org/protocol/disco#items""/>")
+        Assert.True(signIn.Wait(20000), "sign-in did not end")
+        Assert.Null(signIn.Result)
+        Answer("<query xmlns=""jabber:iq:roster""><item jid=""9@srv"" name=""bob"" subscription=""both""><group>Sales</group></item></query>")
+        Assert.True(SpinWait.SpinUntil(Function() _host.GetUserList().Count = 1, 10000), "no users")
+    End Sub
+
+    ''' <summary>The next message the client sends with this cmd.</summary>
+    Private Function NextMessage(cmd As String) As Message
+        Do
+            Dim m = TryCast(NextNode(), Message)
+            If m IsNot Nothing AndAlso m.GetAttribute("cmd") = cmd Then Return m
+        Loop
+    End Function
+
+    Private Shared Function Pump(done As Func(Of Boolean), Optional timeout As Integer = 10000) As Boolean
+        Return SpinWait.SpinUntil(Function()
+                                      Application.DoEvents()
+                                      Return done()
+                                  End Function, timeout)
+    End Function
+
+    Private Shared Sub ClickLabel(lbl As Label)
+        GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(lbl, {EventArgs.Empty})
+    End Sub
+
+    ''' <summary>bob's mail M1 as the server hands it on, stored and listed by the module.</summary>
+    Private Function ReceiveMail(list As frmMail) As DataGridView
+        Dim grid = CType(list.Controls.Find("dgvMailInbox", True).Single(), DataGridView)
+        Send("<message from=""9@srv/om"" to=""7@srv/om"" type=""chat"" id=""x1"" cmd=""8"" messageid=""M1"" mail="""" " &
+             "mdate=""" & UTCFormatDate(New Date(2026, 12, 1, 9, 30, 0)) & """ sub=""Budget"" toname=""ann;"" pry=""L"" ft=""Segoe UI|10"" files="""">" &
+             "<body>Please check the budget.</body></message>")
+        Assert.True(Pump(Function() grid.RowCount = 1), "the mail was not listed")
+        Return grid
+    End Function
+
+    <Fact>
+    Public Sub AComposedMailWithAnAttachmentGoesToTheServerAsOneMailElement()
+        Dim file = IO.Path.Combine(_dir, "plan.txt")
+        IO.File.WriteAllText(file, "plan")
+        Dim frm As New frmMailCompose()
+        _host.ShowDetailForm(frm, True)
+        frm.Show()
+        frm.txtMailUsers.Text = "bob;"
+        frm.txtSubject.Text = "Plan"
+        frm.txtMail.Text = "The plan is attached."
+        Dim item = frm.lsvAttach.Items.Add("plan.txt")
+        item.Tag = file
+        item.Name = "plan.txt"
+        ClickLabel(frm.lblSend)
+
+        Dim m = NextMessage("8")
+        Assert.Equal("The plan is attached.", m.Body)
+        Assert.Equal("plan.txt;", m.GetAttribute("files"))
+        Assert.Equal("Plan", m.GetAttribute("sub"))
+        Assert.Equal("", m.GetAttribute("mail"))
+        Assert.Contains("bob", m.GetAttribute("toname"))
+        Assert.Equal("9", m.GetAttribute("tou"))
+        ' The sent copy of the attachment is kept in the sent-mail folder.
+        Assert.True(IO.File.Exists(IO.Path.Combine(MAIL_SENT_PATH, "plan.txt")))
+        frm.Close()
+    End Sub
+
+    <Fact>
+    Public Sub AReceivedMailIsStoredAndListedInTheInbox()
+        _host.OpenListForm(Plugin.PluginListClassNames.MAIL)
+        Dim list = Assert.IsType(Of frmMail)(_host.GetListForm())
+        list.Show()
+        Dim grid = ReceiveMail(list)
+
+        Dim stored = BELREDOR.File.DBHelper.OMLOGDB.GetMail(BELREDOR.File.DBHelper.GetTableName(New Date(2026, 12, 1)), "M1")
+        Assert.NotNull(stored)
+        Assert.Equal("Budget", stored.Subject)
+        Assert.Equal("Please check the budget.", stored.Message)
+        Assert.Contains("Budget", CStr(grid(0, 0).Value))
+        list.Close()
+    End Sub
+
+    <Fact>
+    Public Sub ReplyAndForwardFillTheComposeFormFromTheShownMail()
+        _host.OpenListForm(Plugin.PluginListClassNames.MAIL)
+        Dim list = Assert.IsType(Of frmMail)(_host.GetListForm())
+        list.Show()
+        ReceiveMail(list)
+        Dim shown As New frmMailDisplay("M1", BELREDOR.File.DBHelper.GetTableName(New Date(2026, 12, 1)), False, True)
+        _host.ShowDetailForm(shown, True)
+        shown.Show()
+        Assert.True(Pump(Function() shown.lblSubjd.Text = "Budget"), "the mail was not shown")
+
+        Dim reply As New frmMailCompose(shown, 0)
+        Assert.Equal("RE: Budget", reply.txtSubject.Text)
+        Assert.Equal("bob;", reply.txtMailUsers.Text)
+        Assert.Contains("From: bob", reply.txtMail.Text)
+
+        Dim forward As New frmMailCompose(shown, 2)
+        Assert.Equal("FWD: Budget", forward.txtSubject.Text)
+        Assert.Equal("", forward.txtMailUsers.Text)
+        Assert.Contains("Subject: Budget", forward.txtMail.Text)
+        shown.Close()
+        list.Close()
+    End Sub
+
+    <Fact>
+    Public Sub TheComposeFormsSpellCheckFindsAMisspeltWord()
+        Dim frm As New frmMailCompose()
+        frm.txtMail.Text = "Plese send the report"
+        frm.NHunspellTextBoxExtender1.SetSpellCheckEnabled(frm.txtMail, True)
+        Assert.Equal({"Plese"}, frm.NHunspellTextBoxExtender1.GetMisspelledWords(frm.txtMail))
+    End Sub
+End Class
