@@ -127,6 +127,8 @@ Public Class PluginHost
         If Not _signInDone.WaitOne(TimeSpan.FromSeconds(90)) Then _signInError = ConnectionState.ConnectionFailed.ToString()
         If _signInError IsNot Nothing Then Return _signInError
         For Each p In Plugins
+            ' The plug-ins the client loads are the ones it runs: each is enabled (its server settings as their defaults), then signed in.
+            p.Module.Enabled(AppDataPath)
             p.Module.SignIn()
         Next
         UserServices.RaiseEvent_OnSignIn()
