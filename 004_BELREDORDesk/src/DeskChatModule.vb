@@ -13,7 +13,7 @@ Public Class DeskChatModule
             ' The host and ID are stored before the setup that follows runs.
             PLUGIN_SERVICE_HOST = pluginHost
             PLUGIN_ID = pluginID
-            Init()
+            ModCommon.Init()
         Catch ex As Exception
             DebugLog.Write(ex)
         End Try
@@ -31,7 +31,7 @@ Public Class DeskChatModule
         Return False
     End Function
 
-    Public Sub Connect(ByVal serverUserID As Long) Implements IChatModule.Connect
+    Public Sub Connect(ByVal companyID As Long, ByVal serverUserID As Long, ByVal serverUserJid As Jid) Implements IChatModule.Connect
         Try
             Dim quser As DeskUser = New DeskUser
             Dim dt As DataTable = quser.GetUserByOMUserID(serverUserID)
@@ -119,9 +119,17 @@ Public Class DeskChatModule
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The server hands over the packet; a chat message's body is the text for the visitor. How typing, close, file
+    ''' and invite are marked in a packet is set by no code in the repository, so they come only through the overload.
+    ''' </summary>
+    Public Sub OnReceived(pluginID As String, groupChatKey As String, serverUserID As Long, parentServerUserID As Long, serverID As Long, ele As Element) Implements IChatModule.OnReceived
+        Dim m = TryCast(ele, BELREDOR.Packet.protocol.client.Message)
+        If m IsNot Nothing AndAlso Not String.IsNullOrEmpty(m.Body) Then OnReceived(pluginID, PluginType.Message, groupChatKey, serverUserID, m.Body)
+    End Sub
+
     Public Sub OnReceived(ByVal pluginID As String, ByVal pluginType As PluginType,
-                          ByVal groupChatKey As String, ByVal serverUserID As Long, ByVal msg As String) _
-    Implements IChatModule.OnReceived
+                          ByVal groupChatKey As String, ByVal serverUserID As Long, ByVal msg As String)
         Try
             Dim _operator As [Operator] = OperatorCollection.GetUser(serverUserID)
             Dim visitor As Visitor = VisitorCollection.GetUser(groupChatKey)
@@ -173,9 +181,10 @@ Public Class DeskChatModule
         End Try
     End Sub
 
-    Public Sub UserStatusChange(ByVal serverUserID As Long, ByVal status As ServerUserStatusType) _
+    Public Sub UserStatusChange(ByVal serverUserID As Long, ByVal e As BELREDOR.Packet.protocol.client.Presence) _
     Implements IChatModule.UserStatusChange
         Try
+            Dim status As ServerUserStatusType = PLUGIN_SERVICE_HOST.GetUserStatus(serverUserID)
 
             ' Status changes are forwarded only when appear-offline mode is on.
             If Not APPEAR_OFFLINE Then Return
@@ -190,4 +199,28 @@ Public Class DeskChatModule
     Public Sub Reset() Implements IChatModule.Reset
         AssignServerIp()
     End Sub
+
+    ' The members of the newer contract for partner servers (028); the Desk has no partner servers.
+    Public Sub OnInternalReceived(e As Element) Implements IChatModule.OnInternalReceived
+    End Sub
+
+    Public Function CheckUserExistsByIdentificationName(identificationName As String, omUserID As Long) As Boolean Implements IChatModule.CheckUserExistsByIdentificationName
+        Return False
+    End Function
+
+    Public Function GetIdentificationName() As String Implements IChatModule.GetIdentificationName
+        Return String.Empty
+    End Function
+
+    Public Function GetRemoteServerDetails() As RemoteServerDetails Implements IChatModule.GetRemoteServerDetails
+        Return Nothing
+    End Function
+
+    Public Function GetSyncUsers(serverID As Long) As Long() Implements IChatModule.GetSyncUsers
+        Return New Long() {}
+    End Function
+
+    Public Function IsUserConnected(serverID As Long, userID As Long) As Boolean Implements IChatModule.IsUserConnected
+        Return OperatorCollection.GetUser(userID) IsNot Nothing
+    End Function
 End Class

@@ -308,9 +308,9 @@ Public Class DeskModule
                 Exit Sub
             End If
             Dim appearOffline As String = String.Empty
-            ' NotAvailable sends "1". Every other status sends "A".
+            ' Offline (010's UserStatus has no NotAvailable) sends "1". Every other status sends "A".
             Select Case u.UserStatus
-                Case BELREDOR.User.UserStatus.NotAvailable
+                Case BELREDOR.User.UserStatus.Offline
                     appearOffline = "1"
                     DCLIENT.IsNotAvailable = False
                 Case Else

@@ -3,7 +3,7 @@ Imports System.Runtime.InteropServices
 
 <System.Runtime.InteropServices.ComVisible(True)> _
 <PermissionSetAttribute(SecurityAction.Demand, Name:="FullTrust")> _
-Public NotInheritable Class DeskScriptHelper
+Partial Public NotInheritable Class DeskScriptHelper
     Private _tDetail As BELREDOR.Desk.TicketDetail
     Private _nTicket As BELREDOR.Desk.NewTicket
     Private _tSearch As BELREDOR.Desk.TicketSearch

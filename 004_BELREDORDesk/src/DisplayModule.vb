@@ -37,7 +37,7 @@ Public Class DisplayModule
             If Not String.IsNullOrEmpty(pluginDetail.URL) Then pluginDetail.NotificationCountURL = String.Empty
 
             Dim du As New DeskUser
-            Dim usr As Long() = du.GetUserList()
+            Dim usr As Long() = du.GetUserList().AsEnumerable().Select(Function(r) CLng(r("om_user_id"))).ToArray()
             pluginDetail.GrandUsers = usr
             pluginDetail.IsOnPremises = False
             Dim ds As New DeskSettings

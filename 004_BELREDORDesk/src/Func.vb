@@ -1,6 +1,7 @@
 Imports System.Text
 
 Public Class Func
+    Inherits BELREDOR.Common.Func
 
     Public Shared Function BytesToString(ByVal bytes() As Byte) As String
         Return UTF8Encoding.UTF8.GetString(bytes)

@@ -132,6 +132,10 @@ Module ModCommon
         Return s.Replace(userID, "").Replace("_", "")
     End Function
 
+    Public Function FromColor(ByVal c As Color) As String
+        Return BELREDOR.Common.Modcommon.FromColor(c)
+    End Function
+
     Public Function ServerIP(s As String) As String
         If String.IsNullOrEmpty(s) = True Then
             Return ""

@@ -153,7 +153,7 @@ Public Class NewDeskConfiguration
 			End If
 
 
-			Dim goodUsers = dmodule.GetUserList()
+			Dim goodUsers = dmodule.GetUserList().AsEnumerable().Select(Function(r) CLng(r("om_user_id"))).ToArray()
 			For Each user In allUsers
 				Dim li = lstUsers.Items.Add(user.DisplayName, GetRoleImage(user.Role))
 				li.Tag = user.UserID

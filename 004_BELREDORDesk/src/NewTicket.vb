@@ -229,7 +229,7 @@ Public Class NewTicket
           webTicket.DocumentText = str
           ' The markup is also written straight into the document so that the style sheet and
           ' script added below have a head element to attach to.
-          webTicket.Document.Write(str)
+          webTicket.Document?.Write(str)
         End If
         
         If webTicket.ObjectForScripting Is Nothing Then
@@ -295,7 +295,7 @@ Public Class NewTicket
     Private Sub CannedResponsePopup_FormClosed(ByVal sender As System.Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
       Try
         CollectionHelper.DeleteNewDesk()
-        RemoveHanlders()
+        RemoveHandlers()
       Catch ex As Exception
         LogData(ex)
       End Try

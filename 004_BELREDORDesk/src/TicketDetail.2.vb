@@ -24,7 +24,7 @@ Partial Public Class TicketDetail
                 ' inside the single-quoted handler attributes.
                 Dim docHtml = String.Format("<html><body ><div class='ticket-header-fixed'></div><div id='ticket-subject' ticketid='{5}' contenteditable='false' onkeypress ='javascript: subjectkeypress(this,event);' onmouseover='javascript:mouseoversubject(this);' onmouseout='javascript:mouseoutsubject(this);' onfocusout='javascript:onFocusOutSubject();' class='subject'></div><div id='ticket-subject-edit' class='pull-right subject-edit' onmouseenter='javascript:mouseovereditsubjimg(this);' onmouseleave='javascript:mouseouteditsubjimg(this);'><img id='edit_subject' class='edit_subject_img' src='{3}' title='{6}' onclick='EditSubject();' onmouseover='javascript:mouseovereditimg(this,""{4}"");' onmouseout='javascript:mouseouteditimg(this,""{3}"");' ></img></div><span class='radius-box server-status hide'>Success</span><div id='ticket-chats' class='ticket-chats'  onmouseup='javascript:ticketselectionchange(this);' ></div>{0}{1}{2}</body></html>", GetBottomPanel(), GetRightPanelHTML(), GetMergeTicketHtml(), editImg, editImgBlue, Me.Key, ModCommon.ChangeLanguageForText("Edit Subject"))
                 Me.webTicket.DocumentText = docHtml
-                Me.webTicket.Document.Write(docHtml)
+                Me.webTicket.Document?.Write(docHtml)
             End If
             ' The scripting object is set once. Every window.external call made from the page,
             ' such as StopImproveReply in the processing bar, is handled by _deskScript.
@@ -360,15 +360,13 @@ Partial Public Class TicketDetail
     End Sub
 
     ''' <summary>
-    ''' The response object is passed on to the page script unchanged, with an empty second
-    ''' argument, on the UI thread.
+    ''' The response object is handed to the form's message dispatcher on the UI thread.
     ''' </summary>
     Public Sub OnThreadMessageReceived(ByVal response As Object)
         Try
             If Not Me.Created Then Return
             Me.BeginInvoke(New MethodInvoker(Sub()
-                                                 Dim script = DirectCast(Me.webTicket.ObjectForScripting, DeskScriptHelper)
-                                                 webTicket.IfNotNull(Sub(web) script.AppendChatMessage(response, String.Empty))
+                                                 OnMessageReceived(response)
                                              End Sub))
         Catch ex As Exception
             LogData(ex)

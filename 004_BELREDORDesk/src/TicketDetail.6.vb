@@ -245,7 +245,7 @@ Partial Public Class TicketDetail
 			' it.
 			BeginInvoke(CType(Sub()
 							If IsDisposed OrElse _improveForm Is Nothing OrElse _improveForm.IsDisposed Then Return
-							_improveForm.OnReplyReceived(msg, isStream, isDone)
+							_improveForm.AppendImprovedReply(msg, isStream, isDone)
 						End Sub, MethodInvoker))
 		Catch ex As Exception
 			LogData(ex)
@@ -257,7 +257,7 @@ Partial Public Class TicketDetail
 			If IsDisposed Then Exit Sub
 			BeginInvoke(CType(Sub()
 							If IsDisposed OrElse _improveForm Is Nothing OrElse _improveForm.IsDisposed Then Return
-							_improveForm.OnError(msg)
+							_improveForm.ShowErrorStatus(msg)
 						End Sub, MethodInvoker))
 		Catch ex As Exception
 			LogData(ex)
@@ -275,7 +275,7 @@ Partial Public Class TicketDetail
             f.ticketid = _ticketID
             f.cc = _cc
             ' Newlines become <br> before sending.
-            f.content = msg.ReplaceLineToBr.ReplaceParagraphTag
+            f.content = StringHelper.ReplaceParagraphTag(StringHelper.ReplaceLineToBr(msg))
             f.token = DCLIENT.Token
             f.rt = _cUpdateOn
             ' A status picked in the dropdown travels in the same SAVREP packet as the reply.
@@ -313,7 +313,7 @@ Partial Public Class TicketDetail
             f.type = "SAVREP"
             f.ticketid = _ticketID
             f.cc = _cc
-            f.content = msg.ReplaceLineToBr.ReplaceParagraphTag
+            f.content = StringHelper.ReplaceParagraphTag(StringHelper.ReplaceLineToBr(msg))
             f.token = DCLIENT.Token
             f.rt = _cUpdateOn
 
@@ -450,8 +450,8 @@ Partial Public Class TicketDetail
 
     Private Function ReplaceMessage(msg As String)
         Try
-            msg = msg.ReplaceAmpLT
-            msg = msg.ReplaceAmpGT
+            msg = StringHelper.ReplaceAmpLT(msg)
+            msg = StringHelper.ReplaceAmpGT(msg)
         Catch ex As Exception
             LogData(ex)
         End Try

@@ -69,7 +69,7 @@ Partial Public Class TicketList
                 ' Enter first.
                 If _tSearch IsNot Nothing Then
                     'if searing autocomplete enable key is press select item in list
-                    _tSearch.webSearch.Document.InvokeScript("selectmenu")
+                    _tSearch.webSearch.IfNotNull(Sub(web) web.Document.InvokeScript("selectmenu"))
                 End If
 
                 dgvFilterTicket.Rows.Clear()

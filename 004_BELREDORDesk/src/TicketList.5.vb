@@ -303,7 +303,7 @@ Partial Public Class TicketList
 			' grid search, and only then the current tab.
 			If _isShowingTicketHistory Then
 
-				RequestTicketHistory()
+				DeskActions.RequestTicketHistory()
 
 			ElseIf SEARCH_FIELD Then
 				' The page counter is advanced before the request, so the request asks for the

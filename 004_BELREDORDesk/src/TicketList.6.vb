@@ -82,7 +82,7 @@ Partial Public Class TicketList
     ''' <summary>
     ''' Paint cell
     ''' </summary>
-    Private Sub dgvTicket_CellPainting(ByVal sender As System.Object, ByVal e As System.Windows.Forms.DataGridViewCellPaintingEventArgs) Handles dgvTicket.CellPainting
+    Private Sub dgvTicket_CellPainting(ByVal sender As System.Object, ByVal e As System.Windows.Forms.DataGridViewCellPaintingEventArgs) Handles dgvTicket.CellPainting, dgvFilterTicket.CellPainting
         Try
             ' All includes Focus and ContentForeground, so Xor drops exactly those two parts. The
             ' background and borders paint here, RenderCellText draws the text, and Handled = True

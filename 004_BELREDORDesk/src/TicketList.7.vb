@@ -107,7 +107,7 @@ Partial Public Class TicketList
     ''' header labels.
     ''' </summary>
     Private Sub SetTicketHistoryImage()
-        lblTicketHistory.Image = GetResourceImage(My.Resources.ticket_history_light, My.Resources.ticket_history)
+        lblTicketHistory.Image = Func.GetResourceImage(My.Resources.ticket_history_light, My.Resources.ticket_history)
     End Sub
 
     Private Sub lblSettings_MouseHover(ByVal sender As Object, ByVal e As System.EventArgs) Handles lblSettings.MouseHover

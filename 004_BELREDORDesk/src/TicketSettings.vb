@@ -43,7 +43,7 @@ Public Class TicketSettings
             ReleaseHandle()
         End Sub
 
-        Protected Overrides Sub WndProc(ByRef m As Message)
+        Protected Overrides Sub WndProc(ByRef m As System.Windows.Forms.Message)
             ' Left click, double click, F4 and Down (with or without Alt) are the inputs that drop
             ' the list down. Every other message passes through, so painting and focus still work.
             If _owner IsNot Nothing AndAlso Not _owner.ComboBoxEnabled AndAlso

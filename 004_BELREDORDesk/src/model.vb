@@ -264,6 +264,10 @@ End Class
 
 Public Class ServerTicket
     Public ID As String
+    Public AssigneeUser As DeskOperator
+    Public CreatorUser As DeskOperator
+    Public Comments As String = ""
+    Public Tags As String = ""
     Public TicketCode As String
     Public Assignee As String
     ''' <summary>

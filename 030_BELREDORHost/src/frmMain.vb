@@ -12,6 +12,7 @@ Public Class frmMain
     Private ReadOnly lstUsers As New ListBox With {.Dock = DockStyle.Fill}
     Private ReadOnly tabUsers As New TabPage("Users")
     Private WithEvents tmrToDo As New Timer With {.Interval = 1000}
+    Private WithEvents btnSnip As New Button With {.Text = "Snip", .Dock = DockStyle.Right, .Width = 80}
 
     Public Sub New()
         Text = "BELREDOR"
@@ -19,6 +20,7 @@ Public Class frmMain
         tabUsers.Controls.Add(lstUsers)
         Controls.Add(tabs)
         Controls.Add(lblUser)
+        lblUser.Controls.Add(btnSnip)
     End Sub
 
     Private Sub frmMain_Load(sender As Object, e As EventArgs) Handles Me.Load
@@ -86,6 +88,21 @@ Public Class frmMain
 
     Private Sub _host_UserListShown() Handles _host.UserListShown
         tabs.SelectedTab = tabUsers
+    End Sub
+
+    ''' <summary>The snip command: a region of the screen is captured and opened in 015's image editor, whose New snip
+    ''' starts another capture.</summary>
+    Private Sub btnSnip_Click(sender As Object, e As EventArgs) Handles btnSnip.Click
+        StartSnip(String.Empty)
+    End Sub
+
+    Private Sub StartSnip(chatKey As String)
+        Dim img = Snip.ScreenClipper.Snip(Screen.FromControl(Me))
+        If img Is Nothing Then Return
+        Dim editor As New Snip.ImageEditor(_host, chatKey, Name)
+        AddHandler editor.NewScreenClipper, AddressOf StartSnip
+        editor.LoadImage(img, IO.Path.Combine(PluginHost.AppDataPath, "Temp"))
+        editor.Show()
     End Sub
 
     Private Sub tmrToDo_Tick(sender As Object, e As EventArgs) Handles tmrToDo.Tick

@@ -1,0 +1,170 @@
+Imports System.Reflection
+Imports BELREDOR.Desk
+Imports BELREDOR.Host
+Imports DeskServer
+Imports Newtonsoft.Json.Linq
+Imports Xunit
+
+''' <summary>The Desk's agent side signed in to the ticket server stand-in on 127.0.0.1, driven through its own forms.</summary>
+Public Class DeskTests
+    Implements IDisposable
+
+    Private Shared ReadOnly _dir As String = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())
+    Private ReadOnly _server As New TicketServer(DeskStore.Sample(), IO.Path.Combine(_dir, "files"))
+    Private ReadOnly _host As New PluginHost
+    Private ReadOnly _module As New DeskModule
+    Private _main As Main
+
+    Public Sub New()
+        IO.Directory.CreateDirectory(_dir)
+        _server.Start(0, 0)
+        Dim settings = String.Format("0||0||http://127.0.0.1:{0}||||", _server.HttpPort)
+        _module.Init(_host, GetType(DeskModule).FullName, "127.0.0.1:" & _server.TcpPort, settings)
+        _module.Enabled(_dir, "127.0.0.1:" & _server.TcpPort, settings)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _module.SignOff()
+        _main?.Dispose()
+        _server.Stop()
+    End Sub
+
+#Region "helpers"
+    Private Shared Sub WaitFor(condition As Func(Of Boolean), what As String)
+        Dim until = Date.Now.AddSeconds(15)
+        While Not condition()
+            Assert.True(Date.Now < until, "timed out waiting for " & what)
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        End While
+    End Sub
+
+    Private Function Find(Of T As Control)(name As String) As T
+        Return CType(_main.Controls.Find(name, True).FirstOrDefault(), T)
+    End Function
+
+    Private Shared Sub Click(c As Control)
+        GetType(Control).GetMethod("OnClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(c, {EventArgs.Empty})
+    End Sub
+
+    Private Function Grid() As DataGridView
+        Return Find(Of DataGridView)("dgvTicket")
+    End Function
+
+    Private Function GridSubjects() As String()
+        Return Grid().Rows.Cast(Of DataGridViewRow).Select(Function(r) CType(r.Cells(0), BELREDOR.Common.DeskTextAndImageCell).TicketSubject).OrderBy(Function(x) x).ToArray()
+    End Function
+
+    ''' <summary>Opens the Desk tab and signs in through its login view as the stand-in's "agent".</summary>
+    Private Sub SignIn()
+        _main = New Main()
+        _host.MainForm = _main
+        _main.Show()
+        WaitFor(Function() Find(Of Control)("stxtUsername") IsNot Nothing, "the login view")
+        CType(Find(Of Control)("stxtUsername"), Object).TBox.Text = "agent"
+        CType(Find(Of Control)("stxtPassw"), Object).TBox.Text = "secret"
+        Click(Find(Of Control)("lblLogin"))
+        WaitFor(Function() Grid() IsNot Nothing AndAlso Grid().Rows.Count = 2, "the open tickets")
+    End Sub
+#End Region
+
+    <Fact>
+    Public Sub SignInFillsTheTicketListByTabWithCounts()
+        SignIn()
+        Assert.Equal({"Cannot sign in", "Invoice copy"}, GridSubjects())
+        Assert.Equal("Open(2)", Find(Of Label)("lblOpen").Text)
+        Assert.Equal("Pending(1)", Find(Of Label)("lblPending").Text)
+        Assert.Equal("Closed(1)", Find(Of Label)("lblClosed").Text)
+
+        Click(Find(Of Label)("lblPending"))
+        WaitFor(Function() GridSubjects().SequenceEqual({"Waiting for logs"}), "the pending tab")
+        Click(Find(Of Label)("lblClosed"))
+        WaitFor(Function() GridSubjects().SequenceEqual({"Old question"}), "the closed tab")
+        Click(Find(Of Label)("lblMentions"))
+        WaitFor(Function() GridSubjects().SequenceEqual({"Invoice copy"}), "the mentions tab")
+    End Sub
+
+    Private Function Ticket(subject As String) As JObject
+        SyncLock _server.Store
+            Return _server.Store.Tickets.First(Function(t) CStr(t("subject")) = subject)
+        End SyncLock
+    End Function
+
+    ''' <summary>The page's window.external of an open ticket (what its script calls).</summary>
+    Private Shared Function Script(desk As TicketDetail) As DeskScriptHelper
+        Return CType(CType(desk.Controls.Find("webTicket", True)(0), WebBrowser).ObjectForScripting, DeskScriptHelper)
+    End Function
+
+    <Fact>
+    Public Sub OpenTicketReplyWithAttachmentChangeStatusAndAssignee()
+        SignIn()
+        Dim t = Ticket("Cannot sign in")
+        Dim id = CStr(t("_id"))
+        DeskActions.OpenTicketDetailIfNotExists(id, True)
+        WaitFor(Function() CollectionHelper.CheckDeskExists(id), "the ticket tab")
+        Dim page = Script(CollectionHelper.GetDesk(id))
+
+        page.SendMessage("E", "Please try the new version.")
+        WaitFor(Function() TicketCollections.GetTicket(id).Content = "Please try the new version.", "the reply")
+        Dim reply = CType(t("reply").Last, JObject)
+        Assert.Equal("Please try the new version.", CStr(reply("content")))
+        Assert.Equal("op1", CStr(reply("from")("id")))
+
+        Dim file = IO.Path.Combine(_dir, "log.txt")
+        IO.File.WriteAllText(file, "trace 42")
+        DeskActions.UploadAllFiles(id, CStr(reply("_id")), {file})
+        Dim att = CType(reply("att")(0), JObject)
+        Assert.Equal("log.txt", CStr(att("filename")))
+        Dim url = DeskActions.GetFileUrl(DeskStore.EntityName, Date.Now, CStr(att("file")), "")
+        Assert.Equal("trace 42", New Net.WebClient().DownloadString(url))
+
+        page.ChangeStatus("P")
+        WaitFor(Function() TicketCollections.GetTicket(id).Status = "P", "the status change")
+        Assert.Equal("P", CStr(t("status")))
+        WaitFor(Function() Find(Of Label)("lblOpen").Text = "Open(1)", "the open count")
+        Assert.Equal("Progress(2)", Find(Of Label)("lblProgress").Text)
+
+        page.ChangeAssignee("op2")
+        WaitFor(Function() TicketCollections.GetTicket(id).Assignee = "op2", "the new assignee")
+        Assert.Equal("op2", CStr(t("assignee")))
+    End Sub
+
+    Private Function ListForm() As TicketList
+        Return CType(Find(Of Control)("TicketList"), TicketList)
+    End Function
+
+    <Fact>
+    Public Sub CreateANewTicketAndFindItBySearch()
+        SignIn()
+        Dim menu = CType(GetType(TicketList).GetProperty("mnuNewTicket", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(ListForm()), ToolStripMenuItem)
+        menu.PerformClick()
+        WaitFor(Function() CollectionHelper.CheckNewDeskExists(), "the new ticket tab")
+        Dim page = CType(CType(CollectionHelper.GetNewDesk().Controls.Find("webTicket", True)(0), WebBrowser).ObjectForScripting, DeskScriptHelper)
+        page.SendNewTicket("", "Fay", "fay@example.test", "", "op1", "Printer jam", "Paper stuck in tray 2.", "d1", "", "")
+        WaitFor(Function() _server.Store.Tickets.Any(Function(t) CStr(t("subject")) = "Printer jam"), "the ticket on the server")
+        Dim created = Ticket("Printer jam")
+        Assert.Equal("fay@example.test", CStr(created("from")("email")))
+        Assert.Equal("O", CStr(created("status")))
+
+        Dim search = Find(Of Control)("txtSearch")
+        Dim box = CType(CType(search, Object).TBox, TextBox)
+        box.Text = "printer"
+        GetType(Control).GetMethod("OnKeyDown", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(box, {New KeyEventArgs(Keys.Enter)})
+        Dim found = Find(Of DataGridView)("dgvFilterTicket")
+        WaitFor(Function() found.Rows.Count = 1, "the search result")
+        Assert.Equal("Printer jam", CType(found.Rows(0).Cells(0), BELREDOR.Common.DeskTextAndImageCell).TicketSubject)
+    End Sub
+
+    <Fact>
+    Public Sub SettingsSetTheAgentNotAvailable()
+        SignIn()
+        Click(Find(Of Label)("lblSettings"))
+        WaitFor(Function() Application.OpenForms.OfType(Of TicketSettings).Any(), "the settings")
+        Dim settings = Application.OpenForms.OfType(Of TicketSettings).First()
+        Dim item = CType(GetType(TicketSettings).GetProperty("tsmNotAvailable", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(settings), ToolStripMenuItem)
+        item.PerformClick()
+        WaitFor(Function() CStr(_server.Store.FindOperator("op1")("status")) = "A", "the status on the server")
+        settings.Close()
+    End Sub
+
+End Class
