@@ -13,9 +13,9 @@ Public Class Emoji
      Private _currentPos As Point
      Private _selectedPos As Point
 
-     Public fchat As frmMailCompose
+     Public fchat As Object
      Private _ieversion As String = ""
-     Public Sub New(ByVal frm As frmMailCompose)
+     Public Sub New(ByVal frm As Object)
 
           ' This call is required by the Windows Form Designer.
           InitializeComponent()

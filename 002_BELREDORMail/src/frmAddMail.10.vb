@@ -74,7 +74,7 @@ Partial Public Class frmAddMail
             'and do search
             Dim pattern As String = " " & UCase(search)
             ' The best-ranked matches come first, and the first row is the one selected later.
-            Dim ls = From c In _Emails Where UCase(c.search).Contains(pattern) Select c Order By c.Rank Descending
+            Dim ls = From c In _Emails Where UCase(" " & c.name).Contains(pattern) Select c Order By c.Rank Descending
             ' With no new-row placeholder, RowCount is 0 after Clear. frindex then always points
             ' at the row just added.
             dgvUsers.AllowUserToAddRows = False

@@ -9,7 +9,6 @@ Imports BELREDOR.User
 Partial Public Class frmAddMail
     Inherits BELREDOR.Plugin.Details
 
-    Public Declare Auto Function ExtractAssociatedIcon Lib "shell32.dll" (ByVal hInst As IntPtr, ByVal iconPath As StringBuilder, ByRef index As Short) As IntPtr
 
 
     ''' <summary>

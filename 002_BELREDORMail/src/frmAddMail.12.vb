@@ -589,7 +589,7 @@ Partial Public Class frmAddMail
                             ' three elements and the loop visits indexes 0 and 1.
                             For k As Integer = 0 To UBound(b) - 1
                                 If Not b(k).Trim.Equals("") AndAlso IsPathInFolder(mpath, b(k)) Then
-                                    DeleteFile(mpath & "\" & b(k))
+                                    Common.Func.DeleteFile(mpath & "\" & b(k))
                                 End If
                             Next
                         End If
@@ -679,7 +679,7 @@ Partial Public Class frmAddMail
                         ' A failed copy never reaches the delete, and the loop goes on with the
                         ' next file.
                         If Not IsMail() Then
-                            DeleteFile(SrcPath)
+                            Common.Func.DeleteFile(SrcPath)
                         End If
                     Catch ex As Exception
                         LogData(ex)

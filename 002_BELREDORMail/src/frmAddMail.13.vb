@@ -1,6 +1,5 @@
 Imports System.IO
 Imports BELREDOR.Common.Modcommon
-Imports BELREDOR.Common.Func
 Imports BELREDOR.Common.Language
 Imports BELREDOR.OMDB.DTO
 Imports BELREDOR.Packet
@@ -41,7 +40,7 @@ Partial Public Class frmAddMail
                 ' With nothing selected, this throws and the Catch logs it.
                 Dim lFilePath As String = CStr(lsvFiles.SelectedItems(0).Tag)
                 Dim lfilename As String = Path.GetFileName(lFilePath)
-                If (File.Exists(lFilePath)) Then
+                If (IO.File.Exists(lFilePath)) Then
                     Process.Start(lFilePath)
                 Else
                     ' A file that is not on disk is downloaded by its name alone; its folder is
@@ -327,7 +326,7 @@ Partial Public Class frmAddMail
                 Dim customgroup2 = DBHelper.OMDB.GetCustomGroupUsers
                 Dim userlist As List(Of String) = New List(Of String)
                 For Each g In groups
-                    Dim cgl As List(Of CustomGroupUser) = customgroup2.Where(Function(cgu As CustomGroupUser) cgu.CustomGroupID = g.ID).ToList()
+                    Dim cgl As List(Of CustomGroupUser) = customgroup2.Where(Function(cgu As CustomGroupUser) cgu.CustomGroupID = g.CustomGroupID).ToList()
                     userlist.Clear()
                     Dim l As Int16 = 0
                     If cgl IsNot Nothing Then

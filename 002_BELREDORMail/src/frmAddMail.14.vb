@@ -53,7 +53,7 @@ Partial Public Class frmAddMail
             LoadCustomGroupsMenu()
             AllowDrop = True
             dgvUsers.AllowUserToAddRows = False
-            Dim newcol As New TextAndImageColumn(TextAndImageType.Image_Left_Text_Special)
+            Dim newcol As New TextAndImageColumn(TextAndImageType.Plain)
             newcol.Image = My.Resources.useronline1
             newcol.DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleLeft
             newcol.ReadOnly = True

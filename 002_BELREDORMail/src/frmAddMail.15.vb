@@ -507,7 +507,7 @@ Partial Public Class frmAddMail
                 Dim u As UserInfo = UserServices.GetUser(_uid)
                 If u IsNot Nothing Then
                     Select Case u.UserStatus
-                        Case UserStatus.SignedOf, UserStatus.Disabled
+                        Case UserStatus.Offline, UserStatus.Inactive
                             MessageBox.Show(String.Format("{0} " & ChangeLanguageForText("is not online! Try again later"), u.Name), PRODUCT_NAME)
                             Return
                     End Select
@@ -522,7 +522,7 @@ Partial Public Class frmAddMail
                 SendDownloadFileRequest(fileName)
             End If
         Catch ex As Exception
-            LogData(ex.Message)
+            Common.Func.LogData(ex.Message)
         End Try
     End Sub
 
@@ -664,7 +664,7 @@ Partial Public Class frmAddMail
             ' False means spell check is off or the language did not change, so the existing
             ' checking is just re-enabled.
             If Not ChangeSpellCheckLanguage() Then
-                NHunspellTextBoxExtender1.EnableTextBoxBase(txtMail)
+                NHunspellTextBoxExtender1.EnableTextBoxBase(New TextBoxBase() {txtMail})
             End If
         Else
             NHunspellTextBoxExtender1.DisableTextBoxBase(txtMail)

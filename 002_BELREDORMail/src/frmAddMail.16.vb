@@ -243,7 +243,7 @@ Partial Public Class frmAddMail
                 If checkFullRTL Then
                     contentIsRTL = IsFullRTL(content)
                 Else
-                    contentIsRTL = IsRTL(content)
+                    contentIsRTL = Common.Func.IsRTL(content)
                 End If
 
             End If
@@ -254,7 +254,7 @@ Partial Public Class frmAddMail
                 rtl = System.Windows.Forms.RightToLeft.No
             End If
         Catch ex As Exception
-            LogData(ex.Message)
+            Common.Func.LogData(ex.Message)
         End Try
 
         Return rtl
@@ -274,7 +274,7 @@ Partial Public Class frmAddMail
                 e.Cancel = True
             End If
         Catch ex As Exception
-            LogData(ex.Message)
+            Common.Func.LogData(ex.Message)
         End Try
     End Sub
 
@@ -301,7 +301,7 @@ Partial Public Class frmAddMail
             End If
 
         Catch ex As Exception
-            LogData(ex.Message)
+            Common.Func.LogData(ex.Message)
         End Try
     End Sub
 
@@ -320,7 +320,7 @@ Partial Public Class frmAddMail
                 mnuPasteMail.Show(CType(sender, Control), New Point(e.X, e.Y))
             End If
         Catch ex As Exception
-            LogData(ex.Message)
+            Common.Func.LogData(ex.Message)
         End Try
     End Sub
 
@@ -343,7 +343,7 @@ Partial Public Class frmAddMail
                 mnuPasteMail.Show(CType(sender, Control), New Point(e.X, e.Y))
             End If
         Catch ex As Exception
-            LogData(ex.Message)
+            Common.Func.LogData(ex.Message)
         End Try
     End Sub
 
@@ -371,7 +371,7 @@ Partial Public Class frmAddMail
             ' the clipboard and logs the exception.
             Clipboard.SetText(str, TextDataFormat.UnicodeText)
         Catch ex As Exception
-            LogData(ex.Message)
+            Common.Func.LogData(ex.Message)
         End Try
     End Sub
 
@@ -398,7 +398,7 @@ Partial Public Class frmAddMail
                 End If
             Next
         Catch ex As Exception
-            LogData(ex.Message)
+            Common.Func.LogData(ex.Message)
         End Try
     End Sub
 
@@ -428,7 +428,7 @@ Partial Public Class frmAddMail
             End If
 
             ' This check uses NewFullPath, which was built from the untruncated name above.
-            If File.Exists(NewFullPath) Then
+            If IO.File.Exists(NewFullPath) Then
 
 
                 ' A trailing "(n)" is stripped so numbering restarts from the bare name.
@@ -450,13 +450,13 @@ Partial Public Class frmAddMail
                     End If
 
 
-                Loop While (File.Exists(Path.Combine(MAIL_SENT_PATH, filename)))
+                Loop While (IO.File.Exists(Path.Combine(MAIL_SENT_PATH, filename)))
             End If
 
             NewFullPath = Path.Combine(MAIL_SENT_PATH, filename)
             ' File.Copy does not overwrite here, so a file created between the exists check and
             ' the copy throws and falls back to the source path.
-            File.Copy(sourceFullPath, NewFullPath)
+            IO.File.Copy(sourceFullPath, NewFullPath)
         Catch ex As Exception
             LogData(ex)
             NewFullPath = sourceFullPath

@@ -355,7 +355,7 @@ Partial Public Class frmAddMail
             Dim temp() As String
             Dim msgUsers As String = txtMailUsers.Text
             ' The ";" is added only to the local copy. txtMailUsers itself is not changed.
-            If Not Right(txtMailUsers.Text, 1).Equals(";") Then
+            If Not Strings.Right(txtMailUsers.Text, 1).Equals(";") Then
                 msgUsers = msgUsers & ";"
             End If
             Dim lastSelect2 As String = txtCCusers.Tag
@@ -381,7 +381,7 @@ Partial Public Class frmAddMail
                 AddMailUserBox(temp(idx), False)
             Next
             If txtCCusers.Text.Equals("") Then Exit Sub
-            If Not Right(txtCCusers.Text, 1).Equals(";") Then
+            If Not Strings.Right(txtCCusers.Text, 1).Equals(";") Then
                 txtCCusers.Text &= ";"
             End If
             Dim temp2() As String

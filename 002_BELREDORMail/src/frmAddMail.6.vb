@@ -168,7 +168,7 @@ ten:
             html = _rmsg
             html = html.Replace(vbCr, "")
             html = html.Replace(vbCrLf, "<br>")
-            html = HtmlHelper.ReplaceToPRE(html, _txtformat, IsRTL(html))
+            html = HtmlHelper.ReplaceToPRE(html, _txtformat, Common.Func.IsRTL(html))
             html = HtmlHelper.ReplaceRegisteredSign(html)
             If _isApiNotify Then
                 html = Pathing.ConvertUrl(html)

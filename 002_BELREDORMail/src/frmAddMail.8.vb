@@ -1,7 +1,6 @@
 Imports Microsoft.VisualBasic.ControlChars
 Imports NHunspellExtender
 Imports BELREDOR.Common.Func
-Imports BELREDOR.Common.Modcommon
 Imports BELREDOR.File
 Imports BELREDOR.OMDB
 Imports OM.Packet
@@ -44,7 +43,7 @@ Partial Public Class frmAddMail
 
             ToUsers = ""
 
-            Dim row As MailAdmin = DBHelper.OMLOGDB.GetMail(tablename, messageid)
+            Dim row As UserLog = DBHelper.OMLOGDB.GetMail(tablename, messageid)
 
             If row Is Nothing Then
                 Exit Sub
@@ -105,7 +104,7 @@ Partial Public Class frmAddMail
                     Dim allUsers As List(Of UserInfo) = UserServices.GetUserList()
                     ToUsers = ""
 
-                    For Each name In aToUsers
+                    For Each name As String In aToUsers
                         If name.Contains("(") Then
                             Dim gName As String = ConvertToGroupName(name)
                             Dim lo As List(Of UserInfo) = (From us In UserServices.GetUserList().ToList Where us.GroupsString.Contains(gName)).ToList()
@@ -157,7 +156,7 @@ Partial Public Class frmAddMail
 
                 Dim body As String = row.Message
 
-                body = HtmlHelper.ReplaceToPRE(body, txtformat, IsRTL(body))
+                body = HtmlHelper.ReplaceToPRE(body, txtformat, Common.Func.IsRTL(body))
 
                 body = HtmlHelper.ReplaceRegisteredSign(body)
 
@@ -331,7 +330,7 @@ Partial Public Class frmAddMail
 
                 message = row.Message
 
-                message = HtmlHelper.ReplaceToPRE(message, txtformat, IsRTL(message))
+                message = HtmlHelper.ReplaceToPRE(message, txtformat, Common.Func.IsRTL(message))
                 message = Pathing.ConvertUrlsToLinks(message)
                 message = Pathing.ConvertLocalPath(message)
 

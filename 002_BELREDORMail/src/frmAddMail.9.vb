@@ -510,7 +510,7 @@ Partial Public Class frmAddMail
         xMsg.Type = MessageType.chat
         xMsg.Body = txt
         ' Every send gets a new packet Id. "messageid" ties the packet to the logged message.
-        xMsg.Id = GetUniqueAlphaNumericID()
+        xMsg.Id = Common.Func.GetUniqueAlphaNumericID()
         ' "cmd" is MAIL for announcements too; the "mail" attribute ("" or "A") tells the two
         ' apart.
         xMsg.SetAttribute("cmd", CInt(Common.Commands.MESSAGE_TYPE.MAIL))

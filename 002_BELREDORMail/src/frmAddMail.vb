@@ -173,11 +173,6 @@ Partial Public Class frmAddMail
     Public mail_font_italic As Boolean
     Public mail_font_bold As Boolean
     Private _ctxt As FlatTextBox
-    Dim _chatgroupusers As String
-    Dim _chatgroup As String
-    Dim _ccchatgroupusers As String
-    Dim _ccchatgroup As String
-    Private TogUsers As String
     ''' <summary>
     ''' COM document object from mshtml. It can only be taken from the browser once its document has
     ''' loaded, and it belongs to the page that is currently loaded.
@@ -191,21 +186,16 @@ Partial Public Class frmAddMail
     Private _mailSentPath As String
     Private _mailInboxPath As String
     Private _fMail As frmMail
-    Private _from As String
-    Private _tousers As String
     ''' <summary>
     ''' Date is a value type, so until it is assigned it holds Date.MinValue rather than Nothing.
     ''' </summary>
     Private _receiveddate As Date
-    Private _rmsg As String
-    Private _cclose As String
     Private _uid As Integer
     Private _fromJid As Jid
     Private _mailsent As Boolean
     Private _currentUser As UserInfo
     Private _mldate As Date
     Private _mailreadusers As String
-    Private _afiles As String
     Private _stoptime As DateTime
     Private _minutes As Long
     ''' <summary>

@@ -2,7 +2,7 @@ Imports BELREDOR.Common
 
 Public Class frmFont 
 
-    Sub New(ByVal frm As frmMailCompose)
+    Sub New(ByVal frm As Object)
 
         ' This call is required by the designer.
         InitializeComponent()
@@ -12,7 +12,7 @@ Public Class frmFont
 
     End Sub
 
-    Private _fmail As frmMailCompose
+    Private _fmail As Object
     Private _def As Boolean
     Private _closeform As Boolean = True
 

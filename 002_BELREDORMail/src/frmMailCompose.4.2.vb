@@ -431,7 +431,7 @@ Partial Public Class frmMailCompose
 
     End Sub
 
-    Private Function GetRecipientRowCount(ByVal flp As FlowLayoutPanel) As Integer
+    Friend Shared Function GetRecipientRowCount(ByVal flp As FlowLayoutPanel) As Integer
         Dim result As Integer
         Try
             Dim visibleRowTops As New List(Of Integer)()
@@ -477,7 +477,7 @@ Partial Public Class frmMailCompose
         End Try
     End Sub
 
-    Private Sub ApplyRecipientScroll(ByVal flp As FlowLayoutPanel, ByVal pnl As Panel)
+    Friend Shared Sub ApplyRecipientScroll(ByVal flp As FlowLayoutPanel, ByVal pnl As Panel)
         Try
             flp.AutoSize = False
             flp.WrapContents = True

@@ -18,7 +18,7 @@ Imports System.Threading
 Imports System.Text.RegularExpressions
 Imports System.Timers
 
-Partial Public Class frmMailCompose : Inherits BELREDOR.Plugin.Details : Implements BELREDOR.Plugin.IMailForm
+Partial Public Class frmAddMail : Inherits BELREDOR.Plugin.Details
 
 #Region "         Form members"
 
@@ -102,12 +102,12 @@ Partial Public Class frmMailCompose : Inherits BELREDOR.Plugin.Details : Impleme
       If lCustomGroup IsNot Nothing Then
         Dim slkey As New List(Of String)()
         For Each mailcg As CustomGroup In lCustomGroup
-          Dim lCustomGroupUser2 As List(Of CustomGroupUser) = (From cgu As BELREDOR.OMDB.DTO.CustomGroupUser In lCustomGroupUser Where cgu.groupId = mailcg.CustomGroupId Select cgu).ToList()
+          Dim lCustomGroupUser2 As List(Of CustomGroupUser) = (From cgu As BELREDOR.OMDB.DTO.CustomGroupUser In lCustomGroupUser Where cgu.CustomGroupID = mailcg.CustomGroupId Select cgu).ToList()
           slkey.Clear()
           Dim icount As Int16 = 0
           If lCustomGroupUser2 IsNot Nothing Then
             ' Each member is listed by GroupName when it has one, otherwise by ServerUserID.
-            slkey = (From cgu As BELREDOR.OMDB.DTO.CustomGroupUser In lCustomGroupUser2 Select IIf(String.IsNullOrEmpty(cgu.GroupName), cgu.ServerUserID, cgu.GroupName).ToString()).ToList()
+            slkey = (From cgu As BELREDOR.OMDB.DTO.CustomGroupUser In lCustomGroupUser2 Select key = IIf(String.IsNullOrEmpty(cgu.GroupName), cgu.ServerUserID, cgu.GroupName).ToString()).ToList()
             icount = CType(slkey.Count, Int16)
           End If
           Dim newUser As New MailUser()
@@ -302,7 +302,7 @@ Partial Public Class frmMailCompose : Inherits BELREDOR.Plugin.Details : Impleme
       If (IsValidMergeAnnouncement()) Then
         Dim k As Int16 = 0
         For Each anKey In _host.AnnouncementCollection().Keys
-          If ((CType(_host.AnnouncementCollection()(anKey), frmMailCompose).Text) <> "New Announcement") Then
+          If ((CType(_host.AnnouncementCollection()(anKey), frmAddMail).Text) <> "New Announcement") Then
             k += 1
           End If
           If (k > 1) Then
@@ -317,7 +317,7 @@ Partial Public Class frmMailCompose : Inherits BELREDOR.Plugin.Details : Impleme
 
   End Sub
 
-  Private Sub lblHeaderClose_MouseHover(sender As Object, e As EventArgs)
+  Private Sub lblHeaderClose_MouseHover(sender As Object, e As EventArgs) Handles lblHeaderClose.MouseHover
     Try
       lblHeaderClose.Image = My.Resources.close_18_r
     Catch ex As Exception
@@ -325,7 +325,7 @@ Partial Public Class frmMailCompose : Inherits BELREDOR.Plugin.Details : Impleme
     End Try
   End Sub
 
-  Private Sub lblHeaderClose_MouseLeave(sender As Object, e As EventArgs)
+  Private Sub lblHeaderClose_MouseLeave(sender As Object, e As EventArgs) Handles lblHeaderClose.MouseLeave
     Try
       SetHeaderCloseImage()
     Catch ex As Exception
@@ -352,7 +352,7 @@ Partial Public Class frmMailCompose : Inherits BELREDOR.Plugin.Details : Impleme
     End Try
   End Sub
 
-  Private Sub lblHeaderClose_Click(sender As Object, e As EventArgs)
+  Private Sub lblHeaderClose_Click(sender As Object, e As EventArgs) Handles lblHeaderClose.Click
     Try
       ' CanCloseMe can veto the close, and then the window stays open.
       If Not CanCloseMe(True) Then Exit Sub
@@ -534,7 +534,7 @@ Partial Public Class frmMailCompose : Inherits BELREDOR.Plugin.Details : Impleme
     End Try
   End Sub
 
-  Public Sub DisplayReminderNotification(ByVal str As String) Implements BELREDOR.Plugin.IMailForm.DisplayReminderNotification
+  Public Sub DisplayReminderNotification(ByVal str As String)
     Try
       StartRemindNotificationTimer()
     Catch ex As Exception
@@ -592,21 +592,6 @@ Partial Public Class frmMailCompose : Inherits BELREDOR.Plugin.Details : Impleme
       LogData(ex)
     End Try
     Return sResult
-  End Function
-
-  Public Function ReplaceEmojiSymbolToImage(ByVal htm As String) As String
-    Dim sb As String = htm
-    Try
-      If String.IsNullOrEmpty(htm) Then
-        htm = sb
-      End If
-      Console.WriteLine("Document is nothing")
-    Catch ex As Exception
-      LogData(ex)
-    End Try
-
-    Return htm
-
   End Function
 
 

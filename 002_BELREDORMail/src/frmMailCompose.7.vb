@@ -2,9 +2,8 @@ Imports BELREDOR.File
 Imports System.Text
 
 
-Partial Public Class frmMailCompose
+Partial Public Class frmAddMail
     Inherits BELREDOR.Plugin.Details
-    Implements BELREDOR.Plugin.IMailForm
 
 
 #Region "Functions"
@@ -58,9 +57,9 @@ Partial Public Class frmMailCompose
                             destuser = user
                             If Not String.IsNullOrEmpty(destuser) AndAlso Not destuser.Equals(_currentUser.Key) Then
                                 st = usr.Where(Function(id) id.Key = destuser).FirstOrDefault.UserStatus
-                                ' Invisible and Offline both count as "F". Every other status
+                                ' Inactive and Offline both count as "F". Every other status
                                 ' counts as "O".
-                                If st = BELREDOR.User.UserStatus.[Invisible] OrElse st = BELREDOR.User.UserStatus.Offline Then
+                                If st = BELREDOR.User.UserStatus.Inactive OrElse st = BELREDOR.User.UserStatus.Offline Then
                                     _onu = "F"
                                 Else
                                     _onu = "O"
@@ -192,7 +191,7 @@ Partial Public Class frmMailCompose
     End Function
 
 #End Region
-    Private Sub tbrPriority_Click(sender As Object, e As EventArgs)
+    Private Sub tbrPriority_Click(sender As Object, e As EventArgs) Handles tbrPriority.Click
         ChangePriority()
     End Sub
 
@@ -333,11 +332,11 @@ Partial Public Class frmMailCompose
                         If mu.uname.Equals(username) Then
                             ' This reverses AddMailUserBox by moving the user from _removeEmails
                             ' back to _Emails.
-                            Dim nmail As MailUser = _removeEmails.Find(Function(mail) mail.uname.Equals(username))
+                            Dim nmail As MailUser = _removeEmails.Find(Function(mail) mail.name.Equals(username))
                             If Not nmail Is Nothing Then
                                 _Emails.Add(nmail)
                             End If
-                            _removeEmails.RemoveAll(Function(id) id.uname.Equals(username))
+                            _removeEmails.RemoveAll(Function(id) id.name.Equals(username))
                             Mailusers.Remove(username)
                             _flpanel.Controls.Remove(mu)
                             Exit For
@@ -437,11 +436,11 @@ Partial Public Class frmMailCompose
                 _flpanel.Controls.Add(mu)
                 _flpanel.Controls.Add(autotxt)
                 Mailusers.Add(username, username)
-                Dim snmail As MailUser = _Emails.Find(Function(mail) mail.uname.Equals(username))
+                Dim snmail As MailUser = _Emails.Find(Function(mail) mail.name.Equals(username))
                 If Not snmail Is Nothing Then
                     _removeEmails.Add(snmail)
                 End If
-                _Emails.RemoveAll(Function(id) id.uname.Equals(username))
+                _Emails.RemoveAll(Function(id) id.name.Equals(username))
 
                 For Each ctrl As Control In _flpanel.Controls
                     If TypeOf ctrl Is FlatTextBox Then

@@ -20,6 +20,17 @@ Public Enum RemoteServerCmd
     DisconnectAllClients = 14
     ServerUserProfiles = 15
     ServerSingleUserProfile = 16
+    CheckRSExists = 17
+    GetLocalUsers = 18
+    GetLocalUsersReturn = 19
+    SendLocalUsers = 20
+    SendLocalUsersReturn = 21
+    SyncLocalUsers = 22
+    RemoteServerDetails_ResponseConfirm = 23
+    RemoveRemoteServer = 24
+    RemoveRemoteServers = 25
+    CheckRSExistsForDelete = 26
+    GetUserProfileFile = 27
 
 End Enum
 End Namespace

@@ -1,6 +1,6 @@
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Class AddRemoteServer
-    Inherits System.Windows.Forms.Form
+    Inherits BELREDOR.Plugin.Configuration
 
     'Form overrides dispose to clean up the component list.
     <System.Diagnostics.DebuggerNonUserCode()>

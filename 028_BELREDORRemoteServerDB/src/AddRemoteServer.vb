@@ -17,6 +17,11 @@ Public Class AddRemoteServer
         _remoteServerID = serverID
     End Sub
 
+    ''' <summary>As the server's plug-in configuration creates it (027 ConfigurationClassName): a new remote server.</summary>
+    Sub New()
+        Me.New(0)
+    End Sub
+
     ''' <summary>
     ''' Order matters here. LoadRemoteServerDetails fills _usersInfo through LoadGrid before the
     ''' search handlers are attached. The search grid gets its column last, and TtextChanged does
@@ -1102,18 +1107,18 @@ Public Class AddRemoteServer
             RemoveHandler client.ServerStatusChange, AddressOf OnTestUserAccountStatusChange
             RemoveHandler client.OnAuthError, AddressOf OnAuthError
 
-            Dim sf As stream.SASLFailure = TryCast(e, stream.SASLFailure)
+            Dim sf As protocol.stream.SASLFailure = TryCast(e, protocol.stream.SASLFailure)
             Dim errorMessage As String = String.Empty
             ' Maps SASL failure conditions to messages. not_permitted shows the text sent by the
             ' server.
             Select Case sf.Condition
-                Case stream.SASLFailureType.conflict
+                Case protocol.stream.SASLFailureType.conflict
                     errorMessage = "Signed in from another location!"
-                Case stream.SASLFailureType.not_authorized
+                Case protocol.stream.SASLFailureType.not_authorized
                     errorMessage = "Contact Server is not connected!"
-                Case stream.SASLFailureType.resource_limit_exceeded
+                Case protocol.stream.SASLFailureType.resource_limit_exceeded
                     errorMessage = "User Limit Exceeded!"
-                Case stream.SASLFailureType.not_permitted
+                Case protocol.stream.SASLFailureType.not_permitted
                     errorMessage = sf.Value
                 Case Else
                     errorMessage = "Authentication Failed!"

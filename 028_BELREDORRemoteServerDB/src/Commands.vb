@@ -44,6 +44,11 @@ Public Class Commands
 
         RemoteServerActions = 258 '0x00000102
         UserLoggedInAnotherDevice = 259 '0x00000103
+        ' Custom commands RSChatModule relays; their numbers are given nowhere in the repo.
+        Send_G_File_FILE = 260
+        GroupChat = 261
+        SingleChat = 262
+        CreateRoom = 263
 
     End Enum
 End Class

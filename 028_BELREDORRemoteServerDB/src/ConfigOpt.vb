@@ -19,7 +19,7 @@ Public Class ConfigOpt
         DSoptions = New DataSet("ConfigOpt")
 
         ' A missing or unreadable file is not an error. The options just start empty.
-        If File.Exists(ConfigFile) Then
+        If IO.File.Exists(ConfigFile) Then
             Try
                 DSoptions.ReadXml(ConfigFile)
             Catch

@@ -14,7 +14,7 @@ Public Class FileTransfer
     Inherits Object
 
     Public XMPPCON As XMPPClient
-    Public Ffile As File
+    Public Ffile As advanced.File
     Public LUser As User
     Public RUser As RemoteUser
     Private _from As Jid
@@ -72,8 +72,8 @@ Public Class FileTransfer
     Private _sId As String
     Private _newSId As String
     Private _si As SI
-    Private _siIq As client.IQ
-    Private _streamHostIq As client.IQ
+    Private _siIq As protocol.client.IQ
+    Private _streamHostIq As protocol.client.IQ
     Private _streamHost As StreamHost
     Private _streamHostQueue As New Queue(Of StreamHost)
     Private _isConnected As Boolean
@@ -301,7 +301,7 @@ Public Class FileTransfer
 
     Private Function SaveOfflineFileInfo(iq As IQ) As String
         Dim si As SI = TryCast(iq.SelectSingleElement(GetType(SI)), SI)
-        Dim file As File = si.File
+        Dim file As advanced.File = si.File
         Dim fileHash As String = Func.BuildHash(si.Id, iq.From, iq.To)
         ' fromUID holds LUser.ServerUserID, not a value from the IQ.
         Dim fromUID As String = CStr(LUser.ServerUserID)
@@ -592,7 +592,7 @@ Public Class FileTransfer
         End Try
     End Sub
 
-    Public Sub Init(ByVal msg As client.Message)
+    Public Sub Init(ByVal msg As protocol.client.Message)
 
     End Sub
 
@@ -852,7 +852,7 @@ Public Class FileTransfer
 
             SetFileLength()
 
-            Dim file As New File(ExcludeFileKey(MinFileName), _fileLength)
+            Dim file As New advanced.File(ExcludeFileKey(MinFileName), _fileLength)
 
             If _descriptionChanged Then
                 file.Description = String.Empty
@@ -1001,7 +1001,7 @@ Public Class FileTransfer
         End Try
     End Sub
 
-    Private Sub SiIqResult(sender As Object, iq As client.IQ, data As Object)
+    Private Sub SiIqResult(sender As Object, iq As protocol.client.IQ, data As Object)
         EndTimer()
 
         If iq.Type = IqType.result Then
@@ -1023,7 +1023,7 @@ Public Class FileTransfer
                 End If
             End If
         ElseIf iq.Type = IqType.[error] Then
-            Dim err As [Error] = iq.Error
+            Dim err As protocol.client.Error = iq.Error
 
             If err IsNot Nothing Then
                 Select Case err.Code
@@ -1078,7 +1078,7 @@ Public Class FileTransfer
         End Try
     End Sub
 
-    Private Sub SendStreamHostsResult(sender As Object, iq As client.IQ, data As Object)
+    Private Sub SendStreamHostsResult(sender As Object, iq As protocol.client.IQ, data As Object)
         Try
             EndTimer()
 
@@ -1154,7 +1154,7 @@ Public Class FileTransfer
         End Try
     End Sub
 
-    Private Sub ActivateBytestreamResult(sender As Object, iq As client.IQ, dat As Object)
+    Private Sub ActivateBytestreamResult(sender As Object, iq As protocol.client.IQ, dat As Object)
         If iq.Type = IqType.result Then
             SendFile(Nothing)
         End If
@@ -1197,7 +1197,7 @@ Public Class FileTransfer
 
             If bytesRead > 0 Then
                 If _iFileRouter.HasConnection() Then
-                    _iFileRouter.Send(New Message(fileContent, 0, bytesRead))
+                    _iFileRouter.Send(New BELREDOR.Client.Message(fileContent, 0, bytesRead))
                 End If
             Else
                 ' A zero-byte read marks end of file. EncFileName is deleted once its last chunk
@@ -1317,7 +1317,7 @@ Public Class FileTransfer
         End Try
     End Sub
 
-    Public Sub OnIq(sender As Object, ByVal iq As client.IQ)
+    Public Sub OnIq(sender As Object, ByVal iq As protocol.client.IQ)
 
         If iq.Query IsNot Nothing AndAlso iq.Query.GetType() = GetType(ByteStream) Then
             Dim bs As ByteStream = TryCast(iq.Query, ByteStream)
@@ -1341,7 +1341,7 @@ Public Class FileTransfer
         End If
     End Sub
 
-    Private Sub HandleStreamHost(bs As ByteStream, iq As client.IQ)
+    Private Sub HandleStreamHost(bs As ByteStream, iq As protocol.client.IQ)
         Try
             If bs IsNot Nothing Then
                 Dim shs As StreamHost() = bs.GetStreamHosts()
@@ -1454,9 +1454,9 @@ Public Class FileTransfer
         StartTimer(False)
     End Sub
 
-    Private Sub SendStreamHostUsedResponse(sh As StreamHost, iq As client.IQ)
+    Private Sub SendStreamHostUsedResponse(sh As StreamHost, iq As protocol.client.IQ)
         Try
-            Dim bs As New ByteStreamIq(IqType.result, _from)
+            Dim bs As New ByteStreamIq(IqType.result) With {.To = _from}
             ' Reuses the stream-host offer's id so the sender's IqGrabber routes this reply to
             ' SendStreamHostsResult.
             bs.Id = iq.Id
@@ -1755,7 +1755,7 @@ Public Class FileTransfer
 
     Private Sub RejectFile()
         Try
-            Dim iq As New client.IQ
+            Dim iq As New protocol.client.IQ
             iq.To = _siIq.From
             ' The rejection carries the SI id and the hash as filekey. SiIqResult on the sender
             ' treats NotAcceptable as a cancel.
@@ -1782,7 +1782,7 @@ Public Class FileTransfer
 
     Public Sub CancelSendingFile()
         Try
-            Dim iq As New client.IQ
+            Dim iq As New protocol.client.IQ
             iq.From = _from
             iq.To = _to
             iq.Id = _sId

@@ -85,11 +85,11 @@ Public Class RSChatModule
             ' Select Case on GetType matches the exact runtime type, so a subclass of a listed
             ' packet type falls through unhandled. That is why SIIq is listed alongside IQ.
             Select Case ele.GetType
-                Case GetType(client.Message)
+                Case GetType(protocol.client.Message)
                     ProcessMessage(ele, U, groupChatKey, serverUserID, parentServerUserID, serverID)
-                Case GetType(client.IQ), GetType(advanced.SIIq)
+                Case GetType(protocol.client.IQ), GetType(advanced.SIIq)
                     ProcessIQ(ele, U)
-                Case GetType(client.Presence)
+                Case GetType(protocol.client.Presence)
                     ProcessPresence(ele, U)
             End Select
         Catch ex As Exception
@@ -101,7 +101,7 @@ Public Class RSChatModule
     ''' Only available and unavailable presences are acted on, and all other types are ignored. An
     ''' unavailable presence without chatroom removes a third user from a MUC.
     ''' </summary>
-    Private Sub ProcessPresence(ByVal pres As client.Presence, ByVal U As LocalUser)
+    Private Sub ProcessPresence(ByVal pres As protocol.client.Presence, ByVal U As LocalUser)
         Try
             Select Case pres.Type
                 Case PresenceType.available
@@ -118,7 +118,7 @@ Public Class RSChatModule
         End Try
     End Sub
 
-    Private Sub ProcessMessage(ByVal msg As client.Message, ByVal U As LocalUser, ByVal groupChatKey As String, ByVal serverUserID As Long, ByVal parentServerUserID As Long, serverID As Long)
+    Private Sub ProcessMessage(ByVal msg As protocol.client.Message, ByVal U As LocalUser, ByVal groupChatKey As String, ByVal serverUserID As Long, ByVal parentServerUserID As Long, serverID As Long)
         Try
             Dim opposite_user_identity As String = String.Empty
             If Not IsNothing(msg) Then opposite_user_identity = msg.Body
@@ -145,7 +145,7 @@ Public Class RSChatModule
             DebugLog.Write(ex)
         End Try
     End Sub
-    Private Sub ProcessCustomMessage(ByVal msg As client.Message, ByVal U As LocalUser, ByVal groupChatKey As String, ByVal serverUserID As Long, ByVal parentServerUserID As Long, serverID As Long)
+    Private Sub ProcessCustomMessage(ByVal msg As protocol.client.Message, ByVal U As LocalUser, ByVal groupChatKey As String, ByVal serverUserID As Long, ByVal parentServerUserID As Long, serverID As Long)
         Try
             Dim cmdType As Commands.CAD
             ' A missing or non-numeric cmd leaves cmdType at zero.
@@ -185,8 +185,8 @@ Public Class RSChatModule
         Dim U As LocalUser
         Try
             Select Case e.GetType
-                Case GetType(client.Message)
-                    Dim msg As client.Message = e
+                Case GetType(protocol.client.Message)
+                    Dim msg As protocol.client.Message = e
                     Dim mt As Commands.MESSAGE_TYPE
                     Dim cmdType As Commands.CAD
                     Dim rscmd As RemoteServerCmd
@@ -313,12 +313,12 @@ Public Class RSChatModule
                             U = RemoteServerConnectionCollection.GetUser(rsid, UserID(msg.From))
                             If Not IsNothing(U) Then SActions.SendFile(U, String.Empty, msg)
                     End Select
-                Case GetType(client.IQ), GetType(advanced.SIIq), GetType(BELREDOR.Packet.protocol.iq.VcardIq)
+                Case GetType(protocol.client.IQ), GetType(advanced.SIIq), GetType(BELREDOR.Packet.protocol.iq.VcardIq)
                     Dim rsid As Long
                     Long.TryParse(e.GetAttribute("rsid"), rsid)
-                    Dim iq As client.IQ = e
+                    Dim iq As protocol.client.IQ = e
                     ' This is true only for a VcardIq of type set, compared by exact type.
-                    Dim vCardMember As Boolean = iq.GetType.Equals(GetType(BELREDOR.Packet.protocol.iq.VcardIq)) AndAlso iq.Type = client.IqType.[set]
+                    Dim vCardMember As Boolean = iq.GetType.Equals(GetType(BELREDOR.Packet.protocol.iq.VcardIq)) AndAlso iq.Type = protocol.client.IqType.[set]
                     Dim iqUserID As Long
                     ' Conference IQs take the user ID from From and are swapped here. Most then
                     ' get swapped again below, so a conference IQ outside muc#owner leaves with
@@ -362,7 +362,7 @@ Public Class RSChatModule
         End Try
     End Sub
 
-    Private Sub SendChatRoomMessage(ByVal msg As client.Message, ByVal U As LocalUser)
+    Private Sub SendChatRoomMessage(ByVal msg As protocol.client.Message, ByVal U As LocalUser)
         Try
             ' The room address is rebuilt as room bare JID plus the user's RemoteDisplayName as
             ' resource. The from and remoteserver attributes are removed before sending.
@@ -375,7 +375,7 @@ Public Class RSChatModule
         End Try
     End Sub
 
-    Private Sub SendChatRoomPresence(ByVal pres As client.Presence, ByVal U As LocalUser)
+    Private Sub SendChatRoomPresence(ByVal pres As protocol.client.Presence, ByVal U As LocalUser)
         Try
             ' Same room addressing as for messages. rsid is local routing and is removed before
             ' sending.
@@ -387,7 +387,7 @@ Public Class RSChatModule
         End Try
     End Sub
 
-    Private Sub ProcessIQ(ByVal iq As client.IQ, ByVal U As LocalUser)
+    Private Sub ProcessIQ(ByVal iq As protocol.client.IQ, ByVal U As LocalUser)
         Try
 
         Catch ex As Exception
@@ -399,7 +399,7 @@ Public Class RSChatModule
     ''' The same presence object is reused for every partner server. From is overwritten just before
     ''' each send, so it must stay directly before Send.
     ''' </summary>
-    Public Sub UserStatusChange(ByVal serverUserID As Long, ByVal e As client.Presence) Implements IChatModule.UserStatusChange
+    Public Sub UserStatusChange(ByVal serverUserID As Long, ByVal e As protocol.client.Presence) Implements IChatModule.UserStatusChange
         Try
             Dim arr() As RemoteServerConnection = RemoteServerConnectionCollection.GetRemoteServerConnections
             For Each c As RemoteServerConnection In arr
@@ -489,7 +489,7 @@ Public Class RSChatModule
         End Try
     End Function
 
-    Private Sub ProcessViewLogRequest(ByVal msg As client.Message)
+    Private Sub ProcessViewLogRequest(ByVal msg As protocol.client.Message)
         Try
             SendToRemoteServerForSelf(msg)
         Catch ex As Exception
@@ -501,7 +501,7 @@ Public Class RSChatModule
     ''' This requires a From and a nonzero rsid. A To other than the user's own server JID is sent
     ''' as a message to a remote user by ID. Otherwise it takes the self path.
     ''' </summary>
-    Private Sub ConvertUserAndSendToRemoteServerForSelf(ByVal msg As client.Message)
+    Private Sub ConvertUserAndSendToRemoteServerForSelf(ByVal msg As protocol.client.Message)
         Try
             If IsNothing(msg.From) OrElse Not msg.HasAttribute("rsid") Then Return
             Dim rsid As Long
@@ -523,7 +523,7 @@ Public Class RSChatModule
     ''' <summary>
     ''' Nothing is sent without a From, a nonzero rsid and a user connected on that partner server.
     ''' </summary>
-    Private Sub SendToRemoteServerForSelf(ByVal msg As client.Message)
+    Private Sub SendToRemoteServerForSelf(ByVal msg As protocol.client.Message)
         Try
             If IsNothing(msg.From) OrElse Not msg.HasAttribute("rsid") Then Return
             Dim rsid As Long
@@ -542,7 +542,7 @@ Public Class RSChatModule
     ''' With an rsid, only that server is used, and a zero rsid aborts. Without one, every current
     ''' partner connection is tried.
     ''' </summary>
-    Private Sub SendToAllRemoteServersForSelf(ByVal msg As client.Message)
+    Private Sub SendToAllRemoteServersForSelf(ByVal msg As protocol.client.Message)
         Try
             If IsNothing(msg.From) Then Return
             Dim rsids() As Long
@@ -569,7 +569,7 @@ Public Class RSChatModule
     ''' This mutates the caller's message: From becomes the user's partner-side JID, rsid is
     ''' dropped, and remoteserver is set to 1.
     ''' </summary>
-    Private Sub SendToRemoteServerForSelf(ByVal U As LocalUser, ByVal msg As client.Message)
+    Private Sub SendToRemoteServerForSelf(ByVal U As LocalUser, ByVal msg As protocol.client.Message)
         Try
             If IsNothing(U) Then Return
             msg.From = U.MyJid

@@ -4,7 +4,7 @@ Imports BELREDOR.Plugin
 Public Class TraceLog
     Public Shared Sub Write(ByVal s As String)
         If TRACE = False Then Return
-        DebugLog.Write(s, "RS_" & Now.ToString("yyyyMMdd") & ".log")
+        DebugLog.Write(s) ' 020's DebugLog has no (text, file name) form; the RS_yyyyMMdd.log file waits on it
     End Sub
     Public Shared Sub Write(ByVal preAppend As String, ByVal b() As Byte)
         If TRACE = False Then Return

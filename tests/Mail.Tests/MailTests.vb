@@ -205,4 +205,13 @@ Public Class MailTests
         frm.NHunspellTextBoxExtender1.SetSpellCheckEnabled(frm.txtMail, True)
         Assert.Equal({"Plese"}, frm.NHunspellTextBoxExtender1.GetMisspelledWords(frm.txtMail))
     End Sub
+
+    <Fact>
+    Public Sub TheOlderMailFormOpensAndItsHeaderCloseLabelClosesIt()
+        Dim frm As New frmAddMail()
+        _host.ShowDetailForm(frm, True)
+        frm.Show()
+        ClickLabel(frm.lblHeaderClose)
+        Assert.True(frm.IsDisposed)
+    End Sub
 End Class

@@ -4,6 +4,11 @@ Namespace SQLite
 
 Public Class RSDatabase
     Private _connectionString As String
+    Friend ReadOnly Property ConnectionString As String
+        Get
+            Return _connectionString
+        End Get
+    End Property
 
 
     Private ReadOnly _lock As New Object

@@ -1,0 +1,106 @@
+' Written from its callers (RSChatModule, PluginActions): the links to partner servers and the users' sessions on them.
+Imports BELREDOR.Plugin
+Imports BELREDOR.RemoteServer.DB.SQLite
+
+Public Class RActions
+    Private Const DEFAULT_PORT As Integer = 14121
+
+    Public Shared Sub ConnectRemoteServers(isReconnect As Boolean)
+        For Each r In New RSServer().GetServers()
+            If isReconnect OrElse RemoteServerConnectionCollection.GetRemoteServerConnection(r.RemoteServerID) Is Nothing Then ConnectRemoteServer(r)
+        Next
+    End Sub
+
+    ''' <summary>Signs this server in to a partner ("RS"); a failure is kept as the server's error message.</summary>
+    Public Shared Sub ConnectRemoteServer(r As RSServerArgs)
+        Dim su As New ServerUser With {.ServerID = r.RemoteServerID}
+        su.Attach(NewClient(r.ServerIP, "RS", r))
+        su.ExClient.Username = GetMyIdentificationName()
+        su.ExClient.Password = ACCESS_KEY
+        AddHandler su.ExClient.ServerStatusChange,
+            Sub(s, state, details)
+                If state = ConnectionState.Authenticated Then
+                    Call New RSServer().UpdateErrorMessage(r.RemoteServerID, "")
+                    SendLocalUsers(su, RemoteServerCmd.SendLocalUsers, False)
+                ElseIf state = ConnectionState.ConnectionFailed Then
+                    Call New RSServer().UpdateErrorMessage(r.RemoteServerID, details)
+                End If
+            End Sub
+        RemoteServerConnectionCollection.Add(New RemoteServerConnection With {.ServerID = r.RemoteServerID, .ServerIP = r.ServerIP, .ServerUser = su})
+        su.ExClient.Connect()
+    End Sub
+
+    ''' <summary>A user shared with partner servers signs in there ("RSU") with the key stored for the share.</summary>
+    Public Shared Sub Connect(companyID As Long, serverUserID As Long, serverUserJid As Jid)
+        For Each c In RemoteServerConnectionCollection.GetRemoteServerConnections()
+            Dim share = New RSUser().GetUsers(c.ServerID).FirstOrDefault(Function(u) u.OMUserID = serverUserID AndAlso u.IsActive)
+            If share Is Nothing Then Continue For
+            Disconnect(c.ServerID, serverUserID, False)
+            Dim r = New RSServer().GetServer(c.ServerID)
+            Dim lu As New LocalUser With {.ServerID = c.ServerID, .ServerUserID = serverUserID, .CID = companyID, .ServerUserJid = serverUserJid,
+                                          .RemoteDisplayName = PLUGIN_SERVICE_HOST.GetUserDisplayname(serverUserID)}
+            lu.Attach(NewClient(c.ServerIP, "RSU", r))
+            lu.ExClient.Username = CStr(serverUserID)
+            lu.ExClient.Password = share.AccessKey
+            c.Users.Add(serverUserID, lu)
+            lu.ExClient.Connect()
+        Next
+    End Sub
+
+    Public Shared Sub Disconnect(serverID As Long, serverUserID As Long, isLogout As Boolean)
+        Dim u = RemoteServerConnectionCollection.GetUser(serverID, serverUserID)
+        If u Is Nothing Then Return
+        RemoteServerConnectionCollection.GetRemoteServerConnection(serverID).Users.Remove(serverUserID)
+        u.Close()
+    End Sub
+
+    Public Shared Function CreateGroupChatKey(U As LocalUser, remoteServerUserID As Long, fromBare As String) As String
+        Return PLUGIN_SERVICE_HOST.CreateGroupChatKey(PLUGIN_ID, $"{U.ServerID}_{remoteServerUserID}_{fromBare}", U.RemoteDisplayName)
+    End Function
+
+    ''' <summary>A partner asks for our details: our name and key go back with our shared users.</summary>
+    Public Shared Sub ProcessRemoteServerDetails(msg As protocol.client.Message)
+        Dim r = New RSServer().GetServerByAccessKey(msg.Id)
+        If r Is Nothing Then Return
+        Dim c = RemoteServerConnectionCollection.GetRemoteServerConnection(r.RemoteServerID)
+        If c IsNot Nothing Then SendLocalUsers(c.ServerUser, RemoteServerCmd.SyncLocalUsers, msg.HasAttribute("saveonly"))
+    End Sub
+
+    ''' <summary>The partner's shared users ("id|display name|login name" separated by ";") become its user list here.</summary>
+    Public Shared Sub ProcessRSDetailsResponse(serverID As Long, body As String)
+        Dim users As New List(Of RemoteUser)
+        For Each item In Split(If(body, ""), ";").Where(Function(s) s.Length > 0)
+            Dim f = Split(item, "|")
+            users.Add(New RemoteUser With {.RemoteServerUserID = Val(f(0)), .DisplayName = f(1), .LoginName = f(2)})
+        Next
+        RemoteServerCollection.SetRemoteUsers(serverID, users)
+        Call New RSServer().UpdateIsNew(serverID, True)
+        RaiseRefreshServer()
+    End Sub
+
+    Public Shared Sub SendLocalUsers(su As ServerUser, cmd As RemoteServerCmd, saveOnly As Boolean)
+        If su Is Nothing Then Return
+        Dim msg As New protocol.client.Message With {.Type = MessageType.custom, .Id = ACCESS_KEY, .Body = LocalUsersText(su.ServerID)}
+        msg.SetAttribute("cmd", CInt(Commands.CAD.RemoteServerActions))
+        msg.SetAttribute("rscmd", CInt(cmd))
+        If saveOnly Then msg.SetAttribute("saveonly", 1)
+        su.Send(msg)
+    End Sub
+
+    Public Shared Sub SendLocalUsersReturn(serverID As Long, cmd As RemoteServerCmd, saveOnly As Boolean)
+        Dim c = RemoteServerConnectionCollection.GetRemoteServerConnection(serverID)
+        If c IsNot Nothing Then SendLocalUsers(c.ServerUser, cmd, saveOnly)
+    End Sub
+
+    Private Shared Function LocalUsersText(serverID As Long) As String
+        Return String.Join(";", New RSUser().GetUsers(serverID).Where(Function(u) u.IsActive).Select(
+            Function(u) $"{u.OMUserID}|{PLUGIN_SERVICE_HOST.GetUserDisplayname(u.OMUserID)}|{PLUGIN_SERVICE_HOST.GetUserName(u.OMUserID)}"))
+    End Function
+
+    ''' <summary>A client for the partner at "host[:port]".</summary>
+    Private Shared Function NewClient(serverIP As String, loginType As String, r As RSServerArgs) As XMPPClient
+        Dim ser = serverIP.Split(":"c)
+        Return New XMPPClient With {.ServerIP = ser(0), .ServerPort = If(ser.Length > 1, CInt(ser(1)), DEFAULT_PORT), .LoginType = loginType,
+                                    .RemoteIdentificationName = r?.IdentificationName, .RemoteAccessKey = r?.AccessKey}
+    End Function
+End Class

@@ -1,0 +1,95 @@
+' Written from its callers (RSChatModule, FileTransfer, RActions, SActions): a local user's or this server's
+' session on a partner server.
+Imports BELREDOR.Plugin
+
+Public Class User
+    Public ExClient As XMPPClient
+    Public Property ServerID As Long
+    Public Property ServerUserID As Long
+    Public Property CID As Long
+    ''' <summary>The user's JID on this server.</summary>
+    Public Property ServerUserJid As Jid
+    ''' <summary>The name the partner server shows for the user.</summary>
+    Public Property RemoteDisplayName As String
+
+    Public ReadOnly Property MyJid As Jid
+        Get
+            Return ExClient?.MyJid
+        End Get
+    End Property
+
+    Public ReadOnly Property isConnected As Boolean
+        Get
+            Return ExClient IsNot Nothing AndAlso ExClient.Authenticated
+        End Get
+    End Property
+
+    Public Sub Send(el As Element)
+        TraceLog.Write("RS Send: ", el)
+        ExClient.Send(el)
+    End Sub
+
+    Public Sub Close()
+        If ExClient IsNot Nothing Then ExClient.Close()
+    End Sub
+End Class
+
+''' <summary>A local user's session on a partner server: what arrives there is delivered to the user here.</summary>
+Public Class LocalUser
+    Inherits User
+
+    Public Sub Attach(client As XMPPClient)
+        ExClient = client
+        AddHandler client.OnMessage, Sub(s, m) Deliver(m)
+        AddHandler client.OnPresence, Sub(s, p) Deliver(p)
+        AddHandler client.OnIq, Sub(s, iq) Deliver(iq)
+    End Sub
+
+    ''' <summary>The partner's user appears here as a plug-in user; the packet goes to the local user.</summary>
+    Private Sub Deliver(el As protocol.XElement)
+        Try
+            If el.From IsNot Nothing AndAlso Not String.IsNullOrEmpty(el.From.User) Then
+                el.From = PLUGIN_SERVICE_HOST.CreateAndAddPluginUser(PLUGIN_ID, el.From.Bare, ServerID, ServerUserID)
+            End If
+            el.To = ServerUserJid
+            el.SetAttribute("rsid", ServerID)
+            PLUGIN_SERVICE_HOST.SendElementToUser(PLUGIN_ID, ServerUserJid, el)
+        Catch ex As Exception
+            DebugLog.Write(ex)
+        End Try
+    End Sub
+End Class
+
+''' <summary>This server's own link to a partner server, carrying the rscmd messages.</summary>
+Public Class ServerUser
+    Inherits User
+
+    Public Property RemoteAccessKey As String
+        Get
+            Return ExClient.RemoteAccessKey
+        End Get
+        Set(value As String)
+            ExClient.RemoteAccessKey = value
+        End Set
+    End Property
+
+    Public Property RemoteIdentificationName As String
+        Get
+            Return ExClient.RemoteIdentificationName
+        End Get
+        Set(value As String)
+            ExClient.RemoteIdentificationName = value
+        End Set
+    End Property
+
+    Public Sub Attach(client As XMPPClient)
+        ExClient = client
+        AddHandler client.OnMessage, Sub(s, m) Call New RSChatModule().OnInternalReceived(m)
+    End Sub
+
+    ''' <summary>Hands a command on to the partner, signing in again first when the link is down.</summary>
+    Public Sub ProcessMessage(msg As protocol.client.Message)
+        If Not isConnected Then ExClient.Connect()
+        Send(msg)
+    End Sub
+End Class
