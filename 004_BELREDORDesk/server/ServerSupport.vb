@@ -147,13 +147,51 @@ Public Module ServerLog
     End Function
 End Module
 
-''' <summary>The kinds of plug-in chat message (the members of 020 PluginType.cs, a C# file no project builds).</summary>
-Public Enum PluginType
-    Message
-    CloseChat
-    Typing
-    SendFile
-    InviteAgent
-    CHAT_ROOM
-    NONE
-End Enum
+''' <summary>The rest of ModCommon (ModCommon.2.vb) that the server half calls: the settings dialogs' address helpers,
+''' and the 020 IPluginServiceHost forms of the chat calls.</summary>
+Partial Module ModCommon
+    ''' <summary>The serverID of the 020 contract's chat calls: this server (the Desk has no partner servers).</summary>
+    Public Const SERVER_ID As Long = 0
+
+    ''' <summary>"host:8088" gives "host".</summary>
+    Public Function ServerIP(s As String) As String
+        Return If(String.IsNullOrEmpty(s), "", s.Split(":"c)(0))
+    End Function
+
+    ''' <summary>"host:8088" gives "8088"; no port gives "".</summary>
+    Public Function ServerPort(s As String) As String
+        Dim parts = If(s, "").Split(":"c)
+        Return If(parts.Length > 1, parts(1), "")
+    End Function
+
+    ''' <summary>"https://host:8443/x" gives "8443" and protocol "https"; no port gives "".</summary>
+    Public Function WebServerPort(url As String, ByRef protocol As String) As String
+        Dim u As Uri = Nothing
+        If Not Uri.TryCreate(url, UriKind.Absolute, u) Then Return ""
+        protocol = u.Scheme
+        Return If(u.IsDefaultPort, "", u.Port.ToString())
+    End Function
+
+    ''' <summary>Has every client fetch the plug-in list again (IPluginHost names no such member; late bound, as 014, 016 and 023 call it).</summary>
+    Public Sub UpdatePluginToAll()
+        If PLUGIN_HOST IsNot Nothing Then CObj(PLUGIN_HOST).UpdatePluginToAll(PLUGIN_ID)
+    End Sub
+
+    ''' <summary>The ID of a message's chunks (Actions.OperatorMsgToVisitor): 028's server-side Func.</summary>
+    Public Function GetUniqueAlphaNumericID() As String
+        Return BELREDOR.RemoteServer.DB.Func.GetUniqueAlphaNumericID()
+    End Function
+
+    ''' <summary>A text for SendGroupChatMessage (the older contract's SendMessage(pluginID, key, msg[, time, isNotification])):
+    ''' the time goes as the "dt" attribute the server reads; a notification is a headline.</summary>
+    Public Function ChatMessage(msg As String, Optional time As Date = Nothing, Optional isNotification As Boolean = False) As Packet.protocol.client.Message
+        Dim m As New Packet.protocol.client.Message(Nothing, If(isNotification, Packet.protocol.client.MessageType.headline, Packet.protocol.client.MessageType.groupchat), msg)
+        If time <> Nothing Then m.SetAttribute("dt", Packet.util.Time.ISO_8601Date(time.ToUniversalTime()))
+        Return m
+    End Function
+
+    ''' <summary>The visitor is typing (the older contract's SendTypingMessage).</summary>
+    Public Function TypingMessage() As Packet.protocol.client.Message
+        Return New Packet.protocol.client.Message() With {.Type = Packet.protocol.client.MessageType.groupchat, .Chatstate = Packet.protocol.Extensions.chatstates.Chatstate.composing}
+    End Function
+End Module

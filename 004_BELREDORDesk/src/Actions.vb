@@ -85,7 +85,7 @@ Public Class Actions
                     v.Subject = FormSubject(ModCommon.GetVal(response, "name"), ModCommon.GetVal(response, "visitoremail"), ModCommon.GetVal(response, "loc"), ModCommon.GetVal(response, "country"), Nothing)
                 End If
             End If
-            PLUGIN_SERVICE_HOST.CreateGroupChat(PLUGIN_ID, groupchatKey, curOperator.ServerUserID, deskInfo.Title, names, deskInfo.ChatLogo)
+            PLUGIN_SERVICE_HOST.CreateGroupChat(PLUGIN_ID, groupchatKey, SERVER_ID, curOperator.ServerUserID, deskInfo.Title, names, deskInfo.ChatLogo)
             If directRCS Then Return v
             RCS(curOperator, ModCommon.GetVal(response, "chatsession_id"))
         Catch ex As Exception
@@ -108,9 +108,9 @@ Public Class Actions
                         ' old record deleted and builds a fresh one from the response.
                         If ModCommon.GetVal(response, "from_operator_id") = curOperator.UserID Then
                             If VisitorCollection.CheckUserExists(v.GroupChatKey) Then
-                                PLUGIN_SERVICE_HOST.SendMessage(PLUGIN_ID, v.GroupChatKey, ModCommon.GetVal(response, "msg"), Date.Now, True)
+                                PLUGIN_SERVICE_HOST.SendGroupChatMessage(PLUGIN_ID, v.GroupChatKey, SERVER_ID, curOperator.ServerUserID, ChatMessage(ModCommon.GetVal(response, "msg"), Date.Now, True))
                             End If
-                            PLUGIN_SERVICE_HOST.CloseGroupChat(PLUGIN_ID, v.GroupChatKey, curOperator.ServerUserID, False)
+                            PLUGIN_SERVICE_HOST.CloseGroupChat(PLUGIN_ID, v.GroupChatKey, SERVER_ID)
                             VisitorCollection.Remove(v.GroupChatKey)
                             Return
                         ElseIf ModCommon.GetVal(response, "to_operator_id") = curOperator.UserID Then
@@ -165,18 +165,18 @@ Public Class Actions
                             ' resource of the chat. A known operator is invited as a messenger
                             ' user and recorded in Operators.
                             If oper Is Nothing Then
-                                PLUGIN_SERVICE_HOST.AddUserInGroupChat(PLUGIN_ID, key, v.ServerUserID)
+                                PLUGIN_SERVICE_HOST.AddUserInGroupChat(PLUGIN_ID, key, SERVER_ID, v.ServerUserID)
                             Else
                                 If Not v.Operators.Contains(oper.ServerUserID) Then
                                     v.Operators.Add(oper.ServerUserID)
                                 End If
-                                PLUGIN_SERVICE_HOST.InviteServerUserInGroupChat(PLUGIN_ID, key, v.ServerUserID, oper.ServerUserID)
+                                PLUGIN_SERVICE_HOST.InviteServerUserInGroupChat(PLUGIN_ID, key, SERVER_ID, v.ServerUserID, oper.ServerUserID)
                             End If
                         End If
                         If ModCommon.GetVal(response, "isfollow", False) Then
                             Dim groupchatKey As String = GetGroupchatKeyWithResource(bareKey, toOperatorName)
-                            PLUGIN_SERVICE_HOST.SendMessage(PLUGIN_ID, groupchatKey, ModCommon.GetVal(response, "msg"), Date.Now, True)
-                            PLUGIN_SERVICE_HOST.SendMessage(PLUGIN_ID, groupchatKey, ModCommon.GetVal(response, "message1"), Date.Now)
+                            PLUGIN_SERVICE_HOST.SendGroupChatMessage(PLUGIN_ID, groupchatKey, SERVER_ID, v.ServerUserID, ChatMessage(ModCommon.GetVal(response, "msg"), Date.Now, True))
+                            PLUGIN_SERVICE_HOST.SendGroupChatMessage(PLUGIN_ID, groupchatKey, SERVER_ID, v.ServerUserID, ChatMessage(ModCommon.GetVal(response, "message1"), Date.Now))
                         End If
                         ' An open chat is fully handled here with no RCS. Only a closed one falls
                         ' through to be reopened and requested again.
@@ -224,7 +224,7 @@ Public Class Actions
                     v.GroupChatKey = GetGroupchatKeyWithResource(ModCommon.ToBareKey(v.GroupChatKey), visitorname)
                     Dim deskInfo As New DeskInformation()
                     Dim names As String = GetGroupchatKeyWithResource(v.GroupChatKey, v.DisplayName)
-                    PLUGIN_SERVICE_HOST.CreateGroupChat(PLUGIN_ID, names, curOperator.ServerUserID, deskInfo.Title, name, deskInfo.ChatLogo)
+                    PLUGIN_SERVICE_HOST.CreateGroupChat(PLUGIN_ID, names, SERVER_ID, curOperator.ServerUserID, deskInfo.Title, name, deskInfo.ChatLogo)
                 ElseIf v.IsGroupChat Then
                     AddGroupChatUsers(curOperator, v, response)
                 End If
@@ -276,7 +276,7 @@ Public Class Actions
             End SyncLock
             If Not String.IsNullOrEmpty(groupchatKey) Then
                 SendOperatorRemoveConnection(curOperator, v.ChatSettionId)
-                PLUGIN_SERVICE_HOST.CloseGroupChat(PLUGIN_ID, groupchatKey, from)
+                PLUGIN_SERVICE_HOST.CloseGroupChat(PLUGIN_ID, groupchatKey, SERVER_ID)
                 ' When the visitor leaves a group chat, every remaining participant's resource
                 ' except the current operator's is closed. When an operator leaves while users
                 ' remain, the method returns before the delayed removal is scheduled.
@@ -288,7 +288,7 @@ Public Class Actions
                             For Each u As String In v.GroupChatUsers
                                 If Not u.ToLower().Equals(curOperator.DisplayName.ToLower()) Then
                                     groupchatKey = GetGroupchatKeyWithResource(bareKey, u)
-                                    PLUGIN_SERVICE_HOST.CloseGroupChat(PLUGIN_ID, groupchatKey, curOperator.ServerUserID, True)
+                                    PLUGIN_SERVICE_HOST.CloseGroupChat(PLUGIN_ID, groupchatKey, SERVER_ID)
                                 End If
                             Next
                         End If
@@ -352,7 +352,7 @@ Public Class Actions
                 ElseIf Not (v.ServerUserID = curOperator.ServerUserID) Then
                     Return
                 End If
-                PLUGIN_SERVICE_HOST.SendMessage(PLUGIN_ID, groupChatKey, curOperator.ServerUserID, ModCommon.GetVal(response, "msg"))
+                PLUGIN_SERVICE_HOST.SendGroupChatMessage(PLUGIN_ID, groupChatKey, SERVER_ID, curOperator.ServerUserID, ChatMessage(ModCommon.GetVal(response, "msg")))
             End If
         Catch ex As Exception
             BELREDOR.Plugin.DebugLog.Write(ex)
@@ -383,9 +383,9 @@ Public Class Actions
                 Dim groupChatKey As String = GetGroupchatKeyWithResource(v, response)
                 Dim msg As String = ModCommon.GetVal(response, "msg")
                 If ModCommon.GetVal(response, "isFile", False) Then
-                    PLUGIN_SERVICE_HOST.SendFile(PLUGIN_ID, groupChatKey, msg)
+                    PLUGIN_SERVICE_HOST.SendFile(CStr(PLUGIN_SERVICE_HOST.GetCompanyID()), SERVER_ID, New Jid(groupChatKey), New Jid(ToBareKey(groupChatKey)), msg, IO.Path.GetFileName(msg), 0, chatsessionID, isChatRoom:=True, chatroomKey:=groupChatKey, pluginID:=PLUGIN_ID, isDownloadFile:=True)
                 Else
-                    PLUGIN_SERVICE_HOST.SendMessage(PLUGIN_ID, groupChatKey, msg)
+                    PLUGIN_SERVICE_HOST.SendGroupChatMessage(PLUGIN_ID, groupChatKey, SERVER_ID, v.ServerUserID, ChatMessage(msg))
                 End If
             End If
         Catch ex As Exception
@@ -440,7 +440,7 @@ Public Class Actions
 
                     VisitorCollection.Add(v.GroupChatKey, v)
                     Dim deskInfo As New DeskInformation()
-                    PLUGIN_SERVICE_HOST.CreateGroupChat(PLUGIN_ID, v.GroupChatKey, curOperator.ServerUserID, deskInfo.Title, "", deskInfo.ChatLogo)
+                    PLUGIN_SERVICE_HOST.CreateGroupChat(PLUGIN_ID, v.GroupChatKey, SERVER_ID, curOperator.ServerUserID, deskInfo.Title, "", deskInfo.ChatLogo)
 
                     If targetOperator IsNot Nothing Then
                         v.Operators.Add(targetOperator.ServerUserID)
@@ -457,7 +457,7 @@ Public Class Actions
                     ' operator is added and invited, and the message is not relayed.
                     If targetOperator IsNot Nothing AndAlso v.Operators.Count = 1 AndAlso Not v.Operators(0) = curOperator.ServerUserID Then
                         v.Operators.Add(targetOperator.ServerUserID)
-                        PLUGIN_SERVICE_HOST.InviteServerUserInGroupChat(PLUGIN_ID, v.GroupChatKey, v.ServerUserID, targetOperator.ServerUserID)
+                        PLUGIN_SERVICE_HOST.InviteServerUserInGroupChat(PLUGIN_ID, v.GroupChatKey, SERVER_ID, v.ServerUserID, targetOperator.ServerUserID)
                         Return
                     End If
                     ' Only the operator who owns the chat relays the text. The others only log it.
@@ -466,7 +466,7 @@ Public Class Actions
                         Return
                     End If
                     Dim groupchatKey As String = GetGroupchatKeyWithResource(ModCommon.ToBareKey(v.GroupChatKey), displayName)
-                    PLUGIN_SERVICE_HOST.SendMessage(PLUGIN_ID, groupchatKey, ModCommon.GetVal(response, "msg"))
+                    PLUGIN_SERVICE_HOST.SendGroupChatMessage(PLUGIN_ID, groupchatKey, SERVER_ID, v.ServerUserID, ChatMessage(ModCommon.GetVal(response, "msg")))
                 End If
             End SyncLock
         Catch ex As Exception
@@ -568,7 +568,7 @@ Public Class Actions
                 Dim bareKey As String = ModCommon.ToBareKey(V.GroupChatKey)
                 If V.DisplayName.ToLower() = ModCommon.GetVal(response, "name") Then
                     Dim groupChatKey As String = GetGroupchatKeyWithResource(bareKey, ModCommon.GetVal(response, "name"))
-                    PLUGIN_SERVICE_HOST.CloseGroupChat(PLUGIN_ID, groupChatKey, curOperator.ServerUserID, True)
+                    PLUGIN_SERVICE_HOST.CloseGroupChat(PLUGIN_ID, groupChatKey, SERVER_ID)
                 End If
                 If V.IsGroupChat AndAlso V.GroupChatUsers IsNot Nothing Then
                     ' The names are copied to an array first, because removing from a List while a
@@ -579,7 +579,7 @@ Public Class Actions
                         If s = ModCommon.GetVal(response, "name") Then
                             V.GroupChatUsers.Remove(s)
                             Dim groupChatKey As String = GetGroupchatKeyWithResource(bareKey, s)
-                            PLUGIN_SERVICE_HOST.CloseGroupChat(PLUGIN_ID, groupChatKey, curOperator.ServerUserID, True)
+                            PLUGIN_SERVICE_HOST.CloseGroupChat(PLUGIN_ID, groupChatKey, SERVER_ID)
                         End If
                     Next
                 End If
@@ -648,14 +648,14 @@ Public Class Actions
                 V.GroupChatUsers = listUsers
                 V.GroupChatKey = GetGroupchatKeyWithResource(bareKey, visitorname)
                 Dim deskInfo As New DeskInformation()
-                PLUGIN_SERVICE_HOST.CreateGroupChat(PLUGIN_ID, V.GroupChatKey, curOperator.ServerUserID, deskInfo.Title, "", deskInfo.ChatLogo, "")
+                PLUGIN_SERVICE_HOST.CreateGroupChat(PLUGIN_ID, V.GroupChatKey, SERVER_ID, curOperator.ServerUserID, deskInfo.Title, "", deskInfo.ChatLogo, "")
                 For Each s As String In listUsers
                     ' Participants are added as resources of the chat, except the visitor and the
                     ' current operator. The names are compared ignoring case.
                     If Not V.DisplayName.ToLower().Equals(s.ToLower()) Then
                         If Not s.ToLower().Equals(curOperator.DisplayName.ToLower()) Then
                             Dim groupChatKey As String = GetGroupchatKeyWithResource(bareKey, s)
-                            PLUGIN_SERVICE_HOST.AddUserInGroupChat(PLUGIN_ID, groupChatKey, V.ServerUserID)
+                            PLUGIN_SERVICE_HOST.AddUserInGroupChat(PLUGIN_ID, groupChatKey, SERVER_ID, V.ServerUserID)
                         End If
                     End If
                 Next
@@ -669,7 +669,7 @@ Public Class Actions
         Try
             Dim V As Visitor = VisitorCollection.GetUser(args(0))
             If V Is Nothing Then Return
-            PLUGIN_SERVICE_HOST.InviteServerUserInGroupChat(PLUGIN_ID, V.GroupChatKey, V.ServerUserID, V.Operators(1))
+            PLUGIN_SERVICE_HOST.InviteServerUserInGroupChat(PLUGIN_ID, V.GroupChatKey, SERVER_ID, V.ServerUserID, V.Operators(1))
         Catch ex As Exception
             BELREDOR.Plugin.DebugLog.Write(ex)
         End Try
@@ -698,7 +698,7 @@ Public Class Actions
                     If V.Operators.Count = 0 Then
                         For Each s As String In V.GroupChatUsers
                             key = GetGroupchatKeyWithResource(bareKey, s)
-                            PLUGIN_SERVICE_HOST.CloseGroupChat(PLUGIN_ID, key, False)
+                            PLUGIN_SERVICE_HOST.CloseGroupChat(PLUGIN_ID, key, SERVER_ID)
                         Next
                         V.GroupChatUsers.Clear()
                         VisitorCollection.Remove(V.GroupChatKey)
@@ -715,7 +715,7 @@ Public Class Actions
             End If
 
             key = GetGroupchatKeyWithResource(bareKey, displayName)
-            PLUGIN_SERVICE_HOST.CloseGroupChat(PLUGIN_ID, key, toServerUserID, True)
+            PLUGIN_SERVICE_HOST.CloseGroupChat(PLUGIN_ID, key, SERVER_ID)
         Catch ex As Exception
             BELREDOR.Plugin.DebugLog.Write(ex)
         End Try
@@ -742,16 +742,12 @@ Public Class Actions
                 V.PreviousMessages(0).time = CStr(#1/1/1900#)
             End If
 
-            Dim sec As Short
             For Each m As DeskPreviousMessageResponse In V.PreviousMessages
-                ' Each replayed message gets its position 1, 2, 3 and so on as the last
-                ' SendMessage argument.
-                sec += 1
                 Dim key As String = GetGroupchatKeyWithResource(bareKey, m.name)
                 ' A missing type is made empty so that ToLower cannot fail. Only type "n", in any
                 ' case, sets the flag.
                 If m.type Is Nothing Then m.type = String.Empty
-                PLUGIN_SERVICE_HOST.SendMessage(PLUGIN_ID, key, m.msg, CDate(m.time).ToLocalTime(), m.type.ToLower().Equals("n"), sec)
+                PLUGIN_SERVICE_HOST.SendGroupChatMessage(PLUGIN_ID, key, SERVER_ID, V.ServerUserID, ChatMessage(m.msg, CDate(m.time).ToLocalTime(), m.type.ToLower().Equals("n")))
             Next
             ' Cleared after sending, so the same messages are not replayed a second time.
             V.PreviousMessages = Nothing
@@ -780,7 +776,7 @@ Public Class Actions
 
     Private Shared Sub SendToServiceHostMessage(args As Object())
         Try
-            PLUGIN_SERVICE_HOST.SendMessage(PLUGIN_ID, CStr(args(0)), CStr(args(1)))
+            PLUGIN_SERVICE_HOST.SendGroupChatMessage(PLUGIN_ID, CStr(args(0)), SERVER_ID, VisitorCollection.GetUser(CStr(args(0))).ServerUserID, ChatMessage(CStr(args(1))))
         Catch ex As Exception
             BELREDOR.Plugin.DebugLog.Write(ex)
         End Try
@@ -807,7 +803,7 @@ Public Class Actions
                 visitors = visitors.Where(Function(v) v.ServerUserID = curOperator.ServerUserID).ToArray()
                 For Each V As Visitor In visitors
                     If PLUGIN_SERVICE_HOST IsNot Nothing Then
-                        PLUGIN_SERVICE_HOST.CloseGroupChat(PLUGIN_ID, V.GroupChatKey, curOperator.ServerUserID, True)
+                        PLUGIN_SERVICE_HOST.CloseGroupChat(PLUGIN_ID, V.GroupChatKey, SERVER_ID)
                     End If
                     VisitorCollection.Remove(V.GroupChatKey)
                 Next
@@ -965,7 +961,7 @@ Public Class Actions
             If v IsNot Nothing Then
                 ' Operator-to-operator and one-to-one chats are closed and removed outright.
                 If v.IsOperatorToOperatorChat OrElse Not v.IsGroupChat Then
-                    PLUGIN_SERVICE_HOST.CloseGroupChat(PLUGIN_ID, v.GroupChatKey, curOperator.ServerUserID, True)
+                    PLUGIN_SERVICE_HOST.CloseGroupChat(PLUGIN_ID, v.GroupChatKey, SERVER_ID)
                     VisitorCollection.Remove(v.GroupChatKey)
                     If v.IsOperatorToOperatorChat Then
                         Return
@@ -984,7 +980,7 @@ Public Class Actions
                         For Each s As String In v.GroupChatUsers
                             If Not s.ToLower().Equals(curOperator.DisplayName.ToLower()) Then
                                 groupchatKey = GetGroupchatKeyWithResource(bareKey, s)
-                                PLUGIN_SERVICE_HOST.CloseGroupChat(PLUGIN_ID, groupchatKey, False)
+                                PLUGIN_SERVICE_HOST.CloseGroupChat(PLUGIN_ID, groupchatKey, SERVER_ID)
                             End If
                         Next
                         v.GroupChatUsers.Clear()
@@ -1051,7 +1047,7 @@ Public Class Actions
         Try
             If ModCommon.GetVal(response, "is_om_client") = "1" Then Return
             Dim key As String = GetGroupchatKeyWithResource(ToBareKey(V.GroupChatKey), ModCommon.GetVal(response, "name"))
-            PLUGIN_SERVICE_HOST.SendTypingMessage(PLUGIN_ID, key)
+            PLUGIN_SERVICE_HOST.SendGroupChatMessage(PLUGIN_ID, key, SERVER_ID, V.ServerUserID, TypingMessage())
         Catch ex As Exception
             BELREDOR.Plugin.DebugLog.Write(ex)
         End Try
@@ -1155,7 +1151,7 @@ Public Class Actions
                 Return
             End If
             V.GroupChatUsers.Add(newOperator.DisplayName)
-            PLUGIN_SERVICE_HOST.InviteServerUserInGroupChat(PLUGIN_ID, V.GroupChatKey, V.ServerUserID, newOperator.ServerUserID)
+            PLUGIN_SERVICE_HOST.InviteServerUserInGroupChat(PLUGIN_ID, V.GroupChatKey, SERVER_ID, V.ServerUserID, newOperator.ServerUserID)
             curOperator.Send(ToJsonByte(resp))
         Catch ex As Exception
             BELREDOR.Plugin.DebugLog.Write(ex)

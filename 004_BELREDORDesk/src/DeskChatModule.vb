@@ -125,10 +125,10 @@ Public Class DeskChatModule
     ''' </summary>
     Public Sub OnReceived(pluginID As String, groupChatKey As String, serverUserID As Long, parentServerUserID As Long, serverID As Long, ele As Element) Implements IChatModule.OnReceived
         Dim m = TryCast(ele, BELREDOR.Packet.protocol.client.Message)
-        If m IsNot Nothing AndAlso Not String.IsNullOrEmpty(m.Body) Then OnReceived(pluginID, PluginType.Message, groupChatKey, serverUserID, m.Body)
+        If m IsNot Nothing AndAlso Not String.IsNullOrEmpty(m.Body) Then OnReceived(pluginID, Plugin.PluginType.Message, groupChatKey, serverUserID, m.Body)
     End Sub
 
-    Public Sub OnReceived(ByVal pluginID As String, ByVal pluginType As PluginType,
+    Public Sub OnReceived(ByVal pluginID As String, ByVal pluginType As Plugin.PluginType,
                           ByVal groupChatKey As String, ByVal serverUserID As Long, ByVal msg As String)
         Try
             Dim _operator As [Operator] = OperatorCollection.GetUser(serverUserID)
@@ -144,7 +144,7 @@ Public Class DeskChatModule
                 Return
             End If
             Select Case pluginType
-                Case PluginType.Message
+                Case Plugin.PluginType.Message
 
                     If visitor.IsOperatorToOperatorChat Then
                         Actions.OperatorMsgToOperator(_operator, visitor, ToResource(groupChatKey), msg)
@@ -161,14 +161,14 @@ Public Class DeskChatModule
                         End If
 
                     End If
-                Case PluginType.Typing
+                Case Plugin.PluginType.Typing
                     Actions.OperatorTypingMessage(_operator, visitor.ChatSettionId)
-                Case PluginType.CloseChat
+                Case Plugin.PluginType.CloseChat
 
                     Actions.OperatorCloseChat(_operator, visitor.ChatSettionId)
-                Case PluginType.SendFile
+                Case Plugin.PluginType.SendFile
                     Actions.SendFile(_operator, visitor.ChatSettionId, msg)
-                Case PluginType.InviteAgent
+                Case Plugin.PluginType.InviteAgent
                     ' For an invite, the message text carries the invited operator's identifier.
                     Dim user As [Operator] = OperatorCollection.GetUser(msg)
                     If (user Is Nothing) Then Return

@@ -8,4 +8,5 @@ Public Enum TextAndImageType
     Mail
     Desk
     Groups
+    Text
 End Enum

@@ -18,7 +18,7 @@ Public Class Commands
         AddUsersToMUC = 1009
         AfterSendMessage = 1010
         AllowShareDrive = 1011
-        AllowShareFile = 1012
+        AllowShareFile = 129
         CHANGE_ONLINE_STATUS = 1013
         CHATROOM_CALL = 1014
         CHATROOM_INVITE_R = 1015
@@ -55,10 +55,10 @@ Public Class Commands
         FORWARD_DATA_OTHER_USER = 1045
         GROUPCHAT = 1046
         GROUPCHAT_INVITE_USER = 1047
-        GetAllDriveFileVersions = 1048
-        GetDriveFiles = 1049
-        GetLatestVersionKey = 1050
-        GetTrash = 1051
+        GetAllDriveFileVersions = 128
+        GetDriveFiles = 125
+        GetLatestVersionKey = 131
+        GetTrash = 132
         GetWorkflowJson = 1052
         GroupPresenceUpdate = 1053
         GroupVoiceCallAccepted = 1054

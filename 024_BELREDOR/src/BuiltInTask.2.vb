@@ -33,7 +33,7 @@ Partial Public Class BuiltInTask
                           From u4 In userGroup4.DefaultIfEmpty
                           Group Join u In lstUsers On t.OriginatedBy Equals u.UserID Into userGroup5 = Group
                           From u5 In userGroup5.DefaultIfEmpty
-                          Select CType(projectTask, ProjectTasks).FromProjectTask(t, u2, u3, u4, u5)).ToList
+                          Select New ProjectTasks().FromProjectTask(t, u2, u3, u4, u5)).ToList
         Return response
 
     End Function

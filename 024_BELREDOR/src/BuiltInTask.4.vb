@@ -52,7 +52,7 @@ Partial Public Class BuiltInTask
                                   From p2 In projectGroup.DefaultIfEmpty()
                                   Group Join c In dtoProjectRooms On If(p2 Is Nothing, Nothing, p2.ProjectName) Equals c.RoomKey Into roomGroup = Group
                                   From r In roomGroup.DefaultIfEmpty()
-                                  Select AssignExportTaskArg(t, If(u2 Is Nothing, Nothing, u2.NameFML), oTaskUserArgList.Where(Function(tu) tu.TaskID = t.TaskID).ToList, r)
+                                  Select AssignExportTaskArg(t, If(u2 Is Nothing, Nothing, u2.DisplayName), oTaskUserArgList.Where(Function(tu) tu.TaskID = t.TaskID).ToList, r)
 
         Return oTaskArgUserArgList.ToArray
     End Function

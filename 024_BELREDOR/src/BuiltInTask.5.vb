@@ -91,7 +91,7 @@ Partial Class BuiltInTask
 
         Try
 
-            Dim leaveType As OutputCalendar.LeaveTypeArgs = leaveTypes.Where(Function(l) l.LeaveTypeID = detailArg.Flag).FirstOrDefault()
+            Dim leaveType As OutputCalendar.LeaveTypeArgs = leaveTypes.Where(Function(l) l.Id = detailArg.Flag).FirstOrDefault()
             eventOn = GetLeaveOnHtmlForReport(detailArg, calSettings, totalWorkingDays, reportStartDate, reportEndDate, clientTimeZone)
 
             ' For hour-based leave the figure built above is a time, so it moves to totPermission
@@ -217,7 +217,7 @@ Partial Class BuiltInTask
 
                     ' Half a day comes off for a half-day start or end only when the matching
                     ' isStartDateWorking or isFinishDateWorking flag is False after this call.
-                    Dim dayCopiedMulti As Decimal = CDec(Weekdays(calSettings, sdate, fdate, isStartDateWorking, isFinishDateWorking, reportStartDate, reportEndDate))
+                    Dim dayCopiedMulti As Decimal = CDec(LeaveActions.Weekdays(calSettings, sdate, fdate, isStartDateWorking, isFinishDateWorking, reportStartDate, reportEndDate))
                     Dim daysDiff As Int16 = CShort(DateDiff(DateInterval.Day, sdate, fdate) + 1)
                     Dim totalDays As Int16 = daysDiff - dayCopiedMulti
 

@@ -260,8 +260,8 @@ Partial Public Class BuiltInTask
                .TaskID = u.NoteID,
                .UserID = u.UserID,
                .EmployeeNo = u.EmployeeNo,
-               .Username = u.Username,
-               .DisplayName = u.DisplayName,
+               .Username = u.UserLoginName,
+               .DisplayName = u.UserDisplayName,
                .Type = "A"
                }).ToArray
         Catch ex As Exception

@@ -677,7 +677,7 @@ Public Class LeaveActions
 
     End Function
 
-    Public Shared Function Weekdays(calSettings As CalendarSettings, startDate As Date, endDate As Date, ByRef isStartDateHoliday As Boolean, ByRef isEndDateHoliday As Boolean) As Int16
+    Public Shared Function Weekdays(calSettings As CalendarSettings, startDate As Date, endDate As Date, ByRef isStartDateHoliday As Boolean, ByRef isEndDateHoliday As Boolean, Optional reportStartDate As Date = #1/1/1900#, Optional reportEndDate As Date = #1/1/1900#) As Int16
         Dim iWeekdays As Long = 0
         Dim iDow As Integer
         Try
@@ -687,6 +687,9 @@ Public Class LeaveActions
             If endDate.Year = 1900 Then
                 endDate = startDate
             End If
+            ' A report counts only the days inside its range.
+            If reportStartDate.Year > 1900 AndAlso startDate < reportStartDate Then startDate = reportStartDate
+            If reportEndDate.Year > 1900 AndAlso endDate > reportEndDate Then endDate = reportEndDate
             Dim iDateDiff As Long
             Dim date1 As Date = Nothing
             iDateDiff = DateDiff(DateInterval.Day, startDate.Date, endDate.Date, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)

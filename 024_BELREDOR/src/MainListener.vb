@@ -60,15 +60,17 @@ Public Class MainListener
             ' The flags the login gate (CompanyCollection.Add) and the daily timer read.
             CheckVersionLicense()
 
-            gOutputPlugins = New BELREDOR.Plugin.PluginList()
-            For Each p In BELREDOR.PluginService.PluginServices.ReadPlugins(gPLUGINPATH)
-                Dim info = TryCast(BELREDOR.PluginService.PluginServices.CreateInstance(p.AssemblyPath, p.IInformationClassName), BELREDOR.Plugin.IPluginInformation)
-                If info IsNot Nothing Then gOutputPlugins.Plugins.Add(New BELREDOR.Plugin.PluginDetails With {.Name = info.Title, .URL = info.URL})
-            Next
+            LoadPlugins(gPLUGINPATH)
             Plugin.Init()
+
+            ' The chat-log store (one file a month unless daily), the companies' log paths and the IP ranges.
+            gIStoreLog = If(gDailyChatLog, CType(New DailyStoreLog(), IStoreLog), New MonthlyStoreLog())
+            CompanyLogCollection.Init()
+            IPRangeHelper.Init(True)
 
             ' The contact-server role and the file relay come first: the client listener connects
             ' to them (in-process when ls.cfg names no outside server) before it accepts clients.
+            BELREDOR.OMSockets.AnonymousConnections.Init()
             _listeners = New List(Of IListener) From {New CSListener(), New SSListener(), New ASListener(), New UDPListener(), New WebListener(), New WebAPIListener()}
             For Each l In _listeners
                 l.Init()
@@ -81,6 +83,32 @@ Public Class MainListener
         Catch ex As Exception
             Func.AppendFile("MainListener-Start", ex)
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' Lists the server plug-ins in the Plugins folder and starts each one's module (IModule.Init)
+    ''' with the server's host.
+    ''' </summary>
+    Public Shared Sub LoadPlugins(pluginPath As String)
+        gOutputPlugins = New BELREDOR.Plugin.PluginList()
+        For Each p In BELREDOR.PluginService.PluginServices.ReadPlugins(pluginPath)
+            Dim info = TryCast(BELREDOR.PluginService.PluginServices.CreateInstance(p.AssemblyPath, p.IInformationClassName), BELREDOR.Plugin.IPluginInformation)
+            Dim details As BELREDOR.Plugin.PluginDetails = Nothing
+            If info IsNot Nothing Then
+                details = New BELREDOR.Plugin.PluginDetails With {.Name = info.Title, .URL = info.URL}
+                gOutputPlugins.Plugins.Add(details)
+            End If
+            Dim iModule = TryCast(BELREDOR.PluginService.PluginServices.CreateInstance(p.AssemblyPath, p.IModuleClassName), BELREDOR.Plugin.IModule)
+            If iModule IsNot Nothing Then PluginAction.AddModule(p.AssemblyPath, iModule, details)
+        Next
+    End Sub
+
+    ''' <summary>Starts the Web API listener again (a plug-in changed what it serves).</summary>
+    Public Shared Sub RestartWebApiOnly()
+        For Each l In _listeners.OfType(Of WebAPIListener)()
+            l.StopListen()
+            l.Init()
+        Next
     End Sub
 
     Private Shared Function ConnectionString(dbType As String) As String

@@ -63,7 +63,7 @@ Public Class MessageHandler
                                 If mu.RemoteServerID = 0 Then mu.Send(msg)
                             End If
                             If msg.HasAttribute("otr") Then Exit Sub
-                            LogReadData(New LogReadMessage(u, CType(msg.Clone(), Message)))
+                            LogReadData(New LogReadMessage(u, CType(msg.Clone(), protocol.client.Message)))
                         End If
                         If ev.Reacted OrElse ev.Voted Then
                             If mu IsNot Nothing Then
@@ -88,7 +88,7 @@ Public Class MessageHandler
                                     Exit Sub
                                 End If
                             End If
-                            LogData(New LogUserMessage(u, CType(msg.Clone(), Message), CAD.MESSAGE, "", isReactedMessage, isVoteMessage))
+                            LogData(New LogUserMessage(u, CType(msg.Clone(), protocol.client.Message), CAD.MESSAGE, "", isReactedMessage, isVoteMessage))
                         End If
                     End If
                 Case MessageType.normal
@@ -143,9 +143,9 @@ Public Class MessageHandler
                         Dim ev = CType(msg.SelectSingleElement(GetType(protocol.x.Event)), protocol.x.Event)
                         If ev.Acknowledge OrElse ev.Acknowledged Then
                             If isChatRoom Then
-                                LogReadData(New LogReadMessage(u, CType(msg.Clone(), Message)))
+                                LogReadData(New LogReadMessage(u, CType(msg.Clone(), protocol.client.Message)))
                             Else
-                                LogGroupReadData(New LogReadMessage(u, CType(msg.Clone(), Message)))
+                                LogGroupReadData(New LogReadMessage(u, CType(msg.Clone(), protocol.client.Message)))
                             End If
                         End If
                     Else
@@ -256,7 +256,7 @@ Public Class MessageHandler
                 Case MessageType.headline
                     If mu IsNot Nothing Then mu.Send(c, msg)
                     If msg.Body Is Nothing Then msg.Body = String.Empty
-                    LogData(New LogUserMessage(u, CType(msg.Clone(), Message), CAD.MESSAGE, "", False, False))
+                    LogData(New LogUserMessage(u, CType(msg.Clone(), protocol.client.Message), CAD.MESSAGE, "", False, False))
                 Case MessageType.error
                     If fromUser Is Nothing Then Exit Sub
                     If msg.SelectSingleElement("x") IsNot Nothing AndAlso msg.SelectSingleElement("x").SelectSingleElement(GetType(BELREDOR.Packet.protocol.iq.Invite)) IsNot Nothing Then
@@ -307,7 +307,7 @@ Public Class MessageHandler
             End Select
             ASActions.ProcessData(u, c, msgType, dest, cmd, m, isVoice)
             If Not m.HasAttribute(WebAPIConstant.NOTIFY) OrElse Not m.HasAttribute(WebAPIConstant.OTR) OrElse Not m.GetAttribute(WebAPIConstant.OTR).Equals("1") Then
-                LogData(New LogUserMessage(u, CType(m.Clone(), Message), cmd, dest, False, False))
+                LogData(New LogUserMessage(u, CType(m.Clone(), protocol.client.Message), cmd, dest, False, False))
             End If
         Catch ex As Exception
             AppendLog("*** Error in MH-ProcessData", ex)

@@ -331,7 +331,7 @@ Public Class NotesActions
             m.SetAttribute("sessionid", c.SessionId)
             m.Swap()
             c.Send(m)
-            CUser.Send(c, m)
+            CType(CUser, BELREDOR.OMUser.MUser).Send(c, m)
         Catch ex As Exception
             AppendFile(ex)
         End Try

@@ -4,7 +4,7 @@ Imports BELREDOR.OMLS
 ''' Decodes keys in which each decimal digit is replaced by the mDays entry at that digit's index,
 ''' and each month by the mMonths entry at index 1 to 12.
 ''' </summary>
-Public Class OMNewAnnualKeyValidation
+Partial Public Class OMNewAnnualKeyValidation
     Implements ILSKeyValidation
     Private mDays(9) As String
     Private mMonths(12) As String

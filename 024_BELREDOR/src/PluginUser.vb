@@ -99,7 +99,7 @@ Public Class PluginUser
                     ' original sender. The message is dropped if no file record exists.
                     If Not downloadFile Then
                         If Not chatroom Then
-                            Dim ff As OfflineFileInfo = GetOfflineFileInfo(C_Id, msg.To.User, IO.Path.GetFileName(msg.Body))
+                            Dim ff As OfflineFileInfo = SSActions.GetOfflineFileInfo(C_Id, msg.To.User, IO.Path.GetFileName(msg.Body))
                             If ff Is Nothing Then Exit Sub
                             msg.SetAttribute("orghash", ff.OrginalHash)
                             msg.From = modCommon.CreateJID(ff.FromKey, ff.FromResource)

@@ -287,6 +287,7 @@ Module modCommon
         Return CreateJID(String.Format("{0}@{1}", uID, serverId), resource)
     End Function
 
+    <Runtime.CompilerServices.Extension>
     Public Function CreateJID(ByVal uKey As String) As BELREDOR.Packet.Jid
         Return CreateJID(uKey, "")
     End Function
@@ -320,6 +321,7 @@ Module modCommon
         If String.IsNullOrEmpty(dt) Then Return New Date(1900, 1, 1)
         Return ConvertDateString(dt).ToUniversalTime
     End Function
+    <Runtime.CompilerServices.Extension>
     Public Function UserID(ByVal data As String) As Long
         Dim restult As Long
         Long.TryParse(data.Split("@")(0), restult)
@@ -432,6 +434,7 @@ Module modCommon
         End If
         Return False
     End Function
+    <Runtime.CompilerServices.Extension>
     Function ToBareKey(ByVal s As String) As String
         If String.IsNullOrEmpty(s) Then Return ""
         Return s.Split("/")(0)

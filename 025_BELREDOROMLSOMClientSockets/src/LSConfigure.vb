@@ -6,6 +6,10 @@ Public Class LSConfigure
     Public Shared Property ListenApplicationServerPort As Long
     Public Shared Property ListenContactServerPort As Long
     Public Shared Property ListenSwitchingServerPort As Long
+    Public Shared Property ListenFullSSLApplicationServerPort As Long
+    Public Shared Property ListenSwitchingSSLServerPort As Long
+    Public Shared Property ListenSwitchingFullSSLServerPort As Long
+    Public Shared Property ListenNotificationServerPort As Long
 
     Public Shared Property ListenWebServerIP As String
     Public Shared Property ListenWebServerPort As Long

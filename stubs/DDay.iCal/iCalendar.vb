@@ -2,6 +2,8 @@
 ' 001 OtherCalendars.vb: load an .ics file, expand the events' occurrences in a date range
 ' (DTSTART/DTEND/DURATION, RRULE FREQ/INTERVAL/COUNT/UNTIL/BYDAY, EXDATE) and read each event's
 ' organizer, UID, created date, summary and description. Times with a TZID are taken as local time.
+' Also the writer side 024's ICalController calls: iCalendar.Create, AddLocalTimeZone, Event.End and
+' the Serialization types (Serialization.vb).
 Imports System.Globalization
 Imports System.IO
 
@@ -17,6 +19,9 @@ Namespace DDay.iCal
             Local = value
         End Sub
         Public ReadOnly Property Local As Date Implements IDateTime.Local
+        Public Shared Widening Operator CType(value As iCalDateTime) As Date
+            Return value.Local
+        End Operator
     End Class
 
     Public Class Period
@@ -56,6 +61,15 @@ Namespace DDay.iCal
         Public Property Created As IDateTime Implements IRecurringComponent.Created
         Public Property Start As Date
         Public Property Duration As TimeSpan
+        ''' <summary>DTEND: set after Start, it fixes the Duration.</summary>
+        Public Property [End] As Date
+            Get
+                Return Start.Add(Duration)
+            End Get
+            Set(value As Date)
+                Duration = value - Start
+            End Set
+        End Property
         Public Property RRule As Dictionary(Of String, String)
         Public ReadOnly Property ExDates As New List(Of Date)
 
@@ -107,6 +121,18 @@ Namespace DDay.iCal
 
     Public Class iCalendar
         Public ReadOnly Property Events As New List(Of [Event])
+        ''' <summary>The time zone AddLocalTimeZone adds (VTIMEZONE); Nothing when none was added.</summary>
+        Public Property TimeZone As TimeZoneInfo
+
+        Public Function Create(Of T As {[Event], New})() As T
+            Dim ev As New T
+            Events.Add(ev)
+            Return ev
+        End Function
+
+        Public Sub AddLocalTimeZone()
+            TimeZone = TimeZoneInfo.Local
+        End Sub
 
         ''' <summary>Reads every VCALENDAR of an .ics file (RFC 5545 text).</summary>
         Public Shared Function LoadFromFile(path As String) As IICalendarCollection

@@ -43,7 +43,7 @@ Namespace OMUser
         ''' <summary>
         ''' Returns Nothing when the lookup fails, including after disposal.
         ''' </summary>
-        Public Function GetConnection(sessionId As String) As XmppConnection
+        Public Overloads Function GetConnection(sessionId As String) As XmppConnection
             Try
                 Return UserConnections.Item(sessionId)
             Catch ex As Exception

@@ -93,7 +93,7 @@ Namespace Controllers
 
                         End If
                     End If
-                    Dim leaveTypes As List(Of LeaveTypeArgs) = LeaveActions.GetLeaveTypes()
+                    Dim leaveTypes As List(Of OutputCalendar.LeaveTypeArgs) = LeaveActions.GetLeaveTypes()
                     If Not String.IsNullOrEmpty(type) Then
                         leaveTypeId = leaveTypes.Where(Function(lt) lt.Name.ToLower() = type).Select(Function(lt) lt.Id).FirstOrDefault()
                         If leaveTypeId = 0 Then

@@ -73,6 +73,25 @@ Public Class OTDatabase
     End Sub
 
     ''' <summary>
+    ''' A select whose values are given as parameters @p0, @p1, ...
+    ''' </summary>
+    Public Function [Select](query As String, ParamArray values() As Object) As DataTable
+        Dim dt As New DataTable
+        Using conn = New SQLiteConnection(_connectionString)
+            Using cmd = New SQLiteCommand(query, conn)
+                For i = 0 To values.Length - 1
+                    cmd.Parameters.AddWithValue("@p" & i, values(i))
+                Next
+                conn.Open()
+                Using r = cmd.ExecuteReader()
+                    dt.Load(r)
+                End Using
+            End Using
+        End Using
+        Return dt
+    End Function
+
+    ''' <summary>
     ''' Errors from the query are swallowed, so the result is Nothing when the query fails.
     ''' </summary>
     Public Function [Select](query As String) As DataTable

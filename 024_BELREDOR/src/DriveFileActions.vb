@@ -1,0 +1,217 @@
+Imports System.IO
+Imports Newtonsoft.Json
+Imports BELREDOR.CALTANIA
+Imports BELREDOR.OMUser
+Imports BELREDOR.OMSockets
+Imports BELREDOR.Packet.protocol.client
+
+''' <summary>
+''' The drive requests of the client (023) and the drive download (DriveController). Files are stored under
+''' gDRIVEPATH\companyID\[file_path]; a deleted file goes to gDRIVEPATH\companyID\Trash\owner\yyyyMM\[folder]\name
+''' and is removed for good after TrashDays. Answers carry the request's attributes back with a JSON body
+''' ({"DriveFiles":[...]} for lists).
+''' </summary>
+Public Class DriveFileActions
+    Public Const PermissionMessage As String = "You do not have permission to access this file"
+    Private Const TrashDays As Integer = 30
+
+    Private Shared ReadOnly Property DriveRoot As String
+        Get
+            Return Path.Combine(gDRIVEPATH, CStr(gCOMPANYID))
+        End Get
+    End Property
+
+    Private Shared Function TrashRoot(ownerKey As String) As String
+        Return Path.Combine(DriveRoot, "Trash", ownerKey)
+    End Function
+
+    ''' <summary>The drive the request is about: a room when it is addressed to a conference, else the sender's own.</summary>
+    Private Shared Sub Target(u As User, e As Message, ByRef userID As Long, ByRef roomKey As String)
+        userID = u.User_Id
+        roomKey = String.Empty
+        If e.To IsNot Nothing AndAlso e.To.Server IsNot Nothing AndAlso e.To.Server.StartsWith("conference.") Then roomKey = e.To.Bare
+    End Sub
+
+    Private Shared Sub Reply(u As User, c As XmppConnection, e As Message, body As Object)
+        e.Body = If(TypeOf body Is String, CStr(body), JsonConvert.SerializeObject(body))
+        e.Swap()
+        If c IsNot Nothing Then c.Send(e) Else u.Send(e)
+    End Sub
+
+    Private Shared Function AsList(files As IEnumerable(Of DTO.DriveFiles)) As Object
+        Return New With {.DriveFiles = files.Select(Function(f) New DTO.ExportDriveFiles With {.UserID = f.UserID, .RoomKey = f.RoomKey, .FileKey = f.FileKey,
+            .FileName = f.FileName, .ModifiedBy = f.ModifiedBy, .ModifiedDate = f.ModifiedDate, .SubFolder = f.SubFolder, .CreatedBy = f.CreatedBy, .FileSize = f.FileSize,
+            .IsSharedAll = f.IsSharedAll, .VersionKey = f.VersionKey, .CreatedName = gLS.GetUserDisplayName(f.CreatedBy), .ModifiedName = gLS.GetUserDisplayName(f.ModifiedBy)}).ToList()}
+    End Function
+
+    ''' <summary>One page (tmsg, after the file key mid) of a folder, filtered by name (sval), ordered by orderby/ordertype.</summary>
+    Public Shared Sub ProcessDriveFiles(u As User, c As XmppConnection, e As Message)
+        Try
+            Dim userID As Long, roomKey As String = Nothing
+            Target(u, e, userID, roomKey)
+            Dim files = gLS.GetDriveFiles(userID, roomKey, e.GetAttribute("folder")).AsEnumerable()
+            Dim search = e.GetAttribute("sval")
+            If Not String.IsNullOrEmpty(search) Then files = files.Where(Function(f) f.FileName.IndexOf(search, StringComparison.OrdinalIgnoreCase) >= 0)
+            files = If(e.GetAttribute("orderby") = "name", files.OrderBy(Function(f) f.FileName), files.OrderByDescending(Function(f) f.ModifiedDate))
+            If e.GetAttribute("ordertype") = "asc" Xor e.GetAttribute("orderby") = "name" Then files = files.Reverse()
+            Dim lastKey = e.GetAttribute("mid")
+            If Not String.IsNullOrEmpty(lastKey) Then files = files.SkipWhile(Function(f) f.FileKey <> lastKey).Skip(1)
+            Dim count As Integer
+            If Integer.TryParse(e.GetAttribute("tmsg"), count) AndAlso count > 0 Then files = files.Take(count)
+            Reply(u, c, e, AsList(files.ToList()))
+        Catch ex As Exception
+            AppendFile(ex)
+        End Try
+    End Sub
+
+    ''' <summary>The sub-folders of a folder (a move's destinations), one page after the folder name mid.</summary>
+    Public Shared Sub ProcessDriveFilesMove(u As User, c As XmppConnection, e As Message)
+        Try
+            Dim userID As Long, roomKey As String = Nothing
+            Target(u, e, userID, roomKey)
+            Dim folders = gLS.GetDriveFiles(userID, roomKey, e.GetAttribute("folder")).Where(Function(f) String.IsNullOrEmpty(f.FilePath)).OrderBy(Function(f) f.FileName).AsEnumerable()
+            Dim lastName = e.GetAttribute("mid")
+            If Not String.IsNullOrEmpty(lastName) Then folders = folders.SkipWhile(Function(f) f.FileName <> lastName).Skip(1)
+            Dim count As Integer
+            If Integer.TryParse(e.GetAttribute("tmsg"), count) AndAlso count > 0 Then folders = folders.Take(count)
+            Reply(u, c, e, AsList(folders.ToList()))
+        Catch ex As Exception
+            AppendFile(ex)
+        End Try
+    End Sub
+
+    Public Shared Sub ProcessDriveFileVersions(u As User, c As XmppConnection, e As Message)
+        Try
+            Reply(u, c, e, AsList(gLS.GetDriveFileVersions(e.Body)))
+        Catch ex As Exception
+            AppendFile(ex)
+        End Try
+    End Sub
+
+    Public Shared Sub ProcessDriveFileVersionKey(u As User, c As XmppConnection, e As Message)
+        Try
+            Dim f = gLS.GetDriveFile(e.Body)
+            Reply(u, c, e, If(f Is Nothing, String.Empty, f.VersionKey))
+        Catch ex As Exception
+            AppendFile(ex)
+        End Try
+    End Sub
+
+    ''' <summary>Only the owner may let everybody share the file (body "1") or stop it.</summary>
+    Public Shared Sub ProcessDriveFileAllowShare(u As User, c As XmppConnection, e As Message)
+        Try
+            Dim f = gLS.GetDriveFile(e.Id)
+            If f Is Nothing OrElse f.CreatedBy <> u.User_Id Then
+                e.SetAttribute("err", PermissionMessage)
+            Else
+                gLS.UpdateDriveFileSharedAll(f.FileKey, e.Body = "1")
+            End If
+            Reply(u, c, e, e.Body)
+        Catch ex As Exception
+            AppendFile(ex)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The file changes of the drive: "movefile" puts the file (Id) into the folder in the body; "addsharedusers"
+    ''' sets who shares the file (body: user ids separated by commas).
+    ''' </summary>
+    Public Shared Sub ProcessDriveFileAction(u As User, c As XmppConnection, e As Message)
+        Try
+            Dim f = gLS.GetDriveFile(e.Id)
+            If f Is Nothing Then
+                e.SetAttribute("err", "File does not exists")
+            ElseIf f.CreatedBy <> u.User_Id AndAlso f.UserID <> u.User_Id AndAlso String.IsNullOrEmpty(f.RoomKey) Then
+                e.SetAttribute("err", PermissionMessage)
+            Else
+                Select Case e.GetAttribute("dtype")
+                    Case "movefile"
+                        gLS.MoveDriveFile(f.FileKey, e.Body)
+                    Case "addsharedusers"
+                        Dim users = (From s In If(e.Body, "").Split(","c) Where IsNumeric(s) Select New DTO.DriveSharedUsers With {.UserID = CLng(s), .Role = "V"}).ToArray()
+                        gLS.AddDriveSharedUsers(f.FileKey, users, f.UserID, f.RoomKey)
+                End Select
+            End If
+            Reply(u, c, e, e.Body)
+        Catch ex As Exception
+            AppendFile(ex)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Moves the file (body: its key) to the trash; with "trash" set, removes the trashed file (yearmonth, folder,
+    ''' fname) for good.
+    ''' </summary>
+    Public Shared Sub DeleteDriveFile(u As User, c As XmppConnection, e As Message)
+        Try
+            If e.HasAttribute("trash") Then
+                Dim trashed = Path.Combine(TrashRoot(CStr(u.User_Id)), e.GetAttribute("yearmonth"), e.GetAttribute("folder"), e.GetAttribute("fname"))
+                If File.Exists(trashed) Then File.Delete(trashed)
+            Else
+                Dim f = gLS.GetDriveFile(e.Body)
+                If f Is Nothing Then
+                    e.SetAttribute("err", "File does not exists")
+                ElseIf f.CreatedBy <> u.User_Id AndAlso f.UserID <> u.User_Id AndAlso String.IsNullOrEmpty(f.RoomKey) Then
+                    e.SetAttribute("err", PermissionMessage)
+                Else
+                    Dim stored = Path.Combine(DriveRoot, If(f.FilePath, ""))
+                    If File.Exists(stored) Then
+                        Dim target = Path.Combine(TrashRoot(CStr(f.CreatedBy)), Now.ToString("yyyyMM"), If(f.SubFolder, ""))
+                        Directory.CreateDirectory(target)
+                        File.Move(stored, Path.Combine(target, f.FileName))
+                    End If
+                    gLS.DeleteDriveFile(f.FileKey)
+                End If
+            End If
+            Reply(u, c, e, e.Body)
+        Catch ex As Exception
+            AppendFile(ex)
+        End Try
+    End Sub
+
+    ''' <summary>The user's trashed files (FileKey = yyyyMM\folder\name), one page of tmsg from the month yearmonth back.</summary>
+    Public Shared Sub ProcessDriveTrashFiles(u As User, c As XmppConnection, e As Message)
+        Try
+            Dim root = TrashRoot(CStr(u.User_Id))
+            Dim files = If(Directory.Exists(root), New DirectoryInfo(root).GetFiles("*", SearchOption.AllDirectories), {}).
+                OrderByDescending(Function(f) f.LastWriteTime).Select(Function(f) New DTO.DriveFiles With {.FileKey = f.FullName.Substring(root.Length + 1), .FileName = f.Name,
+                    .SubFolder = Path.GetDirectoryName(f.FullName.Substring(root.Length + 1)), .ModifiedDate = f.LastWriteTime, .FileSize = f.Length, .CreatedBy = u.User_Id, .ModifiedBy = u.User_Id})
+            Dim lastKey = e.GetAttribute("mid")
+            If Not String.IsNullOrEmpty(lastKey) Then files = files.SkipWhile(Function(f) f.FileKey <> lastKey).Skip(1)
+            Dim count As Integer
+            If Integer.TryParse(e.GetAttribute("tmsg"), count) AndAlso count > 0 Then files = files.Take(count)
+            Reply(u, c, e, AsList(files.ToList()))
+        Catch ex As Exception
+            AppendFile(ex)
+        End Try
+    End Sub
+
+    ''' <summary>Removes trashed files older than TrashDays (daily timer).</summary>
+    Public Shared Sub DeleteExpiredDriveTrashFiles()
+        Try
+            Dim root = Path.Combine(DriveRoot, "Trash")
+            If Not Directory.Exists(root) Then Return
+            For Each f In New DirectoryInfo(root).GetFiles("*", SearchOption.AllDirectories).Where(Function(x) x.LastWriteTime < Now.AddDays(-TrashDays))
+                f.Delete()
+            Next
+        Catch ex As Exception
+            AppendFile(ex)
+        End Try
+    End Sub
+
+    ''' <summary>The drive file with this key or stored path (DriveController's download); owner gets its owner's user id.</summary>
+    Public Shared Function GetDriveFile(fileKeyOrPath As String, ByRef owner As String, isVersion As Boolean) As DTO.DriveFiles
+        Dim f = gLS.GetDriveFile(fileKeyOrPath)
+        If f IsNot Nothing Then owner = CStr(f.UserID)
+        Return f
+    End Function
+
+    ''' <summary>physicalPath is the stored file's place on disk; err tells when it is missing.</summary>
+    Public Shared Sub CheckDriveFileExists(filePath As String, ByRef physicalPath As String, ByRef err As String)
+        physicalPath = Path.Combine(DriveRoot, If(filePath, ""))
+        If Not File.Exists(physicalPath) Then
+            err = "File does not exists"
+            physicalPath = String.Empty
+        End If
+    End Sub
+End Class

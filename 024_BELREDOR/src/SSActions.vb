@@ -1,0 +1,265 @@
+Imports System.IO
+Imports BELREDOR.Packet.util
+Imports BELREDOR.OMSockets
+Imports BELREDOR.OMUser
+Imports BELREDOR.Packet.protocol.advanced
+Imports IOFile = System.IO.File
+Imports BELREDOR.Packet.protocol.iq
+Imports BELREDOR.Plugin
+Imports Newtonsoft.Json
+
+''' <summary>
+''' The switching (file) server role, written from its callers: application servers sign in to it (flag 30 over
+''' the network, 49 in-process, as LSActions does for the log role), file offers (SI) go from it to users through
+''' their application server, and the SOCKS5 bytestream connections that carry one hash are joined: a second
+''' connection on a hash is relayed to the first, and a file the server itself offers (SendSiIq) is streamed to
+''' the connection that comes for its hash. Offline file descriptions are JSON files under
+''' OfflineMessages/&lt;company&gt;/&lt;user&gt;/File/Info.
+''' </summary>
+Public Class SSActions
+    Private Shared ReadOnly _lock As New Object()
+    Private Shared ReadOnly _waiting As New Dictionary(Of String, OMConnection)
+    Private Shared ReadOnly _serverFiles As New Dictionary(Of String, String)
+
+    Public Shared Sub ProcessAnonymousData(uConnection As OMConnection, b() As Byte)
+        Dim data As String = BytesToString(b)
+        Try
+            If uConnection IsNot Nothing AndAlso uConnection.Authenticated AndAlso TypeOf uConnection Is FileSocket Then
+                ProcessConnection(uConnection, data)
+                Return
+            End If
+            Dim flag As Short = Convert.ToInt32(Convert.ToChar(Left$(data, 1)))
+            data = data.Substring(1)
+            Select Case flag
+                Case 30 : ApplicationServerLogin(CType(uConnection, XmppConnection), data, New SApplicationServer)
+                Case 49 : DirectApplicationServerLogin(data, New DirectSApplicationServer)
+            End Select
+        Catch ex As Exception
+            Global.BELREDOR.ValvaTec.Func.AppendFile($"*** Error in SS ProcessAnonymousData ({data}): {ex.Message}")
+        End Try
+    End Sub
+
+    Private Shared Sub ApplicationServerLogin(uConnection As XmppConnection, data As String, applicationServer As SApplicationServer)
+        uConnection.Authenticated = True
+        AnonymousConnections.Remove(uConnection.AnonymousConnectionId)
+        applicationServer.setConnection(uConnection)
+        uConnection.StartPushStream()
+        applicationServer.Key = data
+        applicationServer.ServerIP = uConnection.RemoteEndPoint.Address.ToString()
+        applicationServer.ServerPort = uConnection.RemoteEndPoint.Port.ToString()
+        AddApplicationServer(data, applicationServer)
+        applicationServer.Send(StringToBytes(Convert.ToChar(31)))
+    End Sub
+
+    Private Shared Sub DirectApplicationServerLogin(data As String, applicationServer As DirectSApplicationServer)
+        applicationServer.Authenticated = True
+        applicationServer.Key = data
+        applicationServer.ServerIP = gLOCALIPADDRESS
+        applicationServer.ServerPort = LSConfigure.ListenApplicationServerPort
+        AddApplicationServer(data, applicationServer)
+        gSSCon.ProcessAnonymousData(StringToBytes(Convert.ToChar(31)))
+    End Sub
+
+    Private Shared Sub AddApplicationServer(key As String, applicationServer As SApplicationServer)
+        Console.WriteLine($"SSLogin New AS {applicationServer.ServerIP}:{applicationServer.ServerPort}=>{key}")
+        If SASCollection.CheckApplicationServerExists(key) Then
+            SASCollection.GetApplicationServer(key).CloseConnection()
+            SASCollection.Remove(key)
+        End If
+        SASCollection.Add(key, applicationServer)
+    End Sub
+
+    ''' <summary>
+    ''' A bytestream connection gave its hash: the server's own file goes out on it, or it waits for the other
+    ''' side of the transfer, or it is joined to the side that waits.
+    ''' </summary>
+    Private Shared Sub ProcessConnection(c As OMConnection, hash As String)
+        Dim other As OMConnection = Nothing, filePath As String = Nothing
+        SyncLock _lock
+            If _serverFiles.TryGetValue(hash, filePath) Then
+                _serverFiles.Remove(hash)
+            ElseIf _waiting.TryGetValue(hash, other) Then
+                _waiting.Remove(hash)
+            Else
+                _waiting(hash) = c
+                Return
+            End If
+        End SyncLock
+        AnonymousConnections.Remove(c.AnonymousConnectionId)
+        If filePath IsNot Nothing Then
+            Threading.ThreadPool.QueueUserWorkItem(Sub()
+                                                       Try
+                                                           c.Send(IOFile.ReadAllBytes(filePath))
+                                                       Catch ex As Exception
+                                                           Global.BELREDOR.ValvaTec.Func.AppendFile("SS-SendServerFile", ex)
+                                                       End Try
+                                                   End Sub)
+            Return
+        End If
+        AnonymousConnections.Remove(other.AnonymousConnectionId)
+        AddHandler c.Received, Sub(s, b) other.Send(b)
+        AddHandler other.Received, Sub(s, b) c.Send(b)
+        AddHandler c.Disconnected, Sub(s, e) other.CloseConnection()
+        AddHandler other.Disconnected, Sub(s, e) c.CloseConnection()
+    End Sub
+
+    ''' <summary>
+    ''' Elements an application server sends: a file offer goes on to its receiver; the receiver's accept
+    ''' brings this server's stream host to both sides; a stream-host-used reply goes on to the other side.
+    ''' </summary>
+    Public Shared Sub ProcessData(user As XUser, e As Element)
+        Try
+            Dim iq As client.IQ = TryCast(e, client.IQ)
+            If iq Is Nothing OrElse iq.To Is Nothing Then Return
+            Dim si As SI = iq.SelectSingleElement(Of SI)()
+            If si IsNot Nothing AndAlso iq.Type = client.IqType.set Then
+                SendToUser(iq.To, iq)
+            ElseIf si IsNot Nothing AndAlso iq.Type = client.IqType.result Then
+                For Each target In {iq.From, iq.To}
+                    Dim bs As New ByteStreamIq(client.IqType.set) With {.From = If(target Is iq.From, iq.To, iq.From), .To = target}
+                    bs.Query.Sid = If(si.Id, iq.Id)
+                    bs.Query.AddStreamHost(New StreamHost(CreateJID(gASKEY), gLOCALIPADDRESS, CInt(LSConfigure.ListenSwitchingServerPort)))
+                    SendToUser(target, bs)
+                Next
+            Else
+                SendToUser(iq.To, iq)
+            End If
+        Catch ex As Exception
+            Global.BELREDOR.ValvaTec.Func.AppendFile("SS-ProcessData", ex)
+        End Try
+    End Sub
+
+    Private Shared Sub SendToUser(toJid As Jid, el As Element)
+        Dim aServer = SASCollection.GetApplicationServer(ServerKey(toJid.Bare))
+        If aServer Is Nothing Then aServer = SASCollection.GetApplicationServer(gASKEY)
+        If aServer IsNot Nothing Then aServer.Send(el)
+    End Sub
+
+    Public Shared Function BuildHash(sid As String, fJid As Jid, tJid As Jid) As String
+        Return BuildHash(sid, fJid.ToString(), tJid.ToString())
+    End Function
+
+    ''' <summary>A room or group-file transfer is keyed by its sid alone, a one-to-one transfer by sid, from and to.</summary>
+    Public Shared Function BuildHash(sid As String, f As String, t As String) As String
+        If f.Contains("conference.") OrElse t.Contains("conference.") OrElse f.Contains("groupfile.") OrElse t.Contains("groupfile.") Then Return Hash.Sha1Hash(sid)
+        Return Hash.Sha1Hash(sid + f + t)
+    End Function
+
+    Public Shared Function GetOfflineUserDirectory(userID As String, companyID As Long) As String
+        Return Path.Combine(gOFFLINEPATH, companyID.ToString(), userID)
+    End Function
+
+    Public Shared Function GetFileInfoPath(companyID As Long, toKey As String) As String
+        Return Path.Combine(GetOfflineUserDirectory(toKey, companyID), "File", "Info")
+    End Function
+
+    ''' <summary>
+    ''' Writes the description of an offline file and returns its path: under the receiver's Info folder, or
+    ''' with inTemp under the server's Temp folder, from where the caller copies it to each receiver.
+    ''' </summary>
+    Public Shared Function SaveOfflineFileInfo(companyID As Long, toKey As String, oFileInfo As OfflineFileInfo, Optional inTemp As Boolean = False) As String
+        Dim dir As String = If(inTemp, Path.Combine(gTEMPPATH, "File", "Info"), GetFileInfoPath(companyID, toKey))
+        Directory.CreateDirectory(dir)
+        If String.IsNullOrEmpty(oFileInfo.CreatedTime) Then oFileInfo.CreatedTime = Date.UtcNow.ToString("yyyy-MM-dd HH:mm:ss")
+        Dim fullName As String = Path.Combine(dir, String.Format("{0}@D@{1}.txt", oFileInfo.SIID, Path.GetFileNameWithoutExtension(oFileInfo.Filename)))
+        IOFile.WriteAllText(fullName, JsonConvert.SerializeObject(oFileInfo))
+        Return fullName
+    End Function
+
+    Public Shared Function GetOfflineFileInfo(infoFullPath As String) As OfflineFileInfo
+        Try
+            If Not IOFile.Exists(infoFullPath) Then Return Nothing
+            Return JsonConvert.DeserializeObject(Of OfflineFileInfo)(IOFile.ReadAllText(infoFullPath))
+        Catch ex As Exception
+            Global.BELREDOR.ValvaTec.Func.AppendFile("GetOfflineFileInfo", ex)
+            Return Nothing
+        End Try
+    End Function
+
+    ''' <summary>The description of an offline file by the stored file's name (SIID@D@name), under the user's Info folder.</summary>
+    Public Shared Function GetOfflineFileInfo(companyID As Long, toKey As String, fileName As String) As OfflineFileInfo
+        Return GetOfflineFileInfo(Path.Combine(GetFileInfoPath(companyID, toKey), Path.GetFileNameWithoutExtension(fileName) & ".txt"))
+    End Function
+
+    ''' <summary>Tells a user (through its application server) that the server holds files for it.</summary>
+    Public Shared Sub SendRequestToFindOnlineUser(companyID As Long, toKey As String, filePath As String, isChatRoom As Boolean, hash As String, fromJid As Jid, isRetry As Boolean, messageID As String)
+        Try
+            Dim nMsg As New client.Message() With {.Type = client.MessageType.OpenMobile, .To = CreateJID(toKey), .From = fromJid}
+            nMsg.SetAttribute("mt", 5)
+            nMsg.SetAttribute("cmd", 10)
+            nMsg.SetAttribute("dest", nMsg.To.ToString())
+            nMsg.SetAttribute("cid", companyID)
+            If Not String.IsNullOrEmpty(hash) Then nMsg.SetAttribute("hash", hash)
+            If Not String.IsNullOrEmpty(messageID) Then nMsg.SetAttribute("messageid", messageID)
+            SendToUser(nMsg.To, nMsg)
+        Catch ex As Exception
+            Global.BELREDOR.ValvaTec.Func.AppendFile("SendRequestToFindOnlineUser", ex)
+        End Try
+    End Sub
+
+    ''' <summary>The file offer for a file the server holds; offline is set to "true" for an offline offer.</summary>
+    Public Shared Function GetSiIq(info As OfflineFileSIInfo, ByRef offline As String) As SIIq
+        Dim si As New SIIq(client.IqType.set) With {.From = info.FromJid, .To = info.ToJid}
+        If Not String.IsNullOrEmpty(info.FromDisplayName) Then si.SetAttribute("fdname", info.FromDisplayName)
+        si.SI.File = New Global.BELREDOR.Packet.protocol.advanced.File(info.Filename, info.FileLength) With {.Range = New Range()}
+        Dim field As New x.Field(x.FieldType.list_single) With {.Var = "stream-method"}
+        field.AddOption().SetValue("http://jabber.org/protocol/bytestreams")
+        Dim data As New x.Data(x.XDataFormType.form)
+        data.AddField(field)
+        si.SI.FeatureNeg = New FeatureNeg With {.Data = data}
+        si.SI.Profile = "http://jabber.org/protocol/si/profile/file-transfer"
+        si.SI.Id = Guid.NewGuid().ToString()
+        si.SetAttribute("hash", BuildHash(si.SI.Id, info.FromJid, info.ToJid))
+        If info.OfflineEvent Then offline = "true"
+        If Not String.IsNullOrEmpty(offline) Then si.SetAttribute("offline", offline)
+        If Not String.IsNullOrEmpty(info.CustomFolder) Then si.SetAttribute("folder", info.CustomFolder)
+        If info.SilentMode Then si.SetAttribute("silent", True)
+        If Not String.IsNullOrEmpty(info.MessageID) Then si.SetAttribute("messageid", info.MessageID)
+        If Not String.IsNullOrEmpty(info.ReplyMessageID) Then si.SetAttribute("replymessageid", info.ReplyMessageID)
+        If info.ClientUpdate Then si.SetAttribute("cu", True)
+        If Not String.IsNullOrEmpty(info.CreatedTime) Then si.SetAttribute("dt", info.CreatedTime)
+        If Not String.IsNullOrEmpty(info.SessionID) Then si.SetAttribute("sid", info.SessionID)
+        If info.IsRetryFile Then si.SetAttribute("retryfile", "1")
+        If info.IsLogFile Then si.SetAttribute("downloadfile", "1")
+        If Not String.IsNullOrEmpty(info.ChatroomKey) Then si.SetAttribute("chatroomkey", info.ChatroomKey)
+        If Not String.IsNullOrEmpty(info.PluginID) Then
+            si.SetAttribute("pluginid", info.PluginID)
+            si.SetAttribute("mail", info.Mail)
+        End If
+        If Not String.IsNullOrEmpty(info.OrginalHash) Then
+            si.SetAttribute("orghash", info.OrginalHash)
+        ElseIf Not String.IsNullOrEmpty(info.SIID) Then
+            si.SetAttribute("orghash", BuildHash(info.SIID, info.FromJid, info.ToJid))
+        End If
+        Return si
+    End Function
+
+    ''' <summary>Offers a file the server holds to a user; the file goes out on the connection that brings its hash.</summary>
+    Public Shared Sub SendSiIq(u As BELREDOR.OMUser.User, info As OfflineFileSIInfo, Optional ByRef siIQ As SIIq = Nothing)
+        Dim offline As String = String.Empty
+        siIQ = GetSiIq(info, offline)
+        SyncLock _lock
+            _serverFiles(siIQ.GetAttribute("hash")) = info.FullPath
+        End SyncLock
+        If u IsNot Nothing Then u.Send(siIQ) Else SendToUser(info.ToJid, siIQ)
+    End Sub
+
+    ''' <summary>
+    ''' The offer of a file sent through the Web API. The further flags of this form (download, log, plug-in and
+    ''' drive options) come all unset from its callers; the last one is the message the file replies to.
+    ''' </summary>
+    Public Shared Sub SendSiIq(u As BELREDOR.OMUser.User, fJid As Jid, tJid As Jid, fullPath As String, fileName As String, flength As Long, companyID As Long, sessionID As String, isChatRoom As Boolean, dt As String, orgHash As String, ByRef siIQ As SIIq, ParamArray options() As Object)
+        SendSiIq(u, New OfflineFileSIInfo With {.FromJid = fJid, .ToJid = tJid, .FullPath = fullPath, .Filename = fileName, .FileLength = flength, .CompanyID = CInt(companyID),
+                 .SessionID = sessionID, .ChatRoom = isChatRoom, .CreatedTime = dt, .OrginalHash = orgHash, .ChatroomKey = CStr(options(0)), .ReplyMessageID = CStr(options(options.Length - 1))}, siIQ)
+    End Sub
+
+    ''' <summary>
+    ''' Finds a file of a room or user log in the company's file log of that month (stored as hash_name by the
+    ''' Web API) and gives its path.
+    ''' </summary>
+    Public Shared Function CheckDownloadFileExists(companyID As Long, key As String, monthDate As Date, hash As String, fileName As String, subFolder As String, ByRef userFileFullPath As String) As Boolean
+        Dim dir As String = Path.Combine(CompanyLogCollection.GetCompanyFileLog(companyID), companyID.ToString(), gIStoreLog.GetDirName(monthDate), key, subFolder)
+        userFileFullPath = Path.Combine(dir, String.Format("{0}_{1}", hash, fileName))
+        Return IOFile.Exists(userFileFullPath)
+    End Function
+End Class
