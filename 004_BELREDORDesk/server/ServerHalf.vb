@@ -21,6 +21,26 @@ Public Class [Operator]
 
     Public Sub setConnection(connection As OMConnection)
         _connection = connection
+        AddHandler connection.Received, AddressOf OnReceived
+    End Sub
+
+    ''' <summary>What the chat server sends once the agent is signed in (the socket's Received; before, AnonymousOperator
+    ''' reads it): JSON objects with no separator, cut as AnonymousOperator cuts them, each handed to Actions. RemainingData
+    ''' holds an unfinished one until the next read.</summary>
+    Private Sub OnReceived(sender As OMConnection, b As Byte())
+        Dim messages() As String = Text.RegularExpressions.Regex.Split(RemainingData & Func.BytesToString(b), "(}$)|(}[^""\],])")
+        Dim pending As String = Nothing
+        For i = 0 To messages.Length - 2
+            If messages(i) = "}" Then Continue For
+            If messages(i) = "}{" Then pending = "{" : Continue For
+            Try
+                Actions.ProcessMessage(Me, ToClassObject(Of Object)(pending & messages(i) & "}"))
+            Catch ex As Exception
+                TraceLog.Write(String.Format("{0} => {1}", messages(i), ex.Message))
+            End Try
+            pending = Nothing
+        Next
+        RemainingData = pending & messages(messages.Length - 1)
     End Sub
 
     Public Sub Send(b As Byte())
