@@ -959,6 +959,7 @@ Public Class FileTransfer
             siiq.SI.FeatureNeg = fNeg
             siiq.SI.Profile = "http://jabber.org/protocol/si/profile/file-transfer"
             siiq.SI.Id = _sId
+            siiq.Id = _sId
 
             siiq.SetAttribute("hash", _hash)
 

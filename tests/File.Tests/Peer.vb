@@ -26,6 +26,30 @@ Public Class Peer
         _client.StreamerJID = New Jid("proxy.srv")
         _client.StreamHost = "127.0.0.1"
         _client.StreamPort = relayPort
+        Join(folder)
+    End Sub
+
+    ''' <summary>Signs in to the LAN peer server (009) on 127.0.0.1 as a peer; its answers name the stream host.</summary>
+    Public Function SignInToPeerServer(jid As String, name As String, folder As String) As Boolean
+        _client = New Client.XMPPClient With {.ServerIPs = "127.0.0.1:15222", .IsPeerClient = True,
+            .MyJid = New Jid(jid), .Username = name, .Displayname = name, .Groupname = "LAN"}
+        Dim signedIn As New ManualResetEvent(False)
+        AddHandler _client.OnLogin, Sub(s) signedIn.Set()
+        _client.Connect()
+        Join(folder)
+        Return signedIn.WaitOne(15000)
+    End Function
+
+    ''' <summary>The stream host the server named (host:port), waiting up to 10 s for its answer.</summary>
+    Public Function StreamHost() As String
+        For i = 1 To 100
+            If Not String.IsNullOrEmpty(_client.StreamHost) Then Exit For
+            Thread.Sleep(100)
+        Next
+        Return _client.StreamHost & ":" & _client.StreamPort
+    End Function
+
+    Private Sub Join(folder As String)
         Dim s As New Settings(_client, Nothing, 0, folder, IO.Path.Combine(folder, "om.db"), IO.Path.Combine(folder, "omlog.db"), folder, New Version(2, 0, 70), folder)
         AddHandler _client.OnIq, Sub(sender, iq)
                                      If iq.Type = protocol.client.IqType.set AndAlso iq.SelectSingleElement(GetType(protocol.advanced.SI)) IsNot Nothing Then
