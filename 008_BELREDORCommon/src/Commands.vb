@@ -50,7 +50,7 @@ Public Class Commands
         drive_file_allowtoshare = 129
         drive_file_data = 124
         drive_file_delete = 127
-        drive_file_folder_list = 161
+        drive_file_folder_list = 130
         drive_file_latest_version_key = 131
         drive_file_versions_list = 128
         drive_files_list = 125

@@ -265,7 +265,7 @@ Public Class Actions
         End Try
     End Sub
 
-    Public Shared Sub RequestDriveFileVersionKey(ByVal fileKey As String, ByVal toJid As BELREDOR.Packet.Jid, ByVal fPath As String, ByVal versionKey As String, Optional ByVal isUpdateOnly As Boolean = False, Optional ByVal isDownload As Boolean = False, Optional ByVal remoteServerID As Long = 0)
+    Public Shared Sub RequestDriveFileVersionKey(ByVal fileKey As String, ByVal toJid As BELREDOR.Packet.Jid, Optional ByVal fPath As String = "", Optional ByVal versionKey As String = "", Optional ByVal isUpdateOnly As Boolean = False, Optional ByVal isDownload As Boolean = False, Optional ByVal remoteServerID As Long = 0)
         Try
             If Not isUpdateOnly Then
                 versionKey = ModCommon.OMDB.GetDriveFileVersionKey(fileKey)

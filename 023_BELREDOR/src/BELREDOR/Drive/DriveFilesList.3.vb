@@ -405,7 +405,7 @@ Partial Public Class DriveFilesList
                     End If
 
                     If assignModeKey Then
-                        AssignModeKey(_mode, _key)
+                        Me.AssignModeKey(_mode, _key)
                         ' selectmenuonly marks the menu item for the restored mode and key. That
                         ' item is only present if GetFilterHtml produced an li with the same key.
                         Me.webDrive.Document.InvokeScript("selectmenuonly", {_mode, _key})

@@ -34,7 +34,7 @@ Partial Public Class DriveFilesList
 #End Region
 
 #Region "Thread Safe Methods"
-    Private Sub OnThreadMessageReceived(msg As Message)
+    Private Sub OnThreadMessageReceived(msg As client.Message)
         Try
             ' BeginInvoke needs a window handle. Messages that arrive before the handle exists, or
             ' after it is gone, are dropped.
@@ -83,7 +83,7 @@ Partial Public Class DriveFilesList
         End Try
     End Sub
 
-    Public Sub OnMessageReceived(msg As Message)
+    Public Sub OnMessageReceived(msg As client.Message)
         Dim cmd As CAD
         Try
             ' Without a cmd attribute, cmd stays 0 and falls to Case Else.
@@ -169,7 +169,7 @@ Partial Public Class DriveFilesList
         End Try
     End Sub
 
-    Private Sub ProcessDriveFiles(msg As Message)
+    Private Sub ProcessDriveFiles(msg As client.Message)
         Try
             Dim str As New StringBuilder
             Dim objResp As New DriveFilesResponse
@@ -227,7 +227,7 @@ Partial Public Class DriveFilesList
         End Try
     End Sub
 
-    Private Sub ProcessDeleteDriveFile(msg As Message, cmd As CAD)
+    Private Sub ProcessDeleteDriveFile(msg As client.Message, cmd As CAD)
         Try
             If msg.HasAttribute("err") Then
                 ProcessFileAlreadyExists(msg, cmd)
@@ -258,7 +258,7 @@ Partial Public Class DriveFilesList
         End Try
     End Sub
 
-    Private Sub ProcessDriveFileVersions(msg As Message)
+    Private Sub ProcessDriveFileVersions(msg As client.Message)
         Try
             Dim fileList = Split(msg.Body, "||") ' To get total no of version
 
@@ -322,7 +322,7 @@ Partial Public Class DriveFilesList
         End Try
     End Sub
 
-    Private Sub ProcessDriveTrashFiles(msg As Message)
+    Private Sub ProcessDriveTrashFiles(msg As client.Message)
         Try
             Dim lastFileKey = String.Empty
             Dim objDriveResponse As New DriveFilesResponse
@@ -362,7 +362,7 @@ Partial Public Class DriveFilesList
         End Try
     End Sub
 
-    Private Sub ProcessDriveFileVersionKey(msg As Message)
+    Private Sub ProcessDriveFileVersionKey(msg As client.Message)
         Try
             Dim fileName = msg.GetAttribute("fname")
             Dim oldKey = msg.GetAttribute("vkey")

@@ -18,7 +18,7 @@ Namespace BELREDOR.Drive
 Partial Public Class DriveFilesList
     Inherits BELREDOR.Plugin.List
 
-    Public Sub ProcessFileAlreadyExists(ByVal msg As Message, ByVal cmd As CAD)
+    Public Sub ProcessFileAlreadyExists(ByVal msg As client.Message, ByVal cmd As CAD)
         Try
             If msg.HasAttribute("drivemodifyfile") Then Return
             Dim type As String = msg.GetAttribute("dtype")
@@ -165,7 +165,7 @@ Partial Public Class DriveFilesList
             LogData(ex)
         End Try
     End Sub
-    Private Sub ProcessSelectMenuAutomatically(ByVal msg As Message)
+    Private Sub ProcessSelectMenuAutomatically(ByVal msg As client.Message)
         Try
             Dim type As String = msg.GetAttribute("tasktype")
             _manualSelectKey = msg.Id
@@ -174,7 +174,7 @@ Partial Public Class DriveFilesList
             LogData(ex)
         End Try
     End Sub
-    Private Function ProcessRenameFile(ByVal msg As Message) As Boolean
+    Private Function ProcessRenameFile(ByVal msg As client.Message) As Boolean
         Try
             Dim err As String = msg.GetAttribute("err")
             If String.IsNullOrEmpty(err) Then
@@ -196,7 +196,7 @@ Partial Public Class DriveFilesList
         End Try
     End Function
 
-    Private Sub DriveFilesList_FormClosed(sender As Object, e As FormClosedEventArgs)
+    Private Sub DriveFilesList_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed
         Try
             RemoveHandlers()
         Catch ex As Exception

@@ -4,7 +4,6 @@ Imports BELREDOR.Packet.protocol
 Imports BELREDOR.User
 Imports BELREDOR.Packet
 Imports System.Linq
-Imports BELREDOR.Common.Modcommon
 Imports BELREDOR.Common.Func
 Imports BELREDOR.Plugin
 Imports BELREDOR.OMDB
@@ -12,7 +11,7 @@ Imports BELREDOR.OMDB
 
 Namespace BELREDOR.Drive
 Partial Public Class DriveFilesList
-    Inherits List
+    Inherits BELREDOR.Plugin.List
 
     Public Class SearchType
         Public Const Filename As String = "F"
