@@ -189,7 +189,7 @@ Public Class CSConnection
                         Case BELREDOR.Packet.protocol.client.MessageType.groupchat
                             SendtoMultiUsers(m.[To].ToString(), m.GetAttribute("dest"), CType(e, Message))
                             Exit Select
-                        Case MessageType.chat, MessageType.chatlog, MessageType.ChatWithInternalUsers
+                        Case MessageType.chat, MessageType.normal, MessageType.chatlog, MessageType.ChatWithInternalUsers
                             Dim dest As String = ""
                             Dim mt As MESSAGE_TYPE
                             Dim cmd As CAD

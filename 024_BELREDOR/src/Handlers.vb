@@ -75,6 +75,11 @@ End Class
 Public Class IQHandler
     Public Shared Sub ProcessElement(u As XUser, c As XmppConnection, e As client.IQ)
         Try
+            ' The file-transfer relay's stream host (the switching-server role) is answered here.
+            If e.HasTo AndAlso e.To.Bare.ToLower() = ServiceDiscoItems.Streamer AndAlso TypeOf e.Query Is advanced.ByteStream Then
+                SSActions.SendStreamHost(c, e)
+                Return
+            End If
             e.From = If(c.Jid, CType(u, MultiUser).Jid)
             e.SetAttribute("sid", c.SessionId)
             gCSCon.SendToCS(e)

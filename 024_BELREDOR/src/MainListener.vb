@@ -71,6 +71,12 @@ Public Class MainListener
             ' The contact-server role and the file relay come first: the client listener connects
             ' to them (in-process when ls.cfg names no outside server) before it accepts clients.
             BELREDOR.OMSockets.AnonymousConnections.Init()
+            ' The caches and collections the roles use, which nothing else starts.
+            CatchFile.Init()
+            LASCollection.Init()
+            PushUserCollection.Init()
+            ThirdUserServerCollection.Init()
+            ToDoTask.Init()
             _listeners = New List(Of IListener) From {New CSListener(), New SSListener(), New ASListener(), New UDPListener(), New WebListener(), New WebAPIListener()}
             For Each l In _listeners
                 l.Init()

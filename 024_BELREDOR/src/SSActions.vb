@@ -129,6 +129,14 @@ Public Class SSActions
         End Try
     End Sub
 
+    ''' <summary>Answers a query to the relay service with this server's switching-server address and port.</summary>
+    Public Shared Sub SendStreamHost(c As XmppConnection, iq As client.IQ)
+        Dim host As String = If(String.IsNullOrEmpty(LSConfigure.SwitchingServer), gLOCALIPADDRESS, LSConfigure.SwitchingServer)
+        Dim bs = CType(iq.Query, ByteStream)
+        bs.AddStreamHost(New StreamHost(iq.To, host, CInt(LSConfigure.ListenSwitchingServerPort)))
+        c.Send(iq.ToResult)
+    End Sub
+
     Private Shared Sub SendToUser(toJid As Jid, el As Element)
         Dim aServer = SASCollection.GetApplicationServer(ServerKey(toJid.Bare))
         If aServer Is Nothing Then aServer = SASCollection.GetApplicationServer(gASKEY)

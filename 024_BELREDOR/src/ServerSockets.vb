@@ -99,8 +99,8 @@ Namespace BELREDOR.OMSockets
     End Class
 
     ''' <summary>
-    ''' A server-side client connection: data goes to the anonymous handler until the connection is signed in,
-    ''' then into the XML stream parser.
+    ''' A server-side client connection with its own session id: data goes to the anonymous handler until the
+    ''' connection is signed in, then into the XML stream parser.
     ''' </summary>
     Public Class XmppSocket
         Inherits XmppConnection
@@ -113,6 +113,7 @@ Namespace BELREDOR.OMSockets
             _stream = stream
             _p = processAnonymousData
             _remoteEndPoint = remoteEndPoint
+            SessionId = CreateSessionId()
         End Sub
 
         Public Overridable Sub Start()

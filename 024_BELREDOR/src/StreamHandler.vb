@@ -32,7 +32,9 @@ Public Class StreamHandler
                 ' Send our feautures
 
                 s.Features.Mechanisms = New Packet.protocol.stream.Mechanisms()
-                s.Features.Mechanisms.[AddChild](New Packet.protocol.stream.Mechanism(Packet.protocol.stream.MechanismType.plain, True))
+                ' PLAIN and the CUSTOM-AUTH the clients use carry the same NUL-separated login (Login_Process).
+                s.Features.Mechanisms.[AddChild](New Packet.protocol.stream.Mechanism(Packet.protocol.stream.MechanismType.PLAIN))
+                s.Features.Mechanisms.[AddChild](New Packet.protocol.stream.Mechanism(Packet.protocol.stream.MechanismType.CUSTOM_AUTH))
                 s.Features.Register = New Packet.protocol.stream.Register()
 
                 ' The tempmsg attribute appears only when a FORGOTPASSW notice produced text.

@@ -15,7 +15,7 @@ Namespace My
             End Set
         End Property
 
-        <Global.System.Configuration.UserScopedSetting(), Global.System.Configuration.DefaultSettingValue("14121")>
+        <Global.System.Configuration.UserScopedSetting(), Global.System.Configuration.DefaultSettingValue("14120")>
         Public Property ServerPort As Integer
             Get
                 Return CInt(Me("ServerPort"))
