@@ -37,10 +37,12 @@ End Class
 
 Public Enum KnownFolder
     ProgramData
+    MusicLibrary
 End Enum
 
 Public NotInheritable Class KnownFolders
     Public Shared Function GetPath(folder As KnownFolder) As String
+        If folder = KnownFolder.MusicLibrary Then Return Environment.GetFolderPath(Environment.SpecialFolder.MyMusic)
         Return Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
     End Function
 End Class

@@ -31,6 +31,10 @@ Public Enum RemoteServerCmd
     RemoveRemoteServers = 25
     CheckRSExistsForDelete = 26
     GetUserProfileFile = 27
+    Create_chat = 28
+    Invite_user = 29
+    check_file_exists = 30
+    Remove_from_collection = 31
 
 End Enum
 End Namespace

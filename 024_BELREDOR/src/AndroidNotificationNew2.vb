@@ -62,9 +62,9 @@ Class AndroidNotificationNew2
                 If Not response.IsSuccessStatusCode Then
                     ' An error body is expected to hold an "error" object with "message" and
                     ' "code".
-                    Dim vals = GetVals(modCommon.ToClassObject(Of Object)(resultContent), "error")
-                    Dim msg = GetVal(vals, "message").ToString()
-                    Dim code = GetVal(vals, "code").ToString()
+                    Dim vals = TaskActions.GetVals(modCommon.ToClassObject(Of Object)(resultContent), "error")
+                    Dim msg = TaskActions.GetVal(vals, "message").ToString()
+                    Dim code = TaskActions.GetVal(vals, "code").ToString()
                     ' Errors with code 404 are not logged; every other error body is written to
                     ' the log.
                     If code <> "404" Then

@@ -79,7 +79,7 @@ Partial Public Class CSActions
             Dim s As String() = Split(m.Body, "^")
             rm.Type = CType(4, MessageType)
             rm.SetAttribute("dname", "Output Messenger")
-            rm.SetAttribute("messageid", GetUniqueAlphaNumericID(True, True))
+            rm.SetAttribute("messageid", LSActions.GetUniqueAlphaNumericID(True, True))
             rm.SetAttribute("mt", 13)
             rm.SetAttribute("cmd", 8)
             rm.SetAttribute("mail", "A")
@@ -94,7 +94,7 @@ Partial Public Class CSActions
                 SendToAdminUsers(user, cid, rm)
             Else
                 rm.Body = s(1)
-                SendToAllUsers(cid, rm, MessageType.SetExpireNotification)
+                SendToAllUsers(cid, rm)
             End If
         Catch ex As Exception
             AppendFile(ex)

@@ -54,7 +54,7 @@ Public Class MailController
         Dim oResponse As New WebApiResponse
         Try
             Dim gCompanyID As Long = APIActions.GetCompanyIDFromHttpRequest(Request)
-            Dim apititle As String = GetAPITitleFromHttpRequest(Request)
+            Dim apititle As String = APIActions.GetAPITitleFromHttpRequest(Request)
             Dim oFrom = gLS.GetUser(gCompanyID, from)
             Dim oTo = gLS.GetUsers(gCompanyID, [to], department)
             Dim username As String = from
@@ -73,7 +73,7 @@ Public Class MailController
             Dim ss As MESSAGE_TYPE
             Dim msg As New BELREDOR.Packet.protocol.client.Message
             Dim strto As String = String.Join(";", (From u In oTo Select u.UserID).ToArray())
-            msg.Id = GetUniqueAlphaNumericID(True, True)
+            msg.Id = LSActions.GetUniqueAlphaNumericID(True, True)
             msg.Body = message
             If Not String.IsNullOrEmpty(apititle) Then
                 msg.SetAttribute("apititle", apititle)

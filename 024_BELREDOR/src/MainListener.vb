@@ -117,7 +117,7 @@ Public Class MainListener
         Next
     End Sub
 
-    Private Shared Function ConnectionString(dbType As String) As String
+    Friend Shared Function ConnectionString(dbType As String) As String
         Select Case dbType
             Case ServerDatabaseType.MYSQL
                 Dim hostinfos As String() = ConfigOpt.GetOption("MySQLConnection", "").Split(":"c)

@@ -302,7 +302,7 @@ Public MustInherit Class PushNotificationConnection
                                         Dim fromUser As MultiUser = CType(LSUserCollection.GetUser(CType(msg, XElement).From.Bare.ToString), MultiUser)
                                         ' fromUser is not checked for Nothing here, unlike the
                                         ' TwitterRequest branch.
-                                        sid = CType(msg, BELREDOR.Packet).Id
+                                        sid = msg.Id
                                         name = fromUser.Display_Name
                                         message = 5 & "^" & sid & "^" & body
                                         SendPushMessage(MobileKey, name, CType(msg, XElement).From.Bare, message, sid)
@@ -313,7 +313,7 @@ Public MustInherit Class PushNotificationConnection
                                 Case CAD.TwitterRequest
                                     Dim fromUser As MultiUser = CType(LSUserCollection.GetUser(CType(msg, XElement).From.Bare.ToString), MultiUser)
                                     If fromUser Is Nothing Then Exit Sub
-                                    sid = CType(msg, BELREDOR.Packet).Id
+                                    sid = msg.Id
                                     name = fromUser.Display_Name
                                     message = 7 & "^" & sid & "^" & body
                                     SendPushMessage(MobileKey, name, CType(msg, XElement).From.Bare, message, sid)
@@ -321,8 +321,8 @@ Public MustInherit Class PushNotificationConnection
                                 ' both message and additional message.
                                 Case CAD.AfterSendMessage
                                     'cmd return "<cmd type="4" mid="dbf8a339-f33b-4d92-b798-90cfcc2a521b" cmd="117" />" if it send to offline users
-                                    RemoveMessage(CType(msg, BELREDOR.Packet).Id)
-                                    message = 8 & "^" & CType(msg, BELREDOR.Packet).Id
+                                    RemoveMessage(msg.Id)
+                                    message = 8 & "^" & msg.Id
 
                                     SendPushMessage(message, -1, message, False)
                             End Select
@@ -376,7 +376,7 @@ Public MustInherit Class PushNotificationConnection
             Dim umsg As MultiUser = CType(LSUserCollection.GetUser(CType(msg, XElement).From.Bare.ToString), MultiUser)
             Dim code_str As String = CType(msg, Element).GetAttribute(ConstMessageHashValueForIphoneAttributeK)
 
-            sid = CType(msg, BELREDOR.Packet).Id
+            sid = msg.Id
             ' If the sender is unknown and not from a conference server, name reaches
             ' ConvertMessage as Nothing.
             If umsg IsNot Nothing Then

@@ -476,7 +476,7 @@ Public Class UnauthWebUser
             ' The code is sent as Base64 of its UTF-8 bytes. It is handled locally by AuthHandler,
             ' not sent through gCSCon. Errors are only logged.
             Dim b64Str As String = Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(code))
-            Dim el As New BELREDOR.Packet.Protocol.STREAM.Auth(STREAM.MechanismType.SECURID, b64Str)
+            Dim el As New BELREDOR.Packet.Protocol.STREAM.Auth(BELREDOR.Packet.Protocol.STREAM.MechanismType.SECURID, b64Str)
 
             el.SetAttribute("twowayauthcode", "1")
 
@@ -618,9 +618,8 @@ Public Class SelfHostStartup
     Public Sub Configuration(ByVal app As Global.Owin.IAppBuilder)
 
         'Necessary to allow cross domains
-        Dim hubConfig As HubConfiguration = New HubConfiguration With {
-            .EnableCrossDomain = True
-        }
+        Dim hubConfig As HubConfiguration = New HubConfiguration
+        app.UseCors(Microsoft.Owin.Cors.CorsOptions.AllowAll)
         app.MapHubs(hubConfig)
 
         ' Client files are served from the "Client" folder beside the assembly, at the site root.

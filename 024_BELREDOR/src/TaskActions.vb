@@ -20,7 +20,7 @@ Imports Newtonsoft.Json.Linq
 Partial Public Class TaskActions
 
     Public Shared Function Authorize(userid As Long, username As String, password As String) As String
-        Return APIAuthentication(GetPluginID(), userid, username, password)
+        Return CalendarActions.Authorize(GetPluginID(), userid, username, password)
     End Function
 
     Private Shared Function IsOUMEvent(source As String) As Boolean
@@ -180,7 +180,7 @@ Partial Public Class TaskActions
         Dim oldTInfo As BELREDOR.Plugin.TaskInfo = Nothing
         Dim taskname = String.Empty
         oldTInfo = CalendarActions.GetTaskDetails(pluginid, CLng(userid),
-                                                  Val(taskids), source, projectid)
+                                                  Val(taskids), source, projectid, 0)
         If oldTInfo IsNot Nothing AndAlso oldTInfo.TaskID > 0 Then
             projectid = oldTInfo.ProjectID
             source = oldTInfo.Source
@@ -716,7 +716,7 @@ Partial Public Class TaskActions
         Try
             Dim pluginID = GetPluginID(source)
             Dim foUsers As List(Of String)
-            foUsers = gICalendar.GetTaskAssigneeAndFollowers(0, String.Join(",", eventIDs), source)
+            foUsers = gICalendar.GetTaskAssigneeAndFollowers(0, String.Join(",", eventIDs), source, 0)
             If foUsers.Count > 0 Then
                 SyncPlugin(0, String.Join(";", PluginAction.ConvertFollowersToUsers(pluginID, 0, foUsers.ToArray())), source)
             End If

@@ -77,7 +77,7 @@ Public Class TaskController
             Dim assigneeID As Long = gLS.GetUserID(assignee)
             Dim taskRef As String = String.Empty
 
-            If taskid > 0 AndAlso Not CheckTaskExists(taskid) Then
+            If taskid > 0 AndAlso Not CalendarActions.CheckTaskExists(taskid) Then
                 oResponse.message = "Task does not exists!"
             End If
 
@@ -115,7 +115,7 @@ Public Class TaskController
                     followers = ConvertFollowersToSystemFollowers(followers.Split(","c))
                 End If
 
-                AddTask(0, taskid, taskname, UTCFormatDate(startdate).ToUniversalTime, UTCFormatDate(duedate).ToUniversalTime, 0, assigneeID, followers, 0, chatroomname, percentage, ConvertPriority(priority), description, 0, taskRef, "", "", "", "", 0, status, "", 0, "", False, "")
+                TaskActions.AddTask(0, taskid, taskname, UTCFormatDate(startdate).ToUniversalTime, UTCFormatDate(duedate).ToUniversalTime, 0, assigneeID, followers, 0, chatroomname, percentage, ConvertPriority(priority), description, 0, taskRef, "", "", "", "", 0, status, "", 0, "", False, "")
             End If
 
             If String.IsNullOrEmpty(oResponse.message) Then
@@ -158,14 +158,14 @@ Public Class TaskController
     Public Function Delete(ByVal id As Long) As System.Net.Http.HttpResponseMessage
         Dim oResponse = New WebApiResponse
         Try
-            If Not CheckTaskExists(id) Then
+            If Not CalendarActions.CheckTaskExists(id) Then
                 oResponse.message = "Task does not exists!"
             End If
 
             If oResponse.success Then
                 Dim groupChat As String = String.Empty
                 Dim groupID As Long = 0
-                DeleteTask(0L, id, groupChat, groupID, "")
+                TaskActions.DeleteTask(0L, id, groupChat, groupID, "")
             End If
         Catch ex As Exception
             oResponse.message = ex.Message

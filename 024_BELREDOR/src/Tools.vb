@@ -8,6 +8,6 @@ Public Class Tools
         ' Upper bound 3 gives four bytes, so each identifier carries 32 random bits.
         Dim rngBytes(3) As Byte
         rngProvider.GetBytes(rngBytes)
-        Return HexToString(rngBytes)
+        Return NSFunc.HexToString(rngBytes)
     End Function
 End Class

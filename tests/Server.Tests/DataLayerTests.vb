@@ -66,6 +66,9 @@ Public Class DataLayerTests
         Assert.Equal({"alice", "bob"}, users.Select(Function(u) u.LoginName).OrderBy(Function(n) n).ToArray())
         Assert.All(users, Sub(u) Assert.Equal("Sales", u.GroupName))
         Assert.True(db.CheckEmailExists("BOB@acme.test"))
+        ' The sync of an existing user counts the email only when another user has it.
+        Assert.False(db.CheckEmailExists("BOB", "bob@acme.test"))
+        Assert.True(db.CheckEmailExists("alice", "bob@acme.test"))
         ' Sign-in reads the user with the company it belongs to.
         Dim alice = db.GetUser("ALICE")
         Assert.Equal(companyID, alice.CompanyID)

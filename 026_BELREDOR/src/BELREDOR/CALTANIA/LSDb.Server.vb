@@ -315,6 +315,14 @@ Partial Public Class LSDb
         End Using
     End Function
 
+    ''' <summary>True when another user than loginName has this email.</summary>
+    Public Function CheckEmailExists(loginName As String, email As String) As Boolean
+        If String.IsNullOrEmpty(email) Then Return False
+        Using db As New JalriVia(_connectionString)
+            Return db.om_user_master.Any(Function(u) u.email.ToLower() = email.ToLower() AndAlso u.login_name.ToLower() <> loginName.ToLower())
+        End Using
+    End Function
+
     ''' <summary>
     ''' Saves the user and links it to its company; returns and sets the new UserID.
     ''' </summary>

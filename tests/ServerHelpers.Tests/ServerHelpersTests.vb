@@ -1,0 +1,98 @@
+Imports System.Data.Entity
+Imports System.Drawing
+Imports System.IO
+Imports BELREDOR.CALTANIA
+Imports Xunit
+
+Public Class ServerHelpersTests
+
+    <Fact>
+    Public Sub ChatLogTextKeepsLineBreaksAsHtml()
+        Assert.Equal("a<br />b<br />c", StringHelper.ReplaceNewlineToBROnly("a" & vbCrLf & "b" & vbLf & "c"))
+        ' Html given to the "Only" form keeps its spaces; plain text keeps the width of its runs of spaces.
+        Assert.Equal("<div id='s'>x  y</div>", StringHelper.ReplaceNewlineToBROnly("<div id='s'>x  y</div>"))
+        Assert.Equal("x&nbsp; y<br />z", StringHelper.ReplaceNewlineToBR("x  y" & vbCrLf & "z"))
+    End Sub
+
+    <Fact>
+    Public Sub EmotionSymbolsBecomeTheLogStyleSprites()
+        Assert.Equal("hi <span class='emotion e_smile'><img class='smile' title='Smile' /></span> (Y",
+                     Emotions.ReplaceEmotionSymbolToImage("hi :) (Y"))
+    End Sub
+
+    <Fact>
+    Public Sub ProfilePhotoIsSavedSmallWithItsAspectRatio()
+        Dim dir As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        Try
+            Dim src As String = Path.Combine(dir, "p.png")
+            Using bmp As New Bitmap(200, 100)
+                bmp.Save(src, Imaging.ImageFormat.Png)
+            End Using
+            Dim small As String = Path.Combine(dir, "Small", "p.jpg")
+            ImageHandler.Resize(src, 38, 38, small)
+            Using img = Image.FromFile(small)
+                Assert.Equal(38, img.Width)
+                Assert.Equal(19, img.Height)
+            End Using
+            Dim w As Integer = 400, h As Integer = 400
+            ImageHandler.GetAvgSize(src, w, h)
+            Assert.Equal({200, 100}, {w, h})
+        Finally
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub OfflineFilesRespectTheSizeLimitAndEmptyFoldersGo()
+        gFileSizeLimit = 0
+        Assert.False(Actions.IsExceedFileSizeLimit(Long.MaxValue))
+        gFileSizeLimit = 100
+        Assert.False(Actions.IsExceedFileSizeLimit(100))
+        Assert.True(Actions.IsExceedFileSizeLimit(101))
+
+        Dim root As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(Path.Combine(root, "1", "7", "File"))
+        Directory.CreateDirectory(Path.Combine(root, "1", "8"))
+        File.WriteAllText(Path.Combine(root, "1", "8", "m.csv"), "x")
+        gOFFLINEPATH = root
+        Try
+            Actions.DeleteEmptyOfflineMessagesDirectory()
+            Assert.False(Directory.Exists(Path.Combine(root, "1", "7")))
+            Assert.True(File.Exists(Path.Combine(root, "1", "8", "m.csv")))
+            Assert.True(Directory.Exists(root))
+        Finally
+            Directory.Delete(root, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub PastDaysOfStatusHistoryMoveFromTheDatabaseToTheDailyCsv()
+        Dim dir As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        Dim cwd As String = Environment.CurrentDirectory
+        Environment.CurrentDirectory = dir
+        Try
+            Database.SetInitializer(Of Entity.JalriVia)(New Provider.SQLiteCreateTablesIfNotExist(Of Entity.JalriVia))
+            Dim cs As String = MainListener.ConnectionString(ServerDatabaseType.SQLITE)
+            Assert.True(LSDb.TestConnection(ServerDatabaseType.SQLITE, cs))
+            gLS = New LSDb(cs)
+            Dim yesterday As Date = Now.Date.AddDays(-1).AddHours(10)
+            gLS.AddUserStatus(New DTO.UserStatus With {.UserID = 5, .Status = "away, busy", .StatusDate = yesterday.ToUniversalTime(), .DeviceID = "d1"})
+            gLS.AddUserStatus(New DTO.UserStatus With {.UserID = 5, .Status = "online", .StatusDate = Now.ToUniversalTime()})
+            gLS.AddUserStatusFromFile()
+
+            DeleteStatusHelper.DeleteUserStatus()
+
+            Dim archived = ReportActions.ReadStatusHistory(Path.Combine(dir, "StatusHistory", yesterday.ToString("yyyyMMdd") & ".csv"), False, False)
+            Assert.Equal(1, archived.Count)
+            Assert.Equal("away, busy", archived(0).Status)
+            Assert.Equal(yesterday, archived(0).StatusDate.Value)
+            ' Today's status stays in the database.
+            Dim left = gLS.GetUserStatus(5, Now.Date.AddDays(-3).ToUniversalTime(), Now.AddDays(1).ToUniversalTime())
+            Assert.Equal({"online"}, left.Select(Function(s) s.Status).ToArray())
+        Finally
+            Environment.CurrentDirectory = cwd
+        End Try
+    End Sub
+End Class
