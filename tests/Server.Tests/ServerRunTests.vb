@@ -62,7 +62,7 @@ Public Class ServerRunTests
     End Sub
 
     ''' <summary>Signs in through 017's client; returns it once signed in, with the messages it receives.</summary>
-    Private Shared Function SignIn(user As String, password As String, Optional received As BlockingCollection(Of BELREDOR.Packet.protocol.client.Message) = Nothing) As XMPPClient
+    Friend Shared Function SignIn(user As String, password As String, Optional received As BlockingCollection(Of BELREDOR.Packet.protocol.client.Message) = Nothing) As XMPPClient
         Dim client As New XMPPClient With {.ServerIPs = "127.0.0.1:14120", .Username = user, .Password = password}
         Dim done As New Threading.ManualResetEventSlim()
         Dim failure As String = Nothing
@@ -94,11 +94,11 @@ Public Class ServerRunTests
     ''' A user of a company, made the way a directory sign-in makes one (LSDb.CreateCompanyAndUser), with a password
     ''' set as the Web API sets it. (The default admin belongs to no company, and Login_Process needs one.)
     ''' </summary>
-    Private Function CompanyUser(name As String) As String
+    Friend Function CompanyUser(name As String, Optional company As String = "Acme") As String
         Dim db As New LSDb(LSDb.SQLiteConnectionString(Path.Combine(_server.Folder, "DraleZa.db3")))
         If db.GetUser(name) Is Nothing Then
             Dim create = GetType(LSDb).GetMethod("CreateCompanyAndUser", BindingFlags.NonPublic Or BindingFlags.Instance)
-            Assert.True(CBool(create.Invoke(db, New Object() {name, "Acme", "Sales", name & "@acme.test"})))
+            Assert.True(CBool(create.Invoke(db, New Object() {name, company, "Sales", name & "@acme.test"})))
             db.UpdatePassword(db.GetUser(name).UserID, name & "-pw")
         End If
         Return name
