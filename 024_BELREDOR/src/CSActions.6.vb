@@ -108,7 +108,7 @@ Partial Public Class CSActions
             sN = ls.Count - 1
             For i As Short = 0 To sN
                 lsuser = ls(i)
-                jId = CreateJID(IIf(String.IsNullOrEmpty(lsuser.UserKey), lsuser.UserID, lsuser.UserKey), "om")
+                jId = CreateJID(CStr(IIf(String.IsNullOrEmpty(lsuser.UserKey), lsuser.UserID, lsuser.UserKey)), "om")
                 iq.Pubsub.subscriptions.AddSubscription(New Subscriber() With {.Jid = jId})
             Next
             user.Send(iq.ToResult)

@@ -70,7 +70,7 @@ Partial Public Class CSActions
       For Each sUs As DTO.User In tmpList
         Dim s As New BELREDOR.Packet.protocol.iq.RosterItem With {.Name = sUs.DisplayName, .Subscription = BELREDOR.Packet.protocol.iq.SubscriptionType.both}
         ' Falls back to UserID when the user has no UserKey.
-        s.Jid = CreateJID(IIf(String.IsNullOrEmpty(sUs.UserKey), sUs.UserID, sUs.UserKey), "om")
+        s.Jid = CreateJID(CStr(IIf(String.IsNullOrEmpty(sUs.UserKey), sUs.UserID, sUs.UserKey)), "om")
         s.AddGroup(sUs.GroupName)
         If sUs.UserPhoto IsNot Nothing AndAlso Not String.IsNullOrEmpty(sUs.UserPhoto.PhotoKey) Then s.SetAttribute("pk", sUs.UserPhoto.PhotoKey)
         roster.Query.AddChild(s)

@@ -173,7 +173,7 @@ Partial Public Class CSActions
 
                     ' The JID uses the user key when one is set, otherwise the numeric user ID,
                     ' always in the "om" domain.
-                    Dim olJID As Jid = CreateJID(IIf(String.IsNullOrEmpty(_user.UserKey), _user.UserID, _user.UserKey), "om")
+                    Dim olJID As Jid = CreateJID(CStr(IIf(String.IsNullOrEmpty(_user.UserKey), _user.UserID, _user.UserKey)), "om")
 
                     Dim item As BELREDOR.Packet.protocol.iq.RosterItem
                     If _add Then
@@ -449,7 +449,7 @@ Partial Public Class CSActions
                     If gOnlineUser.IsOfflineUser(olUser, _user) AndAlso (_user.PushNotifications Is Nothing OrElse Not IsValidRegisterKey(_user.UserID, _user.PushNotifications)) Then 'offline
                         Continue For
                     End If
-                    data.AppendFormat("{0}{1}", CreateJID(IIf(String.IsNullOrEmpty(_user.UserKey), _user.UserID, _user.UserKey), "om").ToString(), "^")
+                    data.AppendFormat("{0}{1}", CreateJID(CStr(IIf(String.IsNullOrEmpty(_user.UserKey), _user.UserID, _user.UserKey)), "om").ToString(), "^")
                     Dim stt As String = gOnlineUser.GetOnlineUserStatus(olUser, _user) 'online status
                     If Not String.IsNullOrEmpty(stt) Then
                         data.Append(stt)

@@ -135,7 +135,7 @@ Partial Public Class LSDb
 
     Public Function GetAPICount() As Long
         Using db As New JalriVia(_connectionString)
-            Return db.om_api.LongCount()
+            Return db.om_api.Count()
         End Using
     End Function
 
