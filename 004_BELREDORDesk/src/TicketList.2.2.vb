@@ -282,47 +282,6 @@ Partial Public Class TicketList
     ''' <summary>
     ''' ChangeLanguage
     ''' </summary>
-    Private Sub ChangeLanguage()
-        Try
-
-            ' With no languages loaded, every label keeps its designer text.
-            If DeskModule.PLUGIN_HOST.LanguageCount() = 0 Then
-                Exit Sub
-            End If
-            lblOpen.Text = ChangeLanguageForText("Open")
-            lblPending.Text = ChangeLanguageForText("Pending")
-            lblProgress.Text = ChangeLanguageForText("Progress")
-            ' The "@" prefix is added outside the translated text.
-            lblMentions.Text = "@" + ChangeLanguageForText("@mentions")
-            lblClosed.Text = ChangeLanguageForText("Closed")
-            lblSpam.Text = ChangeLanguageForText("Spam")
-            lblTrash.Text = ChangeLanguageForText("Trash")
-            lblDepartment.Text = ChangeLanguageForText("All")
-            mnuOpenInNewTab.Text = ChangeLanguageForText("Open In new Tab")
-            mnuOpenInBrowser.Text = ChangeLanguageForText("Open In Browser")
-            mnuNewTicket.Text = ChangeLanguageForText("New Ticket")
-            mnuNewTicketInList.Text = ChangeLanguageForText("New Ticket")
-            mnuRefresh.Text = ChangeLanguageForText("Refresh")
-            mnuTicketSignout.Text = ChangeLanguageForText("Signout")
-            mnuTicketSignin.Text = ChangeLanguageForText("Login as Operator")
-            mnuPending.Text = ChangeLanguageForText("Pending")
-            mnuProgress.Text = ChangeLanguageForText("Progress")
-            mnuAll.Text = ChangeLanguageForText("All")
-            mnuMyTickets.Text = ChangeLanguageForText("My Ticket")
-            mnuMentions.Text = "@" + ChangeLanguageForText("mentions")
-            mnuClosed.Text = ChangeLanguageForText("Closed")
-            mnuSpam.Text = ChangeLanguageForText("Spam")
-            mnuTrash.Text = ChangeLanguageForText("Trash")
-            lblTitle.Text = ChangeLanguageForText("Desk")
-            mnuSignout.Text = ChangeLanguageForText("Signout")
-            lblSubTitle.Text = ChangeLanguageForText("Ticket History")
-            ' " !" is appended after translation.
-            lblNoTicket.Text = ChangeLanguageForText("Empty") + " !"
-        Catch ex As Exception
-            Func.LogData(ex)
-        End Try
-
-    End Sub
 #End Region
 
 End Class

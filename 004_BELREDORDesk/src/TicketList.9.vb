@@ -49,10 +49,15 @@ Partial Public Class TicketList
     ''' <summary>Moved from TicketList.2.2.vb (the older version, left out of the build).</summary>
     Private Sub ChangeLanguage()
         Try
-            If DeskModule.PLUGIN_HOST Is Nothing OrElse DeskModule.PLUGIN_HOST.LanguageCount() = 0 Then Exit Sub
+
+            ' With no languages loaded, every label keeps its designer text.
+            If DeskModule.PLUGIN_HOST.LanguageCount() = 0 Then
+                Exit Sub
+            End If
             lblOpen.Text = ChangeLanguageForText("Open")
             lblPending.Text = ChangeLanguageForText("Pending")
             lblProgress.Text = ChangeLanguageForText("Progress")
+            ' The "@" prefix is added outside the translated text.
             lblMentions.Text = "@" + ChangeLanguageForText("@mentions")
             lblClosed.Text = ChangeLanguageForText("Closed")
             lblSpam.Text = ChangeLanguageForText("Spam")
@@ -76,10 +81,12 @@ Partial Public Class TicketList
             lblTitle.Text = ChangeLanguageForText("Desk")
             mnuSignout.Text = ChangeLanguageForText("Signout")
             lblSubTitle.Text = ChangeLanguageForText("Ticket History")
+            ' " !" is appended after translation.
             lblNoTicket.Text = ChangeLanguageForText("Empty") + " !"
         Catch ex As Exception
             Func.LogData(ex)
         End Try
+
     End Sub
 #End Region
 
