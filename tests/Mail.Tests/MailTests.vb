@@ -1,6 +1,3 @@
-Imports System.Collections.Concurrent
-Imports System.Net
-Imports System.Net.Sockets
 Imports System.Threading
 Imports BELREDOR.Host
 Imports BELREDOR.Mail
@@ -15,16 +12,12 @@ Public Class MailTests
     Implements IDisposable
 
     Private ReadOnly _dir As String = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())
-    Private ReadOnly _listener As New TcpListener(IPAddress.Loopback, 0)
-    Private ReadOnly _received As New BlockingCollection(Of Node)
+    Private ReadOnly _server As New PlayedServer With {.Pump = Function(done) Pump(done, 40000)}
     Private ReadOnly _host As New PluginHost
     Private ReadOnly _module As New MailModule
-    Private _tcp As TcpClient
-    Private _net As NetworkStream
 
     Public Sub New()
         IO.Directory.CreateDirectory(_dir)
-        _listener.Start()
         ' The main window: received elements reach the module on this (the test's) thread, as in the program.
         _host.MainForm = New Form()
         Assert.NotEqual(IntPtr.Zero, _host.MainForm.Handle)
@@ -32,7 +25,9 @@ Public Class MailTests
         _module.Init(_dir, IO.Path.Combine(_dir, "om.db"), IO.Path.Combine(_dir, "omlog.db"), _dir, True, True, IO.Path.Combine(_dir, "Temp"), True)
         _host.Plugins.Add(New PluginHost.LoadedPlugin With {.Names = {"Mail"}, .Module = _module, .Assembly = GetType(MailModule).Assembly,
                           .ListClassName = Plugin.PluginListClassNames.MAIL, .DetailClassName = Plugin.PluginDetailClassNames.MAIL})
-        SignIn()
+        _server.SignIn(_host)
+        _server.Answer("<query xmlns=""jabber:iq:roster""><item jid=""9@srv"" name=""bob"" subscription=""both""><group>Sales</group></item></query>")
+        Assert.True(SpinWait.SpinUntil(Function() _host.GetUserList().Count = 1, 10000), "no users")
         ' The mail store is 018's (DBHelper), kept in this test's folder as the program keeps it in its own.
         Dim files As New BELREDOR.File.Settings(_host.Client, Nothing, 0, _dir, IO.Path.Combine(_dir, "om.db"), IO.Path.Combine(_dir, "omlog.db"),
                                                IO.Path.Combine(_dir, "Temp"), New Version(2, 0, 70), _dir)
@@ -40,76 +35,8 @@ Public Class MailTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         _host.Client.CloseConnection()
-        _tcp?.Close()
-        _listener.Stop()
+        _server.Dispose()
     End Sub
-
-    Private Sub Send(xml As String)
-        Dim b As Byte() = Text.Encoding.UTF8.GetBytes(xml)
-        _net.Write(b, 0, b.Length)
-    End Sub
-
-    ''' <summary>The next element the client sends; the program's timers (the mail queue) go on meanwhile.</summary>
-    Private Function NextNode() As Node
-        Dim n As Node = Nothing
-        Assert.True(Pump(Function() _received.TryTake(n, 20), 40000), "the client sent nothing")
-        Return n
-    End Function
-
-    Private Sub Answer(payload As String)
-        Dim iq As IQ
-        Do
-            iq = TryCast(NextNode(), IQ)
-        Loop While iq Is Nothing
-        Send(String.Format("<iq type=""result"" id=""{0}"">{1}</iq>", iq.Id, payload))
-    End Sub
-
-    Private Sub SendHeader(features As String)
-        NextNode()
-        Send("<stream:stream xmlns=""jabber:client"" xmlns:stream=""http://etherx.jabber.org/streams"" from=""srv"" id=""s1"">" &
-             "<stream:features>" & features & "</stream:features>")
-    End Sub
-
-    Private Sub SignIn()
-        Dim port = CType(_listener.LocalEndpoint, IPEndPoint).Port
-        Dim signIn = Threading.Tasks.Task.Run(Function() _host.SignIn("127.0.0.1", port, "ann", "pw"))
-        _tcp = _listener.AcceptTcpClient()
-        _net = _tcp.GetStream()
-        Dim parser As New PacketStream()
-        AddHandler parser.OnStreamStart, Sub(s, e) _received.Add(e)
-        AddHandler parser.OnStreamElement, Sub(s, e) _received.Add(e)
-        Dim reader As New Thread(Sub()
-                                     Dim buf(4095) As Byte
-                                     Try
-                                         Dim n As Integer = _net.Read(buf, 0, buf.Length)
-                                         While n > 0
-                                             parser.Push(buf, 0, n)
-                                             n = _net.Read(buf, 0, buf.Length)
-                                         End While
-                                     Catch ex As Exception
-                                     End Try
-                                 End Sub) With {.IsBackground = True}
-        reader.Start()
-        SendHeader("<mechanisms xmlns=""urn:ietf:params:xml:ns:xmpp-sasl""><mechanism>CUSTOM-AUTH</mechanism></mechanisms>")
-        NextNode()
-        Send("<success xmlns=""urn:ietf:params:xml:ns:xmpp-sasl"" Detail=""1^7^ann^0^Ann Smith""/>")
-        SendHeader("<bind xmlns=""urn:ietf:params:xml:ns:xmpp-bind""/>")
-        Answer("<bind xmlns=""urn:ietf:params:xml:ns:xmpp-bind""><jid>7@srv/om</jid></bind>")
-        Answer("")
-        Answer("<query xmlns=""http://jabber.org/protocol/disco#items""/>")
-        Assert.True(signIn.Wait(20000), "sign-in did not end")
-        Assert.Null(signIn.Result)
-        Answer("<query xmlns=""jabber:iq:roster""><item jid=""9@srv"" name=""bob"" subscription=""both""><group>Sales</group></item></query>")
-        Assert.True(SpinWait.SpinUntil(Function() _host.GetUserList().Count = 1, 10000), "no users")
-    End Sub
-
-    ''' <summary>The next message the client sends with this cmd.</summary>
-    Private Function NextMessage(cmd As String) As Message
-        Do
-            Dim m = TryCast(NextNode(), Message)
-            If m IsNot Nothing AndAlso m.GetAttribute("cmd") = cmd Then Return m
-        Loop
-    End Function
 
     Private Shared Function Pump(done As Func(Of Boolean), Optional timeout As Integer = 10000) As Boolean
         Return SpinWait.SpinUntil(Function()
@@ -125,7 +52,7 @@ Public Class MailTests
     ''' <summary>bob's mail M1 as the server hands it on, stored and listed by the module.</summary>
     Private Function ReceiveMail(list As frmMail) As DataGridView
         Dim grid = CType(list.Controls.Find("dgvMailInbox", True).Single(), DataGridView)
-        Send("<message from=""9@srv/om"" to=""7@srv/om"" type=""chat"" id=""x1"" cmd=""8"" messageid=""M1"" mail="""" " &
+        _server.Send("<message from=""9@srv/om"" to=""7@srv/om"" type=""chat"" id=""x1"" cmd=""8"" messageid=""M1"" mail="""" " &
              "mdate=""" & UTCFormatDate(New Date(2026, 12, 1, 9, 30, 0)) & """ sub=""Budget"" toname=""ann;"" pry=""L"" ft=""Segoe UI|10"" files="""">" &
              "<body>Please check the budget.</body></message>")
         Assert.True(Pump(Function() grid.RowCount = 1), "the mail was not listed")
@@ -147,7 +74,7 @@ Public Class MailTests
         item.Name = "plan.txt"
         ClickLabel(frm.lblSend)
 
-        Dim m = NextMessage("8")
+        Dim m = _server.NextMessage("8")
         Assert.Equal("The plan is attached.", m.Body)
         Assert.Equal("plan.txt;", m.GetAttribute("files"))
         Assert.Equal("Plan", m.GetAttribute("sub"))
