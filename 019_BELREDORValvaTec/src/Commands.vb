@@ -116,10 +116,13 @@ Public Class Commands
         RDOTR = 1098
         REGISTER_EVENT_USER = 1099
         DriveFileAction = 124
-        REMOTE_SCREEN_REQUEST_ACCEPT = 1100
+        ' A remote server's test sign-in ("RST") is answered with REMOTE_SCREEN_REQUEST_ACCEPT, which the client
+        ' listener reads as LoginSuccessToUser; a server link ("RS") with REMOTE_SCREEN_RESPONSE, read as
+        ' ServerSwitchOver (CSConnection.RemoteServerLogin): the same values under two names.
+        REMOTE_SCREEN_REQUEST_ACCEPT = LoginSuccessToUser
         DeleteDriveFile = 127
         DriveFileMove = 130
-        REMOTE_SCREEN_RESPONSE = 1101
+        REMOTE_SCREEN_RESPONSE = ServerSwitchOver
         REMOVE_USER_CHATROOM = 1102
         REQUEST_CHAT_STATUS = 1103
         REQUEST_SYNC_NOTES = 1104

@@ -93,7 +93,7 @@ Public Class MainListener
 
     ''' <summary>
     ''' Lists the server plug-ins in the Plugins folder and starts each one's module (IModule.Init)
-    ''' with the server's host.
+    ''' with the server's host, and its chat module (IChatModule.Init) with the host as its service host.
     ''' </summary>
     Public Shared Sub LoadPlugins(pluginPath As String)
         gOutputPlugins = New BELREDOR.Plugin.PluginList()
@@ -106,6 +106,8 @@ Public Class MainListener
             End If
             Dim iModule = TryCast(BELREDOR.PluginService.PluginServices.CreateInstance(p.AssemblyPath, p.IModuleClassName), BELREDOR.Plugin.IModule)
             If iModule IsNot Nothing Then PluginAction.AddModule(p.AssemblyPath, iModule, details)
+            Dim chat = TryCast(BELREDOR.PluginService.PluginServices.CreateInstance(p.AssemblyPath, p.IChatModuleClassName), BELREDOR.Plugin.IChatModule)
+            If chat IsNot Nothing Then PluginAction.AddChatModule(p.AssemblyPath, chat)
         Next
     End Sub
 

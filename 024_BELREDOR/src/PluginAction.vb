@@ -34,6 +34,17 @@ Public Class PluginAction
         Return pluginID
     End Function
 
+    ''' <summary>
+    ''' Starts a plug-in's chat module with the server as its service host; what the plug-in's users
+    ''' receive reaches its OnReceived (PluginMessageGrabber).
+    ''' </summary>
+    Public Shared Sub AddChatModule(assemblyPath As String, chat As IChatModule)
+        Dim pluginID As String = GetPluginID(IO.Path.GetFileNameWithoutExtension(assemblyPath))
+        chat.Init(ServerPluginHost.Instance, pluginID)
+        ChatModules(pluginID) = chat
+        PluginMessageGrabber.Add(pluginID, BELREDOR.PluginService.PluginServices.GetMethod(chat, "OnReceived"))
+    End Sub
+
     Public Shared Function GetModule(pluginID As String) As IModule
         Dim m As IModule = Nothing
         _modules.TryGetValue(pluginID, m)
