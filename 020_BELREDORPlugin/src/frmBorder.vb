@@ -23,11 +23,6 @@ Public Class frmBorder
         FormBorderStyle = FormBorderStyle.None
     End Sub
 
-    Protected Overrides Sub OnTextChanged(e As EventArgs)
-        lblTitle.Text = Text
-        MyBase.OnTextChanged(e)
-    End Sub
-
     Private Sub lblClose_Click(sender As Object, e As EventArgs) Handles lblClose.Click
         Close()
     End Sub

@@ -345,6 +345,8 @@ Public Class PluginHost
         _details.Remove(oldKey)
         _details(newKey) = frm
         frm.Text = title
+        ' A detail window stands on its own here: its title bar is its tab.
+        If TypeOf frm Is Plugin.frmBorder Then CType(frm, Plugin.frmBorder).lblTitle.Text = title
     End Sub
     ' Detail windows stand on their own here (GetDefaultView is False), so there are no tabs to mark or move between.
     Public Sub ChangeTabImage(key As String, img As Image) Implements Plugin.IPluginHost.ChangeTabImage

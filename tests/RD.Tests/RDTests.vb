@@ -34,7 +34,7 @@ Public Class RDTests
         Return tt
     End Function
 
-    Private Shared Function WaitFor(cond As Func(Of Boolean), Optional ms As Integer = 3000) As Boolean
+    Friend Shared Function WaitFor(cond As Func(Of Boolean), Optional ms As Integer = 3000) As Boolean
         Dim until = Now.AddMilliseconds(ms)
         Do Until cond()
             If Now > until Then Return False
@@ -48,7 +48,7 @@ Public Class RDTests
         Return frm.Controls.Find(name, True)(0)
     End Function
 
-    Private Shared Sub Click(frm As Form, name As String)
+    Friend Shared Sub Click(frm As Form, name As String)
         GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Part(frm, name), {EventArgs.Empty})
     End Sub
 
@@ -59,6 +59,7 @@ Public Class RDTests
         Videochataccess = True
         Dim frm As New frmVideoChat(_alice, bobID, "bob")
         frm.Show()
+        Assert.Equal("bob - Video Call", frm.lblTitle.Text)
 
         ' Alice's own camera, then Bob's video: the call shows Bob with Alice's inset.
         _alice.InsertVideoCaptureFrame(New Bitmap(8, 6))

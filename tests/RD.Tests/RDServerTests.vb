@@ -1,0 +1,94 @@
+Imports System.Collections.Concurrent
+Imports System.Threading
+Imports BELREDOR.Host
+Imports BELREDOR.Packet
+Imports BELREDOR.Packet.protocol.client
+Imports BELREDOR.RD
+Imports BELREDOR.ValvaTec.Commands
+Imports Xunit
+
+''' <summary>A call between two client programs (030's host) signed in to the server program. The chat window that
+''' starts and answers calls is not in the repo: the test plays it for the call's messages (cmd STOVOICE, key K; R=1
+''' rings, A accepts, C ends), which the server relays and keeps as ringing calls; 006's windows show the call.</summary>
+Public Class RDServerTests
+    Implements IClassFixture(Of ServerProcess)
+
+    Private ReadOnly _users As ServerRunTests
+
+    Public Sub New(server As ServerProcess)
+        SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
+        _users = New ServerRunTests(server)
+    End Sub
+
+    Private Function SignIn(name As String, inbox As BlockingCollection(Of Message)) As PluginHost
+        Dim host As New PluginHost
+        AddHandler host.Client.OnMessage, Sub(s, m) If m.HasAttribute("cmd") Then inbox.Add(m)
+        Assert.Null(host.SignIn("127.0.0.1", 14120, _users.CompanyUser(name), name & "-pw"))
+        Return host
+    End Function
+
+    Private Shared Function Voice(toJid As Jid, key As String, state As String) As Message
+        Dim m As New Message With {.Type = MessageType.data, .To = toJid}
+        m.SetAttribute("mt", CInt(CTF.logger))
+        m.SetAttribute("cmd", CInt(CAD.STOVOICE))
+        m.SetAttribute("K", key)
+        m.SetAttribute(state, "1")
+        Return m
+    End Function
+
+    Private Shared Function Take(inbox As BlockingCollection(Of Message), cmd As CAD) As Message
+        Dim m As Message = Nothing
+        Do
+            Assert.True(inbox.TryTake(m, 30000), "nothing came with cmd " & cmd.ToString())
+        Loop Until m.GetAttribute("cmd") = CInt(cmd).ToString()
+        Return m
+    End Function
+
+    ''' <summary>The calls ringing at the user, as the server lists them ("from|key|chatroom").</summary>
+    Private Shared Function Ringing(host As PluginHost, inbox As BlockingCollection(Of Message)) As String
+        Dim m As New Message With {.Type = MessageType.data, .To = host.CurrentUser.JKey}
+        m.SetAttribute("mt", CInt(CTF.OtherProcess))
+        m.SetAttribute("cmd", CInt(CAD.RequestActiveVoiceCalls))
+        host.SendMessage(m)
+        Return Take(inbox, CAD.RequestActiveVoiceCalls).Body
+    End Function
+
+    <Fact>
+    Public Sub ACallRingsAtTheOtherUserThroughTheServerIsAcceptedAndEnded()
+        Dim annIn As New BlockingCollection(Of Message), benIn As New BlockingCollection(Of Message)
+        Dim ann = SignIn("ann", annIn), ben = SignIn("ben", benIn)
+        ' Ann calls Ben: the call rings at Ben, and the server lists it for him until he answers.
+        ann.SendMessage(Voice(ben.CurrentUser.JKey, "c1", "R"))
+        Dim ring = Take(benIn, CAD.STOVOICE)
+        Assert.Equal(ann.CurrentUser.JKey.Bare, ring.From.Bare)
+        Assert.Equal(ring.From.Bare & "|c1|0", Ringing(ben, benIn))
+
+        ' Ben takes it: his call toolbar shows; his answer reaches Ann, who opens the video window on his TeamTalk user.
+        Using annTT As New BearWare.TeamTalk5Pro(False), benTT As New BearWare.TeamTalk5Pro(False)
+            For Each tt In {annTT, benTT}
+                tt.Connect("127.0.0.1", 10333, 10333, 0, 0, False)
+                tt.DoLogin("x", "x", "")
+                tt.DoJoinChannelByID(1, "")
+            Next
+            Dim icon As New frmVideoIcon(ring.From.Bare, False, isvoicechat:=True)
+            Dim ended As Boolean
+            AddHandler icon.EndVoiceCall, Sub() ended = True
+            ben.SendMessage(Voice(ring.From, "c1", "A"))
+            Assert.True(Take(annIn, CAD.STOVOICE).HasAttribute("A"))
+            Assert.Equal("", Ringing(ben, benIn))
+            annTT.DoSubscribe(benTT.GetMyUserID(), BearWare.Subscription.SUBSCRIBE_VIDEOCAPTURE)
+            Dim video As New frmVideoChat(annTT, benTT.GetMyUserID(), "ben")
+            video.Show()
+
+            ' Ann hangs up: her window closes once TeamTalk confirms, and her end reaches Ben, whose toolbar ends the call.
+            video.Close()
+            Assert.True(RDTests.WaitFor(Function() video.IsDisposed))
+            ann.SendMessage(Voice(ben.CurrentUser.JKey, "c1", "C"))
+            Assert.True(Take(benIn, CAD.STOVOICE).HasAttribute("C"))
+            RDTests.Click(icon, "picclosevideo")
+            Assert.True(ended AndAlso icon.IsDisposed)
+        End Using
+        ann.SignOff()
+        ben.SignOff()
+    End Sub
+End Class
