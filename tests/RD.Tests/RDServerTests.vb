@@ -13,17 +13,26 @@ Imports Xunit
 Public Class RDServerTests
     Implements IClassFixture(Of ServerProcess)
 
-    Private ReadOnly _users As ServerRunTests
-
     Public Sub New(server As ServerProcess)
         SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
-        _users = New ServerRunTests(server)
+        ' The server's data layer (026) and the client's (012) each register their own EF configuration, and EF takes
+        ' one per AppDomain: the users are made in a domain of their own, as the server makes them in its process.
+        Dim d = AppDomain.CreateDomain("server data", Nothing, AppDomain.CurrentDomain.SetupInformation)
+        d.SetData("folder", server.Folder)
+        d.DoCallBack(AddressOf MakeUsers)
+        AppDomain.Unload(d)
+    End Sub
+
+    Private Shared Sub MakeUsers()
+        For Each name In {"ann", "ben"}
+            ServerRunTests.CompanyUser(CStr(AppDomain.CurrentDomain.GetData("folder")), name, "Acme")
+        Next
     End Sub
 
     Private Function SignIn(name As String, inbox As BlockingCollection(Of Message)) As PluginHost
         Dim host As New PluginHost
         AddHandler host.Client.OnMessage, Sub(s, m) If m.HasAttribute("cmd") Then inbox.Add(m)
-        Assert.Null(host.SignIn("127.0.0.1", 14120, _users.CompanyUser(name), name & "-pw"))
+        Assert.Null(host.SignIn("127.0.0.1", 14120, name, name & "-pw"))
         Return host
     End Function
 

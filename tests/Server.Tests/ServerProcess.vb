@@ -64,7 +64,11 @@ Partial Public Class ServerRunTests
     ''' set as the Web API sets it. (The default admin belongs to no company, and Login_Process needs one.)
     ''' </summary>
     Friend Function CompanyUser(name As String, Optional company As String = "Acme") As String
-        Dim db As New LSDb(LSDb.SQLiteConnectionString(Path.Combine(_server.Folder, "DraleZa.db3")))
+        Return CompanyUser(_server.Folder, name, company)
+    End Function
+
+    Friend Shared Function CompanyUser(serverFolder As String, name As String, company As String) As String
+        Dim db As New LSDb(LSDb.SQLiteConnectionString(Path.Combine(serverFolder, "DraleZa.db3")))
         If db.GetUser(name) Is Nothing Then
             Dim create = GetType(LSDb).GetMethod("CreateCompanyAndUser", BindingFlags.NonPublic Or BindingFlags.Instance)
             Assert.True(CBool(create.Invoke(db, New Object() {name, company, "Sales", name & "@acme.test"})))
