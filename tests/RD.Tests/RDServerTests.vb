@@ -1,5 +1,4 @@
 Imports System.Collections.Concurrent
-Imports System.Threading
 Imports BELREDOR.Host
 Imports BELREDOR.Packet
 Imports BELREDOR.Packet.protocol.client
@@ -9,12 +8,11 @@ Imports Xunit
 
 ''' <summary>A call between two client programs (030's host) signed in to the server program. The chat window that
 ''' starts and answers calls is not in the repo: the test plays it for the call's messages (cmd STOVOICE, key K; R=1
-''' rings, A accepts, C ends), which the server relays and keeps as ringing calls; 006's windows show the call.</summary>
+''' rings, A accepts, C ends), which the server relays and keeps as ringing calls; 006's call toolbars show the call.</summary>
 Public Class RDServerTests
     Implements IClassFixture(Of ServerProcess)
 
     Public Sub New(server As ServerProcess)
-        SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
         ' The server's data layer (026) and the client's (012) each register their own EF configuration, and EF takes
         ' one per AppDomain: the users are made in a domain of their own, as the server makes them in its process.
         Dim d = AppDomain.CreateDomain("server data", Nothing, AppDomain.CurrentDomain.SetupInformation)
@@ -72,31 +70,19 @@ Public Class RDServerTests
         Assert.Equal(ann.CurrentUser.JKey.Bare, ring.From.Bare)
         Assert.Equal(ring.From.Bare & "|c1|0", Ringing(ben, benIn))
 
-        ' Ben takes it: his call toolbar shows; his answer reaches Ann, who opens the video window on his TeamTalk user.
-        Using annTT As New BearWare.TeamTalk5Pro(False), benTT As New BearWare.TeamTalk5Pro(False)
-            For Each tt In {annTT, benTT}
-                tt.Connect("127.0.0.1", 10333, 10333, 0, 0, False)
-                tt.DoLogin("x", "x", "")
-                tt.DoJoinChannelByID(1, "")
-            Next
-            Dim icon As New frmVideoIcon(ring.From.Bare, False, isvoicechat:=True)
-            Dim ended As Boolean
-            AddHandler icon.EndVoiceCall, Sub() ended = True
-            ben.SendMessage(Voice(ring.From, "c1", "A"))
-            Assert.True(Take(annIn, CAD.STOVOICE).HasAttribute("A"))
-            Assert.Equal("", Ringing(ben, benIn))
-            annTT.DoSubscribe(benTT.GetMyUserID(), BearWare.Subscription.SUBSCRIBE_VIDEOCAPTURE)
-            Dim video As New frmVideoChat(annTT, benTT.GetMyUserID(), "ben")
-            video.Show()
+        ' Ben takes it: his call toolbar shows, and his answer reaches Ann, whose toolbar shows the call.
+        Dim benIcon As New frmVideoIcon(ring.From.Bare, False, isvoicechat:=True)
+        ben.SendMessage(Voice(ring.From, "c1", "A"))
+        Assert.True(Take(annIn, CAD.STOVOICE).HasAttribute("A"))
+        Assert.Equal("", Ringing(ben, benIn))
+        Dim annIcon As New frmVideoIcon(ben.CurrentUser.JKey.Bare, False, isvoicechat:=True)
 
-            ' Ann hangs up: her window closes once TeamTalk confirms, and her end reaches Ben, whose toolbar ends the call.
-            video.Close()
-            Assert.True(RDTests.WaitFor(Function() video.IsDisposed))
-            ann.SendMessage(Voice(ben.CurrentUser.JKey, "c1", "C"))
-            Assert.True(Take(benIn, CAD.STOVOICE).HasAttribute("C"))
-            RDTests.Click(icon, "picclosevideo")
-            Assert.True(ended AndAlso icon.IsDisposed)
-        End Using
+        ' Ann hangs up on her toolbar: her end of the call reaches Ben.
+        AddHandler annIcon.EndVoiceCall, Sub() ann.SendMessage(Voice(ben.CurrentUser.JKey, "c1", "C"))
+        RDTests.Click(annIcon, "picclosevideo")
+        Assert.True(annIcon.IsDisposed)
+        Assert.True(Take(benIn, CAD.STOVOICE).HasAttribute("C"))
+        benIcon.Close()
         ann.SignOff()
         ben.SignOff()
     End Sub

@@ -34,7 +34,7 @@ Public Class RDTests
         Return tt
     End Function
 
-    Friend Shared Function WaitFor(cond As Func(Of Boolean), Optional ms As Integer = 3000) As Boolean
+    Private Shared Function WaitFor(cond As Func(Of Boolean), Optional ms As Integer = 3000) As Boolean
         Dim until = Now.AddMilliseconds(ms)
         Do Until cond()
             If Now > until Then Return False
