@@ -7,14 +7,7 @@ Imports BELREDOR.Client
 Imports BELREDOR.Packet
 Imports Xunit
 
-Public Class ServerRunTests
-    Implements IClassFixture(Of ServerProcess)
-
-    Private ReadOnly _server As ServerProcess
-
-    Public Sub New(server As ServerProcess)
-        _server = server
-    End Sub
+Partial Public Class ServerRunTests
 
     ''' <summary>Signs in through 017's client; returns it once signed in, with the messages it receives.</summary>
     Friend Shared Function SignIn(user As String, password As String, Optional received As BlockingCollection(Of BELREDOR.Packet.protocol.client.Message) = Nothing) As XMPPClient
@@ -44,20 +37,6 @@ Public Class ServerRunTests
         Dim db As New LSDb(LSDb.SQLiteConnectionString(Path.Combine(_server.Folder, "DraleZa.db3")))
         Assert.Contains(db.GetUserList(0), Function(u) u.LoginName = "admin")
     End Sub
-
-    ''' <summary>
-    ''' A user of a company, made the way a directory sign-in makes one (LSDb.CreateCompanyAndUser), with a password
-    ''' set as the Web API sets it. (The default admin belongs to no company, and Login_Process needs one.)
-    ''' </summary>
-    Friend Function CompanyUser(name As String, Optional company As String = "Acme") As String
-        Dim db As New LSDb(LSDb.SQLiteConnectionString(Path.Combine(_server.Folder, "DraleZa.db3")))
-        If db.GetUser(name) Is Nothing Then
-            Dim create = GetType(LSDb).GetMethod("CreateCompanyAndUser", BindingFlags.NonPublic Or BindingFlags.Instance)
-            Assert.True(CBool(create.Invoke(db, New Object() {name, company, "Sales", name & "@acme.test"})))
-            db.UpdatePassword(db.GetUser(name).UserID, name & "-pw")
-        End If
-        Return name
-    End Function
 
     Private Function CompanyUserID(name As String) As Long
         Return New LSDb(LSDb.SQLiteConnectionString(Path.Combine(_server.Folder, "DraleZa.db3"))).GetUser(name).UserID
