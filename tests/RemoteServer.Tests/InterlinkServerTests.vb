@@ -5,51 +5,127 @@ Imports Xunit
 
 ''' <summary>
 ''' 028 in the server program: the server loads it from its Plugins folder (027) and starts its chat module with
-''' the server as its service host; the admin form's connection test signs in to that server as a remote server.
+''' the server as its service host. Server A is the shipped configuration (plain client listener 127.0.0.1:14120);
+''' server B has its own folder and ls.cfg (ports 14131-14139; without a plain listener, it takes clients on its
+''' TLS listener, ListenApplicationServerPort, with the test certificate server.pfx).
 ''' </summary>
 Public Class InterlinkServerTests
-    Private Const Name As String = "Branch A", Key As String = "key-a"
-
-    ''' <summary>The plug-in's own name and key, kept in its store beside it in the server's Plugins folder.</summary>
-    Private Shared Sub OwnSettings(folder As String)
+    ''' <summary>Runs an action on a server's plug-in store (OMRS.db3 beside it in the server's Plugins folder).</summary>
+    Private Shared Sub OnStore(folder As String, action As Action)
         Dim own = BELREDOR.RemoteServer.DB.ModCommon.DDB
         BELREDOR.RemoteServer.DB.ModCommon.DDB = New RSDatabase(Path.Combine(folder, "Plugins", "OMRS.db3"))
         Try
-            Dim s As New RSSettings
-            s.AddSetting(RSSettingsType.IDENTIFICATION_NAME, Name)
-            s.AddSetting(RSSettingsType.ACCESS_KEY, Key)
+            action()
         Finally
             BELREDOR.RemoteServer.DB.ModCommon.DDB = own
         End Try
     End Sub
 
-    ''' <summary>The form's "Test" (TestAccount) against the server, as an administrator runs it; returns the status it shows.</summary>
-    Private Shared Function TestConnection(name As String, key As String) As String
+    ''' <summary>The plug-in's own name and key, as partner servers know it.</summary>
+    Private Shared Sub OwnSettings(folder As String, name As String, key As String)
+        OnStore(folder, Sub()
+                            Dim s As New RSSettings
+                            s.AddSetting(RSSettingsType.IDENTIFICATION_NAME, name)
+                            s.AddSetting(RSSettingsType.ACCESS_KEY, key)
+                        End Sub)
+    End Sub
+
+    Private Shared Sub ServerA(folder As String)
+        OwnSettings(folder, "Branch A", "key-a")
+    End Sub
+
+    Private Shared Sub ServerB(folder As String)
+        OwnSettings(folder, "Branch B", "key-b")
+        IO.File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "server.pfx"), Path.Combine(folder, "server.pfx"))
+        IO.File.WriteAllText(Path.Combine(folder, "ls.cfg"), "<?xml version=""1.0"" standalone=""yes""?><ConfigOpt>" & String.Concat(
+            From kv In {"DatabaseType=D", "DBPath=", "LocalIPAddress=127.0.0.1", "NonSSL=False", "Certificate=server.pfx", "ListenApplicationServerPort=14131",
+                        "ListenContactServerPort=14132", "ListenSwitchingServerPort=14134", "ListenWebServerIP=127.0.0.1", "ListenWebServerPort=14135",
+                        "ListenWebAPIServerPort=14136", "ListenLogServerPort=14138", "ListenUDPServerPort=14139", "WebAPI=True", "ContactServer=", "SwitchingServer=", "LogServer="}
+            Let p = kv.Split("="c) Select $"<ConfigValues Name=""{p(0)}"" Value=""{p(1)}"" />") & "</ConfigOpt>")
+    End Sub
+
+    ''' <summary>The admin form (AddRemoteServer), as an administrator uses it in the server's plug-in settings.</summary>
+    Private Shared Function OpenForm() As AddRemoteServer
         ' The plug-in's ID, as the server makes it from the assembly's name (024 GetPluginID).
         Call New RDModule().Init(New TestPluginHost, BELREDOR.ValvaTec.Func.Encrypt("BELREDOR.RemoteServer", "PLUGIN_ENCRYPTION_KEY"))
-        Using f As New AddRemoteServer(0)
-            f.Show()
-            Application.DoEvents()
-            Dim ctl = Function(n As String) CType(f.GetType().GetProperty(n, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f), Control)
-            ctl("txtRSServerIP").Text = "127.0.0.1:14120"
-            ctl("txtRSIdentificationName").Text = name
-            ctl("txtRSAccessKey").Text = key
-            f.GetType().GetMethod("TestAccount", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, Nothing)
+        Dim f As New AddRemoteServer(0)
+        f.Show()
+        Application.DoEvents()
+        Return f
+    End Function
+
+    Private Shared Function Ctl(f As Form, name As String) As Control
+        Return CType(f.GetType().GetProperty(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f), Control)
+    End Function
+
+    Private Shared Sub Run(f As Form, method As String, ParamArray args() As Object)
+        f.GetType().GetMethod(method, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, args)
+        Application.DoEvents()
+    End Sub
+
+    Private Shared Sub Fill(f As Form, ip As String, name As String, key As String)
+        Ctl(f, "txtRSServerIP").Text = ip
+        Ctl(f, "txtRSIdentificationName").Text = name
+        Ctl(f, "txtRSAccessKey").Text = key
+    End Sub
+
+    ''' <summary>The form's "Test" (TestAccount) against a server; returns the status it shows.</summary>
+    Private Shared Function TestConnection(name As String, key As String) As String
+        Using f = OpenForm()
+            Fill(f, "127.0.0.1:14120", name, key)
+            Run(f, "TestAccount")
             Dim until = Date.Now.AddSeconds(60)
-            While ctl("lblStatus").Text = "Connecting..." AndAlso Date.Now < until
+            While Ctl(f, "lblStatus").Text = "Connecting..." AndAlso Date.Now < until
                 Application.DoEvents()
                 Threading.Thread.Sleep(50)
             End While
-            Return ctl("lblStatus").Text
+            Return Ctl(f, "lblStatus").Text
         End Using
     End Function
 
+    Private Shared Function StoredServer(folder As String) As RSServerArgs
+        Dim s As RSServerArgs = Nothing
+        OnStore(folder, Sub() s = New RSServer().GetServers().Single())
+        Return s
+    End Function
+
+    Private Shared Sub WaitFor(condition As Func(Of Boolean), what As String)
+        Dim until = Date.Now.AddSeconds(60)
+        While Not condition()
+            Assert.True(Date.Now < until, "timed out waiting for " & what)
+            Threading.Thread.Sleep(200)
+        End While
+    End Sub
+
     <Fact>
     Public Sub TheServerLoadsThePlugin_AndItsConnectionTestSignsIn()
-        Using server As New ServerProcess(AddressOf OwnSettings)
-            Assert.Equal("Success", TestConnection(Name, Key))
+        Using server As New ServerProcess(AddressOf ServerA)
+            Assert.Equal("Success", TestConnection("Branch A", "key-a"))
             ' The server checks the key against the plug-in's own (CSActions.IsValidIdentificationName).
-            Assert.Equal("Authentication Failed!", TestConnection(Name, "key-x"))
+            Assert.Equal("Authentication Failed!", TestConnection("Branch A", "key-x"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ServerAAddsServerB_AndLinksToItFromItsStoredListAfterARestart()
+        ' B is added in A's plug-in settings while B is not running: A's link fails and the store says why.
+        Using a As New ServerProcess(Sub(folder)
+                                         ServerA(folder)
+                                         OnStore(folder, Sub()
+                                                             Using f = OpenForm()
+                                                                 Fill(f, "127.0.0.1:14131", "Branch B", "key-b")
+                                                                 Run(f, "btnRSSave_Click", Nothing, EventArgs.Empty)
+                                                             End Using
+                                                         End Sub)
+                                     End Sub)
+            WaitFor(Function() StoredServer(a.Folder).ErrorMessage <> "", "A's failed link to B")
+            Using b As New ServerProcess(AddressOf ServerB, 14131)
+                a.Dispose()
+                a.Start()
+                ' After the restart A reads B from its store and signs in to it as a remote server ("RS").
+                WaitFor(Function() StoredServer(a.Folder).ErrorMessage = "", "A's link to B")
+                Assert.Equal({"127.0.0.1:14131", "Branch B", "key-b"}, {StoredServer(a.Folder).ServerIP, StoredServer(a.Folder).IdentificationName, StoredServer(a.Folder).AccessKey})
+            End Using
         End Using
     End Sub
 End Class

@@ -11,12 +11,15 @@ Public Class ServerProcess
 
     Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "server-" & Guid.NewGuid().ToString("N"))
     Private _process As Process
+    Private ReadOnly _port As Integer
 
     Public Sub New()
         Me.New(Nothing)
     End Sub
 
-    Friend Sub New(prepare As Action(Of String))
+    ''' <summary>port: the client listener to wait for (the shipped ls.cfg's is 127.0.0.1:14120).</summary>
+    Friend Sub New(prepare As Action(Of String), Optional port As Integer = 14120)
+        _port = port
         Dim bin = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "024_BELREDOR", "src", "bin", "Debug"))
         For Each f In Directory.GetFiles(bin, "*", SearchOption.AllDirectories)
             Dim target = Path.Combine(Folder, f.Substring(bin.Length + 1))
@@ -34,15 +37,15 @@ Public Class ServerProcess
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
         _process = Process.Start(psi)
         Dim until = Date.Now.AddSeconds(90)
-        While Not Listens() AndAlso Date.Now < until
+        While Not Listens(_port) AndAlso Date.Now < until
             Threading.Thread.Sleep(500)
         End While
     End Sub
 
-    Public Shared Function Listens() As Boolean
+    Public Shared Function Listens(Optional port As Integer = 14120) As Boolean
         Try
             Using c As New TcpClient()
-                c.Connect("127.0.0.1", 14120)
+                c.Connect("127.0.0.1", port)
                 Return True
             End Using
         Catch ex As SocketException
