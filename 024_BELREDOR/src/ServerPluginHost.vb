@@ -220,7 +220,8 @@ Public Class ServerPluginHost
     End Sub
 
     Public Sub SendFile(userJid As String, path As String, fname As String, flength As Long, companyID As String) Implements IPluginServiceHost.SendFile
-        SendFile(companyID, 0, CreateJID(gASKEY), CreateJID(userJid), path, fname, flength, String.Empty)
+        ' As for the server's own files to a user (calendar, notes, logs): from and to the user.
+        SendFile(companyID, 0, CreateJID(userJid), CreateJID(userJid), path, fname, flength, String.Empty)
     End Sub
 
     ''' <summary>The server offers a file it holds to a user or room (SSActions.SendSiIq), as for its own files.</summary>
