@@ -23,7 +23,7 @@ Public Class RDServerTests
 
     Private Shared Sub MakeUsers()
         For Each name In {"ann", "ben"}
-            ServerRunTests.CompanyUser(CStr(AppDomain.CurrentDomain.GetData("folder")), name, "Acme")
+            ServerProcess.CompanyUser(CStr(AppDomain.CurrentDomain.GetData("folder")), name)
         Next
     End Sub
 

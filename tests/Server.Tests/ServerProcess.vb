@@ -60,27 +60,12 @@ Public Class ServerProcess
         If Not _process.HasExited Then _process.Kill()
         _process.WaitForExit(10000)
     End Sub
-End Class
-
-''' <summary>The server for ServerRunTests and the tests that make its users (ServerJobsTests; RD.Tests links this file).</summary>
-Partial Public Class ServerRunTests
-    Implements IClassFixture(Of ServerProcess)
-
-    Private ReadOnly _server As ServerProcess
-
-    Public Sub New(server As ServerProcess)
-        _server = server
-    End Sub
 
     ''' <summary>
     ''' A user of a company, made the way a directory sign-in makes one (LSDb.CreateCompanyAndUser), with a password
     ''' set as the Web API sets it. (The default admin belongs to no company, and Login_Process needs one.)
     ''' </summary>
-    Friend Function CompanyUser(name As String, Optional company As String = "Acme") As String
-        Return CompanyUser(_server.Folder, name, company)
-    End Function
-
-    Friend Shared Function CompanyUser(serverFolder As String, name As String, company As String) As String
+    Friend Shared Function CompanyUser(serverFolder As String, name As String, Optional company As String = "Acme") As String
         Dim db As New LSDb(LSDb.SQLiteConnectionString(Path.Combine(serverFolder, "DraleZa.db3")))
         If db.GetUser(name) Is Nothing Then
             Dim create = GetType(LSDb).GetMethod("CreateCompanyAndUser", BindingFlags.NonPublic Or BindingFlags.Instance)
@@ -90,3 +75,4 @@ Partial Public Class ServerRunTests
         Return name
     End Function
 End Class
+

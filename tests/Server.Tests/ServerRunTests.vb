@@ -7,7 +7,18 @@ Imports BELREDOR.Client
 Imports BELREDOR.Packet
 Imports Xunit
 
-Partial Public Class ServerRunTests
+Public Class ServerRunTests
+    Implements IClassFixture(Of ServerProcess)
+
+    Private ReadOnly _server As ServerProcess
+
+    Public Sub New(server As ServerProcess)
+        _server = server
+    End Sub
+
+    Friend Function CompanyUser(name As String, Optional company As String = "Acme") As String
+        Return ServerProcess.CompanyUser(_server.Folder, name, company)
+    End Function
 
     ''' <summary>Signs in through 017's client; returns it once signed in, with the messages it receives.</summary>
     Friend Shared Function SignIn(user As String, password As String, Optional received As BlockingCollection(Of BELREDOR.Packet.protocol.client.Message) = Nothing) As XMPPClient
