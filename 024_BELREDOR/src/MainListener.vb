@@ -23,6 +23,8 @@ Public Class MainListener
                 Database.SetInitializer(Of Entity.JalriVia)(New Provider.SQLiteCreateTablesIfNotExist(Of Entity.JalriVia))
             End If
             gLS = New LSDb(_connectionString)
+            ' The task, leave and workflow database (026 OutputCalendar) beside the Plugins folder, whose task plug-in copy it starts from.
+            OpenCalendarDBConnection(IO.Path.Combine(root, "OutputTask.db3"))
 
             gCOMPANYID = gLS.GetFirstCompanyID()
             Dim company = gLS.GetCompany(gCOMPANYID)
@@ -85,6 +87,7 @@ Public Class MainListener
             DbDelayExecution.Init()
             OfflineMessageCron.Init()
             DailyTimer.Init()
+            ToDoPlugin.Init()
             DelayTimer.Init()
         Catch ex As Exception
             Func.AppendFile("MainListener-Start", ex)
@@ -100,8 +103,11 @@ Public Class MainListener
         For Each p In BELREDOR.PluginService.PluginServices.ReadPlugins(pluginPath)
             Dim info = TryCast(BELREDOR.PluginService.PluginServices.CreateInstance(p.AssemblyPath, p.IInformationClassName), BELREDOR.Plugin.IPluginInformation)
             Dim details As BELREDOR.Plugin.PluginDetails = Nothing
+            ' A display module (IDisplayModule) gets the service host and gives the plug-in's entry in the clients' list (granted users ...).
+            Dim display = TryCast(BELREDOR.PluginService.PluginServices.CreateInstance(p.AssemblyPath, p.IDisplayModuleClassName), BELREDOR.Plugin.IDisplayModule)
+            If display IsNot Nothing Then display.Init(ServerPluginHost.Instance, PluginAction.GetPluginID(IO.Path.GetFileNameWithoutExtension(p.AssemblyPath)))
             If info IsNot Nothing Then
-                details = New BELREDOR.Plugin.PluginDetails With {.Name = info.Title, .URL = info.URL}
+                details = If(display?.GetDetails(), New BELREDOR.Plugin.PluginDetails With {.Name = info.Title, .URL = info.URL})
                 gOutputPlugins.Plugins.Add(details)
             End If
             Dim iModule = TryCast(BELREDOR.PluginService.PluginServices.CreateInstance(p.AssemblyPath, p.IModuleClassName), BELREDOR.Plugin.IModule)

@@ -2,7 +2,16 @@
 ' fill them). Field names are the JSON names the callers use.
 
 Public Class WebApiResponse
+    Private _success As Boolean?
+    ''' <summary>As the controllers read it: True until a message is set, unless set itself.</summary>
     Public Property success As Boolean
+        Get
+            Return If(_success, String.IsNullOrEmpty(message))
+        End Get
+        Set(value As Boolean)
+            _success = value
+        End Set
+    End Property
     Public Property message As String
     Public Property [error] As String
 End Class

@@ -13,6 +13,7 @@ namespace BELREDOR.PluginService
         public string ConfigurationClassName { get; set; }
         public string IModuleClassName { get; set; }
         public string IChatModuleClassName { get; set; }
+        public string IDisplayModuleClassName { get; set; }
     }
 
     /// <summary>
@@ -63,6 +64,7 @@ namespace BELREDOR.PluginService
             Type t_IConfiguration = typeof(Plugin.Configuration);
             Type t_IModule = typeof(Plugin.IModule);
             Type t_IChatModule = typeof(Plugin.IChatModule);
+            Type t_IDisplayModule = typeof(Plugin.IDisplayModule);
 
             try
             {
@@ -114,6 +116,12 @@ namespace BELREDOR.PluginService
                                             if (pp == null) pp = new PluginPathInfo();
                                             pp.AssemblyPath = oDLL.Location;
                                             pp.IChatModuleClassName = oType.FullName;
+                                        }
+                                        else if (iface == t_IDisplayModule)
+                                        {
+                                            if (pp == null) pp = new PluginPathInfo();
+                                            pp.AssemblyPath = oDLL.Location;
+                                            pp.IDisplayModuleClassName = oType.FullName;
                                         }
                                     }
                                 }
