@@ -56,7 +56,8 @@ Public Class Commands
         drive_files_list = 125
         drive_trash_files = 132
         FILE_CONFERENCE = 162
-        file_transfer_request = 163
+        ' A drive file's download request: the server's DOWNLOAD_FILE with the drivefile attribute.
+        file_transfer_request = 66
         filealreadyexists = 164
         FORWARD = 165
         GET_OTHER_USER_INFORMATION = 166

@@ -7,9 +7,9 @@ Imports BELREDOR.Packet.protocol.client
 
 ''' <summary>
 ''' The drive requests of the client (023) and the drive download (DriveController). Files are stored under
-''' gDRIVEPATH\companyID\[file_path]; a deleted file goes to gDRIVEPATH\companyID\Trash\owner\yyyyMM\[folder]\name
-''' and is removed for good after TrashDays. Answers carry the request's attributes back with a JSON body
-''' ({"DriveFiles":[...]} for lists).
+''' gDRIVEPATH\companyID\[file_path]; a deleted file goes to gDRIVEPATH\companyID\Trash\owner\yyyy-MM\[folder]\key\name
+''' (the month and folder the client sends back to restore or remove it) and is removed for good after TrashDays.
+''' Answers carry the request's attributes back with a JSON body ({"DriveFiles":[...]} for lists).
 ''' </summary>
 Public Class DriveFileActions
     Public Const PermissionMessage As String = "You do not have permission to access this file"
@@ -80,9 +80,14 @@ Public Class DriveFileActions
         End Try
     End Sub
 
+    ''' <summary>The versions of the file (body: its key), as the client reads them: "path&lt;&lt;date&lt;&lt;modified by&lt;&lt;size" joined by "||", with fname and hash.</summary>
     Public Shared Sub ProcessDriveFileVersions(u As User, c As XmppConnection, e As Message)
         Try
-            Reply(u, c, e, AsList(gLS.GetDriveFileVersions(e.Body)))
+            Dim versions = gLS.GetDriveFileVersions(e.Body)
+            e.SetAttribute("hash", e.Body)
+            If versions.Count > 0 Then e.SetAttribute("fname", versions(0).FileName)
+            Reply(u, c, e, String.Join("||", versions.Select(Function(f) String.Join("<<", f.FilePath, f.ModifiedDate.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture),
+                                                                                     gLS.GetUserDisplayName(f.ModifiedBy), f.FileSize))))
         Catch ex As Exception
             AppendFile(ex)
         End Try
@@ -90,7 +95,7 @@ Public Class DriveFileActions
 
     Public Shared Sub ProcessDriveFileVersionKey(u As User, c As XmppConnection, e As Message)
         Try
-            Dim f = gLS.GetDriveFile(e.Body)
+            Dim f = gLS.GetDriveFile(e.Id)
             Reply(u, c, e, If(f Is Nothing, String.Empty, f.VersionKey))
         Catch ex As Exception
             AppendFile(ex)
@@ -118,7 +123,12 @@ Public Class DriveFileActions
     ''' </summary>
     Public Shared Sub ProcessDriveFileAction(u As User, c As XmppConnection, e As Message)
         Try
-            Dim f = gLS.GetDriveFile(e.Id)
+            If e.GetAttribute("dtype") = "restore" Then
+                RestoreDriveFile(u, e)
+                Reply(u, c, e, e.Body)
+                Return
+            End If
+            Dim f = gLS.GetDriveFile(If(e.Id, e.GetAttribute("hash")))
             If f Is Nothing Then
                 e.SetAttribute("err", "File does not exists")
             ElseIf f.CreatedBy <> u.User_Id AndAlso f.UserID <> u.User_Id AndAlso String.IsNullOrEmpty(f.RoomKey) Then
@@ -130,6 +140,16 @@ Public Class DriveFileActions
                     Case "addsharedusers"
                         Dim users = (From s In If(e.Body, "").Split(","c) Where IsNumeric(s) Select New DTO.DriveSharedUsers With {.UserID = CLng(s), .Role = "V"}).ToArray()
                         gLS.AddDriveSharedUsers(f.FileKey, users, f.UserID, f.RoomKey)
+                    Case "versionrestore"
+                        ' The version named fname becomes the newest one again.
+                        Dim v = gLS.GetDriveFileVersions(f.FileKey).FirstOrDefault(Function(x) LastPart(x.FilePath) = e.GetAttribute("fname"))
+                        If v Is Nothing Then
+                            e.SetAttribute("err", "File does not exists")
+                        Else
+                            v.ModifiedDate = Now
+                            v.ModifiedBy = u.User_Id
+                            gLS.AddDriveFile(v)
+                        End If
                 End Select
             End If
             Reply(u, c, e, e.Body)
@@ -145,8 +165,8 @@ Public Class DriveFileActions
     Public Shared Sub DeleteDriveFile(u As User, c As XmppConnection, e As Message)
         Try
             If e.HasAttribute("trash") Then
-                Dim trashed = Path.Combine(TrashRoot(CStr(u.User_Id)), e.GetAttribute("yearmonth"), e.GetAttribute("folder"), e.GetAttribute("fname"))
-                If File.Exists(trashed) Then File.Delete(trashed)
+                Dim trashed = TrashedPath(u, e.GetAttribute("yearmonth"), e.GetAttribute("folder"), e.Body, e.GetAttribute("fname"))
+                If File.Exists(trashed) Then Directory.Delete(Path.GetDirectoryName(trashed), True)
             Else
                 Dim f = gLS.GetDriveFile(e.Body)
                 If f Is Nothing Then
@@ -156,9 +176,10 @@ Public Class DriveFileActions
                 Else
                     Dim stored = Path.Combine(DriveRoot, If(f.FilePath, ""))
                     If File.Exists(stored) Then
-                        Dim target = Path.Combine(TrashRoot(CStr(f.CreatedBy)), Now.ToString("yyyyMM"), If(f.SubFolder, ""))
+                        Dim target = Path.Combine(TrashRoot(CStr(f.CreatedBy)), Now.ToString("yyyy-MM"), If(f.SubFolder, ""), f.FileKey)
                         Directory.CreateDirectory(target)
                         File.Move(stored, Path.Combine(target, f.FileName))
+                        File.SetLastWriteTime(Path.Combine(target, f.FileName), Now)
                     End If
                     gLS.DeleteDriveFile(f.FileKey)
                 End If
@@ -169,18 +190,67 @@ Public Class DriveFileActions
         End Try
     End Sub
 
-    ''' <summary>The user's trashed files (FileKey = yyyyMM\folder\name), one page of tmsg from the month yearmonth back.</summary>
+    ''' <summary>The user's trashed files (Trash\owner\yyyy-MM\folder\key\name), newest first, one page of tmsg after the key mid.</summary>
     Public Shared Sub ProcessDriveTrashFiles(u As User, c As XmppConnection, e As Message)
         Try
             Dim root = TrashRoot(CStr(u.User_Id))
             Dim files = If(Directory.Exists(root), New DirectoryInfo(root).GetFiles("*", SearchOption.AllDirectories), {}).
-                OrderByDescending(Function(f) f.LastWriteTime).Select(Function(f) New DTO.DriveFiles With {.FileKey = f.FullName.Substring(root.Length + 1), .FileName = f.Name,
-                    .SubFolder = Path.GetDirectoryName(f.FullName.Substring(root.Length + 1)), .ModifiedDate = f.LastWriteTime, .FileSize = f.Length, .CreatedBy = u.User_Id, .ModifiedBy = u.User_Id})
+                OrderByDescending(Function(f) f.LastWriteTime).Select(Function(f) New DTO.DriveFiles With {.FileKey = f.Directory.Name, .FileName = f.Name,
+                    .SubFolder = String.Join("\", f.Directory.Parent.FullName.Substring(root.Length + 1).Split(Path.DirectorySeparatorChar).Skip(1)), .ModifiedDate = f.LastWriteTime,
+                    .FileSize = f.Length, .CreatedBy = u.User_Id, .ModifiedBy = u.User_Id})
             Dim lastKey = e.GetAttribute("mid")
             If Not String.IsNullOrEmpty(lastKey) Then files = files.SkipWhile(Function(f) f.FileKey <> lastKey).Skip(1)
             Dim count As Integer
             If Integer.TryParse(e.GetAttribute("tmsg"), count) AndAlso count > 0 Then files = files.Take(count)
             Reply(u, c, e, AsList(files.ToList()))
+        Catch ex As Exception
+            AppendFile(ex)
+        End Try
+    End Sub
+
+    ''' <summary>The last part of a path the client writes with backslashes.</summary>
+    Private Shared Function LastPart(p As String) As String
+        Return If(p, "").Split("\"c).Last()
+    End Function
+
+    Private Shared Function TrashedPath(u As User, yearMonth As String, folder As String, fileKey As String, fileName As String) As String
+        Return Path.Combine({TrashRoot(CStr(u.User_Id)), yearMonth}.Concat(If(folder, "").Split({"\"c}, StringSplitOptions.RemoveEmptyEntries)).Concat({fileKey, fileName}).ToArray())
+    End Function
+
+    ''' <summary>
+    ''' Puts a trashed file (body: owner\key\name as the list shows it; yearmonth, folder) back into its folder of the
+    ''' user's drive, as the newest version of its key.
+    ''' </summary>
+    Private Shared Sub RestoreDriveFile(u As User, e As Message)
+        Dim parts = If(e.Body, "").Split("\"c)
+        Dim key = If(parts.Length > 1, parts(parts.Length - 2), ""), name = parts.Last()
+        Dim trashed = TrashedPath(u, e.GetAttribute("yearmonth"), e.GetAttribute("folder"), key, name)
+        If Not File.Exists(trashed) Then
+            e.SetAttribute("err", "File does not exists")
+            Return
+        End If
+        Dim filePath = String.Join("\", u.User_Id, key, name)
+        Dim stored = Path.Combine(DriveRoot, CStr(u.User_Id), key, name)
+        Directory.CreateDirectory(Path.GetDirectoryName(stored))
+        File.Move(trashed, stored)
+        Directory.Delete(Path.GetDirectoryName(trashed), True)
+        gLS.AddDriveFile(New DTO.DriveFiles With {.UserID = u.User_Id, .RoomKey = "", .FileKey = key, .FileName = name, .FilePath = filePath, .SubFolder = e.GetAttribute("folder"),
+            .ModifiedBy = u.User_Id, .ModifiedDate = Now, .CreatedBy = u.User_Id, .FileSize = New FileInfo(stored).Length, .VersionKey = Now.ToString("yyyyMMddHHmmssfff")})
+    End Sub
+
+    ''' <summary>
+    ''' A drive file's download request (DOWNLOAD_FILE with drivefile; the file key as its id): the server offers the
+    ''' stored file to the user, marked as a drive download of that key.
+    ''' </summary>
+    Public Shared Sub SendDriveFile(e As Message)
+        Try
+            Dim f = gLS.GetDriveFile(e.Id)
+            If f Is Nothing Then Return
+            Dim stored = String.Empty, err = String.Empty
+            CheckDriveFileExists(f.FilePath, stored, err)
+            If Not String.IsNullOrEmpty(err) Then Return
+            SSActions.SendSiIq(Nothing, New OfflineFileSIInfo With {.FromJid = e.To, .ToJid = e.From, .FullPath = stored, .Filename = f.FileName, .FileLength = New FileInfo(stored).Length,
+                .CompanyID = CInt(gCOMPANYID), .OrginalHash = f.FileKey, .PluginID = e.GetAttribute("pluginid"), .IsDriveFile = True, .IsDownloadFile = True, .DriveVersionKey = f.VersionKey})
         Catch ex As Exception
             AppendFile(ex)
         End Try

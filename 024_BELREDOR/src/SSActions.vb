@@ -104,11 +104,16 @@ Public Class SSActions
     End Sub
 
     ''' <summary>
-    ''' Elements an application server sends: a file offer goes on to its receiver; the receiver's accept
+    ''' Elements an application server sends: a drive file's download request is answered with the server's offer of
+    ''' the file; a file offer goes on to its receiver; the receiver's accept
     ''' brings this server's stream host to both sides; a stream-host-used reply goes on to the other side.
     ''' </summary>
     Public Shared Sub ProcessData(user As XUser, e As Element)
         Try
+            If TypeOf e Is client.Message AndAlso e.HasAttribute("drivefile") Then
+                DriveFileActions.SendDriveFile(CType(e, client.Message))
+                Return
+            End If
             Dim iq As client.IQ = TryCast(e, client.IQ)
             If iq Is Nothing OrElse iq.To Is Nothing Then Return
             Dim si As SI = iq.SelectSingleElement(Of SI)()
@@ -228,7 +233,13 @@ Public Class SSActions
         If Not String.IsNullOrEmpty(info.CreatedTime) Then si.SetAttribute("dt", info.CreatedTime)
         If Not String.IsNullOrEmpty(info.SessionID) Then si.SetAttribute("sid", info.SessionID)
         If info.IsRetryFile Then si.SetAttribute("retryfile", "1")
-        If info.IsLogFile Then si.SetAttribute("downloadfile", "1")
+        If info.IsLogFile OrElse info.IsDownloadFile Then si.SetAttribute("downloadfile", "1")
+        If info.IsDriveFile Then
+            si.SetAttribute("drivefile", "1")
+            si.SetAttribute("drivevkey", info.DriveVersionKey)
+            If info.IsDriveTrashFile Then si.SetAttribute("trash", "1")
+            If info.IsDriveVersionFile Then si.SetAttribute("version", "1")
+        End If
         If Not String.IsNullOrEmpty(info.ChatroomKey) Then si.SetAttribute("chatroomkey", info.ChatroomKey)
         If Not String.IsNullOrEmpty(info.PluginID) Then
             si.SetAttribute("pluginid", info.PluginID)

@@ -9,7 +9,7 @@ Public Class DriveTests
         Return IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), BELREDOR.Client.Constants.PRODUCT_FOLDER_NAME)
     End Function
 
-    Private Shared Function LoadDrive(host As PluginHost) As PluginHost.LoadedPlugin
+    Friend Shared Function LoadDrive(host As PluginHost) As PluginHost.LoadedPlugin
         Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())
         IO.Directory.CreateDirectory(folder)
         IO.File.Copy(GetType(DriveFilesModule).Assembly.Location, IO.Path.Combine(folder, "BELREDOR.Drive.dll"))

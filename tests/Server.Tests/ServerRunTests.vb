@@ -7,51 +7,6 @@ Imports BELREDOR.Client
 Imports BELREDOR.Packet
 Imports Xunit
 
-''' <summary>
-''' The server program (024) as the README starts it: a copy of its output folder with the shipped ls.cfg, run
-''' under Mono; 017's client signs in to its client listener (NonSSL: 127.0.0.1:14120).
-''' </summary>
-Public Class ServerProcess
-    Implements IDisposable
-
-    Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "server-" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly _process As Process
-
-    Public Sub New()
-        Dim bin = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "024_BELREDOR", "src", "bin", "Debug"))
-        For Each f In Directory.GetFiles(bin, "*", SearchOption.AllDirectories)
-            Dim target = Path.Combine(Folder, f.Substring(bin.Length + 1))
-            Directory.CreateDirectory(Path.GetDirectoryName(target))
-            File.Copy(f, target)
-        Next
-        ' A fresh database: the server makes it from ls.cfg.
-        File.Delete(Path.Combine(Folder, "DraleZa.db3"))
-        Dim psi As New ProcessStartInfo("mono", "BELREDOR.Server.exe") With {.WorkingDirectory = Folder, .UseShellExecute = False}
-        psi.EnvironmentVariables("MONO_IOMAP") = "all"
-        _process = Process.Start(psi)
-        Dim until = Date.Now.AddSeconds(90)
-        While Not Listens() AndAlso Date.Now < until
-            Threading.Thread.Sleep(500)
-        End While
-    End Sub
-
-    Public Shared Function Listens() As Boolean
-        Try
-            Using c As New TcpClient()
-                c.Connect("127.0.0.1", 14120)
-                Return True
-            End Using
-        Catch ex As SocketException
-            Return False
-        End Try
-    End Function
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        If Not _process.HasExited Then _process.Kill()
-        _process.WaitForExit(10000)
-    End Sub
-End Class
-
 Public Class ServerRunTests
     Implements IClassFixture(Of ServerProcess)
 
@@ -90,18 +45,8 @@ Public Class ServerRunTests
         Assert.Contains(db.GetUserList(0), Function(u) u.LoginName = "admin")
     End Sub
 
-    ''' <summary>
-    ''' A user of a company, made the way a directory sign-in makes one (LSDb.CreateCompanyAndUser), with a password
-    ''' set as the Web API sets it. (The default admin belongs to no company, and Login_Process needs one.)
-    ''' </summary>
     Friend Function CompanyUser(name As String, Optional company As String = "Acme") As String
-        Dim db As New LSDb(LSDb.SQLiteConnectionString(Path.Combine(_server.Folder, "DraleZa.db3")))
-        If db.GetUser(name) Is Nothing Then
-            Dim create = GetType(LSDb).GetMethod("CreateCompanyAndUser", BindingFlags.NonPublic Or BindingFlags.Instance)
-            Assert.True(CBool(create.Invoke(db, New Object() {name, company, "Sales", name & "@acme.test"})))
-            db.UpdatePassword(db.GetUser(name).UserID, name & "-pw")
-        End If
-        Return name
+        Return _server.CompanyUser(name, company)
     End Function
 
     Private Function CompanyUserID(name As String) As Long

@@ -58,9 +58,9 @@ Namespace Packet.protocol.client
         Plugin
     End Enum
 
-    ''' <summary>Values of the mt attribute of data messages.</summary>
+    ''' <summary>Values of the mt attribute of data messages: a logical request is one the server answers itself (its CTF.OtherProcess).</summary>
     Public Enum DataPacketType
-        logical
+        logical = 3
     End Enum
 
     Public Enum IqType
