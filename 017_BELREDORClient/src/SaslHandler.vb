@@ -314,6 +314,7 @@ Public Class SaslHandler
                 If eBind IsNot Nothing Then
                     boundJid = TryCast(eBind, Packet.protocol.iq.Bind).Jid
                 End If
+                _xmppClient.MyJid = boundJid
                 _xmppClient.ChangeXmppConnectionState(ConnectionState.Binded, boundJid.ToString)
                 _xmppClient.Binded = True
 

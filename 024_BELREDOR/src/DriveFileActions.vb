@@ -3,6 +3,7 @@ Imports Newtonsoft.Json
 Imports BELREDOR.CALTANIA
 Imports BELREDOR.OMUser
 Imports BELREDOR.OMSockets
+Imports BELREDOR.Packet.protocol
 Imports BELREDOR.Packet.protocol.client
 
 ''' <summary>
@@ -255,6 +256,97 @@ Public Class DriveFileActions
             AppendFile(ex)
         End Try
     End Sub
+
+    ''' <summary>A drive file the server takes from a user: where it is written and the row it becomes.</summary>
+    Private Class DriveUpload
+        Public Sid As String
+        Public File As DTO.DriveFiles
+        Public Stream As FileStream
+        Public Received As Long
+    End Class
+
+    Private Shared ReadOnly _uploads As New Dictionary(Of String, DriveUpload)
+
+    ''' <summary>
+    ''' A drive file's offer (SI with drivefile, to the user's own drive or a room's) is taken by the server: the
+    ''' accept it returns picks the bytestream method; the file (a new key, or a new version of orghash with
+    ''' drivemodifyfile) comes on the switching-server connection that brings the offer's hash.
+    ''' </summary>
+    Public Shared Function AcceptDriveFile(iq As IQ, si As advanced.SI) As IQ
+        Dim userID = CLng(iq.From.User)
+        Dim roomKey = If(iq.To IsNot Nothing AndAlso iq.To.Server.StartsWith("conference."), iq.To.Bare, "")
+        Dim key = If(iq.HasAttribute("drivemodifyfile"), iq.GetAttribute("orghash"), iq.GetAttribute("hash"))
+        Dim current = gLS.GetDriveFile(key)
+        Dim versionKey = Now.ToString("yyyyMMddHHmmssfff")
+        Dim subFolder = If(current IsNot Nothing, current.SubFolder, If(iq.GetAttribute("folder"), ""))
+        Dim file As New DTO.DriveFiles With {.UserID = If(roomKey = "", userID, 0), .RoomKey = roomKey, .FileKey = key, .FileName = si.File.Name,
+            .FilePath = String.Join("\", If(roomKey = "", CStr(userID), roomKey), key, versionKey & "_" & si.File.Name), .SubFolder = subFolder,
+            .FolderLevel = If(subFolder = "", 0, subFolder.Split("\"c).Length), .ModifiedBy = userID, .CreatedBy = If(current IsNot Nothing, current.CreatedBy, userID),
+            .FileSize = si.File.Size, .VersionKey = versionKey, .IsSharedAll = current IsNot Nothing AndAlso current.IsSharedAll}
+        SyncLock _uploads
+            _uploads(iq.GetAttribute("hash")) = New DriveUpload With {.Sid = si.Id, .File = file}
+        End SyncLock
+        Dim accept As New advanced.SIIq(IqType.result) With {.Id = iq.Id, .From = iq.To, .To = iq.From}
+        accept.SI.Id = si.Id
+        Dim method As New x.Field With {.Var = "stream-method"}
+        method.AddValue("http://jabber.org/protocol/bytestreams")
+        Dim data As New x.Data With {.Type = x.XDataFormType.submit}
+        data.AddField(method)
+        accept.SI.FeatureNeg = New advanced.FeatureNeg With {.Data = data}
+        Return accept
+    End Function
+
+    ''' <summary>The sender's stream hosts for a drive file the server takes: the server's own relay is the one used.</summary>
+    Public Shared Function AnswerDriveFileStreamHosts(iq As IQ) As IQ
+        Dim bs = TryCast(iq.Query, advanced.ByteStream)
+        If bs Is Nothing Then Return Nothing
+        SyncLock _uploads
+            If Not _uploads.Values.Any(Function(u) u.Sid = bs.Sid) Then Return Nothing
+        End SyncLock
+        Dim relay = bs.GetStreamHosts().FirstOrDefault(Function(h) h.Jid IsNot Nothing AndAlso h.Jid.Bare.ToLower() = ServiceDiscoItems.Streamer)
+        If relay Is Nothing Then Return Nothing
+        Dim used As New advanced.ByteStreamIq(IqType.result) With {.Id = iq.Id, .From = iq.To, .To = iq.From}
+        used.Query.Sid = bs.Sid
+        used.Query.StreamHostUsed = New advanced.StreamHostUsed(relay.Jid)
+        Return used
+    End Function
+
+    ''' <summary>
+    ''' The connection that brings a drive upload's hash: its bytes are written to the drive; once the offered size
+    ''' has come the file is kept as the newest version of its key.
+    ''' </summary>
+    Public Shared Function TakeDriveFile(c As OMConnection, hash As String) As Boolean
+        Dim up As DriveUpload = Nothing
+        SyncLock _uploads
+            If Not _uploads.TryGetValue(hash, up) Then Return False
+            _uploads.Remove(hash)
+        End SyncLock
+        Dim stored = Path.Combine({DriveRoot}.Concat(up.File.FilePath.Split("\"c)).ToArray())
+        Directory.CreateDirectory(Path.GetDirectoryName(stored))
+        up.Stream = New FileStream(stored, FileMode.Create)
+        AddHandler c.Received, Sub(s, b)
+                                   SyncLock up
+                                       If up.Stream Is Nothing Then Return
+                                       up.Stream.Write(b, 0, b.Length)
+                                       up.Received += b.Length
+                                       If up.Received < up.File.FileSize Then Return
+                                       up.Stream.Close()
+                                       up.Stream = Nothing
+                                   End SyncLock
+                                   up.File.ModifiedDate = Now
+                                   gLS.AddDriveFile(up.File)
+                                   c.CloseConnection()
+                               End Sub
+        AddHandler c.Disconnected, Sub(s, e)
+                                       SyncLock up
+                                           If up.Stream Is Nothing Then Return
+                                           up.Stream.Close()
+                                           up.Stream = Nothing
+                                       End SyncLock
+                                       File.Delete(stored)
+                                   End Sub
+        Return True
+    End Function
 
     ''' <summary>Removes trashed files older than TrashDays (daily timer).</summary>
     Public Shared Sub DeleteExpiredDriveTrashFiles()

@@ -20,6 +20,7 @@ Public Class HandlerFactory
         HandlerStorage.Register(GetType(iq.DiscoItemsIq), AddressOf ServiceDiscoItemsHandler.ProcessElement)
         HandlerStorage.Register(GetType(iq.DiscoInfoIq), AddressOf ServiceDiscoInfoHandler.ProcessElement)
         HandlerStorage.Register(GetType(client.IQ), AddressOf IQHandler.ProcessElement)
+        HandlerStorage.Register(GetType(advanced.SIIq), AddressOf SIHandler.ProcessElement)
         HandlerStorage.Register(GetType(iq.VcardIq), AddressOf IQHandler.ProcessElement)
         HandlerStorage.Register(GetType(client.Presence), AddressOf PresenceAvailableHandler.ProcessElement)
         HandlerStorage.Register(GetType(client.Message), AddressOf MessageHandler.ProcessElement)
@@ -75,9 +76,15 @@ End Class
 Public Class IQHandler
     Public Shared Sub ProcessElement(u As XUser, c As XmppConnection, e As client.IQ)
         Try
-            ' The file-transfer relay's stream host (the switching-server role) is answered here.
+            ' The file-transfer relay's stream host (the switching-server role), and the stream hosts of a drive file the
+            ' server takes, are answered here.
             If e.HasTo AndAlso e.To.Bare.ToLower() = ServiceDiscoItems.Streamer AndAlso TypeOf e.Query Is advanced.ByteStream Then
                 SSActions.SendStreamHost(c, e)
+                Return
+            End If
+            Dim driveStreamHost = DriveFileActions.AnswerDriveFileStreamHosts(e)
+            If driveStreamHost IsNot Nothing Then
+                c.Send(driveStreamHost)
                 Return
             End If
             e.From = If(c.Jid, CType(u, MultiUser).Jid)

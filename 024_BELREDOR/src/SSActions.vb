@@ -12,9 +12,9 @@ Imports Newtonsoft.Json
 ''' The switching (file) server role, written from its callers: application servers sign in to it (flag 30 over
 ''' the network, 49 in-process, as LSActions does for the log role), file offers (SI) go from it to users through
 ''' their application server, and the SOCKS5 bytestream connections that carry one hash are joined: a second
-''' connection on a hash is relayed to the first, and a file the server itself offers (SendSiIq) is streamed to
-''' the connection that comes for its hash. Offline file descriptions are JSON files under
-''' OfflineMessages/&lt;company&gt;/&lt;user&gt;/File/Info.
+''' connection on a hash is relayed to the first, a file the server itself offers (SendSiIq) is streamed to
+''' the connection that comes for its hash, and a drive file the server takes is written from it (DriveFileActions).
+''' Offline file descriptions are JSON files under OfflineMessages/&lt;company&gt;/&lt;user&gt;/File/Info.
 ''' </summary>
 Public Class SSActions
     Private Shared ReadOnly _lock As New Object()
@@ -74,6 +74,10 @@ Public Class SSActions
     ''' side of the transfer, or it is joined to the side that waits.
     ''' </summary>
     Private Shared Sub ProcessConnection(c As OMConnection, hash As String)
+        If DriveFileActions.TakeDriveFile(c, hash) Then
+            AnonymousConnections.Remove(c.AnonymousConnectionId)
+            Return
+        End If
         Dim other As OMConnection = Nothing, filePath As String = Nothing
         SyncLock _lock
             If _serverFiles.TryGetValue(hash, filePath) Then
@@ -105,7 +109,7 @@ Public Class SSActions
 
     ''' <summary>
     ''' Elements an application server sends: a drive file's download request is answered with the server's offer of
-    ''' the file; a file offer goes on to its receiver; the receiver's accept
+    ''' the file, a drive file's offer with the server's accept; another file offer goes on to its receiver; the receiver's accept
     ''' brings this server's stream host to both sides; a stream-host-used reply goes on to the other side.
     ''' </summary>
     Public Shared Sub ProcessData(user As XUser, e As Element)
@@ -117,7 +121,9 @@ Public Class SSActions
             Dim iq As client.IQ = TryCast(e, client.IQ)
             If iq Is Nothing OrElse iq.To Is Nothing Then Return
             Dim si As SI = iq.SelectSingleElement(Of SI)()
-            If si IsNot Nothing AndAlso iq.Type = client.IqType.set Then
+            If si IsNot Nothing AndAlso iq.Type = client.IqType.set AndAlso iq.HasAttribute("drivefile") Then
+                SendToUser(iq.From, DriveFileActions.AcceptDriveFile(iq, si))
+            ElseIf si IsNot Nothing AndAlso iq.Type = client.IqType.set Then
                 SendToUser(iq.To, iq)
             ElseIf si IsNot Nothing AndAlso iq.Type = client.IqType.result Then
                 For Each target In {iq.From, iq.To}

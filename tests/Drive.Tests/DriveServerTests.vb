@@ -64,6 +64,18 @@ Public Class DriveServerTests
     End Function
 
     <Fact>
+    Public Sub AFileUploadedFromTheDriveTabIsKeptByTheServer()
+        _host.ChangeDriveListTab()
+        Dim path = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName() & ".txt")
+        IO.File.WriteAllText(path, New String("u"c, 10000))
+        Call New FileWorker(CType(_host.GetListForm(), DriveFilesList)).UploadAllFiles(New BELREDOR.Packet.Jid(_me), {path}, "")
+        ' Once sent, the file's latest version key is asked (FileWorker): the server has kept it by then.
+        Dim key = Answer(Of PMessage)(131).Id
+        Assert.Equal(IO.Path.GetFileName(path), _db.DriveFileName(_server.Folder, key))
+        _host.GetListForm().Dispose()
+    End Sub
+
+    <Fact>
     Public Sub TheDriveListListsAFileOfTheServersDrive()
         Dim key = StoredFile("plan.txt", "v1")
         Actions.SendDriveFileRequest(userKey:=_me)

@@ -89,6 +89,8 @@ Public Class FileWorker
                 RemoveFileHandlers(_fTransfer)
                 _fTransfer = New FileTransfer
                 _fTransfer.Init(_toJid, path, _subFolder, True, "", False, "", "", 1, "", True, "", False, "", PLUGIN_ID, "", "", False, False, False, False, False, False, False, False, #1/1/1900#, "", "", "", False, "", False, False, False, True, False, "", "", False, _remoteServerID)
+                ' Joined before the page is told (a page without a document, as under Mono, throws there).
+                AddFileHandlers(_fTransfer)
 
                 If _isDirectory Then
                     Dim fileText As String
@@ -102,8 +104,6 @@ Public Class FileWorker
                     Actions.AddFileToList(_fileList, IO.Path.GetFileName(path), _fTransfer.Hash, _subFolder, _fTransfer._fileLength, False)
                     _fileList.webDrive.Document.InvokeScript("showfileprogress", New String() {_fTransfer.SaveHash})
                 End If
-
-                AddFileHandlers(_fTransfer)
             End If
         Catch ex As Exception
             LogData(ex)
