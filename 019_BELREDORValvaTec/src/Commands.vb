@@ -2,7 +2,10 @@
 ''' The mt (MESSAGE_TYPE) and cmd (CAD) values of the server's packets and the kinds of
 ''' connection (CTF) a packet came in on. Names the client's BELREDOR.Common.Commands (008) or
 ''' the interlink plug-in (028) also has keep their numbers; the others are numbered from 1000, clear
-''' of the literal numbers the files compare cmd and mt with.
+''' of the literal numbers the files compare cmd and mt with. Where the files write a literal for a
+''' name (mt 5 for Information, cmd 10 for OfflineMessage, flag 17 for Process_OfflineMessage), the name
+''' has that number; the log server's (LSActions) names for what the other roles send under another
+''' name (MT_UPDATECLIENT, MT_OFFLINE, CMD_FINDUSER) are the same values.
 ''' </summary>
 Public Class Commands
     Public Enum CAD As Integer
@@ -26,7 +29,7 @@ Public Class Commands
         CMD_ACTIVITYLOGMESSAGE = 1017
         CMD_CHECKUNREADIMS = 1018
         CMD_DELETECHATROOMLOG = 1019
-        CMD_FINDUSER = 1020
+        CMD_FINDUSER = OfflineMessage
         CMD_GETLOG = 1021
         CMD_GETLOGPATH = 1022
         CMD_NEWMESSAGE = 1023
@@ -103,7 +106,7 @@ Public Class Commands
         NO_OPERATION = 1085
         OFFLINE_MSG = 1086
         OFFLINE_MSG_REQUEST = 1087
-        OfflineMessage = 1088
+        OfflineMessage = 10
         PING_MAIN = 1089
         PLUGIN_DATA = 1090
         PRIMARY_MESSAGE = 1091
@@ -195,12 +198,12 @@ Public Class Commands
         DB_Process_Offline = 1012
         IQROSTER = 1013
         IQ_RESULT = Information
-        Information = 1014
+        Information = 5
         Login = 1015
         MESSAGE_NORMAL = 1016
-        MT_OFFLINE = 1017
+        MT_OFFLINE = DB_Process_Offline
         MT_TEAM = 1018
-        MT_UPDATECLIENT = 1019
+        MT_UPDATECLIENT = Information
         MULTI_USERS = 1020
         NOTIFY_MAIL = 1021
         OFFLINE_MSG = 1022
@@ -235,7 +238,7 @@ Public Class Commands
         [AS] = 1
         MultiUsers = 2
         OtherProcess = 3
-        Process_OfflineMessage = 4
+        Process_OfflineMessage = 17
         cs = 5
         cs_MultiUsers = 6
         cs_logger = 7

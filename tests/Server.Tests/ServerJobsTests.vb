@@ -1,6 +1,8 @@
 Imports System.Collections.Concurrent
 Imports BELREDOR.Client
+Imports BELREDOR.Packet
 Imports BELREDOR.Packet.protocol.client
+Imports Message = BELREDOR.Packet.protocol.client.Message
 Imports Xunit
 
 ''' <summary>The server program's jobs beyond a plain chat: presence and the licence fallback (its own server, as ServerRunTests).</summary>
@@ -8,8 +10,10 @@ Public Class ServerJobsTests
     Implements IClassFixture(Of ServerProcess)
 
     Private ReadOnly _users As ServerRunTests
+    Private ReadOnly _server As ServerProcess
 
     Public Sub New(server As ServerProcess)
+        _server = server
         _users = New ServerRunTests(server)
     End Sub
 
@@ -30,6 +34,36 @@ Public Class ServerJobsTests
         Loop Until seen.From IsNot Nothing AndAlso seen.From.Bare = gus.UserKey
         gus.Close()
         fay.Close()
+    End Sub
+
+    ''' <summary>
+    ''' A message for a user who is not signed in, sent as the offline kind (mt = Process_OfflineMessage, From set
+    ''' as the clients' command messages set it), is kept by the log role in the database and handed to that user
+    ''' when it signs in: its roster request makes the contact role ask the log role for the user's offline messages.
+    ''' </summary>
+    <Fact>
+    Public Sub AnOfflineMessageReachesItsUserAtTheNextSignIn()
+        Dim lea = SignIn("lea", "Off")
+        Dim maxID = _users.CompanyUserID(_users.CompanyUser("max", "Off"))
+        Dim maxKey = String.Format("{0}@{1}", maxID, New Jid(lea.UserKey).Server)
+        Dim m As New Message With {.Type = MessageType.data, .From = New Jid(lea.UserKey), .To = New Jid(maxKey), .Body = "while you were out"}
+        m.SetAttribute("mt", CInt(BELREDOR.ValvaTec.Commands.CTF.Process_OfflineMessage))
+        lea.Send(m)
+        Using db As New BELREDOR.CALTANIA.Entity.JalriVia(BELREDOR.CALTANIA.LSDb.SQLiteConnectionString(Path.Combine(_server.Folder, "DraleZa.db3")))
+            Dim until = Date.Now.AddSeconds(30)
+            While Not db.om_offline_message.Any(Function(r) r.to_id = maxID) AndAlso Date.Now < until
+                Threading.Thread.Sleep(500)
+            End While
+        End Using
+        Dim inbox As New BlockingCollection(Of Message)
+        Dim max = ServerRunTests.SignIn("max", "max-pw", inbox)
+        Dim got As Message = Nothing
+        Do
+            Assert.True(inbox.TryTake(got, 30000), "max received no offline message")
+        Loop Until got.Body = "while you were out"
+        Assert.Equal(lea.UserKey, got.From.Bare)
+        max.Close()
+        lea.Close()
     End Sub
 
     ''' <summary>

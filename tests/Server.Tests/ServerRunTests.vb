@@ -104,7 +104,7 @@ Public Class ServerRunTests
         Return name
     End Function
 
-    Private Function CompanyUserID(name As String) As Long
+    Friend Function CompanyUserID(name As String) As Long
         Return New LSDb(LSDb.SQLiteConnectionString(Path.Combine(_server.Folder, "DraleZa.db3"))).GetUser(name).UserID
     End Function
 

@@ -1,5 +1,5 @@
 Namespace Packet.protocol.client
-    ''' <summary>Message types; the wire value is the name without a leading "_".</summary>
+    ''' <summary>Message types; the wire value is the (first-declared) name without a leading "_".</summary>
     Public Enum MessageType
         normal = -1
         [error]
@@ -9,25 +9,19 @@ Namespace Packet.protocol.client
         offline
         admin
         cfile
-        _ipacket
         mucchat
         PluginMST
         tag_system_notification
         chatconfirm
-        chatlog
         Chatroom
         ChatWithInternalUsers
         Conference
         custom
-        CustomMessage
-        data
         [Event]
         groupchannel
         groupchatconfirm
         groupchat_request
-        GroupMessage
         info
-        iq
         local
         Login
         MessageStar
@@ -47,10 +41,18 @@ Namespace Packet.protocol.client
         secure_chat
         [set]
         SetExpireNotification
-        Signal
         System
-        Undefined
         XMPP
+        ' The same types under the names the log-server and server-role files give them (the older
+        ' peer server's log server reads chat, groupchat, custom and offline where LSActions reads these).
+        Signal = chat
+        GroupMessage = groupchat
+        CustomMessage = custom
+        chatlog = custom
+        iq = custom
+        data = custom
+        Undefined = offline
+        _ipacket = offline
     End Enum
 
     ''' <summary>Values of the cmd attribute.</summary>

@@ -113,7 +113,9 @@ Namespace Packet.protocol
             If value Is Nothing OrElse (omitValue IsNot Nothing AndAlso value.Equals(omitValue)) OrElse Not [Enum].IsDefined(value.GetType(), value) Then
                 RemoveAttribute("type")
             Else
-                SetAttribute("type", value.ToString().TrimStart("_"c))
+                ' Of a value with several names, the one declared first.
+                Dim name As String = value.GetType().GetFields(Reflection.BindingFlags.Public Or Reflection.BindingFlags.Static).First(Function(f) f.GetValue(Nothing).Equals(value)).Name
+                SetAttribute("type", name.TrimStart("_"c))
             End If
         End Sub
     End Class
