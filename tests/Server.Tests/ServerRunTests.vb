@@ -49,7 +49,7 @@ Public Class ServerRunTests
         Assert.Contains(db.GetUserList(0), Function(u) u.LoginName = "admin")
     End Sub
 
-    Private Function CompanyUserID(name As String) As Long
+    Friend Function CompanyUserID(name As String) As Long
         Return New LSDb(LSDb.SQLiteConnectionString(Path.Combine(_server.Folder, "DraleZa.db3"))).GetUser(name).UserID
     End Function
 
