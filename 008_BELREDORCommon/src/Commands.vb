@@ -58,7 +58,7 @@ Public Class Commands
         FILE_CONFERENCE = 162
         file_transfer_request = 163
         filealreadyexists = 164
-        FORWARD = 165
+        FORWARD = 116
         GET_OTHER_USER_INFORMATION = 166
         GetUserCalendars = 167
         LEAVE = 134
@@ -69,7 +69,7 @@ Public Class Commands
         MESSAGE = 172
         NONE = 173
         NoOperation = 27
-        OTTASK_SYNC = 174
+        OTTASK_SYNC = 118
         PING_HISTORY = 175
         REMOVE_USER = 176
         REQUEST_STREAM_HOST_PORT = 177

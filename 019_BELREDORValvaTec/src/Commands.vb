@@ -80,7 +80,7 @@ Public Class Commands
         JoinGroup = 1065
         JoinTo = 1066
         JoinedGroup = 1067
-        JsonData = 1068
+        JsonData = 118 ' the plug-ins' task sync requests (020 CAD.SyncTask, 028 SyncTask)
         KEEP_ALIVE = 1069
         KICKUSER_CHATROOM = 1070
         LOGIN = 1071
@@ -234,12 +234,14 @@ Public Class Commands
     Public Const NO_SIGNOFF_INACTIVE_USER As Integer = 1001
     Public Const NO_RECOVER_LAST_STATUS As Integer = 1002
 
+    ''' <summary>The kinds of packet by their mt: 5 the plug-ins' requests (028's MESSAGE_TYPE.Others), 13 a notice to the
+    ''' users in dest (WorkflowActions.SyncPlugin).</summary>
     Public Enum CTF As UShort
         [AS] = 1
-        MultiUsers = 2
-        OtherProcess = 3
+        MultiUsers = 13
+        OtherProcess = 5
         Process_OfflineMessage = 4
-        cs = 5
+        cs = 3
         cs_MultiUsers = 6
         cs_logger = 7
         logger = 8

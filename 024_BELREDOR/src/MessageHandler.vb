@@ -254,6 +254,8 @@ Public Class MessageHandler
                         ASActions.SendToRemote(u, roomOwner, msg)
                     End If
                 Case MessageType.headline
+                    ' A notice to the users in dest (TaskActions/WorkflowActions.SyncPlugin) goes by its mt, as RemoteASConnection reads a headline.
+                    If msg.HasAttribute("dest") Then ProcessData(u, c, msg) : Exit Select
                     If mu IsNot Nothing Then mu.Send(c, msg)
                     If msg.Body Is Nothing Then msg.Body = String.Empty
                     LogData(New LogUserMessage(u, CType(msg.Clone(), protocol.client.Message), CAD.MESSAGE, "", False, False))
@@ -262,7 +264,7 @@ Public Class MessageHandler
                     If msg.SelectSingleElement("x") IsNot Nothing AndAlso msg.SelectSingleElement("x").SelectSingleElement(GetType(BELREDOR.Packet.protocol.iq.Invite)) IsNot Nothing Then
                         MUC.SendInvitation(fromUser.Jid, msg, c)
                     End If
-                Case MessageType.data
+                Case MessageType.data, MessageType.Plugin
                     ProcessData(u, c, msg)
             End Select
         Catch ex As Exception

@@ -64,7 +64,7 @@ Public Class TaskClientTests
     ''' <summary>The server's answer to a task request (command OTTASK_SYNC), as the host hands it to the plug-ins.</summary>
     Private Sub Answer(request As Message, body As String)
         Dim m As New Message With {.Id = request.Id, .Body = body}
-        m.SetAttribute("cmd", 174)
+        m.SetAttribute("cmd", 118)
         m.SetAttribute("pluginid", request.GetAttribute("pluginid"))
         m.SetAttribute("tasktype", request.GetAttribute("tasktype"))
         m.SetAttribute("success", "true")
@@ -133,7 +133,7 @@ Public Class TaskClientTests
         Join()
         _host.Client.Authenticated = True
         Dim notice As New Message With {.From = New Jid("7@srv")}
-        notice.SetAttribute("cmd", 165)
+        notice.SetAttribute("cmd", 116)
         notice.SetAttribute("source", "")
         notice.SetAttribute("tasktype", "addtask")
         _host.HandToPlugins(notice)
