@@ -62,7 +62,7 @@ Namespace Packet.protocol.client
 
     ''' <summary>Values of the mt attribute of data messages: a logical request is one the server answers itself (its CTF.OtherProcess).</summary>
     Public Enum DataPacketType
-        logical = 3
+        logical = 5
     End Enum
 
     Public Enum IqType
