@@ -241,7 +241,7 @@ Public Class DriveFileActions
 
     ''' <summary>
     ''' A drive file's download request (DOWNLOAD_FILE with drivefile; the file key as its id): the server offers the
-    ''' stored file to the user, marked as a drive download of that key.
+    ''' stored file to the user, silent as the server's other downloads (the client takes it at once), marked as a drive download of that key.
     ''' </summary>
     Public Shared Sub SendDriveFile(e As Message)
         Try
@@ -251,7 +251,7 @@ Public Class DriveFileActions
             CheckDriveFileExists(f.FilePath, stored, err)
             If Not String.IsNullOrEmpty(err) Then Return
             SSActions.SendSiIq(Nothing, New OfflineFileSIInfo With {.FromJid = e.To, .ToJid = e.From, .FullPath = stored, .Filename = f.FileName, .FileLength = New FileInfo(stored).Length,
-                .CompanyID = CInt(gCOMPANYID), .OrginalHash = f.FileKey, .PluginID = e.GetAttribute("pluginid"), .IsDriveFile = True, .IsDownloadFile = True, .DriveVersionKey = f.VersionKey})
+                .CompanyID = CInt(gCOMPANYID), .OrginalHash = f.FileKey, .PluginID = e.GetAttribute("pluginid"), .IsDriveFile = True, .IsDownloadFile = True, .DriveVersionKey = f.VersionKey, .SilentMode = True})
         Catch ex As Exception
             AppendFile(ex)
         End Try

@@ -74,6 +74,8 @@ Public Class SSActions
     ''' side of the transfer, or it is joined to the side that waits.
     ''' </summary>
     Private Shared Sub ProcessConnection(c As OMConnection, hash As String)
+        ' A receiver's connection string carries more after the hash, "||"-separated (as 009's relay reads it).
+        hash = hash.Split({"||"}, StringSplitOptions.None)(0)
         If DriveFileActions.TakeDriveFile(c, hash) Then
             AnonymousConnections.Remove(c.AnonymousConnectionId)
             Return
@@ -126,7 +128,8 @@ Public Class SSActions
             ElseIf si IsNot Nothing AndAlso iq.Type = client.IqType.set Then
                 SendToUser(iq.To, iq)
             ElseIf si IsNot Nothing AndAlso iq.Type = client.IqType.result Then
-                For Each target In {iq.From, iq.To}
+                ' A file the server offers itself comes from and to the same user, who gets its stream host once.
+                For Each target In If(iq.From.Bare = iq.To.Bare, {iq.From}, {iq.From, iq.To})
                     Dim bs As New ByteStreamIq(client.IqType.set) With {.From = If(target Is iq.From, iq.To, iq.From), .To = target}
                     bs.Query.Sid = If(si.Id, iq.Id)
                     bs.Query.AddStreamHost(New StreamHost(CreateJID(gASKEY), gLOCALIPADDRESS, CInt(LSConfigure.ListenSwitchingServerPort)))

@@ -220,13 +220,23 @@ Public Class PluginHost
                    End Sub)
     End Sub
 
-    ''' <summary>Messages and IQs (but the roster) go to the plug-ins; taken before 017 handles them, so the reply that
-    ''' completes the sign-in is not among them.</summary>
+    ''' <summary>Messages and IQs (but the roster and file offers) go to the plug-ins; taken before 017 handles them, so the
+    ''' reply that completes the sign-in is not among them.</summary>
     Private Sub Client_StreamElement(sender As Object, e As Node) Handles Client.StreamElement
         If Not _signedIn Then Return
         Dim iq = TryCast(e, protocol.client.IQ)
-        If TypeOf e Is protocol.client.Message OrElse (iq IsNot Nothing AndAlso Not TypeOf iq.Query Is protocol.iq.Roster) Then HandToPlugins(CType(e, Element))
+        If TypeOf e Is protocol.client.Message OrElse (iq IsNot Nothing AndAlso Not TypeOf iq.Query Is protocol.iq.Roster AndAlso Not IsFileOffer(iq)) Then HandToPlugins(CType(e, Element))
     End Sub
+
+    ''' <summary>A file offer (SI) gets 018's receiving transfer; the transfer hands a plug-in's download on to the plug-ins
+    ''' once it is kept by its hash.</summary>
+    Private Sub Client_OnIq(sender As Object, iq As protocol.client.IQ) Handles Client.OnIq
+        If _signedIn AndAlso IsFileOffer(iq) Then Call New BELREDOR.File.FileTransfer().Init(iq, Nothing, AddressOf HandToPlugins, Nothing, Nothing, Nothing, Nothing)
+    End Sub
+
+    Private Shared Function IsFileOffer(iq As protocol.client.IQ) As Boolean
+        Return iq.Type = protocol.client.IqType.set AndAlso iq.SelectSingleElement(GetType(protocol.advanced.SI)) IsNot Nothing
+    End Function
 
     ''' <summary>The user directory: each roster item is a user keyed by its JID's user part (the user id or key).</summary>
     Private Sub Client_OnRoster(sender As Object, iq As protocol.client.IQ) Handles Client.OnRoster

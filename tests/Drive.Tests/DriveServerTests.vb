@@ -107,14 +107,39 @@ Public Class DriveServerTests
     End Sub
 
     <Fact>
-    Public Sub ADownloadAsksTheLatestVersionAndTheServerOffersTheFile()
+    Public Sub ADownloadAsksTheLatestVersionAndTheFileArrivesInTheClientsDriveFolder()
         Dim key = StoredFile("sheet.txt", "v1", "v2")
+        _host.ChangeDriveListTab()
+        Dim list = _host.GetListForm()
+        list.Show()
         Actions.RequestDriveFileVersionKey(key, New BELREDOR.Packet.Jid(_me), "x\" & key & "\sheet.txt", "v1", True)
         Assert.Equal("v2", Answer(Of PMessage)(131).Body)
         Actions.SendDownloadFileRequest(key, "x\" & key & "\sheet.txt")
-        Dim offer = Answer(Of PIQ)(0)
-        Assert.Equal(key, offer.GetAttribute("orghash"))
-        Assert.Equal("1", offer.GetAttribute("downloadfile"))
+        Assert.Equal(key, Answer(Of PIQ)(0).GetAttribute("orghash"))
+        ' The host's 018 transfer takes the offer; the list's FileWorker moves the file into the drive's folder.
+        Dim arrived = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), BELREDOR.Client.Constants.PRODUCT_FOLDER_NAME, "Temp", "Drive", key & "_sheet.txt")
+        Dim until = Now.AddSeconds(30)
+        While Not IO.File.Exists(arrived) AndAlso Now < until
+            Application.DoEvents()
+            Threading.Thread.Sleep(50)
+        End While
+        list.Dispose()
+        Assert.Equal("drive file", IO.File.ReadAllText(arrived))
+    End Sub
+
+    <Fact>
+    Public Sub AFileMovedInTheListIsKeptInItsNewFolderByTheServer()
+        Dim key = StoredFile("memo.txt", "v1")
+        _host.ChangeDriveListTab()
+        Dim list = CType(_host.GetListForm(), DriveFilesList)
+        ' The row picked for the move (the page's menu sets it; Mono's WebBrowser has no page), then the folder opened.
+        GetType(DriveFilesList).GetField("_fileKey", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(list, key)
+        list.ToJID = New BELREDOR.Packet.Jid(_me)
+        list.OpenSubFolder("Plans")
+        Call New DriveFileScriptHelper(list).MoveFile()
+        Assert.False(Answer(Of PMessage)(124).HasAttribute("err"))
+        Assert.Equal("Plans", _db.DriveFileFolder(_server.Folder, key))
+        list.Dispose()
     End Sub
 End Class
 
@@ -145,5 +170,9 @@ Public Class ServerDatabase
 
     Public Function DriveFileName(serverFolder As String, key As String) As String
         Return Db(serverFolder).GetDriveFile(key)?.FileName
+    End Function
+
+    Public Function DriveFileFolder(serverFolder As String, key As String) As String
+        Return Db(serverFolder).GetDriveFile(key)?.SubFolder
     End Function
 End Class

@@ -205,7 +205,7 @@ Public NotInheritable Class DriveFileScriptHelper
             'Response
             Dim msg As New Packet.protocol.client.Message
             msg.To = toJID
-            msg.Type = Packet.protocol.client.MessageType.chat
+            msg.Type = Packet.protocol.client.MessageType.data
             msg.SetAttribute("mt", Common.Messages.Drive)
             msg.SetAttribute("cmd", Common.Commands.CreateFolder)
             msg.SetAttribute("dtype", "createfolder")
@@ -237,7 +237,7 @@ Public NotInheritable Class DriveFileScriptHelper
             Dim msg As New Packet.protocol.client.Message
             msg.Id = fileKey
             msg.To = toId
-            msg.Type = Packet.protocol.client.MessageType.chat
+            msg.Type = Packet.protocol.client.MessageType.data
             msg.SetAttribute("mt", Common.Messages.Drive)
             ' Rename uses the CreateFolder command; dtype selects the actual action.
             msg.SetAttribute("cmd", Common.Commands.CreateFolder)
@@ -270,7 +270,7 @@ Public NotInheritable Class DriveFileScriptHelper
             ' subfolder, sent as the body.
             msg.Id = _fileList.MovingFileKey
             msg.To = _fileList.ToJID
-            msg.Type = Packet.protocol.client.MessageType.chat
+            msg.Type = Packet.protocol.client.MessageType.data
             msg.SetAttribute("mt", Common.Messages.Drive)
             msg.SetAttribute("cmd", Common.Commands.CreateFolder)
             msg.SetAttribute("dtype", "movefile")

@@ -134,9 +134,10 @@ Partial Public Class DriveFilesList
                 If (_isVersionFiles) Then
                     orghash = CStr(webDrive.Document.InvokeScript("getactivefileid"))
                 End If
-                If webDrive.Document.InvokeScript("isfileexists", {orghash}) = "1" Then
+                ' A page with no engine (Mono) has no document to ask: the download goes on without its row.
+                If webDrive.Document Is Nothing OrElse webDrive.Document.InvokeScript("isfileexists", {orghash}) = "1" Then
                     Dim j = GetUserAndRoomJKey(orghash)
-                    Dim versionKey = CStr(webDrive.Document.InvokeScript("getversionkey", {orghash}))
+                    Dim versionKey = CStr(webDrive.Document?.InvokeScript("getversionkey", {orghash}))
 
                     If FileForms.ContainsKey(hash) Then
                         Dim ft = CType(FileForms(hash), FileTransfer)
