@@ -177,7 +177,8 @@ Public Class Commands
         WhatsappMessage = 1151
         login_ok = 1152
         register_key = 1153
-        rscmd = 1154
+        ' 028's RemoteServerActions, the command of the interlink's rscmd messages (UserProfileHelper sends it as 258).
+        rscmd = 258
     End Enum
 
     Public Enum MESSAGE_TYPE As UShort

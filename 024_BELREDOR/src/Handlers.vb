@@ -96,6 +96,7 @@ Public Class PresenceAvailableHandler
             e.From = If(c.Jid, CType(u, MultiUser).Jid)
             e.SetAttribute("sid", c.SessionId)
             gCSCon.SendToCS(e)
+            CType(u, MultiUser).RaiseStatusChange(e)
         Catch ex As Exception
             Func.AppendFile("PresenceAvailableHandler", ex)
         End Try

@@ -29,6 +29,8 @@ Public Class LSUserCollection
             newUser.RegisterKey = registerKey
             newUser.DisplayMobileStatusOnline = displayMobileStatusOnline
             newUser.SetJID()
+            AddHandler newUser.StatusChange, AddressOf PluginAction.UserStatusChangeIntoPlugins
+            AddHandler newUser.Logout, AddressOf PluginAction.DisconnectUserFromPlugins
             Add(newUser.Key, newUser)
         Catch ex As Exception
             Func.AppendFile("LSUserCollection-Add", ex)

@@ -130,6 +130,20 @@ Public Class PluginAction
         End Try
     End Sub
 
+    ''' <summary>A user's new presence reaches every chat module (MultiUser.StatusChange).</summary>
+    Public Shared Sub UserStatusChangeIntoPlugins(u As MultiUser, userID As Long, e As BELREDOR.Packet.protocol.client.Presence)
+        For Each m In ChatModules.Values
+            m.UserStatusChange(userID, e)
+        Next
+    End Sub
+
+    ''' <summary>A user has signed out: every chat module lets the user go (MultiUser.Logout).</summary>
+    Public Shared Sub DisconnectUserFromPlugins(u As MultiUser, userID As Long)
+        For Each m In ChatModules.Values
+            m.Disconnect(userID)
+        Next
+    End Sub
+
     Public Shared Function CheckUserExistsByIdenticationName(pluginID As String, identificationName As String, userID As Long) As Boolean
         Dim m = GetChatModule(pluginID)
         Return m IsNot Nothing AndAlso m.CheckUserExistsByIdentificationName(identificationName, userID)
@@ -152,7 +166,7 @@ Public Class PluginAction
 
     ''' <summary>Asks the remote-server plug-in to connect the remote server again.</summary>
     Public Shared Sub ReconnectRemoteServer(pluginID As String, remoteServerID As String, accessKey As String, isOwner As Boolean)
-        SendInternalMessage(pluginID, RemoteServerCommand(pluginID, RemoteServerCmd.ReConnect, remoteServerID, accessKey, isOwner))
+        SendInternalMessage(pluginID, RemoteServerCommand(pluginID, RemoteServerCmd.CheckRSExists, remoteServerID, accessKey, isOwner))
     End Sub
 
     Friend Shared Function RemoteServerCommand(pluginID As String, cmd As RemoteServerCmd, id As String, body As String, isOwner As Boolean) As BELREDOR.Packet.protocol.client.Message

@@ -56,7 +56,7 @@ Public Class RemoteServer
                     If m.HasAttribute("rscmd") Then rscmd = CType(Convert.ToInt32(m.GetAttribute("rscmd")), RemoteServerCmd)
                     If command <> CAD.rscmd Then Exit Select
                     Select Case rscmd
-                        Case RemoteServerCmd.Create_chat, RemoteServerCmd.Invite_user, RemoteServerCmd.check_file_exists
+                        Case RemoteServerCmd.Create_chat, RemoteServerCmd.Invite_user, RemoteServerCmd.check_file_exists, RemoteServerCmd.SyncLocalUsers, RemoteServerCmd.RemoteServerDetails
                             m.SetAttribute("hostip4", IPAddress)
                             If m.HasAttribute("uphoto") Then
                                 Dim zipFilename As String = UserProfileHelper.MakeZipFile(modCommon.gCOMPANYID, String.Empty, m.GetAttribute("uphoto"))

@@ -100,7 +100,7 @@ Public Class ServerPluginHost
     End Sub
 
     Public Sub SendRemoteServerDetails(pluginID As String, remoteServerID As Long, isOwner As Boolean) Implements IPluginHost.SendRemoteServerDetails
-        PluginAction.SendInternalMessage(pluginID, PluginAction.RemoteServerCommand(pluginID, RemoteServerCmd.SendRemoteServerDetails, CStr(remoteServerID), String.Empty, isOwner))
+        PluginAction.SendInternalMessage(pluginID, PluginAction.RemoteServerCommand(pluginID, RemoteServerCmd.GetLocalUsers, CStr(remoteServerID), String.Empty, isOwner))
     End Sub
 
     Public Sub RefreshRemoteServerDetails(pluginID As String, accessKey As String, isOwner As Boolean) Implements IPluginHost.RefreshRemoteServerDetails
@@ -109,7 +109,7 @@ Public Class ServerPluginHost
 
     Public Sub DeleteRemoteServer(pluginID As String, remoteServerID As Long, accessKey As String) Implements IPluginHost.DeleteRemoteServer
         RSCollection.Remove(accessKey)
-        PluginAction.SendInternalMessage(pluginID, PluginAction.RemoteServerCommand(pluginID, RemoteServerCmd.DeleteRemoteServer, CStr(remoteServerID), accessKey, False))
+        PluginAction.SendInternalMessage(pluginID, PluginAction.RemoteServerCommand(pluginID, RemoteServerCmd.RemoveRemoteServer, CStr(remoteServerID), accessKey, False))
     End Sub
 
     ''' <summary>A plug-in reports a newer version of itself: the administrators are told (command 77).</summary>

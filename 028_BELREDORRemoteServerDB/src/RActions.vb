@@ -21,7 +21,7 @@ Public Class RActions
             Sub(s, state, details)
                 If state = ConnectionState.Authenticated Then
                     Call New RSServer().UpdateErrorMessage(r.RemoteServerID, "")
-                    SendLocalUsers(su, RemoteServerCmd.SendLocalUsers, False)
+                    SendLocalUsers(su, RemoteServerCmd.SyncLocalUsers, False)
                 ElseIf state = ConnectionState.ConnectionFailed Then
                     Call New RSServer().UpdateErrorMessage(r.RemoteServerID, details)
                 End If
@@ -83,6 +83,7 @@ Public Class RActions
         Dim msg As New protocol.client.Message With {.Type = MessageType.custom, .Id = ACCESS_KEY, .Body = LocalUsersText(su.ServerID)}
         msg.SetAttribute("cmd", CInt(Commands.CAD.RemoteServerActions))
         msg.SetAttribute("rscmd", CInt(cmd))
+        msg.SetAttribute("pluginid", PLUGIN_ID)
         If saveOnly Then msg.SetAttribute("saveonly", 1)
         su.Send(msg)
     End Sub

@@ -128,4 +128,21 @@ Public Class InterlinkServerTests
             End Using
         End Using
     End Sub
+
+    <Fact>
+    Public Sub ServerAsSharedUserListReachesServerBsPlugin()
+        ' Each server knows the other (its partner's name and key); A signs in to B and sends its shared users (SyncLocalUsers).
+        Using b As New ServerProcess(Sub(folder)
+                                         ServerB(folder)
+                                         OnStore(folder, Sub() Call New RSServer().AddServer(0, "127.0.0.1:14120", "Branch A", "key-a", True, False))
+                                     End Sub, 14131)
+            Using a As New ServerProcess(Sub(folder)
+                                             ServerA(folder)
+                                             OnStore(folder, Sub() Call New RSServer().AddServer(0, "127.0.0.1:14131", "Branch B", "key-b", True, False))
+                                         End Sub)
+                ' B's link (024 RemoteServer) hands the list to B's plug-in, which takes it as A's users (RActions.ProcessRSDetailsResponse).
+                WaitFor(Function() StoredServer(b.Folder).IsNew, "A's user list on B")
+            End Using
+        End Using
+    End Sub
 End Class
