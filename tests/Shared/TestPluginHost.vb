@@ -1,10 +1,19 @@
 Imports BELREDOR.Plugin
 
-''' <summary>The server's side of the plug-in contract as 028 calls it: two users, and a record of the calls.</summary>
+''' <summary>The server's side of the plug-in contract, as the tests need it: two users, and a record of what the plug-ins ask of it.</summary>
 Public Class TestPluginHost
     Implements IPluginHost
 
-    Public ReadOnly Calls As New List(Of String)
+    Public ReadOnly Calls As New Concurrent.ConcurrentQueue(Of String)
+
+    ''' <summary>What 014 and 016 call late bound (ModCommon.UpdatePluginToAll).</summary>
+    Public Sub UpdatePluginToAll(pluginID As String)
+        Calls.Enqueue("UpdatePluginToAll " & pluginID)
+    End Sub
+
+    Public Sub RestartWebApiOnly()
+        Calls.Enqueue("RestartWebApiOnly")
+    End Sub
 
     Public Event CheckPluginUpdates(pluginVersions As PluginVersionResponse) Implements IPluginHost.CheckPluginUpdates
     Public Function GetUsers() As UserInfo() Implements IPluginHost.GetUsers
@@ -28,10 +37,10 @@ Public Class TestPluginHost
         Return "127.0.0.1"
     End Function
     Public Function GetApachePort() As Integer Implements IPluginHost.GetApachePort
-        Return 0
+        Return 14126
     End Function
     Public Function GetNotificationPort() As Integer Implements IPluginHost.GetNotificationPort
-        Return 0
+        Return 14127
     End Function
     Public Function CheckMySQLConnection(serverPort As String, database As String, username As String, password As String) As Boolean Implements IPluginHost.CheckMySQLConnection
         Return False
@@ -42,15 +51,15 @@ Public Class TestPluginHost
     Public Sub ReConnect(pluginID As String, Optional isEnable As Boolean = True) Implements IPluginHost.ReConnect
     End Sub
     Public Sub ReConnectRemoteServer(pluginID As String, remoteServerID As Long, newAccessKey As String, oldAccessKey As String, isOwner As Boolean) Implements IPluginHost.ReConnectRemoteServer
-        Calls.Add($"ReConnectRemoteServer {remoteServerID} {newAccessKey} {oldAccessKey} {isOwner}")
+        Calls.Enqueue($"ReConnectRemoteServer {remoteServerID} {newAccessKey} {oldAccessKey} {isOwner}")
     End Sub
     Public Sub SendRemoteServerDetails(pluginID As String, remoteServerID As Long, isOwner As Boolean) Implements IPluginHost.SendRemoteServerDetails
-        Calls.Add($"SendRemoteServerDetails {remoteServerID}")
+        Calls.Enqueue($"SendRemoteServerDetails {remoteServerID}")
     End Sub
     Public Sub RefreshRemoteServerDetails(pluginID As String, accessKey As String, isOwner As Boolean) Implements IPluginHost.RefreshRemoteServerDetails
     End Sub
     Public Sub DeleteRemoteServer(pluginID As String, remoteServerID As Long, accessKey As String) Implements IPluginHost.DeleteRemoteServer
-        Calls.Add($"DeleteRemoteServer {pluginID} {remoteServerID} {accessKey}")
+        Calls.Enqueue($"DeleteRemoteServer {pluginID} {remoteServerID} {accessKey}")
     End Sub
     Public Sub RaiseNewVersionAvailable(version As PluginDetailsResponse) Implements IPluginHost.RaiseNewVersionAvailable
     End Sub
