@@ -13,18 +13,7 @@ Public Class RDServerTests
     Implements IClassFixture(Of ServerProcess)
 
     Public Sub New(server As ServerProcess)
-        ' The server's data layer (026) and the client's (012) each register their own EF configuration, and EF takes
-        ' one per AppDomain: the users are made in a domain of their own, as the server makes them in its process.
-        Dim d = AppDomain.CreateDomain("server data", Nothing, AppDomain.CurrentDomain.SetupInformation)
-        d.SetData("folder", server.Folder)
-        d.DoCallBack(AddressOf MakeUsers)
-        AppDomain.Unload(d)
-    End Sub
-
-    Private Shared Sub MakeUsers()
-        For Each name In {"ann", "ben"}
-            ServerProcess.CompanyUser(CStr(AppDomain.CurrentDomain.GetData("folder")), name)
-        Next
+        ServerProcess.CompanyUsersApart(server.Folder, "ann", "ben")
     End Sub
 
     Private Function SignIn(name As String, inbox As BlockingCollection(Of Message)) As PluginHost

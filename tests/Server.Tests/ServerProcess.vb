@@ -74,5 +74,25 @@ Public Class ServerProcess
         End If
         Return name
     End Function
+
+    ''' <summary>
+    ''' Company users made in an AppDomain of their own, for tests that also run the client's data layer: the server's
+    ''' (026) and the client's (012) each register their own EF configuration, and EF takes one per AppDomain.
+    ''' </summary>
+    Friend Shared Sub CompanyUsersApart(serverFolder As String, ParamArray names As String())
+        ' Mono aborts when a domain builds its first EF model after other domains have (EF's convention sets): this one builds one first.
+        Dim first As New System.Data.Entity.DbModelBuilder()
+        Dim d = AppDomain.CreateDomain("server data", Nothing, AppDomain.CurrentDomain.SetupInformation)
+        d.SetData("folder", serverFolder)
+        d.SetData("names", names)
+        d.DoCallBack(AddressOf MakeCompanyUsers)
+        AppDomain.Unload(d)
+    End Sub
+
+    Private Shared Sub MakeCompanyUsers()
+        For Each name In CType(AppDomain.CurrentDomain.GetData("names"), String())
+            CompanyUser(CStr(AppDomain.CurrentDomain.GetData("folder")), name)
+        Next
+    End Sub
 End Class
 

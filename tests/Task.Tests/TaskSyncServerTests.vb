@@ -15,19 +15,7 @@ Public Class TaskSyncServerTests
     Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), "tasksync-" & Guid.NewGuid().ToString("N"))
 
     Public Sub New(server As ServerProcess)
-        ' Mono aborts when this domain builds its first EF model after other domains have (EF's convention sets): build one first.
-        Dim first As New System.Data.Entity.DbModelBuilder()
-        ' The users are made in a domain of their own (026 and 012 each register an EF configuration), as RD.Tests does.
-        Dim d = AppDomain.CreateDomain("server data", Nothing, AppDomain.CurrentDomain.SetupInformation)
-        d.SetData("folder", server.Folder)
-        d.DoCallBack(AddressOf MakeUsers)
-        AppDomain.Unload(d)
-    End Sub
-
-    Private Shared Sub MakeUsers()
-        For Each name In {"ann", "ben"}
-            ServerProcess.CompanyUser(CStr(AppDomain.CurrentDomain.GetData("folder")), name)
-        Next
+        ServerProcess.CompanyUsersApart(server.Folder, "ann", "ben")
     End Sub
 
     ''' <summary>A client program with the task plug-in, in the domain it is made in.</summary>
