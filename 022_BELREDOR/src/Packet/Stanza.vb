@@ -109,12 +109,14 @@ Namespace Packet.protocol
             End Try
         End Function
 
+        ''' <summary>The wire name of each type value: of a value with several names, the one declared first.</summary>
+        Private Shared ReadOnly _typeNames As New Concurrent.ConcurrentDictionary(Of Object, String)
+
         Protected Sub SetTypeAttribute(value As Object, omitValue As Object)
             If value Is Nothing OrElse (omitValue IsNot Nothing AndAlso value.Equals(omitValue)) OrElse Not [Enum].IsDefined(value.GetType(), value) Then
                 RemoveAttribute("type")
             Else
-                ' Of a value with several names, the one declared first.
-                Dim name As String = value.GetType().GetFields(Reflection.BindingFlags.Public Or Reflection.BindingFlags.Static).First(Function(f) f.GetValue(Nothing).Equals(value)).Name
+                Dim name As String = _typeNames.GetOrAdd(value, Function(v) v.GetType().GetFields(Reflection.BindingFlags.Public Or Reflection.BindingFlags.Static).First(Function(f) f.GetValue(Nothing).Equals(v)).Name)
                 SetAttribute("type", name.TrimStart("_"c))
             End If
         End Sub
