@@ -58,7 +58,9 @@ Public Class Commands
         FILE_CONFERENCE = 162
         ' A drive file's download request: the server's DOWNLOAD_FILE with the drivefile attribute.
         file_transfer_request = 66
-        filealreadyexists = 164
+        ' The share window reads the answer to its drive_file_data request under this name (the list under 124).
+        filealreadyexists = drive_file_data
+
         FORWARD = 116
         GET_OTHER_USER_INFORMATION = 166
         GetUserCalendars = 167

@@ -26,8 +26,9 @@ Public Class TextAndImageColumn
                 Me.CellTemplate = New ReminderTextAndImageCell
             Case TextAndImageType.Desk
                 Me.CellTemplate = New DeskTextAndImageCell
-            Case TextAndImageType.Plain
+            Case TextAndImageType.Plain, TextAndImageType.Text
                 Me.CellTemplate = New PlainTextAndImageCell
+
             Case TextAndImageType.Groups
                 Me.CellTemplate = New GroupsTextAndImageCell
             Case Else

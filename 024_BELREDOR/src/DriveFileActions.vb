@@ -18,7 +18,7 @@ Public Class DriveFileActions
 
     Private Shared ReadOnly Property DriveRoot As String
         Get
-            Return Path.Combine(gDRIVEPATH, CStr(gCOMPANYID))
+            Return Path.Combine(gDRIVEPATH, CStr(gLS.GetFirstCompanyID()))
         End Get
     End Property
 
@@ -39,10 +39,11 @@ Public Class DriveFileActions
         If c IsNot Nothing Then c.Send(e) Else u.Send(e)
     End Sub
 
+    ''' <summary>The rows as the client reads them: a folder (a row without a stored file) with no name and its own path as its folder.</summary>
     Private Shared Function AsList(files As IEnumerable(Of DTO.DriveFiles)) As Object
         Return New With {.DriveFiles = files.Select(Function(f) New DTO.ExportDriveFiles With {.UserID = f.UserID, .RoomKey = f.RoomKey, .FileKey = f.FileKey,
-            .FileName = f.FileName, .ModifiedBy = f.ModifiedBy, .ModifiedDate = f.ModifiedDate, .SubFolder = f.SubFolder, .CreatedBy = f.CreatedBy, .FileSize = f.FileSize,
-            .IsSharedAll = f.IsSharedAll, .VersionKey = f.VersionKey, .CreatedName = gLS.GetUserDisplayName(f.CreatedBy), .ModifiedName = gLS.GetUserDisplayName(f.ModifiedBy)}).ToList()}
+            .FileName = If(String.IsNullOrEmpty(f.FilePath), "", f.FileName), .ModifiedBy = f.ModifiedBy, .ModifiedDate = f.ModifiedDate, .CreatedBy = f.CreatedBy, .FileSize = f.FileSize,
+            .SubFolder = If(String.IsNullOrEmpty(f.FilePath), f.FileKey, f.SubFolder), .Role = f.Role, .IsSharedAll = f.IsSharedAll, .VersionKey = f.VersionKey, .CreatedName = gLS.GetUserDisplayName(f.CreatedBy), .ModifiedName = gLS.GetUserDisplayName(f.ModifiedBy)}).ToList()}
     End Function
 
     ''' <summary>One page (tmsg, after the file key mid) of a folder, filtered by name (sval), ordered by orderby/ordertype.</summary>
@@ -50,7 +51,8 @@ Public Class DriveFileActions
         Try
             Dim userID As Long, roomKey As String = Nothing
             Target(u, e, userID, roomKey)
-            Dim files = gLS.GetDriveFiles(userID, roomKey, e.GetAttribute("folder")).AsEnumerable()
+            ' The shared-with-me view asks as the user -1.
+            Dim files = If(e.To IsNot Nothing AndAlso e.To.User = "-1", gLS.GetDriveSharedFiles(userID), gLS.GetDriveFiles(userID, roomKey, e.GetAttribute("folder"))).AsEnumerable()
             Dim search = e.GetAttribute("sval")
             If Not String.IsNullOrEmpty(search) Then files = files.Where(Function(f) f.FileName.IndexOf(search, StringComparison.OrdinalIgnoreCase) >= 0)
             files = If(e.GetAttribute("orderby") = "name", files.OrderBy(Function(f) f.FileName), files.OrderByDescending(Function(f) f.ModifiedDate))
@@ -81,14 +83,14 @@ Public Class DriveFileActions
         End Try
     End Sub
 
-    ''' <summary>The versions of the file (body: its key), as the client reads them: "path&lt;&lt;date&lt;&lt;modified by&lt;&lt;size" joined by "||", with fname and hash.</summary>
+    ''' <summary>The versions of the file (body: its key), as the client reads them: "path&lt;&lt;date&lt;&lt;modifier's id&lt;&lt;size" joined by "||", with fname and hash.</summary>
     Public Shared Sub ProcessDriveFileVersions(u As User, c As XmppConnection, e As Message)
         Try
             Dim versions = gLS.GetDriveFileVersions(e.Body)
             e.SetAttribute("hash", e.Body)
             If versions.Count > 0 Then e.SetAttribute("fname", versions(0).FileName)
             Reply(u, c, e, String.Join("||", versions.Select(Function(f) String.Join("<<", f.FilePath, f.ModifiedDate.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture),
-                                                                                     gLS.GetUserDisplayName(f.ModifiedBy), f.FileSize))))
+                                                                                     f.ModifiedBy, f.FileSize))))
         Catch ex As Exception
             AppendFile(ex)
         End Try
@@ -119,16 +121,31 @@ Public Class DriveFileActions
     End Sub
 
     ''' <summary>
-    ''' The file changes of the drive: "movefile" puts the file (Id) into the folder in the body; "addsharedusers"
-    ''' sets who shares the file (body: user ids separated by commas).
+    ''' The file changes of the drive: "createfolder" keeps the folder in the body (its path) as a row without a stored
+    ''' file; "renamefolder" renames the folder (folder) to the body; "movefile" puts the file (Id) into the folder in the
+    ''' body; "renamefile" renames it to the body; "sharedusers" answers who shares it and "addsharedusers" sets who
+    ''' does (body: the share window's JSON list of users and groups with their roles).
     ''' </summary>
     Public Shared Sub ProcessDriveFileAction(u As User, c As XmppConnection, e As Message)
         Try
-            If e.GetAttribute("dtype") = "restore" Then
-                RestoreDriveFile(u, e)
-                Reply(u, c, e, e.Body)
-                Return
-            End If
+            Dim userID As Long, roomKey As String = Nothing
+            Target(u, e, userID, roomKey)
+            Select Case e.GetAttribute("dtype")
+                Case "restore"
+                    RestoreDriveFile(u, e)
+                    Reply(u, c, e, e.Body)
+                    Return
+                Case "createfolder"
+                    Dim parent = If(e.Body.Contains("\"), e.Body.Substring(0, e.Body.LastIndexOf("\"c)), "")
+                    gLS.AddDriveFile(New DTO.DriveFiles With {.UserID = If(roomKey = "", userID, 0), .RoomKey = roomKey, .FileKey = e.Body, .FileName = LastPart(e.Body), .FilePath = "",
+                        .SubFolder = parent, .FolderLevel = If(parent = "", 0, parent.Split("\"c).Length), .ModifiedBy = userID, .ModifiedDate = Now, .CreatedBy = userID, .IsSharedAll = False, .VersionKey = ""})
+                    Reply(u, c, e, e.Body)
+                    Return
+                Case "renamefolder"
+                    gLS.RenameDriveFolder(userID, roomKey, e.GetAttribute("folder"), e.Body)
+                    Reply(u, c, e, e.Body)
+                    Return
+            End Select
             Dim f = gLS.GetDriveFile(If(e.Id, e.GetAttribute("hash")))
             If f Is Nothing Then
                 e.SetAttribute("err", "File does not exists")
@@ -138,9 +155,18 @@ Public Class DriveFileActions
                 Select Case e.GetAttribute("dtype")
                     Case "movefile"
                         gLS.MoveDriveFile(f.FileKey, e.Body)
+                    Case "renamefile"
+                        For Each p In gLS.RenameDriveFile(f.FileKey, e.Body)
+                            If File.Exists(Path.Combine(DriveRoot, p.Key)) Then File.Move(Path.Combine(DriveRoot, p.Key), Path.Combine(DriveRoot, p.Value))
+                        Next
+                    Case "sharedusers"
+                        Reply(u, c, e, gLS.GetDriveSharedUsers(f.FileKey))
+                        Return
                     Case "addsharedusers"
-                        Dim users = (From s In If(e.Body, "").Split(","c) Where IsNumeric(s) Select New DTO.DriveSharedUsers With {.UserID = CLng(s), .Role = "V"}).ToArray()
+                        Dim users = JsonConvert.DeserializeObject(Of DTO.DriveSharedUsers())(e.Body)
                         gLS.AddDriveSharedUsers(f.FileKey, users, f.UserID, f.RoomKey)
+                        Reply(u, c, e, New With {.SharedUserCount = users.Length, .Role = f.Role})
+                        Return
                     Case "versionrestore"
                         ' The version named fname becomes the newest one again.
                         Dim v = gLS.GetDriveFileVersions(f.FileKey).FirstOrDefault(Function(x) LastPart(x.FilePath) = e.GetAttribute("fname"))
@@ -198,7 +224,7 @@ Public Class DriveFileActions
             Dim files = If(Directory.Exists(root), New DirectoryInfo(root).GetFiles("*", SearchOption.AllDirectories), {}).
                 OrderByDescending(Function(f) f.LastWriteTime).Select(Function(f) New DTO.DriveFiles With {.FileKey = f.Directory.Name, .FileName = f.Name,
                     .SubFolder = String.Join("\", f.Directory.Parent.FullName.Substring(root.Length + 1).Split(Path.DirectorySeparatorChar).Skip(1)), .ModifiedDate = f.LastWriteTime,
-                    .FileSize = f.Length, .CreatedBy = u.User_Id, .ModifiedBy = u.User_Id})
+                    .FileSize = f.Length, .CreatedBy = u.User_Id, .ModifiedBy = u.User_Id, .IsSharedAll = False})
             Dim lastKey = e.GetAttribute("mid")
             If Not String.IsNullOrEmpty(lastKey) Then files = files.SkipWhile(Function(f) f.FileKey <> lastKey).Skip(1)
             Dim count As Integer
@@ -236,7 +262,8 @@ Public Class DriveFileActions
         File.Move(trashed, stored)
         Directory.Delete(Path.GetDirectoryName(trashed), True)
         gLS.AddDriveFile(New DTO.DriveFiles With {.UserID = u.User_Id, .RoomKey = "", .FileKey = key, .FileName = name, .FilePath = filePath, .SubFolder = e.GetAttribute("folder"),
-            .ModifiedBy = u.User_Id, .ModifiedDate = Now, .CreatedBy = u.User_Id, .FileSize = New FileInfo(stored).Length, .VersionKey = Now.ToString("yyyyMMddHHmmssfff")})
+            .ModifiedBy = u.User_Id, .ModifiedDate = Now, .CreatedBy = u.User_Id, .FileSize = New FileInfo(stored).Length, .VersionKey = Now.ToString("yyyyMMddHHmmssfff"), .IsSharedAll = False})
+
     End Sub
 
     ''' <summary>

@@ -379,7 +379,8 @@ Partial Public Class DriveFilesList
                     Dim tempFile = Path.Combine(APP_TEMP_DRIVE_PATH, String.Format("{0}_{1}", msg.Id, Path.GetFileName(fileName)))
                     If IsInsideFolder(APP_TEMP_DRIVE_PATH, tempFile) AndAlso System.IO.File.Exists(tempFile) Then System.IO.File.Delete(tempFile)
                 End If
-                webDrive.Document.InvokeScript("setversionkey", {msgId, newKey})
+                webDrive.Document?.InvokeScript("setversionkey", {msgId, newKey})
+
                 'Update in database online new key 
                 ModCommon.OMDB.UpdateDriveFileVersionKey(msgId, newKey, role)
             Else

@@ -164,7 +164,8 @@ Partial Public Class DriveFilesList
 
             Me.GetUserAndRoomKey(fileKey, fromUserKey, fromRoomKey)
 
-            webDrive.Document.InvokeScript("toggleversions", {1})
+            webDrive.Document?.InvokeScript("toggleversions", {1})
+
             Actions.SendDriveFileVersionsRequest(fileKey, fromUserKey, fromRoomKey, _remoteServerID)
 
         Catch ex As Exception
