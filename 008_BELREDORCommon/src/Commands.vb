@@ -60,7 +60,6 @@ Public Class Commands
         file_transfer_request = 66
         ' The share window reads the answer to its drive_file_data request under this name (the list under 124).
         filealreadyexists = drive_file_data
-
         FORWARD = 116
         GET_OTHER_USER_INFORMATION = 166
         GetUserCalendars = 167

@@ -28,7 +28,6 @@ Public Class TextAndImageColumn
                 Me.CellTemplate = New DeskTextAndImageCell
             Case TextAndImageType.Plain, TextAndImageType.Text
                 Me.CellTemplate = New PlainTextAndImageCell
-
             Case TextAndImageType.Groups
                 Me.CellTemplate = New GroupsTextAndImageCell
             Case Else

@@ -222,7 +222,7 @@ Public Class DriveFileActions
         Try
             Dim root = TrashRoot(CStr(u.User_Id))
             Dim files = If(Directory.Exists(root), New DirectoryInfo(root).GetFiles("*", SearchOption.AllDirectories), {}).
-                OrderByDescending(Function(f) f.LastWriteTime).Select(Function(f) New DTO.DriveFiles With {.FileKey = f.Directory.Name, .FileName = f.Name,
+                OrderByDescending(Function(f) f.LastWriteTime).Select(Function(f) New DTO.DriveFiles With {.FileKey = f.Directory.Name, .FileName = f.Name, .FilePath = f.FullName,
                     .SubFolder = String.Join("\", f.Directory.Parent.FullName.Substring(root.Length + 1).Split(Path.DirectorySeparatorChar).Skip(1)), .ModifiedDate = f.LastWriteTime,
                     .FileSize = f.Length, .CreatedBy = u.User_Id, .ModifiedBy = u.User_Id, .IsSharedAll = False})
             Dim lastKey = e.GetAttribute("mid")
@@ -263,7 +263,6 @@ Public Class DriveFileActions
         Directory.Delete(Path.GetDirectoryName(trashed), True)
         gLS.AddDriveFile(New DTO.DriveFiles With {.UserID = u.User_Id, .RoomKey = "", .FileKey = key, .FileName = name, .FilePath = filePath, .SubFolder = e.GetAttribute("folder"),
             .ModifiedBy = u.User_Id, .ModifiedDate = Now, .CreatedBy = u.User_Id, .FileSize = New FileInfo(stored).Length, .VersionKey = Now.ToString("yyyyMMddHHmmssfff"), .IsSharedAll = False})
-
     End Sub
 
     ''' <summary>

@@ -66,7 +66,6 @@ Public Class MainListener
             ' The drive keeps its files in the folder its plug-in's settings (drive.cfg) name, if any: its details' URL.
             Dim drive = PluginAction.GetPluginDetails(PluginAction.GetPluginID("BELREDOR.Drive.Server"))
             If drive IsNot Nothing AndAlso Not String.IsNullOrEmpty(drive.URL) Then gDRIVEPATH = drive.URL
-
             Plugin.Init()
 
             ' The chat-log store (one file a month unless daily), the companies' log paths and the IP ranges.

@@ -11,20 +11,24 @@ Imports PIQ = BELREDOR.Packet.protocol.client.IQ
 ''' requests (023 Actions) answered by the server's drive actions (024 DriveFileActions) from its database and drive folder.
 ''' </summary>
 Public Class DriveServerTests
-    Implements IClassFixture(Of ServerProcess), IDisposable
+    Implements IClassFixture(Of DriveServer), IDisposable
 
-    Private ReadOnly _server As ServerProcess
+    Private ReadOnly _server As DriveServer
     Private ReadOnly _host As New PluginHost
     Private ReadOnly _answers As New BlockingCollection(Of BELREDOR.Packet.protocol.Element)
     Private Shared ReadOnly _db As ServerDatabase = ServerDatabase.Open()
     Private ReadOnly _driveRoot As String
     Private ReadOnly _me As String
+    Private ReadOnly _erin As Long
 
-    Public Sub New(server As ServerProcess)
+    Public Sub New(server As DriveServer)
         _server = server
-        ' The server keeps the drive under Drive\<its first company at start> beside the program: none in a fresh database.
-        _driveRoot = Path.Combine(server.Folder, "Drive", "0")
         Dim user = _db.CompanyUser(server.Folder, "dana", "DriveCo")
+        _erin = CLng(_db.UserID(server.Folder, _db.CompanyUser(server.Folder, "erin", "DriveCo")))
+        ' erin is dana's favourite: the roster holds favourites.
+        _db.AddFavourite(server.Folder, _db.UserID(server.Folder, "dana"), _erin)
+        ' The server keeps the drive in the folder its plug-in's drive.cfg names, under the company.
+        _driveRoot = Path.Combine(server.DriveFolder, CStr(_db.FirstCompanyID(server.Folder)))
         DriveTests.LoadDrive(_host)
         AddHandler DriveFilesEventHandlers.MessageReceived, AddressOf OnAnswer
         AddHandler DriveFilesEventHandlers.IQReceived, AddressOf OnAnswer
@@ -72,6 +76,7 @@ Public Class DriveServerTests
         ' Once sent, the file's latest version key is asked (FileWorker): the server has kept it by then.
         Dim key = Answer(Of PMessage)(131).Id
         Assert.Equal(IO.Path.GetFileName(path), _db.DriveFileName(_server.Folder, key))
+        Assert.True(IO.File.Exists(IO.Path.Combine({_driveRoot}.Concat(_db.DriveFilePath(_server.Folder, key).Split("\"c)).ToArray())))
         _host.GetListForm().Dispose()
     End Sub
 
@@ -92,6 +97,7 @@ Public Class DriveServerTests
         Actions.SendDriveTrashFileRequest(New BELREDOR.Packet.Jid(_me))
         Dim trash = Newtonsoft.Json.JsonConvert.DeserializeObject(Of DriveFilesResponse)(Answer(Of PMessage)(132).Body)
         Assert.Equal("old.txt", Assert.Single(trash.DriveFiles, Function(f) f.FileKey = key).FileName)
+        Assert.NotNull(Assert.Single(trash.DriveFiles, Function(f) f.FileKey = key).IsSharedAll)
         Actions.ActionExistingfile("restore", String.Join("\", _me.Split("@"c)(0), key, "old.txt"), isTrash:=True, yearMonth:=Now.ToString("yyyy-MM"))
         Assert.False(Answer(Of PMessage)(124).HasAttribute("err"))
         Assert.Equal("old.txt", _db.DriveFileName(_server.Folder, key))
@@ -104,6 +110,8 @@ Public Class DriveServerTests
         Dim versions = Answer(Of PMessage)(128)
         Assert.Equal("draft.txt", versions.GetAttribute("fname"))
         Assert.Equal(2, versions.Body.Split({"||"}, StringSplitOptions.None).Length)
+        ' Each version names its modifier by id, which the client looks up.
+        Assert.Equal(_me.Split("@"c)(0), versions.Body.Split({"||"}, StringSplitOptions.None)(0).Split({"<<"}, StringSplitOptions.None)(2))
     End Sub
 
     <Fact>
@@ -141,6 +149,123 @@ Public Class DriveServerTests
         Assert.Equal("Plans", _db.DriveFileFolder(_server.Folder, key))
         list.Dispose()
     End Sub
+
+    Private Function ListedFiles(Optional folder As String = "") As List(Of DriveFile)
+        Actions.SendDriveFileRequest(userKey:=_me, subFolder:=folder)
+        Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of DriveFilesResponse)(Answer(Of PMessage)(125).Body).DriveFiles
+    End Function
+
+    <Fact>
+    Public Sub AFolderCreatedInTheListIsKeptAndListedAsAFolder()
+        _host.ChangeDriveListTab()
+        Dim list = CType(_host.GetListForm(), DriveFilesList)
+        Call New DriveFileScriptHelper(list).CreateFolder("Docs")
+        Assert.False(Answer(Of PMessage)(124).HasAttribute("err"))
+        ' The client draws a folder as a row with no name and the folder's path.
+        Assert.Single(ListedFiles(), Function(f) String.IsNullOrEmpty(f.FileName) AndAlso f.SubFolder = "Docs")
+        list.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub ARenamedFileIsRenamedOnTheServer()
+        Dim key = StoredFile("draft.txt", "v1")
+        _host.ChangeDriveListTab()
+        Dim list = CType(_host.GetListForm(), DriveFilesList)
+        list.Show()
+        Call New DriveFileScriptHelper(list).RenameFile(key, "final.txt", "0", "")
+        Assert.False(Answer(Of PMessage)(124).HasAttribute("err"))
+        list.Dispose()
+        Assert.Equal("final.txt", _db.DriveFileName(_server.Folder, key))
+        Assert.True(IO.File.Exists(IO.Path.Combine({_driveRoot}.Concat(_db.DriveFilePath(_server.Folder, key).Split("\"c)).ToArray())))
+    End Sub
+
+    <Fact>
+    Public Sub ARenamedFolderTakesItsFilesAlong()
+        _host.ChangeDriveListTab()
+        Dim list = CType(_host.GetListForm(), DriveFilesList)
+        list.Show()
+        Dim script As New DriveFileScriptHelper(list)
+        script.CreateFolder("Trip")
+        Answer(Of PMessage)(124)
+        Dim key = StoredFile("route.txt", "v1")
+        _db.MoveDriveFile(_server.Folder, key, "Trip")
+        script.RenameFile("trip", "Journey", "1", "Trip")
+        Assert.False(Answer(Of PMessage)(124).HasAttribute("err"))
+        list.Dispose()
+        Assert.Equal("Journey", _db.DriveFileFolder(_server.Folder, key))
+        Assert.Single(ListedFiles(), Function(f) String.IsNullOrEmpty(f.FileName) AndAlso f.SubFolder = "Journey")
+    End Sub
+
+    <Fact>
+    Public Sub TheShareWindowShowsTheUsersAFileIsSharedWithAndTheirRoles()
+        Dim key = StoredFile("budget.txt", "v1")
+        Dim users = New List(Of SharedUser) From {New SharedUser With {.UserID = _erin, .Role = "W", .Department = ""}}
+        Actions.SendDriveAddSharedUsers(0, key, Newtonsoft.Json.JsonConvert.SerializeObject(users), _me)
+        Assert.Equal(1, Newtonsoft.Json.JsonConvert.DeserializeObject(Of DriveFile)(Answer(Of PMessage)(124).Body).SharedUserCount)
+        ' The window offers the signed-in user's contacts (the roster) and asks for the list when it opens.
+        Dim until = Now.AddSeconds(30)
+        While Not BELREDOR.User.UserServices.GetUserList().Any(Function(u) u.UserId = _erin) AndAlso Now < until
+            Application.DoEvents()
+            Threading.Thread.Sleep(50)
+        End While
+        Dim window As New DriveSharedUsers(0, key, _me)
+        window.Show()
+        Dim grid = CType(window.Controls.Find("dgvSharedUsers", True)(0), DataGridView)
+        until = Now.AddSeconds(30)
+
+        While grid.RowCount = 0 AndAlso Now < until
+            Application.DoEvents()
+            Threading.Thread.Sleep(50)
+        End While
+        Dim role = If(grid.RowCount = 0, Nothing, grid.Rows(0).Cells("Role").Value)
+
+
+        window.Dispose()
+        Assert.Equal("W", role)
+    End Sub
+
+    <Fact>
+    Public Sub AFileSharedWithTheUserIsListedInSharedWithMeAndOffered()
+        Dim key = "k" & Guid.NewGuid().ToString("N").Substring(0, 10)
+        Directory.CreateDirectory(Path.Combine(_driveRoot, CStr(_erin), key))
+        IO.File.WriteAllText(Path.Combine(_driveRoot, CStr(_erin), key, "menu.txt"), "erin's file")
+        _db.AddDriveFile(_server.Folder, _erin, key, "menu.txt", String.Join("\", _erin, key, "menu.txt"), Now, "v1")
+        _db.ShareDriveFile(_server.Folder, key, _erin, CLng(_me.Split("@"c)(0)), "R")
+        Actions.SendDriveFileRequest(userKey:="-1@" & _me.Split("@"c)(1))
+        Dim sharedFiles = Newtonsoft.Json.JsonConvert.DeserializeObject(Of DriveFilesResponse)(Answer(Of PMessage)(125).Body)
+        Assert.Equal("R", Assert.Single(sharedFiles.DriveFiles, Function(f) f.FileKey = key).Role)
+        Actions.SendDownloadFileRequest(key, _erin & "\" & key & "\menu.txt")
+        Assert.Equal(key, Answer(Of PIQ)(0).GetAttribute("orghash"))
+    End Sub
+
+    <Fact>
+    Public Sub TheListsOwnDownloadKeepsTheDownloadedFilesLocalRow()
+        Dim key = StoredFile("table.txt", "v1")
+        _host.ChangeDriveListTab()
+        Dim list = CType(_host.GetListForm(), DriveFilesList)
+        list.Show()
+        ' The row picked (the page's menu sets it; Mono's WebBrowser has no page); the download asks where to save a copy: a timer in its loop closes it.
+        GetType(DriveFilesList).GetField("_filePath", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(list, String.Join("\", _me.Split("@"c)(0), key, "table.txt"))
+        Dim timer As New Timer With {.Interval = 200}
+        AddHandler timer.Tick, Sub()
+                                   For Each f In Application.OpenForms.OfType(Of Form)().Where(Function(x) x.Modal).ToList()
+                                       f.Close()
+                                   Next
+                               End Sub
+        timer.Start()
+        GetType(DriveFilesList).GetMethod("mnuDownload_Click", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(list, {Nothing, EventArgs.Empty})
+        Dim local As New BELREDOR.OMDB.OMRepository(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), BELREDOR.Client.Constants.PRODUCT_FOLDER_NAME, "om.db"))
+        Dim until = Now.AddSeconds(30)
+        While local.GetDriveFileByFileKeyOnly(key) Is Nothing AndAlso Now < until
+            Application.DoEvents()
+            Threading.Thread.Sleep(50)
+        End While
+        timer.Stop()
+        list.Dispose()
+        Assert.Equal("table.txt", local.GetDriveFileByFileKeyOnly(key)?.FileName)
+
+    End Sub
+
 End Class
 
 ''' <summary>
@@ -175,4 +300,45 @@ Public Class ServerDatabase
     Public Function DriveFileFolder(serverFolder As String, key As String) As String
         Return Db(serverFolder).GetDriveFile(key)?.SubFolder
     End Function
+
+    Public Function DriveFilePath(serverFolder As String, key As String) As String
+        Return Db(serverFolder).GetDriveFile(key)?.FilePath
+    End Function
+
+    Public Sub MoveDriveFile(serverFolder As String, key As String, folder As String)
+        Db(serverFolder).MoveDriveFile(key, folder)
+    End Sub
+
+    Public Sub ShareDriveFile(serverFolder As String, key As String, owner As Long, userID As Long, role As String)
+        Db(serverFolder).AddDriveSharedUsers(key, {New DTO.DriveSharedUsers With {.UserID = userID, .Role = role, .Department = ""}}, owner)
+    End Sub
+
+    Public Sub AddFavourite(serverFolder As String, userID As Long, favouriteID As Long)
+        Db(serverFolder).AddUserFavorite(userID, favouriteID)
+    End Sub
+
+    Public Function UserID(serverFolder As String, name As String) As Long
+        Return Db(serverFolder).GetUser(name).UserID
+    End Function
+
+    Public Function FirstCompanyID(serverFolder As String) As Long
+        Return Db(serverFolder).GetFirstCompanyID()
+    End Function
 End Class
+
+''' <summary>The server program with its drive's folder named in the drive plug-in's drive.cfg (beside it in Plugins).</summary>
+Public Class DriveServer
+    Inherits ServerProcess
+
+    Public ReadOnly Property DriveFolder As String
+        Get
+            Return Path.Combine(Folder, "DriveFiles")
+        End Get
+    End Property
+
+    Public Sub New()
+        MyBase.New(Sub(folder) IO.File.WriteAllText(Path.Combine(folder, "Plugins", "drive.cfg"), "<DriveConfigArgs><DrivePath>" & Path.Combine(folder, "DriveFiles") & "</DrivePath></DriveConfigArgs>"))
+    End Sub
+
+End Class
+

@@ -380,7 +380,6 @@ Partial Public Class DriveFilesList
                     If IsInsideFolder(APP_TEMP_DRIVE_PATH, tempFile) AndAlso System.IO.File.Exists(tempFile) Then System.IO.File.Delete(tempFile)
                 End If
                 webDrive.Document?.InvokeScript("setversionkey", {msgId, newKey})
-
                 'Update in database online new key 
                 ModCommon.OMDB.UpdateDriveFileVersionKey(msgId, newKey, role)
             Else

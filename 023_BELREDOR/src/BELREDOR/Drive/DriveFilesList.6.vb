@@ -480,7 +480,6 @@ Partial Public Class DriveFilesList
             ' The page supplies the version key for the row. Open and download send the same
             ' request and differ only in isDownload.
             Dim versionKey As String = CStr(webDrive.Document?.InvokeScript("getversionkey", New [String]() {fKey}))
-
             RequestDriveFileVersionKey(fKey, userRoomJid, _filePath, versionKey, False, isDownload, _remoteServerID)
         Catch ex As Exception
             BELREDOR.Common.Func.LogData(ex)

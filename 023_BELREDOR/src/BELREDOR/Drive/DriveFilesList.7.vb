@@ -165,7 +165,6 @@ Partial Public Class DriveFilesList
             Me.GetUserAndRoomKey(fileKey, fromUserKey, fromRoomKey)
 
             webDrive.Document?.InvokeScript("toggleversions", {1})
-
             Actions.SendDriveFileVersionsRequest(fileKey, fromUserKey, fromRoomKey, _remoteServerID)
 
         Catch ex As Exception
