@@ -296,9 +296,19 @@ Partial Public Class TicketList
         End Try
     End Sub
 
-    ''' <summary>The cell draws its own ticket text (the caller painted background and borders).</summary>
+    ''' <summary>Draws the ticket the cell holds: sender and date, code and subject, last reply (the caller painted background and borders).</summary>
     Private Sub RenderCellText(ByVal e As DataGridViewCellPaintingEventArgs, ByVal dgv As DataGridView)
-        If e.RowIndex >= 0 AndAlso e.ColumnIndex = 0 Then e.PaintContent(e.CellBounds)
+        Dim cell As DeskTextAndImageCell = If(e.RowIndex >= 0 AndAlso e.ColumnIndex = 0, TryCast(dgv(0, e.RowIndex), DeskTextAndImageCell), Nothing)
+        If cell Is Nothing Then Return
+        Dim r As Rectangle = e.CellBounds, lh As Integer = r.Height \ 3
+        Dim flags As TextFormatFlags = TextFormatFlags.EndEllipsis Or TextFormatFlags.NoPrefix Or TextFormatFlags.SingleLine
+        Using bold As New Font(e.CellStyle.Font, If(cell.IsNewTicket, FontStyle.Bold, FontStyle.Regular))
+            Dim updated As String = cell.TicketUpdatedDate.ToString(If(cell.TicketUpdatedDate.Date = Now.Date, "t", "d"))
+            TextRenderer.DrawText(e.Graphics, updated, e.CellStyle.Font, New Rectangle(r.X, r.Y, r.Width - 6, lh), Template.PLUGIN_FORE_COLOR3, flags Or TextFormatFlags.Right)
+            TextRenderer.DrawText(e.Graphics, cell.FromName, bold, New Rectangle(r.X + 6, r.Y, r.Width - 90, lh), Template.PLUGIN_FORE_COLOR, flags)
+            TextRenderer.DrawText(e.Graphics, "#" & cell.TicketCode & "  " & cell.TicketSubject, bold, New Rectangle(r.X + 6, r.Y + lh, r.Width - 12, lh), Template.PLUGIN_FORE_COLOR2, flags)
+            TextRenderer.DrawText(e.Graphics, cell.TicketLastReply, e.CellStyle.Font, New Rectangle(r.X + 6, r.Y + 2 * lh, r.Width - 12, lh), Template.PLUGIN_FORE_COLOR4, flags)
+        End Using
     End Sub
 
     Private Sub ChangeTicketMessage(ByVal ticketId As String, ByVal tReply As TicketReply, Optional ByVal sTicket As ServerTicket = Nothing)
