@@ -537,6 +537,7 @@ Public Class DeskClient
                 ElseIf _type = "OL" Then
                     ParseOperatorLogin(response)
                 ElseIf _type = "NTN" Then
+                    ParseNewTicketNotification(response)
                 ElseIf _type = "RTN" Then
                     ProcessReplyTicketNotification(response)
                 ElseIf _type = "SNOTS" Then

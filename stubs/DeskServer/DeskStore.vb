@@ -9,6 +9,7 @@ Public Class DeskStore
     Public ReadOnly Products As New List(Of JObject)
     Public ReadOnly Canned As New List(Of JObject)
     Public ReadOnly Tickets As New List(Of JObject)
+    Public ReadOnly CustomFields As New List(Of JObject)   ' a new ticket's extra fields (field_code "cu")
     Public Const EntityName As String = "desk"
     Private _nextId As Integer = 1000
 
@@ -100,6 +101,9 @@ Public Class DeskStore
         s.AddTicket("Old question", "Answered.", "Eve", "eve@example.test", "C", "op1", "d1")
         s.AddTicket("Buy now!!!", "Spam text.", "Spammer", "spam@example.test", "S", "", "d2")
         DirectCast(s.Tickets(1)("mentions"), JArray).Add("op1")
+        s.Tickets(0)("visitor") = New JObject From {{"from", "firefox"}, {"os", "linux"}, {"pgDet", New JArray(New JObject From {{"url", "http://shop.example.test/help"}})}}
+        s.CustomFields.Add(New JObject From {{"field_code", "cu"}, {"field_type", "textbox"}, {"field_name", "Order number"}, {"is_required", "0"}})
+        s.CustomFields.Add(New JObject From {{"field_code", "cu"}, {"field_type", "dropdown"}, {"field_name", "Channel"}, {"is_required", "1"}, {"field_values", New JArray("Mail", "Phone")}})
         Return s
     End Function
 End Class

@@ -175,7 +175,7 @@ Public Class TicketServer
             Case "GCRD"
                 Dim c = Store.Canned.FirstOrDefault(Function(x) Str(x, "_id") = Str(r, "cannedid"))
                 Send(s, Msg(type, "data", If(CType(c, JToken), New JObject())))
-            Case "GTCF" : Send(s, Msg(type, "data", New JArray()))
+            Case "GTCF" : Send(s, Msg(type, "data", New JArray(Store.CustomFields)))
             Case "SAVREP", "SNOT", "PRY"
                 If ticket Is Nothing Then Return
                 Dim reply = Store.AddReply(ticket, s.OperatorId, Str(op, "username"), True, Str(r, "content"), type = "SNOT", Str(r, "cmsgid"))
@@ -226,7 +226,9 @@ Public Class TicketServer
                 If ticket Is Nothing Then Return
                 Dim email = Str(DirectCast(ticket("from"), JObject), "email")
                 Send(s, Msg(type, "ticketid", ticket("_id"), "data", New JArray(Store.Tickets.Where(Function(t) Str(DirectCast(t("from"), JObject), "email") = email))))
-            Case "GVD" : Send(s, Msg("DVD", "ticketid", Str(r, "ticketid"), "data", New JObject()))
+            Case "GVD"
+                Dim v = If(TryCast(ticket?("visitor"), JObject), New JObject())
+                Send(s, Msg("DVD", "ticketid", Str(r, "ticketid"), "from", Str(v, "from"), "os", Str(v, "os"), "pgDet", If(v("pgDet"), New JArray())))
             Case "CHKASSISTA"
                 Dim online As Boolean
                 SyncLock _sessions : online = _sessions.Any(Function(x) x.OperatorId = Str(r, "assignee")) : End SyncLock
@@ -246,7 +248,9 @@ Public Class TicketServer
             Case "GMTL"
                 Dim email = Str(r, "email")
                 Send(s, Msg(type, "data", New JArray(Store.Tickets.Where(Function(t) Str(DirectCast(t("from"), JObject), "email") = email))))
-            Case "RMS" ' the agent confirms a reply went out by mail: nothing to answer
+            Case "RMS" ' the agent confirms a reply went out by mail: every agent's open ticket clears its edit mark
+                Dim t = Store.Tickets.FirstOrDefault(Function(x) x("reply").Any(Function(y) Str(DirectCast(y, JObject), "_id") = Str(r, "replyid")))
+                If t IsNot Nothing Then Broadcast(Msg("RMSN", "ticketid", t("_id"), "_id", Str(r, "replyid")))
             Case Else
                 Send(s, Msg("ERROR", "msg", "Unknown request " & type))
         End Select
