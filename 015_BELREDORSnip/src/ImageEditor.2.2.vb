@@ -271,8 +271,11 @@ Partial Public Class ImageEditor
                 m_Picture.Remove(r.NewDrawable)
             Else
                 m_Picture.ClearDrawables(m_Picture)
+                ' The step keeps the picture it replaces, so a redo brings it back.
+                Dim shown As Bitmap = CType(PicImage.Image, Bitmap)
                 PicImage.Image = Nothing
                 PicImage.Image = r.BitmapImage
+                r.BitmapImage = shown
             End If
 
             PicImage.Invalidate()
@@ -293,8 +296,10 @@ Partial Public Class ImageEditor
                 m_Picture.Add(r.NewDrawable)
             Else
                 m_Picture.ClearDrawables(m_Picture)
+                Dim shown As Bitmap = CType(PicImage.Image, Bitmap)
                 PicImage.Image = Nothing
                 PicImage.Image = r.BitmapImage
+                r.BitmapImage = shown
             End If
 
             PicImage.Invalidate()

@@ -151,6 +151,8 @@ Partial Public Class ImageEditor
                 croprect.Offset(e.X - ptOld.X, e.Y - ptOld.Y)
                 ptOld = e.Location
             End If
+            ' The region being dragged, whose size Resize takes (MouseUp reads it into ResizeWidth/Height).
+            MiscGraphics.rectn = croprect
             DrawDragRect(e)
         Catch ex As Exception
             DebugLog.Write(ex)
@@ -177,6 +179,8 @@ Partial Public Class ImageEditor
     ''' </summary>
     Private Sub OKCrop()
         Try
+            ' A selected mark would draw its grab handles into the picture (as send does, the selection goes first).
+            m_Picture.SelectedDrawable = Nothing
             Using g As Graphics = Graphics.FromImage(Me.Image)
                 g.TranslateTransform(-croprect.X, -croprect.Y)
                 m_Picture.Draw(g)

@@ -1,4 +1,4 @@
-Imports System.Drawing.Imaging
+﻿Imports System.Drawing.Imaging
 Imports System.Reflection
 Imports System.Runtime.Remoting.Messaging
 Imports System.Runtime.Remoting.Proxies
@@ -179,6 +179,42 @@ Public Class SnipTests
         Click(ed, "lblUndo")
         Click(ed, "lblRedo")
         Assert.True(IsRed(Send(ed, file).GetPixel(120, 50)))
+
+        ed = OpenEditor(file)
+        Click(ed, "lblRotateClockwise")
+        Click(ed, "lblUndo")
+        Assert.Equal(New Size(200, 100), DirectCast(Find(ed, "PicImage"), PictureBox).Image.Size)
+        Click(ed, "lblRedo")
+        Assert.Equal(New Size(100, 200), Send(ed, file).Size)
+    End Sub
+
+    <Fact>
+    Public Sub Resize_TakesTheSizeOfAFreshlyDraggedRegion_CropLeavesNoGrabHandles()
+        Dim file As String = Nothing
+        Dim ed = OpenEditor(file)
+        Click(ed, "lblCrop")
+        Drag(ed, 10, 10, 90, 50)
+        Click(ed, "lblResize")
+        Assert.Equal(New Size(80, 40), Send(ed, file).Size)
+
+        ed = OpenEditor(file)
+        Click(ed, "lblRectangle")
+        Drag(ed, 20, 10, 60, 30)
+        ' The mark stays selected, as after a click on it with the pointer.
+        Dim marks = DirectCast(GetType(ImageEditor).GetField("m_Picture", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(ed), DrawablePicture)
+        marks.SelectedDrawable = marks.Drawables.Last()
+        Click(ed, "lblCrop")
+        Drag(ed, 0, 0, 80, 40)
+        Click(ed, "lblOk")
+        Dim bmp = Send(ed, file)
+        Dim notWhiteOrRed = 0
+        For x = 0 To bmp.Width - 1
+            For y = 0 To bmp.Height - 1
+                Dim c = bmp.GetPixel(x, y)
+                If c.ToArgb() <> white.ToArgb() AndAlso Not IsRed(c) AndAlso c.ToArgb() <> Color.Blue.ToArgb() Then notWhiteOrRed += 1
+            Next
+        Next
+        Assert.Equal(0, notWhiteOrRed)
     End Sub
 
     ''' <summary>A red form under the pointer; ScreenClipper.Snip and GrabScreen copy a dragged region of it.</summary>
