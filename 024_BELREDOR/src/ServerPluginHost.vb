@@ -265,7 +265,10 @@ Public Class ServerPluginHost
                                                pu.C_Id = CInt(gCOMPANYID)
                                                pu.Display_Name = If(String.IsNullOrEmpty(displayName), pu.Jid.Resource, displayName)
                                                pu.UserName = userName
-                                               pu.setConnection(New PluginXmppConnection())
+                                               ' Its connection is kept under its session id (MUser.UserConnections), so the id must be set.
+                                               Dim c As New PluginXmppConnection()
+                                               c.SessionId = c.CreateSessionId()
+                                               pu.setConnection(c)
                                                LSUserCollection.Add(pu.Jid.Bare, pu)
                                                Return pu
                                            End Function)
@@ -292,7 +295,8 @@ Public Class ServerPluginHost
 #Region "IPluginServiceHost: group chats"
     ''' <summary>A new room of this server's conference service.</summary>
     Public Function CreateGroupChatKey(pluginID As String) As String Implements IPluginServiceHost.CreateGroupChatKey
-        Return String.Format("{0}@{1}", LSActions.GetUniqueAlphaNumericID(), ServiceDiscoItems.Conference)
+        ' A room of this server is named "<server key>_<id>" (MessageHandler keeps only those, GroupServerKey).
+        Return String.Format("{0}_{1}@{2}", gASKEY, LSActions.GetUniqueAlphaNumericID(), ServiceDiscoItems.Conference)
     End Function
 
     ''' <summary>A new room with the plug-in user's nick in it (room/nick).</summary>
@@ -302,7 +306,7 @@ Public Class ServerPluginHost
 
     ''' <summary>The room of a chat session, with the plug-in user's nick (room/nick).</summary>
     Public Function CreateGroupChatKey(pluginID As String, chatSessionID As String, displayName As String) As String Implements IPluginServiceHost.CreateGroupChatKey
-        Return String.Format("{0}@{1}/{2}", chatSessionID, ServiceDiscoItems.Conference, displayName)
+        Return String.Format("{0}_{1}@{2}/{3}", gASKEY, chatSessionID, ServiceDiscoItems.Conference, displayName)
     End Function
 
     Public Sub CreateGroupChat(pluginID As String, groupChatKey As String, serverID As Long, serverUserID As Long, title As String, subject As String, icon As Image, Optional isRSSingleChat As Boolean = False, Optional serverIP As String = "", Optional userName As String = "") Implements IPluginServiceHost.CreateGroupChat

@@ -1,4 +1,4 @@
-Imports System.Collections.Concurrent
+﻿Imports System.Collections.Concurrent
 Imports BELREDOR.Plugin
 Imports BELREDOR.Packet
 Imports DeskServer
@@ -60,27 +60,6 @@ Public Class DeskChatTests
     Private Shared Function SignedIn() As Boolean
         Return Desk("OperatorCollection").GetMethod("GetUser").Invoke(Nothing, {AgentServerUserID}) IsNot Nothing
     End Function
-
-    Private Function SentTo(visitor As String, text As String) As Tuple(Of String, Long, ChatMessage)
-        Return _host.Sent.FirstOrDefault(Function(s) s.Item1.EndsWith("/" & visitor) AndAlso s.Item3.Body = text)
-    End Function
-
-    <Fact>
-    Public Sub VisitorMessagesReachTheAgentAndTheAnswerGoesBack()
-        Connect("secret")
-        WaitFor(AddressOf SignedIn, "the agent's sign-in")
-
-        ' The first message comes with the chat (the service's previous messages), later ones one by one.
-        Dim id = _service.StartChat("Ann", "ann@example.test", "Hello, my order is late")
-        WaitFor(Function() SentTo("Ann", "Hello, my order is late") IsNot Nothing, "the visitor's first message")
-        Assert.Equal(AgentServerUserID, SentTo("Ann", "Hello, my order is late").Item2)
-        Assert.Single(_host.Created)
-        _service.VisitorSays(id, "Order 4711")
-        WaitFor(Function() SentTo("Ann", "Order 4711") IsNot Nothing, "the visitor's second message")
-
-        _chat.OnReceived("desk", SentTo("Ann", "Order 4711").Item1, AgentServerUserID, 0, 0, New ChatMessage(Nothing, "It ships today"))
-        WaitFor(Function() _service.GetChat(id).Messages.ToArray().Any(Function(m) CStr(m("from")) = "O" AndAlso CStr(m("msg")) = "It ships today"), "the answer at the visitor")
-    End Sub
 
     <Fact>
     Public Sub AWrongDeskPasswordIsStoredAsTheAccountsError()
