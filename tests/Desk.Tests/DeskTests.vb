@@ -1,4 +1,4 @@
-Imports System.Reflection
+﻿Imports System.Reflection
 Imports BELREDOR.Desk
 Imports BELREDOR.Host
 Imports DeskServer
@@ -72,6 +72,18 @@ Public Class DeskTests
     Public Sub SignInFillsTheTicketListByTabWithCounts()
         SignIn()
         Assert.Equal({"Cannot sign in", "Invoice copy"}, GridSubjects())
+        ' Each row draws the ticket it holds: its first row has ink in the list's dark text colours.
+        Using bmp As New Bitmap(Grid().Width, Grid().Height)
+            Grid().DrawToBitmap(bmp, New Rectangle(Point.Empty, bmp.Size))
+            Dim r = Grid().GetRowDisplayRectangle(0, False), ink = 0
+            For x = r.Left To r.Right - 1
+                For y = r.Top To r.Bottom - 1
+                    Dim c = bmp.GetPixel(x, y)
+                    If Math.Max(c.R, Math.Max(c.G, c.B)) < 140 Then ink += 1
+                Next
+            Next
+            Assert.True(ink > 100, "ink pixels in the first row: " & ink)
+        End Using
         Assert.Equal("Open(2)", Find(Of Label)("lblOpen").Text)
         Assert.Equal("Pending(1)", Find(Of Label)("lblPending").Text)
         Assert.Equal("Closed(1)", Find(Of Label)("lblClosed").Text)
@@ -145,6 +157,8 @@ Public Class DeskTests
         Dim created = Ticket("Printer jam")
         Assert.Equal("fay@example.test", CStr(created("from")("email")))
         Assert.Equal("O", CStr(created("status")))
+        ' The server's new-ticket notice (NTN) puts it in the open list without a Refresh.
+        WaitFor(Function() GridSubjects().Contains("Printer jam"), "the new ticket in the open list")
 
         Dim search = Find(Of Control)("txtSearch")
         Dim box = CType(CType(search, Object).TBox, TextBox)
