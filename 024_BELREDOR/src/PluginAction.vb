@@ -29,6 +29,7 @@ Public Class PluginAction
     Public Shared Function AddModule(assemblyPath As String, iModule As IModule, details As PluginDetails) As String
         Dim pluginID As String = GetPluginID(IO.Path.GetFileNameWithoutExtension(assemblyPath))
         iModule.Init(ServerPluginHost.Instance, pluginID)
+        iModule.AddHandlers()
         _modules(pluginID) = iModule
         If details IsNot Nothing Then _details(pluginID) = details
         Return pluginID

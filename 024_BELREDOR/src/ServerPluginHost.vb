@@ -88,6 +88,7 @@ Public Class ServerPluginHost
         ElseIf m IsNot Nothing Then
             m.Close()
             m.Init(Me, pluginID)
+            m.AddHandlers()
         End If
         Dim chat As IChatModule = Nothing
         If PluginAction.ChatModules.TryGetValue(pluginID, chat) Then chat.Reset()

@@ -19,7 +19,8 @@ Public Class frmClientSettings
             ' Setting Checked raises CheckedChanged, which enables cboIdle. The designer leaves it
             ' disabled, so it stays disabled when Idle loads as false.
             chkIdle.Checked = mClientSettings.Idle
-            cboIdle.SelectedValue = mClientSettings.IdleMinutes
+            ' The list's values are text (untyped DataTable columns), so the stored number is given as text.
+            cboIdle.SelectedValue = CStr(mClientSettings.IdleMinutes)
             ' A stored IdleMinutes that matches no list entry leaves no selection, so 0 is set as
             ' the fallback.
             If cboIdle.SelectedValue Is Nothing Then
@@ -84,7 +85,7 @@ Public Class frmClientSettings
             ' A stored 0 means no minutes were chosen, so the default of 3 from
             ' LoadEditDeleteMinutes stays selected.
             If (mClientSettings.EditDeleteMinutes > 0) Then
-                cboEditDelete.SelectedValue = mClientSettings.EditDeleteMinutes
+                cboEditDelete.SelectedValue = CStr(mClientSettings.EditDeleteMinutes)
             End If
             ' A stored value that matches no list entry leaves no selection, so 0 is set as the
             ' fallback.
@@ -117,7 +118,7 @@ Public Class frmClientSettings
             cboIdle.DataSource = mDT
 
             ' This default applies only until LoadData sets the stored value.
-            cboIdle.SelectedValue = 5
+            cboIdle.SelectedValue = "5"
         Catch ex As Exception
             Func.AppendFile(ex)
         End Try
@@ -142,7 +143,7 @@ Public Class frmClientSettings
             cboEditDelete.ValueMember = "V"
             cboEditDelete.DataSource = mDT
 
-            cboEditDelete.SelectedValue = 3
+            cboEditDelete.SelectedValue = "3"
         Catch ex As Exception
             Func.AppendFile(ex)
         End Try

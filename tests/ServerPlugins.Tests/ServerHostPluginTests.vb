@@ -1,4 +1,4 @@
-Imports System.Reflection
+﻿Imports System.Reflection
 Imports BELREDOR.Plugin
 Imports Xunit
 
@@ -23,5 +23,21 @@ Public Class ServerHostPluginTests
             Assert.Equal(pluginID, modCommon.GetField("PLUGIN_ID").GetValue(Nothing))
         Next
         Assert.Equal("Video Conference Integration", PluginAction.GetPluginDetails(PluginAction.GetPluginID("BELREDOR.VideoConference")).Name)
+    End Sub
+
+    ''' <summary>Each module's AddHandlers runs after its Init: the interlink plug-in (028) then hears the server's plug-in update check.</summary>
+    <Fact>
+    Public Sub LoadPlugins_AddsTheModulesHandlers()
+        Dim dir = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        Dim plugins = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "024_BELREDOR", "src", "bin", "Debug", "Plugins"))
+        For Each f In {"BELREDOR.RemoteServer.dll", "BELREDOR.Client.dll", "BELREDOR.File.dll"}
+            File.Copy(Path.Combine(plugins, f), Path.Combine(dir, f))
+        Next
+
+        MainListener.LoadPlugins(dir)
+
+        Dim handlers = CType(GetType(ServerPluginHost).GetField("CheckPluginUpdatesEvent", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(ServerPluginHost.Instance), [Delegate])
+        Assert.Contains(handlers.GetInvocationList(), Function(d) d.Method.DeclaringType.Assembly.GetName().Name = "BELREDOR.RemoteServer")
     End Sub
 End Class

@@ -1,4 +1,4 @@
-Imports System.Data.Entity
+﻿Imports System.Data.Entity
 Imports System.Reflection
 Imports BELREDOR.CALTANIA
 Imports BELREDOR.Plugin
@@ -117,7 +117,7 @@ Public Class ServerPluginTests
         Dim cs = LSDb.SQLiteConnectionString(Path.Combine(NewFolder(), "server.db3"))
         Assert.True(LSDb.TestConnection(ServerDatabaseType.SQLITE, cs))
         Dim db As New LSDb(cs)
-        db.SaveClientSettings(New DTO.ClientSettings With {.CompanyID = 1, .VoiceChat = False, .VideoChat = True})
+        db.SaveClientSettings(New DTO.ClientSettings With {.CompanyID = 1, .VoiceChat = False, .VideoChat = True, .Idle = True, .IdleMinutes = 15, .EditDeleteMessage = True})
         ServerManager.Program.gLS = db
         ServerManager.Program.COMPANY_ID = 1
 
@@ -125,6 +125,9 @@ Public Class ServerPluginTests
             frm.LoadData()
             frm.Show()
             Assert.False(CType(frm.Controls.Find("chkVoiceChat", True).Single(), CheckBox).Checked)
+            ' The stored idle minutes are the drop-down's selection; edit/delete keeps its default (no column stores its minutes).
+            Assert.Equal("15", CType(frm.Controls.Find("cboIdle", True).Single(), ComboBox).SelectedValue)
+            Assert.Equal("3", CType(frm.Controls.Find("cboEditDelete", True).Single(), ComboBox).SelectedValue)
             CType(frm.Controls.Find("chkVideoChat", True).Single(), CheckBox).Checked = False
             CType(frm.Controls.Find("btnOK", True).Single(), Button).PerformClick()
             Assert.Equal(DialogResult.OK, frm.DialogResult)
