@@ -639,8 +639,8 @@ Public Class DeskClient
                     handle = desk.Handle
                 End If
             End If
-            DeskModule.PLUGIN_HOST.SetAlertIcon("DrataRa", True, Not TicketCollections.AvailableMyNewTickets, False, False)
-            DeskModule.PLUGIN_HOST.AlertNewPluginMessage(ticketID, "Desk")
+            DeskModule.PLUGIN_HOST.SetAlertIcon(Plugin.PluginNames.OUTPUT_DESK, True, Not TicketCollections.AvailableMyNewTickets, False, False)
+            DeskModule.PLUGIN_HOST.AlertNewPluginMessage(ticketID, Plugin.PluginNames.OUTPUT_DESK)
             RaiseNewMessageNotificationOnly(ticketID, True)
             DeskModule.PLUGIN_HOST.FlashWindow(handle)
         Catch ex As Exception
@@ -1057,9 +1057,9 @@ Public Class DeskClient
             If TicketCollections.AvailableNewTickets() Then
                 ' The icon is shown when any new tickets exist. The third argument is True when
                 ' none of them belong to the user.
-                DeskModule.PLUGIN_HOST.SetAlertIcon("DrataRa", True, Not TicketCollections.AvailableMyNewTickets, False, False)
+                DeskModule.PLUGIN_HOST.SetAlertIcon(Plugin.PluginNames.OUTPUT_DESK, True, Not TicketCollections.AvailableMyNewTickets, False, False)
             Else
-                DeskModule.PLUGIN_HOST.RemoveAlertIcon("DrataRa", True)
+                DeskModule.PLUGIN_HOST.RemoveAlertIcon(Plugin.PluginNames.OUTPUT_DESK, True)
             End If
         Catch ex As Exception
             BELREDOR.Common.Func.LogData(ex)

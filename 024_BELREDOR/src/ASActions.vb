@@ -267,8 +267,9 @@ Public Class ASActions
                     End If
 
                     Select Case cmd
+                        ' 87: the plug-ins granted to the user (CSActions.SendPluginDetails).
                         Case CAD.VoiceCallAccepted, CAD.GroupVoiceCallAccepted, CAD.REQUEST_CHAT_STATUS, CAD.ADD_CONTACT,
-                             CAD.CHANGE_ONLINE_STATUS, CAD.CONTACT_PHOTO, CAD.NOTIFY_ACC, CAD.LOGOUT_ALL_DEVICES
+                             CAD.CHANGE_ONLINE_STATUS, CAD.CONTACT_PHOTO, CAD.NOTIFY_ACC, CAD.LOGOUT_ALL_DEVICES, 87
                             e.SetAttribute("cid", CUser.C_Id)
                             SendToCS(e)
                         Case CAD.RegisterDepartment, CAD.SEARCH_USER, CAD.SET_DND, CAD.ReceiveSMSPrivateNumber,

@@ -40,6 +40,8 @@ Partial Public Class CSActions
             Dim curUser As User = Nothing
             Dim favoriteUsers As List(Of User) = Nothing
             gLS.GetUserAndFavoriteUsers(_userID, curUser, favoriteUsers)
+            ' A client that takes the user list as a file (usersasfile) is given every active user of its company.
+            If arg.IQ.HasAttribute("usersasfile") AndAlso curUser IsNot Nothing Then favoriteUsers = gLS.GetUserListWithPhoto(curUser.CompanyID).Where(Function(u) u.UserID <> _userID AndAlso If(u.Active, True)).ToList()
 
             Dim sid As String = arg.IQ.GetAttribute("sid")
 
@@ -171,9 +173,9 @@ Partial Public Class CSActions
                         End If
                     End If
 
-                    ' The JID uses the user key when one is set, otherwise the numeric user ID,
-                    ' always in the "om" domain.
-                    Dim olJID As Jid = CreateJID(CStr(IIf(String.IsNullOrEmpty(_user.UserKey), _user.UserID, _user.UserKey)), "om")
+                    ' The JID uses the user key when one is set, otherwise the numeric user ID, on the
+                    ' requester's server, with the "om" resource.
+                    Dim olJID As Jid = CreateJID(CStr(IIf(String.IsNullOrEmpty(_user.UserKey), _user.UserID, _user.UserKey)), jf.Server, "om")
 
                     Dim item As BELREDOR.Packet.protocol.iq.RosterItem
                     If _add Then

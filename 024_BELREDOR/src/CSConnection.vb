@@ -380,8 +380,8 @@ Public Class CSConnection
 
                 Case CAD.DeleteGroup
                     RequestDeleteChatRoom(m)
-                ' These commands are forwarded unchanged to the bare To user.
-                Case CAD.IQVcard, CAD.IQGroups, CAD.IQCreateGroup, CAD.IQPrivacy, CAD.IQBlock, CAD.IQSignup, CAD.IQPresence, CAD.JoinGroup, CAD.IQRoster
+                ' These commands are forwarded unchanged to the bare To user (87: the plug-ins granted to the user).
+                Case CAD.IQVcard, CAD.IQGroups, CAD.IQCreateGroup, CAD.IQPrivacy, CAD.IQBlock, CAD.IQSignup, CAD.IQPresence, CAD.JoinGroup, CAD.IQRoster, 87
                     SendtoSingleUser(CType(m, Message).[To], m)
                 Case CAD.RequestChatRoom
                     RequestChatRoom(m)

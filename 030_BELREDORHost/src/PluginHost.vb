@@ -18,7 +18,8 @@ Public Class PluginHost
         Public [Assembly] As Assembly
         Public ListClassName As String
         Public DetailClassName As String
-        Public ListForm As Plugin.List
+        ''' <summary>Its list form (Plugin.List), or the plug-in's own screen where 020 names no list (Leave).</summary>
+        Public ListForm As Form
         Public Notifications As Integer
         Public ReadOnly Property Name As String
             Get
@@ -45,6 +46,11 @@ Public Class PluginHost
     Private _activeKey As String
     Private _taskStatuses As Plugin.TaskStatusInfo()
     Private ReadOnly _replaceMessages As New Dictionary(Of String, KeyValuePair(Of String, Plugin.PluginReplaceMessageDelegate))
+    ''' <summary>The server's answer to the plug-in request (cmd 87): the plug-ins granted to the user.</summary>
+    Private _grants As Xml.Linq.XElement
+    Private ReadOnly _grantsDone As New ManualResetEvent(False)
+    Private _isManagerForAll As Boolean
+    Private _calendarMonthView As Boolean
     Private ReadOnly _notes As New Hashtable, _mails As New Hashtable, _announcements As New Hashtable, _reminders As New Hashtable
     Private ReadOnly _meetings As New Hashtable, _desks As New Hashtable, _tasks As New Hashtable
 
@@ -87,10 +93,13 @@ Public Class PluginHost
                 If moduleType Is Nothing Then Continue For
                 Dim listField = ClassOf(GetType(Plugin.PluginListClassNames), asmName)
                 Dim detailField = ClassOf(GetType(Plugin.PluginDetailClassNames), asmName)
+                ' Where 020 names no list form, the tab shows the plug-in's own screen (Leave: LeaveManagement, which the
+                ' calendar also shows in a panel).
+                Dim screen = If(listField Is Nothing, asm.GetTypes().FirstOrDefault(Function(x) GetType(Plugin.frmBorder).IsAssignableFrom(x) AndAlso x.IsPublic), Nothing)
                 AddPlugin(New LoadedPlugin With {
                     .Names = {If(moduleField, asmField).Name, asmField.Name}.Select(AddressOf PluginNameOf).Distinct().ToArray(),
                     .Module = CType(Activator.CreateInstance(moduleType), Plugin.IModule), .Assembly = asm,
-                    .ListClassName = If(listField Is Nothing, Nothing, CStr(listField.GetValue(Nothing))),
+                    .ListClassName = If(listField Is Nothing, screen?.FullName, CStr(listField.GetValue(Nothing))),
                     .DetailClassName = If(detailField Is Nothing, Nothing, CStr(detailField.GetValue(Nothing)))})
             Catch ex As Exception
                 Plugin.DebugLog.Write("Loading " & file, ex)
@@ -101,11 +110,19 @@ Public Class PluginHost
     Public Sub AddPlugin(p As LoadedPlugin)
         Dim appData = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), Constants.PRODUCT_FOLDER_NAME)
         IO.Directory.CreateDirectory(IO.Path.Combine(appData, "Temp"))
-        p.Module.Init(Me, p.Module.GetType().FullName)
+        Dim args = PluginArgs(p)
+        p.Module.Init(Me, p.Module.GetType().FullName, args(0), args(1))
         p.Module.Init(appData, IO.Path.Combine(appData, "om.db"), IO.Path.Combine(appData, "omlog.db"), IO.Path.Combine(appData, "emoji"),
                       True, True, IO.Path.Combine(appData, "Temp"), True)
         Plugins.Add(p)
     End Sub
+
+    ''' <summary>What a module reads from Init's and Enabled's arg1 and arg2, kept in My.Settings: for the Desk its ticket
+    ''' server and its options string (DeskModule.AssignValues); the others read none.</summary>
+    Private Shared Function PluginArgs(p As LoadedPlugin) As String()
+        If p.Names.Contains(Plugin.PluginNames.OUTPUT_DESK) Then Return {My.Settings.DeskServer, My.Settings.DeskOptions}
+        Return {"", ""}
+    End Function
 
     Private Function FindPlugin(name As String) As LoadedPlugin
         Return Plugins.FirstOrDefault(Function(p) p.Names.Contains(name) OrElse p.ListClassName = name)
@@ -126,13 +143,41 @@ Public Class PluginHost
         Client.Connect()
         If Not _signInDone.WaitOne(TimeSpan.FromSeconds(90)) Then _signInError = ConnectionState.ConnectionFailed.ToString()
         If _signInError IsNot Nothing Then Return _signInError
+        RequestGrants()
+        _grantsDone.WaitOne(TimeSpan.FromSeconds(15))
+        For Each p In Plugins.Where(Function(x) Not IsGranted(x)).ToList()
+            p.Module.Close()
+            Plugins.Remove(p)
+        Next
         For Each p In Plugins
-            ' The plug-ins the client loads are the ones it runs: each is enabled (its server settings as their defaults), then signed in.
-            p.Module.Enabled(AppDataPath)
+            Dim args = PluginArgs(p)
+            p.Module.Enabled(AppDataPath, args(0), args(1))
             p.Module.SignIn()
         Next
         UserServices.RaiseEvent_OnSignIn()
         Return Nothing
+    End Function
+
+    ''' <summary>Asks the server for the plug-ins granted to the user: a request (mt 5) that the server's contact role answers
+    ''' with SendPluginDetails (cmd 87).</summary>
+    Private Sub RequestGrants()
+        _grants = Nothing
+        _grantsDone.Reset()
+        Dim m As New protocol.client.Message With {.Type = protocol.client.MessageType.data, .From = CurrentUser.JKey}
+        m.SetAttribute("mt", 5)
+        m.SetAttribute("cmd", 87)
+        SendElement(m)
+    End Sub
+
+    ''' <summary>
+    ''' A plug-in the server serves (PluginNames' OUTPUT_ names, whose server plug-ins are titled "Output ...") runs only
+    ''' when the server's answer names it; the others always, as does every plug-in when the answer lists none.
+    ''' </summary>
+    Public Function IsGranted(p As LoadedPlugin) As Boolean
+        If _grants Is Nothing Then Return True
+        Dim served = ConstantsOf(GetType(Plugin.PluginNames)).Where(Function(f) f.Name.StartsWith("OUTPUT_")).Select(Function(f) CStr(f.GetValue(Nothing)))
+        Dim granted = _grants.Descendants("Name").Select(Function(n) PluginNameOf(n.Value.Trim().ToUpper().Replace(" ", "_")))
+        Return Not p.Names.Intersect(served).Any() OrElse p.Names.Intersect(granted).Any()
     End Function
 
     ''' <summary>At sign-out or exit: the plug-ins sign off (if signed in) and close, then the connection ends.</summary>
@@ -175,6 +220,8 @@ Public Class PluginHost
                     CurrentUser.UserId = CLng(Val(d(1)))
                     CurrentUser.DisplayName = d(4)
                 End If
+                ' IsManagerForAll is the 13th field from the end (Login_Process).
+                _isManagerForAll = d.Length > 13 AndAlso d(d.Length - 13) = "1"
             Case ConnectionState.Binded
                 CurrentUser.JKey = New Jid(details)
                 CurrentUser.Key = CurrentUser.JKey.User
@@ -224,6 +271,20 @@ Public Class PluginHost
     ''' reply that completes the sign-in is not among them.</summary>
     Private Sub Client_StreamElement(sender As Object, e As Node) Handles Client.StreamElement
         If Not _signedIn Then Return
+        Dim msg = TryCast(e, protocol.client.Message)
+        If msg IsNot Nothing AndAlso msg.GetAttribute("cmd") = "87" Then
+            ' The granted plug-ins (SendPluginDetails): a PluginList as XML, none when the client is already in step.
+            _grants = If(String.IsNullOrEmpty(msg.Body), Nothing, Xml.Linq.XElement.Parse(msg.Body))
+            _grantsDone.Set()
+            Return
+        ElseIf msg IsNot Nothing AndAlso msg.GetAttribute("cmd") = "46" AndAlso msg.Body IsNot Nothing Then
+            ' The roster's statuses (RosterUsers): "jid^show^message^photo|" for each user who is not offline.
+            For Each entry In msg.Body.Split({"|"c}, StringSplitOptions.RemoveEmptyEntries)
+                Dim f = entry.Split("^"c)
+                SetStatus(New Jid(f(0)).User, StatusOf(f(1)))
+            Next
+            RaiseEvent UsersChanged()
+        End If
         Dim iq = TryCast(e, protocol.client.IQ)
         If TypeOf e Is protocol.client.Message OrElse (iq IsNot Nothing AndAlso Not TypeOf iq.Query Is protocol.iq.Roster AndAlso Not IsFileOffer(iq)) Then HandToPlugins(CType(e, Element))
     End Sub
@@ -253,6 +314,32 @@ Public Class PluginHost
             Next
         End SyncLock
         RaiseEvent UsersChanged()
+    End Sub
+
+    ''' <summary>A user's presence (sent by the server at the user's sign-in, status change and sign-out) sets the user's status.</summary>
+    Private Sub Client_OnPresence(sender As Object, pres As protocol.client.Presence) Handles Client.OnPresence
+        If pres.From Is Nothing Then Return
+        SetStatus(pres.From.User, If(pres.Type = protocol.client.PresenceType.unavailable, UserStatus.Offline, StatusOf(pres.Show.ToString())))
+        RaiseEvent UsersChanged()
+    End Sub
+
+    ''' <summary>A show name (or the server's "F" for offline) as the user status: online unless it says otherwise.</summary>
+    Private Shared Function StatusOf(show As String) As UserStatus
+        Select Case show
+            Case "F", "offline" : Return UserStatus.Offline
+            Case "dnd" : Return UserStatus.Busy
+            Case "away", "xa" : Return UserStatus.SteppedOut
+            Case "chat" : Return UserStatus.Chat
+            Case Else : Return UserStatus.Online
+        End Select
+    End Function
+
+    Private Sub SetStatus(key As String, status As UserStatus)
+        Dim u = GetUserList().FirstOrDefault(Function(x) x.Key = key)
+        If u Is Nothing Then Return
+        u.UserStatus = status
+        u.Status = status.ToString()
+        UserServices.RaiseEvent_OnStatusChange(u)
     End Sub
 
     Private Sub SendElement(e As Element)
@@ -286,7 +373,7 @@ Public Class PluginHost
     ''' <summary>The list form of the plug-in shown last.</summary>
     Public Property ActiveList As LoadedPlugin
     Public Function GetListForm() As Plugin.List Implements Plugin.IPluginHost.GetListForm
-        Return ActiveList?.ListForm
+        Return TryCast(ActiveList?.ListForm, Plugin.List)
     End Function
 
     ''' <summary>Creates the plug-in's list form once, with this host, and has the main window show it.</summary>
@@ -294,10 +381,13 @@ Public Class PluginHost
         Dim p = FindPlugin(className)
         If p Is Nothing OrElse p.ListClassName Is Nothing Then Return
         If p.ListForm Is Nothing OrElse p.ListForm.IsDisposed Then
-            p.ListForm = CType(p.Assembly.CreateInstance(p.ListClassName), Plugin.List)
-            CType(p.ListForm, Packet.IPlugin).Host = Me
-            CType(p.ListForm, Packet.IPlugin).RootPath = AppDataPath
-            RaiseInitiate(p.ListForm)
+            p.ListForm = CType(p.Assembly.CreateInstance(p.ListClassName), Form)
+            Dim list = TryCast(p.ListForm, Packet.IPlugin)
+            If list IsNot Nothing Then
+                list.Host = Me
+                list.RootPath = AppDataPath
+                RaiseInitiate(p.ListForm)
+            End If
         End If
         ActiveList = p
         RaiseEvent ListFormShown(p)
@@ -320,6 +410,7 @@ Public Class PluginHost
             If d.Key IsNot Nothing Then _details(d.Key) = frm
             RaiseInitiate(frm)
         End If
+        If _calendarMonthView AndAlso Form.ActiveForm IsNot Nothing AndAlso Form.ActiveForm IsNot frm AndAlso Form.ActiveForm IsNot MainForm Then frm.Owner = Form.ActiveForm
         frm.Show()
         frm.Activate()
     End Sub
@@ -358,10 +449,13 @@ Public Class PluginHost
         ' A detail window stands on its own here: its title bar is its tab.
         If TypeOf frm Is Plugin.frmBorder Then CType(frm, Plugin.frmBorder).lblTitle.Text = title
     End Sub
-    ' Detail windows stand on their own here (GetDefaultView is False), so there are no tabs to mark or move between.
+    ' Detail windows stand on their own here (GetDefaultView is False), so there are no tab images to mark.
     Public Sub ChangeTabImage(key As String, img As Image) Implements Plugin.IPluginHost.ChangeTabImage
     End Sub
+    ''' <summary>Activates the detail window opened after the one of key (the first after the last, or when key is none).</summary>
     Public Sub MoveToNextTab(Optional key As String = "") Implements Plugin.IPluginHost.MoveToNextTab
+        Dim keys = _details.Keys.ToList()
+        If keys.Count > 0 Then _details(keys((keys.IndexOf(key) + 1) Mod keys.Count)).Activate()
     End Sub
     Public Sub ResetMoveTabNotification() Implements Plugin.IPluginHost.ResetMoveTabNotification
     End Sub
@@ -383,15 +477,24 @@ Public Class PluginHost
     End Sub
     Public Sub SetSystemTrayIcon(icon As Object) Implements Plugin.IPluginHost.SetSystemTrayIcon
     End Sub
-    ' The main window has no search box, settings screen or plug-in information screen.
+    ' The main window has no search box.
     Public Sub ShowSearchBox(key As String) Implements Plugin.IPluginHost.ShowSearchBox
     End Sub
     Public Sub HideSearchBox() Implements Plugin.IPluginHost.HideSearchBox
     End Sub
+    ''' <summary>Raised when the program's settings (PluginNames.SETTINGS) or the plug-in information (INFORMATION) are to be shown.</summary>
+    Public Event ScreenShown(name As String)
     Public Sub ShowSettings() Implements Plugin.IPluginHost.ShowSettings
+        RaiseEvent ScreenShown(Plugin.PluginNames.SETTINGS)
     End Sub
     Public Sub ShowPluginInformation() Implements Plugin.IPluginHost.ShowPluginInformation
+        RaiseEvent ScreenShown(Plugin.PluginNames.INFORMATION)
     End Sub
+    ''' <summary>The plug-ins of this client and what the server's answer says of each (URL, more details), for the information screen.</summary>
+    Public Function GetPluginInformation() As List(Of String)
+        Return Plugins.Select(Function(p) String.Format("{0}: {1} {2}", p.Name, p.Assembly?.GetName().Name, p.Assembly?.GetName().Version)).
+            Concat(If(_grants?.Descendants("PluginDetails"), {}).Select(Function(d) String.Format("{0} (server): {1} {2}", d.Element("Name")?.Value, d.Element("URL")?.Value, d.Element("MoreDetails")?.Value))).ToList()
+    End Function
     Public Event UserListShown()
     Public Sub ShowUserList() Implements Plugin.IPluginHost.ShowUserList
         RaiseEvent UserListShown()
@@ -417,11 +520,20 @@ Public Class PluginHost
     Public Sub ChangeTaskListTab() Implements Plugin.IPluginHost.ChangeTaskListTab
         OpenListForm(Plugin.PluginListClassNames.OUTPUT_TASK)
     End Sub
-    ' The wall has no client list form (PluginListClassNames names none).
+    ''' <summary>The wall has no client list form (PluginListClassNames names none): its web address, as the server's
+    ''' answer gives it for "Output Wall", opens in the browser.</summary>
     Public Sub ChangeWallListTab() Implements Plugin.IPluginHost.ChangeWallListTab
+        Dim url = _grants?.Descendants("PluginDetails").FirstOrDefault(Function(d) d.Element("Name")?.Value = "Output Wall")?.Element("URL")?.Value
+        Try
+            If Not String.IsNullOrEmpty(url) Then Process.Start(url)
+        Catch ex As Exception
+            Plugin.DebugLog.Write("ChangeWallListTab", ex)
+        End Try
     End Sub
-    ' Which view a list shows is the list's own; the main window keeps no layout for it.
+    ''' <summary>The calendar tells whether the windows it opens next belong to its month view (a window of its own):
+    ''' while they do, a detail window opens over the month view (see ShowDetailForm).</summary>
     Public Sub SetCalendarMonthView(isMonthView As Boolean) Implements Plugin.IPluginHost.SetCalendarMonthView
+        _calendarMonthView = isMonthView
     End Sub
     Public Sub SetTaskBoardView(isBoardView As Boolean) Implements Plugin.IPluginHost.SetTaskBoardView
     End Sub
@@ -553,16 +665,37 @@ Public Class PluginHost
     Public Sub AddPluginReplaceMessage(key As String, pattern As String, callback As Plugin.PluginReplaceMessageDelegate) Implements Plugin.IPluginHost.AddPluginReplaceMessage
         _replaceMessages(key) = New KeyValuePair(Of String, Plugin.PluginReplaceMessageDelegate)(pattern, callback)
     End Sub
+    ''' <summary>A plug-in's link in a message (the Desk's "OD#1234") acts: each plug-in whose pattern matches message gets the
+    ''' matched text. Returns whether one did.</summary>
+    Public Function RunPluginReplaceMessage(message As String) As Boolean
+        Dim found = False
+        For Each r In _replaceMessages.Values.ToList()
+            For Each m As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(message, r.Key)
+                r.Value.Invoke(m.Value)
+                found = True
+            Next
+        Next
+        Return found
+    End Function
     Public Sub RemovePluginReplaceMessage(key As String) Implements Plugin.IPluginHost.RemovePluginReplaceMessage
         _replaceMessages.Remove(key)
     End Sub
+    ''' <summary>Calls back with the user of userID as a message from that user whose Id is the approver's, from the
+    ''' company's user list (every user of the company, see the roster's usersasfile).</summary>
     Public Sub RequestDeniedUser(userID As String, callback As Plugin.PluginArgDelegate, Optional approverID As String = "") Implements Plugin.IPluginHost.RequestDeniedUser
+        Dim u = GetUser(CLng(Val(userID)))
+        If u IsNot Nothing Then callback(New protocol.client.Message With {.Id = approverID, .From = If(u.JKey, New Jid(u.Key & "@" & Client.ServerIP))})
     End Sub
     Public Function GetNewRecentUserKeys() As String() Implements Plugin.IPluginHost.GetNewRecentUserKeys
         Return New String() {}
     End Function
-    ' The offline store is the chat window's.
+    ''' <summary>Keeps a message composed while the server is disconnected (a mail or announcement) in the log database's
+    ''' offline store, from the fields in the order the callers give them (002 SavetosendServer).</summary>
     Public Sub Saveofflinemsg(ParamArray args As Object()) Implements Plugin.IPluginHost.Saveofflinemsg
+        BELREDOR.File.DBHelper.OMLOGDB.AddOfflineMsg(New OMDB.DTO.OfflineMessage With {
+            .CreatedTime = CDate(args(0)), .FromID = CLng(args(1)), .UserID = CLng(args(2)), .ToName = CStr(args(3)), .FromName = CStr(args(4)),
+            .MessageID = CStr(args(5)), .Message = CStr(args(6)), .Subject = CStr(args(8)), .Priority = CStr(args(9)), .IsAnnouncement = CBool(args(12)),
+            .IsMail = CBool(args(13)), .FilesAttached = CStr(args(15)), .AutoClose = CStr(args(21)), .CCusers = CStr(args(23)), .Plugin = CStr(args(24)), .Serverkey = CStr(args(25))})
     End Sub
     Public Sub AutoPlayAnnouncement(isAutoPlay As Boolean) Implements Plugin.IPluginHost.AutoPlayAnnouncement
         My.Settings.AutoPlayAnnouncement = isAutoPlay
@@ -637,7 +770,7 @@ Public Class PluginHost
         Return False
     End Function
     Public Function GetSpellCheck() As Boolean Implements Plugin.IPluginHost.GetSpellCheck
-        Return False
+        Return My.Settings.SpellCheck
     End Function
     Public Function GetSortType() As Integer Implements Plugin.IPluginHost.GetSortType
         Return 0
@@ -704,7 +837,7 @@ Public Class PluginHost
         Return Client.IsManager
     End Function
     Public Function IsAmManagerForAll() As Boolean Implements Plugin.IPluginHost.IsAmManagerForAll, IUserHost.IsAmManagerForAll
-        Return False
+        Return _isManagerForAll
     End Function
     Public Function IsAmNewUser() As Boolean Implements Plugin.IPluginHost.IsAmNewUser
         Return False
@@ -808,8 +941,9 @@ Public Class PluginHost
     Public Function GetUserPhotoPath(user As UserInfo, Optional displayName As String = "") As String Implements IUserHost.GetUserPhotoPath
         Return GetEmbedImageToSourcePath("photo", "photo.png")
     End Function
+    ''' <summary>0 before sign-in (the task plug-in's timer asks early).</summary>
     Public Function UserID() As Long Implements IUserHost.UserID
-        Return CurrentUser.UserId
+        Return If(CurrentUser?.UserId, 0)
     End Function
     Public Function UserServer() As String Implements IUserHost.UserServer
         Return Client.ServerIP

@@ -1,6 +1,7 @@
 ''' <summary>
 ''' The client's main window: loads the plug-ins, signs in, then shows the signed-in user, a tab per plug-in with its
-''' list form and notification count, and the users of the roster. It drives the host's second timer and the
+''' list form and notification count, the users of the company with their status, the program's settings and the
+''' plug-in information. It drives the host's second timer and the
 ''' plug-ins' activation events.
 ''' </summary>
 Public Class frmMain
@@ -11,6 +12,11 @@ Public Class frmMain
     Private WithEvents tabs As New TabControl With {.Dock = DockStyle.Fill}
     Private ReadOnly lstUsers As New ListBox With {.Dock = DockStyle.Fill}
     Private ReadOnly tabUsers As New TabPage("Users")
+    ''' <summary>The program's settings (My.Settings) and the plug-in information, opened by the plug-ins' ShowSettings and ShowPluginInformation.</summary>
+    Private WithEvents grdSettings As New PropertyGrid With {.Dock = DockStyle.Fill, .SelectedObject = My.Settings, .ToolbarVisible = False}
+    Private ReadOnly tabSettings As New TabPage(Plugin.PluginNames.SETTINGS)
+    Private ReadOnly lstInformation As New ListBox With {.Dock = DockStyle.Fill}
+    Private ReadOnly tabInformation As New TabPage(Plugin.PluginNames.INFORMATION)
     Private WithEvents tmrToDo As New Timer With {.Interval = 1000}
     Private WithEvents btnSnip As New Button With {.Text = "Snip", .Dock = DockStyle.Right, .Width = 80}
 
@@ -18,6 +24,8 @@ Public Class frmMain
         Text = "BELREDOR"
         Size = New Size(800, 600)
         tabUsers.Controls.Add(lstUsers)
+        tabSettings.Controls.Add(grdSettings)
+        tabInformation.Controls.Add(lstInformation)
         Controls.Add(tabs)
         Controls.Add(lblUser)
         lblUser.Controls.Add(btnSnip)
@@ -37,6 +45,8 @@ Public Class frmMain
             tabs.TabPages.Add(New TabPage(TabTitle(p)) With {.Tag = p})
         Next
         tabs.TabPages.Add(tabUsers)
+        tabs.TabPages.Add(tabSettings)
+        tabs.TabPages.Add(tabInformation)
         ShowUsers()
         tmrToDo.Start()
         If tabs.SelectedTab IsNot tabUsers Then tabs_SelectedIndexChanged(tabs, EventArgs.Empty)
@@ -69,6 +79,8 @@ Public Class frmMain
             p.ListForm.Dock = DockStyle.Fill
             page.Controls.Add(p.ListForm)
             p.ListForm.Show()
+            ' A plug-in's own screen shows its title bar, as the calendar shows the leave screen.
+            If TypeOf p.ListForm Is Plugin.frmBorder Then CType(p.ListForm, Plugin.frmBorder).ShowBorder(True, CType(p.ListForm, Plugin.frmBorder).lblTitle.Text)
         End If
         tabs.SelectedTab = page
     End Sub
@@ -83,11 +95,20 @@ Public Class frmMain
     End Sub
 
     Private Sub ShowUsers()
-        lstUsers.DataSource = _host.GetUserList().Select(Function(u) String.Format("{0} ({1})", u.DisplayName, u.Groupname)).ToList()
+        lstUsers.DataSource = _host.GetUserList().Select(Function(u) String.Format("{0} ({1}) {2} {3}", u.DisplayName, u.Groupname, u.JKey?.Bare, u.UserStatus)).ToList()
     End Sub
 
     Private Sub _host_UserListShown() Handles _host.UserListShown
         tabs.SelectedTab = tabUsers
+    End Sub
+
+    Private Sub _host_ScreenShown(name As String) Handles _host.ScreenShown
+        lstInformation.DataSource = _host.GetPluginInformation()
+        tabs.SelectedTab = If(name = Plugin.PluginNames.SETTINGS, tabSettings, tabInformation)
+    End Sub
+
+    Private Sub grdSettings_PropertyValueChanged(s As Object, e As PropertyValueChangedEventArgs) Handles grdSettings.PropertyValueChanged
+        My.Settings.Save()
     End Sub
 
     ''' <summary>The snip command: a region of the screen is captured and opened in 015's image editor, whose New snip

@@ -1,5 +1,6 @@
 Namespace My
-    ''' <summary>What the client keeps between runs: where and as whom it signed in, and the announcement choices.</summary>
+    ''' <summary>What the client keeps between runs: where and as whom it signed in, the announcement choices, spell check
+    ''' and the plug-ins' settings (the Desk's ticket server).</summary>
     Partial Friend NotInheritable Class MySettings
         Inherits Global.System.Configuration.ApplicationSettingsBase
 
@@ -63,6 +64,38 @@ Namespace My
             End Get
             Set(value As Boolean)
                 Me("GroupAnnouncement") = value
+            End Set
+        End Property
+
+        ''' <summary>The Desk's ticket server and its options string (DeskModule Init/Enabled arg1 and arg2): stubs/DeskServer on 127.0.0.1.</summary>
+        <Global.System.Configuration.UserScopedSetting(), Global.System.Configuration.DefaultSettingValue("127.0.0.1:8089")>
+        Public Property DeskServer As String
+            Get
+                Return CStr(Me("DeskServer"))
+            End Get
+            Set(value As String)
+                Me("DeskServer") = value
+            End Set
+        End Property
+
+        <Global.System.Configuration.UserScopedSetting(), Global.System.Configuration.DefaultSettingValue("0||0||http://127.0.0.1:8234||||")>
+        Public Property DeskOptions As String
+            Get
+                Return CStr(Me("DeskOptions"))
+            End Get
+            Set(value As String)
+                Me("DeskOptions") = value
+            End Set
+        End Property
+
+        ''' <summary>Spell check while writing (mail compose), on by default.</summary>
+        <Global.System.Configuration.UserScopedSetting(), Global.System.Configuration.DefaultSettingValue("True")>
+        Public Property SpellCheck As Boolean
+            Get
+                Return CBool(Me("SpellCheck"))
+            End Get
+            Set(value As Boolean)
+                Me("SpellCheck") = value
             End Set
         End Property
 
