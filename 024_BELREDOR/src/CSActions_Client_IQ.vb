@@ -173,9 +173,9 @@ Partial Public Class CSActions
                         End If
                     End If
 
-                    ' The JID uses the user key when one is set, otherwise the numeric user ID, on the
-                    ' requester's server, with the "om" resource.
-                    Dim olJID As Jid = CreateJID(CStr(IIf(String.IsNullOrEmpty(_user.UserKey), _user.UserID, _user.UserKey)), jf.Server, "om")
+                    ' The JID uses the user key when one is set, otherwise the numeric user ID,
+                    ' always in the "om" domain.
+                    Dim olJID As Jid = CreateJID(CStr(IIf(String.IsNullOrEmpty(_user.UserKey), _user.UserID, _user.UserKey)), "om")
 
                     Dim item As BELREDOR.Packet.protocol.iq.RosterItem
                     If _add Then

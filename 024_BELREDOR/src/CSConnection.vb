@@ -380,8 +380,9 @@ Public Class CSConnection
 
                 Case CAD.DeleteGroup
                     RequestDeleteChatRoom(m)
-                ' These commands are forwarded unchanged to the bare To user (87: the plug-ins granted to the user).
-                Case CAD.IQVcard, CAD.IQGroups, CAD.IQCreateGroup, CAD.IQPrivacy, CAD.IQBlock, CAD.IQSignup, CAD.IQPresence, CAD.JoinGroup, CAD.IQRoster, 87
+                ' These commands are forwarded unchanged to the bare To user (46: the statuses of the roster's users,
+                ' 87: the plug-ins granted to the user).
+                Case CAD.IQVcard, CAD.IQGroups, CAD.IQCreateGroup, CAD.IQPrivacy, CAD.IQBlock, CAD.IQSignup, CAD.IQPresence, CAD.JoinGroup, CAD.IQRoster, 46, 87
                     SendtoSingleUser(CType(m, Message).[To], m)
                 Case CAD.RequestChatRoom
                     RequestChatRoom(m)

@@ -306,11 +306,16 @@ Public Class PluginHost
         SyncLock _users
             For Each item In roster.GetRoster()
                 Dim key = item.Jid.User
+                Dim known = _users.FirstOrDefault(Function(u) u.Key = key)
                 _users.RemoveAll(Function(u) u.Key = key)
+                ' A removed item (a deleted user, or one this user is no longer to see) leaves the list.
+                If item.Subscription = protocol.iq.SubscriptionType.remove Then Continue For
                 Dim id As Long
                 Long.TryParse(key, id)
-                _users.Add(New UserInfo With {.Key = key, .JKey = item.Jid, .UserId = id, .Id = id, .Name = item.Name,
-                           .DisplayName = item.Name, .Groupname = item.GetGroups().FirstOrDefault(), .UserStatus = UserStatus.Offline})
+                ' The server writes a user who has no key of its own yet as "3@ ": that user is on this user's server.
+                Dim jid = If(String.IsNullOrWhiteSpace(item.Jid.Server), New Jid(key, CurrentUser.JKey.Server, Nothing), item.Jid)
+                _users.Add(New UserInfo With {.Key = key, .JKey = jid, .UserId = id, .Id = id, .Name = item.Name,
+                           .DisplayName = item.Name, .Groupname = item.GetGroups().FirstOrDefault(), .UserStatus = If(known?.UserStatus, UserStatus.Offline)})
             Next
         End SyncLock
         RaiseEvent UsersChanged()
@@ -684,7 +689,7 @@ Public Class PluginHost
     ''' company's user list (every user of the company, see the roster's usersasfile).</summary>
     Public Sub RequestDeniedUser(userID As String, callback As Plugin.PluginArgDelegate, Optional approverID As String = "") Implements Plugin.IPluginHost.RequestDeniedUser
         Dim u = GetUser(CLng(Val(userID)))
-        If u IsNot Nothing Then callback(New protocol.client.Message With {.Id = approverID, .From = If(u.JKey, New Jid(u.Key & "@" & Client.ServerIP))})
+        If u IsNot Nothing Then callback(New protocol.client.Message With {.Id = approverID, .From = u.JKey})
     End Sub
     Public Function GetNewRecentUserKeys() As String() Implements Plugin.IPluginHost.GetNewRecentUserKeys
         Return New String() {}
