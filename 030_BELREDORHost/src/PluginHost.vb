@@ -305,11 +305,12 @@ Public Class PluginHost
         If roster Is Nothing Then Return
         SyncLock _users
             For Each item In roster.GetRoster()
+                ' A removal is not applied: the server sends one at each sign-in to the signed-in users outside the
+                ' signing-in user's favourites, while this list holds the whole company (usersasfile).
+                If item.Subscription = protocol.iq.SubscriptionType.remove Then Continue For
                 Dim key = item.Jid.User
                 Dim known = _users.FirstOrDefault(Function(u) u.Key = key)
                 _users.RemoveAll(Function(u) u.Key = key)
-                ' A removed item (a deleted user, or one this user is no longer to see) leaves the list.
-                If item.Subscription = protocol.iq.SubscriptionType.remove Then Continue For
                 Dim id As Long
                 Long.TryParse(key, id)
                 ' The server writes a user who has no key of its own yet as "3@ ": that user is on this user's server.

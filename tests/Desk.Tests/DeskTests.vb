@@ -156,6 +156,19 @@ Public Class DeskTests
     End Sub
 
     <Fact>
+    Public Sub TheHostGivesTheDeskItsTicketServerFromItsSettingsAndItsAlertsCountOnItsTab()
+        Dim settings = GetType(PluginHost).Assembly.GetType("BELREDOR.Host.My.MySettings").GetProperty("Default").GetValue(Nothing)
+        settings.GetType().GetProperty("DeskServer").SetValue(settings, "127.0.0.1:" & _server.TcpPort)
+        settings.GetType().GetProperty("DeskOptions").SetValue(settings, String.Format("0||0||http://127.0.0.1:{0}||||", _server.HttpPort))
+        DeskModule.HOST_IP = Nothing
+        Dim p As New PluginHost.LoadedPlugin With {.Names = {Plugin.PluginNames.OUTPUT_DESK}, .Module = _module}
+        _host.AddPlugin(p)
+        Assert.Equal("127.0.0.1:" & _server.TcpPort, DeskModule.HOST_IP)
+        SignIn()
+        WaitFor(Function() p.Notifications > 0, "the Desk's alert on its tab")
+    End Sub
+
+    <Fact>
     Public Sub SettingsSetTheAgentNotAvailable()
         SignIn()
         Click(Find(Of Label)("lblSettings"))

@@ -87,6 +87,11 @@ Public Class HostTests
         Assert.True(waited, "no users")
         Assert.Equal("Bob", BELREDOR.User.UserServices.GetUser(9).DisplayName)
         Assert.Equal(1, BELREDOR.User.UserServices.GetGroup("Sales").UsersCount)
+        ' A plug-in asking for a user it lacks (the leave approvers) is called back with that user, for the approver it names.
+        Dim found As Message = Nothing
+        _host.RequestDeniedUser("9", Sub(m) found = m, "5")
+        Assert.Equal("5", found.Id)
+        Assert.Equal("9@om", found.From.Bare)
 
         _server.Send("<message from=""9@srv/om"" to=""7@srv/om"" type=""chat"" id=""m1""><body>hello</body></message>")
         Dim got As Element = Nothing
@@ -115,6 +120,22 @@ Public Class HostTests
         Dim port = _server.Port
         _server.Listener.Stop()
         Assert.Equal("ConnectionFailed ConnectionRefused", _host.SignIn("127.0.0.1", port, "ann", "pw"))
+    End Sub
+
+    <Fact>
+    Public Sub BeforeSignInTheHostAnswersThePluginsAndOpensItsScreensAndThePluginsLinks()
+        Assert.Equal(0L, _host.UserID())
+        Assert.True(_host.GetSpellCheck())
+        Dim shown As New List(Of String)
+        AddHandler _host.ScreenShown, Sub(name) shown.Add(name)
+        _host.ShowSettings()
+        _host.ShowPluginInformation()
+        Assert.Equal({"Settings", "Information"}, shown)
+        ' The Desk's ticket link (DeskModule.Enabled) acts on a message's text.
+        Dim opened As String = Nothing
+        _host.AddPluginReplaceMessage("TicketOpen", "OD\#(?<TCode>\d*)", Sub(m) opened = m)
+        Assert.True(_host.RunPluginReplaceMessage("see OD#1234 please"))
+        Assert.Equal("OD#1234", opened)
     End Sub
 
     <Fact>

@@ -38,4 +38,20 @@ Public Class LoadingTests
         Assert.Equal("BELREDOR.Report.TempList", list.GetType().FullName)
         Assert.Same(host, CObj(list).HostSet)
     End Sub
+
+    <Fact>
+    Public Sub TheLeaveTabShowsTheLeavePluginsScreen()
+        Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())
+        IO.Directory.CreateDirectory(folder)
+        IO.File.Copy(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "BELREDOR.Leave.Admin.dll"), IO.Path.Combine(folder, "BELREDOR.Leave.Admin.dll"))
+        Dim host As New PluginHost
+        host.LoadPlugins(folder)
+        Dim p = Assert.Single(host.Plugins)
+        Dim shown As PluginHost.LoadedPlugin = Nothing
+        AddHandler host.ListFormShown, Sub(x) shown = x
+        host.OpenListForm(Plugin.PluginNames.LEAVE_ADMIN)
+        Assert.Same(p, shown)
+        Assert.Equal("BELREDOR.Leave.Admin.LeaveManagement", p.ListForm.GetType().FullName)
+        p.ListForm.Dispose()
+    End Sub
 End Class

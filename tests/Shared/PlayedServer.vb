@@ -105,6 +105,16 @@ Public Class PlayedServer
         Answer("<bind xmlns=""urn:ietf:params:xml:ns:xmpp-bind""><jid>7@srv/om</jid></bind>")
         Answer("")
         Answer("<query xmlns=""http://jabber.org/protocol/disco#items""/>")
+        ' The plug-ins granted to the user (cmd 87): the answer lists none, so the host runs all of its plug-ins. What
+        ' the client sent before the request stays to be read.
+        Dim before As New List(Of Node)
+        Dim n = NextNode()
+        While Not (TypeOf n Is Message AndAlso CType(n, Message).GetAttribute("cmd") = "87")
+            before.Add(n)
+            n = NextNode()
+        End While
+        before.ForEach(AddressOf _received.Add)
+        Send("<message type=""custom"" cmd=""87""/>")
         Assert.True(signIn.Wait(20000), "sign-in did not end")
         Assert.Null(signIn.Result)
     End Sub
