@@ -2632,7 +2632,7 @@ Public Class FileTransfer
                     isShowAlerts = True
                 End If
 
-                DBHelper.SaveFileLog(createdTime, toID, FType, otherUsername, UserServices.GetUser(CLng(_from.User)).Name, System.IO.Path.GetFileName(FileName), GetFullPath(createdTime), GetFileSize, fileStatus, CStr(SaveHash), isShowAlerts, width, height, isUnread, _minFileName, _fileDescription, ErrorMessage, _isUserOfflineFile, _remoteServerID, _replyMessageID)
+                DBHelper.SaveFileLog(createdTime, toID, FType, otherUsername, If(UserServices.GetUser(CLng(_from.User))?.Name, String.Empty), System.IO.Path.GetFileName(FileName), GetFullPath(createdTime), GetFileSize, fileStatus, CStr(SaveHash), isShowAlerts, width, height, isUnread, _minFileName, _fileDescription, ErrorMessage, _isUserOfflineFile, _remoteServerID, _replyMessageID)
             End If
 
         Catch ex As Exception

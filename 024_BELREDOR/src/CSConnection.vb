@@ -695,6 +695,8 @@ Public Class CSConnection
             ' m.
             If Not m.HasAttribute("noofflinefile") Then
                 RequestOfflineMessage(m)
+                ' And the files the server keeps for the user (SSActions.AcceptOfflineFile).
+                SSActions.SendOfflineFiles(m.[To])
 
 
             End If

@@ -20,6 +20,18 @@ Public Class SSActions
     Private Shared ReadOnly _lock As New Object()
     Private Shared ReadOnly _waiting As New Dictionary(Of String, OMConnection)
     Private Shared ReadOnly _serverFiles As New Dictionary(Of String, String)
+    ' The SI ids of the files this server offers (SendSiIq, SendOfflineFiles): their accept gets the server's stream host.
+    Private Shared ReadOnly _serverOffers As New HashSet(Of String)
+    ' The files kept for a signed-out user that are on their way (AcceptOfflineFile), by hash.
+    Private Shared ReadOnly _offlineUploads As New Dictionary(Of String, OfflineUpload)
+
+    Private Class OfflineUpload
+        Public Info As OfflineFileInfo
+        Public Stored As String
+        Public Size As Long
+        Public Received As Long
+        Public Stream As FileStream
+    End Class
 
     Public Shared Sub ProcessAnonymousData(uConnection As OMConnection, b() As Byte)
         Dim data As String = BytesToString(b)
@@ -76,7 +88,7 @@ Public Class SSActions
     Private Shared Sub ProcessConnection(c As OMConnection, hash As String)
         ' A receiver's connection string carries more after the hash, "||"-separated (as 009's relay reads it).
         hash = hash.Split({"||"}, StringSplitOptions.None)(0)
-        If DriveFileActions.TakeDriveFile(c, hash) Then
+        If DriveFileActions.TakeDriveFile(c, hash) OrElse TakeOfflineFile(c, hash) Then
             AnonymousConnections.Remove(c.AnonymousConnectionId)
             Return
         End If
@@ -96,6 +108,8 @@ Public Class SSActions
             Threading.ThreadPool.QueueUserWorkItem(Sub()
                                                        Try
                                                            c.Send(IOFile.ReadAllBytes(filePath))
+                                                           ' A file kept for a signed-out user is handed over once.
+                                                           If filePath.StartsWith(gOFFLINEPATH) Then IOFile.Delete(filePath)
                                                        Catch ex As Exception
                                                            Global.BELREDOR.ValvaTec.Func.AppendFile("SS-SendServerFile", ex)
                                                        End Try
@@ -125,16 +139,23 @@ Public Class SSActions
             Dim si As SI = iq.SelectSingleElement(Of SI)()
             If si IsNot Nothing AndAlso iq.Type = client.IqType.set AndAlso iq.HasAttribute("drivefile") Then
                 SendToUser(iq.From, DriveFileActions.AcceptDriveFile(iq, si))
+            ElseIf si IsNot Nothing AndAlso iq.Type = client.IqType.set AndAlso iq.HasAttribute("serverfirst") AndAlso Not IsOnline(iq.To) Then
+                SendToUser(iq.From, AcceptOfflineFile(iq, si))
             ElseIf si IsNot Nothing AndAlso iq.Type = client.IqType.set Then
                 SendToUser(iq.To, iq)
-            ElseIf si IsNot Nothing AndAlso iq.Type = client.IqType.result Then
-                ' A file the server offers itself comes from and to the same user, who gets its stream host once.
-                For Each target In If(iq.From.Bare = iq.To.Bare, {iq.From}, {iq.From, iq.To})
-                    Dim bs As New ByteStreamIq(client.IqType.set) With {.From = If(target Is iq.From, iq.To, iq.From), .To = target}
-                    bs.Query.Sid = If(si.Id, iq.Id)
-                    bs.Query.AddStreamHost(New StreamHost(CreateJID(gASKEY), gLOCALIPADDRESS, CInt(LSConfigure.ListenSwitchingServerPort)))
-                    SendToUser(target, bs)
-                Next
+            ElseIf si IsNot Nothing AndAlso iq.Type = client.IqType.result AndAlso TakeServerOffer(If(si.Id, iq.Id)) Then
+                ' The accept of a file the server offers itself: the receiver gets the server's relay as its stream host. (A
+                ' user's accept goes on to the sender, who names the stream hosts itself.)
+                Dim bs As New ByteStreamIq(client.IqType.set) With {.From = iq.To, .To = iq.From}
+                bs.Query.Sid = If(si.Id, iq.Id)
+                bs.Query.AddStreamHost(New StreamHost(New Jid(ServiceDiscoItems.Streamer), gLOCALIPADDRESS, CInt(LSConfigure.ListenSwitchingServerPort)))
+                SendToUser(iq.From, bs)
+            ElseIf iq.Type = client.IqType.set AndAlso TypeOf iq.Query Is ByteStream AndAlso IsOfflineUpload(CType(iq.Query, ByteStream).Sid) Then
+                ' The sender's stream hosts for a file kept for a signed-out user: the server's relay is the one used.
+                Dim used As New ByteStreamIq(client.IqType.result) With {.Id = iq.Id, .From = iq.To, .To = iq.From}
+                used.Query.Sid = CType(iq.Query, ByteStream).Sid
+                used.Query.StreamHostUsed = New StreamHostUsed(New Jid(ServiceDiscoItems.Streamer))
+                SendToUser(iq.From, used)
             Else
                 SendToUser(iq.To, iq)
             End If
@@ -149,6 +170,109 @@ Public Class SSActions
         Dim bs = CType(iq.Query, ByteStream)
         bs.AddStreamHost(New StreamHost(iq.To, host, CInt(LSConfigure.ListenSwitchingServerPort)))
         c.Send(iq.ToResult)
+    End Sub
+
+    Private Shared Function IsOnline(toJid As Jid) As Boolean
+        Dim lu = TryCast(LSUserCollection.GetUser(toJid.Bare), MultiUser)
+        Return lu IsNot Nothing AndAlso lu.GetConnectionCount("") > 0
+    End Function
+
+    Private Shared Function TakeServerOffer(sid As String) As Boolean
+        SyncLock _lock
+            Return _serverOffers.Remove(sid)
+        End SyncLock
+    End Function
+
+    Private Shared Function IsOfflineUpload(sid As String) As Boolean
+        SyncLock _lock
+            Return _offlineUploads.Values.Any(Function(up) up.Info.SIID = sid)
+        End SyncLock
+    End Function
+
+    ''' <summary>
+    ''' A file offered to a signed-out user with serverfirst (the sender keeps files on the server) is taken by the server:
+    ''' its accept (offline) picks the bytestream method; the file comes on the relay connection that brings the offer's
+    ''' hash and is kept under the user's offline folder as File\&lt;sid&gt;@D@&lt;name&gt; (as sent, with its key).
+    ''' </summary>
+    Private Shared Function AcceptOfflineFile(iq As client.IQ, si As SI) As client.IQ
+        Dim info As New OfflineFileInfo With {.FromKey = iq.From.Bare, .FromResource = iq.From.Resource, .SIID = si.Id, .Filename = si.File.Name,
+            .EncKey = iq.GetAttribute("enckey"), .OrginalHash = iq.GetAttribute("hash"), .MessageID = iq.GetAttribute("messageid"), .FileDescription = iq.GetAttribute("fdescription")}
+        SyncLock _lock
+            _offlineUploads(info.OrginalHash) = New OfflineUpload With {.Info = info, .Size = If(iq.HasAttribute("encfilesize"), CLng(iq.GetAttribute("encfilesize")), si.File.Size),
+                .Stored = Path.Combine(GetOfflineUserDirectory(iq.To.User, gCOMPANYID), "File", si.Id & "@D@" & si.File.Name)}
+        End SyncLock
+        Dim accept As New SIIq(client.IqType.result) With {.Id = iq.Id, .From = iq.To, .To = iq.From}
+        accept.SetAttribute("offline", "true")
+        accept.SI.Id = si.Id
+        Dim method As New x.Field With {.Var = "stream-method"}
+        method.AddValue("http://jabber.org/protocol/bytestreams")
+        Dim data As New x.Data With {.Type = x.XDataFormType.submit}
+        data.AddField(method)
+        accept.SI.FeatureNeg = New FeatureNeg With {.Data = data}
+        Return accept
+    End Function
+
+    ''' <summary>The connection that brings a kept file's hash: once its size has come the file and its description are kept.</summary>
+    Private Shared Function TakeOfflineFile(c As OMConnection, hash As String) As Boolean
+        Dim up As OfflineUpload = Nothing
+        SyncLock _lock
+            If Not _offlineUploads.TryGetValue(hash, up) Then Return False
+            _offlineUploads.Remove(hash)
+        End SyncLock
+        Directory.CreateDirectory(Path.GetDirectoryName(up.Stored))
+        up.Stream = New FileStream(up.Stored, FileMode.Create)
+        AddHandler c.Received, Sub(s, b)
+                                   SyncLock up
+                                       If up.Stream Is Nothing Then Return
+                                       up.Stream.Write(b, 0, b.Length)
+                                       up.Received += b.Length
+                                       If up.Received < up.Size Then Return
+                                       up.Stream.Close()
+                                       up.Stream = Nothing
+                                   End SyncLock
+                                   SaveOfflineFileInfo(gCOMPANYID, Path.GetFileName(Path.GetDirectoryName(Path.GetDirectoryName(up.Stored))), up.Info)
+                                   c.CloseConnection()
+                               End Sub
+        AddHandler c.Disconnected, Sub(s, e)
+                                       SyncLock up
+                                           If up.Stream Is Nothing Then Return
+                                           up.Stream.Close()
+                                           up.Stream = Nothing
+                                       End SyncLock
+                                       IOFile.Delete(up.Stored)
+                                   End Sub
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' At a user's sign-in each file kept for it is offered as an offline file (userofflinefile, which the client takes at
+    ''' once) from its sender; the server's relay sends it and drops it.
+    ''' </summary>
+    Public Shared Sub SendOfflineFiles(toJid As Jid)
+        Try
+            Dim infoDir = GetFileInfoPath(gCOMPANYID, toJid.User)
+            If Not Directory.Exists(infoDir) Then Return
+            For Each infoPath In Directory.GetFiles(infoDir, "*.txt")
+                Dim info = GetOfflineFileInfo(infoPath)
+                IOFile.Delete(infoPath)
+                Dim stored = If(info Is Nothing, "", Path.Combine(Path.GetDirectoryName(infoDir), info.SIID & "@D@" & info.Filename))
+                If Not IOFile.Exists(stored) Then Continue For
+                Dim siIQ = GetSiIq(New OfflineFileSIInfo With {.FromJid = CreateJID(info.FromKey, info.FromResource), .ToJid = toJid, .Filename = info.Filename,
+                    .FileLength = New FileInfo(stored).Length, .OfflineEvent = True, .IsOfflineFile = True, .MessageID = info.MessageID, .CreatedTime = info.CreatedTime, .OrginalHash = info.OrginalHash}, "")
+                If Not String.IsNullOrEmpty(info.EncKey) Then
+                    siIQ.SetAttribute("enckey", info.EncKey)
+                    siIQ.SetAttribute("encfilesize", New FileInfo(stored).Length)
+                End If
+                If Not String.IsNullOrEmpty(info.FileDescription) Then siIQ.SetAttribute("fdescription", info.FileDescription)
+                SyncLock _lock
+                    _serverFiles(siIQ.GetAttribute("hash")) = stored
+                    _serverOffers.Add(siIQ.SI.Id)
+                End SyncLock
+                SendToUser(toJid, siIQ)
+            Next
+        Catch ex As Exception
+            Global.BELREDOR.ValvaTec.Func.AppendFile("SendOfflineFiles", ex)
+        End Try
     End Sub
 
     Private Shared Sub SendToUser(toJid As Jid, el As Element)
@@ -242,6 +366,7 @@ Public Class SSActions
         If Not String.IsNullOrEmpty(info.CreatedTime) Then si.SetAttribute("dt", info.CreatedTime)
         If Not String.IsNullOrEmpty(info.SessionID) Then si.SetAttribute("sid", info.SessionID)
         If info.IsRetryFile Then si.SetAttribute("retryfile", "1")
+        If info.IsOfflineFile Then si.SetAttribute("userofflinefile", "true")
         If info.IsLogFile OrElse info.IsDownloadFile Then si.SetAttribute("downloadfile", "1")
         If info.IsDriveFile Then
             si.SetAttribute("drivefile", "1")
@@ -268,6 +393,7 @@ Public Class SSActions
         siIQ = GetSiIq(info, offline)
         SyncLock _lock
             _serverFiles(siIQ.GetAttribute("hash")) = info.FullPath
+            _serverOffers.Add(siIQ.SI.Id)
         End SyncLock
         If u IsNot Nothing Then u.Send(siIQ) Else SendToUser(info.ToJid, siIQ)
     End Sub

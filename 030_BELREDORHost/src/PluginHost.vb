@@ -153,6 +153,8 @@ Public Class PluginHost
         Dim appData = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), Constants.PRODUCT_FOLDER_NAME)
         Dim fileSettings As New BELREDOR.File.Settings(Client, Nothing, 0, appData, IO.Path.Combine(appData, "om.db"), IO.Path.Combine(appData, "omlog.db"),
                                                        IO.Path.Combine(appData, "Temp"), New Version(2, 0, 70), appData)
+        ' 018's switches from this host's settings: files for a signed-out user kept on the server, chat log, local storage, auto download.
+        Dim fileSwitches As New BELREDOR.File.Settings(IsSaveFileOnServer(), True, True, False)
         ' 006 (calls and remote desktop) gets this host, the OM database and the temp folder.
         RD.RemoteDesktopSettings.Init(Me, IO.Path.Combine(appData, "om.db"), IO.Path.Combine(appData, "Temp"))
         _signedIn = True
@@ -229,9 +231,18 @@ Public Class PluginHost
     End Sub
 
     ''' <summary>A file offer (SI) gets 018's receiving transfer; the transfer hands a plug-in's download on to the plug-ins
-    ''' once it is kept by its hash.</summary>
+    ''' once it is kept by its hash. A user's offer that 018 does not take at once (not silent, not kept for this user
+    ''' by the server) is shown to the user, who takes it (018's Acceptfile) or declines it (CancelReceivingFile).</summary>
     Private Sub Client_OnIq(sender As Object, iq As protocol.client.IQ) Handles Client.OnIq
-        If _signedIn AndAlso IsFileOffer(iq) Then Call New BELREDOR.File.FileTransfer().Init(iq, Nothing, AddressOf HandToPlugins, Nothing, Nothing, Nothing, Nothing)
+        If Not _signedIn OrElse Not IsFileOffer(iq) Then Return
+        Dim ft As New BELREDOR.File.FileTransfer()
+        ft.Init(iq, Nothing, AddressOf HandToPlugins, Nothing, Nothing, Nothing, Nothing)
+        If ft.SilentMode OrElse ft.OfflineFile Then Return
+        Dim from = If(GetUser(CLng(Val(iq.From.User)))?.DisplayName, iq.From.User)
+        OnUiThread(Sub()
+                       If MessageBox.Show(MainForm, String.Format("{0} sends you {1} ({2}).", from, ft.MinFileName, ft.GetFileSize()), "File",
+                                          MessageBoxButtons.OKCancel) = DialogResult.OK Then ft.Acceptfile() Else ft.CancelReceivingFile()
+                   End Sub)
     End Sub
 
     Private Shared Function IsFileOffer(iq As protocol.client.IQ) As Boolean
