@@ -192,13 +192,13 @@ Public Class SSActions
     ''' <summary>
     ''' A file offered to a signed-out user with serverfirst (the sender keeps files on the server) is taken by the server:
     ''' its accept (offline) picks the bytestream method; the file comes on the relay connection that brings the offer's
-    ''' hash and is kept under the user's offline folder as File\&lt;sid&gt;@D@&lt;name&gt; (as sent, with its key).
+    ''' hash (unencrypted: the accept asks for no encryption) and is kept under the user's offline folder as File\&lt;sid&gt;@D@&lt;name&gt;.
     ''' </summary>
     Private Shared Function AcceptOfflineFile(iq As client.IQ, si As SI) As client.IQ
         Dim info As New OfflineFileInfo With {.FromKey = iq.From.Bare, .FromResource = iq.From.Resource, .SIID = si.Id, .Filename = si.File.Name,
-            .EncKey = iq.GetAttribute("enckey"), .OrginalHash = iq.GetAttribute("hash"), .MessageID = iq.GetAttribute("messageid"), .FileDescription = iq.GetAttribute("fdescription")}
+            .OrginalHash = iq.GetAttribute("hash"), .MessageID = iq.GetAttribute("messageid"), .FileDescription = iq.GetAttribute("fdescription")}
         SyncLock _lock
-            _offlineUploads(info.OrginalHash) = New OfflineUpload With {.Info = info, .Size = If(iq.HasAttribute("encfilesize"), CLng(iq.GetAttribute("encfilesize")), si.File.Size),
+            _offlineUploads(info.OrginalHash) = New OfflineUpload With {.Info = info, .Size = si.File.Size,
                 .Stored = Path.Combine(GetOfflineUserDirectory(iq.To.User, gCOMPANYID), "File", si.Id & "@D@" & si.File.Name)}
         End SyncLock
         Dim accept As New SIIq(client.IqType.result) With {.Id = iq.Id, .From = iq.To, .To = iq.From}
@@ -245,7 +245,7 @@ Public Class SSActions
     End Function
 
     ''' <summary>
-    ''' At a user's sign-in each file kept for it is offered as an offline file (userofflinefile, which the client takes at
+    ''' At a user's sign-in each file kept for it is offered as an offline file (which the client takes at
     ''' once) from its sender; the server's relay sends it and drops it.
     ''' </summary>
     Public Shared Sub SendOfflineFiles(toJid As Jid)
@@ -258,11 +258,7 @@ Public Class SSActions
                 Dim stored = If(info Is Nothing, "", Path.Combine(Path.GetDirectoryName(infoDir), info.SIID & "@D@" & info.Filename))
                 If Not IOFile.Exists(stored) Then Continue For
                 Dim siIQ = GetSiIq(New OfflineFileSIInfo With {.FromJid = CreateJID(info.FromKey, info.FromResource), .ToJid = toJid, .Filename = info.Filename,
-                    .FileLength = New FileInfo(stored).Length, .OfflineEvent = True, .IsOfflineFile = True, .MessageID = info.MessageID, .CreatedTime = info.CreatedTime, .OrginalHash = info.OrginalHash}, "")
-                If Not String.IsNullOrEmpty(info.EncKey) Then
-                    siIQ.SetAttribute("enckey", info.EncKey)
-                    siIQ.SetAttribute("encfilesize", New FileInfo(stored).Length)
-                End If
+                    .FileLength = New FileInfo(stored).Length, .OfflineEvent = True, .MessageID = info.MessageID, .CreatedTime = info.CreatedTime, .OrginalHash = info.OrginalHash}, "")
                 If Not String.IsNullOrEmpty(info.FileDescription) Then siIQ.SetAttribute("fdescription", info.FileDescription)
                 SyncLock _lock
                     _serverFiles(siIQ.GetAttribute("hash")) = stored
@@ -366,7 +362,6 @@ Public Class SSActions
         If Not String.IsNullOrEmpty(info.CreatedTime) Then si.SetAttribute("dt", info.CreatedTime)
         If Not String.IsNullOrEmpty(info.SessionID) Then si.SetAttribute("sid", info.SessionID)
         If info.IsRetryFile Then si.SetAttribute("retryfile", "1")
-        If info.IsOfflineFile Then si.SetAttribute("userofflinefile", "true")
         If info.IsLogFile OrElse info.IsDownloadFile Then si.SetAttribute("downloadfile", "1")
         If info.IsDriveFile Then
             si.SetAttribute("drivefile", "1")
