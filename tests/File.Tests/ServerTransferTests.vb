@@ -1,0 +1,186 @@
+Imports System.Data.SQLite
+Imports System.Threading
+Imports System.Windows.Forms
+Imports BELREDOR.File
+Imports BELREDOR.Host
+Imports BELREDOR.Packet
+Imports Xunit
+
+''' <summary>
+''' Files between users of one company through the server program (ServerProcess). Each user is the client program's host
+''' (030) in an AppDomain of its own (018 keeps its connection in shared fields) with its own data folder; the offer the
+''' host shows is answered as its user does: OK takes it, Cancel declines it.
+''' </summary>
+Public Class ServerTransferTests
+    Implements IClassFixture(Of ServerProcess), IDisposable
+
+    Private ReadOnly _domains As New List(Of AppDomain)
+    Private ReadOnly _users As New List(Of HostUser)
+    Private ReadOnly _dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "servertransfer-" & Guid.NewGuid().ToString("N"))
+
+    Public Sub New(server As ServerProcess)
+        ServerProcess.CompanyUsersApart(server.Folder, "alice", "bob", "carol")
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _users.ForEach(Sub(u) u.SignOff())
+        _domains.ForEach(Sub(d) AppDomain.Unload(d))
+        IO.Directory.Delete(_dir, True)
+    End Sub
+
+    Private Function SignIn(name As String) As HostUser
+        Dim setup = AppDomain.CurrentDomain.SetupInformation
+        setup.ApplicationBase = IO.Path.GetDirectoryName(GetType(HostUser).Assembly.Location)
+        setup.ConfigurationFile = GetType(HostUser).Assembly.Location & ".config"
+        Dim d = AppDomain.CreateDomain(name, Nothing, setup)
+        _domains.Add(d)
+        Dim u = CType(d.CreateInstanceAndUnwrap(GetType(HostUser).Assembly.FullName, GetType(HostUser).FullName), HostUser)
+        u.SignIn(name, Folder(name))
+        _users.Add(u)
+        Return u
+    End Function
+
+    Private Function Folder(name As String) As String
+        Return IO.Path.Combine(_dir, name)
+    End Function
+
+    Private Function NewFile(name As String, size As Integer) As String
+        Dim data(size - 1) As Byte
+        Call New Random(size).NextBytes(data)
+        Dim path = IO.Path.Combine(_dir, name)
+        IO.File.WriteAllBytes(path, data)
+        Return path
+    End Function
+
+    ''' <summary>Where the user's client keeps a file it received (018: Received Files\yyyyMM under its data folder).</summary>
+    Private Function Received(name As String, file As String) As String
+        Return IO.Path.Combine(Folder(name), "BELREDOR", "Received Files", Now.ToString("yyyyMM"), IO.Path.GetFileName(file))
+    End Function
+
+    ''' <summary>The file rows of the user's log database ("type file status"), once it holds count of them (018 writes
+    ''' them after the transfer ends) or 10 s have passed.</summary>
+    Private Function LogRows(name As String, count As Integer) As String()
+        Dim rows = FileRows(name)
+        For i = 1 To 50
+            If rows.Length >= count Then Exit For
+            Thread.Sleep(200)
+            rows = FileRows(name)
+        Next
+        Return rows
+    End Function
+
+    Private Function FileRows(name As String) As String()
+        Dim rows As New List(Of String)
+        Try
+            Using c As New SQLiteConnection("Data Source=" & IO.Path.Combine(Folder(name), "BELREDOR", "omlog.db") & ";FailIfMissing=True")
+                c.Open()
+                Using r = New SQLiteCommand("SELECT type, file_name, file_mode FROM M" & Now.ToString("yyyyMM"), c).ExecuteReader()
+                    While r.Read()
+                        rows.Add(String.Join(" ", r.GetString(0), r.GetString(1), r.GetString(2)))
+                    End While
+                End Using
+            End Using
+        Catch ex As SQLiteException
+            ' Not made yet: the month's table comes with the first row.
+        End Try
+        Return rows.ToArray()
+    End Function
+
+    <Fact>
+    Public Sub TwoFilesAcceptedByTheReceiverArriveThroughTheRelayWithTheirBytesAndAreInBothLogs()
+        Dim alice = SignIn("alice"), bob = SignIn("bob")
+        For Each f In {NewFile("report.bin", 70 * 1024), NewFile("notes.txt", 3000)}
+            alice.SendFile(bob.Jid(), f)
+            Assert.EndsWith(" sends you " & IO.Path.GetFileName(f), bob.Answer(True).Split({" ("}, StringSplitOptions.None)(0))
+            Assert.Equal("cancelled False timeout False failed False", alice.WaitSent(30))
+            Assert.Equal(IO.File.ReadAllBytes(f), IO.File.ReadAllBytes(Received("bob", f)))
+        Next
+        Assert.Equal({"S report.bin file sent", "S notes.txt file sent"}, LogRows("alice", 2))
+        Assert.Equal({"R report.bin file received", "R notes.txt file received"}, LogRows("bob", 2))
+    End Sub
+
+    <Fact>
+    Public Sub ADeclineReachesTheSenderAtOnce()
+        Dim alice = SignIn("alice"), bob = SignIn("bob")
+        alice.SendFile(bob.Jid(), NewFile("unwanted.txt", 500))
+        bob.Answer(False)
+        ' The sender's offer would time out after 30 s; the decline ends it first.
+        Assert.Equal("cancelled True timeout False failed False", alice.WaitSent(5))
+        Assert.Equal({"S unwanted.txt cancelled sent"}, LogRows("alice", 1))
+    End Sub
+
+    <Fact>
+    Public Sub AFileForASignedOutUserIsKeptByTheServerAndHandedOverAtTheNextSignIn()
+        ' Carol was signed in before (the test learns her address) and has signed out.
+        Dim carol = SignIn("carol"), carolJid = carol.Jid()
+        carol.SignOff()
+        _users.Remove(carol)
+        Dim alice = SignIn("alice")
+        Dim f = NewFile("handover.bin", 20000)
+        alice.SendFile(carolJid, f)
+        Assert.Equal("cancelled False timeout False failed False", alice.WaitSent(30))
+        IO.Directory.Delete(Folder("carol"), True)
+        SignIn("carol")
+        Dim until = Now.AddSeconds(30)
+        While Not IO.File.Exists(Received("carol", f)) AndAlso Now < until
+            Thread.Sleep(200)
+        End While
+        Thread.Sleep(1000)
+        Assert.Equal(IO.File.ReadAllBytes(f), IO.File.ReadAllBytes(Received("carol", f)))
+        Assert.Equal({"R handover.bin file received"}, LogRows("carol", 1))
+    End Sub
+End Class
+
+''' <summary>One user of ServerTransferTests: the client program's host signed in, with its data folder as ApplicationData.</summary>
+Public Class HostUser
+    Inherits MarshalByRefObject
+
+    Private _host As PluginHost
+    Private _sent As FileTransfer
+    Private ReadOnly _sentDone As New ManualResetEvent(False)
+
+    Public Sub SignIn(name As String, folder As String)
+        ' Mono takes ApplicationData from XDG_CONFIG_HOME; the host and 018 fix their paths at sign-in.
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", folder)
+        _host = New PluginHost
+        Dim err = _host.SignIn("127.0.0.1", 14120, name, name & "-pw")
+        If err IsNot Nothing Then Throw New Exception(name & ": " & err)
+    End Sub
+
+    Public Sub SignOff()
+        _host.SignOff()
+    End Sub
+
+    Public Function Jid() As String
+        Return _host.CurrentUser.JKey.ToString()
+    End Function
+
+    ''' <summary>Sends a file to a user as a chat window does.</summary>
+    Public Sub SendFile(toJid As String, path As String)
+        _sentDone.Reset()
+        _sent = New FileTransfer
+        AddHandler _sent.FileCompleted, Sub(ft) _sentDone.Set()
+        _sent.Init(New Jid(toJid), path, "", False)
+    End Sub
+
+    Public Function WaitSent(seconds As Integer) As String
+        If Not _sentDone.WaitOne(seconds * 1000) Then Return "not ended in " & seconds & " s"
+        Return String.Format("cancelled {0} timeout {1} failed {2}", _sent.Cancelled, _sent.TimeOut, _sent.Failed)
+    End Function
+
+    ''' <summary>Waits for the offer the host shows, answers it (OK or Cancel) and gives its text.</summary>
+    Public Function Answer(accept As Boolean) As String
+        Dim until = Now.AddSeconds(20)
+        Do
+            For Each f As Form In Application.OpenForms.Cast(Of Form)().ToArray()
+                If Not f.GetType().Name.Contains("MessageBox") Then Continue For
+                Dim text = f.GetType().GetFields(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).
+                    Where(Function(x) x.FieldType Is GetType(String)).Select(Function(x) CStr(x.GetValue(f))).FirstOrDefault(Function(s) s IsNot Nothing AndAlso s.Contains("sends you"))
+                f.BeginInvoke(Sub() f.DialogResult = If(accept, DialogResult.OK, DialogResult.Cancel))
+                Return text
+            Next
+            Thread.Sleep(100)
+        Loop While Now < until
+        Return "no offer shown"
+    End Function
+End Class
