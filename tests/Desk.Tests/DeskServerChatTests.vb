@@ -64,7 +64,7 @@ Public Class DeskServerChatTests
         Dim done As New Threading.ManualResetEventSlim()
         AddHandler client.OnLogin, Sub(s) done.Set()
         AddHandler client.OnAuthError, Sub(s, e) done.Set()
-        AddHandler client.OnMessage, Sub(s, m) If Not String.IsNullOrEmpty(m.Body) Then received.Add(m)
+        AddHandler client.OnMessage, Sub(s, m) If m.Type = BELREDOR.Packet.protocol.client.MessageType.groupchat AndAlso Not String.IsNullOrEmpty(m.Body) Then received.Add(m)
         client.Connect()
         Assert.True(done.Wait(60000), "no answer to the sign-in of " & user)
         Return client
