@@ -184,6 +184,8 @@ Public Class DriveServerTests
         _host.ChangeDriveListTab()
         Dim list = CType(_host.GetListForm(), DriveFilesList)
         list.Show()
+        ' The list asks for its files when it opens: that answer is not the one read below.
+        Answer(Of PMessage)(125)
         Dim script As New DriveFileScriptHelper(list)
         script.CreateFolder("Trip")
         Answer(Of PMessage)(124)
@@ -256,9 +258,9 @@ Public Class DriveServerTests
         GetType(DriveFilesList).GetMethod("mnuDownload_Click", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(list, {Nothing, EventArgs.Empty})
         Dim local As New BELREDOR.OMDB.OMRepository(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), BELREDOR.Client.Constants.PRODUCT_FOLDER_NAME, "om.db"))
         Dim until = Now.AddSeconds(30)
+        ' The page (absent here) would keep the UI thread busy: the file's offer is taken as soon as it comes.
         While local.GetDriveFileByFileKeyOnly(key) Is Nothing AndAlso Now < until
             Application.DoEvents()
-            Threading.Thread.Sleep(50)
         End While
         timer.Stop()
         list.Dispose()
