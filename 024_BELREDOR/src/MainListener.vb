@@ -58,6 +58,7 @@ Public Class MainListener
             LSConfigure.ListenWebAPIServerPort = CLng(ConfigOpt.GetOption("ListenWebAPIServerPort", "14126"))
             LSConfigure.ListenLogServerPort = CLng(ConfigOpt.GetOption("ListenLogServerPort", "14128"))
             LSConfigure.ListenUDPServerPort = CInt(ConfigOpt.GetOption("ListenUDPServerPort", "14129"))
+            LSConfigure.ListenNotificationServerPort = CLng(ConfigOpt.GetOption("ListenNotificationServerPort", "14130"))
 
             ' The flags the login gate (CompanyCollection.Add) and the daily timer read.
             CheckVersionLicense()
@@ -79,7 +80,7 @@ Public Class MainListener
             PushUserCollection.Init()
             ThirdUserServerCollection.Init()
             ToDoTask.Init()
-            _listeners = New List(Of IListener) From {New CSListener(), New SSListener(), New ASListener(), New UDPListener(), New WebListener(), New WebAPIListener()}
+            _listeners = New List(Of IListener) From {New CSListener(), New SSListener(), New ASListener(), New UDPListener(), New WebListener(), New WebAPIListener(), New NSListener()}
             For Each l In _listeners
                 l.Init()
             Next

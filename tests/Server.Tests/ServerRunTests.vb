@@ -1,4 +1,4 @@
-Imports System.Collections.Concurrent
+﻿Imports System.Collections.Concurrent
 Imports System.Diagnostics
 Imports System.Reflection
 Imports System.Net.Sockets
@@ -44,6 +44,12 @@ Public Class ServerRunTests
     <Fact>
     Public Sub TheServerStartsFromLsCfgAndListens()
         Assert.True(ServerProcess.Listens(), "nothing listens on 127.0.0.1:14120")
+        ' The Wall's notification server (NSListener) on ls.cfg's ListenNotificationServerPort, started after the others.
+        Dim until = Date.Now.AddSeconds(30)
+        While Not ServerProcess.Listens(14130) AndAlso Date.Now < until
+            Threading.Thread.Sleep(200)
+        End While
+        Assert.True(ServerProcess.Listens(14130), "nothing listens on 127.0.0.1:14130")
         ' The SQLite database ls.cfg names (type D) is made beside the program with its schema and default admin.
         Dim db As New LSDb(LSDb.SQLiteConnectionString(Path.Combine(_server.Folder, "DraleZa.db3")))
         Assert.Contains(db.GetUserList(0), Function(u) u.LoginName = "admin")
