@@ -13,7 +13,8 @@ Imports Newtonsoft.Json
 ''' the network, 49 in-process, as LSActions does for the log role), file offers (SI) go from it to users through
 ''' their application server, and the SOCKS5 bytestream connections that carry one hash are joined: a second
 ''' connection on a hash is relayed to the first, a file the server itself offers (SendSiIq) is streamed to
-''' the connection that comes for its hash, and a drive file the server takes is written from it (DriveFileActions).
+''' the connection that comes for its hash, and a drive file the server takes is written from it (DriveFileActions),
+''' as is a file kept for a signed-out user (TakeOfflineFile), which is offered to that user at its next sign-in.
 ''' Offline file descriptions are JSON files under OfflineMessages/&lt;company&gt;/&lt;user&gt;/File/Info.
 ''' </summary>
 Public Class SSActions
@@ -125,8 +126,9 @@ Public Class SSActions
 
     ''' <summary>
     ''' Elements an application server sends: a drive file's download request is answered with the server's offer of
-    ''' the file, a drive file's offer with the server's accept; another file offer goes on to its receiver; the receiver's accept
-    ''' brings this server's stream host to both sides; a stream-host-used reply goes on to the other side.
+    ''' the file, a drive file's offer with the server's accept, an offer to a signed-out user with serverfirst with the server's
+    ''' accept (AcceptOfflineFile); another file offer, its accept, the sender's stream hosts, the stream host used and a
+    ''' decline go on to the other side; the accept of the server's own offer brings the server's relay to the receiver.
     ''' </summary>
     Public Shared Sub ProcessData(user As XUser, e As Element)
         Try
