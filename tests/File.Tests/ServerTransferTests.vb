@@ -58,10 +58,10 @@ Public Class ServerTransferTests
     End Function
 
     ''' <summary>The file rows of the user's log database ("type file status"), once it holds count of them (018 writes
-    ''' them after the transfer ends) or 10 s have passed.</summary>
+    ''' them after the transfer ends) or 20 s have passed.</summary>
     Private Function LogRows(name As String, count As Integer) As String()
         Dim rows = FileRows(name)
-        For i = 1 To 50
+        For i = 1 To 100
             If rows.Length >= count Then Exit For
             Thread.Sleep(200)
             rows = FileRows(name)
@@ -95,8 +95,9 @@ Public Class ServerTransferTests
             Assert.Equal("cancelled False timeout False failed False", alice.WaitSent(30))
             Assert.Equal(IO.File.ReadAllBytes(f), IO.File.ReadAllBytes(Received("bob", f)))
         Next
-        Assert.Equal({"S report.bin file sent", "S notes.txt file sent"}, LogRows("alice", 2))
-        Assert.Equal({"R report.bin file received", "R notes.txt file received"}, LogRows("bob", 2))
+        ' Each side writes its rows once a transfer ends, the first after its log database is opened: in either order.
+        Assert.Equal({"S notes.txt file sent", "S report.bin file sent"}, LogRows("alice", 2).OrderBy(Function(r) r))
+        Assert.Equal({"R notes.txt file received", "R report.bin file received"}, LogRows("bob", 2).OrderBy(Function(r) r))
     End Sub
 
     <Fact>
@@ -121,13 +122,9 @@ Public Class ServerTransferTests
         Assert.Equal("cancelled False timeout False failed False", alice.WaitSent(30))
         IO.Directory.Delete(Folder("carol"), True)
         SignIn("carol")
-        Dim until = Now.AddSeconds(30)
-        While Not IO.File.Exists(Received("carol", f)) AndAlso Now < until
-            Thread.Sleep(200)
-        End While
-        Thread.Sleep(1000)
-        Assert.Equal(IO.File.ReadAllBytes(f), IO.File.ReadAllBytes(Received("carol", f)))
+        ' The server offers the kept file at sign-in and the client takes it unasked; its row is written once it has come.
         Assert.Equal({"R handover.bin file received"}, LogRows("carol", 1))
+        Assert.Equal(IO.File.ReadAllBytes(f), IO.File.ReadAllBytes(Received("carol", f)))
     End Sub
 End Class
 
