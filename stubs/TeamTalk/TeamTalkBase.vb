@@ -1,5 +1,8 @@
-' Stand-in for the BearWare TeamTalk 5 .NET SDK (TeamTalk5.NET; not served): the session class. Sessions in one
-' process share one "server" on 127.0.0.1; events are posted to the thread that made the session, as the SDK does.
+' Stand-in for the BearWare TeamTalk 5 .NET SDK (TeamTalk5.NET; not served): the session class. Sessions reach the
+' stand-in server (Server.vb) on 127.0.0.1 over TCP, as the SDK reaches the TeamTalk server; events are posted to the
+' thread that made the session, as the SDK does.
+Imports System.IO
+Imports System.Net.Sockets
 Imports System.Threading
 
 Namespace BearWare
@@ -11,12 +14,11 @@ Namespace BearWare
     Public Class TeamTalkBase
         Implements IDisposable
 
-        Private Shared ReadOnly Server As New List(Of TeamTalkBase)
-        Private Shared _lastUserID As Integer, _lastCmdID As Integer = 1
+        Private Shared _lastCmdID As Integer = 1
         Private ReadOnly _context As SynchronizationContext
-        Private _connected As Boolean
+        Private _tcp As TcpClient, _writer As StreamWriter
         Private _me As User
-        Private ReadOnly _subscriptions As New Dictionary(Of Integer, Subscription)
+        Private ReadOnly _replies As New Dictionary(Of Integer, String())
         Private ReadOnly _frames As New Dictionary(Of Integer, Bitmap)
 
         Public Event OnUserVideoCapture As UserVideoFrame
@@ -31,37 +33,89 @@ Namespace BearWare
             If _context Is Nothing Then ThreadPool.QueueUserWorkItem(Sub(s) a()) Else _context.Post(Sub(s) a(), Nothing)
         End Sub
 
+        ''' <summary>Sends a command to the server and waits for its reply {"1"|"0", data...}; "0" when not connected.</summary>
+        Private Function Request(ParamArray args As Object()) As String()
+            Dim id = Interlocked.Increment(_lastCmdID), w = _writer
+            If w Is Nothing Then Return {"0"}
+            SyncLock w
+                w.WriteLine(id & ControlChars.Tab & String.Join(ControlChars.Tab, args))
+            End SyncLock
+            SyncLock _replies
+                Do Until _replies.ContainsKey(id) OrElse _writer Is Nothing
+                    Monitor.Wait(_replies)
+                Loop
+                Dim r As String() = Nothing
+                If _replies.TryGetValue(id, r) Then _replies.Remove(id) Else r = {"0"}
+                Return r
+            End SyncLock
+        End Function
+
         ''' <summary>A command's id; its completion is raised later, as the server's reply.</summary>
-        Private Function Command(ok As Boolean) As Integer
+        Private Function Command(ParamArray args As Object()) As Integer
             Dim id = Interlocked.Increment(_lastCmdID)
+            Dim ok = Request(args)(0) = "1"
             Post(Sub() RaiseEvent OnCmdProcessing(id, ok))
             Return If(ok, id, -1)
         End Function
 
-        Private Shared Function Find(id As Integer) As TeamTalkBase
-            SyncLock Server
-                Return Server.FirstOrDefault(Function(t) t._me.nUserID = id)
+        ''' <summary>What the server sends: replies, and frames and input from other sessions.</summary>
+        Private Sub Receive(reader As StreamReader)
+            Try
+                Do
+                    Dim line = reader.ReadLine()
+                    If line Is Nothing Then Exit Do
+                    Dim f = line.Split(ControlChars.Tab)
+                    Select Case f(0)
+                        Case "R"
+                            SyncLock _replies
+                                _replies(CInt(f(1))) = f.Skip(2).ToArray()
+                                Monitor.PulseAll(_replies)
+                            End SyncLock
+                        Case "V"
+                            Using ms As New MemoryStream(Convert.FromBase64String(f(2)))
+                                Deliver(Me, CInt(f(1)), New Bitmap(ms))
+                            End Using
+                        Case "I"
+                            Dim i As New DesktopInput With {.uMousePosX = CUShort(f(2)), .uMousePosY = CUShort(f(3))}
+                            Post(Sub() RaiseInput(CInt(f(1)), i))
+                    End Select
+                Loop
+            Catch ex As IOException
+            Catch ex As ObjectDisposedException
+            End Try
+            SyncLock _replies
+                _writer = Nothing
+                Monitor.PulseAll(_replies)
             End SyncLock
-        End Function
+        End Sub
 
-        ''' <summary>Only the local machine has a server.</summary>
+        ''' <summary>Only the local machine has a server; the first session that finds none on the port starts it.</summary>
         Public Function Connect(szHostAddress As String, nTcpPort As Integer, nUdpPort As Integer, nLocalTcpPort As Integer, nLocalUdpPort As Integer, bEncrypted As Boolean) As Boolean
-            _connected = szHostAddress = "127.0.0.1" OrElse szHostAddress = "localhost"
-            Return _connected
+            If szHostAddress <> "127.0.0.1" AndAlso szHostAddress <> "localhost" Then Return False
+            Try
+                _tcp = New TcpClient("127.0.0.1", nTcpPort)
+            Catch ex As SocketException
+                Server.Start(nTcpPort)
+                _tcp = New TcpClient("127.0.0.1", nTcpPort)
+            End Try
+            _writer = New StreamWriter(_tcp.GetStream()) With {.AutoFlush = True}
+            Dim reader As New StreamReader(_tcp.GetStream())
+            Call New Thread(Sub() Receive(reader)) With {.IsBackground = True, .Name = "TeamTalk session"}.Start()
+            Return True
         End Function
 
         Public Function DoLogin(szNickname As String, szUsername As String, szPassword As String) As Integer
-            If Not _connected Then Return -1
-            _me = New User With {.nUserID = Interlocked.Increment(_lastUserID), .szNickname = szNickname, .szUsername = szUsername}
-            SyncLock Server
-                Server.Add(Me)
-            End SyncLock
-            Return Command(True)
+            Dim id = Interlocked.Increment(_lastCmdID)
+            Dim r = Request("LOGIN", szNickname, szUsername)
+            If r(0) <> "1" Then Return -1
+            _me = New User With {.nUserID = CInt(r(1)), .szNickname = szNickname, .szUsername = szUsername}
+            Post(Sub() RaiseEvent OnCmdProcessing(id, True))
+            Return id
         End Function
 
         Public Function DoJoinChannelByID(nChannelID As Integer, szPassword As String) As Integer
             _me.nChannelID = nChannelID
-            Return Command(_me.nUserID > 0)
+            Return Command("JOIN", nChannelID)
         End Function
 
         Public Function GetMyUserID() As Integer
@@ -70,40 +124,28 @@ Namespace BearWare
 
         ''' <summary>A user on the server, with what this session subscribes of theirs.</summary>
         Public Function GetUser(nUserID As Integer, ByRef lpUser As User) As Boolean
-            Dim t = Find(nUserID)
-            If t Is Nothing OrElse Not _connected Then Return False
-            lpUser = t._me
-            lpUser.uLocalSubscriptions = If(_subscriptions.ContainsKey(nUserID), _subscriptions(nUserID), Subscription.SUBSCRIBE_NONE)
+            Dim r = Request("USER", nUserID)
+            If r(0) <> "1" Then Return False
+            lpUser = New User With {.nUserID = nUserID, .szNickname = r(1), .szUsername = r(2), .nChannelID = CInt(r(3)), .uLocalSubscriptions = CType(CInt(r(4)), Subscription)}
             Return True
         End Function
 
         Public Function DoSubscribe(nUserID As Integer, uSubscriptions As Subscription) As Integer
-            If Find(nUserID) Is Nothing Then Return Command(False)
-            Dim s As Subscription = Nothing
-            _subscriptions.TryGetValue(nUserID, s)
-            _subscriptions(nUserID) = s Or uSubscriptions
-            Return Command(True)
+            Return Command("SUB", nUserID, CInt(uSubscriptions))
         End Function
 
         Public Function DoUnsubscribe(nUserID As Integer, uSubscriptions As Subscription) As Integer
-            If _subscriptions.ContainsKey(nUserID) Then _subscriptions(nUserID) = _subscriptions(nUserID) And Not uSubscriptions
-            Return Command(Find(nUserID) IsNot Nothing)
+            Return Command("UNSUB", nUserID, CInt(uSubscriptions))
         End Function
 
-        Private Function Subscribes(t As TeamTalkBase, s As Subscription) As Boolean
-            Return t._me.nChannelID = _me.nChannelID AndAlso t._subscriptions.ContainsKey(_me.nUserID) AndAlso (t._subscriptions(_me.nUserID) And s) = s
-        End Function
-
-        ''' <summary>The camera: this session shows the frame as its own (user 0) and sends it to those in its channel
-        ''' who subscribe to its video.</summary>
+        ''' <summary>The camera: this session shows the frame as its own (user 0), and the server sends it to those in
+        ''' its channel who subscribe to its video.</summary>
         Public Function InsertVideoCaptureFrame(bmp As Bitmap) As Boolean
             Deliver(Me, 0, bmp)
-            SyncLock Server
-                For Each t In Server.Where(Function(x) x IsNot Me AndAlso Subscribes(x, Subscription.SUBSCRIBE_VIDEOCAPTURE))
-                    Deliver(t, _me.nUserID, bmp)
-                Next
-            End SyncLock
-            Return True
+            Using ms As New MemoryStream
+                bmp.Save(ms, Imaging.ImageFormat.Png)
+                Return Request("VIDEO", Convert.ToBase64String(ms.ToArray()))(0) = "1"
+            End Using
         End Function
 
         Private Shared Sub Deliver(t As TeamTalkBase, fromID As Integer, bmp As Bitmap)
@@ -128,14 +170,11 @@ Namespace BearWare
             Return lpVideoFrame.nFrameBufferSize > 0
         End Function
 
-        ''' <summary>Mouse and keys for the user whose desktop this session views; delivered only if that user
-        ''' subscribes to this session's desktop input.</summary>
+        ''' <summary>Mouse and keys for the user whose desktop this session views; the server delivers them only if that
+        ''' user subscribes to this session's desktop input.</summary>
         Public Function SendDesktopInput(nUserID As Integer, lpDesktopInputs As DesktopInput()) As Boolean
-            Dim t = Find(nUserID)
-            If t Is Nothing OrElse Not t.Subscribes(Me, Subscription.SUBSCRIBE_DESKTOP) OrElse Not Subscribes(t, Subscription.SUBSCRIBE_DESKTOPINPUT) Then Return False
             For Each i In lpDesktopInputs
-                Dim from = _me.nUserID
-                t.Post(Sub() t.RaiseInput(from, i))
+                If Request("INPUT", nUserID, i.uMousePosX, i.uMousePosY)(0) <> "1" Then Return False
             Next
             Return True
         End Function
@@ -149,10 +188,7 @@ Namespace BearWare
         End Sub
 
         Public Function Disconnect() As Boolean
-            SyncLock Server
-                Server.Remove(Me)
-            End SyncLock
-            _connected = False
+            If _tcp IsNot Nothing Then _tcp.Close()
             _me = New User
             Return True
         End Function
