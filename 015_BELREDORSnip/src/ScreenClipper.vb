@@ -154,10 +154,13 @@ Public Class ScreenClipper : Inherits Form
             Dim scale As New MonitorScale
             Using d As Graphics = Graphics.FromHwnd(IntPtr.Zero)
                 Dim desktop As IntPtr = d.GetHdc()
-                scale.ScaleX = GetDeviceCaps(desktop, DESKTOPHORZRES) / screen.Bounds.Width
-                scale.ScaleY = GetDeviceCaps(desktop, DESKTOPVERTRES) / screen.Bounds.Height
-                ' The handle must be released before the Graphics is disposed.
-                d.ReleaseHdc(desktop)
+                Try
+                    scale.ScaleX = GetDeviceCaps(desktop, DESKTOPHORZRES) / screen.Bounds.Width
+                    scale.ScaleY = GetDeviceCaps(desktop, DESKTOPVERTRES) / screen.Bounds.Height
+                Finally
+                    ' The handle must be released before the Graphics is disposed, also when gdi32 is missing.
+                    d.ReleaseHdc(desktop)
+                End Try
             End Using
             Return scale
         Catch ex As Exception

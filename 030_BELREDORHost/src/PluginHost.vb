@@ -493,7 +493,7 @@ Public Class PluginHost
         Dim p = FindPlugin(Plugin.PluginNames.MAIL)
         If p IsNot Nothing Then Notify(p.Name, p.Notifications)
     End Sub
-    ' The recent-chats grid belongs to the chat window, which is not in the repo.
+    ' The chat windows keep no recent-chats grid.
     Public Sub AddAnnouncementToRecentGrid(messageID As String, isRead As Boolean) Implements Plugin.IPluginHost.AddAnnouncementToRecentGrid
     End Sub
 #End Region
@@ -521,28 +521,37 @@ Public Class PluginHost
     Public Sub PluginBeignInvoke(invokeKey As String) Implements Plugin.IPluginHost.PluginBeignInvoke
         MainForm.BeginInvoke(Sub() Plugin.PluginServices.RaiseEvent_OnPluginBeignInvokeCallBack(invokeKey))
     End Sub
-    ''' <summary>The chat window is not in the repo: a message asked to be sent goes out as a chat message to the
-    ''' user of that key.</summary>
+    ''' <summary>Opens the chat (a group chat's when one of that key is open, else the user's); a file path asked to
+    ''' be sent is offered as a file, another text goes into the text box or out at once.</summary>
     Public Sub OpenChatForm(key As String, msg As String, send As Boolean, chatType As String, fileName As String, modifiedDate As Date) Implements Plugin.IPluginHost.OpenChatForm
-        If Not send OrElse String.IsNullOrEmpty(msg) Then Return
-        Dim u = GetUserList().FirstOrDefault(Function(x) x.Key = key)
-        SendElement(New protocol.client.Message(If(u?.JKey, New Jid(key)), protocol.client.MessageType.chat, msg))
+        Dim frm = If(FindGroupChat(key), ChatWindow(key))
+        If send AndAlso IO.File.Exists(msg) Then frm.SendFile(msg) Else If Not String.IsNullOrEmpty(msg) Then frm.SetMessage(msg, send)
+        frm.SetMeActive()
     End Sub
     Public Sub OpenChatWindow(key As String) Implements Plugin.IPluginHost.OpenChatWindow
+        ChatWindow(key).SetMeActive()
     End Sub
     Public Sub OpenGroupchatForm(moduleType As String, groupChatKey As String, title As String, subject As String, users As String, Optional remoteServerID As Long = 0) Implements Plugin.IPluginHost.OpenGroupchatForm
+        GroupChatWindow(groupChatKey, title).SetMeActive()
+        If Not String.IsNullOrEmpty(users) Then InviteToGroupChat(groupChatKey, users)
     End Sub
     Public Function GetGroupChatForm(groupChatKey As String) As Object Implements Plugin.IPluginHost.GetGroupChatForm
-        Return Nothing
+        Return FindGroupChat(groupChatKey)
     End Function
     Public Function IsGroupChatFormExsits(groupChatKey As String) As Boolean Implements Plugin.IPluginHost.IsGroupChatFormExsits
-        Return False
+        Return FindGroupChat(groupChatKey) IsNot Nothing
     End Function
     Public Sub ShowChatForm(userKeys As String, msg As String) Implements Plugin.IPluginHost.ShowChatForm
+        ChatWindow(userKeys).SetMessage(msg, False)
     End Sub
+    ''' <summary>A new group chat of the users (keys), with the message in its text box.</summary>
     Public Sub ShowGroupChatForm(users As Object, msg As String) Implements Plugin.IPluginHost.ShowGroupChatForm
+        Dim key = CurrentUser.JKey.Server & "_" & Guid.NewGuid().ToString("N")
+        OpenGroupchatForm(String.Empty, key, Nothing, Nothing, String.Join(";", CType(users, IEnumerable).Cast(Of Object)()))
+        FindGroupChat(key).SetMessage(msg, False)
     End Sub
     Public Sub AddUsersToGroupChat(groupChatKey As String, users As String) Implements Plugin.IPluginHost.AddUsersToGroupChat
+        InviteToGroupChat(groupChatKey, users)
     End Sub
     Public Sub RemoveUserFromGroupChat(groupChatKey As String, userName As String) Implements Plugin.IPluginHost.RemoveUserFromGroupChat
     End Sub

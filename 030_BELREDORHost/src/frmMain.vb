@@ -9,7 +9,7 @@ Public Class frmMain
     Private WithEvents _host As New PluginHost
     Private ReadOnly lblUser As New Label With {.Dock = DockStyle.Top, .Height = 24, .TextAlign = ContentAlignment.MiddleLeft}
     Private WithEvents tabs As New TabControl With {.Dock = DockStyle.Fill}
-    Private ReadOnly lstUsers As New ListBox With {.Dock = DockStyle.Fill}
+    Private WithEvents lstUsers As New ListBox With {.Dock = DockStyle.Fill}
     Private ReadOnly tabUsers As New TabPage("Users")
     Private WithEvents tmrToDo As New Timer With {.Interval = 1000}
     Private WithEvents btnSnip As New Button With {.Text = "Snip", .Dock = DockStyle.Right, .Width = 80}
@@ -84,6 +84,11 @@ Public Class frmMain
 
     Private Sub ShowUsers()
         lstUsers.DataSource = _host.GetUserList().Select(Function(u) String.Format("{0} ({1})", u.DisplayName, u.Groupname)).ToList()
+    End Sub
+
+    ''' <summary>A double-click on a user opens the chat with that user (the list shows the users in GetUserList's order).</summary>
+    Private Sub lstUsers_DoubleClick(sender As Object, e As EventArgs) Handles lstUsers.DoubleClick
+        If lstUsers.SelectedIndex >= 0 Then _host.OpenChatWindow(_host.GetUserList()(lstUsers.SelectedIndex).Key)
     End Sub
 
     Private Sub _host_UserListShown() Handles _host.UserListShown

@@ -1,0 +1,151 @@
+Imports BELREDOR.Packet.protocol.client
+Imports BELREDOR.User
+Imports BELREDOR.ValvaTec.Commands
+
+''' <summary>
+''' The host's chat windows (frmChat): one per user and per group chat, opened by the user, by the plug-ins' chat
+''' members, and by what arrives: a chat message (an offline one at sign-in included: the server hands it over as
+''' mt 1012), a group chat message or the server's invitation to one (cmd 1009), and a call's messages (cmd 1121,
+''' key K: R rings, A accepts, C ends), which 006's call toolbar shows.
+''' </summary>
+Partial Public Class PluginHost
+    Private ReadOnly _chats As New Dictionary(Of String, frmChat)(StringComparer.OrdinalIgnoreCase)
+    Private ReadOnly _calls As New Dictionary(Of String, RD.frmVideoIcon)
+
+    ''' <summary>The chat window of a user, by the user's key, address or name; made and shown once.</summary>
+    Public Function ChatWindow(key As String) As frmChat
+        Dim u = GetUserList().FirstOrDefault(Function(x) x.Key = key OrElse x.JKey?.Bare = key OrElse x.Name = key OrElse x.DisplayName = key)
+        Dim userKey = If(u?.Key, If(key.Contains("@"), New Jid(key).User, key))
+        Return ShowChat(userKey, New Jid(userKey & "@" & CurrentUser.JKey.Server), If(u?.DisplayName, userKey), False)
+    End Function
+
+    ''' <summary>The room of a group chat key (the server's "server_key" form, or the room's address).</summary>
+    Private Function RoomJid(groupChatKey As String) As Jid
+        Return If(groupChatKey.Contains("@"), New Jid(groupChatKey).BareJid, New Jid(groupChatKey & "@conference." & CurrentUser.JKey.Server))
+    End Function
+
+    Public Function GroupChatWindow(groupChatKey As String, title As String) As frmChat
+        Dim room = RoomJid(groupChatKey)
+        Return ShowChat(room.Bare, room, If(String.IsNullOrEmpty(title), room.User, title), True)
+    End Function
+
+    Private Function ShowChat(key As String, toJid As Jid, title As String, isGroupChat As Boolean) As frmChat
+        Dim frm As frmChat = Nothing
+        If Not _chats.TryGetValue(key, frm) OrElse frm.IsDisposed Then
+            frm = New frmChat(Me, key, toJid, title, isGroupChat)
+            _chats(key) = frm
+        End If
+        frm.Show()
+        Return frm
+    End Function
+
+    ''' <summary>A room message goes to the room, a user's as a chat; for a user who is offline (by presence) also as
+    ''' the offline kind (mt 17), which the server keeps and hands over at that user's next sign-in.</summary>
+    Public Sub SendChat(frm As frmChat, msg As String)
+        SendElement(New Message(frm.To, If(frm.IsGroupChat, MessageType.groupchat, MessageType.chat), msg))
+        Dim u = GetUserList().FirstOrDefault(Function(x) x.Key = frm.Key)
+        If frm.IsGroupChat OrElse u Is Nothing OrElse u.UserStatus <> UserStatus.Offline Then Return
+        Dim m As New Message With {.Type = MessageType.data, .From = CurrentUser.JKey, .To = frm.To, .Body = msg}
+        m.SetAttribute("mt", CInt(CTF.Process_OfflineMessage))
+        SendElement(m)
+    End Sub
+
+    Private Sub Client_OnChatMessage(sender As Object, m As Message) Handles Client.OnMessage
+        If _signedIn AndAlso m.From IsNot Nothing Then OnUiThread(Sub() ShowReceived(m))
+    End Sub
+
+    ''' <summary>What the chat windows show of a received message.</summary>
+    Private Sub ShowReceived(m As Message)
+        Dim cmd = m.GetAttribute("cmd")
+        If cmd = CInt(CAD.STOVOICE).ToString() Then
+            OnCallMessage(m)
+        ElseIf cmd = CInt(CAD.AddUsersToMUC).ToString() Then
+            GroupChatWindow(m.From.Bare, Nothing)
+        ElseIf String.IsNullOrEmpty(m.Body) OrElse cmd IsNot Nothing Then
+            Return
+        ElseIf m.Type = MessageType.groupchat Then
+            ' The room hands the sender its own message back.
+            If m.From.Resource <> CurrentUser.DisplayName Then GroupChatWindow(m.From.Bare, Nothing).AddLine(m.From.Resource, m.Body)
+        ElseIf m.Type = MessageType.chat OrElse m.GetAttribute("mt") = CInt(MESSAGE_TYPE.MT_OFFLINE).ToString() Then
+            Dim frm = ChatWindow(m.From.User)
+            frm.AddLine(frm.Text, m.Body)
+        End If
+    End Sub
+
+#Region "Calls"
+    ''' <summary>A call's message: cmd 1121 with the call's key K and its state (R rings, A accepts, C ends).</summary>
+    Public Shared Function CallMessage(toJid As Jid, key As String, state As String) As Message
+        Dim m As New Message With {.Type = MessageType.data, .To = toJid}
+        m.SetAttribute("mt", CInt(CTF.logger))
+        m.SetAttribute("cmd", CInt(CAD.STOVOICE))
+        m.SetAttribute("K", key)
+        m.SetAttribute(state, "1")
+        Return m
+    End Function
+
+    ''' <summary>Rings the chat's user; 006's call toolbar shows the call, and its hang-up ends it on both sides.</summary>
+    Public Sub StartVoiceCall(frm As frmChat)
+        Dim key = Guid.NewGuid().ToString("N")
+        CallToolbar(key, frm)
+        SendElement(CallMessage(frm.To, key, "R"))
+        frm.AddLine(CurrentUser.DisplayName, "voice call")
+    End Sub
+
+    Private Function CallToolbar(key As String, frm As frmChat) As RD.frmVideoIcon
+        Dim icon As New RD.frmVideoIcon(frm.To.Bare, False, isvoicechat:=True)
+        AddHandler icon.VoiceChatCall, Sub()
+                                           SendElement(CallMessage(frm.To, key, "A"))
+                                           icon.SetVoiceChatButton(False, String.Empty)
+                                       End Sub
+        AddHandler icon.EndVoiceCall, Sub()
+                                          If Not _calls.Remove(key) Then Return
+                                          SendElement(CallMessage(frm.To, key, "C"))
+                                          frm.AddLine(CurrentUser.DisplayName, "call ended")
+                                      End Sub
+        _calls(key) = icon
+        Return icon
+    End Function
+
+    ''' <summary>A ringing call shows the toolbar with its answer button beside the hang-up (decline); an end closes it.</summary>
+    Private Sub OnCallMessage(m As Message)
+        Dim key = m.GetAttribute("K")
+        Dim frm = ChatWindow(m.From.User)
+        Dim icon As RD.frmVideoIcon = Nothing
+        If m.HasAttribute("R") Then
+            CallToolbar(key, frm).SetVoiceChatButton(True, "R")
+            frm.AddLine(frm.Text, "voice call")
+        ElseIf m.HasAttribute("A") Then
+            frm.AddLine(frm.Text, "call accepted")
+        ElseIf m.HasAttribute("C") AndAlso _calls.TryGetValue(key, icon) Then
+            _calls.Remove(key)
+            icon.Close()
+            frm.AddLine(frm.Text, "call ended")
+        End If
+    End Sub
+#End Region
+
+#Region "Group chats"
+    ''' <summary>Asks the server to put users (ids or "name||address", "," or ";" between them) into the room; each
+    ''' gets the request from the room, which opens it.</summary>
+    Public Sub InviteToGroupChat(groupChatKey As String, users As String)
+        Dim body As New Text.StringBuilder
+        For Each entry In users.Split({","c, ";"c}, StringSplitOptions.RemoveEmptyEntries)
+            If Not entry.Contains("||") Then
+                Dim u = GetUserList().FirstOrDefault(Function(x) x.Key = entry)
+                entry = String.Format("{0}||{1}@{2}", If(u?.DisplayName, entry), entry, CurrentUser.JKey.Server)
+            End If
+            body.Append(entry).Append(";"c)
+        Next
+        Dim m As New Message With {.Type = MessageType.data, .To = RoomJid(groupChatKey), .Body = body.ToString()}
+        m.SetAttribute("mt", CInt(CTF.OtherProcess))
+        m.SetAttribute("cmd", CInt(CAD.AddUsersToMUC))
+        SendElement(m)
+    End Sub
+
+    Public Function FindGroupChat(groupChatKey As String) As frmChat
+        Dim frm As frmChat = Nothing
+        If _chats.TryGetValue(RoomJid(groupChatKey).Bare, frm) AndAlso Not frm.IsDisposed Then Return frm
+        Return Nothing
+    End Function
+#End Region
+End Class
