@@ -39,12 +39,30 @@ Partial Public Class PluginHost
         Return frm
     End Function
 
-    ''' <summary>A room message goes to the room, a user's as a chat; for a user who is offline (by presence) also as
-    ''' the offline kind (mt 17), which the server keeps and hands over at that user's next sign-in.</summary>
+    ''' <summary>The users whose available presence came since sign-in (and no unavailable one after it).</summary>
+    Private ReadOnly _online As New HashSet(Of String)
+
+    Private Sub Client_OnChatPresence(sender As Object, p As Presence) Handles Client.OnPresence
+        If p.From Is Nothing OrElse p.From.Server.StartsWith("conference.") Then Return
+        SyncLock _online
+            If p.Type = PresenceType.available Then _online.Add(p.From.User) Else If p.Type = PresenceType.unavailable Then _online.Remove(p.From.User)
+        End SyncLock
+    End Sub
+
+    ''' <summary>Whether the user of the key is online: by a presence since sign-in, or by the user list's status.</summary>
+    Public Function IsUserOnline(key As String) As Boolean
+        SyncLock _online
+            If _online.Contains(key) Then Return True
+        End SyncLock
+        Dim u = GetUserList().FirstOrDefault(Function(x) x.Key = key)
+        Return u IsNot Nothing AndAlso u.UserStatus <> UserStatus.Offline
+    End Function
+
+    ''' <summary>A room message goes to the room, a user's as a chat; for a user not known to be online also as the
+    ''' offline kind (mt 17), which the server keeps and hands over at that user's next sign-in.</summary>
     Public Sub SendChat(frm As frmChat, msg As String)
         SendElement(New Message(frm.To, If(frm.IsGroupChat, MessageType.groupchat, MessageType.chat), msg))
-        Dim u = GetUserList().FirstOrDefault(Function(x) x.Key = frm.Key)
-        If frm.IsGroupChat OrElse u Is Nothing OrElse u.UserStatus <> UserStatus.Offline Then Return
+        If frm.IsGroupChat OrElse IsUserOnline(frm.Key) Then Return
         Dim m As New Message With {.Type = MessageType.data, .From = CurrentUser.JKey, .To = frm.To, .Body = msg}
         m.SetAttribute("mt", CInt(CTF.Process_OfflineMessage))
         SendElement(m)

@@ -1,14 +1,13 @@
 Imports System.Collections.Concurrent
 Imports BELREDOR.Host
-Imports BELREDOR.Packet
 Imports BELREDOR.Packet.protocol.client
 Imports BELREDOR.RD
 Imports BELREDOR.ValvaTec.Commands
 Imports Xunit
 
-''' <summary>A call between two client programs (030's host) signed in to the server program. The chat window that
-''' starts and answers calls is not in the repo: the test plays it for the call's messages (cmd STOVOICE, key K; R=1
-''' rings, A accepts, C ends), which the server relays and keeps as ringing calls; 006's call toolbars show the call.</summary>
+''' <summary>A voice call between two client programs (030's host) signed in to the server program, started and
+''' answered from the chat window: its messages (cmd 1121, key K; R rings, A accepts, C ends) go through the server,
+''' which lists a ringing call until it is answered; 006's call toolbar shows the call on both sides.</summary>
 Public Class RDServerTests
     Implements IClassFixture(Of ServerProcess)
 
@@ -16,28 +15,23 @@ Public Class RDServerTests
         ServerProcess.CompanyUsersApart(server.Folder, "ann", "ben")
     End Sub
 
+    ''' <summary>A signed-in host whose window thread is the test's (what arrives is shown while WaitFor pumps).</summary>
     Private Function SignIn(name As String, inbox As BlockingCollection(Of Message)) As PluginHost
-        Dim host As New PluginHost
+        Dim host As New PluginHost With {.MainForm = New Form}
+        Dim handle = host.MainForm.Handle
         AddHandler host.Client.OnMessage, Sub(s, m) If m.HasAttribute("cmd") Then inbox.Add(m)
         Assert.Null(host.SignIn("127.0.0.1", 14120, name, name & "-pw"))
         Return host
     End Function
 
-    Private Shared Function Voice(toJid As Jid, key As String, state As String) As Message
-        Dim m As New Message With {.Type = MessageType.data, .To = toJid}
-        m.SetAttribute("mt", CInt(CTF.logger))
-        m.SetAttribute("cmd", CInt(CAD.STOVOICE))
-        m.SetAttribute("K", key)
-        m.SetAttribute(state, "1")
-        Return m
-    End Function
-
-    Private Shared Function Take(inbox As BlockingCollection(Of Message), cmd As CAD) As Message
-        Dim m As Message = Nothing
-        Do
-            Assert.True(inbox.TryTake(m, 30000), "nothing came with cmd " & cmd.ToString())
-        Loop Until m.GetAttribute("cmd") = CInt(cmd).ToString()
-        Return m
+    Private Shared Function WaitFor(cond As Func(Of Boolean)) As Boolean
+        Dim until = Now.AddSeconds(30)
+        Do Until cond()
+            If Now > until Then Return False
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        Loop
+        Return True
     End Function
 
     ''' <summary>The calls ringing at the user, as the server lists them ("from|key|chatroom").</summary>
@@ -45,33 +39,40 @@ Public Class RDServerTests
         Dim m As New Message With {.Type = MessageType.data, .To = host.CurrentUser.JKey}
         m.SetAttribute("mt", CInt(CTF.OtherProcess))
         m.SetAttribute("cmd", CInt(CAD.RequestActiveVoiceCalls))
+        Dim got As Message = Nothing
         host.SendMessage(m)
-        Return Take(inbox, CAD.RequestActiveVoiceCalls).Body
+        Do
+            Assert.True(inbox.TryTake(got, 30000), "the server listed no calls")
+        Loop Until got.GetAttribute("cmd") = CInt(CAD.RequestActiveVoiceCalls).ToString()
+        Return got.Body
+    End Function
+
+    Private Shared Function Toolbar(answerShown As Boolean) As frmVideoIcon
+        Return Application.OpenForms.OfType(Of frmVideoIcon)().FirstOrDefault(Function(f) f.Controls.Find("picvoicechat", True)(0).Visible = answerShown)
     End Function
 
     <Fact>
-    Public Sub ACallRingsAtTheOtherUserThroughTheServerIsAcceptedAndEnded()
+    Public Sub ACallFromTheChatRingsIsAcceptedAndEndsOnBothSides()
         Dim annIn As New BlockingCollection(Of Message), benIn As New BlockingCollection(Of Message)
         Dim ann = SignIn("ann", annIn), ben = SignIn("ben", benIn)
-        ' Ann calls Ben: the call rings at Ben, and the server lists it for him until he answers.
-        ann.SendMessage(Voice(ben.CurrentUser.JKey, "c1", "R"))
-        Dim ring = Take(benIn, CAD.STOVOICE)
-        Assert.Equal(ann.CurrentUser.JKey.Bare, ring.From.Bare)
-        Assert.Equal(ring.From.Bare & "|c1|0", Ringing(ben, benIn))
+        ' Ann calls Ben from her chat with him: her toolbar shows the call, Ben's shows it with its answer button.
+        Dim annChat = ann.ChatWindow(ben.CurrentUser.Key)
+        CType(GetType(frmChat).GetProperty("btnVoiceCall", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(annChat), Button).PerformClick()
+        Dim annIcon = Toolbar(False)
+        Assert.NotNull(annIcon)
+        Assert.True(WaitFor(Function() Toolbar(True) IsNot Nothing), "no call rang at Ben")
+        Dim benIcon = Toolbar(True)
+        Assert.StartsWith(ann.CurrentUser.JKey.Bare & "|", Ringing(ben, benIn))
 
-        ' Ben takes it: his call toolbar shows, and his answer reaches Ann, whose toolbar shows the call.
-        Dim benIcon As New frmVideoIcon(ring.From.Bare, False, isvoicechat:=True)
-        ben.SendMessage(Voice(ring.From, "c1", "A"))
-        Assert.True(Take(annIn, CAD.STOVOICE).HasAttribute("A"))
+        ' Ben answers: Ann's chat says so, and the server no longer lists the call.
+        RDTests.Click(benIcon, "picvoicechat")
+        Assert.True(WaitFor(Function() annChat.Lines.Last().EndsWith("call accepted")))
         Assert.Equal("", Ringing(ben, benIn))
-        Dim annIcon As New frmVideoIcon(ben.CurrentUser.JKey.Bare, False, isvoicechat:=True)
 
-        ' Ann hangs up on her toolbar: her end of the call reaches Ben.
-        AddHandler annIcon.EndVoiceCall, Sub() ann.SendMessage(Voice(ben.CurrentUser.JKey, "c1", "C"))
+        ' Ann hangs up on her toolbar: Ben's closes too.
         RDTests.Click(annIcon, "picclosevideo")
         Assert.True(annIcon.IsDisposed)
-        Assert.True(Take(benIn, CAD.STOVOICE).HasAttribute("C"))
-        benIcon.Close()
+        Assert.True(WaitFor(Function() benIcon.IsDisposed), "Ben's toolbar stayed")
         ann.SignOff()
         ben.SignOff()
     End Sub

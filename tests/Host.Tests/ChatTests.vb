@@ -1,0 +1,140 @@
+Imports System.Collections.Concurrent
+Imports System.Reflection
+Imports BELREDOR.Host
+Imports BELREDOR.Packet
+Imports BELREDOR.Packet.protocol.client
+Imports Xunit
+
+''' <summary>The client program's chat windows between users signed in to the server program: messages, an offline
+''' message at the next sign-in, and a file and a snip offered from the chat.</summary>
+Public Class ChatTests
+    Implements IClassFixture(Of ServerProcess), IDisposable
+
+    Private ReadOnly _hosts As New List(Of PluginHost)
+
+    Public Sub New(server As ServerProcess)
+        ServerProcess.CompanyUsersApart(server.Folder, "ann", "ben", "cid")
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _hosts.ForEach(Sub(h) h.SignOff())
+        For Each f In Application.OpenForms.Cast(Of Form)().ToList()
+            f.Close()
+        Next
+    End Sub
+
+    ''' <summary>A signed-in host whose window thread is the test's (what arrives is shown while WaitFor pumps).</summary>
+    Private Function SignIn(name As String) As PluginHost
+        Dim host As New PluginHost With {.MainForm = New Form}
+        Dim handle = host.MainForm.Handle
+        Assert.Null(host.SignIn("127.0.0.1", 14120, name, name & "-pw"))
+        _hosts.Add(host)
+        Return host
+    End Function
+
+    Friend Shared Function WaitFor(cond As Func(Of Boolean), Optional ms As Integer = 20000) As Boolean
+        Dim until = Now.AddMilliseconds(ms)
+        Do Until cond()
+            If Now > until Then Return False
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        Loop
+        Return True
+    End Function
+
+    ''' <summary>The open chat window with the user or room of that key.</summary>
+    Private Shared Function Chat(key As String) As frmChat
+        Return Application.OpenForms.OfType(Of frmChat)().FirstOrDefault(Function(f) f.Key = key)
+    End Function
+
+    Friend Shared Sub Click(frm As frmChat, button As String)
+        CType(GetType(frmChat).GetProperty(button, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(frm), Button).PerformClick()
+    End Sub
+
+    ''' <summary>The name of the first file offered to the host (018's SI offer through the server).</summary>
+    Private Shared Function Offers(host As PluginHost) As BlockingCollection(Of String)
+        Dim names As New BlockingCollection(Of String)
+        AddHandler host.Client.OnIq, Sub(s, iq)
+                                         Dim si = TryCast(iq.SelectSingleElement(GetType(protocol.advanced.SI)), protocol.advanced.SI)
+                                         If si IsNot Nothing AndAlso si.File IsNot Nothing Then names.Add(si.File.Name)
+                                     End Sub
+        Return names
+    End Function
+
+    <Fact>
+    Public Sub TwoLinesOpenTheOtherUsersWindowInOrderAndTheAnswerComesBack()
+        Dim ann = SignIn("ann"), ben = SignIn("ben")
+        ' Ben's presence tells Ann he is online: her messages go to him as chats only.
+        Assert.True(WaitFor(Function() ann.IsUserOnline(ben.CurrentUser.Key)), "no presence of ben")
+        Dim annChat = ann.ChatWindow(ben.CurrentUser.Key)
+        ' An empty message is not sent.
+        annChat.SetMessage("  ", True)
+        annChat.SetMessage("hello ben", True)
+        Assert.True(WaitFor(Function() Chat(ann.CurrentUser.Key) IsNot Nothing), "ben's window did not open")
+        Dim benChat = Chat(ann.CurrentUser.Key)
+        annChat.SetMessage("second line", True)
+        Assert.Equal(2, annChat.Lines.Length)
+        Assert.True(WaitFor(Function() benChat.Lines.Length = 2), "ben's window did not show both lines")
+        Assert.EndsWith(": hello ben", benChat.Lines(0))
+        Assert.EndsWith(": second line", benChat.Lines(1))
+
+        benChat.SetMessage("hi ann", True)
+        Assert.True(WaitFor(Function() annChat.Lines.Length = 3), "the answer did not come back")
+        Assert.EndsWith(": hi ann", annChat.Lines(2))
+    End Sub
+
+    <Fact>
+    Public Sub AMessageToASignedOutUserOpensHerWindowAtHerNextSignIn()
+        Dim cid = SignIn("cid")
+        Dim cidKey = cid.CurrentUser.Key
+        cid.SignOff()
+        _hosts.Remove(cid)
+        Dim ann = SignIn("ann")
+        ann.ChatWindow(cidKey).SetMessage("while you were out", True)
+        ' The server keeps it (its log role writes it to the database) before she comes back.
+        Threading.Thread.Sleep(3000)
+
+        SignIn("cid")
+        Assert.True(WaitFor(Function() Chat(ann.CurrentUser.Key) IsNot Nothing AndAlso Chat(ann.CurrentUser.Key).Lines.Length > 0), "no window at sign-in")
+        Assert.EndsWith(": while you were out", Chat(ann.CurrentUser.Key).Lines(0))
+    End Sub
+
+    ''' <summary>018's transfer is one per process: ben signs in first, so the one made last is ann's.</summary>
+    <Fact>
+    Public Sub AFileFromTheChatIsOfferedToTheUser()
+        Dim ben = SignIn("ben"), ann = SignIn("ann")
+        Dim offered = Offers(ben)
+        Dim path = IO.Path.Combine(IO.Path.GetTempPath(), "chat-" & Guid.NewGuid().ToString("N") & ".txt")
+        IO.File.WriteAllText(path, "report")
+        ann.ChatWindow(ben.CurrentUser.Key).SendFile(path)
+        Dim name As String = Nothing
+        Assert.True(offered.TryTake(name, 30000), "no offer reached ben")
+        Assert.Equal(IO.Path.GetFileName(path), name)
+    End Sub
+
+    ''' <summary>The chat's snip: a dragged region opens 015's editor with the chat's key; its Send offers the image.</summary>
+    <Fact>
+    Public Sub ASnipFromTheChatIsOfferedToTheUserAsAnImage()
+        Dim ben = SignIn("ben"), ann = SignIn("ann")
+        Dim offered = Offers(ben)
+        Dim annChat = ann.ChatWindow(ben.CurrentUser.Key)
+        Using t As New Timer With {.Interval = 300}
+            AddHandler t.Tick, Sub()
+                                   Dim clip = Application.OpenForms.OfType(Of Snip.ScreenClipper)().FirstOrDefault()
+                                   If clip Is Nothing Then Return
+                                   t.Stop()
+                                   For Each m In {"OnMouseDown", "OnMouseMove", "OnMouseUp"}
+                                       GetType(Snip.ScreenClipper).GetMethod(m, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(clip, {New MouseEventArgs(MouseButtons.Left, 1, If(m = "OnMouseDown", 20, 70), If(m = "OnMouseDown", 30, 80), 0)})
+                                   Next
+                               End Sub
+            t.Start()
+            Click(annChat, "btnSnip")
+        End Using
+        Dim editor = Application.OpenForms.OfType(Of Snip.ImageEditor)().Single()
+        Dim send = editor.Controls.Find("lblSend", True)(0)
+        GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(send, {EventArgs.Empty})
+        Dim name As String = Nothing
+        Assert.True(offered.TryTake(name, 30000), "no offer reached ben: " & String.Join("/", annChat.Lines))
+        Assert.EndsWith(".png", name)
+    End Sub
+End Class
