@@ -158,7 +158,7 @@ Public Class ScreenClipper : Inherits Form
                     scale.ScaleX = GetDeviceCaps(desktop, DESKTOPHORZRES) / screen.Bounds.Width
                     scale.ScaleY = GetDeviceCaps(desktop, DESKTOPVERTRES) / screen.Bounds.Height
                 Finally
-                    ' The handle must be released before the Graphics is disposed, also when gdi32 is missing.
+                    ' The handle must be released before the Graphics is disposed, also when gdi32 fails.
                     d.ReleaseHdc(desktop)
                 End Try
             End Using
