@@ -10,7 +10,7 @@ Public Class frmMain
     Private WithEvents _host As New PluginHost
     Private ReadOnly lblUser As New Label With {.Dock = DockStyle.Top, .Height = 24, .TextAlign = ContentAlignment.MiddleLeft}
     Private WithEvents tabs As New TabControl With {.Dock = DockStyle.Fill}
-    Private ReadOnly lstUsers As New ListBox With {.Dock = DockStyle.Fill}
+    Private WithEvents lstUsers As New ListBox With {.Dock = DockStyle.Fill}
     Private ReadOnly tabUsers As New TabPage("Users")
     ''' <summary>The program's settings (My.Settings) and the plug-in information, opened by the plug-ins' ShowSettings and ShowPluginInformation.</summary>
     Private WithEvents grdSettings As New PropertyGrid With {.Dock = DockStyle.Fill, .SelectedObject = My.Settings, .ToolbarVisible = False}
@@ -96,6 +96,11 @@ Public Class frmMain
 
     Private Sub ShowUsers()
         lstUsers.DataSource = _host.GetUserList().Select(Function(u) String.Format("{0} ({1}) {2} {3}", u.DisplayName, u.Groupname, u.JKey?.Bare, u.UserStatus)).ToList()
+    End Sub
+
+    ''' <summary>A double-click on a user opens the chat with that user (the list shows the users in GetUserList's order).</summary>
+    Private Sub lstUsers_DoubleClick(sender As Object, e As EventArgs) Handles lstUsers.DoubleClick
+        If lstUsers.SelectedIndex >= 0 Then _host.OpenChatWindow(_host.GetUserList()(lstUsers.SelectedIndex).Key)
     End Sub
 
     Private Sub _host_UserListShown() Handles _host.UserListShown
