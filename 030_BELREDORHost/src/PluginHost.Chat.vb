@@ -126,6 +126,10 @@ Partial Public Class PluginHost
 
     ''' <summary>A ringing call shows the toolbar with its answer button beside the hang-up (decline); an end closes it.</summary>
     Private Sub OnCallMessage(m As Message)
+        If m.HasAttribute("V") Then
+            OnVideoCallMessage(m)
+            Return
+        End If
         Dim key = m.GetAttribute("K")
         Dim frm = ChatWindow(m.From.User)
         Dim icon As RD.frmVideoIcon = Nothing

@@ -1,7 +1,7 @@
 ''' <summary>
 ''' A conversation with one user or one group chat: its messages in order, a text box and Send, and the commands that
 ''' hand on to the existing code: a file to the user through 018 (the button, or files dropped on the window), a voice
-''' call through the host (006's call toolbar), a snip through 015's editor opened with this chat's key. The host opens
+''' or video call through the host (006's call toolbar), a snip through 015's editor opened with this chat's key. The host opens
 ''' one window per key and shows in it what arrives.
 ''' </summary>
 Public Class frmChat
@@ -20,6 +20,7 @@ Public Class frmChat
     Private ReadOnly pnlCommands As New FlowLayoutPanel With {.Dock = DockStyle.Top, .AutoSize = True}
     Private WithEvents btnFile As New Button With {.Text = "Send file", .AutoSize = True}
     Private WithEvents btnVoiceCall As New Button With {.Text = "Voice call", .AutoSize = True}
+    Private WithEvents btnVideoCall As New Button With {.Text = "Video call", .AutoSize = True}
     Private WithEvents btnSnip As New Button With {.Text = "Snip", .AutoSize = True}
 
     Public Sub New(host As PluginHost, key As String, toJid As Jid, title As String, isGroupChat As Boolean)
@@ -34,7 +35,7 @@ Public Class frmChat
         pnlSend.Controls.Add(btnSend)
         pnlCommands.Controls.Add(btnFile)
         ' A call is between two users.
-        If Not isGroupChat Then pnlCommands.Controls.Add(btnVoiceCall)
+        If Not isGroupChat Then pnlCommands.Controls.AddRange({btnVoiceCall, btnVideoCall})
         pnlCommands.Controls.Add(btnSnip)
         Controls.Add(lstMessages)
         Controls.Add(pnlSend)
@@ -100,6 +101,10 @@ Public Class frmChat
 
     Private Sub btnVoiceCall_Click(sender As Object, e As EventArgs) Handles btnVoiceCall.Click
         _host.StartVoiceCall(Me)
+    End Sub
+
+    Private Sub btnVideoCall_Click(sender As Object, e As EventArgs) Handles btnVideoCall.Click
+        _host.StartVideoCall(Me)
     End Sub
 
     ''' <summary>A region of the screen is captured and opened in 015's editor with this chat's key; its Send offers the

@@ -67,6 +67,18 @@ Namespace My
             End Set
         End Property
 
+        ''' <summary>The call server of video calls (006 over the TeamTalk stand-in), "host:port" on 127.0.0.1; the first
+        ''' program that finds none there starts it.</summary>
+        <Global.System.Configuration.UserScopedSetting(), Global.System.Configuration.DefaultSettingValue("127.0.0.1:10333")>
+        Public Property CallServer As String
+            Get
+                Return CStr(Me("CallServer"))
+            End Get
+            Set(value As String)
+                Me("CallServer") = value
+            End Set
+        End Property
+
         ''' <summary>The Desk's ticket server and its options string (DeskModule Init/Enabled arg1 and arg2): stubs/DeskServer on 127.0.0.1.</summary>
         <Global.System.Configuration.UserScopedSetting(), Global.System.Configuration.DefaultSettingValue("127.0.0.1:8089")>
         Public Property DeskServer As String
