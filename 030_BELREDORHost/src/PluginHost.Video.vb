@@ -90,7 +90,7 @@ Partial Public Class PluginHost
         c.Toolbar.Close()
         If c.View IsNot Nothing Then c.View.Close()
         If c.Cursor IsNot Nothing Then c.Cursor.Close()
-        c.Chat.AddLine(CurrentUser.DisplayName, "call ended")
+        c.Chat.AddLine(If(closedBySender, c.Chat.Text, CurrentUser.DisplayName), "call ended")
     End Sub
 
     ''' <summary>A video call's message (it carries V).</summary>
@@ -114,7 +114,7 @@ Partial Public Class PluginHost
         End If
     End Sub
 
-    ''' <summary>The callee's input on the shared window: his cursor at its place over the caller's screen.</summary>
+    ''' <summary>The callee's input on the shared window moves the caller's pointer, which his cursor image follows.</summary>
     Private Sub OnDesktopInput(fromID As Integer, i As DesktopInput)
         Dim c = _videoCalls.Values.FirstOrDefault(Function(x) x.Peer = fromID)
         If c Is Nothing Then Return
@@ -122,7 +122,7 @@ Partial Public Class PluginHost
             c.Cursor = New RD.CursorUserImage(fromID, SystemIcons.Application.ToBitmap())
             c.Cursor.Show()
         End If
-        c.Cursor.Location = New Point(i.uMousePosX, i.uMousePosY)
+        Cursor.Position = New Point(i.uMousePosX, i.uMousePosY)
         c.Cursor.LastAccessingTime = Now
     End Sub
 End Class

@@ -47,7 +47,7 @@ Public Class VideoCallTests
         Assert.Equal("7x5 ff0a141e ff112037 ff1a2e50", sent)
         Assert.Equal(sent, bob.ShownFrame())
 
-        ' Alice shares her cursor: Bob's mouse on her shared window reaches her session as his cursor there.
+        ' Alice shares her cursor: Bob's mouse on her shared window reaches her session: it moves her pointer, with his cursor image.
         alice.Click(Nothing, "picsharecursor")
         bob.MoveMouse(40, 30)
         Assert.Equal("40,30", alice.CursorAt())
@@ -141,11 +141,10 @@ Public Class CallUser
         GetType(Control).GetMethod("OnMouseMove", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Open(Of frmRDReceive)(), {New MouseEventArgs(MouseButtons.None, 0, x, y, 0)})
     End Sub
 
-    ''' <summary>Where the peer's cursor is shown over this user's screen.</summary>
+    ''' <summary>Where the pointer is once the peer's cursor image shows.</summary>
     Public Function CursorAt() As String
         If Not WaitFor(Function() Open(Of CursorUserImage)() IsNot Nothing) Then Return "no cursor shown"
-        Dim p = Open(Of CursorUserImage)().Location
-        Return p.X & "," & p.Y
+        Return Cursor.Position.X & "," & Cursor.Position.Y
     End Function
 
     ''' <summary>The call windows still open once they have closed (or 20 s passed).</summary>
