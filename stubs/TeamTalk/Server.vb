@@ -18,9 +18,13 @@ Namespace BearWare
             Public ReadOnly Subscriptions As New Dictionary(Of Integer, Subscription)
             Public Writer As StreamWriter
 
+            ''' <summary>A session whose program has gone takes nothing; its own thread removes it.</summary>
             Public Sub Send(line As String)
                 SyncLock Writer
-                    Writer.WriteLine(line)
+                    Try
+                        Writer.WriteLine(line)
+                    Catch ex As IOException
+                    End Try
                 End SyncLock
             End Sub
 
@@ -74,10 +78,10 @@ Namespace BearWare
                     Loop
                 Catch ex As IOException
                 End Try
+                SyncLock Sessions
+                    Sessions.Remove(me_)
+                End SyncLock
             End Using
-            SyncLock Sessions
-                Sessions.Remove(me_)
-            End SyncLock
         End Sub
 
         Private Shared Function Handle(me_ As Session, f As String(), ByRef data As String) As Boolean
