@@ -143,7 +143,7 @@ Public Class Commands
         RequestTempGroupChats = 1114
         Request_Offline_Message = 1115
         SAVE_CHAT_MESSAGE = 1116
-        SEARCH_USER = 1117
+        SEARCH_USER = 34
         SENDTEXTTOMOBILE = 1118
         SEND_E_INVITATION = 1119
         SET_DND = 1120
@@ -194,7 +194,10 @@ Public Class Commands
         CHATROOM_CONTROLLER = 1004
         CHAT_ROOM = 1005
         COMMAND_RESULT = 1006
-        ChatWithInternalUsers = 1007
+        ' The contact-server role's answers come back under the mt of the request the client listener sent it
+        ' (CTF.cs), which the client listener hands to the user in dest; its user lists, statuses and profiles
+        ' (USERS, STATUS, CAM.CONTACT_PROFILE) go there under the same value.
+        ChatWithInternalUsers = 3
         ChatWithMultiInternalUsers = 1008
         ChatWithMultiInternalUsersWithActivityLog = 1009
         ChatWithMultiInternalUsersWithDestAttribute = 1010
@@ -220,19 +223,19 @@ Public Class Commands
         PROTOCOL_IQ_BULK = 1029
         SERVER = 1030
         SINGLE_USER = 1031
-        STATUS = 1032
+        STATUS = ChatWithInternalUsers
         SYSTEM_COMMAND = 1033
         SYSTEM_MESSAGE = 1034
         UPDATE_ROSTER = 1035
-        USERS = 1036
+        USERS = ChatWithInternalUsers
         USER_CONFIG_UPDATED = 1037
         cmd_direct = 1038
     End Enum
 
-    ''' <summary>The cmd of a byte-packed (MUPack) answer.</summary>
-    Public Enum CAM As UShort
-        CONTACT_PROFILE = 1000
-    End Enum
+    ''' <summary>The mt of the contact-server role's profile answer.</summary>
+    Public Class CAM
+        Public Const CONTACT_PROFILE As MESSAGE_TYPE = MESSAGE_TYPE.ChatWithInternalUsers
+    End Class
 
     ''' <summary>The cmd values of the presence and status requests that ask for no sign-off / no recovery.</summary>
     Public Const NO_SIGNOFF_INACTIVE_USER As Integer = 1001

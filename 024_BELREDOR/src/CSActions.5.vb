@@ -284,7 +284,7 @@ Partial Public Class CSActions
                 .Append(strData)
                 .Append(";")
             End With
-            user.Send(Func.MUPack(Commands.CAM.CONTACT_PROFILE, sPacketIDs(0), Func.StringToBytes(sb2.ToString)))
+            user.Send(XmppPack(Commands.CAM.CONTACT_PROFILE, sPacketIDs(0), sb2.ToString))
         Catch ex As Exception
             AppendFile("*** Error in UserProfile: " & ex.Message)
         End Try
@@ -374,7 +374,7 @@ Partial Public Class CSActions
                 SendUsers(user, Commands.CAD.SEARCH_USER, sPacketIDs(0), listUser, String.Format("{0}||{1}{2}", listUser.Count, sPacketIDs(2), "^"))
             Else
                 ' No matches still gets a reply with count 0, so the client can end its search.
-                user.Send(Func.MUPack(Commands.CAM.CONTACT_PROFILE, sPacketIDs(0), String.Format("{0}{1}||{2}{3}", Convert.ToChar(34), listUser.Count, sPacketIDs(2), ";")))
+                user.Send(XmppPack(Commands.CAM.CONTACT_PROFILE, sPacketIDs(0), String.Format("{0}{1}||{2}{3}", Convert.ToChar(34), listUser.Count, sPacketIDs(2), ";")))
             End If
         Catch ex As Exception
             AppendFile("*** Error in SearchUser: " & ex.Message)

@@ -275,13 +275,13 @@ Partial Public Class CSActions
     If nCount > 0 Then
       For frr = 0 To nCount - 1
         tmpMsg = String.Join(vbLf, tmpS, frr * toRow, toRow)
-        CUser.Send(Func.MUPack(msgType, dest, cmd & tmpMsg & sEOM))
+        CUser.Send(XmppPack(msgType, dest, cmd & tmpMsg & sEOM))
       Next
       tmpMsg = String.Join(vbLf, tmpS, (frr * toRow), UBound(tmpS) - (frr * toRow) + 1)
-      CUser.Send(Func.MUPack(msgType, dest, cmd & tmpMsg & sEOM))
+      CUser.Send(XmppPack(msgType, dest, cmd & tmpMsg & sEOM))
       Return
     End If
-    CUser.Send(Func.MUPack(msgType, dest, cmd & msg & sEOM))
+    CUser.Send(XmppPack(msgType, dest, cmd & msg & sEOM))
   End Sub
 
 #End Region

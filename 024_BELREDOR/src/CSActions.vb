@@ -169,7 +169,7 @@ Partial Public Class CSActions
                 Select Case msg.Type
                     Case MessageType.groupchat
                         ChatRoom.SendChatRoomMessage(msg, False)
-                    Case MessageType.chat, MessageType.normal, MessageType.error, MessageType.headline
+                    Case MessageType.chat, MessageType.normal, MessageType.error, MessageType.headline, MessageType.data
                         Dim dest As String = String.Empty
                         Dim sData As String = String.Empty
                         If msg.HasAttribute("mt") Then
