@@ -56,7 +56,7 @@ Public Class WebAPIListener
                 isSSL = Not String.IsNullOrEmpty(SSLCertificateSetting.Value)
             End If
             gIsSSLWebApi = isSSL
-            Dim webApiBaseAddress As String = String.Format("{1}://localhost:{0}/", LSConfigure.ListenWebAPIServerPort, IIf(isSSL, "https", "http"))
+            Dim webApiBaseAddress As String = String.Format("{1}://+:{0}/", LSConfigure.ListenWebAPIServerPort, IIf(isSSL, "https", "http"))
             ' Hosted by OWIN (the Web API self-host is not to be had); an https address takes the
             ' certificate netsh binds below.
             Dim config As New HttpConfiguration()

@@ -25,8 +25,8 @@ Namespace My
             End Set
         End Property
 
-        ''' <summary>The server's web port (ListenWebServerPort), for the plug-ins' HTTP calls.</summary>
-        <Global.System.Configuration.UserScopedSetting(), Global.System.Configuration.DefaultSettingValue("14125")>
+        ''' <summary>The server's Web API port (ListenWebAPIServerPort), for the plug-ins' HTTP calls.</summary>
+        <Global.System.Configuration.UserScopedSetting(), Global.System.Configuration.DefaultSettingValue("14126")>
         Public Property WebPort As Integer
             Get
                 Return CInt(Me("WebPort"))
