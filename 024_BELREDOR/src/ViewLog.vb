@@ -39,8 +39,7 @@ Public Class ViewLog
         ByVal companyID As Long)
 
         Try
-            Dim s As Settings = gLS.GetSettings(companyID, "LP")
-            If s Is Nothing OrElse String.IsNullOrEmpty(s.Value) OrElse chatroomID = 0 Then Return
+            If chatroomID = 0 Then Return
 
             Dim objChatRoom As BELREDOR.CALTANIA.DTO.ChatRoom = gLS.GetChatRoomByRoomID(chatroomID)
 
@@ -77,10 +76,7 @@ Public Class ViewLog
         ByVal messageID As String, ByVal startDate As Date, ByVal totalMessage As Short)
 
         Try
-            Dim s As Settings = gLS.GetSettings(companyID, "LP")
-            If s Is Nothing OrElse String.IsNullOrEmpty(s.Value) Then Return
-
-            Dim targetpath As String = System.IO.Path.Combine(s.Value, companyID, userID)
+            Dim targetpath As String = System.IO.Path.Combine(CsvLog.GetCompanyLogPath(companyID), companyID, userID)
             Dim outShouldGetMessageFromServer As Boolean
             Dim csvLogs As List(Of CsvLogDetails) = CsvLog.ReadLog(companyID, userID, messageID, 0, totalMessage, searchUserID, startDate, False, outShouldGetMessageFromServer, #1/1/1900#, "", #1/1/1900#)
             AppendLog(companyID, userID, csvLogs)
@@ -92,11 +88,7 @@ Public Class ViewLog
 
     Public Sub AppendLog(ByVal startDate As Date, ByVal endDate As Date, ByVal userID As Long, ByVal companyID As Long)
         Try
-            Dim s As Settings = gLS.GetSettings(companyID, "LP")
-
-            If s Is Nothing OrElse String.IsNullOrEmpty(s.Value) Then Return
-
-            Dim chatLogs As List(Of CsvLogDetails) = CsvLog.ReadLog(System.IO.Path.Combine(s.Value, companyID, userID), startDate, endDate)
+            Dim chatLogs As List(Of CsvLogDetails) = CsvLog.ReadLog(System.IO.Path.Combine(CsvLog.GetCompanyLogPath(companyID), companyID, userID), startDate, endDate)
             AppendLog(companyID, userID, chatLogs)
 
         Catch ex As Exception
