@@ -306,12 +306,10 @@ Public Class MultiUser
         Try
             If gTrace Then TraceLog.Write("Recv << " + CStr(e.ToString))
             If TRACE_LOG Then Func.AppendFile("Recv << " + CStr(e.ToString))
-            ' The type is corrected before queuing, so the handler lookup in ProcessStreamElement
-            ' sees the corrected type.
+            ' The type is corrected first, so the handler lookup in ProcessStreamElement sees the
+            ' corrected type. A connection's elements are handled one after another, in the order they came.
             e = MyBase.CorrectType(sender, e)
-            ' Each element runs as its own thread-pool work item, so handlers for successive
-            ' elements can run at the same time and in no fixed order.
-            ThreadPool.QueueUserWorkItem(AddressOf ProcessStreamElement, New StreamElementArgs() With {.sender = sender, .e = e})
+            ProcessStreamElement(New StreamElementArgs() With {.sender = sender, .e = e})
         Catch ex As Exception
             Func.AppendFile("OnStreamElement", ex)
         End Try
