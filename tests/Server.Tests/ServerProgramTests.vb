@@ -1,0 +1,113 @@
+Imports System.Collections.Concurrent
+Imports System.Net
+Imports BELREDOR.CALTANIA
+Imports BELREDOR.Packet
+Imports BELREDOR.Packet.protocol.client
+Imports Xunit
+
+''' <summary>
+''' The server program (ServerProcess, the shipped ls.cfg) with 017's clients signed in: message order, the contact
+''' role's commands and the chat-log REST call.
+''' </summary>
+Public Class ServerProgramTests
+    Implements IClassFixture(Of ServerProcess)
+
+    Private ReadOnly _server As ServerProcess
+    Private ReadOnly _run As ServerRunTests
+
+    Public Sub New(server As ServerProcess)
+        _server = server
+        _run = New ServerRunTests(server)
+    End Sub
+
+    <Fact>
+    Public Sub TenQuickMessagesArriveInOrder()
+        Dim inbox As New BlockingCollection(Of Message)
+        Dim gil = ServerRunTests.SignIn(_run.CompanyUser("gil"), "gil-pw", inbox)
+        Dim hal = ServerRunTests.SignIn(_run.CompanyUser("hal"), "hal-pw")
+        For i = 1 To 10
+            hal.Send(New Message With {.Type = MessageType.chat, .To = New Jid(gil.UserKey), .Body = "n" & i})
+        Next
+        Dim got As New List(Of String)
+        Dim m As Message = Nothing
+        While got.Count < 10
+            Assert.True(inbox.TryTake(m, 30000), "gil received " & String.Join(",", got))
+            If m.Body IsNot Nothing AndAlso m.Body.StartsWith("n") Then got.Add(m.Body)
+        End While
+        Assert.Equal(Enumerable.Range(1, 10).Select(Function(i) "n" & i), got)
+        hal.Close()
+        gil.Close()
+    End Sub
+
+    ''' <summary>A data message as the client listener hands it to the contact role (mt cs); the answer, which goes to dest.</summary>
+    Private Shared Function Ask(client As BELREDOR.Client.XMPPClient, inbox As BlockingCollection(Of Message), cmd As Integer, body As String) As Message
+        Dim m As New Message With {.Type = MessageType.data, .Body = body}
+        m.SetAttribute("mt", CInt(BELREDOR.ValvaTec.Commands.CTF.cs))
+        m.SetAttribute("cmd", cmd)
+        m.SetAttribute("dest", client.UserKey)
+        client.Send(m)
+        Dim answer As Message = Nothing
+        Do
+            Assert.True(inbox.TryTake(answer, 30000), "no answer to cmd " & cmd)
+        Loop Until answer.Body IsNot Nothing AndAlso (answer.Body.StartsWith(ChrW(cmd)) OrElse answer.GetAttribute("cmd") = CStr(cmd))
+        Return answer
+    End Function
+
+    <Fact>
+    Public Sub TheContactRoleAnswersSearchProfileAndDepartmentUsers()
+        Dim inbox As New BlockingCollection(Of Message)
+        Dim jon = ServerRunTests.SignIn(_run.CompanyUser("jon", "Beta"), "jon-pw", inbox)
+        Dim kimID = _run.CompanyUserID(_run.CompanyUser("kimberly", "Beta"))
+        ' 34, search (requester^text^tag): the count and tag, then each match.
+        Assert.StartsWith(ChrW(34) & "1||t1^" & kimID & "^", Ask(jon, inbox, 34, jon.UserKey & "^kimber^t1").Body)
+        ' 37, a user's profile (packet id^user id).
+        Dim profile = Ask(jon, inbox, 37, jon.UserKey & "^" & kimID).Body
+        Assert.StartsWith(ChrW(37) & kimID & "^", profile)
+        Assert.Contains("^kimberly^", profile)
+        ' 119, the users of the departments named: the request comes back with the list as its body.
+        Assert.Contains("||kimberly||Sales||", Ask(jon, inbox, 119, "Sales").Body)
+        jon.Close()
+    End Sub
+
+    <Fact>
+    Public Sub TheChatLogCallReturnsTheStoredLog()
+        Dim lee = ServerRunTests.SignIn(_run.CompanyUser("lee", "Gamma"), "lee-pw")
+        Dim may = ServerRunTests.SignIn(_run.CompanyUser("may", "Gamma"), "may-pw")
+        may.Send(New Message With {.Type = MessageType.chat, .To = New Jid(lee.UserKey), .Body = "minutes attached"})
+        Dim company = New LSDb(LSDb.SQLiteConnectionString(Path.Combine(_server.Folder, "DraleZa.db3"))).GetUser("lee").CompanyID
+        ' The company has no log path (LP): the call reads the server's own CSV chat log.
+        Dim url = $"http://127.0.0.1:14126/ntapi/chatlog?companyId={company}&userID={_run.CompanyUserID("lee")}&chatroomID=0&searchDate={Date.UtcNow:yyyy-MM-dd}"
+        Dim body As String
+        Dim until = Date.Now.AddSeconds(30)
+        Do
+            Using web As New WebClient()
+                body = web.DownloadString(url)
+            End Using
+            If body.Contains("minutes attached") OrElse Date.Now > until Then Exit Do
+            Threading.Thread.Sleep(1000)
+        Loop
+        Assert.Contains("minutes attached", body)
+        may.Close()
+        lee.Close()
+    End Sub
+End Class
+
+''' <summary>A server whose ls.cfg names a certificate: its three TLS listeners take the ports ls.cfg gives them.</summary>
+Public Class ServerTlsPortTests
+    <Fact>
+    Public Sub TheTlsListenersTakeTheirPortsFromLsCfg()
+        Dim ports = {14150, 14151, 14152}
+        Using server As New ServerProcess(Sub(folder)
+                                              IO.File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "server.pfx"), Path.Combine(folder, "server.pfx"))
+                                              Dim cfg = Path.Combine(folder, "ls.cfg")
+                                              IO.File.WriteAllText(cfg, IO.File.ReadAllText(cfg).Replace("</ConfigOpt>", "<ConfigValues Name=""Certificate"" Value=""server.pfx"" /></ConfigOpt>").
+                                                  Replace("""14140""", """14150""").Replace("""14141""", """14151""").Replace("""14142""", """14152"""))
+                                          End Sub)
+            Dim until = Date.Now.AddSeconds(30)
+            While Not ports.All(Function(p) ServerProcess.Listens(p)) AndAlso Date.Now < until
+                Threading.Thread.Sleep(500)
+            End While
+            Assert.Equal({True, True, True}, ports.Select(Function(p) ServerProcess.Listens(p)))
+        End Using
+    End Sub
+End Class
