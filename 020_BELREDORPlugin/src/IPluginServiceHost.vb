@@ -85,6 +85,11 @@ Public Interface IPluginServiceHost
     ''' </summary>
     Function GetUsers(ByVal userIDs() As String) As UserInfo()
     Function GetUsersByRemoteServerID(ByVal remoteServerID As Long) As UserInfo()
+    ''' <summary>
+    ''' A partner server's shared users (by their ids there) kept as this server's accounts, with the login name and
+    ''' password their sign-in from the partner gives; the partner's accounts not in the lists are dropped.
+    ''' </summary>
+    Sub SaveRemoteServerUsers(ByVal remoteServerID As Long, ByVal remoteUserIDs As Long(), ByVal loginNames As String(), ByVal displayNames As String(), ByVal passwords As String())
     Function CheckRemoteServerExists(ByVal accessKey As String) As Boolean
     Function MakeUserProfilePathForSend(ByVal users As String)
 End Interface

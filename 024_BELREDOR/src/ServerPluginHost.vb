@@ -26,6 +26,12 @@ Public Class ServerPluginHost
         Return ToUserInfo(gLS.GetUserListByRemoteServerID(remoteServerID))
     End Function
 
+    ''' <summary>The partner's shared users as accounts of the server's company; the clients read the users again.</summary>
+    Public Sub SaveRemoteServerUsers(remoteServerID As Long, remoteUserIDs As Long(), loginNames As String(), displayNames As String(), passwords As String()) Implements IPluginServiceHost.SaveRemoteServerUsers
+        gLS.SaveRemoteServerUsers(gCOMPANYID, remoteServerID, remoteUserIDs, loginNames, displayNames, passwords)
+        CSActions.AssignServerUpdatedDates()
+    End Sub
+
     Public Function GetGroups() As GroupInfo() Implements IPluginHost.GetGroups
         Return (From g In gLS.GetGroupList(gCOMPANYID) Select New GroupInfo With {.GroupID = g.GroupID, .GroupName = g.GroupName}).ToArray()
     End Function

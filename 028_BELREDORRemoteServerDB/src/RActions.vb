@@ -66,14 +66,21 @@ Public Class RActions
         If c IsNot Nothing Then SendLocalUsers(c.ServerUser, RemoteServerCmd.SyncLocalUsers, msg.HasAttribute("saveonly"))
     End Sub
 
-    ''' <summary>The partner's shared users ("id|display name|login name" separated by ";") become its user list here.</summary>
+    ''' <summary>
+    ''' The partner's shared users ("id|display name|login name|share key" separated by ";") become its user list here,
+    ''' and accounts of this server that their sign-in from the partner (RSU: the id and the share key) finds.
+    ''' </summary>
     Public Shared Sub ProcessRSDetailsResponse(serverID As Long, body As String)
         Dim users As New List(Of RemoteUser)
+        Dim keys As New List(Of String)
         For Each item In Split(If(body, ""), ";").Where(Function(s) s.Length > 0)
             Dim f = Split(item, "|")
             users.Add(New RemoteUser With {.RemoteServerUserID = Val(f(0)), .DisplayName = f(1), .LoginName = f(2)})
+            keys.Add(If(f.Length > 3, f(3), ""))
         Next
         RemoteServerCollection.SetRemoteUsers(serverID, users)
+        PLUGIN_SERVICE_HOST.SaveRemoteServerUsers(serverID, users.Select(Function(u) u.RemoteServerUserID).ToArray(), users.Select(Function(u) CStr(u.RemoteServerUserID)).ToArray(),
+                                                  users.Select(Function(u) u.DisplayName).ToArray(), keys.ToArray())
         Call New RSServer().UpdateIsNew(serverID, True)
         RaiseRefreshServer()
     End Sub
@@ -95,7 +102,7 @@ Public Class RActions
 
     Private Shared Function LocalUsersText(serverID As Long) As String
         Return String.Join(";", New RSUser().GetUsers(serverID).Where(Function(u) u.IsActive).Select(
-            Function(u) $"{u.OMUserID}|{PLUGIN_SERVICE_HOST.GetUserDisplayname(u.OMUserID)}|{PLUGIN_SERVICE_HOST.GetUserName(u.OMUserID)}"))
+            Function(u) $"{u.OMUserID}|{PLUGIN_SERVICE_HOST.GetUserDisplayname(u.OMUserID)}|{PLUGIN_SERVICE_HOST.GetUserName(u.OMUserID)}|{u.AccessKey}"))
     End Function
 
     ''' <summary>A client for the partner at "host[:port]".</summary>

@@ -15,6 +15,8 @@ Public Class SActions
     ''' <summary>The local plug-in user's key is the partner user's bare JID (LocalUser.Deliver).</summary>
     Public Shared Sub MessageToRemoteUser(U As LocalUser, msg As protocol.client.Message)
         If msg.To IsNot Nothing AndAlso msg.To.User.Contains("@") Then msg.To = New Jid(msg.To.User)
+        Dim partner As String = Nothing
+        If msg.To IsNot Nothing AndAlso U.PartnerJids.TryGetValue(msg.To.Bare, partner) Then msg.To = New Jid(partner)
         Relay(U, msg)
     End Sub
 

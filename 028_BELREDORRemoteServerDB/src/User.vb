@@ -38,6 +38,9 @@ End Class
 Public Class LocalUser
     Inherits User
 
+    ''' <summary>The partner users' bare JIDs by the plug-in users' that stand for them here (MessageToRemoteUser).</summary>
+    Public ReadOnly PartnerJids As New Concurrent.ConcurrentDictionary(Of String, String)
+
     Public Sub Attach(client As XMPPClient)
         ExClient = client
         AddHandler client.OnMessage, Sub(s, m) Deliver(m)
@@ -49,7 +52,9 @@ Public Class LocalUser
     Private Sub Deliver(el As protocol.XElement)
         Try
             If el.From IsNot Nothing AndAlso Not String.IsNullOrEmpty(el.From.User) Then
-                el.From = PLUGIN_SERVICE_HOST.CreateAndAddPluginUser(PLUGIN_ID, el.From.Bare, ServerID, ServerUserID)
+                Dim partner = el.From.Bare
+                el.From = PLUGIN_SERVICE_HOST.CreateAndAddPluginUser(PLUGIN_ID, partner, ServerID, ServerUserID)
+                PartnerJids(el.From.Bare) = partner
             End If
             el.To = ServerUserJid
             el.SetAttribute("rsid", ServerID)

@@ -178,6 +178,8 @@ Public Class ChatHost
     End Function
     Public Function GetUsersByRemoteServerID(ByVal remoteServerID As Long) As UserInfo() Implements IPluginServiceHost.GetUsersByRemoteServerID
     End Function
+    Public Sub SaveRemoteServerUsers(remoteServerID As Long, remoteUserIDs As Long(), loginNames As String(), displayNames As String(), passwords As String()) Implements IPluginServiceHost.SaveRemoteServerUsers
+    End Sub
     Public Function CheckRemoteServerExists(ByVal accessKey As String) As Boolean Implements IPluginServiceHost.CheckRemoteServerExists
     End Function
     Public Function MakeUserProfilePathForSend(ByVal users As String) As Object Implements IPluginServiceHost.MakeUserProfilePathForSend

@@ -145,4 +145,55 @@ Public Class InterlinkServerTests
             End Using
         End Using
     End Sub
+
+    ''' <summary>Signs in through 017's client; the client once signed in.</summary>
+    Private Shared Function SignIn(server As String, user As String) As BELREDOR.Client.XMPPClient
+        Dim c As New BELREDOR.Client.XMPPClient With {.ServerIPs = server, .Username = user, .Password = user & "-pw"}
+        Dim done As New Threading.ManualResetEventSlim()
+        AddHandler c.OnLogin, Sub(s) done.Set()
+        c.Connect()
+        Assert.True(done.Wait(60000), "no answer to the sign-in of " & user)
+        Return c
+    End Function
+
+    Private Shared Function Db(folder As String) As BELREDOR.CALTANIA.LSDb
+        Return New BELREDOR.CALTANIA.LSDb(BELREDOR.CALTANIA.LSDb.SQLiteConnectionString(Path.Combine(folder, "DraleZa.db3")))
+    End Function
+
+    <Fact>
+    Public Sub AUserSharedWithBIsAnAccountOfB_DroppedWhenNoLongerShared()
+        Using a As New ServerProcess(Sub(folder)
+                                         ServerA(folder)
+                                         OnStore(folder, Sub() Call New RSServer().AddServer(0, "127.0.0.1:14131", "Branch B", "key-b", True, False))
+                                     End Sub)
+            ServerProcess.CompanyUser(a.Folder, "ann")
+            Dim annID = Db(a.Folder).GetUser("ann").UserID
+            ' ann is shared with B, as the plug-in's settings form stores a share (a key of its own).
+            OnStore(a.Folder, Sub() Call New RSUser().AddUsers(StoredServer(a.Folder).RemoteServerID,
+                                                                New List(Of RSUserArgs) From {New RSUserArgs With {.OMUserID = annID, .AccessKey = "share-ann", .IsActive = True}}))
+            Using b As New ServerProcess(Sub(folder)
+                                             ServerB(folder)
+                                             OnStore(folder, Sub() Call New RSServer().AddServer(0, "127.0.0.1:14120", "Branch A", "key-a", True, False))
+                                         End Sub, 14131)
+                ServerProcess.CompanyUser(b.Folder, "bob")
+                ' B's company is the first one at its start (bob's); A links to B again and sends its shared users.
+                b.Dispose() : b.Start()
+                a.Dispose() : a.Start()
+                Dim aOnB = StoredServer(b.Folder).RemoteServerID
+                WaitFor(Function() Db(b.Folder).GetUserListByRemoteServerID(aOnB).Any(Function(u) u.RemoteUserID = annID AndAlso u.CompanyID.HasValue), "ann's account on B")
+                Dim account = Db(b.Folder).GetUserListByRemoteServerID(aOnB).Single()
+                Assert.Equal({CStr(annID), "ann", CStr(Db(b.Folder).GetUser("bob").CompanyID)}, {account.LoginName, account.DisplayName, CStr(account.CompanyID)})
+
+                ' ann's sign-in to A signs her in to B (RSU: her id and the share key) under her account there.
+                Dim ann = SignIn("127.0.0.1:14120", "ann")
+                WaitFor(Function() Not String.IsNullOrEmpty(Db(b.Folder).GetUser(account.UserID).UserKey), "ann's sign-in on B")
+                ann.Close()
+
+                ' ann no longer shared: A sends its list again at its next link, and B drops her account.
+                OnStore(a.Folder, Sub() Call New RSUser().AddUsers(StoredServer(a.Folder).RemoteServerID, New List(Of RSUserArgs)))
+                a.Dispose() : a.Start()
+                WaitFor(Function() Not Db(b.Folder).GetUserListByRemoteServerID(aOnB).Any(), "ann's account dropped on B")
+            End Using
+        End Using
+    End Sub
 End Class

@@ -328,6 +328,39 @@ Partial Public Class LSDb
         Return GetUsers(Function(u) u.remote_server_id = remoteServerID)
     End Function
 
+    ''' <summary>
+    ''' A partner server's shared users kept as accounts of the company (remote_server_id, remote_user_id); the partner's
+    ''' accounts no longer listed are deleted.
+    ''' </summary>
+    Public Sub SaveRemoteServerUsers(companyID As Long, remoteServerID As Long, remoteUserIDs As Long(), loginNames As String(), displayNames As String(), passwords As String())
+        Dim gone As Long()
+        Using db As New Entity.JalriVia(_connectionString)
+            Dim own = db.om_user_master.Where(Function(u) u.remote_server_id = remoteServerID).ToList()
+            For i = 0 To remoteUserIDs.Length - 1
+                Dim remoteUserID = remoteUserIDs(i)
+                Dim row = own.FirstOrDefault(Function(u) u.remote_user_id = remoteUserID)
+                If row Is Nothing Then
+                    row = New Model.om_user_master With {.remote_server_id = remoteServerID, .remote_user_id = remoteUserID, .role = "U", .gender = String.Empty, .active = True, .created_date = Now}
+                    db.AddToom_user_master(row)
+                End If
+                row.login_name = loginNames(i)
+                row.display_name = displayNames(i)
+                row.password = SaltMd5AddSecret(passwords(i))
+                row.updated_date = Now
+                db.SaveChanges()
+                Dim id = row.user_id
+                If companyID > 0 AndAlso Not db.om_company_user.Any(Function(c) c.user_id = id) Then
+                    db.om_company_user.Add(New Model.om_company_user With {.company_id = companyID, .user_id = id})
+                    db.SaveChanges()
+                End If
+            Next
+            gone = own.Where(Function(u) Not remoteUserIDs.Contains(u.remote_user_id.GetValueOrDefault())).Select(Function(u) u.user_id).ToArray()
+        End Using
+        For Each id In gone
+            DeleteUser(id)
+        Next
+    End Sub
+
     Public Function GetUserListByRemoteServerID(remoteServerID As Long, remoteUserIDs As Long()) As User()
         Return GetUsers(Function(u) u.remote_server_id = remoteServerID AndAlso remoteUserIDs.Contains(u.remote_user_id.Value))
     End Function
