@@ -309,14 +309,13 @@ Public Class PluginHost
                 ' signing-in user's favourites, while this list holds the whole company (usersasfile).
                 If item.Subscription = protocol.iq.SubscriptionType.remove Then Continue For
                 Dim key = item.Jid.User
-                Dim known = _users.FirstOrDefault(Function(u) u.Key = key)
                 _users.RemoveAll(Function(u) u.Key = key)
                 Dim id As Long
                 Long.TryParse(key, id)
                 ' The server writes a user who has no key of its own yet as "3@ ": that user is on this user's server.
                 Dim jid = If(String.IsNullOrWhiteSpace(item.Jid.Server), New Jid(key, CurrentUser.JKey.Server, Nothing), item.Jid)
                 _users.Add(New UserInfo With {.Key = key, .JKey = jid, .UserId = id, .Id = id, .Name = item.Name,
-                           .DisplayName = item.Name, .Groupname = item.GetGroups().FirstOrDefault(), .UserStatus = If(known?.UserStatus, UserStatus.Offline)})
+                           .DisplayName = item.Name, .Groupname = item.GetGroups().FirstOrDefault(), .UserStatus = If(_statuses.ContainsKey(key), _statuses(key), UserStatus.Offline)})
             Next
         End SyncLock
         RaiseEvent UsersChanged()
@@ -340,7 +339,11 @@ Public Class PluginHost
         End Select
     End Function
 
+    ''' <summary>Each user's last status by key: the statuses may come before the roster's users.</summary>
+    Private ReadOnly _statuses As New Concurrent.ConcurrentDictionary(Of String, UserStatus)
+
     Private Sub SetStatus(key As String, status As UserStatus)
+        _statuses(key) = status
         Dim u = GetUserList().FirstOrDefault(Function(x) x.Key = key)
         If u Is Nothing Then Return
         u.UserStatus = status

@@ -64,7 +64,8 @@ Public Class DeskServerChatTests
         Dim done As New Threading.ManualResetEventSlim()
         AddHandler client.OnLogin, Sub(s) done.Set()
         AddHandler client.OnAuthError, Sub(s, e) done.Set()
-        AddHandler client.OnMessage, Sub(s, m) If Not String.IsNullOrEmpty(m.Body) Then received.Add(m)
+        ' Lines only: the server's command messages (cmd, e.g. the roster's statuses) are not.
+        AddHandler client.OnMessage, Sub(s, m) If Not String.IsNullOrEmpty(m.Body) AndAlso Not m.HasAttribute("cmd") Then received.Add(m)
         client.Connect()
         Assert.True(done.Wait(60000), "no answer to the sign-in of " & user)
         Return client

@@ -70,7 +70,7 @@ Public Class HostServerTests
         Dim benHost = SignedIn("ben")
         Assert.True(SpinWait.SpinUntil(Function() ann.GetUser(ben.UserId).UserStatus = UserStatus.Online, 30000), "ben's sign-in")
         ' ben sees ann, who was signed in before him, online (the roster's statuses).
-        Assert.True(SpinWait.SpinUntil(Function() benHost.GetUser(ann.CurrentUser.UserId)?.UserStatus = UserStatus.Online, 30000), "ann's status")
+        Assert.True(SpinWait.SpinUntil(Function() If(benHost.GetUser(ann.CurrentUser.UserId)?.UserStatus, UserStatus.None) = UserStatus.Online, 30000), "ann's status")
         benHost.SignOff()
         _hosts.Remove(benHost)
         ' The server takes a user offline once his connection has been gone 30 s (MultiUser's sign-out timer).
