@@ -87,6 +87,19 @@ Public Class MailTests
     End Sub
 
     <Fact>
+    Public Sub AMailComposedWhileTheServerIsAwayIsKeptInTheOfflineStore()
+        Dim id = "m" & Guid.NewGuid().ToString("N")
+        ' As 002's compose calls it (SavetosendServer) for a mail.
+        _host.Saveofflinemsg(Now, 7L, 0, "bob", "ann", id, "body", "9", "Subject", "H", "", False, False, True, False, "", "", "", "", "", 0L, "", False, "", "mailplugin", "srv", False, "", False, "", False, False)
+        Using c As New System.Data.SQLite.SQLiteConnection("Data Source=" & IO.Path.Combine(_dir, "omlog.db")), cmd = c.CreateCommand()
+            c.Open()
+            cmd.CommandText = "SELECT subject || '|' || priority || '|' || ismail FROM om_offline_message WHERE messageid = @id"
+            cmd.Parameters.AddWithValue("@id", id)
+            Assert.Equal("Subject|H|1", CStr(cmd.ExecuteScalar()))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AReceivedMailIsStoredAndListedInTheInbox()
         _host.OpenListForm(Plugin.PluginListClassNames.MAIL)
         Dim list = Assert.IsType(Of frmMail)(_host.GetListForm())
