@@ -153,7 +153,11 @@ Public Class DeskTests
         WaitFor(Function() CollectionHelper.CheckNewDeskExists(), "the new ticket tab")
         Dim page = CType(CType(CollectionHelper.GetNewDesk().Controls.Find("webTicket", True)(0), WebBrowser).ObjectForScripting, DeskScriptHelper)
         page.SendNewTicket("", "Fay", "fay@example.test", "", "op1", "Printer jam", "Paper stuck in tray 2.", "d1", "", "")
-        WaitFor(Function() _server.Store.Tickets.Any(Function(t) CStr(t("subject")) = "Printer jam"), "the ticket on the server")
+        WaitFor(Function()
+                    SyncLock _server.Store
+                        Return _server.Store.Tickets.Any(Function(t) CStr(t("subject")) = "Printer jam")
+                    End SyncLock
+                End Function, "the ticket on the server")
         Dim created = Ticket("Printer jam")
         Assert.Equal("fay@example.test", CStr(created("from")("email")))
         Assert.Equal("O", CStr(created("status")))
