@@ -40,6 +40,8 @@ Partial Public Class CSActions
             Dim curUser As User = Nothing
             Dim favoriteUsers As List(Of User) = Nothing
             gLS.GetUserAndFavoriteUsers(_userID, curUser, favoriteUsers)
+            ' A client that takes the user list as a file (usersasfile) is given every active user of its company.
+            If arg.IQ.HasAttribute("usersasfile") AndAlso curUser IsNot Nothing Then favoriteUsers = gLS.GetUserListWithPhoto(curUser.CompanyID).Where(Function(u) u.UserID <> _userID AndAlso If(u.Active, True)).ToList()
 
             Dim sid As String = arg.IQ.GetAttribute("sid")
 

@@ -153,7 +153,11 @@ Public Class DeskTests
         WaitFor(Function() CollectionHelper.CheckNewDeskExists(), "the new ticket tab")
         Dim page = CType(CType(CollectionHelper.GetNewDesk().Controls.Find("webTicket", True)(0), WebBrowser).ObjectForScripting, DeskScriptHelper)
         page.SendNewTicket("", "Fay", "fay@example.test", "", "op1", "Printer jam", "Paper stuck in tray 2.", "d1", "", "")
-        WaitFor(Function() _server.Store.Tickets.Any(Function(t) CStr(t("subject")) = "Printer jam"), "the ticket on the server")
+        WaitFor(Function()
+                    SyncLock _server.Store
+                        Return _server.Store.Tickets.Any(Function(t) CStr(t("subject")) = "Printer jam")
+                    End SyncLock
+                End Function, "the ticket on the server")
         Dim created = Ticket("Printer jam")
         Assert.Equal("fay@example.test", CStr(created("from")("email")))
         Assert.Equal("O", CStr(created("status")))
@@ -167,6 +171,19 @@ Public Class DeskTests
         Dim found = Find(Of DataGridView)("dgvFilterTicket")
         WaitFor(Function() found.Rows.Count = 1, "the search result")
         Assert.Equal("Printer jam", CType(found.Rows(0).Cells(0), BELREDOR.Common.DeskTextAndImageCell).TicketSubject)
+    End Sub
+
+    <Fact>
+    Public Sub TheHostGivesTheDeskItsTicketServerFromItsSettingsAndItsAlertsCountOnItsTab()
+        Dim settings = GetType(PluginHost).Assembly.GetType("BELREDOR.Host.My.MySettings").GetProperty("Default").GetValue(Nothing)
+        settings.GetType().GetProperty("DeskServer").SetValue(settings, "127.0.0.1:" & _server.TcpPort)
+        settings.GetType().GetProperty("DeskOptions").SetValue(settings, String.Format("0||0||http://127.0.0.1:{0}||||", _server.HttpPort))
+        DeskModule.HOST_IP = Nothing
+        Dim p As New PluginHost.LoadedPlugin With {.Names = {Plugin.PluginNames.OUTPUT_DESK}, .Module = _module}
+        _host.AddPlugin(p)
+        Assert.Equal("127.0.0.1:" & _server.TcpPort, DeskModule.HOST_IP)
+        SignIn()
+        WaitFor(Function() p.Notifications > 0, "the Desk's alert on its tab")
     End Sub
 
     <Fact>
