@@ -46,6 +46,12 @@ Partial Public Class CSActions
 
             End If
 
+            ' A new plug-in process date (a plug-in set up, enabled or disabled beside the server): its list is loaded again.
+            If processDate <> If(MainListener.PluginProcessDate, String.Empty) Then
+                ConfigOpt.Reload()
+                MainListener.LoadPlugins(gPLUGINPATH)
+            End If
+
             Long.TryParse(msg.From.User, requesterUserId)
 
             If requesterUserId > 0 AndAlso Not IsAlreadySynced Then

@@ -98,27 +98,40 @@ Public Class MainListener
         End Try
     End Sub
 
+    ''' <summary>The plug-in process date (ServerPluginHost.UpdatePluginToAll) the plug-ins' list was loaded at.</summary>
+    Public Shared PluginProcessDate As String
+
     ''' <summary>
     ''' Lists the server plug-ins in the Plugins folder and starts each one's module (IModule.Init)
     ''' with the server's host, and its chat module (IChatModule.Init) with the host as its service host.
+    ''' Loaded again (a new plug-in process date), a running module goes on, and one the server manager disabled closes.
     ''' </summary>
     Public Shared Sub LoadPlugins(pluginPath As String)
-        gOutputPlugins = New BELREDOR.Plugin.PluginList()
+        PluginProcessDate = gLS?.GetSettingsByBigType(gCOMPANYID, "PluginProcessDate")?.Value
+        Dim plugins As New BELREDOR.Plugin.PluginList()
         For Each p In BELREDOR.PluginService.PluginServices.ReadPlugins(pluginPath)
+            Dim pluginID = PluginAction.GetPluginID(IO.Path.GetFileNameWithoutExtension(p.AssemblyPath))
+            If gLS?.GetSettingsByBigType(gCOMPANYID, pluginID)?.Value = "D" Then
+                PluginAction.RemoveModule(pluginID)
+                Continue For
+            End If
             Dim info = TryCast(BELREDOR.PluginService.PluginServices.CreateInstance(p.AssemblyPath, p.IInformationClassName), BELREDOR.Plugin.IPluginInformation)
             Dim details As BELREDOR.Plugin.PluginDetails = Nothing
             ' A display module (IDisplayModule) gets the service host and gives the plug-in's entry in the clients' list (granted users ...).
             Dim display = TryCast(BELREDOR.PluginService.PluginServices.CreateInstance(p.AssemblyPath, p.IDisplayModuleClassName), BELREDOR.Plugin.IDisplayModule)
-            If display IsNot Nothing Then display.Init(ServerPluginHost.Instance, PluginAction.GetPluginID(IO.Path.GetFileNameWithoutExtension(p.AssemblyPath)))
+            If display IsNot Nothing Then display.Init(ServerPluginHost.Instance, pluginID)
             If info IsNot Nothing Then
-                details = If(display?.GetDetails(), New BELREDOR.Plugin.PluginDetails With {.Name = info.Title, .URL = info.URL})
-                gOutputPlugins.Plugins.Add(details)
+                ' Else the entry is the plug-in's information, with the groups its settings (the Wall's) keep in ls.cfg.
+                details = If(display?.GetDetails(), New BELREDOR.Plugin.PluginDetails With {.Name = info.Title, .URL = info.URL,
+                    .RestrictionType = If(p.ConfigurationClassName Is Nothing, "", ConfigOpt.GetOption("RestrictionType", "")), .RestrctionGroups = ConfigOpt.GetOption("RestrictionGroups", "")})
+                plugins.Plugins.Add(details)
             End If
-            Dim iModule = TryCast(BELREDOR.PluginService.PluginServices.CreateInstance(p.AssemblyPath, p.IModuleClassName), BELREDOR.Plugin.IModule)
+            Dim iModule = TryCast(BELREDOR.PluginService.PluginServices.CreateInstance(p.AssemblyPath, If(PluginAction.GetModule(pluginID) Is Nothing, p.IModuleClassName, Nothing)), BELREDOR.Plugin.IModule)
             If iModule IsNot Nothing Then PluginAction.AddModule(p.AssemblyPath, iModule, details)
-            Dim chat = TryCast(BELREDOR.PluginService.PluginServices.CreateInstance(p.AssemblyPath, p.IChatModuleClassName), BELREDOR.Plugin.IChatModule)
+            Dim chat = TryCast(BELREDOR.PluginService.PluginServices.CreateInstance(p.AssemblyPath, If(PluginAction.IsChatPluginEnabled(pluginID), Nothing, p.IChatModuleClassName)), BELREDOR.Plugin.IChatModule)
             If chat IsNot Nothing Then PluginAction.AddChatModule(p.AssemblyPath, chat)
         Next
+        gOutputPlugins = plugins
     End Sub
 
     ''' <summary>Starts the Web API listener again (a plug-in changed what it serves).</summary>

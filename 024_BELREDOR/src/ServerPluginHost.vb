@@ -12,6 +12,17 @@ Public Class ServerPluginHost
 
     Public Shared ReadOnly Instance As New ServerPluginHost
 
+    ''' <summary>
+    ''' The host for the server manager (029), which runs a plug-in's own classes beside the running server: the server's
+    ''' database and company, and its address and notification port as ls.cfg names them (as MainListener.Start).
+    ''' </summary>
+    Public Shared Sub Open(ls As BELREDOR.CALTANIA.LSDb)
+        gLS = ls
+        gCOMPANYID = ls.GetFirstCompanyID()
+        gLOCALIPADDRESS = ConfigOpt.GetOption("LocalIPAddress", "127.0.0.1")
+        LSConfigure.ListenNotificationServerPort = CLng(ConfigOpt.GetOption("ListenNotificationServerPort", "14130"))
+    End Sub
+
     Public Event CheckPluginUpdates(pluginVersions As PluginVersionResponse) Implements IPluginHost.CheckPluginUpdates
 
     Private Shared Function ToUserInfo(users As IEnumerable(Of BELREDOR.CALTANIA.DTO.User)) As UserInfo()
@@ -133,7 +144,7 @@ Public Class ServerPluginHost
     ''' </summary>
     Public Sub UpdatePluginToAll(pluginID As String)
         Try
-            gLS.SaveSettings(gCOMPANYID, "PluginProcessDate", ToStandardDateString(Now), "PluginProcessDate", String.Empty)
+            gLS.SaveSettings(gCOMPANYID, String.Empty, ToStandardDateString(Now), "PluginProcessDate", String.Empty)
         Catch ex As Exception
             BELREDOR.ValvaTec.Func.AppendFile("UpdatePluginToAll", ex)
         End Try

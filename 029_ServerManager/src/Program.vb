@@ -1,19 +1,66 @@
 Imports BELREDOR.CALTANIA
+Imports BELREDOR.Plugin
+Imports BELREDOR.PluginService
 
 ''' <summary>What the dialog takes from the server's administration: its database and company.</summary>
 Public Module Program
     Public gLS As LSDb
     Public COMPANY_ID As Long
 
-    ''' <summary>Opens the client-settings dialog on the server's database (ls.cfg in the working folder, as the server reads it).</summary>
-    Public Sub Main()
+    ''' <summary>Opens the client-settings dialog on the server's database (ls.cfg in the working folder, as the server reads it);
+    ''' with "plugins", the server's plug-ins (RunPlugins).</summary>
+    Public Sub Main(args As String())
         ConfigOpt.Initialize(IO.Path.Combine(Environment.CurrentDirectory, "ls.cfg"))
         Data.Entity.Database.SetInitializer(Of Entity.JalriVia)(New Provider.SQLiteCreateTablesIfNotExist(Of Entity.JalriVia))
         gLS = New LSDb(LSDb.SQLiteConnectionString(Config.GetSQLitePath()))
         COMPANY_ID = gLS.GetFirstCompanyID()
+        If args.Length > 0 AndAlso args(0) = "plugins" Then
+            RunPlugins(args)
+            Return
+        End If
         Dim frm As New frmClientSettings
         frm.LoadData()
         Application.Run(frm)
+    End Sub
+
+    ''' <summary>
+    ''' "plugins" lists the server's plug-ins as 027 finds them in its Plugins folder, each with the actions its classes
+    ''' implement; "plugins TITLE ACTION" runs one: settings opens its configuration class, enable and disable call its
+    ''' IPluginAction (else IDownloadModule), download its IDownloadModule, which runs to Completed. The plug-in's module
+    ''' gets the server's host (024) on the server's database, which stamps a change (UpdatePluginToAll) for the running
+    ''' server; a disabled plug-in is kept so there (under its plug-in ID), for the server's next plug-in list.
+    ''' </summary>
+    Private Sub RunPlugins(args As String())
+        ServerPluginHost.Open(gLS)
+        For Each p In PluginServices.ReadPlugins(IO.Path.Combine(Environment.CurrentDirectory, "Plugins"))
+            Dim info = TryCast(PluginServices.CreateInstance(p.AssemblyPath, p.IInformationClassName), IPluginInformation)
+            If info Is Nothing OrElse (args.Length > 2 AndAlso info.Title <> args(1)) Then Continue For
+            Dim types = Reflection.Assembly.LoadFrom(p.AssemblyPath).GetTypes()
+            Dim action = types.FirstOrDefault(Function(t) GetType(IPluginAction).IsAssignableFrom(t))
+            Dim download = types.FirstOrDefault(Function(t) GetType(IDownloadModule).IsAssignableFrom(t))
+            If args.Length < 3 Then
+                Console.WriteLine("{0}:{1}{2}{3}", info.Title, If(p.ConfigurationClassName Is Nothing, "", " settings"),
+                                  If(action Is Nothing AndAlso download Is Nothing, "", " enable disable"), If(download Is Nothing, "", " download"))
+                Continue For
+            End If
+            Dim pluginID = PluginAction.GetPluginID(IO.Path.GetFileNameWithoutExtension(p.AssemblyPath))
+            If p.IModuleClassName IsNot Nothing Then PluginAction.AddModule(p.AssemblyPath, PluginServices.CreateInstance(p.AssemblyPath, p.IModuleClassName), Nothing)
+            If args(2) = "settings" Then
+                Application.Run(CType(PluginServices.CreateInstance(p.AssemblyPath, p.ConfigurationClassName), Form))
+                Return
+            End If
+            If args(2) <> "download" Then gLS.SaveSettings(COMPANY_ID, String.Empty, If(args(2) = "disable", "D", "E"), pluginID, String.Empty)
+            Dim o = Activator.CreateInstance(If(args(2) = "download" OrElse action Is Nothing, download, action))
+            Dim done As New Threading.ManualResetEvent(Not TypeOf o Is IDownloadModule)
+            If TypeOf o Is IDownloadModule Then
+                AddHandler CType(o, IDownloadModule).StatusChange, Sub(text) Console.WriteLine(text)
+                AddHandler CType(o, IDownloadModule).ErrorMessage, Sub(text) Console.WriteLine(text)
+                AddHandler CType(o, IDownloadModule).Completed, Sub() done.Set()
+            End If
+            CallByName(o, If(args(2) = "download", "Download", If(args(2) = "enable", "EnablePlugin", "DisablePlugin")), CallType.Method)
+            done.WaitOne()
+            Console.WriteLine("{0}: {1} done", info.Title, args(2))
+        Next
     End Sub
 End Module
 
