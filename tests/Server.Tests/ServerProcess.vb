@@ -56,6 +56,22 @@ Public Class ServerProcess
         End Try
     End Function
 
+    ''' <summary>The server manager (029) run in the server's folder (its build beside the server's), as the README starts it:
+    ''' the lines it writes.</summary>
+    Public Function RunServerManager(ParamArray args As String()) As String()
+        Dim bin = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "029_ServerManager", "src", "bin", "Debug"))
+        For Each f In Directory.GetFiles(bin).Where(Function(x) Not IO.File.Exists(Path.Combine(Folder, Path.GetFileName(x))))
+            IO.File.Copy(f, Path.Combine(Folder, Path.GetFileName(f)))
+        Next
+        Dim psi As New ProcessStartInfo("mono", "BELREDOR.ServerManager.exe " & String.Join(" ", args.Select(Function(a) """" & a & """"))) With {.WorkingDirectory = Folder, .UseShellExecute = False, .RedirectStandardOutput = True}
+        psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        Using p = Process.Start(psi)
+            Dim lines = p.StandardOutput.ReadToEnd().Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
+            p.WaitForExit()
+            Return lines
+        End Using
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         If Not _process.HasExited Then _process.Kill()
         _process.WaitForExit(10000)

@@ -1,0 +1,32 @@
+Imports BELREDOR.Host
+Imports Xunit
+
+''' <summary>The server manager (029) beside the running server program, and a signed-in client program's plug-in list.</summary>
+Public Class ServerManagerTests
+
+    ''' <summary>029 lists the server's plug-ins with their actions, disables one and enables it again: a signed-in user's
+    ''' information screen (the server's plug-in list, asked again) shows each change.</summary>
+    <Fact>
+    Public Sub ServerManagerDisablesAndEnablesAPlugin_ASignedInUsersListShowsIt()
+        Using server As New ServerProcess()
+            ServerProcess.CompanyUsersApart(server.Folder, "dan")
+            ' The server takes its company at start: started again, it has dan's.
+            server.Dispose()
+            server.Start()
+            Assert.Contains("Video Conference Integration: enable disable", server.RunServerManager("plugins"))
+            Assert.Contains("Output Wall: settings enable disable download", server.RunServerManager("plugins"))
+            Dim dan As New PluginHost
+            Assert.Null(dan.SignIn("127.0.0.1", 14120, "dan", "dan-pw"))
+            Try
+                Dim vc As Func(Of Boolean) = Function() dan.GetPluginInformation().Any(Function(l) l.StartsWith("Video Conference Integration (server)"))
+                Assert.True(vc())
+                Assert.Contains("Video Conference Integration: disable done", server.RunServerManager("plugins", "Video Conference Integration", "disable"))
+                Assert.False(vc())
+                Assert.Contains("Video Conference Integration: enable done", server.RunServerManager("plugins", "Video Conference Integration", "enable"))
+                Assert.True(vc())
+            Finally
+                dan.SignOff()
+            End Try
+        End Using
+    End Sub
+End Class
