@@ -52,13 +52,14 @@ Public Class ServerPluginTests
         Return Process.Start(New ProcessStartInfo(file, args) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
     End Function
 
+    ''' <summary>The server manager (029) in the server's folder downloads and sets up the Wall (its IDownloadModule) through
+    ''' the stand-ins, into MariaDB, and stamps the change for the server.</summary>
     <Fact>
-    Public Sub Wall_Download_DeploysAgainstMariaDBAndReportsProgress()
+    Public Sub ServerManager_DownloadsTheWall_DeploysAgainstMariaDB()
         Dim dir = NewFolder()
         ' The bundle's MySQL answers on 14406 (OutputServices.GetMySQLSettings' default); a private MariaDB stands there.
         Call Run("mariadb-install-db", $"--no-defaults --datadir={dir}/db --auth-root-authentication-method=normal --skip-test-db").WaitForExit()
         Dim server = Run("mariadbd", $"--no-defaults --datadir={dir}/db --socket={dir}/s.sock --port=14406 --bind-address=127.0.0.1 --user=root --skip-grant-tables --old-mode=NO_NULL_COLLATION_IDS")
-        Dim pluginRoot = Path.Combine(Path.GetDirectoryName(Application.ExecutablePath), "Plugins", "Output")
         Try
             Dim adminCs = LSDb.MySQLServerConnectionString("127.0.0.1", "14406", "", "root", "")
             Dim tries = 0
@@ -75,30 +76,27 @@ Public Class ServerPluginTests
             Dim repo = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", ".."))
             Environment.SetEnvironmentVariable("PATH", Path.Combine(repo, "stubs", "WindowsServiceControl") & ":" & Environment.GetEnvironmentVariable("PATH"))
             Environment.SetEnvironmentVariable("SC_STANDIN_DIR", Path.Combine(dir, "services"))
-            ConfigOpt.Initialize(Path.Combine(dir, "ls.cfg"))
 
-            Dim host As New TestPluginHost
-            Call New BELREDOR.Wall.WallModule().Init(host, "wall")
-            Dim statuses As New Concurrent.ConcurrentQueue(Of String)
-            Dim maxProgress As Short
-            Dim done As New Threading.ManualResetEvent(False)
-            Dim deploy As New BELREDOR.Wall.DownloadModule
-            AddHandler deploy.StatusChange, Sub(text) statuses.Enqueue(text)
-            AddHandler deploy.SetMaxProgressValue, Sub(v) maxProgress = v
-            AddHandler deploy.Completed, Sub() done.Set()
-            Using New Stubs.WallVendorDownload.VendorDownloadServer(14190)
-                deploy.Download()
-                Assert.True(done.WaitOne(60000), "the deployment did not complete")
+            Using serverProgram As New ServerProcess(), downloads As New Stubs.WallVendorDownload.VendorDownloadServer(14190)
+                serverProgram.RunServerManager("plugins")
+                ' The package addresses (this project's App.config) point 029 at the stand-in download server.
+                Dim cfg = Path.Combine(serverProgram.Folder, "BELREDOR.ServerManager.exe.config")
+                File.WriteAllText(cfg, File.ReadAllText(cfg).Replace("</configuration>", "<appSettings>" & String.Concat(System.Configuration.ConfigurationManager.AppSettings.AllKeys.Select(
+                    Function(k) $"<add key=""{k}"" value=""{System.Configuration.ConfigurationManager.AppSettings(k)}"" />")) & "</appSettings></configuration>"))
+
+                Dim lines = serverProgram.RunServerManager("plugins", "Output Wall", "download")
+
+                Assert.Equal({"Downloading Apache Files", "Downloading MySQL Files", "Downloading Output Wall Files", "Update Config File", "Starting Apache Server", "Starting MySQL Server", "Updating Configuration Files"},
+                             lines.Where(Function(s) s.StartsWith("Downloading") OrElse s.StartsWith("Starting") OrElse s.StartsWith("Updat")).Distinct().ToArray())
+                Assert.Contains("Output Wall: download done", lines)
+                Assert.True(File.Exists(Path.Combine(dir, "services", OutputServiceTypes.APACHE)))
+                Assert.Contains("'localhost:14406'", File.ReadAllText(Path.Combine(serverProgram.Folder, "Plugins", "Output", "www", "output", "application", "config", "client.db.php")))
+                ConfigOpt.Initialize(Path.Combine(serverProgram.Folder, "ls.cfg"))
+                Assert.Equal("True", ConfigOpt.GetOption("Downloaded", ""))
+                Assert.Equal("http://127.0.0.1:14126/output/wall/", ConfigOpt.GetOption("URL", ""))
+                Dim serverDb As New LSDb(LSDb.SQLiteConnectionString(Path.Combine(serverProgram.Folder, "DraleZa.db3")))
+                Assert.NotNull(serverDb.GetSettingsByBigType(serverDb.GetFirstCompanyID(), "PluginProcessDate"))
             End Using
-
-            Assert.Equal({"Downloading Apache Files", "Downloading MySQL Files", "Downloading Output Wall Files", "Update Config File", "Starting Apache Server", "Starting MySQL Server", "Updating Configuration Files"},
-                         statuses.Where(Function(s) s.StartsWith("Downloading") OrElse s.StartsWith("Starting") OrElse s.StartsWith("Updat")).Distinct().ToArray())
-            Assert.True(maxProgress > 0)
-            Assert.True(File.Exists(Path.Combine(dir, "services", OutputServiceTypes.APACHE)))
-            Assert.Contains("'localhost:14406'", File.ReadAllText(Path.Combine(pluginRoot, "www", "output", "application", "config", "client.db.php")))
-            Assert.Equal("True", ConfigOpt.GetOption("Downloaded", ""))
-            Assert.Equal("http://127.0.0.1:14126/output/wall/", ConfigOpt.GetOption("URL", ""))
-            Assert.Contains("UpdatePluginToAll wall", host.Calls)
             Using con As New MySqlConnection(LSDb.MySQLServerConnectionString("127.0.0.1", "14406", "outputwall", "root", ""))
                 con.Open()
                 Assert.Equal("127.0.0.1:14126,127.0.0.1:14126", New MySqlCommand("SELECT domain_url FROM ot_entity_accounts WHERE entity_id = 1", con).ExecuteScalar())
@@ -107,7 +105,6 @@ Public Class ServerPluginTests
             server.Kill()
             server.WaitForExit()
             Directory.Delete(dir, True)
-            If Directory.Exists(Path.GetDirectoryName(pluginRoot)) Then Directory.Delete(Path.GetDirectoryName(pluginRoot), True)
         End Try
     End Sub
 
