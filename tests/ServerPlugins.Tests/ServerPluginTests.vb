@@ -108,6 +108,55 @@ Public Class ServerPluginTests
         End Try
     End Sub
 
+    ''' <summary>029's start in the server's folder opens a plug-in's settings (its configuration class) with the server's
+    ''' host; once loaded (ready: under Mono the form shows before its Load), save plays the user who saves them.</summary>
+    Private Shared Sub Settings(serverProgram As ServerProcess, title As String, ready As Func(Of Form, Boolean), save As Action(Of Form))
+        Environment.CurrentDirectory = serverProgram.Folder
+        Dim ui As New Threading.Thread(Sub() ServerManager.Program.Main({"plugins", title, "settings"}))
+        ui.SetApartmentState(Threading.ApartmentState.STA)
+        ui.Start()
+        Dim form As Form = Nothing
+        Assert.True(Threading.SpinWait.SpinUntil(Function()
+                                                      form = Application.OpenForms.OfType(Of Configuration)().FirstOrDefault()
+                                                      Return form IsNot Nothing AndAlso form.Visible AndAlso CBool(form.Invoke(Function() ready(form)))
+                                                  End Function, 60000), title)
+        form.Invoke(Sub() save(form))
+        Assert.True(ui.Join(30000), title & " stays open")
+    End Sub
+
+    <Fact>
+    Public Sub ServerManager_OpensAndSavesTheWallsAndTheInterlinksSettings()
+        ' The Wall set up on its built-in MySQL (no restart of its services on save).
+        Using serverProgram As New ServerProcess(Sub(f)
+                                                     ConfigOpt.Initialize(Path.Combine(f, "ls.cfg"))
+                                                     ConfigOpt.SetOption("MySQLServiceType", "D")
+                                                     ConfigOpt.Store()
+                                                 End Sub)
+            ServerProcess.CompanyUser(serverProgram.Folder, "ann")
+            Settings(serverProgram, "Output Wall", Function(f) CType(f.Controls.Find("lstUsers", True).Single(), ListView).Items.Count > 0, Sub(f)
+                                                       CType(f.Controls.Find("optDeniedGroup", True).Single(), RadioButton).Checked = True
+                                                       CType(f.Controls.Find("lstUsers", True).Single(), ListView).Items.Cast(Of ListViewItem)().Single(Function(i) i.Text = "Sales").Checked = True
+                                                       CType(f.Controls.Find("btnSave", True).Single(), Button).PerformClick()
+                                                   End Sub)
+            Settings(serverProgram, "Interlink Server", Function(f) CType(f.Controls.Find("dgvUsers", True).Single(), DataGridView).DataSource IsNot Nothing, Sub(f)
+                                                            f.Controls.Find("txtRSServerIP", True).Single().Text = "127.0.0.1:14221"
+                                                            f.Controls.Find("txtRSIdentificationName", True).Single().Text = "Branch B"
+                                                            f.Controls.Find("txtRSAccessKey", True).Single().Text = "key-b"
+                                                            CType(f.Controls.Find("btnRSSave", True).Single(), Button).PerformClick()
+                                                        End Sub)
+
+            ConfigOpt.Initialize(Path.Combine(serverProgram.Folder, "ls.cfg"))
+            Dim db As New LSDb(LSDb.SQLiteConnectionString(Path.Combine(serverProgram.Folder, "DraleZa.db3")))
+            Assert.Equal("DG", ConfigOpt.GetOption("RestrictionType", ""))
+            Assert.Equal(CStr(db.GetGroup(CInt(db.GetFirstCompanyID()), "Sales").GroupID), ConfigOpt.GetOption("RestrictionGroups", ""))
+            Assert.NotNull(db.GetSettingsByBigType(db.GetFirstCompanyID(), "PluginProcessDate"))
+            Using c As New Data.SQLite.SQLiteConnection("Data Source=" & Path.Combine(serverProgram.Folder, "Plugins", "OMRS.db3"))
+                c.Open()
+                Assert.Equal("Branch B", New Data.SQLite.SQLiteCommand("SELECT identification_name FROM om_remoteserver WHERE server_ip = '127.0.0.1:14221'", c).ExecuteScalar())
+            End Using
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ClientSettingsDialog_LoadsCompanyFlagsAndSavesAChange()
         Database.SetInitializer(Of Entity.JalriVia)(New Provider.SQLiteCreateTablesIfNotExist(Of Entity.JalriVia))
