@@ -510,8 +510,10 @@ Public Class PluginHost
     ''' <summary>The plug-ins of this client and what the server's answer, asked again (its plug-ins may have changed since the
     ''' sign-in), says of each (URL, more details), for the information screen.</summary>
     Public Function GetPluginInformation() As List(Of String)
-        RequestGrants()
-        _grantsDone.WaitOne(TimeSpan.FromSeconds(15))
+        If _signedIn Then
+            RequestGrants()
+            _grantsDone.WaitOne(TimeSpan.FromSeconds(15))
+        End If
         Return Plugins.Select(Function(p) String.Format("{0}: {1} {2}", p.Name, p.Assembly?.GetName().Name, p.Assembly?.GetName().Version)).
             Concat(If(_grants?.Descendants("PluginDetails"), {}).Select(Function(d) String.Format("{0} (server): {1} {2}", d.Element("Name")?.Value, d.Element("URL")?.Value, d.Element("MoreDetails")?.Value))).ToList()
     End Function
