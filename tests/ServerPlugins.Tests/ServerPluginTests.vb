@@ -117,7 +117,11 @@ Public Class ServerPluginTests
         ui.Start()
         Dim form As Form = Nothing
         Assert.True(Threading.SpinWait.SpinUntil(Function()
-                                                      form = Application.OpenForms.OfType(Of Configuration)().FirstOrDefault()
+                                                      ' The form's UI thread may change the open forms while they are read here: read again.
+                                                      Try
+                                                          form = Application.OpenForms.OfType(Of Configuration)().FirstOrDefault()
+                                                      Catch ex As InvalidOperationException
+                                                      End Try
                                                       Return form IsNot Nothing AndAlso form.Visible AndAlso CBool(form.Invoke(Function() ready(form)))
                                                   End Function, 60000), title)
         form.Invoke(Sub() save(form))
@@ -150,7 +154,9 @@ Public Class ServerPluginTests
             Assert.Equal("DG", ConfigOpt.GetOption("RestrictionType", ""))
             Assert.Equal(CStr(db.GetGroup(CInt(db.GetFirstCompanyID()), "Sales").GroupID), ConfigOpt.GetOption("RestrictionGroups", ""))
             Assert.NotNull(db.GetSettingsByBigType(db.GetFirstCompanyID(), "PluginProcessDate"))
-            Using c As New Data.SQLite.SQLiteConnection("Data Source=" & Path.Combine(serverProgram.Folder, "Plugins", "OMRS.db3"))
+            ' 028 keeps its servers beside its DLL: in this process, the copy loaded first (another test may have loaded one).
+            Dim rs = AppDomain.CurrentDomain.GetAssemblies().First(Function(a) a.GetName().Name = "BELREDOR.RemoteServer").Location
+            Using c As New Data.SQLite.SQLiteConnection("Data Source=" & Path.Combine(Path.GetDirectoryName(rs), "OMRS.db3"))
                 c.Open()
                 Assert.Equal("Branch B", New Data.SQLite.SQLiteCommand("SELECT identification_name FROM om_remoteserver WHERE server_ip = '127.0.0.1:14221'", c).ExecuteScalar())
             End Using
