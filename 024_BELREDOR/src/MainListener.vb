@@ -121,9 +121,12 @@ Public Class MainListener
             Dim display = TryCast(BELREDOR.PluginService.PluginServices.CreateInstance(p.AssemblyPath, p.IDisplayModuleClassName), BELREDOR.Plugin.IDisplayModule)
             If display IsNot Nothing Then display.Init(ServerPluginHost.Instance, pluginID)
             If info IsNot Nothing Then
-                ' Else the entry is the plug-in's information, with the groups its settings (the Wall's) keep in ls.cfg.
-                details = If(display?.GetDetails(), New BELREDOR.Plugin.PluginDetails With {.Name = info.Title, .URL = info.URL,
-                    .RestrictionType = If(p.ConfigurationClassName Is Nothing, "", ConfigOpt.GetOption("RestrictionType", "")), .RestrctionGroups = ConfigOpt.GetOption("RestrictionGroups", "")})
+                details = If(display?.GetDetails(), New BELREDOR.Plugin.PluginDetails With {.Name = info.Title, .URL = info.URL})
+                ' The Wall's allowed groups, which its settings (WallConfig) keep in ls.cfg and WallController reads from its entry.
+                If details.Name = "Output Wall" Then
+                    details.RestrictionType = ConfigOpt.GetOption("RestrictionType", "")
+                    details.RestrctionGroups = ConfigOpt.GetOption("RestrictionGroups", "")
+                End If
                 plugins.Plugins.Add(details)
             End If
             Dim iModule = TryCast(BELREDOR.PluginService.PluginServices.CreateInstance(p.AssemblyPath, If(PluginAction.GetModule(pluginID) Is Nothing, p.IModuleClassName, Nothing)), BELREDOR.Plugin.IModule)
