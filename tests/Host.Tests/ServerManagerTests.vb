@@ -5,7 +5,7 @@ Imports Xunit
 Public Class ServerManagerTests
 
     ''' <summary>029 lists the server's plug-ins with their actions, disables one and enables it again: a signed-in user's
-    ''' information screen (the server's plug-in list, asked again) shows each change.</summary>
+    ''' information screen (the server's plug-in list, asked again) shows each change, and the Wall's allowed groups.</summary>
     <Fact>
     Public Sub ServerManagerDisablesAndEnablesAPlugin_ASignedInUsersListShowsIt()
         Using server As New ServerProcess()
@@ -20,8 +20,13 @@ Public Class ServerManagerTests
             Try
                 Dim vc As Func(Of Boolean) = Function() dan.GetPluginInformation().Any(Function(l) l.StartsWith("Video Conference Integration (server)"))
                 Assert.True(vc())
+                ' The Wall allowed to another group only, as its settings keep it in ls.cfg: the next list has it no more.
+                Dim cfg = Path.Combine(server.Folder, "ls.cfg")
+                IO.File.WriteAllText(cfg, IO.File.ReadAllText(cfg).Replace("</ConfigOpt>", "<ConfigValues Name=""RestrictionType"" Value=""GG"" /><ConfigValues Name=""RestrictionGroups"" Value=""0"" /></ConfigOpt>"))
                 Assert.Contains("Video Conference Integration: disable done", server.RunServerManager("plugins", "Video Conference Integration", "disable"))
                 Assert.False(vc())
+                Assert.DoesNotContain(dan.GetPluginInformation(), Function(l) l.StartsWith("Output Wall (server)"))
+                Assert.Contains(dan.GetPluginInformation(), Function(l) l.StartsWith("Interlink Server (server)"))
                 Assert.Contains("Video Conference Integration: enable done", server.RunServerManager("plugins", "Video Conference Integration", "enable"))
                 Assert.True(vc())
             Finally
