@@ -400,6 +400,9 @@ Public Class MailModule
                         If Not ISMAILPOPUP Then
                             PLUGIN_HOST.SetAlertIcon("Mail", True, False, False, False)
                             PLUGIN_HOST.SetSystemTrayIcon(My.Resources.om_mail)
+                        ElseIf dest = "R" Then
+                            ' Popup New Mail Window: the mail, saved as read, opens in its window.
+                            PLUGIN_HOST.ShowDetailForm(New frmMailDisplay(msgID, DBHelper.GetTableName(dt), False, False), False)
                         End If
                         PLUGIN_HOST.ShowNewMailAlert(msg.GetAttribute("messageid"))
                     End If

@@ -61,13 +61,12 @@ Partial Public Class frmMailCompose
             End If
             ' Without columns no rows can be added, so the grid is left as it is.
             If dgvUsers.ColumnCount = 0 Then Return
-            ' Names only match when their upper-cased form starts with a space and then the typed
-            ' text, so typing "ann" searches for " ANN". Names without a leading space are never
-            ' suggested.
+            ' A name matches when one of its words starts with the typed text: typing "ann" looks
+            ' for " ANN" in " " and the upper-cased name.
             Dim compval As String = " " & UCase(sval)
             ' At most 50 matches are shown, highest Rank first. Ordering happens before Take, so
             ' the 50 kept are the top-ranked ones.
-            Dim eusers = (From email As MailUser In _Emails Where (UCase(email.name)).StartsWith(compval) Select email Order By email.Rank Descending).Take(50)
+            Dim eusers = (From email As MailUser In _Emails Where (" " & UCase(email.name)).Contains(compval) Select email Order By email.Rank Descending).Take(50)
 
 #Region "Display Email addresses"
 

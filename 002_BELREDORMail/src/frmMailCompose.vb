@@ -110,7 +110,7 @@ Partial Public Class frmMailCompose
 	Friend WithEvents txtClose As System.Windows.Forms.TextBox
 	Friend WithEvents mnuRemoveMailfile As System.Windows.Forms.ContextMenuStrip
 	Friend WithEvents mnuRemoveFile As System.Windows.Forms.ToolStripMenuItem
-	Friend WithEvents txtMail As System.Windows.Forms.TextBox
+	Public WithEvents txtMail As System.Windows.Forms.TextBox
 	Friend WithEvents tbrspellcheck As System.Windows.Forms.ToolStripButton
 	Friend WithEvents NHunspellTextBoxExtender1 As NHunspellExtender.NHunspellTextBoxExtender
 	Friend WithEvents FLPanelTo As System.Windows.Forms.FlowLayoutPanel

@@ -404,7 +404,7 @@ Partial Public Class frmMailDisplay
             End If
         End If
         ' Focus goes to the document only while the browser is visible.
-        If webrMail.Visible = True Then
+        If webrMail.Visible = True AndAlso webrMail.Document IsNot Nothing Then
             webrMail.Document.Focus()
         End If
 

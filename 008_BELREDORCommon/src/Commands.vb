@@ -21,17 +21,18 @@ Public Class Commands
         MAIL_MESSAGE_TO_USER = 32
         MAIL_SERVER_SERVER = 33
         MAILREAD = 34
-        MailTo = 35
-        MESSAGE = 36
+        ' A mail to users of the sender's server (dest) and to another server: the server's routes (019 CTF) MultiUsers and AS.
+        MailTo = 13
+        MESSAGE = 1
         MT_EMAIL_GROUP = 37
         MT_EMAIL_GROUP_REMOTE = 38
         NOTIFICATION = 39
         OFFLINE_MESSAGE = 40
         OTHER_MESSAGE = 41
         POLL_SEND_USERS = 42
-        ReplyTo = 43
+        ReplyTo = 1
         SEND_LOG_MESSAGE = 44
-        SERVER_MESSAGE = 45
+        SERVER_MESSAGE = 13
         SYSTEM = 46
     End Enum
     Public Enum CAD As Integer
