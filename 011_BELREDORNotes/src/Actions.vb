@@ -99,7 +99,7 @@ Public Class Actions
                 ' so a save from the dialog writes them.
                 If fAddNote IsNot Nothing Then
                     note.Title = fAddNote.txtSubject.Text
-                    note.Description = fAddNote.webNote.Document.Body.InnerHtml
+                    note.Description = If(fAddNote.webNote.Document?.Body?.InnerHtml, note.Description)
                 End If
             End If
 

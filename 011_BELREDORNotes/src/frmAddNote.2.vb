@@ -282,7 +282,7 @@ Partial Public Class frmAddNote
                 'save for new note 
                 note = New BELREDOR.OMDB.DTO.Notes()
                 note.Title = txtSubject.FullText
-                note.Description = webNote.Document.Body.InnerHtml
+                note.Description = webNote.Document?.Body?.InnerHtml
                 note.LastModifiedDate = Now()
                 note.LastModifiedBy = UserServices.GetCurrentUser().UserId
                 note.Revision = -1
@@ -344,7 +344,7 @@ Partial Public Class frmAddNote
                 If Not String.IsNullOrEmpty(_noteMessageID) Then
                     note = NotesModule.OMDB.GetNoteByMessageID(_noteMessageID)
                     note.Title = txtSubject.FullText
-                    note.Description = webNote.Document.Body.InnerHtml
+                    note.Description = If(webNote.Document?.Body?.InnerHtml, note.Description)
                     note.LastModifiedDate = Now()
                     note.IsStickyNotes = _isSticky
                     note.IsLockedStickyNotes = _islockedSticky
@@ -371,7 +371,7 @@ Partial Public Class frmAddNote
 
 
                     If _fNotes IsNot Nothing Then
-                        _fNotes.EditNotesToGrid(txtSubject.FullText, webNote.Document.Body.InnerHtml, _noteMessageID)
+                        _fNotes.EditNotesToGrid(txtSubject.FullText, webNote.Document?.Body?.InnerHtml, _noteMessageID)
                     End If
 
                     If txtSubject.Tag <> txtSubject.FullText Then
@@ -384,9 +384,9 @@ Partial Public Class frmAddNote
             ' These tags hold the last saved subject and body. The subject check above compares
             ' against them.
             txtSubject.Tag = txtSubject.FullText
-            webNote.Tag = webNote.Document.Body.InnerHtml
+            webNote.Tag = webNote.Document?.Body?.InnerHtml
 
-            StickyHelper.UpdateStickyNotes(Key, txtSubject.FullText, webNote.Document.Body.InnerHtml, "")
+            StickyHelper.UpdateStickyNotes(Key, txtSubject.FullText, webNote.Document?.Body?.InnerHtml, "")
 
             ' The sync path follows the saved note. Shared notes (UserID 0) use the share sync
             ' with _remoteServerID, and personal notes use the normal sync.

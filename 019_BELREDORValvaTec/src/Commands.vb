@@ -128,15 +128,16 @@ Public Class Commands
         REMOTE_SCREEN_RESPONSE = ServerSwitchOver
         REMOVE_USER_CHATROOM = 1102
         REQUEST_CHAT_STATUS = 1103
-        REQUEST_SYNC_NOTES = 1104
+        ' The notes plug-in's steps, history and star (020 NotesActions.CAD, 011 NotesModule): 109, 110, 111, 145.
+        REQUEST_SYNC_NOTES = 110
         RES_SYNC_USER = 1105
         ReceiveSMSPrivateNumber = 1106
         RegisterAbsenceMessage = 1107
         RegisterDepartment = 1108
         Report = 1109
         RequestActiveVoiceCalls = 1110
-        RequestNotesHistory = 1111
-        RequestNotesSteps = 1112
+        RequestNotesHistory = 111
+        RequestNotesSteps = 109
         RequestTag = 1113
         MESSAGE = 172
         UserCalendar = 186
@@ -156,7 +157,7 @@ Public Class Commands
         SendFileComplete = 1127
         SendLeavesToAll = 1128
         ServerSwitchOver = 1129
-        SetStarNotes = 1130
+        SetStarNotes = 145
         ShutDown = 1131
         SignoutAllDevices = 1132
         SignoutOtherDevice = 1133

@@ -402,7 +402,7 @@ Public Class NotesActions
     Private Shared Function GetXmppMessage(pluginID As String, cmd As CAD, content As String, Optional [step] As SyncSteps = 0, Optional remoteServerID As Long = 0) As client.Message
         Try
             Dim m As New client.Message()
-            m.Type = client.MessageType.chat
+            m.Type = client.MessageType.Plugin
             m.Id = Func.GetUniqueAlphaNumericID()
             m.SetAttribute("mt", CInt(MESSAGE_TYPE.Others))
             m.SetAttribute("cmd", CInt(cmd))
@@ -702,7 +702,7 @@ Public Class NotesActions
     Public Shared Sub RequestNotesAsFile(mt As Short, cmd As Short, pluginID As String)
         Try
             Dim m As New client.Message()
-            m.Type = client.MessageType.chat
+            m.Type = client.MessageType.Plugin
             m.From = UserServices.GetCurrentUser().JKey
             m.SetAttribute("mt", CInt(mt))
             m.SetAttribute("cmd", CInt(cmd))
