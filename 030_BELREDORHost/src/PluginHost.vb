@@ -776,6 +776,7 @@ Public Class PluginHost
         Return GetUserList().FirstOrDefault(Function(u) u.UserId = userID)
     End Function
     Public Function GetUserByName(usern As String) As UserInfo Implements IUserHost.GetUserByName
+        If CurrentUser IsNot Nothing AndAlso String.Equals(CurrentUser.Name, usern, StringComparison.OrdinalIgnoreCase) Then Return CurrentUser
         Return GetUserList().FirstOrDefault(Function(u) String.Equals(u.Name, usern, StringComparison.OrdinalIgnoreCase) OrElse u.Key = usern)
     End Function
     Public Function GetCurrentUser() As UserInfo Implements IUserHost.GetCurrentUser

@@ -1,0 +1,106 @@
+Imports BELREDOR.CALTANIA
+Imports BELREDOR.Host
+Imports BELREDOR.Mail
+Imports Xunit
+
+''' <summary>
+''' Mail through the server program (Server.Tests' ServerProcess): two client programs (030's host with the mail
+''' plug-in) signed in as Ann and Ben, each in an AppDomain and user folder of its own (the plug-in keeps its host
+''' and stores in shared fields). Each is the other's favourite, so each is in the other's roster.
+''' </summary>
+Public Class MailServerTests
+    Implements IClassFixture(Of ServerProcess)
+
+    Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), "mailserver-" & Guid.NewGuid().ToString("N"))
+
+    Public Sub New(server As ServerProcess)
+        ' The client's data layer (012) takes this domain's EF configuration first, before the server's users are made.
+        Directory.CreateDirectory(_folder)
+        Call New BELREDOR.OMDB.OMRepository(Path.Combine(_folder, "om.db")).GetNotesCount()
+        ServerProcess.CompanyUsersApart(server.Folder, "ann", "ben")
+        Dim d = AppDomain.CreateDomain("favourites", Nothing, AppDomain.CurrentDomain.SetupInformation)
+        d.SetData("folder", server.Folder)
+        d.DoCallBack(AddressOf MakeFavourites)
+        AppDomain.Unload(d)
+    End Sub
+
+    Private Shared Sub MakeFavourites()
+        Dim db As New LSDb(LSDb.SQLiteConnectionString(Path.Combine(CStr(AppDomain.CurrentDomain.GetData("folder")), "DraleZa.db3")))
+        db.AddUserFavorite(db.GetUser("ann").UserID, db.GetUser("ben").UserID)
+        db.AddUserFavorite(db.GetUser("ben").UserID, db.GetUser("ann").UserID)
+    End Sub
+
+    ''' <summary>A client program with the mail plug-in, in the domain it is made in.</summary>
+    Public Class MailClient
+        Inherits MarshalByRefObject
+        Private _host As PluginHost
+
+        Public Sub SignIn(folder As String, name As String, other As String)
+            Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", folder)
+            _host = New PluginHost
+            ' The main window: what the server sends reaches the plug-in on its thread, as in the program.
+            _host.MainForm = New Form()
+            If _host.MainForm.Handle = IntPtr.Zero Then Throw New InvalidOperationException("no window")
+            _host.AddPlugin(New PluginHost.LoadedPlugin With {.Names = {"Mail"}, .Module = New MailModule, .Assembly = GetType(MailModule).Assembly,
+                            .ListClassName = Plugin.PluginListClassNames.MAIL, .DetailClassName = Plugin.PluginDetailClassNames.MAIL})
+            Dim err = _host.SignIn("127.0.0.1", 14120, name, name & "-pw")
+            If err IsNot Nothing Then Throw New InvalidOperationException(err)
+            If Not Threading.SpinWait.SpinUntil(Function() _host.GetUserList().Any(Function(u) u.Name = other), 30000) Then Throw New TimeoutException("no roster")
+        End Sub
+
+        ''' <summary>New mail: the start of the recipient's name typed and the suggestion taken (Enter), subject, body, Send.</summary>
+        Public Sub SendMail(toName As String, subject As String, body As String)
+            Dim frm As New frmMailCompose()
+            _host.ShowDetailForm(frm, True)
+            frm.txtMailUser2.TBox.Text = toName.Substring(0, 2)
+            GetType(frmMailCompose).GetMethod("tKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(frm, {frm.txtMailUser2})
+            frm.txtSubject.Text = subject
+            frm.txtMail.Text = body
+            GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(frm.lblSend, {EventArgs.Empty})
+        End Sub
+
+        ''' <summary>The subjects of this month's received mails, once there is one; the window's messages are handled
+        ''' meanwhile (a received mail waits in the plug-in's to-do queue for its timer).</summary>
+        Public Function InboxSubjects() As String()
+            Dim until = Date.Now.AddSeconds(30)
+            Dim subjects As String()
+            Do
+                Application.DoEvents()
+                ' The month's table is made with its first entry; until then there is no list.
+                Dim mails = BELREDOR.File.DBHelper.OMLOGDB.GetMails(BELREDOR.File.DBHelper.GetTableName(Now), "R")
+                subjects = If(mails Is Nothing, {}, mails.Select(Function(m) m.Subject).ToArray())
+                If subjects.Length > 0 OrElse Date.Now > until Then Return subjects
+                Threading.Thread.Sleep(200)
+            Loop
+        End Function
+
+        Public Sub SignOff()
+            _host.SignOff()
+        End Sub
+    End Class
+
+    Private Function Client(name As String, other As String, ByRef domain As AppDomain) As MailClient
+        domain = AppDomain.CreateDomain(name, Nothing, AppDomain.CurrentDomain.SetupInformation)
+        Dim c = CType(domain.CreateInstanceAndUnwrap(GetType(MailClient).Assembly.FullName, GetType(MailClient).FullName), MailClient)
+        c.SignIn(Path.Combine(_folder, name), name, other)
+        Return c
+    End Function
+
+    <Fact>
+    Public Sub AMailAnnSendsReachesBensInbox()
+        ' The clients' folders are set in the process's environment; the other tests' is given back at the end.
+        Dim xdg = Environment.GetEnvironmentVariable("XDG_CONFIG_HOME")
+        Dim annDomain As AppDomain = Nothing, benDomain As AppDomain = Nothing
+        Dim ann = Client("ann", "ben", annDomain), ben = Client("ben", "ann", benDomain)
+        Try
+            ann.SendMail("ben", "Budget", "Please check the budget.")
+            Assert.Equal({"Budget"}, ben.InboxSubjects())
+        Finally
+            Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", xdg)
+            ann.SignOff()
+            ben.SignOff()
+            AppDomain.Unload(annDomain)
+            AppDomain.Unload(benDomain)
+        End Try
+    End Sub
+End Class
