@@ -179,6 +179,7 @@ Public Class NotesHistory
 
 
     Private Sub AppendHtml(html As String)
+        If webNotes.Document Is Nothing Then Return
         With webNotes.Document.Body
             .InnerHtml += html
         End With

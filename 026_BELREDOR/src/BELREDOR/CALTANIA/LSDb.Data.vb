@@ -26,13 +26,38 @@ Partial Public Class LSDb
         Return Notes.CheckNotesExist(userID, messageID)
     End Function
 
+    ''' <summary>A shared note (user 0) takes the company's next shared revision and keeps its users (NotesUserList).</summary>
     Public Function AddNote(note As DTO.Notes) As Integer
-        Return Notes.AddNote(note)
+        If note.UserID = 0 Then note.Revision = Notes.GetMaxRevisionOfSharedNotes(note.CompanyID) + 1
+        AddNote = Notes.AddNote(note)
+        If note.UserID = 0 Then SaveNotesUsers(note)
     End Function
 
     Public Function UpdateNote(userID As Long, note As DTO.Notes, isRemoteServer As Boolean) As Boolean
-        Return Notes.UpdateNote(userID, note)
+        If note.UserID = 0 Then note.Revision = Notes.GetMaxRevisionOfSharedNotes(note.CompanyID) + 1
+        UpdateNote = Notes.UpdateNote(userID, note)
+        If note.UserID = 0 Then SaveNotesUsers(note)
     End Function
+
+    ''' <summary>The note's users as sent: each listed user's row is written, a row of a user no longer listed goes inactive.</summary>
+    Private Sub SaveNotesUsers(note As DTO.Notes)
+        If note.NotesUserList Is Nothing OrElse note.NoteID = 0 Then Return
+        Using db As New Entity.JalriVia(_connectionString)
+            Dim rows = db.om_notes_user.Where(Function(x) x.note_id = note.NoteID).ToList()
+            For Each r In rows
+                r.is_active = note.NotesUserList.Any(Function(u) u.UserID = r.user_id AndAlso u.IsActive)
+            Next
+            For Each u In note.NotesUserList
+                Dim r = rows.FirstOrDefault(Function(x) x.user_id = u.UserID)
+                If r Is Nothing Then
+                    db.AddToom_notes_user(New Model.om_notes_user With {.note_id = note.NoteID, .user_id = u.UserID, .role = u.Role, .is_active = u.IsActive, .is_star = u.IsStar})
+                Else
+                    r.role = u.Role
+                End If
+            Next
+            db.SaveChanges()
+        End Using
+    End Sub
 
     Public Function DeleteNoteByModule(userID As Long, moduleID As Long) As Boolean
         Return Notes.DeleteNoteByModule(userID, moduleID)
