@@ -193,8 +193,8 @@ Partial Public Class frmMailCompose
     End Sub
 
     Private Sub ChangePriority()
-        ' Priority is "H" while the button reports Selected, otherwise "L".
-        If tbrPriority.Selected = True Then
+        ' Priority is "H" while the button is checked (it checks on click), otherwise "L".
+        If tbrPriority.Checked = True Then
             _mpriority = "H"
         Else
             _mpriority = "L"
