@@ -1,4 +1,4 @@
-Imports System.Reflection
+﻿Imports System.Reflection
 Imports BELREDOR.Desk
 Imports BELREDOR.Host
 Imports DeskServer
@@ -72,6 +72,18 @@ Public Class DeskTests
     Public Sub SignInFillsTheTicketListByTabWithCounts()
         SignIn()
         Assert.Equal({"Cannot sign in", "Invoice copy"}, GridSubjects())
+        ' Each row draws the ticket it holds: its first row has ink in the list's dark text colours.
+        Using bmp As New Bitmap(Grid().Width, Grid().Height)
+            Grid().DrawToBitmap(bmp, New Rectangle(Point.Empty, bmp.Size))
+            Dim r = Grid().GetRowDisplayRectangle(0, False), ink = 0
+            For x = r.Left To r.Right - 1
+                For y = r.Top To r.Bottom - 1
+                    Dim c = bmp.GetPixel(x, y)
+                    If Math.Max(c.R, Math.Max(c.G, c.B)) < 140 Then ink += 1
+                Next
+            Next
+            Assert.True(ink > 100, "ink pixels in the first row: " & ink)
+        End Using
         Assert.Equal("Open(2)", Find(Of Label)("lblOpen").Text)
         Assert.Equal("Pending(1)", Find(Of Label)("lblPending").Text)
         Assert.Equal("Closed(1)", Find(Of Label)("lblClosed").Text)
@@ -141,10 +153,16 @@ Public Class DeskTests
         WaitFor(Function() CollectionHelper.CheckNewDeskExists(), "the new ticket tab")
         Dim page = CType(CType(CollectionHelper.GetNewDesk().Controls.Find("webTicket", True)(0), WebBrowser).ObjectForScripting, DeskScriptHelper)
         page.SendNewTicket("", "Fay", "fay@example.test", "", "op1", "Printer jam", "Paper stuck in tray 2.", "d1", "", "")
-        WaitFor(Function() _server.Store.Tickets.Any(Function(t) CStr(t("subject")) = "Printer jam"), "the ticket on the server")
+        WaitFor(Function()
+                    SyncLock _server.Store
+                        Return _server.Store.Tickets.Any(Function(t) CStr(t("subject")) = "Printer jam")
+                    End SyncLock
+                End Function, "the ticket on the server")
         Dim created = Ticket("Printer jam")
         Assert.Equal("fay@example.test", CStr(created("from")("email")))
         Assert.Equal("O", CStr(created("status")))
+        ' The server's new-ticket notice (NTN) puts it in the open list without a Refresh.
+        WaitFor(Function() GridSubjects().Contains("Printer jam"), "the new ticket in the open list")
 
         Dim search = Find(Of Control)("txtSearch")
         Dim box = CType(CType(search, Object).TBox, TextBox)
@@ -153,6 +171,19 @@ Public Class DeskTests
         Dim found = Find(Of DataGridView)("dgvFilterTicket")
         WaitFor(Function() found.Rows.Count = 1, "the search result")
         Assert.Equal("Printer jam", CType(found.Rows(0).Cells(0), BELREDOR.Common.DeskTextAndImageCell).TicketSubject)
+    End Sub
+
+    <Fact>
+    Public Sub TheHostGivesTheDeskItsTicketServerFromItsSettingsAndItsAlertsCountOnItsTab()
+        Dim settings = GetType(PluginHost).Assembly.GetType("BELREDOR.Host.My.MySettings").GetProperty("Default").GetValue(Nothing)
+        settings.GetType().GetProperty("DeskServer").SetValue(settings, "127.0.0.1:" & _server.TcpPort)
+        settings.GetType().GetProperty("DeskOptions").SetValue(settings, String.Format("0||0||http://127.0.0.1:{0}||||", _server.HttpPort))
+        DeskModule.HOST_IP = Nothing
+        Dim p As New PluginHost.LoadedPlugin With {.Names = {Plugin.PluginNames.OUTPUT_DESK}, .Module = _module}
+        _host.AddPlugin(p)
+        Assert.Equal("127.0.0.1:" & _server.TcpPort, DeskModule.HOST_IP)
+        SignIn()
+        WaitFor(Function() p.Notifications > 0, "the Desk's alert on its tab")
     End Sub
 
     <Fact>
