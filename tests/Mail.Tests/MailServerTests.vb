@@ -74,6 +74,22 @@ Public Class MailServerTests
             Loop
         End Function
 
+        ''' <summary>Popup New Mail Window in the mail settings (MailSettings.CloseMe keeps the box's state here).</summary>
+        Public Sub SetPopupNewMail()
+            BELREDOR.Mail.ModCommon.ISMAILPOPUP = True
+        End Sub
+
+        ''' <summary>The subjects of the mail windows open, once there is one (the window's messages handled meanwhile).</summary>
+        Public Function OpenMailSubjects() As String()
+            Dim until = Date.Now.AddSeconds(30)
+            Do
+                Application.DoEvents()
+                Dim subjects = Application.OpenForms.OfType(Of frmMailDisplay)().Select(Function(f) f.lblSubjd.Text).ToArray()
+                If subjects.Length > 0 OrElse Date.Now > until Then Return subjects
+                Threading.Thread.Sleep(200)
+            Loop
+        End Function
+
         Public Sub SignOff()
             _host.SignOff()
         End Sub
@@ -95,6 +111,24 @@ Public Class MailServerTests
         Try
             ann.SendMail("ben", "Budget", "Please check the budget.")
             Assert.Equal({"Budget"}, ben.InboxSubjects())
+        Finally
+            Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", xdg)
+            ann.SignOff()
+            ben.SignOff()
+            AppDomain.Unload(annDomain)
+            AppDomain.Unload(benDomain)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub WithPopupNewMailOnANewMailOpensInItsWindow()
+        Dim xdg = Environment.GetEnvironmentVariable("XDG_CONFIG_HOME")
+        Dim annDomain As AppDomain = Nothing, benDomain As AppDomain = Nothing
+        Dim ann = Client("ann", "ben", annDomain), ben = Client("ben", "ann", benDomain)
+        Try
+            ben.SetPopupNewMail()
+            ann.SendMail("ben", "Lunch", "Lunch at noon?")
+            Assert.Equal({"Lunch"}, ben.OpenMailSubjects())
         Finally
             Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", xdg)
             ann.SignOff()
