@@ -98,7 +98,7 @@ Partial Public Class frmReminder
 
 #Region "Top option"
 
-    Private Sub lblView_MouseDown(sender As Object, e As MouseEventArgs)
+    Private Sub lblView_MouseDown(sender As Object, e As MouseEventArgs) Handles lblView.MouseDown
         Try
             mnuCalendarView.Show(Me.lblView, New Point(-108, 21))
         Catch ex As Exception
@@ -106,11 +106,11 @@ Partial Public Class frmReminder
         End Try
     End Sub
 
-    Private Sub lblView_MouseHover(sender As Object, e As EventArgs)
+    Private Sub lblView_MouseHover(sender As Object, e As EventArgs) Handles lblView.MouseHover
         lblView.Image = My.Resources.dot_v_b
     End Sub
 
-    Private Sub lblView_MouseLeave(sender As Object, e As EventArgs)
+    Private Sub lblView_MouseLeave(sender As Object, e As EventArgs) Handles lblView.MouseLeave
         lblView.Image = My.Resources.dot_vertical
     End Sub
 
@@ -345,7 +345,7 @@ Partial Public Class frmReminder
         End Try
     End Sub
 
-    Private Sub pnlTopReminder_SizeChanged(sender As System.Object, e As System.EventArgs)
+    Private Sub pnlTopReminder_SizeChanged(sender As System.Object, e As System.EventArgs) Handles pnlTopReminder.SizeChanged
         SetProjectNamewidth()
     End Sub
 
@@ -392,7 +392,7 @@ Partial Public Class frmReminder
         End Try
     End Function
 
-    Private Sub mnuDuplicateEvent_Click(sender As Object, e As EventArgs)
+    Private Sub mnuDuplicateEvent_Click(sender As Object, e As EventArgs) Handles mnuDuplicateEvent.Click
         Try
             ' The copy is attached to the currently selected project or chat room.
             ReminderActions.DuplicateMeeting(_iCalendar.GetEventID, _iCalendar.GetEventType, TaskMode, TaskKey, True, "", Nothing, _iCalendar.GetRemoteServerID)
@@ -439,11 +439,11 @@ Partial Public Class frmReminder
         End Try
     End Sub
 
-    Private Sub mnuMeetingNew_Click(sender As Object, e As EventArgs)
+    Private Sub mnuMeetingNew_Click(sender As Object, e As EventArgs) Handles mnuMeetingNew.Click
         NewMeeting()
     End Sub
 
-    Private Sub mnuTaskNew_Click(sender As Object, e As EventArgs)
+    Private Sub mnuTaskNew_Click(sender As Object, e As EventArgs) Handles mnuTaskNew.Click
         Try
             PHost.SetCalendarMonthView(False)
             ReminderActions.OpenMeeting(0, ReminderType.Task, TaskMode, TaskKey, False, _iCalendar.GetSelReminderDate, Nothing, False, 0, 0, "", 0, "", False, Nothing, 0)
@@ -452,7 +452,7 @@ Partial Public Class frmReminder
         End Try
     End Sub
 
-    Private Sub mnuLeaveNew_Click(sender As Object, e As EventArgs)
+    Private Sub mnuLeaveNew_Click(sender As Object, e As EventArgs) Handles mnuLeaveNew.Click
         Try
             PHost.SetCalendarMonthView(False)
             ' Leave and time-off differ only in this last argument, 2 here and 1 for time-off.
@@ -462,7 +462,7 @@ Partial Public Class frmReminder
         End Try
     End Sub
 
-    Private Sub mnuTimeOffNew_Click(sender As Object, e As EventArgs)
+    Private Sub mnuTimeOffNew_Click(sender As Object, e As EventArgs) Handles mnuTimeOffNew.Click
         Try
             PHost.SetCalendarMonthView(False)
             ReminderActions.OpenMeeting(0, ReminderType.Leave, TaskMode, TaskKey, False, _iCalendar.GetSelReminderDate, Nothing, False, 0, 0, "", 0, "", False, Nothing, 1)

@@ -10,7 +10,7 @@ Partial Public Class frmReminder
 
 
 
-    Private Sub mnuReminderNew_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub mnuReminderNew_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles mnuReminderNew.Click
         Try
             PHost.SetCalendarMonthView(False)
             DisplayReminder(_iCalendar.GetSelReminderDate(), 0, 1, False, False, 0, "")
@@ -18,14 +18,14 @@ Partial Public Class frmReminder
             LogData(ex)
         End Try
     End Sub
-    Private Sub lblAddReminder_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
+    Private Sub lblAddReminder_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles lblAddReminder.MouseDown
 
         ' The point is relative to the label, so the menu opens 23 pixels below its top-left
         ' corner.
         mnuAddNew.Show(lblAddReminder, New Point(0, 23))
 
     End Sub
-    Private Sub mnuRefresh_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub mnuRefresh_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuRefresh.Click
         Try
 
             ' Passes 1 to the page's togglelodingimg script before the notes are requested.
@@ -127,7 +127,7 @@ Partial Public Class frmReminder
         End Try
     End Sub
 
-    Private Sub mnuFilterTask_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub mnuFilterTask_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuFilterTask.Click
         Try
             MenuEventClicked("TaskInCalendar", False)
         Catch ex As Exception
@@ -135,7 +135,7 @@ Partial Public Class frmReminder
         End Try
     End Sub
 
-    Private Sub mnuFilterMeeting_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub mnuFilterMeeting_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuFilterMeeting.Click
         Try
             MenuEventClicked("MeetingInCalendar", False)
         Catch ex As Exception
@@ -144,7 +144,7 @@ Partial Public Class frmReminder
 
     End Sub
 
-    Private Sub mnuFilterReminder_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub mnuFilterReminder_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuFilterReminder.Click
         Try
             MenuEventClicked("ReminderInCalendar", False)
         Catch ex As Exception
@@ -152,7 +152,7 @@ Partial Public Class frmReminder
         End Try
     End Sub
 
-    Private Sub mnuFilterLeave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub mnuFilterLeave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuFilterLeave.Click
         Try
             MenuEventClicked("LeaveInCalendar", False)
         Catch ex As Exception
@@ -160,7 +160,7 @@ Partial Public Class frmReminder
         End Try
     End Sub
 
-    Private Sub mnuFilterTimeOff_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub mnuFilterTimeOff_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuFilterTimeOff.Click
         Try
             MenuEventClicked("TimeOffInCalendar", False)
         Catch ex As Exception

@@ -227,7 +227,7 @@ Partial Public Class frmReminder
             LogData(ex)
         End Try
     End Sub
-    Private Sub frmReminder_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs)
+    Private Sub frmReminder_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
         Try
             ' Cleared first so that a FinishPendingLoad already queued by BeginInvoke returns
             ' without loading.

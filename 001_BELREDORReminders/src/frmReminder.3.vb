@@ -10,7 +10,7 @@ Partial Public Class frmReminder
 
     ' Custom Day View painting: gutter column shows the time caption and each minute;
     ' the lane column paints the event as a floating rounded pill.
-    Private Sub dgvReminder_CellPainting(sender As Object, e As DataGridViewCellPaintingEventArgs)
+    Private Sub dgvReminder_CellPainting(sender As Object, e As DataGridViewCellPaintingEventArgs) Handles dgvReminder.CellPainting
         Try
             ' Header cells keep the grid's default painting.
             If e.RowIndex < 0 OrElse e.ColumnIndex < 0 Then Return
@@ -397,7 +397,7 @@ Partial Public Class frmReminder
         TextRenderer.DrawText(e.Graphics, txt, lf, textRect, e.CellStyle.ForeColor, flags)
     End Sub
 
-    Private Sub dgvReminder_Scroll(sender As Object, e As ScrollEventArgs)
+    Private Sub dgvReminder_Scroll(sender As Object, e As ScrollEventArgs) Handles dgvReminder.Scroll
         Try
             If CBool(DirectCast(dgvReminder(2, CInt(Me.Tag)), ReminderTextAndImageCell).IsMeeting) = 7 Then Exit Sub
             If DirectCast(dgvReminder(2, CInt(Me.Tag)), ReminderTextAndImageCell).priority = "00" Then Exit Sub

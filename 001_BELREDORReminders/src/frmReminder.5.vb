@@ -87,7 +87,7 @@ Partial Public Class frmReminder
         End Try
     End Sub
 
-    Private Sub mnuRefreshReminder_Click(sender As Object, e As EventArgs)
+    Private Sub mnuRefreshReminder_Click(sender As Object, e As EventArgs) Handles mnuRefreshReminder.Click
         RefreshReminder()
     End Sub
 
@@ -100,7 +100,7 @@ Partial Public Class frmReminder
         End Try
     End Sub
 
-    Private Sub mnuSyncReminder_Click(sender As Object, e As EventArgs)
+    Private Sub mnuSyncReminder_Click(sender As Object, e As EventArgs) Handles mnuSyncReminder.Click
         SyncReminder()
     End Sub
 
@@ -112,7 +112,7 @@ Partial Public Class frmReminder
         End Try
     End Sub
 
-    Private Sub dgvReminder_CellMouseDoubleClick(sender As Object, e As DataGridViewCellMouseEventArgs)
+    Private Sub dgvReminder_CellMouseDoubleClick(sender As Object, e As DataGridViewCellMouseEventArgs) Handles dgvReminder.CellMouseDoubleClick
         Try
             ' Only double-clicks on column 2, the reminder text cell, open a meeting.
             If e.ColumnIndex = 2 Then
@@ -134,7 +134,7 @@ Partial Public Class frmReminder
         End Try
     End Sub
 
-    Private Sub dgvReminder_KeyDown(sender As Object, e As KeyEventArgs)
+    Private Sub dgvReminder_KeyDown(sender As Object, e As KeyEventArgs) Handles dgvReminder.KeyDown
         Try
             If e.Alt Then
                 Select Case e.KeyCode
@@ -309,7 +309,7 @@ Partial Public Class frmReminder
         End Try
     End Sub
 
-    Private Sub dgvReminder_MouseHover(sender As Object, e As EventArgs)
+    Private Sub dgvReminder_MouseHover(sender As Object, e As EventArgs) Handles dgvReminder.MouseHover, lblHideScrollbar.MouseHover
         Try
             ToggleHideScrollbarControl(False)
         Catch ex As Exception
@@ -317,7 +317,7 @@ Partial Public Class frmReminder
         End Try
     End Sub
 
-    Private Sub dgvReminder_MouseLeave(sender As Object, e As EventArgs)
+    Private Sub dgvReminder_MouseLeave(sender As Object, e As EventArgs) Handles dgvReminder.MouseLeave, lblHideScrollbar.MouseLeave
         Try
             With dgvReminder
                 Dim _pt As Point = .PointToClient(Cursor.Position)
@@ -545,23 +545,23 @@ Partial Public Class frmReminder
     End Sub
 
 #Region "Reminder"
-    Private Sub lblDeleteReminder_MouseHover(sender As Object, e As EventArgs)
+    Private Sub lblDeleteReminder_MouseHover(sender As Object, e As EventArgs) Handles lblDeleteReminder.MouseHover
         If _opacityDeleteReminder Then
             lblDeleteReminder.Image = My.Resources.delete2_blue
         End If
     End Sub
 
-    Private Sub lblDeleteReminder_MouseLeave(sender As Object, e As EventArgs)
+    Private Sub lblDeleteReminder_MouseLeave(sender As Object, e As EventArgs) Handles lblDeleteReminder.MouseLeave
         If _opacityDeleteReminder Then
             lblDeleteReminder.Image = My.Resources.delete2
         End If
     End Sub
 
-    Private Sub lblAddReminder_MouseHover(sender As Object, e As EventArgs)
+    Private Sub lblAddReminder_MouseHover(sender As Object, e As EventArgs) Handles lblAddReminder.MouseHover
         lblAddReminder.Image = My.Resources.add2_blue
     End Sub
 
-    Private Sub lblAddReminder_MouseLeave(sender As Object, e As EventArgs)
+    Private Sub lblAddReminder_MouseLeave(sender As Object, e As EventArgs) Handles lblAddReminder.MouseLeave
         lblAddReminder.Image = My.Resources.add2
     End Sub
 #End Region

@@ -293,7 +293,7 @@ Nextj:
 
     End Sub
 
-    Private Sub lblCalendarView_MouseDown(sender As Object, e As MouseEventArgs)
+    Private Sub lblCalendarView_MouseDown(sender As Object, e As MouseEventArgs) Handles lblProjectName.MouseDown
         Try
             mnuProject.Show(lblProjectName, lblProjectName.DropDownOrigin)
         Catch ex As Exception
@@ -528,7 +528,7 @@ Nextj:
             ' A missing TaskInCalendar setting defaults to True, so tasks are shown until turned
             ' off.
             Dim value As String = Me.OMDB.GetSettingsValue("TaskInCalendar", CStr(True), False)
-            mnuFilterTask.Checked = Func.CBoolean(value)
+            mnuFilterTask.Checked = Func.CStrToBoolean(value)
         Catch ex As Exception
             LogData(ex)
         End Try

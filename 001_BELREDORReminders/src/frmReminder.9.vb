@@ -300,7 +300,7 @@ Partial Public Class frmReminder
             LogData(ex)
         End Try
     End Sub
-    Private Sub mnuNewMeeting_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub mnuNewMeeting_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuNewEvent.Click
         Try
             PHost.SetCalendarMonthView(False)
             ReminderActions.OpenMeeting(0, ReminderType.Meeting, TaskMode, TaskKey, False, _iCalendar.GetSelReminderDate, Nothing, False, 0, 0, "", 0, "", False, Nothing, 0)
@@ -309,7 +309,7 @@ Partial Public Class frmReminder
         End Try
     End Sub
 
-    Private Sub mnuEditMeeting_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub mnuEditMeeting_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuOpenEvent.Click
         Try
             PHost.SetCalendarMonthView(False)
             ReminderActions.OpenMeeting(_iCalendar.GetEventID, _iCalendar.GetEventType, TaskMode, TaskKey, True, "", Nothing, False, 0, 0, "", _iCalendar.GetRemoteServerID, "", False, Nothing, 0)
@@ -318,7 +318,7 @@ Partial Public Class frmReminder
         End Try
     End Sub
 
-    Private Sub mnuDiscussEvent_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuDiscussEvent_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuDiscussEvent.Click
         Try
             Dim source As String = String.Empty
             ' Chat source codes are "mt" for meetings and "ot" for OKR. Leaves and any other type
@@ -337,7 +337,7 @@ Partial Public Class frmReminder
         End Try
     End Sub
 
-    Private Sub munDeleteMeeting_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub munDeleteMeeting_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuDeleteEvent.Click
         Try
             Dim meetingID As Long = _iCalendar.GetEventID()
             Dim remoteServerID As Long = _iCalendar.GetRemoteServerID()
@@ -620,7 +620,7 @@ Partial Public Class frmReminder
         End Try
     End Sub
 
-    Private Sub lblReminder1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub lblReminder1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lblReminder1.Click
         Try
             ' Outside day view, the week is moved to contain today before the reload.
             If Not _iCalendar.IsDayView Then

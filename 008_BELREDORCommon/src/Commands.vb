@@ -61,7 +61,7 @@ Public Class Commands
         filealreadyexists = 164
         FORWARD = 116
         GET_OTHER_USER_INFORMATION = 166
-        GetUserCalendars = 167
+        GetUserCalendars = 138 ' the other calendars (001 ReminderModule's cmd 138)
         LEAVE = 134
         LEAVE_GROUP_CHAT = 168
         LEAVE_REQUEST = 169

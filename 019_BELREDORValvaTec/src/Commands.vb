@@ -131,7 +131,7 @@ Public Class Commands
         REQUEST_SYNC_NOTES = 1104
         RES_SYNC_USER = 1105
         ReceiveSMSPrivateNumber = 1106
-        RegisterAbsenceMessage = 1107
+        RegisterAbsenceMessage = 134 ' the leave requests: the clients' cmd 134 (028 Commands.Leave, 001, 005 CommandType.Plugin)
         RegisterDepartment = 1108
         Report = 1109
         RequestActiveVoiceCalls = 1110
@@ -139,7 +139,7 @@ Public Class Commands
         RequestNotesSteps = 1112
         RequestTag = 1113
         MESSAGE = 172
-        UserCalendar = 186
+        UserCalendar = 138 ' the other calendars: the calendar client's cmd 138 (001 ReminderModule, ModPacket.CustomAppMessage)
         RequestTempGroupChats = 1114
         Request_Offline_Message = 1115
         SAVE_CHAT_MESSAGE = 1116

@@ -34,6 +34,9 @@ Partial Public Class BuiltInTask
                           Group Join u In lstUsers On t.OriginatedBy Equals u.UserID Into userGroup5 = Group
                           From u5 In userGroup5.DefaultIfEmpty
                           Select New ProjectTasks().FromProjectTask(t, u2, u3, u4, u5)).ToList
+        For Each pt In response.tasks
+            pt.followers = GetFollowers(pt.task_id, lstProjectTaskUsers, lstUsers)
+        Next
         Return response
 
     End Function

@@ -110,6 +110,13 @@ Namespace Global.BELREDOR
             Dim oldFiles As New List(Of String)
             For Each t As OTProjectTaskArgs In tasks
                 Dim old As OTProjectTaskArgs = GetProjectTask(OTDB, t.ServerTaskID, t.Source, remoteServerID)
+                ' The server keeps no reminder: a held task keeps its own (set, snoozed or dismissed here); a new meeting's
+                ' reminder is its lead time in minutes before a timed start, which it carries as percentage (MeetingScriptHelper).
+                If t.ReminderDate.Year <= 1900 AndAlso old IsNot Nothing Then
+                    t.ReminderDate = old.ReminderDate
+                ElseIf t.ReminderDate.Year <= 1900 AndAlso t.Source = "mt" AndAlso t.PercentageComplete > 0 AndAlso t.StartDate.TimeOfDay.Ticks > 0 Then
+                    t.ReminderDate = t.StartDate.AddMinutes(-t.PercentageComplete)
+                End If
                 If old IsNot Nothing Then
                     If Not String.IsNullOrEmpty(old.AttachmentFiles) AndAlso old.AttachmentFiles <> t.AttachmentFiles Then oldFiles.Add(old.AttachmentFiles)
                     OTDB.ExecuteWith("delete from om_project_task where task_id=@p0", old.TaskID)

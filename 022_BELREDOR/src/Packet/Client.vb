@@ -57,7 +57,7 @@ Namespace Packet.protocol.client
 
     ''' <summary>Values of the cmd attribute.</summary>
     Public Enum CommandType
-        Plugin
+        Plugin = 134 ' the plug-ins' requests the server routes to its leave actions (as 028's Commands.Leave)
     End Enum
 
     ''' <summary>Values of the mt attribute of data messages: a logical request is one the server answers itself (its CTF.OtherProcess).</summary>
