@@ -419,9 +419,9 @@ GET_EVENT:
                 End Select
             End If
 
-            webMeeting.Document.InvokeScript("setactionshtml", New String() {GetActionSelectBoxHtml(_reminderType, True)})
-            webMeeting.Document.InvokeScript("toggleremindercontainer", New String() {_reminderType, _serverMeetingID})
-            webMeeting.Document.InvokeScript("setactionvalue", New String() {ConvertSourceToType(_source), _remoteServerID})
+            webMeeting.Document?.InvokeScript("setactionshtml", New String() {GetActionSelectBoxHtml(_reminderType, True)})
+            webMeeting.Document?.InvokeScript("toggleremindercontainer", New String() {_reminderType, _serverMeetingID})
+            webMeeting.Document?.InvokeScript("setactionvalue", New String() {ConvertSourceToType(_source), _remoteServerID})
 
             If _serverMeetingID = 0 Then
                 ' A preset task argument is loaded once and then cleared.

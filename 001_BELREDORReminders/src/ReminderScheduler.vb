@@ -1,5 +1,5 @@
 ''' <summary>
-''' Checks once a minute for reminders and meetings that are due (ReminderActions.DoReminder).
+''' Checks once a minute for reminders and meetings that are due (ReminderActions.DoReminder, on the UI thread).
 ''' DoReminder stops it when nothing is left to remind; adding or snoozing a reminder starts it again.
 ''' </summary>
 Public Class ReminderScheduler
@@ -27,6 +27,9 @@ Public Class ReminderScheduler
 
     Private Shared Sub TimerElapsed(sender As Object, e As Timers.ElapsedEventArgs)
         Try
+            ' DoReminder opens the reminder window, so it runs on the UI thread (that of the program's first window).
+            Dim ui As Form = If(Application.OpenForms.Count > 0, Application.OpenForms(0), Nothing)
+            If ui IsNot Nothing AndAlso ui.IsHandleCreated Then ui.BeginInvoke(New MethodInvoker(AddressOf ReminderActions.DoReminder)) : Return
             ReminderActions.DoReminder()
         Catch ex As Exception
             BELREDOR.Common.Func.LogData(ex)

@@ -322,7 +322,7 @@ Nextj:
 
             ' "1" switches the script to the day layout and "0" to the weekly one. The browser is
             ' then docked at the top, 80 high, leaving the rest of the form to the grid.
-            webWeekCalendar.Document.InvokeScript("changecalendarview", New String() {"1"})
+            webWeekCalendar.Document?.InvokeScript("changecalendarview", New String() {"1"})
             webWeekCalendar.Dock = DockStyle.Top
             webWeekCalendar.Height = 80
             dgvReminder.Visible = True
@@ -345,7 +345,7 @@ Nextj:
             _calendarViewType = "W"
 
             webWeekCalendar.Dock = DockStyle.Fill
-            webWeekCalendar.Document.InvokeScript("changecalendarview", New String() {"0"})
+            webWeekCalendar.Document?.InvokeScript("changecalendarview", New String() {"0"})
 
             LoadCalendarEvents()
         Catch ex As Exception

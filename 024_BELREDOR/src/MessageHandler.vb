@@ -264,7 +264,8 @@ Public Class MessageHandler
                     If msg.SelectSingleElement("x") IsNot Nothing AndAlso msg.SelectSingleElement("x").SelectSingleElement(GetType(BELREDOR.Packet.protocol.iq.Invite)) IsNot Nothing Then
                         MUC.SendInvitation(fromUser.Jid, msg, c)
                     End If
-                Case MessageType.data, MessageType.Plugin
+                Case MessageType.data, MessageType.Plugin, MessageType.PluginRequest, MessageType.Event, MessageType.normal_message, MessageType.set
+                    ' The calendar's and the leave plug-in's requests (001, 005) name the plug-in data type in these forms.
                     ProcessData(u, c, msg)
             End Select
         Catch ex As Exception

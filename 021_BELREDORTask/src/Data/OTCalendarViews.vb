@@ -6,7 +6,7 @@ Namespace Global.BELREDOR
         Private Const LeavePending As Long = 0, LeaveCancelRequest As Long = 3
 
         ''' <summary>Events of the calendar range: the given sources, overlapping start..finish (1900 leaves a side open),
-        ''' due to remind by reminderDate when it is set; closed ones only when closed today and asked for; in a room view
+        ''' due to remind on or before reminderDate's day when it is set; closed ones only when closed today and asked for; in a room view
         ''' ("C"/"B") those of the room's users; on "M" the user's own (assignee, creator or follower).</summary>
         Public Function GetMeetingList(OTDB As OTDatabase, sources As String(), taskMode As String, taskKey As String, userID As Long,
                                        startDate As DateTime, finishDate As DateTime, reminderDate As DateTime, projectKey As String,
@@ -20,7 +20,7 @@ Namespace Global.BELREDOR
             If sources IsNot Nothing AndAlso sources.Length > 0 Then where.Append(" and t.source in ('" & String.Join("','", sources.Select(Function(s) DbCommon.ToSQL(s))) & "')")
             If finishDate.Year > 1900 Then add("substr(t.start_date,1,10)<=@v", DbCommon.ConvertDate(finishDate))
             If startDate.Year > 1900 Then add("(substr(t.finish_date,1,10)>=@v or ifnull(t.repeat,'')<>'')", DbCommon.ConvertDate(startDate))
-            If reminderDate.Year > 1900 Then add("t.reminder_date>'1900-01-01 00:00:00' and t.reminder_date<=@v", Sql(reminderDate))
+            If reminderDate.Year > 1900 Then add("t.reminder_date>'1900-01-01 00:00:00' and substr(t.reminder_date,1,10)<=@v", DbCommon.ConvertDate(reminderDate))
             If duration > 0 Then add("t.duration=@v", duration)
             add("(t.is_closed=0 or (@v=1 and substr(t.modified_date,1,10)='" & DbCommon.ConvertDate(Now) & "'))", If(needTodayClosedTasks, 1, 0))
             If (taskMode = TaskModes.PROJECT OrElse taskMode = TaskModes.BOTH_PROJECT) AndAlso roomUsers IsNot Nothing AndAlso roomUsers.Length > 0 Then
