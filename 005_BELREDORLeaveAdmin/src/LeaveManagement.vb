@@ -1526,8 +1526,8 @@ Public Class LeaveManagement
             _leaveStatus = LeaveStatus.Approved
             ' Clears the table and shows the spinner. ProcessLeaveSummaryReportFromServer fills
             ' the table and hides the spinner again.
-            webLeave.Document.InvokeScript("loadreporttable", New String() {""})
-            webLeave.Document.InvokeScript("togglewaitload", New String() {"1"})
+            webLeave.Document?.InvokeScript("loadreporttable", New String() {""})
+            webLeave.Document?.InvokeScript("togglewaitload", New String() {"1"})
             Dim leaveType As String = Me.GetLeaveType()
             LeaveActions.GetLeaveSummaryReport("SUMMARYREPORT", _startDate, _endDate, leaveType, _leaveDuration, _leaveStatus, _followerList)
             ' DoEvents runs pending window messages, so the cleared table and spinner are painted

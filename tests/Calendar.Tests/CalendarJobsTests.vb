@@ -134,13 +134,13 @@ Public Class CalendarJobsTests
 
         ' The approver's copy of it (as the sync stores it) waits in the leave page's pending list ...
         Call New OTProjectTask().AddProjectTask(ModRemind.OTDB, {New OTProjectTaskArgs With {.ServerTaskID = 71, .Source = "le", .StartDate = day, .FinishDate = day,
-            .AssigneeID = Me_, .CreatedBy = 9, .ModifiedBy = 9, .TaskStatusID = LeaveStatus.PENDING, .CreatedDate = Now, .ModifiedDate = Now,
+            .AssigneeID = Me_, .CreatedBy = 9, .ModifiedBy = 9, .TaskStatusID = 6, .PercentageComplete = LeaveStatus.PENDING, .CreatedDate = Now, .ModifiedDate = Now,
             .Followers = New List(Of OTProjectTaskUserArgs)}}.ToList(), "le", Nothing, Me_)
         Assert.Equal({71L}, New OTProjectTask().GetLeavePendingList(ModRemind.OTDB, Me_, "Ann").Select(Function(x) x.ServerTaskID))
 
         ' ... until the approver approves it there (the page's script call).
         Call New Leave.Admin.LeaveScriptHelper().UpdateLeaveStatus("71", CStr(LeaveStatus.APPROVED))
         Assert.Empty(New OTProjectTask().GetLeavePendingList(ModRemind.OTDB, Me_, "Ann"))
-        Assert.Equal(CLng(LeaveStatus.APPROVED), New OTProjectTask().GetProjectTask(ModRemind.OTDB, 71, "le").TaskStatusID)
+        Assert.Equal(CLng(LeaveStatus.APPROVED), New OTProjectTask().GetProjectTask(ModRemind.OTDB, 71, "le").PercentageComplete)
     End Sub
 End Class

@@ -1,6 +1,6 @@
 ' The calendar's and the leave plug-in's uses of the task table (callers: 001 ReminderActions, AddMeeting,
 ' CalendarMonthView, frmReminder, ReminderNotification; 005 LeaveActions, LeaveManagement). Events are tasks by
-' source: "mt" meeting, "le" leave, "" task, "ot" OutputTime task. A leave's status id is 012 DTO.LeaveStatus.
+' source: "mt" meeting, "le" leave, "" task, "ot" OutputTime task. A leave's type is its task status id, its approval state (012 DTO.LeaveStatus) its percentage.
 Namespace Global.BELREDOR
     Partial Public Class OTProjectTask
         Private Const LeavePending As Long = 0, LeaveCancelRequest As Long = 3
@@ -78,13 +78,13 @@ Namespace Global.BELREDOR
         End Sub
 
         Public Sub UpdateLeaveStatus(OTDB As OTDatabase, serverTaskID As Long, source As String, statusID As Long, userID As Long, Optional remoteServerID As Long = 0)
-            OTDB.ExecuteWith("update om_project_task set task_status_id=@p0, modified_by=@p1, modified_date=@p2 where server_task_id=@p3 and source=@p4 and remote_server_id=@p5",
+            OTDB.ExecuteWith("update om_project_task set percentage_complete=@p0, modified_by=@p1, modified_date=@p2 where server_task_id=@p3 and source=@p4 and remote_server_id=@p5",
                              statusID, userID, Sql(Now), serverTaskID, If(source, "le"), remoteServerID)
         End Sub
 
         ''' <summary>Leave requests of others waiting for this approver (pending, or asking to cancel).</summary>
         Public Function GetLeavePendingList(OTDB As OTDatabase, userID As Long, displayName As String) As List(Of OTProjectTaskArgs)
-            Return ToList(OTDB.SelectWith(TaskSelect & "where t.source='le' and t.task_status_id in (" & LeavePending & "," & LeaveCancelRequest & ") and t.assignee_id=@p0 and t.created_by<>@p0 order by t.start_date", userID))
+            Return ToList(OTDB.SelectWith(TaskSelect & "where t.source='le' and t.percentage_complete in (" & LeavePending & "," & LeaveCancelRequest & ") and t.assignee_id=@p0 and t.created_by<>@p0 order by t.start_date", userID))
         End Function
 
         ''' <summary>How many of those come from the given users (the ones the client knows).</summary>
@@ -94,7 +94,7 @@ Namespace Global.BELREDOR
 
         ''' <summary>True when another leave of the user overlaps start..finish (not counting the leave being edited).</summary>
         Public Function CheckAlreadyLeaveExists(OTDB As OTDatabase, serverTaskID As Long, userID As Long, startDate As DateTime, finishDate As DateTime, duration As Long, Optional remoteServerID As Long = 0) As Boolean
-            Return OTDB.SelectWith("select 1 from om_project_task where source='le' and server_task_id<>@p0 and created_by=@p1 and remote_server_id=@p2 and task_status_id<>2 and start_date<@p3 and finish_date>@p4",
+            Return OTDB.SelectWith("select 1 from om_project_task where source='le' and server_task_id<>@p0 and created_by=@p1 and remote_server_id=@p2 and percentage_complete<>2 and start_date<@p3 and finish_date>@p4",
                                    serverTaskID, userID, remoteServerID, Sql(finishDate), Sql(startDate)).Rows.Count > 0
         End Function
 

@@ -109,7 +109,7 @@ Public Class OTProjectTask
         Dim vals As New List(Of Object) From {userID, ConvertFullDate(syncDate)}
         vals.AddRange(rooms)
         Return Query("(t.created_by=@p0 or t.assignee_id=@p0 or t.task_id in (select task_id from om_project_task_users where user_id=@p0" &
-                     If(rooms.Length > 0, " or [key] in (" & Params(rooms.Length, 2) & ")", "") & ")) and t.modified_date > @p1 and t.source<>'le'", vals.ToArray())
+                     If(rooms.Length > 0, " or [key] in (" & Params(rooms.Length, 2) & ")", "") & ")) and t.modified_date > @p1", vals.ToArray())
     End Function
 
     Public Function GetProjectTaskListForExport(userID As Long, startDate As Date, endDate As Date, Optional sources() As String = Nothing, Optional chatrooms() As String = Nothing, Optional departmentname As String = "") As List(Of OTProjectTaskArgs)
@@ -213,7 +213,7 @@ Public Class OTProjectTask
     End Function
 
     Public Sub UpdateLeaveStatus(userID As Long, leaveID As Long, statusID As Long)
-        OTDB.Execute("update om_project_task set task_status=@p0, modified_by=@p1, modified_date=@p2 where task_id=@p3 and source='le'", CStr(statusID), userID, ConvertFullDate(Now.ToUniversalTime), leaveID)
+        OTDB.Execute("update om_project_task set task_status=@p0, percentage_complete=@p4, modified_by=@p1, modified_date=@p2 where task_id=@p3 and source='le'", CStr(statusID), userID, ConvertFullDate(Now.ToUniversalTime), leaveID, statusID)
     End Sub
 
     Public Sub UpdateLeaveStatusAndComments(userID As Long, leaveID As Long, statusID As Long, comments As String)
@@ -223,7 +223,7 @@ Public Class OTProjectTask
 #End Region
 End Class
 
-''' <summary>For a leave: Flag is its leave type (the task status id), BeneficiaryID its approver (the assignee), LeaveStatus the approval state (task_status: "1" accepted).</summary>
+''' <summary>For a leave: Flag is its leave type (the task status id), BeneficiaryID its approver (the assignee), LeaveStatus the approval state (task_status: "1" accepted; the clients read it as the percentage, as the leave was sent).</summary>
 Partial Public Class OTProjectTaskArgs
     Public Flag As Long
     Public BeneficiaryID As Long
