@@ -3,8 +3,8 @@ Imports Newtonsoft.Json
 ''' <summary>
 ''' CAD.UserCalendar: the other calendars a user shows (OutputCalendar.UserCalendarSettings, kept as JSON in
 ''' om_user_calendar). Modes as the calendar client reads them: LIST answers the stored list,
-''' ADD stores the calendar of the body (a UserCalendarDetailArgs), DELETE removes the calendar
-''' whose key is the message id; ADD and DELETE are echoed back.
+''' ADD stores the calendar of the body (a UserCalendarDetailArgs), ACTIVE its shown flag, DELETE removes the calendar
+''' whose key is the message id; ADD, ACTIVE and DELETE are echoed back.
 ''' </summary>
 Public NotInheritable Class UserCalendarActions
 
@@ -24,6 +24,12 @@ Public NotInheritable Class UserCalendarActions
                     If cal Is Nothing Then Return
                     settings.Calendars.RemoveAll(Function(x) x.Key = cal.Key)
                     settings.Calendars.Add(cal)
+                    Save(db, stored, CUser.User_Id, settings)
+                Case "ACTIVE"
+                    Dim cal As OutputCalendar.UserCalendarDetailArgs = ToClassObject(Of OutputCalendar.UserCalendarDetailArgs)(msg.Body)
+                    Dim shown = settings.Calendars.FirstOrDefault(Function(x) cal IsNot Nothing AndAlso x.Key = cal.Key)
+                    If shown Is Nothing Then Return
+                    shown.IsActive = cal.IsActive
                     Save(db, stored, CUser.User_Id, settings)
                 Case "DELETE"
                     settings.Calendars.RemoveAll(Function(x) x.Key = msg.Id)
