@@ -58,6 +58,36 @@ Public Class CalendarJobsTests
     End Function
 
     <Fact>
+    Public Sub FormsFindTheResourcesTheirDesignersRead()
+        For Each make In New Func(Of Windows.Forms.Form)() {Function() New AddMeeting(0, ModRemind.ReminderType.Meeting), Function() New ReminderNotification,
+                                                          Function() New frmReminderDisplay("Ann", "Call Bob", "10:00"), Function() New CalendarMonthView, Function() New CalendarSetting,
+                                                          Function() New frmAddReminder, Function() New Leave.Admin.LeaveManagement}
+            Using f = make()
+                Assert.NotNull(f.Icon)
+            End Using
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub CalendarListContextMenuActs()
+        _host.OpenListForm(PluginListClassNames.REMINDER)
+        Dim list = CType(_host.ActiveList.ListForm, frmReminder)
+        list.Show()
+        Try
+            ' New opens the event window; Sync asks the server for the events.
+            list.mnuNewEvent.PerformClick()
+            Assert.Single(Windows.Forms.Application.OpenForms.OfType(Of AddMeeting)())
+            list.mnuSyncReminder.PerformClick()
+            Assert.Equal("PROJECT", NextRequest("PROJECT").GetAttribute("tasktype"))
+        Finally
+            For Each f In Windows.Forms.Application.OpenForms.OfType(Of AddMeeting)().ToList()
+                f.Dispose()
+            Next
+            list.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ReminderSavedIsListedForItsDay()
         Dim day = Today.AddDays(3)
         ' What the reminder dialog saves (a new reminder: id 0).

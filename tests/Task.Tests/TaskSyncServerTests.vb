@@ -53,6 +53,33 @@ Public Class TaskSyncServerTests
             Loop
         End Function
 
+        ''' <summary>As the task list's check box ("C" completes) and approval form and icons (SubmitForApproval, Approve) do,
+        ''' once the statuses have come with a full sync (the calendar list's Sync).</summary>
+        Public Sub Act(name As String, action As String)
+            Dim db As New OTDatabase(Path.Combine(PluginHost.AppDataPath, "OT.db3"))
+            If New OTTaskStatus().GetTaskStatusList(db, "", 0).Count = 0 Then SyncServer.ThreadSyncTasks(-1)
+            Dim until = Date.Now.AddSeconds(30)
+            While New OTTaskStatus().GetTaskStatusList(db, "", 0).Count = 0 AndAlso Date.Now < until
+                Threading.Thread.Sleep(500)
+            End While
+            Dim id = CLng(db.SelectWith("select server_task_id from om_project_task where task_name=@p0", name).Rows(0)(0))
+            If action = "C" Then Actions.UpdateTaskStatus(id, "", "C", 0) Else Actions.SaveTaskSubmitApproval(id, "", 0, action, "")
+        End Sub
+
+        ''' <summary>The status code (system_defined) of the user's copy of the task, once it is the one expected (a change by
+        ''' another user is synced 30 s after its notice; the statuses come with a first full sync).</summary>
+        Public Function StatusOf(name As String, expected As String) As String
+            Dim db As New OTDatabase(Path.Combine(PluginHost.AppDataPath, "OT.db3"))
+            If New OTTaskStatus().GetTaskStatusList(db, "", 0).Count = 0 Then SyncServer.ThreadSyncTasks(-1)
+            Dim until = Date.Now.AddSeconds(60), code As String
+            Do
+                Dim rows = db.SelectWith("select s.system_defined from om_project_task t join om_task_status s on s.status_id=t.task_status_id where t.task_name=@p0", name).Rows
+                code = If(rows.Count > 0, CStr(rows(0)(0)), "")
+                If code = expected OrElse Date.Now > until Then Return code
+                Threading.Thread.Sleep(500)
+            Loop
+        End Function
+
         Public Sub SignOff()
             _host.SignOff()
         End Sub
@@ -66,12 +93,19 @@ Public Class TaskSyncServerTests
     End Function
 
     <Fact>
-    Public Sub TaskThatAnnCreatesForBenIsListedByBensClient()
+    Public Sub TaskThatAnnCreatesForBenIsCompletedAndSubmittedByHimAndApprovedByHer()
         Dim annDomain As AppDomain = Nothing, benDomain As AppDomain = Nothing, annID, benID As Long
         Dim ann = Client("ann", annDomain, annID), ben = Client("ben", benDomain, benID)
         Try
             ann.CreateTask("Quarterly report", benID)
             Assert.Equal({"Quarterly report"}, ben.MyTasks())
+            ' Ben completes it and asks for approval; Ann approves (the server's seeded statuses: C, P, C).
+            ben.Act("Quarterly report", "C")
+            Assert.Equal("C", ann.StatusOf("Quarterly report", "C"))
+            ben.Act("Quarterly report", "SubmitForApproval")
+            Assert.Equal("P", ann.StatusOf("Quarterly report", "P"))
+            ann.Act("Quarterly report", "Approve")
+            Assert.Equal("C", ben.StatusOf("Quarterly report", "C"))
         Finally
             ann.SignOff()
             ben.SignOff()

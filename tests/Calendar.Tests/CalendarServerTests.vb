@@ -1,0 +1,162 @@
+Imports BELREDOR.Host
+Imports BELREDOR.OMDB.DTO
+Imports BELREDOR.Plugin
+Imports BELREDOR.Reminders
+Imports Xunit
+
+''' <summary>
+''' The calendar (001) and leave (005) plug-ins of two client programs (030's host) signed in as Ann and Ben to the
+''' server program (Server.Tests' ServerProcess). Each client runs in an AppDomain and user folder of its own, as the
+''' plug-ins keep their host and databases in shared fields.
+''' </summary>
+Public Class CalendarServerTests
+    Implements IClassFixture(Of ServerProcess)
+
+    Private ReadOnly _folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "calsrv-" & Guid.NewGuid().ToString("N"))
+
+    Public Sub New(server As ServerProcess)
+        ServerProcess.CompanyUsersApart(server.Folder, "ann", "ben")
+    End Sub
+
+    ''' <summary>A client program with the calendar and leave plug-ins, in the domain it is made in.</summary>
+    Public Class CalendarClient
+        Inherits MarshalByRefObject
+        Private _host As PluginHost
+
+        Public Function SignIn(folder As String, name As String) As Long
+            Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", folder)
+            _host = New PluginHost
+            _host.AddPlugin(New PluginHost.LoadedPlugin With {.Names = {PluginNames.REMINDER, PluginNames.MEETING}, .Module = New ReminderModule,
+                            .Assembly = GetType(ReminderModule).Assembly, .ListClassName = PluginListClassNames.REMINDER, .DetailClassName = PluginDetailClassNames.REMINDER})
+            _host.AddPlugin(New PluginHost.LoadedPlugin With {.Names = {PluginNames.LEAVE_ADMIN}, .Module = New Leave.Admin.LeaveModule, .Assembly = GetType(Leave.Admin.LeaveModule).Assembly})
+            Dim err = _host.SignIn("127.0.0.1", 14120, name, name & "-pw")
+            If err IsNot Nothing Then Throw New InvalidOperationException(err)
+            Return _host.CurrentUser.UserId
+        End Function
+
+        ''' <summary>The save check of the event dialog: its refusal, or "" when the event may be saved.</summary>
+        Public Function Refusal(type As Short, start As Date, assignee As String) As String
+            Dim message As String = ""
+            ReminderActions.CheckEventValidity(0, type, start, start.AddHours(1), "Planning", "", "0", assignee, "", "2", message, False)
+            Return message
+        End Function
+
+        ''' <summary>What the event dialog saves for a meeting with one invitee and a reminder lead time.</summary>
+        Public Sub AddMeeting(name As String, start As Date, invitee As Long, leadMinutes As Long)
+            ReminderActions.AddEvent(New OTProjectTaskArgs With {.Source = "mt", .TaskName = name, .StartDate = start, .FinishDate = start.AddMinutes(30),
+                                     .TempFollowers = invitee & "||", .AssigneeID = _host.CurrentUser.UserId, .PercentageComplete = leadMinutes, .ReminderDate = New Date(1900, 1, 1)})
+        End Sub
+
+        ''' <summary>The reminders of today the reminder timer finds (ReminderActions.DoReminder's meeting query), once one is there.</summary>
+        Public Function DueToday() As String()
+            Return Until(Function() ReminderActions.GetMeetingsForDate("", "", _host.CurrentUser.UserId, New Date(1900, 1, 1), New Date(1900, 1, 1), Today, Nothing, False, 0).
+                                    Select(Function(r) r.Title & " " & r.ReminderTime.ToString("HH:mm")).ToArray(), Function(v) v.Length > 0)
+        End Function
+
+        ''' <summary>Leave types and one approver for the applicant, as the leave page saves them.</summary>
+        Public Sub SetLeaveApprover(approver As Long, applicant As Long)
+            Dim types As New List(Of LeaveTypeArgs) From {New LeaveTypeArgs With {.Name = "Vacation", .Color = "#ff0000"}}
+            Leave.Admin.LeaveActions.SaveLeaveTypes(types, Newtonsoft.Json.JsonConvert.SerializeObject(types))
+            Dim a As New LeaveApproverArgs With {.UserID = approver, .Users = applicant & "||"}
+            Leave.Admin.LeaveActions.SaveApprover(a, Newtonsoft.Json.JsonConvert.SerializeObject(a))
+        End Sub
+
+        ''' <summary>A day's leave as the event dialog sends it to its approver.</summary>
+        Public Sub ApplyLeave(day As Date, approver As Long)
+            ReminderActions.AddEvent(New OTProjectTaskArgs With {.Source = "le", .TaskName = "", .StartDate = day, .FinishDate = day, .AssigneeID = approver,
+                                     .TempFollowers = approver & "||", .Duration = 2, .CreatedBy = 0, .ReminderDate = New Date(1900, 1, 1)})
+        End Sub
+
+        ''' <summary>The approver's leave page: the pending leaves (once one is there) are approved; returns their ids.</summary>
+        Public Function ApprovePending() As Long()
+            Dim ids = Until(Function() New OTProjectTask().GetLeavePendingList(ModRemind.OTDB, _host.CurrentUser.UserId, "").Select(Function(l) l.ServerTaskID).ToArray(), Function(v) v.Length > 0)
+            For Each id In ids
+                Call New Leave.Admin.LeaveScriptHelper().UpdateLeaveStatus(CStr(id), CStr(LeaveStatus.APPROVED))
+            Next
+            Return ids
+        End Function
+
+        ''' <summary>The approval state of the user's own leaves, once one is approved.</summary>
+        Public Function ApprovedLeaves() As Long()
+            Return Until(Function() New OTProjectTask().GetMeetingList(ModRemind.OTDB, {"le"}, "", "", 0, New Date(1900, 1, 1), New Date(1900, 1, 1), New Date(1900, 1, 1), "", True, 0, "", Nothing).
+                                    Where(Function(l) l.PercentageComplete = LeaveStatus.APPROVED).Select(Function(l) l.ServerTaskID).ToArray(), Function(v) v.Length > 0)
+        End Function
+
+        ''' <summary>An other calendar added and shown, as its dialog and the month view's switch send them; whether the stored copy is shown.</summary>
+        Public Function ShowOtherCalendar(url As String) As Boolean
+            Dim stored = Function() New OTSettings().GetSettingValue(ModRemind.OTDB, "user_calendars")
+            ReminderActions.SaveUserCalendar("team1", "Team", url, False, "#E91E63")
+            Until(stored, Function(v) If(v, "").Contains("team1"))
+            ReminderActions.SaveActiveUserCalendar("team1", True, url)
+            Dim cal = Until(Function() ModRemind.ToClassObject(Of UserCalendarSettings)(stored()).Calendars.FirstOrDefault(Function(c) c.Key = "team1"), Function(c) c IsNot Nothing AndAlso c.IsActive)
+            Return cal IsNot Nothing AndAlso cal.IsActive
+        End Function
+
+        ''' <summary>f's value once done says it is there (within 60 s: a notice from another user is synced 30 s later).</summary>
+        Private Shared Function Until(Of T)(f As Func(Of T), done As Func(Of T, Boolean)) As T
+            Dim limit = Date.Now.AddSeconds(60)
+            Do
+                Dim v = f()
+                If done(v) OrElse Date.Now > limit Then Return v
+                Threading.Thread.Sleep(500)
+            Loop
+        End Function
+
+        Public Sub SignOff()
+            ReminderScheduler.EndTimer()
+            _host.SignOff()
+        End Sub
+    End Class
+
+    Private Function Client(name As String, ByRef domain As AppDomain, ByRef id As Long) As CalendarClient
+        domain = AppDomain.CreateDomain(name, Nothing, AppDomain.CurrentDomain.SetupInformation)
+        Dim c = CType(domain.CreateInstanceAndUnwrap(GetType(CalendarClient).Assembly.FullName, GetType(CalendarClient).FullName), CalendarClient)
+        id = c.SignIn(IO.Path.Combine(_folder, name), name)
+        Return c
+    End Function
+
+    Private Sub Both(test As Action(Of CalendarClient, Long, CalendarClient, Long))
+        Dim annDomain As AppDomain = Nothing, benDomain As AppDomain = Nothing, annID, benID As Long
+        Dim ann = Client("ann", annDomain, annID), ben = Client("ben", benDomain, benID)
+        Try
+            test(ann, annID, ben, benID)
+        Finally
+            ann.SignOff()
+            ben.SignOff()
+            AppDomain.Unload(annDomain)
+            AppDomain.Unload(benDomain)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub MeetingReachesItsInviteeAndFallsDueOnBothSides()
+        Both(Sub(ann, annID, ben, benID)
+                 Assert.NotEqual("", ann.Refusal(ModRemind.ReminderType.Meeting, Now.AddDays(-1), ""))
+                 Dim start = Now.AddMinutes(20)
+                 ann.AddMeeting("Planning", start, benID, 15)
+                 Dim due = "Planning " & start.AddMinutes(-15).ToString("HH:mm")
+                 Assert.Equal({due}, ben.DueToday())
+                 Assert.Equal({due}, ann.DueToday())
+             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub LeaveWithoutApproverIsRefusedAndTheApproverApprovesIt()
+        Both(Sub(ann, annID, ben, benID)
+                 ann.SetLeaveApprover(benID, annID)
+                 Dim day = Today.AddDays(3)
+                 Assert.NotEqual("", ann.Refusal(ModRemind.ReminderType.Leave, day, ""))
+                 ann.ApplyLeave(day, benID)
+                 Dim approved = ben.ApprovePending()
+                 Assert.Single(approved)
+                 Assert.Equal(approved, ann.ApprovedLeaves())
+             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub OtherCalendarIsKeptShownByTheServer()
+        Both(Sub(ann, annID, ben, benID)
+                 Assert.True(ann.ShowOtherCalendar("file:///tmp/team.ics"))
+             End Sub)
+    End Sub
+End Class
