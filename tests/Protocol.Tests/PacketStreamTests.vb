@@ -72,7 +72,7 @@ Public Class PacketStreamTests
         Dim m As New Message()
         m.SetAttribute("cmd", CommandType.Plugin)
         m.SetAttribute("mt", MessageType.chat)
-        Assert.Equal("0", m.GetAttribute("cmd"))
+        Assert.Equal(CInt(CommandType.Plugin).ToString(), m.GetAttribute("cmd"))
         Assert.Equal(CInt(MessageType.chat).ToString(), m.GetAttribute("mt"))
     End Sub
 End Class
