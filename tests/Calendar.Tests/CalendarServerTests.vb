@@ -1,4 +1,4 @@
-Imports BELREDOR.Host
+﻿Imports BELREDOR.Host
 Imports BELREDOR.OMDB.DTO
 Imports BELREDOR.Plugin
 Imports BELREDOR.Reminders
@@ -15,6 +15,9 @@ Public Class CalendarServerTests
     Private ReadOnly _folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "calsrv-" & Guid.NewGuid().ToString("N"))
 
     Public Sub New(server As ServerProcess)
+        ' The client's data layer (012) takes this domain's EF configuration first, before the server's users are made.
+        IO.Directory.CreateDirectory(_folder)
+        Call New BELREDOR.OMDB.OMRepository(IO.Path.Combine(_folder, "om.db")).GetNotesCount()
         ServerProcess.CompanyUsersApart(server.Folder, "ann", "ben")
     End Sub
 

@@ -112,20 +112,23 @@ Public Class ServerPluginTests
     ''' host; once loaded (ready: under Mono the form shows before its Load), save plays the user who saves them.</summary>
     Private Shared Sub Settings(serverProgram As ServerProcess, title As String, ready As Func(Of Form, Boolean), save As Action(Of Form))
         Environment.CurrentDirectory = serverProgram.Folder
-        Dim ui As New Threading.Thread(Sub() ServerManager.Program.Main({"plugins", title, "settings"}))
-        ui.SetApartmentState(Threading.ApartmentState.STA)
-        ui.Start()
-        Dim form As Form = Nothing
-        Assert.True(Threading.SpinWait.SpinUntil(Function()
-                                                      ' The form's UI thread may change the open forms while they are read here: read again.
-                                                      Try
-                                                          form = Application.OpenForms.OfType(Of Configuration)().FirstOrDefault()
-                                                      Catch ex As InvalidOperationException
-                                                      End Try
-                                                      Return form IsNot Nothing AndAlso form.Visible AndAlso CBool(form.Invoke(Function() ready(form)))
-                                                  End Function, 60000), title)
-        form.Invoke(Sub() save(form))
-        Assert.True(ui.Join(30000), title & " stays open")
+        ' 029 runs its dialog on this thread (one UI thread in the process: Mono's WinForms takes no second one); a timer on
+        ' its message loop fills and saves the dialog once it is ready, or closes it after a minute.
+        Dim saved As Boolean = False, until = Date.Now.AddSeconds(60)
+        Using t As New Timer With {.Interval = 200}
+            AddHandler t.Tick, Sub()
+                                   Dim form = Application.OpenForms.OfType(Of Configuration)().FirstOrDefault()
+                                   If form Is Nothing OrElse Not form.Visible Then Return
+                                   If ready(form) Then
+                                       t.Stop() : saved = True : save(form)
+                                   ElseIf Date.Now > until Then
+                                       t.Stop() : form.Close()
+                                   End If
+                               End Sub
+            t.Start()
+            ServerManager.Program.Main({"plugins", title, "settings"})
+        End Using
+        Assert.True(saved, title)
     End Sub
 
     <Fact>
