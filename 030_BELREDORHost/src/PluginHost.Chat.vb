@@ -39,21 +39,8 @@ Partial Public Class PluginHost
         Return frm
     End Function
 
-    ''' <summary>The users whose available presence came since sign-in (and no unavailable one after it).</summary>
-    Private ReadOnly _online As New HashSet(Of String)
-
-    Private Sub Client_OnChatPresence(sender As Object, p As Presence) Handles Client.OnPresence
-        If p.From Is Nothing OrElse p.From.Server.StartsWith("conference.") Then Return
-        SyncLock _online
-            If p.Type = PresenceType.available Then _online.Add(p.From.User) Else If p.Type = PresenceType.unavailable Then _online.Remove(p.From.User)
-        End SyncLock
-    End Sub
-
-    ''' <summary>Whether the user of the key is online: by a presence since sign-in, or by the user list's status.</summary>
+    ''' <summary>Whether the user of the key is online, by the user list's status (presence).</summary>
     Public Function IsUserOnline(key As String) As Boolean
-        SyncLock _online
-            If _online.Contains(key) Then Return True
-        End SyncLock
         Dim u = GetUserList().FirstOrDefault(Function(x) x.Key = key)
         Return u IsNot Nothing AndAlso u.UserStatus <> UserStatus.Offline
     End Function

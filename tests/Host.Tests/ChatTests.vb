@@ -1,4 +1,3 @@
-Imports System.Collections.Concurrent
 Imports System.Reflection
 Imports BELREDOR.Host
 Imports BELREDOR.Packet
@@ -51,14 +50,22 @@ Public Class ChatTests
         CType(GetType(frmChat).GetProperty(button, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(frm), Button).PerformClick()
     End Sub
 
-    ''' <summary>The name of the first file offered to the host (018's SI offer through the server).</summary>
-    Private Shared Function Offers(host As PluginHost) As BlockingCollection(Of String)
-        Dim names As New BlockingCollection(Of String)
-        AddHandler host.Client.OnIq, Sub(s, iq)
-                                         Dim si = TryCast(iq.SelectSingleElement(GetType(protocol.advanced.SI)), protocol.advanced.SI)
-                                         If si IsNot Nothing AndAlso si.File IsNot Nothing Then names.Add(si.File.Name)
-                                     End Sub
-        Return names
+    ''' <summary>The text of the file offer a host shows (its prompt, which the timer declines: 018's transfer is one per
+    ''' process, so no bytes are taken here).</summary>
+    Private Shared Function OfferShown() As String
+        Dim text As String = Nothing
+        Using t As New Timer With {.Interval = 200}
+            AddHandler t.Tick, Sub()
+                                   For Each f In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.GetType().Name.Contains("MessageBox")).ToArray()
+                                       text = f.GetType().GetFields(BindingFlags.NonPublic Or BindingFlags.Instance).Where(Function(x) x.FieldType Is GetType(String)).
+                                           Select(Function(x) CStr(x.GetValue(f))).FirstOrDefault(Function(v) v IsNot Nothing AndAlso v.Contains("sends you"))
+                                       f.DialogResult = DialogResult.Cancel
+                                   Next
+                               End Sub
+            t.Start()
+            WaitFor(Function() text IsNot Nothing, 30000)
+        End Using
+        Return text
     End Function
 
     <Fact>
@@ -85,11 +92,10 @@ Public Class ChatTests
 
     <Fact>
     Public Sub AMessageToASignedOutUserOpensHerWindowAtHerNextSignIn()
-        Dim cid = SignIn("cid")
-        Dim cidKey = cid.CurrentUser.Key
-        cid.SignOff()
-        _hosts.Remove(cid)
         Dim ann = SignIn("ann")
+        Assert.True(WaitFor(Function() ann.GetUserList().Any(Function(u) u.DisplayName = "cid")), "cid is not listed")
+        Dim cidKey = ann.GetUserList().Single(Function(u) u.DisplayName = "cid").Key
+        Assert.False(ann.IsUserOnline(cidKey))
         ann.ChatWindow(cidKey).SetMessage("while you were out", True)
         ' The server keeps it (its log role writes it to the database) before she comes back.
         Threading.Thread.Sleep(3000)
@@ -99,24 +105,20 @@ Public Class ChatTests
         Assert.EndsWith(": while you were out", Chat(ann.CurrentUser.Key).Lines(0))
     End Sub
 
-    ''' <summary>018's transfer is one per process: ben signs in first, so the one made last is ann's.</summary>
+    ''' <summary>018's transfer is one per process: ben signs in first, so the one made last is ann's; ben is shown the offer.</summary>
     <Fact>
     Public Sub AFileFromTheChatIsOfferedToTheUser()
         Dim ben = SignIn("ben"), ann = SignIn("ann")
-        Dim offered = Offers(ben)
         Dim path = IO.Path.Combine(IO.Path.GetTempPath(), "chat-" & Guid.NewGuid().ToString("N") & ".txt")
         IO.File.WriteAllText(path, "report")
         ann.ChatWindow(ben.CurrentUser.Key).SendFile(path)
-        Dim name As String = Nothing
-        Assert.True(offered.TryTake(name, 30000), "no offer reached ben")
-        Assert.Equal(IO.Path.GetFileName(path), name)
+        Assert.Contains("sends you " & IO.Path.GetFileName(path), OfferShown())
     End Sub
 
     ''' <summary>The chat's snip: a dragged region opens 015's editor with the chat's key; its Send offers the image.</summary>
     <Fact>
     Public Sub ASnipFromTheChatIsOfferedToTheUserAsAnImage()
         Dim ben = SignIn("ben"), ann = SignIn("ann")
-        Dim offered = Offers(ben)
         Dim annChat = ann.ChatWindow(ben.CurrentUser.Key)
         Using t As New Timer With {.Interval = 300}
             AddHandler t.Tick, Sub()
@@ -133,8 +135,6 @@ Public Class ChatTests
         Dim editor = Application.OpenForms.OfType(Of Snip.ImageEditor)().Single()
         Dim send = editor.Controls.Find("lblSend", True)(0)
         GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(send, {EventArgs.Empty})
-        Dim name As String = Nothing
-        Assert.True(offered.TryTake(name, 30000), "no offer reached ben: " & String.Join("/", annChat.Lines))
-        Assert.EndsWith(".png", name)
+        Assert.Matches("sends you .*\.png", OfferShown())
     End Sub
 End Class
