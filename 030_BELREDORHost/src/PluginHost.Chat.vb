@@ -48,8 +48,13 @@ Partial Public Class PluginHost
     ''' <summary>A room message goes to the room, a user's as a chat; for a user not known to be online also as the
     ''' offline kind (mt 17), which the server keeps and hands over at that user's next sign-in.</summary>
     Public Sub SendChat(frm As frmChat, msg As String)
-        SendElement(New Message(frm.To, If(frm.IsGroupChat, MessageType.groupchat, MessageType.chat), msg))
-        If frm.IsGroupChat OrElse IsUserOnline(frm.Key) Then Return
+        If frm.IsGroupChat Then
+            ' Sent to the room under this user's name, which the room gives as the sender.
+            SendElement(New Message(New Jid(frm.To.User, frm.To.Server, CurrentUser.DisplayName), MessageType.groupchat, msg))
+            Return
+        End If
+        SendElement(New Message(frm.To, MessageType.chat, msg))
+        If IsUserOnline(frm.Key) Then Return
         Dim m As New Message With {.Type = MessageType.data, .From = CurrentUser.JKey, .To = frm.To, .Body = msg}
         m.SetAttribute("mt", CInt(CTF.Process_OfflineMessage))
         SendElement(m)

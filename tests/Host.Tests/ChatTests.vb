@@ -105,6 +105,25 @@ Public Class ChatTests
         Assert.EndsWith(": while you were out", Chat(ann.CurrentUser.Key).Lines(0))
     End Sub
 
+    ''' <summary>A plug-in's group chat (OpenGroupchatForm): the server puts the users in the room (cmd 1009), whose
+    ''' window opens at each, and a line reaches the others under its sender's name.</summary>
+    <Fact>
+    Public Sub AGroupChatAPluginOpensReachesItsUsers()
+        Dim ann = SignIn("ann"), ben = SignIn("ben")
+        Dim key = ann.CurrentUser.JKey.Server & "_task1"
+        ann.OpenGroupchatForm("Task", key, "Task 1", "", ben.CurrentUser.Key)
+        Dim annRoom = ann.FindGroupChat(key)
+        Assert.True(WaitFor(Function() ben.FindGroupChat(key) IsNot Nothing AndAlso ben.FindGroupChat(key) IsNot annRoom), "no room at ben")
+        annRoom.SetMessage("hello team", True)
+        Dim benRoom = ben.FindGroupChat(key)
+        Assert.True(WaitFor(Function() benRoom.Lines.Length = 1), "the line did not reach ben")
+        Assert.Equal("ann: hello team", benRoom.Lines(0))
+        ' The room hands ann her own line back; it is shown once.
+        Threading.Thread.Sleep(1000)
+        Application.DoEvents()
+        Assert.Equal({"ann: hello team"}, annRoom.Lines)
+    End Sub
+
     ''' <summary>018's transfer is one per process: ben signs in first, so the one made last is ann's; ben is shown the offer.</summary>
     <Fact>
     Public Sub AFileFromTheChatIsOfferedToTheUser()
