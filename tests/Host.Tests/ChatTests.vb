@@ -77,11 +77,10 @@ Public Class ChatTests
         ' An empty message is not sent.
         annChat.SetMessage("  ", True)
         annChat.SetMessage("hello ben", True)
-        Assert.True(WaitFor(Function() Chat(ann.CurrentUser.Key) IsNot Nothing), "ben's window did not open")
-        Dim benChat = Chat(ann.CurrentUser.Key)
         annChat.SetMessage("second line", True)
         Assert.Equal(2, annChat.Lines.Length)
-        Assert.True(WaitFor(Function() benChat.Lines.Length = 2), "ben's window did not show both lines")
+        Assert.True(WaitFor(Function() Chat(ann.CurrentUser.Key) IsNot Nothing AndAlso Chat(ann.CurrentUser.Key).Lines.Length = 2), "ben's window did not show both lines")
+        Dim benChat = Chat(ann.CurrentUser.Key)
         Assert.EndsWith(": hello ben", benChat.Lines(0))
         Assert.EndsWith(": second line", benChat.Lines(1))
 
