@@ -132,7 +132,8 @@ Public Class ChatService
                      "previousmsg", New JArray(c.Messages.Select(Function(m, i) New JObject From {{"_id", i.ToString()}, {"type", m("from")}, {"oid", c.OperatorId},
                                                                                                {"msg", m("msg")}, {"time", m("time")}, {"name", m("name")}})))
             Case "GP" : If c IsNot Nothing Then Send(a, "SP", "chatsession_id", c.Id, "msg", New JArray(New JObject From {{"url", c.Page}}))
-            Case "OC" : If c IsNot Nothing Then AddMessage(c, "O", a.Name, Str(r, "msg"))
+            Case "OC"   ' an agent's line: kept in the chat and shown on the console, where the visitor writes
+                If c IsNot Nothing Then AddMessage(c, "O", a.Name, Str(r, "msg")) : Console.WriteLine("{0} to {1}: {2}", a.Name, c.Visitor, Str(r, "msg"))
             Case "RC" : If c IsNot Nothing Then c.Closed = True
             Case "OPC"   ' agent to agent: to the other agent, as from this one
                 Dim other = FindAgent(Str(r, "chatsession_id"))
