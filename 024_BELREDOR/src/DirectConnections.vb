@@ -16,6 +16,13 @@ Public Class DirectCSConnection
         End Get
     End Property
 
+    ''' <summary>No socket: connected while the contact role's login holds (a sign-out then reaches it).</summary>
+    Public Overrides ReadOnly Property isConnected As Boolean
+        Get
+            Return gCSCONNECTED
+        End Get
+    End Property
+
     Public Overrides Function Connect() As Boolean
         RaiseContactServerStatusChange(ConnectionStatus.CONNECTING, "")
         CSActions.ProcessAnonymousData(Nothing, Func.StringToBytes(Convert.ToChar(49) & LSConfigure.ListenApplicationServerPort & "^" & gASKEY))

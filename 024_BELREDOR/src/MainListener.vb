@@ -44,6 +44,8 @@ Public Class MainListener
             For Each folder In {gOFFLINEPATH, gPROFILEPATH, gCLIENTUPDATEPATH, gPLUGINPATH, gDRIVEPATH, gCOMMON_APPLICATION_DATA}
                 IO.Directory.CreateDirectory(folder)
             Next
+            ' The delayed status and last-login lines a stop left in Temp/ are stored before it is emptied.
+            DbDelayExecution.TimerElapsed()
             RecreateTempDir()
 
             gCertificateName = ConfigOpt.GetOption("Certificate", "")

@@ -118,6 +118,12 @@ Public Class PluginHost
     ''' report: the failed connection's socket error or the server's SASL failure.
     ''' </summary>
     Public Function SignIn(server As String, port As Integer, userName As String, password As String) As String
+        ' A refused attempt's connection is still open: it ends first, so its late Disconnected is not this attempt's status.
+        If Client.XmppConnectionState <> ConnectionState.Disconnected AndAlso Client.XmppConnectionState <> ConnectionState.ConnectionFailed Then
+            _signInDone.Reset()
+            Client.CloseConnection()
+            _signInDone.WaitOne(TimeSpan.FromSeconds(5))
+        End If
         _signInError = Nothing
         _signInDone.Reset()
         Client.ServerIPs = server & ":" & port

@@ -103,11 +103,14 @@ Public Class HostTests
     End Sub
 
     <Fact>
-    Public Sub AWrongPasswordEndsTheSignInWithTheServersFailure()
+    Public Sub AWrongPasswordEndsTheSignInWithTheServersFailureAndARetrySignsIn()
         Dim signIn = _server.StartSignIn(_host, "wrong")
         _server.Send("<failure xmlns=""urn:ietf:params:xml:ns:xmpp-sasl""><not-authorized/></failure>")
         Assert.Equal("not_authorized", SignInResult(signIn))
         Assert.False(_module.SignedIn)
+        ' The refused attempt's connection ends with the retry: its Disconnected is not the retry's status.
+        _server.SignIn(_host)
+        Assert.True(_module.SignedIn)
     End Sub
 
     <Fact>

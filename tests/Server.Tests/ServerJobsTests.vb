@@ -68,13 +68,24 @@ Public Class ServerJobsTests
 
     ''' <summary>
     ''' No licence key (ls.cfg names none): MainListener.CheckVersionLicense sets gIsExpired, so CompanyCollection.Add
-    ''' gives the company the 3 default users and refuses the sign-in of a fourth.
+    ''' gives the company the 3 default users and refuses the sign-in of a fourth, until one signs out (the sign-out
+    ''' reaches the contact role, which frees the slot).
     ''' </summary>
     <Fact>
-    Public Sub WithoutAKeyAFourthUserOfACompanyIsRefused()
+    Public Sub WithoutAKeyAFourthUserOfACompanyIsRefusedUntilOneSignsOut()
         Dim clients = {"hal", "ida", "jon"}.Select(Function(n) SignIn(n, "Tiny")).ToList()
         Dim refused = Assert.Throws(Of Xunit.Sdk.NullException)(Sub() SignIn("kim", "Tiny"))
         Assert.Contains("failure", refused.Message)
-        clients.ForEach(Sub(c) c.Close())
+        clients(0).Close()
+        ' The slot is free once the server has handled the sign-out.
+        Dim kim As XMPPClient = Nothing
+        Dim until = Date.Now.AddSeconds(20)
+        Do
+            Threading.Thread.Sleep(500)
+            Record.Exception(Sub() kim = SignIn("kim", "Tiny"))
+        Loop While kim Is Nothing AndAlso Date.Now < until
+        Assert.NotNull(kim)
+        kim.Close()
+        clients.Skip(1).ToList().ForEach(Sub(c) c.Close())
     End Sub
 End Class

@@ -52,31 +52,4 @@ Public Class ServerRunTests
     Friend Function CompanyUserID(name As String) As Long
         Return New LSDb(LSDb.SQLiteConnectionString(Path.Combine(_server.Folder, "DraleZa.db3"))).GetUser(name).UserID
     End Function
-
-    Private Shared Function UserID(key As String) As Long
-        Return CLng(key.Split("@"c)(0))
-    End Function
-
-    <Fact>
-    Public Sub ACompanyUserSignsIn()
-        Dim client = SignIn(CompanyUser("ann"), "ann-pw")
-        Assert.True(client.Authenticated)
-        Assert.Equal(CompanyUserID("ann"), UserID(client.UserKey))
-        client.Close()
-    End Sub
-
-    <Fact>
-    Public Sub TwoUsersExchangeAChatMessage()
-        Dim inbox As New BlockingCollection(Of BELREDOR.Packet.protocol.client.Message)
-        Dim bob = SignIn(CompanyUser("bob"), "bob-pw", inbox)
-        Dim sender = SignIn(CompanyUser("cid"), "cid-pw")
-        sender.Send(New BELREDOR.Packet.protocol.client.Message With {.Type = BELREDOR.Packet.protocol.client.MessageType.chat, .To = New Jid(bob.UserKey), .Body = "hello bob"})
-        Dim m As BELREDOR.Packet.protocol.client.Message = Nothing
-        Do
-            Assert.True(inbox.TryTake(m, 30000), "bob received nothing")
-        Loop Until m.Body = "hello bob"
-        Assert.Equal(sender.UserKey, m.From.Bare)
-        sender.Close()
-        bob.Close()
-    End Sub
 End Class

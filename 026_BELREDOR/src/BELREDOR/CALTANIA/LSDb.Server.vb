@@ -11,6 +11,7 @@ Partial Public Class LSDb
 
     Public Sub New(connectionString As String)
         _connectionString = connectionString
+        _adPrincipalContext = New ADPrincipalContextWithoutLogin()
     End Sub
 
 #Region "Connection"

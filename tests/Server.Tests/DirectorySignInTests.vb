@@ -1,0 +1,86 @@
+Imports System.Collections.Concurrent
+Imports System.Diagnostics
+Imports BELREDOR.Packet
+Imports BELREDOR.CALTANIA
+Imports Xunit
+
+''' <summary>The directory the server's sign-in asks (the shipped ls.cfg's LDAPHOSTNAME, 127.0.0.1:3890): slapd as
+''' the README starts it, through stubs/Directory/directory.sh on a folder of its own, with the users of users.ldif.</summary>
+Public Class DirectoryProcess
+    Implements IDisposable
+
+    Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), "directory-" & Guid.NewGuid().ToString("N"))
+
+    Public Sub New()
+        Dim script = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "Directory", "directory.sh"))
+        Using p = Process.Start(New ProcessStartInfo("bash", String.Format("""{0}"" ""{1}"" 3890", script, _folder)) With {.UseShellExecute = False})
+            p.WaitForExit()
+            Assert.Equal(0, p.ExitCode)
+        End Using
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Process.GetProcessById(CInt(IO.File.ReadAllText(Path.Combine(_folder, "slapd.pid")).Trim())).Kill()
+    End Sub
+End Class
+
+''' <summary>Company users through the code's own directory sign-in (026 GetValidateUser, ValidateActiveDirectory), each
+''' test on a server of its own.</summary>
+Public Class DirectorySignInTests
+    Implements IClassFixture(Of DirectoryProcess)
+
+    Public Sub New(directory As DirectoryProcess)
+    End Sub
+
+    Private Shared Function Db(server As ServerProcess) As LSDb
+        Return New LSDb(LSDb.SQLiteConnectionString(Path.Combine(server.Folder, "DraleZa.db3")))
+    End Function
+
+    <Fact>
+    Public Sub AFirstTimeDirectoryUserSignsInAndIsMadeFromItsEntry()
+        Using server As New ServerProcess()
+            ' The directory refuses a wrong password and finds no unknown name: neither makes a user.
+            Assert.Throws(Of Xunit.Sdk.NullException)(Sub() ServerRunTests.SignIn("eva", "wrong"))
+            Assert.Throws(Of Xunit.Sdk.NullException)(Sub() ServerRunTests.SignIn("zed", "zed-secret"))
+            Assert.Null(Db(server).GetUser("eva"))
+            Dim client = ServerRunTests.SignIn("eva", "eva-secret")
+            Dim eva = Db(server).GetUser("eva")
+            Assert.Equal(eva.UserID & "@", client.UserKey.Substring(0, client.UserKey.IndexOf("@") + 1))
+            Assert.Equal({"Eva Evans", "eva@belredor.test", "+1 555 0105", "Accountant", "Finance"}, {eva.DisplayName, eva.Email, eva.MobilePhone, eva.Notes, eva.GroupName})
+            Assert.True(eva.IsActiveDirectoryUser)
+            client.Close()
+        End Using
+    End Sub
+
+    ''' <summary>Sign-in times wait in Temp/LastLoggedIn.dat for the delayed-write timer; a restart stores them.</summary>
+    <Fact>
+    Public Sub AfterARestartEachUsersLastSignInIsStored()
+        Using server As New ServerProcess()
+            For Each name In {"ann", "ben"}
+                ServerRunTests.SignIn(name, name & "-secret").Close()
+            Next
+            server.Dispose()
+            server.Start()
+            For Each name In {"ann", "ben"}
+                Assert.True(Db(server).GetUser(name).LastLoggedIn > Date.Today, name & " has no last sign-in")
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TwoUsersExchangeAChatMessage()
+        Using server As New ServerProcess()
+            Dim inbox As New BlockingCollection(Of BELREDOR.Packet.protocol.client.Message)
+            Dim ben = ServerRunTests.SignIn("ben", "ben-secret", inbox)
+            Dim sender = ServerRunTests.SignIn("cat", "cat-secret")
+            sender.Send(New BELREDOR.Packet.protocol.client.Message With {.Type = BELREDOR.Packet.protocol.client.MessageType.chat, .To = New Jid(ben.UserKey), .Body = "hello ben"})
+            Dim m As BELREDOR.Packet.protocol.client.Message = Nothing
+            Do
+                Assert.True(inbox.TryTake(m, 30000), "ben received nothing")
+            Loop Until m.Body = "hello ben"
+            Assert.Equal(sender.UserKey, m.From.Bare)
+            sender.Close()
+            ben.Close()
+        End Using
+    End Sub
+End Class
