@@ -60,11 +60,15 @@ Public Class MainListener
             LSConfigure.ListenWebAPIServerPort = CLng(ConfigOpt.GetOption("ListenWebAPIServerPort", "14126"))
             LSConfigure.ListenLogServerPort = CLng(ConfigOpt.GetOption("ListenLogServerPort", "14128"))
             LSConfigure.ListenUDPServerPort = CInt(ConfigOpt.GetOption("ListenUDPServerPort", "14129"))
+            LSConfigure.ListenNotificationServerPort = CLng(ConfigOpt.GetOption("ListenNotificationServerPort", "14130"))
 
             ' The flags the login gate (CompanyCollection.Add) and the daily timer read.
             CheckVersionLicense()
 
             LoadPlugins(gPLUGINPATH)
+            ' The drive keeps its files in the folder its plug-in's settings (drive.cfg) name, if any: its details' URL.
+            Dim drive = PluginAction.GetPluginDetails(PluginAction.GetPluginID("BELREDOR.Drive.Server"))
+            If drive IsNot Nothing AndAlso Not String.IsNullOrEmpty(drive.URL) Then gDRIVEPATH = drive.URL
             Plugin.Init()
 
             ' The chat-log store (one file a month unless daily), the companies' log paths and the IP ranges.
@@ -81,7 +85,7 @@ Public Class MainListener
             PushUserCollection.Init()
             ThirdUserServerCollection.Init()
             ToDoTask.Init()
-            _listeners = New List(Of IListener) From {New CSListener(), New SSListener(), New ASListener(), New UDPListener(), New WebListener(), New WebAPIListener()}
+            _listeners = New List(Of IListener) From {New CSListener(), New SSListener(), New ASListener(), New UDPListener(), New WebListener(), New WebAPIListener(), New NSListener()}
             For Each l In _listeners
                 l.Init()
             Next
