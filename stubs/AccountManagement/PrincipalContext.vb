@@ -1,6 +1,7 @@
 ' Stand-in for System.DirectoryServices.AccountManagement.PrincipalContext and its enums (Windows only; Mono does
 ' not ship it): a context is the directory's container at host[:port] (LDAP), searched and bound over Mono's
-' System.DirectoryServices; without a container it is the directory's first naming context (its root DSE).
+' System.DirectoryServices; without a container it is the directory's first naming context (its root DSE). No
+' connection is closed from here (see Dispose).
 Imports System.DirectoryServices
 
 Namespace System.DirectoryServices.AccountManagement
@@ -48,9 +49,8 @@ Namespace System.DirectoryServices.AccountManagement
 
         Public Sub New(contextType As ContextType, name As String, container As String, userName As String, password As String)
             If String.IsNullOrEmpty(container) Then
-                Using dse As New DirectoryEntry("LDAP://" & name, userName, password, AuthenticationTypes.None)
-                    container = CStr(New DirectorySearcher(dse, "(objectClass=*)", {"namingContexts"}, SearchScope.Base).FindOne().Properties("namingContexts")(0))
-                End Using
+                Dim dse As New DirectoryEntry("LDAP://" & name, userName, password, AuthenticationTypes.None)
+                container = CStr(New DirectorySearcher(dse, "(objectClass=*)", {"namingContexts"}, SearchScope.Base).FindOne().Properties("namingContexts")(0))
             End If
             Root = New DirectoryEntry("LDAP://" & name & "/" & container, userName, password, AuthenticationTypes.None)
         End Sub
@@ -62,17 +62,17 @@ Namespace System.DirectoryServices.AccountManagement
             If user Is Nothing OrElse String.IsNullOrEmpty(password) Then Return False
             Dim path = CType(user.GetUnderlyingObject(), DirectoryEntry).Path
             Try
-                Using bound As New DirectoryEntry(path, path.Substring(path.IndexOf("/"c, 8) + 1), password, AuthenticationTypes.None)
-                    bound.RefreshCache()
-                End Using
+                Dim bound As New DirectoryEntry(path, path.Substring(path.IndexOf("/"c, 8) + 1), password, AuthenticationTypes.None)
+                bound.RefreshCache()
                 Return True
             Catch ex As Exception
                 Return False
             End Try
         End Function
 
+        ''' <summary>Leaves the connections open: Mono's LDAP client (Novell) ends one by aborting its reader, a thread-pool
+        ''' thread, which Mono 6.8 at times fails with SIGABRT; the directory closes idle connections itself.</summary>
         Public Sub Dispose() Implements IDisposable.Dispose
-            Root.Dispose()
         End Sub
     End Class
 End Namespace

@@ -17,6 +17,8 @@ attributetype ( 1.2.840.113556.1.2.141 NAME 'department' EQUALITY caseIgnoreMatc
 modulepath /usr/lib/ldap
 moduleload back_mdb
 pidfile $dir/slapd.pid
+# Idle connections are closed by the directory (the server's LDAP client leaves them open).
+idletimeout 5
 database mdb
 suffix "dc=belredor,dc=test"
 rootdn "cn=admin,dc=belredor,dc=test"
