@@ -516,8 +516,13 @@ Public Class PluginHost
     Public Sub ShowPluginInformation() Implements Plugin.IPluginHost.ShowPluginInformation
         RaiseEvent ScreenShown(Plugin.PluginNames.INFORMATION)
     End Sub
-    ''' <summary>The plug-ins of this client and what the server's answer says of each (URL, more details), for the information screen.</summary>
+    ''' <summary>The plug-ins of this client and what the server's answer, asked again (its plug-ins may have changed since the
+    ''' sign-in), says of each (URL, more details), for the information screen.</summary>
     Public Function GetPluginInformation() As List(Of String)
+        If _signedIn Then
+            RequestGrants()
+            _grantsDone.WaitOne(TimeSpan.FromSeconds(15))
+        End If
         Return Plugins.Select(Function(p) String.Format("{0}: {1} {2}", p.Name, p.Assembly?.GetName().Name, p.Assembly?.GetName().Version)).
             Concat(If(_grants?.Descendants("PluginDetails"), {}).Select(Function(d) String.Format("{0} (server): {1} {2}", d.Element("Name")?.Value, d.Element("URL")?.Value, d.Element("MoreDetails")?.Value))).ToList()
     End Function
@@ -935,6 +940,7 @@ Public Class PluginHost
         Return GetUserList().FirstOrDefault(Function(u) u.UserId = userID)
     End Function
     Public Function GetUserByName(usern As String) As UserInfo Implements IUserHost.GetUserByName
+        If CurrentUser IsNot Nothing AndAlso String.Equals(CurrentUser.Name, usern, StringComparison.OrdinalIgnoreCase) Then Return CurrentUser
         Return GetUserList().FirstOrDefault(Function(u) String.Equals(u.Name, usern, StringComparison.OrdinalIgnoreCase) OrElse u.Key = usern)
     End Function
     Public Function GetCurrentUser() As UserInfo Implements IUserHost.GetCurrentUser
