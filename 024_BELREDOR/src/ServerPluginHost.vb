@@ -12,6 +12,17 @@ Public Class ServerPluginHost
 
     Public Shared ReadOnly Instance As New ServerPluginHost
 
+    ''' <summary>
+    ''' The host for the server manager (029), which runs a plug-in's own classes beside the running server: the server's
+    ''' database and company, and its address and notification port as ls.cfg names them (as MainListener.Start).
+    ''' </summary>
+    Public Shared Sub Open(ls As BELREDOR.CALTANIA.LSDb)
+        gLS = ls
+        gCOMPANYID = ls.GetFirstCompanyID()
+        gLOCALIPADDRESS = ConfigOpt.GetOption("LocalIPAddress", "127.0.0.1")
+        LSConfigure.ListenNotificationServerPort = CLng(ConfigOpt.GetOption("ListenNotificationServerPort", "14130"))
+    End Sub
+
     Public Event CheckPluginUpdates(pluginVersions As PluginVersionResponse) Implements IPluginHost.CheckPluginUpdates
 
     Private Shared Function ToUserInfo(users As IEnumerable(Of BELREDOR.CALTANIA.DTO.User)) As UserInfo()
@@ -25,6 +36,12 @@ Public Class ServerPluginHost
     Public Function GetUsersByRemoteServerID(remoteServerID As Long) As UserInfo() Implements IPluginHost.GetUsersByRemoteServerID, IPluginServiceHost.GetUsersByRemoteServerID
         Return ToUserInfo(gLS.GetUserListByRemoteServerID(remoteServerID))
     End Function
+
+    ''' <summary>The partner's shared users as accounts of the server's company; the clients read the users again.</summary>
+    Public Sub SaveRemoteServerUsers(remoteServerID As Long, remoteUserIDs As Long(), loginNames As String(), displayNames As String(), passwords As String()) Implements IPluginServiceHost.SaveRemoteServerUsers
+        gLS.SaveRemoteServerUsers(gCOMPANYID, remoteServerID, remoteUserIDs, loginNames, displayNames, passwords)
+        CSActions.AssignServerUpdatedDates()
+    End Sub
 
     Public Function GetGroups() As GroupInfo() Implements IPluginHost.GetGroups
         Return (From g In gLS.GetGroupList(gCOMPANYID) Select New GroupInfo With {.GroupID = g.GroupID, .GroupName = g.GroupName}).ToArray()
@@ -133,7 +150,7 @@ Public Class ServerPluginHost
     ''' </summary>
     Public Sub UpdatePluginToAll(pluginID As String)
         Try
-            gLS.SaveSettings(gCOMPANYID, "PluginProcessDate", ToStandardDateString(Now), "PluginProcessDate", String.Empty)
+            gLS.SaveSettings(gCOMPANYID, String.Empty, ToStandardDateString(Now), "PluginProcessDate", String.Empty)
         Catch ex As Exception
             BELREDOR.ValvaTec.Func.AppendFile("UpdatePluginToAll", ex)
         End Try

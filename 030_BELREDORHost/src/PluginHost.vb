@@ -135,6 +135,12 @@ Public Class PluginHost
     ''' report: the failed connection's socket error or the server's SASL failure.
     ''' </summary>
     Public Function SignIn(server As String, port As Integer, userName As String, password As String) As String
+        ' A refused attempt's connection is still open: it ends first, so its late Disconnected is not this attempt's status.
+        If Client.XmppConnectionState <> ConnectionState.Disconnected AndAlso Client.XmppConnectionState <> ConnectionState.ConnectionFailed Then
+            _signInDone.Reset()
+            Client.CloseConnection()
+            _signInDone.WaitOne(TimeSpan.FromSeconds(5))
+        End If
         _signInError = Nothing
         _signInDone.Reset()
         Client.ServerIPs = server & ":" & port
@@ -320,14 +326,13 @@ Public Class PluginHost
                 ' signing-in user's favourites, while this list holds the whole company (usersasfile).
                 If item.Subscription = protocol.iq.SubscriptionType.remove Then Continue For
                 Dim key = item.Jid.User
-                Dim known = _users.FirstOrDefault(Function(u) u.Key = key)
                 _users.RemoveAll(Function(u) u.Key = key)
                 Dim id As Long
                 Long.TryParse(key, id)
                 ' The server writes a user who has no key of its own yet as "3@ ": that user is on this user's server.
                 Dim jid = If(String.IsNullOrWhiteSpace(item.Jid.Server), New Jid(key, CurrentUser.JKey.Server, Nothing), item.Jid)
                 _users.Add(New UserInfo With {.Key = key, .JKey = jid, .UserId = id, .Id = id, .Name = item.Name,
-                           .DisplayName = item.Name, .Groupname = item.GetGroups().FirstOrDefault(), .UserStatus = If(known?.UserStatus, UserStatus.Offline)})
+                           .DisplayName = item.Name, .Groupname = item.GetGroups().FirstOrDefault(), .UserStatus = If(_statuses.ContainsKey(key), _statuses(key), UserStatus.Offline)})
             Next
         End SyncLock
         RaiseEvent UsersChanged()
@@ -351,7 +356,11 @@ Public Class PluginHost
         End Select
     End Function
 
+    ''' <summary>Each user's last status by key: the statuses may come before the roster's users.</summary>
+    Private ReadOnly _statuses As New Concurrent.ConcurrentDictionary(Of String, UserStatus)
+
     Private Sub SetStatus(key As String, status As UserStatus)
+        _statuses(key) = status
         Dim u = GetUserList().FirstOrDefault(Function(x) x.Key = key)
         If u Is Nothing Then Return
         u.UserStatus = status
@@ -507,8 +516,13 @@ Public Class PluginHost
     Public Sub ShowPluginInformation() Implements Plugin.IPluginHost.ShowPluginInformation
         RaiseEvent ScreenShown(Plugin.PluginNames.INFORMATION)
     End Sub
-    ''' <summary>The plug-ins of this client and what the server's answer says of each (URL, more details), for the information screen.</summary>
+    ''' <summary>The plug-ins of this client and what the server's answer, asked again (its plug-ins may have changed since the
+    ''' sign-in), says of each (URL, more details), for the information screen.</summary>
     Public Function GetPluginInformation() As List(Of String)
+        If _signedIn Then
+            RequestGrants()
+            _grantsDone.WaitOne(TimeSpan.FromSeconds(15))
+        End If
         Return Plugins.Select(Function(p) String.Format("{0}: {1} {2}", p.Name, p.Assembly?.GetName().Name, p.Assembly?.GetName().Version)).
             Concat(If(_grants?.Descendants("PluginDetails"), {}).Select(Function(d) String.Format("{0} (server): {1} {2}", d.Element("Name")?.Value, d.Element("URL")?.Value, d.Element("MoreDetails")?.Value))).ToList()
     End Function
@@ -935,6 +949,7 @@ Public Class PluginHost
         Return GetUserList().FirstOrDefault(Function(u) u.UserId = userID)
     End Function
     Public Function GetUserByName(usern As String) As UserInfo Implements IUserHost.GetUserByName
+        If CurrentUser IsNot Nothing AndAlso String.Equals(CurrentUser.Name, usern, StringComparison.OrdinalIgnoreCase) Then Return CurrentUser
         Return GetUserList().FirstOrDefault(Function(u) String.Equals(u.Name, usern, StringComparison.OrdinalIgnoreCase) OrElse u.Key = usern)
     End Function
     Public Function GetCurrentUser() As UserInfo Implements IUserHost.GetCurrentUser
