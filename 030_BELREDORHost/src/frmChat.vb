@@ -1,4 +1,4 @@
-''' <summary>
+﻿''' <summary>
 ''' A conversation with one user or one group chat: its messages in order, a text box and Send, and the commands that
 ''' hand on to the existing code: a file to the user through 018 (the button, or files dropped on the window), a voice
 ''' or video call through the host (006's call toolbar), a snip through 015's editor opened with this chat's key. The host opens
@@ -110,16 +110,6 @@ Public Class frmChat
     ''' <summary>A region of the screen is captured and opened in 015's editor with this chat's key; its Send offers the
     ''' saved image to the chat's user, its New snip starts another capture.</summary>
     Private Sub btnSnip_Click(sender As Object, e As EventArgs) Handles btnSnip.Click
-        StartSnip(Key)
-    End Sub
-
-    Private Sub StartSnip(chatKey As String)
-        Dim img = Snip.ScreenClipper.Snip(Screen.FromControl(Me))
-        If img Is Nothing Then Return
-        Dim editor As New Snip.ImageEditor(_host, chatKey, Name)
-        AddHandler editor.NewScreenClipper, AddressOf StartSnip
-        AddHandler editor.SendImage, Sub(file, k, send) If send Then SendFile(file)
-        editor.LoadImage(img, IO.Path.Combine(PluginHost.AppDataPath, "Temp"))
-        editor.Show()
+        frmMain.StartSnip(Me, _host, Key, AddressOf SendFile)
     End Sub
 End Class

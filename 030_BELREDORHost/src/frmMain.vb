@@ -1,4 +1,4 @@
-''' <summary>
+﻿''' <summary>
 ''' The client's main window: loads the plug-ins, signs in, then shows the signed-in user, a tab per plug-in with its
 ''' list form and notification count, the users of the company with their status, the program's settings and the
 ''' plug-in information. It drives the host's second timer and the
@@ -119,14 +119,17 @@ Public Class frmMain
     ''' <summary>The snip command: a region of the screen is captured and opened in 015's image editor, whose New snip
     ''' starts another capture.</summary>
     Private Sub btnSnip_Click(sender As Object, e As EventArgs) Handles btnSnip.Click
-        StartSnip(String.Empty)
+        StartSnip(Me, _host, String.Empty, Nothing)
     End Sub
 
-    Private Sub StartSnip(chatKey As String)
-        Dim img = Snip.ScreenClipper.Snip(Screen.FromControl(Me))
+    ''' <summary>Captures a region of owner's screen into 015's editor with the chat's key; the editor's Send hands the saved
+    ''' image to send (where one is given), its New snip starts another capture.</summary>
+    Friend Shared Sub StartSnip(owner As Form, host As PluginHost, chatKey As String, send As Action(Of String))
+        Dim img = Snip.ScreenClipper.Snip(Screen.FromControl(owner))
         If img Is Nothing Then Return
-        Dim editor As New Snip.ImageEditor(_host, chatKey, Name)
-        AddHandler editor.NewScreenClipper, AddressOf StartSnip
+        Dim editor As New Snip.ImageEditor(host, chatKey, owner.Name)
+        AddHandler editor.NewScreenClipper, Sub(k) StartSnip(owner, host, k, send)
+        If send IsNot Nothing Then AddHandler editor.SendImage, Sub(file, k, s) If s Then send(file)
         editor.LoadImage(img, IO.Path.Combine(PluginHost.AppDataPath, "Temp"))
         editor.Show()
     End Sub
