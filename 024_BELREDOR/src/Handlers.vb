@@ -88,9 +88,9 @@ Public Class IQHandler
                 Return
             End If
             e.From = If(c.Jid, CType(u, MultiUser).Jid)
-            ' A one-to-one transfer's stream hosts, the stream host used and a decline or cancel (filekey) go through the
-            ' switching-server role to the other side, as its offer and accept do (SIHandler); a room's or group file's go to the contact role.
-            If e.HasTo AndAlso Not e.To.Server.StartsWith("conference.") AndAlso Not e.To.Server.StartsWith("groupfile.") AndAlso (TypeOf e.Query Is advanced.ByteStream OrElse e.HasAttribute("filekey")) Then
+            ' A one-to-one or group-file transfer's stream hosts, the stream host used and a decline or cancel (filekey) go through the
+            ' switching-server role to the other side, as its offer and accept do (SIHandler); a room's go to the contact role.
+            If e.HasTo AndAlso Not e.To.Server.StartsWith("conference.") AndAlso (TypeOf e.Query Is advanced.ByteStream OrElse e.HasAttribute("filekey")) Then
                 gSSCon.SendToSS(e)
                 Return
             End If

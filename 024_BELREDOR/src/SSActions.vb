@@ -32,6 +32,7 @@ Public Class SSActions
         Public Size As Long
         Public Received As Long
         Public Stream As FileStream
+        Public Dest As String
     End Class
 
     Public Shared Sub ProcessAnonymousData(uConnection As OMConnection, b() As Byte)
@@ -141,7 +142,7 @@ Public Class SSActions
             Dim si As SI = iq.SelectSingleElement(Of SI)()
             If si IsNot Nothing AndAlso iq.Type = client.IqType.set AndAlso iq.HasAttribute("drivefile") Then
                 SendToUser(iq.From, DriveFileActions.AcceptDriveFile(iq, si))
-            ElseIf si IsNot Nothing AndAlso iq.Type = client.IqType.set AndAlso iq.HasAttribute("serverfirst") AndAlso Not IsOnline(iq.To) Then
+            ElseIf si IsNot Nothing AndAlso iq.Type = client.IqType.set AndAlso (iq.HasAttribute("serverfirst") AndAlso Not IsOnline(iq.To) OrElse iq.To.Server.StartsWith(GROUPFILE)) Then
                 SendToUser(iq.From, AcceptOfflineFile(iq, si))
             ElseIf si IsNot Nothing AndAlso iq.Type = client.IqType.set Then
                 SendToUser(iq.To, iq)
@@ -198,9 +199,9 @@ Public Class SSActions
     ''' </summary>
     Private Shared Function AcceptOfflineFile(iq As client.IQ, si As SI) As client.IQ
         Dim info As New OfflineFileInfo With {.FromKey = iq.From.Bare, .FromResource = iq.From.Resource, .SIID = si.Id, .Filename = si.File.Name,
-            .OrginalHash = iq.GetAttribute("hash"), .MessageID = iq.GetAttribute("messageid"), .FileDescription = iq.GetAttribute("fdescription")}
+            .OrginalHash = iq.GetAttribute("hash"), .MessageID = iq.GetAttribute("messageid"), .FileDescription = iq.GetAttribute("fdescription"), .CustomFolder = iq.GetAttribute("folder")}
         SyncLock _lock
-            _offlineUploads(info.OrginalHash) = New OfflineUpload With {.Info = info, .Size = si.File.Size,
+            _offlineUploads(info.OrginalHash) = New OfflineUpload With {.Info = info, .Size = si.File.Size, .Dest = iq.GetAttribute("dest"),
                 .Stored = Path.Combine(GetOfflineUserDirectory(iq.To.User, gCOMPANYID), "File", si.Id & "@D@" & si.File.Name)}
         End SyncLock
         Dim accept As New SIIq(client.IqType.result) With {.Id = iq.Id, .From = iq.To, .To = iq.From}
@@ -232,7 +233,7 @@ Public Class SSActions
                                        up.Stream.Close()
                                        up.Stream = Nothing
                                    End SyncLock
-                                   SaveOfflineFileInfo(gCOMPANYID, Path.GetFileName(Path.GetDirectoryName(Path.GetDirectoryName(up.Stored))), up.Info)
+                                   If up.Dest Is Nothing Then SaveOfflineFileInfo(gCOMPANYID, Path.GetFileName(Path.GetDirectoryName(Path.GetDirectoryName(up.Stored))), up.Info) Else KeepGroupFile(up)
                                    c.CloseConnection()
                                End Sub
         AddHandler c.Disconnected, Sub(s, e)
@@ -245,6 +246,17 @@ Public Class SSActions
                                    End Sub
         Return True
     End Function
+
+    ''' <summary>A group file (to &lt;server&gt;_HHmmss@groupfile, dest "user|status;...") is kept for each dest user, and offered to those signed in.</summary>
+    Private Shared Sub KeepGroupFile(up As OfflineUpload)
+        For Each d In up.Dest.Split(";"c)
+            Dim toJid = CreateJID(d.Split("|"c)(0))
+            IOFile.Copy(up.Stored, Path.Combine(Directory.CreateDirectory(Path.Combine(GetOfflineUserDirectory(toJid.User, gCOMPANYID), "File")).FullName, Path.GetFileName(up.Stored)), True)
+            SaveOfflineFileInfo(gCOMPANYID, toJid.User, up.Info)
+            If IsOnline(toJid) Then SendOfflineFiles(toJid)
+        Next
+        IOFile.Delete(up.Stored)
+    End Sub
 
     ''' <summary>
     ''' At a user's sign-in each file kept for it is offered as an offline file (which the client takes at
@@ -260,7 +272,7 @@ Public Class SSActions
                 Dim stored = If(info Is Nothing, "", Path.Combine(Path.GetDirectoryName(infoDir), info.SIID & "@D@" & info.Filename))
                 If Not IOFile.Exists(stored) Then Continue For
                 Dim siIQ = GetSiIq(New OfflineFileSIInfo With {.FromJid = CreateJID(info.FromKey, info.FromResource), .ToJid = toJid, .Filename = info.Filename,
-                    .FileLength = New FileInfo(stored).Length, .OfflineEvent = True, .MessageID = info.MessageID, .CreatedTime = info.CreatedTime, .OrginalHash = info.OrginalHash}, "")
+                    .FileLength = New FileInfo(stored).Length, .OfflineEvent = True, .MessageID = info.MessageID, .CustomFolder = info.CustomFolder, .CreatedTime = info.CreatedTime, .OrginalHash = info.OrginalHash}, "")
                 If Not String.IsNullOrEmpty(info.FileDescription) Then siIQ.SetAttribute("fdescription", info.FileDescription)
                 SyncLock _lock
                     _serverFiles(siIQ.GetAttribute("hash")) = stored
