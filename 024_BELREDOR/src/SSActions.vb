@@ -247,10 +247,10 @@ Public Class SSActions
         Return True
     End Function
 
-    ''' <summary>A group file (to &lt;server&gt;_HHmmss@groupfile, dest "user|status;...") is kept for each dest user, and offered to those signed in.</summary>
+    ''' <summary>A group file (to &lt;server&gt;_HHmmss@groupfile, dest "user id|status;...") is kept for each dest user, and offered to those signed in.</summary>
     Private Shared Sub KeepGroupFile(up As OfflineUpload)
         For Each d In up.Dest.Split(";"c)
-            Dim toJid = CreateJID(d.Split("|"c)(0))
+            Dim toJid = CreateJID(FormatUserKey(gASKEY, UserID(d.Split("|"c)(0))))
             IOFile.Copy(up.Stored, Path.Combine(Directory.CreateDirectory(Path.Combine(GetOfflineUserDirectory(toJid.User, gCOMPANYID), "File")).FullName, Path.GetFileName(up.Stored)), True)
             SaveOfflineFileInfo(gCOMPANYID, toJid.User, up.Info)
             If IsOnline(toJid) Then SendOfflineFiles(toJid)
