@@ -566,8 +566,8 @@ Partial Class frmMailCompose
                 ' Keeps only the language part of the culture, so "en-US" gives "en".
                 Dim spellLanguage As String = InputLanguage.CurrentInputLanguage.Culture.ToString().Split("-")(0)
 
-                ' An unchanged language leaves the function returning False, which makes the
-                ' caller re-enable the text box.
+                ' An unchanged language, or none (Mono's input language has no culture), leaves the
+                ' function returning False, which makes the caller re-enable the text box.
                 If spellLanguage.Equals(_defaultlang) Then Exit Try
                 _defaultlang = spellLanguage
 
@@ -579,9 +579,8 @@ Partial Class frmMailCompose
                     NHunspellTextBoxExtender1.ChangeSpellCheckLanguage()
 
                     NHunspellTextBoxExtender1.SetSpellCheckEnabled(txtMail, True)
+                    Return True
                 End If
-
-                Return True
             End If
         Catch ex As System.Exception
             LogData(ex)

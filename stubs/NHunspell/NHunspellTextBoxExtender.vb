@@ -7,7 +7,8 @@ Imports WeCantSpell.Hunspell
 
 Namespace NHunspellExtender
     ''' <summary>
-    ''' Checks the text of the boxes it is enabled for, when enabled and, with SpellAsYouType, on every change.
+    ''' Checks the text of the boxes it is enabled for, when enabled and, with SpellAsYouType, on every change (else
+    ''' when the box is left).
     ''' The misspelt words are shown as the box's tool tip.
     ''' </summary>
     Public Class NHunspellTextBoxExtender
@@ -40,13 +41,14 @@ Namespace NHunspellExtender
 
         Public Sub EnableTextBoxBase(ByVal boxes As TextBoxBase())
             For Each box In boxes
-                If Not _misspelt.ContainsKey(box) Then AddHandler box.TextChanged, AddressOf Box_TextChanged
+                If Not _misspelt.ContainsKey(box) Then AddHandler box.TextChanged, AddressOf Box_TextChanged : AddHandler box.Leave, AddressOf Box_Leave
                 Check(box)
             Next
         End Sub
 
         Public Sub DisableTextBoxBase(ByVal box As TextBoxBase)
             RemoveHandler box.TextChanged, AddressOf Box_TextChanged
+            RemoveHandler box.Leave, AddressOf Box_Leave
             _misspelt.Remove(box)
             _tip.SetToolTip(box, "")
         End Sub
@@ -60,6 +62,10 @@ Namespace NHunspellExtender
 
         Private Sub Box_TextChanged(sender As Object, e As EventArgs)
             If SpellAsYouType Then Check(CType(sender, TextBoxBase))
+        End Sub
+
+        Private Sub Box_Leave(sender As Object, e As EventArgs)
+            If Not SpellAsYouType Then Check(CType(sender, TextBoxBase))
         End Sub
 
         Private Sub Check(ByVal box As TextBoxBase)
