@@ -331,8 +331,9 @@ Public Class PluginHost
                 Long.TryParse(key, id)
                 ' The server writes a user who has no key of its own yet as "3@ ": that user is on this user's server.
                 Dim jid = If(String.IsNullOrWhiteSpace(item.Jid.Server), New Jid(key, CurrentUser.JKey.Server, Nothing), item.Jid)
+                Dim status = If(_statuses.ContainsKey(key), _statuses(key), UserStatus.Offline)
                 _users.Add(New UserInfo With {.Key = key, .JKey = jid, .UserId = id, .Id = id, .Name = item.Name,
-                           .DisplayName = item.Name, .Groupname = item.GetGroups().FirstOrDefault(), .UserStatus = If(_statuses.ContainsKey(key), _statuses(key), UserStatus.Offline)})
+                           .DisplayName = item.Name, .Groupname = item.GetGroups().FirstOrDefault(), .UserStatus = status, .Status = StatusText(status)})
             Next
         End SyncLock
         RaiseEvent UsersChanged()
@@ -364,9 +365,19 @@ Public Class PluginHost
         Dim u = GetUserList().FirstOrDefault(Function(x) x.Key = key)
         If u Is Nothing Then Return
         u.UserStatus = status
-        u.Status = status.ToString()
+        u.Status = StatusText(status)
         UserServices.RaiseEvent_OnStatusChange(u)
     End Sub
+
+    ''' <summary>A status as the plug-ins read UserInfo.Status (their status images): "F" offline, "" online, "mobile", else its name.</summary>
+    Private Shared Function StatusText(status As UserStatus) As String
+        Select Case status
+            Case UserStatus.Offline : Return "F"
+            Case UserStatus.Online, UserStatus.Chat : Return ""
+            Case UserStatus.Mobile : Return "mobile"
+            Case Else : Return status.ToString()
+        End Select
+    End Function
 
     Private Sub SendElement(e As Element)
         Client.Send(e)
