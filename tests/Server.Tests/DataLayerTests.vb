@@ -41,12 +41,13 @@ Public Class DataLayerTests
         Assert.Equal("Administration", admin.GroupName)
         Assert.Equal("A", admin.Role)
         Assert.Equal(2, db.GetGroupsCount())
+        Assert.Equal("Default", db.GetCompany(db.GetFirstCompanyID()).CompanyName)
     End Sub
 
     <Fact>
     Public Sub OlderDatabase_GetsTheColumnsItLacks()
         Dim db = NewDatabase("CREATE TABLE om_settings (setting_id integer PRIMARY KEY AUTOINCREMENT NOT NULL, company_id integer NOT NULL, type nvarchar(10) NULL)")
-        Assert.Equal(0, db.GetFirstCompanyID())
+        Assert.Equal(1, db.GetFirstCompanyID())
         ' Saving a setting twice keeps one row per company and big type.
         db.SaveSettings(1, String.Empty, "2026-01-01", "PluginProcessDate", String.Empty)
         db.SaveSettings(1, String.Empty, "2026-02-02", "PluginProcessDate", String.Empty)
@@ -60,8 +61,8 @@ Public Class DataLayerTests
         Dim create = GetType(LSDb).GetMethod("CreateCompanyAndUser", BindingFlags.NonPublic Or BindingFlags.Instance)
         Assert.True(CBool(create.Invoke(db, New Object() {"alice", "Acme", "Sales", "alice@acme.test"})))
         Assert.True(CBool(create.Invoke(db, New Object() {"bob", "ACME", "sales", "bob@acme.test"})))
-        Dim companyID = db.GetFirstCompanyID()
-        Assert.True(companyID > 0)
+        Dim companyID = db.GetUser("alice").CompanyID.Value
+        Assert.True(companyID > db.GetFirstCompanyID())
         Dim users = db.GetUserList(companyID)
         Assert.Equal({"alice", "bob"}, users.Select(Function(u) u.LoginName).OrderBy(Function(n) n).ToArray())
         Assert.All(users, Sub(u) Assert.Equal("Sales", u.GroupName))

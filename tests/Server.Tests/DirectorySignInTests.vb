@@ -52,6 +52,33 @@ Public Class DirectorySignInTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A fresh server's directory users join its first company (from its initial data), which has no licence key:
+    ''' MainListener.CheckVersionLicense sets gIsExpired, so CompanyCollection.Add lets 3 of them sign in at once and
+    ''' refuses a fourth, whom the directory accepted, until one signs out (the sign-out frees the slot at the contact role).
+    ''' </summary>
+    <Fact>
+    Public Sub WithoutAKeyAFourthDirectoryUserIsRefusedUntilOneSignsOut()
+        Using server As New ServerProcess()
+            Dim clients = {"ann", "ben", "cat"}.Select(Function(n) ServerRunTests.SignIn(n, n & "-secret")).ToList()
+            Dim refused = Assert.Throws(Of Xunit.Sdk.NullException)(Sub() ServerRunTests.SignIn("dan", "dan-secret"))
+            Assert.Contains("failure", refused.Message)
+            Dim companyID = Db(server).GetFirstCompanyID()
+            Assert.True(companyID > 0)
+            Assert.All({"ann", "ben", "cat", "dan"}, Sub(n) Assert.Equal(companyID, Db(server).GetUser(n).CompanyID.Value))
+            clients(0).Close()
+            Dim dan As BELREDOR.Client.XMPPClient = Nothing
+            Dim until = Date.Now.AddSeconds(20)
+            Do
+                Threading.Thread.Sleep(500)
+                Record.Exception(Sub() dan = ServerRunTests.SignIn("dan", "dan-secret"))
+            Loop While dan Is Nothing AndAlso Date.Now < until
+            Assert.NotNull(dan)
+            dan.Close()
+            clients.Skip(1).ToList().ForEach(Sub(c) c.Close())
+        End Using
+    End Sub
+
     ''' <summary>Sign-in times wait in Temp/LastLoggedIn.dat for the delayed-write timer; a restart stores them.</summary>
     <Fact>
     Public Sub AfterARestartEachUsersLastSignInIsStored()

@@ -5,7 +5,7 @@ Imports BELREDOR.Packet.protocol.client
 Imports Message = BELREDOR.Packet.protocol.client.Message
 Imports Xunit
 
-''' <summary>The server program's jobs beyond a plain chat: presence and the licence fallback (its own server, as ServerRunTests).</summary>
+''' <summary>The server program's jobs beyond a plain chat: presence and offline messages (its own server, as ServerRunTests).</summary>
 Public Class ServerJobsTests
     Implements IClassFixture(Of ServerProcess)
 
@@ -17,7 +17,8 @@ Public Class ServerJobsTests
         _users = New ServerRunTests(server)
     End Sub
 
-    ''' <summary>Each test has its own company: the server lets a company without a key sign in 3 users at once.</summary>
+    ''' <summary>Each test has its own company: the server lets a company without a key sign in 3 users at once
+    ''' (DirectorySignInTests checks the refusal of a fourth).</summary>
     Private Function SignIn(name As String, company As String) As XMPPClient
         Return ServerRunTests.SignIn(_users.CompanyUser(name, company), name & "-pw")
     End Function
@@ -64,28 +65,5 @@ Public Class ServerJobsTests
         Assert.Equal(lea.UserKey, got.From.Bare)
         max.Close()
         lea.Close()
-    End Sub
-
-    ''' <summary>
-    ''' No licence key (ls.cfg names none): MainListener.CheckVersionLicense sets gIsExpired, so CompanyCollection.Add
-    ''' gives the company the 3 default users and refuses the sign-in of a fourth, until one signs out (the sign-out
-    ''' reaches the contact role, which frees the slot).
-    ''' </summary>
-    <Fact>
-    Public Sub WithoutAKeyAFourthUserOfACompanyIsRefusedUntilOneSignsOut()
-        Dim clients = {"hal", "ida", "jon"}.Select(Function(n) SignIn(n, "Tiny")).ToList()
-        Dim refused = Assert.Throws(Of Xunit.Sdk.NullException)(Sub() SignIn("kim", "Tiny"))
-        Assert.Contains("failure", refused.Message)
-        clients(0).Close()
-        ' The slot is free once the server has handled the sign-out.
-        Dim kim As XMPPClient = Nothing
-        Dim until = Date.Now.AddSeconds(20)
-        Do
-            Threading.Thread.Sleep(500)
-            Record.Exception(Sub() kim = SignIn("kim", "Tiny"))
-        Loop While kim Is Nothing AndAlso Date.Now < until
-        Assert.NotNull(kim)
-        kim.Close()
-        clients.Skip(1).ToList().ForEach(Sub(c) c.Close())
     End Sub
 End Class

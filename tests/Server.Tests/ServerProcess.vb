@@ -78,10 +78,11 @@ Public Class ServerProcess
     End Sub
 
     ''' <summary>
-    ''' A user of a company, made the way a directory sign-in makes one (LSDb.CreateCompanyAndUser), with a password
-    ''' set as the Web API sets it. (The default admin belongs to no company, and Login_Process needs one.)
+    ''' A user of a company (by default the server's first, from its initial data), made the way a directory sign-in
+    ''' with company attributes makes one (LSDb.CreateCompanyAndUser), with a password set as the Web API sets it.
+    ''' (The default admin belongs to no company, and Login_Process needs one.)
     ''' </summary>
-    Friend Shared Function CompanyUser(serverFolder As String, name As String, Optional company As String = "Acme") As String
+    Friend Shared Function CompanyUser(serverFolder As String, name As String, Optional company As String = "Default") As String
         Dim db As New LSDb(LSDb.SQLiteConnectionString(Path.Combine(serverFolder, "DraleZa.db3")))
         If db.GetUser(name) Is Nothing Then
             Dim create = GetType(LSDb).GetMethod("CreateCompanyAndUser", BindingFlags.NonPublic Or BindingFlags.Instance)

@@ -16,7 +16,7 @@ Public Class ServerRunTests
         _server = server
     End Sub
 
-    Friend Function CompanyUser(name As String, Optional company As String = "Acme") As String
+    Friend Function CompanyUser(name As String, Optional company As String = "Default") As String
         Return ServerProcess.CompanyUser(_server.Folder, name, company)
     End Function
 

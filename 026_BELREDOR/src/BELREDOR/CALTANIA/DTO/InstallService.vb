@@ -72,6 +72,11 @@ Public Class InstallService
             context.AddToom_user_master(userMaster)
             context.SaveChanges()
         End If
+        ' The server's first company, which a first-time directory user joins (LSDb.GetFirstCompanyID).
+        If Not context.om_company_master.Any() Then
+            context.AddToom_company_master(New om_company_master With {.company_name = "Default"})
+            context.SaveChanges()
+        End If
     End Sub
 End Class
 End Namespace
