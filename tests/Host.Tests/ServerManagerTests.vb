@@ -8,15 +8,12 @@ Public Class ServerManagerTests
     ''' information screen (the server's plug-in list, asked again) shows each change, and the Wall's allowed groups.</summary>
     <Fact>
     Public Sub ServerManagerDisablesAndEnablesAPlugin_ASignedInUsersListShowsIt()
-        Using server As New ServerProcess()
-            ServerProcess.CompanyUsersApart(server.Folder, "dan")
-            ' The server takes its company at start: started again, it has dan's.
-            server.Dispose()
-            server.Start()
+        Using directory As New DirectoryProcess(), server As New ServerProcess()
             Assert.Contains("Video Conference Integration: enable disable", server.RunServerManager("plugins"))
             Assert.Contains("Output Wall: settings enable disable download", server.RunServerManager("plugins"))
             Dim dan As New PluginHost
-            Assert.Null(dan.SignIn("127.0.0.1", 14120, "dan", "dan-pw"))
+            ' dan signs in for the first time through the directory, which makes him a user of the server's first company.
+            Assert.Null(dan.SignIn("127.0.0.1", 14120, "dan", "dan-secret"))
             Try
                 Dim vc As Func(Of Boolean) = Function() dan.GetPluginInformation().Any(Function(l) l.StartsWith("Video Conference Integration (server)"))
                 Assert.True(vc())

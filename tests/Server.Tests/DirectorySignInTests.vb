@@ -1,28 +1,7 @@
 Imports System.Collections.Concurrent
-Imports System.Diagnostics
 Imports BELREDOR.Packet
 Imports BELREDOR.CALTANIA
 Imports Xunit
-
-''' <summary>The directory the server's sign-in asks (the shipped ls.cfg's LDAPHOSTNAME, 127.0.0.1:3890): slapd as
-''' the README starts it, through stubs/Directory/directory.sh on a folder of its own, with the users of users.ldif.</summary>
-Public Class DirectoryProcess
-    Implements IDisposable
-
-    Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), "directory-" & Guid.NewGuid().ToString("N"))
-
-    Public Sub New()
-        Dim script = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "Directory", "directory.sh"))
-        Using p = Process.Start(New ProcessStartInfo("bash", String.Format("""{0}"" ""{1}"" 3890", script, _folder)) With {.UseShellExecute = False})
-            p.WaitForExit()
-            Assert.Equal(0, p.ExitCode)
-        End Using
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Process.GetProcessById(CInt(IO.File.ReadAllText(Path.Combine(_folder, "slapd.pid")).Trim())).Kill()
-    End Sub
-End Class
 
 ''' <summary>Company users through the code's own directory sign-in (026 GetValidateUser, ValidateActiveDirectory), each
 ''' test on a server of its own.</summary>

@@ -7,18 +7,18 @@ Imports Xunit
 
 ''' <summary>The server program's jobs beyond a plain chat: presence and offline messages (its own server, as ServerRunTests).</summary>
 Public Class ServerJobsTests
-    Implements IClassFixture(Of ServerProcess)
+    Implements IClassFixture(Of ServerProcess), IClassFixture(Of DirectoryProcess)
 
     Private ReadOnly _users As ServerRunTests
     Private ReadOnly _server As ServerProcess
 
-    Public Sub New(server As ServerProcess)
+    Public Sub New(server As ServerProcess, directory As DirectoryProcess)
         _server = server
         _users = New ServerRunTests(server)
     End Sub
 
-    ''' <summary>Each test has its own company: the server lets a company without a key sign in 3 users at once
-    ''' (DirectorySignInTests checks the refusal of a fourth).</summary>
+    ''' <summary>Each test has its own company (the directory's users join the first): the server lets a company without a
+    ''' key sign in 3 users at once (DirectorySignInTests checks the refusal of a fourth).</summary>
     Private Function SignIn(name As String, company As String) As XMPPClient
         Return ServerRunTests.SignIn(_users.CompanyUser(name, company), name & "-pw")
     End Function
@@ -26,15 +26,16 @@ Public Class ServerJobsTests
     <Fact>
     Public Sub ASignedInUserSeesTheOthersPresence()
         Dim presences As New BlockingCollection(Of Presence)
-        Dim fay = SignIn("fay", "Pres")
-        AddHandler fay.OnPresence, Sub(s, p) presences.Add(p)
-        Dim gus = SignIn("gus", "Pres")
+        ' Two directory users, each signing in for the first time.
+        Dim ann = ServerRunTests.SignIn("ann", "ann-secret")
+        AddHandler ann.OnPresence, Sub(s, p) presences.Add(p)
+        Dim ben = ServerRunTests.SignIn("ben", "ben-secret")
         Dim seen As Presence = Nothing
         Do
-            Assert.True(presences.TryTake(seen, 30000), "fay saw no presence of gus")
-        Loop Until seen.From IsNot Nothing AndAlso seen.From.Bare = gus.UserKey
-        gus.Close()
-        fay.Close()
+            Assert.True(presences.TryTake(seen, 30000), "ann saw no presence of ben")
+        Loop Until seen.From IsNot Nothing AndAlso seen.From.Bare = ben.UserKey
+        ben.Close()
+        ann.Close()
     End Sub
 
     ''' <summary>

@@ -10,12 +10,12 @@ Imports Xunit
 ''' role's commands and the chat-log REST call.
 ''' </summary>
 Public Class ServerProgramTests
-    Implements IClassFixture(Of ServerProcess)
+    Implements IClassFixture(Of ServerProcess), IClassFixture(Of DirectoryProcess)
 
     Private ReadOnly _server As ServerProcess
     Private ReadOnly _run As ServerRunTests
 
-    Public Sub New(server As ServerProcess)
+    Public Sub New(server As ServerProcess, directory As DirectoryProcess)
         _server = server
         _run = New ServerRunTests(server)
     End Sub
@@ -23,20 +23,21 @@ Public Class ServerProgramTests
     <Fact>
     Public Sub TenQuickMessagesArriveInOrder()
         Dim inbox As New BlockingCollection(Of Message)
-        Dim gil = ServerRunTests.SignIn(_run.CompanyUser("gil"), "gil-pw", inbox)
-        Dim hal = ServerRunTests.SignIn(_run.CompanyUser("hal"), "hal-pw")
+        ' Two directory users, each signing in for the first time.
+        Dim ann = ServerRunTests.SignIn("ann", "ann-secret", inbox)
+        Dim ben = ServerRunTests.SignIn("ben", "ben-secret")
         For i = 1 To 10
-            hal.Send(New Message With {.Type = MessageType.chat, .To = New Jid(gil.UserKey), .Body = "n" & i})
+            ben.Send(New Message With {.Type = MessageType.chat, .To = New Jid(ann.UserKey), .Body = "n" & i})
         Next
         Dim got As New List(Of String)
         Dim m As Message = Nothing
         While got.Count < 10
-            Assert.True(inbox.TryTake(m, 30000), "gil received " & String.Join(",", got))
+            Assert.True(inbox.TryTake(m, 30000), "ann received " & String.Join(",", got))
             If m.Body IsNot Nothing AndAlso m.Body.StartsWith("n") Then got.Add(m.Body)
         End While
         Assert.Equal(Enumerable.Range(1, 10).Select(Function(i) "n" & i), got)
-        hal.Close()
-        gil.Close()
+        ben.Close()
+        ann.Close()
     End Sub
 
     ''' <summary>A data message as the client listener hands it to the contact role (mt cs); the answer, which goes to dest.</summary>
