@@ -17,6 +17,9 @@ Public Class MailServerTests
         ' The client's data layer (012) takes this domain's EF configuration first, before the server's users are made.
         Directory.CreateDirectory(_folder)
         Call New BELREDOR.OMDB.OMRepository(Path.Combine(_folder, "om.db")).GetNotesCount()
+        ' The compose forms' spell check (WeCantSpell) crashes Mono when its word list is first made in an application domain
+        ' that is later unloaded: it is made once in this domain first.
+        Call New NHunspellExtender.NHunspellTextBoxExtender().ChangeSpellCheckLanguage()
         ServerProcess.CompanyUsersApart(server.Folder, "ann", "ben")
         Dim d = AppDomain.CreateDomain("favourites", Nothing, AppDomain.CurrentDomain.SetupInformation)
         d.SetData("folder", server.Folder)
@@ -48,21 +51,24 @@ Public Class MailServerTests
             If Not Threading.SpinWait.SpinUntil(Function() _host.GetUserList().Any(Function(u) u.Name = other), 30000) Then Throw New TimeoutException("no roster")
         End Sub
 
-        ''' <summary>New mail: the start of the recipient's name typed and the suggestion taken (Enter), subject, body, Send.</summary>
-        Public Sub SendMail(toName As String, subject As String, body As String)
+        ''' <summary>New mail: the start of the recipient's name typed and the suggestion taken (Enter), subject, body, a file
+        ''' dropped on the body where one is given, Send.</summary>
+        Public Sub SendMail(toName As String, subject As String, body As String, Optional file As String = Nothing)
             Dim frm As New frmMailCompose()
             _host.ShowDetailForm(frm, True)
             frm.txtMailUser2.TBox.Text = toName.Substring(0, 2)
             GetType(frmMailCompose).GetMethod("tKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(frm, {frm.txtMailUser2})
             frm.txtSubject.Text = subject
             frm.txtMail.Text = body
+            If file IsNot Nothing Then GetType(Control).GetMethod("OnDragDrop", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(frm.txtMail,
+                {New DragEventArgs(New DataObject(DataFormats.FileDrop, {file}), 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy)})
             GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(frm.lblSend, {EventArgs.Empty})
         End Sub
 
         ''' <summary>The subjects of this month's received mails, once there is one; the window's messages are handled
         ''' meanwhile (a received mail waits in the plug-in's to-do queue for its timer).</summary>
-        Public Function InboxSubjects() As String()
-            Dim until = Date.Now.AddSeconds(30)
+        Public Function InboxSubjects(Optional seconds As Integer = 30) As String()
+            Dim until = Date.Now.AddSeconds(seconds)
             Dim subjects As String()
             Do
                 Application.DoEvents()
@@ -90,6 +96,12 @@ Public Class MailServerTests
             Loop
         End Function
 
+        ''' <summary>The window's messages handled for a moment (the plug-in's timers: a mail waiting on its attachment).</summary>
+        Public Sub Pump()
+            Application.DoEvents()
+            Threading.Thread.Sleep(100)
+        End Sub
+
         Public Sub SignOff()
             _host.SignOff()
         End Sub
@@ -111,6 +123,34 @@ Public Class MailServerTests
         Try
             ann.SendMail("ben", "Budget", "Please check the budget.")
             Assert.Equal({"Budget"}, ben.InboxSubjects())
+        Finally
+            Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", xdg)
+            ann.SignOff()
+            ben.SignOff()
+            AppDomain.Unload(annDomain)
+            AppDomain.Unload(benDomain)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AMailsAttachmentReachesBenWithTheSameBytes()
+        Dim xdg = Environment.GetEnvironmentVariable("XDG_CONFIG_HOME")
+        Dim annDomain As AppDomain = Nothing, benDomain As AppDomain = Nothing
+        Dim ann = Client("ann", "ben", annDomain), ben = Client("ben", "ann", benDomain)
+        Try
+            Dim bytes(2999) As Byte
+            Call New Random(7).NextBytes(bytes)
+            Dim file = Path.Combine(_folder, "report.bin")
+            IO.File.WriteAllBytes(file, bytes)
+            ann.SendMail("ben", "Report", "The report is attached.", file)
+            ' The file goes first (to the group-file address, kept by the server for each recipient), then the mail.
+            Dim received = Path.Combine(_folder, "ben", "BELREDOR", "MailInbox", "report.bin")
+            Dim until = Date.Now.AddSeconds(60)
+            Do Until ben.InboxSubjects(0).Length > 0 OrElse Date.Now > until
+                ann.Pump()
+            Loop
+            Assert.Equal({"Report"}, ben.InboxSubjects())
+            Assert.Equal(bytes, IO.File.ReadAllBytes(received))
         Finally
             Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", xdg)
             ann.SignOff()

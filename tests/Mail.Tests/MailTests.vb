@@ -139,11 +139,26 @@ Public Class MailTests
     End Sub
 
     <Fact>
-    Public Sub TheComposeFormsSpellCheckFindsAMisspeltWord()
+    Public Sub TheComposeFormsSpellCheckIsOnFromItsOpeningAndMarksAMisspeltWordWhenTheBodyIsLeft()
         Dim frm As New frmMailCompose()
+        _host.ShowDetailForm(frm, True)
+        frm.Show()
         frm.txtMail.Text = "Plese send the report"
-        frm.NHunspellTextBoxExtender1.SetSpellCheckEnabled(frm.txtMail, True)
+        GetType(Control).GetMethod("OnLeave", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(frm.txtMail, {EventArgs.Empty})
         Assert.Equal({"Plese"}, frm.NHunspellTextBoxExtender1.GetMisspelledWords(frm.txtMail))
+        ' Closing a form with a body asks whether to discard it.
+        frm.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub TypingTheStartOfTheNameOfAUserWithNoPresenceYetShowsTheSuggestion()
+        Dim frm As New frmMailCompose()
+        _host.ShowDetailForm(frm, True)
+        frm.Show()
+        frm.txtMailUser2.TBox.Text = "bo"
+        Assert.True(frm.dgvUsers.Visible, "no suggestion shown")
+        Assert.Equal("bob", CStr(frm.dgvUsers(0, 0).Value))
+        frm.Close()
     End Sub
 
     <Fact>
