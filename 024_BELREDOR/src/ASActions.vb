@@ -837,8 +837,13 @@ Public Class ASActions
                 Try
                     Dim tu As MultiUser = LSUserCollection.GetUser(FormatUserKey(gASKEY, userID))
 
-                    If tu IsNot Nothing Then
+                    If tu IsNot Nothing AndAlso tu.GetConnectionCount > 0 Then
                         tu.Send(e)
+                    ElseIf TypeOf e Is protocol.client.Message Then
+                        ' A user not signed in: her copy goes the offline route (flag 17), handed over at her next sign-in.
+                        Dim om = CType(e.Clone(), protocol.client.Message)
+                        om.To = CreateJID(FormatUserKey(gASKEY, userID), "")
+                        Process_OfflineMessage(CUser, userID, om)
                     End If
                 Catch ex As Exception
 

@@ -53,7 +53,7 @@ Public Class LSActions
                             LogGroupMessage(user, m)
                         End If
                     Case MessageType.MessageStar : ThreadLogStarredMessage(m)
-                    Case MessageType.CustomMessage
+                    Case MessageType.CustomMessage, MessageType.Plugin
 
                         Dim toflag As Commands.MESSAGE_TYPE
                         Dim dest As String = String.Empty

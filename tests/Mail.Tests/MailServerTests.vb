@@ -133,6 +133,29 @@ Public Class MailServerTests
     End Sub
 
     <Fact>
+    Public Sub AMailToBenSignedOutReachesHisInboxAtHisNextSignIn()
+        Dim xdg = Environment.GetEnvironmentVariable("XDG_CONFIG_HOME")
+        Dim annDomain As AppDomain = Nothing, benDomain As AppDomain = Nothing
+        Dim ann = Client("ann", "ben", annDomain), ben = Client("ben", "ann", benDomain)
+        Try
+            ben.SignOff()
+            ann.SendMail("ben", "Minutes", "The minutes of today's meeting.")
+            ' The server keeps it for Ben meanwhile.
+            For i = 1 To 20
+                ann.Pump()
+            Next
+            ben.SignIn(Path.Combine(_folder, "ben"), "ben", "ann")
+            Assert.Equal({"Minutes"}, ben.InboxSubjects())
+        Finally
+            Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", xdg)
+            ann.SignOff()
+            ben.SignOff()
+            AppDomain.Unload(annDomain)
+            AppDomain.Unload(benDomain)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub AMailsAttachmentReachesBenWithTheSameBytes()
         Dim xdg = Environment.GetEnvironmentVariable("XDG_CONFIG_HOME")
         Dim annDomain As AppDomain = Nothing, benDomain As AppDomain = Nothing
