@@ -149,7 +149,7 @@ Public Class Commands
         SEND_E_INVITATION = 1119
         SET_DND = 1120
         STOVOICE = 1121
-        STOW = 1122
+        STOW = 8 ' a mail (the mail plug-in's cmd 8): a copy to the sender's other sessions, and its log with the recipients' statuses
         SYNC_USER = 1123
         SYS_HELLO = 1124
         SYS_QUIT = 1125
