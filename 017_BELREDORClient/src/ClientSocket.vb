@@ -168,7 +168,8 @@ Public Class ClientSocket
     Public Sub SendBegin(ByVal m As Message)
         Try
             _sending = True
-            _stream.BeginWrite(m.Buffer, m.Offset, m.Length, AddressOf SendCallBackProcessing, m)
+            ' Mono's SslStream.BeginWrite waits while the BeginRead is pending, so until the server sends again; WriteAsync does not.
+            _stream.WriteAsync(m.Buffer, m.Offset, m.Length).ContinueWith(Sub(t, s) t.Wait(), m).ContinueWith(AddressOf SendCallBackProcessing)
         Catch ex As Exception
             _sending = False
             If ex.Message = _connectionWriteError Then
@@ -194,7 +195,7 @@ Public Class ClientSocket
 
         Try
             m = asyn.AsyncState
-            _stream.EndWrite(asyn)
+            CType(asyn, Threading.Tasks.Task).Wait()
             _stream.Flush()
         Catch ex As Exception
         Finally

@@ -146,11 +146,15 @@ Public Class InterlinkServerTests
         End Using
     End Sub
 
-    ''' <summary>Signs in through 017's client; the client once signed in.</summary>
-    Private Shared Function SignIn(server As String, user As String) As BELREDOR.Client.XMPPClient
+    ''' <summary>Signs in through 017's client; the client once signed in. What it receives goes to got.</summary>
+    Private Shared Function SignIn(server As String, user As String, Optional got As Concurrent.ConcurrentQueue(Of BELREDOR.Packet.protocol.XElement) = Nothing) As BELREDOR.Client.XMPPClient
         Dim c As New BELREDOR.Client.XMPPClient With {.ServerIPs = server, .Username = user, .Password = user & "-pw"}
         Dim done As New Threading.ManualResetEventSlim()
         AddHandler c.OnLogin, Sub(s) done.Set()
+        If got IsNot Nothing Then
+            AddHandler c.OnMessage, Sub(s, m) got.Enqueue(m)
+            AddHandler c.OnPresence, Sub(s, p) got.Enqueue(p)
+        End If
         c.Connect()
         Assert.True(done.Wait(60000), "no answer to the sign-in of " & user)
         Return c
@@ -159,6 +163,48 @@ Public Class InterlinkServerTests
     Private Shared Function Db(folder As String) As BELREDOR.CALTANIA.LSDb
         Return New BELREDOR.CALTANIA.LSDb(BELREDOR.CALTANIA.LSDb.SQLiteConnectionString(Path.Combine(folder, "DraleZa.db3")))
     End Function
+
+    Private Shared Function Got(q As Concurrent.ConcurrentQueue(Of BELREDOR.Packet.protocol.XElement), match As Func(Of BELREDOR.Packet.protocol.XElement, Boolean), what As String) As BELREDOR.Packet.protocol.XElement
+        Dim until = Date.Now.AddSeconds(60)
+        While Not q.Any(match)
+            Assert.True(Date.Now < until, "timed out waiting for " & what & ": " & String.Join(" ", q.Select(Function(x) x.ToString())))
+            Threading.Thread.Sleep(200)
+        End While
+        Return q.First(match)
+    End Function
+
+    Private Shared Function IsLine(e As BELREDOR.Packet.protocol.XElement, body As String) As Boolean
+        Return TypeOf e Is BELREDOR.Packet.protocol.client.Message AndAlso CType(e, BELREDOR.Packet.protocol.client.Message).Body = body
+    End Function
+
+    Private Shared Function IsPresence(e As BELREDOR.Packet.protocol.XElement, from As String, available As Boolean) As Boolean
+        Dim p = TryCast(e, BELREDOR.Packet.protocol.client.Presence)
+        Return p IsNot Nothing AndAlso p.From IsNot Nothing AndAlso p.From.Bare = from AndAlso (p.Type = BELREDOR.Packet.protocol.client.PresenceType.unavailable) <> available
+    End Function
+
+    ''' <summary>
+    ''' ann (on A, 127.0.0.1:14120) and bob (on B, TLS 127.0.0.1:14131) sign in: bob sees ann online (her account on B),
+    ''' his line reaches her from the user of A's plug-in that stands for him, whom she sees online, her answer reaches
+    ''' him from her account on B, and each sees the other go offline.
+    ''' </summary>
+    Private Shared Sub ChatAcross(bFolder As String, annOnB As Long)
+        Dim annGot As New Concurrent.ConcurrentQueue(Of BELREDOR.Packet.protocol.XElement), bobGot As New Concurrent.ConcurrentQueue(Of BELREDOR.Packet.protocol.XElement)
+        Dim ann = SignIn("127.0.0.1:14120", "ann", annGot)
+        WaitFor(Function() Not String.IsNullOrEmpty(Db(bFolder).GetUser(annOnB).UserKey), "ann's sign-in on B")
+        Dim bob = SignIn("127.0.0.1:14131", "bob", bobGot)
+        Dim annAtBob = Got(bobGot, Function(e) TypeOf e Is BELREDOR.Packet.protocol.client.Presence AndAlso e.From IsNot Nothing AndAlso e.From.User = CStr(annOnB), "ann online at bob").From.Bare
+        bob.Send(New BELREDOR.Packet.protocol.client.Message(New BELREDOR.Packet.Jid(annAtBob), BELREDOR.Packet.protocol.client.MessageType.chat, "hello ann"))
+        Dim bobAtAnn = Got(annGot, Function(e) IsLine(e, "hello ann"), "bob's line at ann").From.Bare
+        Got(annGot, Function(e) IsPresence(e, bobAtAnn, True), "bob online at ann")
+        ann.Send(New BELREDOR.Packet.protocol.client.Message(New BELREDOR.Packet.Jid(bobAtAnn), BELREDOR.Packet.protocol.client.MessageType.chat, "hi bob"))
+        Assert.Equal(annAtBob, Got(bobGot, Function(e) IsLine(e, "hi bob"), "ann's answer at bob").From.Bare)
+        bob.Close()
+        Got(annGot, Function(e) IsPresence(e, bobAtAnn, False), "bob offline at ann")
+        bob = SignIn("127.0.0.1:14131", "bob", bobGot)
+        ann.Close()
+        Got(bobGot, Function(e) IsPresence(e, annAtBob, False), "ann offline at bob")
+        bob.Close()
+    End Sub
 
     <Fact>
     Public Sub AUserSharedWithBIsAnAccountOfB_DroppedWhenNoLongerShared()
@@ -185,9 +231,12 @@ Public Class InterlinkServerTests
                 Assert.Equal({CStr(annID), "ann", CStr(Db(b.Folder).GetUser("bob").CompanyID)}, {account.LoginName, account.DisplayName, CStr(account.CompanyID)})
 
                 ' ann's sign-in to A signs her in to B (RSU: her id and the share key) under her account there.
-                Dim ann = SignIn("127.0.0.1:14120", "ann")
-                WaitFor(Function() Not String.IsNullOrEmpty(Db(b.Folder).GetUser(account.UserID).UserKey), "ann's sign-in on B")
-                ann.Close()
+                ChatAcross(b.Folder, account.UserID)
+
+                ' Both servers start again: the link, the share and the account come back from their stores.
+                b.Dispose() : b.Start()
+                a.Dispose() : a.Start()
+                ChatAcross(b.Folder, account.UserID)
 
                 ' ann no longer shared: A sends its list again at its next link, and B drops her account.
                 OnStore(a.Folder, Sub() Call New RSUser().AddUsers(StoredServer(a.Folder).RemoteServerID, New List(Of RSUserArgs)))
