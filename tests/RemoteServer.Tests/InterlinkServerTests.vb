@@ -154,6 +154,7 @@ Public Class InterlinkServerTests
         If got IsNot Nothing Then
             AddHandler c.OnMessage, Sub(s, m) got.Enqueue(m)
             AddHandler c.OnPresence, Sub(s, p) got.Enqueue(p)
+            AddHandler c.OnRoster, Sub(s, r) got.Enqueue(r)
         End If
         c.Connect()
         Assert.True(done.Wait(60000), "no answer to the sign-in of " & user)
@@ -190,9 +191,14 @@ Public Class InterlinkServerTests
     Private Shared Sub ChatAcross(bFolder As String, annOnB As Long)
         Dim annGot As New Concurrent.ConcurrentQueue(Of BELREDOR.Packet.protocol.XElement), bobGot As New Concurrent.ConcurrentQueue(Of BELREDOR.Packet.protocol.XElement)
         Dim ann = SignIn("127.0.0.1:14120", "ann", annGot)
-        WaitFor(Function() Not String.IsNullOrEmpty(Db(bFolder).GetUser(annOnB).UserKey), "ann's sign-in on B")
+        ' Her session on B (RSU) takes B's status list once it is set up; what B sends it reaches her marked with the link (rsid).
+        Got(annGot, Function(e) e.GetAttribute("cmd") = "46" AndAlso e.HasAttribute("rsid"), "ann's session on B")
         Dim bob = SignIn("127.0.0.1:14131", "bob", bobGot)
-        Dim annAtBob = Got(bobGot, Function(e) TypeOf e Is BELREDOR.Packet.protocol.client.Presence AndAlso e.From IsNot Nothing AndAlso e.From.User = CStr(annOnB), "ann online at bob").From.Bare
+        Dim annAtBob = annOnB & "@" & bob.MyJid.Server
+        ' bob's user list (the roster) holds ann's account; she is online there: her presence, or the status list (cmd 46,
+        ' "jid/resource^..." of each user signed in) that the server sends after his sign-in.
+        Got(bobGot, Function(e) TypeOf e Is BELREDOR.Packet.protocol.client.IQ AndAlso e.ToString().Contains("jid=""" & annAtBob & "/"), "ann in bob's user list")
+        Got(bobGot, Function(e) IsPresence(e, annAtBob, True) OrElse (e.GetAttribute("cmd") = "46" AndAlso CType(e, BELREDOR.Packet.protocol.client.Message).Body.Contains(annAtBob & "/")), "ann online at bob")
         bob.Send(New BELREDOR.Packet.protocol.client.Message(New BELREDOR.Packet.Jid(annAtBob), BELREDOR.Packet.protocol.client.MessageType.chat, "hello ann"))
         Dim bobAtAnn = Got(annGot, Function(e) IsLine(e, "hello ann"), "bob's line at ann").From.Bare
         Got(annGot, Function(e) IsPresence(e, bobAtAnn, True), "bob online at ann")
