@@ -32,6 +32,8 @@ Partial Public Class TaskActions
                                      attachmentFiles, repeat, duration, "", duplicategroupchatkey, createdby, notifyMsg, False, m.Id)
                 Case "UPDATETASKSTATUS"
                     success = UpdateTaskStatus(userid, taskid, source, taskstatusid, isclosed, projectid, c)
+                    ' The plug-ins match this answer to their pending status change by the task id (021 Actions.OnUpdateTaskStatusResponse, 001 MeetingSyncActions).
+                    m.Id = CStr(taskid)
                 Case "UPDATESORTORDER"
                     success = UpdateTaskSortOrder(userid, taskid, source, arg1, projectid)
                 Case "DELETETASK"

@@ -79,6 +79,12 @@ Public Class CalendarServerTests
             Return ids
         End Function
 
+        ''' <summary>The approval state of the user's own leaves, once one is approved.</summary>
+        Public Function ApprovedLeaves() As Long()
+            Return Until(Function() New OTProjectTask().GetMeetingList(ModRemind.OTDB, {"le"}, "", "", 0, New Date(1900, 1, 1), New Date(1900, 1, 1), New Date(1900, 1, 1), "", True, 0, "", Nothing).
+                                    Where(Function(l) l.PercentageComplete = LeaveStatus.APPROVED).Select(Function(l) l.ServerTaskID).ToArray(), Function(v) v.Length > 0)
+        End Function
+
         ''' <summary>An other calendar added and shown, as its dialog and the month view's switch send them; whether the stored copy is shown.</summary>
         Public Function ShowOtherCalendar(url As String) As Boolean
             Dim stored = Function() New OTSettings().GetSettingValue(ModRemind.OTDB, "user_calendars")
@@ -146,6 +152,7 @@ Public Class CalendarServerTests
                  ann.ApplyLeave(day, benID)
                  Dim approved = ben.ApprovePending()
                  Assert.Single(approved)
+                 Assert.Equal(approved, ann.ApprovedLeaves())
              End Sub)
     End Sub
 

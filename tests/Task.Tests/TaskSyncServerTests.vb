@@ -1,4 +1,4 @@
-﻿Imports BELREDOR.Host
+Imports BELREDOR.Host
 Imports BELREDOR.OMDB
 Imports BELREDOR.Plugin
 Imports BELREDOR.Task
@@ -93,16 +93,19 @@ Public Class TaskSyncServerTests
     End Function
 
     <Fact>
-    Public Sub TaskThatAnnCreatesForBenIsCompletedByHim()
+    Public Sub TaskThatAnnCreatesForBenIsCompletedAndSubmittedByHimAndApprovedByHer()
         Dim annDomain As AppDomain = Nothing, benDomain As AppDomain = Nothing, annID, benID As Long
         Dim ann = Client("ann", annDomain, annID), ben = Client("ben", benDomain, benID)
         Try
             ann.CreateTask("Quarterly report", benID)
             Assert.Equal({"Quarterly report"}, ben.MyTasks())
-            ' Ben completes it (the server's seeded status C); a later change of the same task (submit for approval, approve)
-            ' reaches the other client only intermittently (issue 29).
+            ' Ben completes it and asks for approval; Ann approves (the server's seeded statuses: C, P, C).
             ben.Act("Quarterly report", "C")
             Assert.Equal("C", ann.StatusOf("Quarterly report", "C"))
+            ben.Act("Quarterly report", "SubmitForApproval")
+            Assert.Equal("P", ann.StatusOf("Quarterly report", "P"))
+            ann.Act("Quarterly report", "Approve")
+            Assert.Equal("C", ben.StatusOf("Quarterly report", "C"))
         Finally
             ann.SignOff()
             ben.SignOff()

@@ -103,13 +103,14 @@ Public Class OTProjectTask
         Return If(dt.Rows.Count = 0, 0, CLng(dt.Rows(0)(0)))
     End Function
 
-    ''' <summary>Tasks the user created, is assigned or follows (directly or through one of the chat rooms), changed after syncDate.</summary>
+    ''' <summary>Tasks the user created, is assigned or follows (directly or through one of the chat rooms), changed since syncDate
+    ''' (its second included: the stored dates and the clients' sync stamps keep whole seconds).</summary>
     Public Function GetProjectTaskList(userID As Long, Optional syncDate As Date = #1/1/1900#, Optional chatrooms() As String = Nothing, Optional departmentname As String = "") As List(Of OTProjectTaskArgs)
         Dim rooms = If(chatrooms, {})
         Dim vals As New List(Of Object) From {userID, ConvertFullDate(syncDate)}
         vals.AddRange(rooms)
         Return Query("(t.created_by=@p0 or t.assignee_id=@p0 or t.task_id in (select task_id from om_project_task_users where user_id=@p0" &
-                     If(rooms.Length > 0, " or [key] in (" & Params(rooms.Length, 2) & ")", "") & ")) and t.modified_date > @p1", vals.ToArray())
+                     If(rooms.Length > 0, " or [key] in (" & Params(rooms.Length, 2) & ")", "") & ")) and t.modified_date >= @p1", vals.ToArray())
     End Function
 
     Public Function GetProjectTaskListForExport(userID As Long, startDate As Date, endDate As Date, Optional sources() As String = Nothing, Optional chatrooms() As String = Nothing, Optional departmentname As String = "") As List(Of OTProjectTaskArgs)
