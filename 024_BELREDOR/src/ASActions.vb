@@ -307,6 +307,8 @@ Public Class ASActions
                         Case CAD.VideoSpeakerTrack
                             SendToCS(e)
                             SendPinMessageNotify(CUser, c, e)
+                        Case 147 ' the calendar's and task list's first events request (001 ModPacket.EventsFileRequest, 021 Actions.RequestEventsAsFile)
+                            TaskActions.RequestDownloadEventsAsFile(CUser, e)
                         Case CAD.GetWorkflowJson  'workflow
                             WorkflowActions.Process(CUser, c, e)
                     End Select

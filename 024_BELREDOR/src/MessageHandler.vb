@@ -92,6 +92,8 @@ Public Class MessageHandler
                         End If
                     End If
                 Case MessageType.normal
+                    ' A plug-in's request to the server itself (an mt, no addressee), as 021 sends its events request (cmd 147).
+                    If msg.To Is Nothing AndAlso msg.HasAttribute("mt") Then ProcessData(u, c, msg) : Exit Sub
                     If msg.From Is Nothing AndAlso mu IsNot Nothing Then msg.From = mu.Jid
                     If msg.Body IsNot Nothing OrElse msg.HasAttribute("se") Then
                         If mu IsNot Nothing Then
