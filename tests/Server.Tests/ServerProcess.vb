@@ -78,10 +78,11 @@ Public Class ServerProcess
     End Sub
 
     ''' <summary>
-    ''' A user of a company, made the way a directory sign-in makes one (LSDb.CreateCompanyAndUser), with a password
-    ''' set as the Web API sets it. (The default admin belongs to no company, and Login_Process needs one.)
+    ''' A user of a company (by default the server's first, from its initial data), made the way a directory sign-in
+    ''' with company attributes makes one (LSDb.CreateCompanyAndUser), with a password set as the Web API sets it.
+    ''' (The default admin belongs to no company, and Login_Process needs one.)
     ''' </summary>
-    Friend Shared Function CompanyUser(serverFolder As String, name As String, Optional company As String = "Acme") As String
+    Friend Shared Function CompanyUser(serverFolder As String, name As String, Optional company As String = "Default") As String
         Dim db As New LSDb(LSDb.SQLiteConnectionString(Path.Combine(serverFolder, "DraleZa.db3")))
         If db.GetUser(name) Is Nothing Then
             Dim create = GetType(LSDb).GetMethod("CreateCompanyAndUser", BindingFlags.NonPublic Or BindingFlags.Instance)
@@ -112,3 +113,26 @@ Public Class ServerProcess
     End Sub
 End Class
 
+''' <summary>The directory the server's sign-in asks (the shipped ls.cfg's LDAPHOSTNAME, 127.0.0.1:3890): slapd as
+''' the README starts it, through stubs/Directory/directory.sh on a folder of its own, with the users of users.ldif.</summary>
+Public Class DirectoryProcess
+    Implements IDisposable
+
+    Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), "directory-" & Guid.NewGuid().ToString("N"))
+
+    Public Sub New()
+        Dim script = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "Directory", "directory.sh"))
+        Using p = Process.Start(New ProcessStartInfo("bash", String.Format("""{0}"" ""{1}"" 3890", script, _folder)) With {.UseShellExecute = False})
+            p.WaitForExit()
+            Assert.Equal(0, p.ExitCode)
+        End Using
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        ' Gone before the next test class starts its own directory on the same port.
+        Using slapd = Process.GetProcessById(CInt(IO.File.ReadAllText(Path.Combine(_folder, "slapd.pid")).Trim()))
+            slapd.Kill()
+            slapd.WaitForExit(10000)
+        End Using
+    End Sub
+End Class
