@@ -85,6 +85,12 @@ Public Class CalendarServerTests
                                     Where(Function(l) l.PercentageComplete = LeaveStatus.APPROVED).Select(Function(l) l.ServerTaskID).ToArray(), Function(v) v.Length > 0)
         End Function
 
+        ''' <summary>The calendar's first request for its events as a file (cmd 147); the task statuses the file brings, once there.</summary>
+        Public Function StatusesFromEventsFile() As Integer
+            ReminderActions.RequestEventsAsFile()
+            Return Until(Function() New OTTaskStatus().GetTaskStatusList(ModRemind.OTDB, "", 0).Count, Function(n) n > 0)
+        End Function
+
         ''' <summary>An other calendar added and shown, as its dialog and the month view's switch send them; whether the stored copy is shown.</summary>
         Public Function ShowOtherCalendar(url As String) As Boolean
             Dim stored = Function() New OTSettings().GetSettingValue(ModRemind.OTDB, "user_calendars")
@@ -153,6 +159,13 @@ Public Class CalendarServerTests
                  Dim approved = ben.ApprovePending()
                  Assert.Single(approved)
                  Assert.Equal(approved, ann.ApprovedLeaves())
+             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub FirstEventsRequestIsAnsweredWithTheEventsFile()
+        Both(Sub(ann, annID, ben, benID)
+                 Assert.True(ann.StatusesFromEventsFile() > 0)
              End Sub)
     End Sub
 
