@@ -80,6 +80,18 @@ Public Class TaskSyncServerTests
             Loop
         End Function
 
+        ''' <summary>The status changes still waiting for the server's answer (reverted when none comes), once none is left.</summary>
+        Public Function PendingStatus() As String
+            Dim db As New OTDatabase(Path.Combine(PluginHost.AppDataPath, "OT.db3"))
+            Dim until = Date.Now.AddSeconds(30), pending As String
+            Do
+                Dim rows = db.SelectWith("select value from om_task_settings where type='pending_task_status'").Rows
+                pending = If(rows.Count > 0, CStr(rows(0)(0)), "")
+                If pending = "" OrElse Date.Now > until Then Return pending
+                Threading.Thread.Sleep(500)
+            Loop
+        End Function
+
         Public Sub SignOff()
             _host.SignOff()
         End Sub
@@ -106,6 +118,9 @@ Public Class TaskSyncServerTests
             Assert.Equal("P", ann.StatusOf("Quarterly report", "P"))
             ann.Act("Quarterly report", "Approve")
             Assert.Equal("C", ben.StatusOf("Quarterly report", "C"))
+            ' The server's answers cleared the pending changes on both sides.
+            Assert.Equal("", ben.PendingStatus())
+            Assert.Equal("", ann.PendingStatus())
         Finally
             ann.SignOff()
             ben.SignOff()
