@@ -79,6 +79,18 @@ Public Class CalendarServerTests
             Return ids
         End Function
 
+        ''' <summary>The approval state of the user's own leaves, once one is approved.</summary>
+        Public Function ApprovedLeaves() As Long()
+            Return Until(Function() New OTProjectTask().GetMeetingList(ModRemind.OTDB, {"le"}, "", "", 0, New Date(1900, 1, 1), New Date(1900, 1, 1), New Date(1900, 1, 1), "", True, 0, "", Nothing).
+                                    Where(Function(l) l.PercentageComplete = LeaveStatus.APPROVED).Select(Function(l) l.ServerTaskID).ToArray(), Function(v) v.Length > 0)
+        End Function
+
+        ''' <summary>The calendar's first request for its events as a file (cmd 147); the task statuses the file brings, once there.</summary>
+        Public Function StatusesFromEventsFile() As Integer
+            ReminderActions.RequestEventsAsFile()
+            Return Until(Function() New OTTaskStatus().GetTaskStatusList(ModRemind.OTDB, "", 0).Count, Function(n) n > 0)
+        End Function
+
         ''' <summary>An other calendar added and shown, as its dialog and the month view's switch send them; whether the stored copy is shown.</summary>
         Public Function ShowOtherCalendar(url As String) As Boolean
             Dim stored = Function() New OTSettings().GetSettingValue(ModRemind.OTDB, "user_calendars")
@@ -146,6 +158,14 @@ Public Class CalendarServerTests
                  ann.ApplyLeave(day, benID)
                  Dim approved = ben.ApprovePending()
                  Assert.Single(approved)
+                 Assert.Equal(approved, ann.ApprovedLeaves())
+             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub FirstEventsRequestIsAnsweredWithTheEventsFile()
+        Both(Sub(ann, annID, ben, benID)
+                 Assert.True(ann.StatusesFromEventsFile() > 0)
              End Sub)
     End Sub
 

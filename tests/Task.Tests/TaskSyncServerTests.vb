@@ -1,4 +1,4 @@
-﻿Imports BELREDOR.Host
+Imports BELREDOR.Host
 Imports BELREDOR.OMDB
 Imports BELREDOR.Plugin
 Imports BELREDOR.Task
@@ -80,6 +80,18 @@ Public Class TaskSyncServerTests
             Loop
         End Function
 
+        ''' <summary>The status changes still waiting for the server's answer (reverted when none comes), once none is left.</summary>
+        Public Function PendingStatus() As String
+            Dim db As New OTDatabase(Path.Combine(PluginHost.AppDataPath, "OT.db3"))
+            Dim until = Date.Now.AddSeconds(30), pending As String
+            Do
+                Dim rows = db.SelectWith("select value from om_task_settings where type='pending_task_status'").Rows
+                pending = If(rows.Count > 0, CStr(rows(0)(0)), "")
+                If pending = "" OrElse Date.Now > until Then Return pending
+                Threading.Thread.Sleep(500)
+            Loop
+        End Function
+
         Public Sub SignOff()
             _host.SignOff()
         End Sub
@@ -93,16 +105,22 @@ Public Class TaskSyncServerTests
     End Function
 
     <Fact>
-    Public Sub TaskThatAnnCreatesForBenIsCompletedByHim()
+    Public Sub TaskThatAnnCreatesForBenIsCompletedAndSubmittedByHimAndApprovedByHer()
         Dim annDomain As AppDomain = Nothing, benDomain As AppDomain = Nothing, annID, benID As Long
         Dim ann = Client("ann", annDomain, annID), ben = Client("ben", benDomain, benID)
         Try
             ann.CreateTask("Quarterly report", benID)
             Assert.Equal({"Quarterly report"}, ben.MyTasks())
-            ' Ben completes it (the server's seeded status C); a later change of the same task (submit for approval, approve)
-            ' reaches the other client only intermittently (issue 29).
+            ' Ben completes it and asks for approval; Ann approves (the server's seeded statuses: C, P, C).
             ben.Act("Quarterly report", "C")
             Assert.Equal("C", ann.StatusOf("Quarterly report", "C"))
+            ben.Act("Quarterly report", "SubmitForApproval")
+            Assert.Equal("P", ann.StatusOf("Quarterly report", "P"))
+            ann.Act("Quarterly report", "Approve")
+            Assert.Equal("C", ben.StatusOf("Quarterly report", "C"))
+            ' The server's answers cleared the pending changes on both sides.
+            Assert.Equal("", ben.PendingStatus())
+            Assert.Equal("", ann.PendingStatus())
         Finally
             ann.SignOff()
             ben.SignOff()
