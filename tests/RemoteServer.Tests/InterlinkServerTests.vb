@@ -213,7 +213,7 @@ Public Class InterlinkServerTests
     End Sub
 
     <Fact>
-    Public Sub AUserSharedWithBIsAnAccountOfB_DroppedWhenNoLongerShared()
+    Public Sub AUserSharedWithBIsAnAccountOfB_ChatsWithBsUser_AlsoAfterARestart_DroppedWhenNoLongerShared()
         Using a As New ServerProcess(Sub(folder)
                                          ServerA(folder)
                                          OnStore(folder, Sub() Call New RSServer().AddServer(0, "127.0.0.1:14131", "Branch B", "key-b", True, False))
