@@ -287,8 +287,6 @@ Public Class DriveFileActions
     Private Class DriveUpload
         Public Sid As String
         Public File As DTO.DriveFiles
-        Public Stream As FileStream
-        Public Received As Long
     End Class
 
     Private Shared ReadOnly _uploads As New Dictionary(Of String, DriveUpload)
@@ -348,29 +346,10 @@ Public Class DriveFileActions
             _uploads.Remove(hash)
         End SyncLock
         Dim stored = Path.Combine({DriveRoot}.Concat(up.File.FilePath.Split("\"c)).ToArray())
-        Directory.CreateDirectory(Path.GetDirectoryName(stored))
-        up.Stream = New FileStream(stored, FileMode.Create)
-        AddHandler c.Received, Sub(s, b)
-                                   SyncLock up
-                                       If up.Stream Is Nothing Then Return
-                                       up.Stream.Write(b, 0, b.Length)
-                                       up.Received += b.Length
-                                       If up.Received < up.File.FileSize Then Return
-                                       up.Stream.Close()
-                                       up.Stream = Nothing
-                                   End SyncLock
-                                   up.File.ModifiedDate = Now
-                                   gLS.AddDriveFile(up.File)
-                                   c.CloseConnection()
-                               End Sub
-        AddHandler c.Disconnected, Sub(s, e)
-                                       SyncLock up
-                                           If up.Stream Is Nothing Then Return
-                                           up.Stream.Close()
-                                           up.Stream = Nothing
-                                       End SyncLock
-                                       File.Delete(stored)
-                                   End Sub
+        SSActions.ReceiveUpload(c, stored, up.File.FileSize, Sub()
+                                                             up.File.ModifiedDate = Now
+                                                             gLS.AddDriveFile(up.File)
+                                                         End Sub)
         Return True
     End Function
 

@@ -30,8 +30,6 @@ Public Class SSActions
         Public Info As OfflineFileInfo
         Public Stored As String
         Public Size As Long
-        Public Received As Long
-        Public Stream As FileStream
         Public Dest As String
     End Class
 
@@ -222,30 +220,38 @@ Public Class SSActions
             If Not _offlineUploads.TryGetValue(hash, up) Then Return False
             _offlineUploads.Remove(hash)
         End SyncLock
-        Directory.CreateDirectory(Path.GetDirectoryName(up.Stored))
-        up.Stream = New FileStream(up.Stored, FileMode.Create)
+        ReceiveUpload(c, up.Stored, up.Size, Sub()
+                                                 If up.Dest Is Nothing Then SaveOfflineFileInfo(gCOMPANYID, Path.GetFileName(Path.GetDirectoryName(Path.GetDirectoryName(up.Stored))), up.Info) Else KeepGroupFile(up)
+                                             End Sub)
+        Return True
+    End Function
+
+    ''' <summary>An upload's stream host: its bytes are stored in the file until size bytes came, then done runs and the
+    ''' connection closes; a broken upload's file is deleted.</summary>
+    Friend Shared Sub ReceiveUpload(c As OMConnection, stored As String, size As Long, done As Action)
+        Directory.CreateDirectory(Path.GetDirectoryName(stored))
+        Dim stream As New FileStream(stored, FileMode.Create), received As Long, gate As New Object
         AddHandler c.Received, Sub(s, b)
-                                   SyncLock up
-                                       If up.Stream Is Nothing Then Return
-                                       up.Stream.Write(b, 0, b.Length)
-                                       up.Received += b.Length
-                                       If up.Received < up.Size Then Return
-                                       up.Stream.Close()
-                                       up.Stream = Nothing
+                                   SyncLock gate
+                                       If stream Is Nothing Then Return
+                                       stream.Write(b, 0, b.Length)
+                                       received += b.Length
+                                       If received < size Then Return
+                                       stream.Close()
+                                       stream = Nothing
                                    End SyncLock
-                                   If up.Dest Is Nothing Then SaveOfflineFileInfo(gCOMPANYID, Path.GetFileName(Path.GetDirectoryName(Path.GetDirectoryName(up.Stored))), up.Info) Else KeepGroupFile(up)
+                                   done()
                                    c.CloseConnection()
                                End Sub
         AddHandler c.Disconnected, Sub(s, e)
-                                       SyncLock up
-                                           If up.Stream Is Nothing Then Return
-                                           up.Stream.Close()
-                                           up.Stream = Nothing
+                                       SyncLock gate
+                                           If stream Is Nothing Then Return
+                                           stream.Close()
+                                           stream = Nothing
                                        End SyncLock
-                                       IOFile.Delete(up.Stored)
+                                       IOFile.Delete(stored)
                                    End Sub
-        Return True
-    End Function
+    End Sub
 
     ''' <summary>A group file (to &lt;server&gt;_HHmmss@groupfile, dest "user id|status;...") is kept for each dest user, and offered to those signed in.</summary>
     Private Shared Sub KeepGroupFile(up As OfflineUpload)
