@@ -247,6 +247,15 @@ Public Class RSChatModule
                                         msg.Id = ACCESS_KEY
                                         rs.ServerUser.Send(msg)
                                     End If
+                                Case RemoteServerCmd.RefreshRemoteServerDetails
+                                    ' Id is "<partner server ID>^<its key>" (Val reads the ID). The partner is asked
+                                    ' for its details under our ACCESS_KEY; it answers with its users (SyncLocalUsers).
+                                    Dim rs As RemoteServerConnection = RemoteServerConnectionCollection.GetRemoteServerConnection(Val(msg.Id))
+                                    If Not IsNothing(rs) Then
+                                        msg.SetAttribute("rscmd", CInt(RemoteServerCmd.RemoteServerDetails))
+                                        msg.Id = ACCESS_KEY
+                                        rs.ServerUser.Send(msg)
+                                    End If
                                 Case RemoteServerCmd.SyncLocalUsers
                                     Dim srv As New RSServer
                                     ' Here Id holds the sending partner's access key, not a
