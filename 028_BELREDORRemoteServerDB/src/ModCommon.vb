@@ -15,6 +15,10 @@ Public Module ModCommon
     Public Sub Init()
         ConfigOpt.Initialize(Config.GetConfigPath())
         If DDB Is Nothing Then DDB = New RSDatabase(Config.GetSQLitePath())
+        ' This server's own name and key for partners, where rs.cfg names them, become the store's settings.
+        For Each t In {RSSettingsType.IDENTIFICATION_NAME, RSSettingsType.ACCESS_KEY}
+            If ConfigOpt.GetOption(t) <> "" Then Call New RSSettings().AddSetting(t, ConfigOpt.GetOption(t))
+        Next
         ACCESS_KEY = New RSSettings().GetSettingValue(RSSettingsType.ACCESS_KEY)
     End Sub
 
