@@ -64,6 +64,9 @@ Public Class MainListener
             LSConfigure.ListenLogServerPort = CLng(ConfigOpt.GetOption("ListenLogServerPort", "14128"))
             LSConfigure.ListenUDPServerPort = CInt(ConfigOpt.GetOption("ListenUDPServerPort", "14129"))
             LSConfigure.ListenNotificationServerPort = CLng(ConfigOpt.GetOption("ListenNotificationServerPort", "14130"))
+            ' The plug-ins' ports (020 ModCommon): the Web API the Wall's pages call, and the Wall's own web server.
+            BELREDOR.Plugin.ModCommon.WEB_API_PORT = LSConfigure.ListenWebAPIServerPort
+            BELREDOR.Plugin.ModCommon.WALL_PORT = LSConfigure.ListenWebServerPort
 
             ' The flags the login gate (CompanyCollection.Add) and the daily timer read.
             CheckVersionLicense()

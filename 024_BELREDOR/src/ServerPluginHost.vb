@@ -14,13 +14,15 @@ Public Class ServerPluginHost
 
     ''' <summary>
     ''' The host for the server manager (029), which runs a plug-in's own classes beside the running server: the server's
-    ''' database and company, and its address and notification port as ls.cfg names them (as MainListener.Start).
+    ''' database and company, and its address, notification port and the plug-ins' ports as ls.cfg names them (as MainListener.Start).
     ''' </summary>
     Public Shared Sub Open(ls As BELREDOR.CALTANIA.LSDb)
         gLS = ls
         gCOMPANYID = ls.GetFirstCompanyID()
         gLOCALIPADDRESS = ConfigOpt.GetOption("LocalIPAddress", "127.0.0.1")
         LSConfigure.ListenNotificationServerPort = CLng(ConfigOpt.GetOption("ListenNotificationServerPort", "14130"))
+        BELREDOR.Plugin.ModCommon.WEB_API_PORT = CLng(ConfigOpt.GetOption("ListenWebAPIServerPort", "14126"))
+        BELREDOR.Plugin.ModCommon.WALL_PORT = CLng(ConfigOpt.GetOption("ListenWebServerPort", "14125"))
     End Sub
 
     Public Event CheckPluginUpdates(pluginVersions As PluginVersionResponse) Implements IPluginHost.CheckPluginUpdates

@@ -91,15 +91,17 @@ Public Class ServerPluginTests
                 Assert.Contains("Output Wall: download done", lines)
                 Assert.True(File.Exists(Path.Combine(dir, "services", OutputServiceTypes.APACHE)))
                 Assert.Contains("'localhost:14406'", File.ReadAllText(Path.Combine(serverProgram.Folder, "Plugins", "Output", "www", "output", "application", "config", "client.db.php")))
+                ' The Wall's pages call the server's Web API (ls.cfg's ListenWebAPIServerPort); the Wall itself is on the web server port.
+                Assert.Contains("'http://127.0.0.1:14126/'", File.ReadAllText(Path.Combine(serverProgram.Folder, "Plugins", "Output", "www", "output", "application", "config", "client.php")))
                 ConfigOpt.Initialize(Path.Combine(serverProgram.Folder, "ls.cfg"))
                 Assert.Equal("True", ConfigOpt.GetOption("Downloaded", ""))
-                Assert.Equal("http://127.0.0.1:14126/output/wall/", ConfigOpt.GetOption("URL", ""))
+                Assert.Equal("http://127.0.0.1:14125/output/wall/", ConfigOpt.GetOption("URL", ""))
                 Dim serverDb As New LSDb(LSDb.SQLiteConnectionString(Path.Combine(serverProgram.Folder, "DraleZa.db3")))
                 Assert.NotNull(serverDb.GetSettingsByBigType(serverDb.GetFirstCompanyID(), "PluginProcessDate"))
             End Using
             Using con As New MySqlConnection(LSDb.MySQLServerConnectionString("127.0.0.1", "14406", "outputwall", "root", ""))
                 con.Open()
-                Assert.Equal("127.0.0.1:14126,127.0.0.1:14126", New MySqlCommand("SELECT domain_url FROM ot_entity_accounts WHERE entity_id = 1", con).ExecuteScalar())
+                Assert.Equal("127.0.0.1:14125,127.0.0.1:14125", New MySqlCommand("SELECT domain_url FROM ot_entity_accounts WHERE entity_id = 1", con).ExecuteScalar())
             End Using
         Finally
             server.Kill()
