@@ -1,28 +1,7 @@
 Imports System.Collections.Concurrent
-Imports System.Diagnostics
 Imports BELREDOR.Packet
 Imports BELREDOR.CALTANIA
 Imports Xunit
-
-''' <summary>The directory the server's sign-in asks (the shipped ls.cfg's LDAPHOSTNAME, 127.0.0.1:3890): slapd as
-''' the README starts it, through stubs/Directory/directory.sh on a folder of its own, with the users of users.ldif.</summary>
-Public Class DirectoryProcess
-    Implements IDisposable
-
-    Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), "directory-" & Guid.NewGuid().ToString("N"))
-
-    Public Sub New()
-        Dim script = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "Directory", "directory.sh"))
-        Using p = Process.Start(New ProcessStartInfo("bash", String.Format("""{0}"" ""{1}"" 3890", script, _folder)) With {.UseShellExecute = False})
-            p.WaitForExit()
-            Assert.Equal(0, p.ExitCode)
-        End Using
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Process.GetProcessById(CInt(IO.File.ReadAllText(Path.Combine(_folder, "slapd.pid")).Trim())).Kill()
-    End Sub
-End Class
 
 ''' <summary>Company users through the code's own directory sign-in (026 GetValidateUser, ValidateActiveDirectory), each
 ''' test on a server of its own.</summary>
@@ -49,6 +28,33 @@ Public Class DirectorySignInTests
             Assert.Equal({"Eva Evans", "eva@belredor.test", "+1 555 0105", "Accountant", "Finance"}, {eva.DisplayName, eva.Email, eva.MobilePhone, eva.Notes, eva.GroupName})
             Assert.True(eva.IsActiveDirectoryUser)
             client.Close()
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A fresh server's directory users join its first company (from its initial data), which has no licence key:
+    ''' MainListener.CheckVersionLicense sets gIsExpired, so CompanyCollection.Add lets 3 of them sign in at once and
+    ''' refuses a fourth, whom the directory accepted, until one signs out (the sign-out frees the slot at the contact role).
+    ''' </summary>
+    <Fact>
+    Public Sub WithoutAKeyAFourthDirectoryUserIsRefusedUntilOneSignsOut()
+        Using server As New ServerProcess()
+            Dim clients = {"ann", "ben", "cat"}.Select(Function(n) ServerRunTests.SignIn(n, n & "-secret")).ToList()
+            Dim refused = Assert.Throws(Of Xunit.Sdk.NullException)(Sub() ServerRunTests.SignIn("dan", "dan-secret"))
+            Assert.Contains("failure", refused.Message)
+            Dim companyID = Db(server).GetFirstCompanyID()
+            Assert.True(companyID > 0)
+            Assert.All({"ann", "ben", "cat", "dan"}, Sub(n) Assert.Equal(companyID, Db(server).GetUser(n).CompanyID.Value))
+            clients(0).Close()
+            Dim dan As BELREDOR.Client.XMPPClient = Nothing
+            Dim until = Date.Now.AddSeconds(20)
+            Do
+                Threading.Thread.Sleep(500)
+                Record.Exception(Sub() dan = ServerRunTests.SignIn("dan", "dan-secret"))
+            Loop While dan Is Nothing AndAlso Date.Now < until
+            Assert.NotNull(dan)
+            dan.Close()
+            clients.Skip(1).ToList().ForEach(Sub(c) c.Close())
         End Using
     End Sub
 
