@@ -33,8 +33,6 @@ Partial Public Class InterlinkServerTests
                                          OnStore(folder, Sub() Call New RSServer().AddServer(0, "127.0.0.1:14120", "Branch A", "key-a", True, False))
                                      End Sub)
             Dim annID = Db(a.Folder).GetUser(ServerProcess.CompanyUser(a.Folder, "ann")).UserID
-            ' The company is the first one at the server's start (ann's): the partner's users become accounts of it.
-            a.Dispose() : a.Start()
             Dim partner = StoredServer(a.Folder).RemoteServerID
             Dim ann = SignIn("127.0.0.1:14120", "ann")
             ' The link (the server was not listening yet when its plug-in started) is made again as the host's reconnect asks.
