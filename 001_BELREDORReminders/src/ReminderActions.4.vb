@@ -212,9 +212,10 @@ Partial Friend Class ReminderActions
                 .SortTime = .ReminderTime
 
                 .Key = messageID
-                ' An ID of 0 means a new reminder: it is inserted and the stored ID is written
-                ' back before listeners see it. Otherwise the row keyed by messageID is updated.
+                ' An ID of 0 means a new reminder: it is inserted (under a key of its own when the caller has
+                ' none) and the stored ID is written back before listeners see it. Otherwise the row keyed by messageID is updated.
                 If reminderID = 0 Then
+                    If String.IsNullOrEmpty(.Key) Then .Key = GetUniqueAlphaNumericID()
                     .ReminderID = OMDB.AddReminder(UserServices.GetCurrentUserID, rObj)
                 Else
                     OMDB.UpdateReminder(UserServices.GetCurrentUserID, messageID, rObj)

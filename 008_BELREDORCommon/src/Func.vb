@@ -78,8 +78,8 @@ Public Class Func
         For i As Integer = 1 To 6
             sb.Append(chars(random.Next(0, chars.Length)))
         Next
+        ' 20 characters, as the data layer's own (OMRepository.GetUniqueAlphaNumericID): a note's or reminder's message_id holds 20.
         sb.Append(Date.Now.ToString("yyyyMMddHHmmss", CultureInfo.InvariantCulture))
-        sb.Append(random.Next(100))
         Return sb.ToString()
     End Function
 

@@ -98,6 +98,19 @@ Public Class CalendarJobsTests
     End Sub
 
     <Fact>
+    Public Sub RemindersSavedFromTheEventWindowAreSnoozedApart()
+        Dim day = Today.AddDays(6)
+        ' Two reminders saved as the event window's page saves them (the window has no key for a new one).
+        For Each title In {"Dentist", "Lunch"}
+            Call New MeetingScriptHelper(New AddMeeting(0, ModRemind.ReminderType.Reminder)).AddTask(title, day.ToString("d", ModRemind.DATE_CONVERTOR.GetCultureInfo()), "10:00",
+                "", "", "", "", "", "", "", "", "Check-up", "0", "", "", "0", "0", "", "", "", "0", "0", "", "", "", "")
+        Next
+        ' The reminder window snoozes the one it shows by that reminder's key.
+        ReminderActions.UpdateSnoozeTime(ReminderActions.OMDB.GetReminder(Uid(), day, day).First(Function(r) r.Title = "Lunch").Key, day.AddHours(11), ModRemind.ReminderType.Reminder)
+        Assert.Equal({"Lunch"}, ReminderActions.OMDB.GetReminder(Uid(), day, day).Where(Function(r) r.SnoozeTime.HasValue AndAlso r.SnoozeTime.Value.Year > 1900).Select(Function(r) r.Title))
+    End Sub
+
+    <Fact>
     Public Sub MeetingIsSentWithItsInviteesAndAnInviteesCopyIsStoredOnReceipt()
         Dim day = Today.AddDays(2)
         ' The organizer saves a meeting with two invitees: one request to the server carries them.

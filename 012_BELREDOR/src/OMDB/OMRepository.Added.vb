@@ -146,12 +146,15 @@ Partial Public Class OMRepository
         Implements IReminder
 
         Private Shared Function Reminders(ByVal omdb As OMRepository, ByVal userID As Long) As List(Of Reminder)
-            Return omdb.GetNotesList(userID, "R").Select(Function(n) omdb.AssignToReminderArg(n)).ToList()
+            Return omdb.GetNotesList(userID, "R").Select(Function(n) ToReminder(omdb, n)).ToList()
         End Function
 
+        ''' <summary>The reminder a note of type "R" keeps, with the snooze time that UpdateReminderSnoozeTime stores on the note.</summary>
         Private Shared Function ToReminder(ByVal omdb As OMRepository, ByVal n As Notes) As Reminder
             If n Is Nothing OrElse n.Type <> "R" Then Return Nothing
-            Return omdb.AssignToReminderArg(n)
+            Dim r As Reminder = omdb.AssignToReminderArg(n)
+            r.SnoozeTime = n.SnoozeTime
+            Return r
         End Function
 
         Public Function GetReminders(omdb As OMRepository, userID As Long) As List(Of Reminder) Implements IReminder.GetReminders
