@@ -309,6 +309,8 @@ Public Class ASActions
                             SendPinMessageNotify(CUser, c, e)
                         Case 147 ' the calendar's and task list's first events request (001 ModPacket.EventsFileRequest, 021 Actions.RequestEventsAsFile)
                             TaskActions.RequestDownloadEventsAsFile(CUser, e)
+                        Case 133 ' a new user's first notes request (001 ReminderActions.RequestNotesAsFile, 011 Actions.RequestNotesAsFile)
+                            NotesActions.RequestDownloadNotesAsFile(CUser, e)
                         Case CAD.GetWorkflowJson  'workflow
                             WorkflowActions.Process(CUser, c, e)
                     End Select

@@ -378,6 +378,7 @@ Public Class SSActions
         If info.IsRetryFile Then si.SetAttribute("retryfile", "1")
         If info.IsLogFile OrElse info.IsDownloadFile Then si.SetAttribute("downloadfile", "1")
         If info.IsDownloadEventsAsFile Then si.SetAttribute("eventsasfile", "1")
+        If info.IsDownloadNotesAsFile Then si.SetAttribute("notesasfile", "1")
         If info.IsDriveFile Then
             si.SetAttribute("drivefile", "1")
             si.SetAttribute("drivevkey", info.DriveVersionKey)

@@ -91,6 +91,18 @@ Public Class CalendarServerTests
             Return Until(Function() New OTTaskStatus().GetTaskStatusList(ModRemind.OTDB, "", 0).Count, Function(n) n > 0)
         End Function
 
+        ''' <summary>A reminder saved as the event window saves it (ReminderActions.AddReminder, which syncs it to the server), once it is there.</summary>
+        Public Sub SaveSyncedReminder(title As String, time As Date)
+            ReminderActions.AddReminder("", 0, title, time.ToString(ModRemind.DATE_CONVERTOR.GetCultureInfo()), "", "", "0", "0", "")
+            Until(Function() ReminderActions.OMDB.GetMaxRevision(), Function(r) r >= 0)
+        End Sub
+
+        ''' <summary>A new user's first notes request (ReminderModule's, cmd 133); the reminders the notes file brings, once there.</summary>
+        Public Function RemindersFromNotesFile() As String()
+            ReminderActions.RequestNotesAsFile()
+            Return Until(Function() ReminderActions.OMDB.GetReminders(_host.CurrentUser.UserId).Select(Function(r) r.Title).ToArray(), Function(v) v.Length > 0)
+        End Function
+
         ''' <summary>An other calendar added and shown, as its dialog and the month view's switch send them; whether the stored copy is shown.</summary>
         Public Function ShowOtherCalendar(url As String) As Boolean
             Dim stored = Function() New OTSettings().GetSettingValue(ModRemind.OTDB, "user_calendars")
@@ -117,10 +129,10 @@ Public Class CalendarServerTests
         End Sub
     End Class
 
-    Private Function Client(name As String, ByRef domain As AppDomain, ByRef id As Long) As CalendarClient
-        domain = AppDomain.CreateDomain(name, Nothing, AppDomain.CurrentDomain.SetupInformation)
+    Private Function Client(name As String, ByRef domain As AppDomain, ByRef id As Long, Optional folder As String = Nothing) As CalendarClient
+        domain = AppDomain.CreateDomain(If(folder, name), Nothing, AppDomain.CurrentDomain.SetupInformation)
         Dim c = CType(domain.CreateInstanceAndUnwrap(GetType(CalendarClient).Assembly.FullName, GetType(CalendarClient).FullName), CalendarClient)
-        id = c.SignIn(IO.Path.Combine(_folder, name), name)
+        id = c.SignIn(IO.Path.Combine(_folder, If(folder, name)), name)
         Return c
     End Function
 
@@ -166,6 +178,22 @@ Public Class CalendarServerTests
     Public Sub FirstEventsRequestIsAnsweredWithTheEventsFile()
         Both(Sub(ann, annID, ben, benID)
                  Assert.True(ann.StatusesFromEventsFile() > 0)
+             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub NewComputerGetsTheUsersRemindersAsNotesFile()
+        Both(Sub(ann, annID, ben, benID)
+                 ann.SaveSyncedReminder("Dentist", Today.AddDays(2).AddHours(10))
+                 ' Ann's first sign-in on another computer (a user folder without notes).
+                 Dim d As AppDomain = Nothing, id As Long
+                 Dim other = Client("ann", d, id, "ann-new")
+                 Try
+                     Assert.Equal({"Dentist"}, other.RemindersFromNotesFile())
+                 Finally
+                     other.SignOff()
+                     AppDomain.Unload(d)
+                 End Try
              End Sub)
     End Sub
 
