@@ -890,8 +890,10 @@ Public Class PluginHost
     Public Function IsAmManagerForAll() As Boolean Implements Plugin.IPluginHost.IsAmManagerForAll, IUserHost.IsAmManagerForAll
         Return _isManagerForAll
     End Function
+    ''' <summary>A user new to this computer: the program started with no data store yet (the plug-ins then ask for the notes as a file).</summary>
+    Private ReadOnly _newUser As Boolean = Not IO.File.Exists(IO.Path.Combine(AppDataPath, "om.db"))
     Public Function IsAmNewUser() As Boolean Implements Plugin.IPluginHost.IsAmNewUser
-        Return False
+        Return _newUser
     End Function
     Public Function IsCloseInactiveChat() As Boolean Implements Plugin.IPluginHost.IsCloseInactiveChat
         Return False
