@@ -285,8 +285,9 @@ Public Class PluginHost
             _grants = If(String.IsNullOrEmpty(msg.Body), Nothing, Xml.Linq.XElement.Parse(msg.Body))
             _grantsDone.Set()
             Return
-        ElseIf msg IsNot Nothing AndAlso msg.GetAttribute("cmd") = "46" AndAlso msg.Body IsNot Nothing Then
-            ' The roster's statuses (RosterUsers): "jid^show^message^photo|" for each user who is not offline.
+        ElseIf msg IsNot Nothing AndAlso msg.GetAttribute("cmd") = "46" AndAlso msg.Body IsNot Nothing AndAlso Not msg.HasAttribute("rsid") Then
+            ' The roster's statuses (RosterUsers): "jid^show^message^photo|" for each user who is not offline. (One marked rsid
+            ' is a partner server's, sent to the user's session there: its ids are that server's.)
             For Each entry In msg.Body.Split({"|"c}, StringSplitOptions.RemoveEmptyEntries)
                 Dim f = entry.Split("^"c)
                 SetStatus(New Jid(f(0)).User, StatusOf(f(1)))
@@ -319,7 +320,8 @@ Public Class PluginHost
     ''' <summary>The user directory: each roster item is a user keyed by its JID's user part (the user id or key).</summary>
     Private Sub Client_OnRoster(sender As Object, iq As protocol.client.IQ) Handles Client.OnRoster
         Dim roster = TryCast(iq.Query, protocol.iq.Roster)
-        If roster Is Nothing Then Return
+        ' A roster marked rsid is a partner server's (the user's session there): its users reach this user as plug-in users.
+        If roster Is Nothing OrElse iq.HasAttribute("rsid") Then Return
         SyncLock _users
             For Each item In roster.GetRoster()
                 ' A removal is not applied: the server sends one at each sign-in to the signed-in users outside the
