@@ -114,15 +114,14 @@ Public Class MailServerTests
         Return c
     End Function
 
-    <Fact>
-    Public Sub AMailAnnSendsReachesBensInbox()
-        ' The clients' folders are set in the process's environment; the other tests' is given back at the end.
+    ''' <summary>Ann and Ben signed in, each in a domain of their own; the clients' folders are set in the process's
+    ''' environment, and the other tests' is given back at the end.</summary>
+    Private Sub AnnAndBen(act As Action(Of MailClient, MailClient))
         Dim xdg = Environment.GetEnvironmentVariable("XDG_CONFIG_HOME")
         Dim annDomain As AppDomain = Nothing, benDomain As AppDomain = Nothing
         Dim ann = Client("ann", "ben", annDomain), ben = Client("ben", "ann", benDomain)
         Try
-            ann.SendMail("ben", "Budget", "Please check the budget.")
-            Assert.Equal({"Budget"}, ben.InboxSubjects())
+            act(ann, ben)
         Finally
             Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", xdg)
             ann.SignOff()
@@ -130,74 +129,55 @@ Public Class MailServerTests
             AppDomain.Unload(annDomain)
             AppDomain.Unload(benDomain)
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub AMailAnnSendsReachesBensInbox()
+        AnnAndBen(Sub(ann, ben)
+                 ann.SendMail("ben", "Budget", "Please check the budget.")
+                 Assert.Equal({"Budget"}, ben.InboxSubjects())
+             End Sub)
     End Sub
 
     <Fact>
     Public Sub AMailToBenSignedOutReachesHisInboxAtHisNextSignIn()
-        Dim xdg = Environment.GetEnvironmentVariable("XDG_CONFIG_HOME")
-        Dim annDomain As AppDomain = Nothing, benDomain As AppDomain = Nothing
-        Dim ann = Client("ann", "ben", annDomain), ben = Client("ben", "ann", benDomain)
-        Try
-            ben.SignOff()
-            ann.SendMail("ben", "Minutes", "The minutes of today's meeting.")
-            ' The server keeps it for Ben meanwhile.
-            For i = 1 To 20
-                ann.Pump()
-            Next
-            ben.SignIn(Path.Combine(_folder, "ben"), "ben", "ann")
-            Assert.Equal({"Minutes"}, ben.InboxSubjects())
-        Finally
-            Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", xdg)
-            ann.SignOff()
-            ben.SignOff()
-            AppDomain.Unload(annDomain)
-            AppDomain.Unload(benDomain)
-        End Try
+        AnnAndBen(Sub(ann, ben)
+                 ben.SignOff()
+                 ann.SendMail("ben", "Minutes", "The minutes of today's meeting.")
+                 ' The server keeps it for Ben meanwhile.
+                 For i = 1 To 20
+                     ann.Pump()
+                 Next
+                 ben.SignIn(Path.Combine(_folder, "ben"), "ben", "ann")
+                 Assert.Equal({"Minutes"}, ben.InboxSubjects())
+             End Sub)
     End Sub
 
     <Fact>
     Public Sub AMailsAttachmentReachesBenWithTheSameBytes()
-        Dim xdg = Environment.GetEnvironmentVariable("XDG_CONFIG_HOME")
-        Dim annDomain As AppDomain = Nothing, benDomain As AppDomain = Nothing
-        Dim ann = Client("ann", "ben", annDomain), ben = Client("ben", "ann", benDomain)
-        Try
-            Dim bytes(2999) As Byte
-            Call New Random(7).NextBytes(bytes)
-            Dim file = Path.Combine(_folder, "report.bin")
-            IO.File.WriteAllBytes(file, bytes)
-            ann.SendMail("ben", "Report", "The report is attached.", file)
-            ' The file goes first (to the group-file address, kept by the server for each recipient), then the mail.
-            Dim received = Path.Combine(_folder, "ben", "BELREDOR", "MailInbox", "report.bin")
-            Dim until = Date.Now.AddSeconds(60)
-            Do Until ben.InboxSubjects(0).Length > 0 OrElse Date.Now > until
-                ann.Pump()
-            Loop
-            Assert.Equal({"Report"}, ben.InboxSubjects())
-            Assert.Equal(bytes, IO.File.ReadAllBytes(received))
-        Finally
-            Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", xdg)
-            ann.SignOff()
-            ben.SignOff()
-            AppDomain.Unload(annDomain)
-            AppDomain.Unload(benDomain)
-        End Try
+        AnnAndBen(Sub(ann, ben)
+                 Dim bytes(2999) As Byte
+                 Call New Random(7).NextBytes(bytes)
+                 Dim file = Path.Combine(_folder, "report.bin")
+                 IO.File.WriteAllBytes(file, bytes)
+                 ann.SendMail("ben", "Report", "The report is attached.", file)
+                 ' The file goes first (to the group-file address, kept by the server for each recipient), then the mail.
+                 Dim received = Path.Combine(_folder, "ben", "BELREDOR", "MailInbox", "report.bin")
+                 Dim until = Date.Now.AddSeconds(60)
+                 Do Until ben.InboxSubjects(0).Length > 0 OrElse Date.Now > until
+                     ann.Pump()
+                 Loop
+                 Assert.Equal({"Report"}, ben.InboxSubjects())
+                 Assert.Equal(bytes, IO.File.ReadAllBytes(received))
+             End Sub)
     End Sub
 
     <Fact>
     Public Sub WithPopupNewMailOnANewMailOpensInItsWindow()
-        Dim xdg = Environment.GetEnvironmentVariable("XDG_CONFIG_HOME")
-        Dim annDomain As AppDomain = Nothing, benDomain As AppDomain = Nothing
-        Dim ann = Client("ann", "ben", annDomain), ben = Client("ben", "ann", benDomain)
-        Try
-            ben.SetPopupNewMail()
-            ann.SendMail("ben", "Lunch", "Lunch at noon?")
-            Assert.Equal({"Lunch"}, ben.OpenMailSubjects())
-        Finally
-            Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", xdg)
-            ann.SignOff()
-            ben.SignOff()
-            AppDomain.Unload(annDomain)
-            AppDomain.Unload(benDomain)
-        End Try
+        AnnAndBen(Sub(ann, ben)
+                 ben.SetPopupNewMail()
+                 ann.SendMail("ben", "Lunch", "Lunch at noon?")
+                 Assert.Equal({"Lunch"}, ben.OpenMailSubjects())
+             End Sub)
     End Sub
 End Class
