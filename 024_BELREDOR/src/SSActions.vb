@@ -31,6 +31,7 @@ Public Class SSActions
         Public Stored As String
         Public Size As Long
         Public Dest As String
+        Public ToJid As Jid
     End Class
 
     Public Shared Sub ProcessAnonymousData(uConnection As OMConnection, b() As Byte)
@@ -126,7 +127,7 @@ Public Class SSActions
     ''' <summary>
     ''' Elements an application server sends: a drive file's download request is answered with the server's offer of
     ''' the file, a drive file's offer with the server's accept, an offer to a signed-out user with serverfirst with the server's
-    ''' accept (AcceptOfflineFile); another file offer, its accept, the sender's stream hosts, the stream host used and a
+    ''' accept (AcceptOfflineFile), as is an offer to a plug-in user; another file offer, its accept, the sender's stream hosts, the stream host used and a
     ''' decline go on to the other side; the accept of the server's own offer brings the server's relay to the receiver.
     ''' </summary>
     Public Shared Sub ProcessData(user As XUser, e As Element)
@@ -140,7 +141,7 @@ Public Class SSActions
             Dim si As SI = iq.SelectSingleElement(Of SI)()
             If si IsNot Nothing AndAlso iq.Type = client.IqType.set AndAlso iq.HasAttribute("drivefile") Then
                 SendToUser(iq.From, DriveFileActions.AcceptDriveFile(iq, si))
-            ElseIf si IsNot Nothing AndAlso iq.Type = client.IqType.set AndAlso (iq.HasAttribute("serverfirst") AndAlso Not IsOnline(iq.To) OrElse iq.To.Server.StartsWith(GROUPFILE)) Then
+            ElseIf si IsNot Nothing AndAlso iq.Type = client.IqType.set AndAlso (iq.HasAttribute("serverfirst") AndAlso Not IsOnline(iq.To) OrElse iq.To.Server.StartsWith(GROUPFILE) OrElse TypeOf LSUserCollection.GetUser(iq.To.Bare) Is PluginUser) Then
                 SendToUser(iq.From, AcceptOfflineFile(iq, si))
             ElseIf si IsNot Nothing AndAlso iq.Type = client.IqType.set Then
                 SendToUser(iq.To, iq)
@@ -199,7 +200,7 @@ Public Class SSActions
         Dim info As New OfflineFileInfo With {.FromKey = iq.From.Bare, .FromResource = iq.From.Resource, .SIID = si.Id, .Filename = si.File.Name,
             .OrginalHash = iq.GetAttribute("hash"), .MessageID = iq.GetAttribute("messageid"), .FileDescription = iq.GetAttribute("fdescription"), .CustomFolder = iq.GetAttribute("folder")}
         SyncLock _lock
-            _offlineUploads(info.OrginalHash) = New OfflineUpload With {.Info = info, .Size = si.File.Size, .Dest = iq.GetAttribute("dest"),
+            _offlineUploads(info.OrginalHash) = New OfflineUpload With {.Info = info, .Size = si.File.Size, .Dest = iq.GetAttribute("dest"), .ToJid = iq.To,
                 .Stored = Path.Combine(GetOfflineUserDirectory(iq.To.User, gCOMPANYID), "File", si.Id & "@D@" & si.File.Name)}
         End SyncLock
         Dim accept As New SIIq(client.IqType.result) With {.Id = iq.Id, .From = iq.To, .To = iq.From}
@@ -221,10 +222,22 @@ Public Class SSActions
             _offlineUploads.Remove(hash)
         End SyncLock
         ReceiveUpload(c, up.Stored, up.Size, Sub()
-                                                 If up.Dest Is Nothing Then SaveOfflineFileInfo(gCOMPANYID, Path.GetFileName(Path.GetDirectoryName(Path.GetDirectoryName(up.Stored))), up.Info) Else KeepGroupFile(up)
+                                                 If up.Dest Is Nothing Then SaveOfflineFileInfo(gCOMPANYID, Path.GetFileName(Path.GetDirectoryName(Path.GetDirectoryName(up.Stored))), up.Info) : SendToPluginUser(up) Else KeepGroupFile(up)
                                              End Sub)
         Return True
     End Function
+
+    ''' <summary>A file kept for a plug-in user (a partner server's user) goes to its plug-in (PluginUserFile, cmd 73) with the
+    ''' link (rsid), the sender and the stored path, and the plug-in sends it on to the partner.</summary>
+    Private Shared Sub SendToPluginUser(up As OfflineUpload)
+        Dim pu = TryCast(LSUserCollection.GetUser(up.ToJid.Bare), PluginUser)
+        If pu Is Nothing Then Return
+        Dim m As New client.Message With {.Type = client.MessageType.custom, .From = New Jid(up.Info.FromKey), .To = up.ToJid, .Body = up.Stored}
+        m.SetAttribute("cmd", 73)
+        m.SetAttribute("rsid", pu.RemoteServerID)
+        If Not String.IsNullOrEmpty(up.Info.MessageID) Then m.SetAttribute("messageid", up.Info.MessageID)
+        PluginAction.SendInternalMessage(pu.PluginID, m)
+    End Sub
 
     ''' <summary>An upload's stream host: its bytes are stored in the file until size bytes came, then done runs and the
     ''' connection closes; a broken upload's file is deleted.</summary>

@@ -34,7 +34,14 @@ Public Class SActions
         Relay(U, msg)
     End Sub
 
+    ''' <summary>A room's file message goes on to the partner; a file the server kept for a plug-in user (PluginUserFile, the
+    ''' stored path in Body) is sent to the partner user it stands for.</summary>
     Public Shared Sub SendFile(U As LocalUser, groupChatKey As String, msg As protocol.client.Message)
+        Dim partner As String = Nothing
+        If String.IsNullOrEmpty(groupChatKey) AndAlso U.PartnerJids.TryGetValue(msg.To.Bare, partner) Then
+            Call New FileTransfer().Init(U, Nothing, New Jid(partner), msg.Body, messageID:=msg.GetAttribute("messageid"))
+            Return
+        End If
         If Not String.IsNullOrEmpty(groupChatKey) Then msg.SetAttribute("chatroom", groupChatKey)
         Relay(U, msg)
     End Sub

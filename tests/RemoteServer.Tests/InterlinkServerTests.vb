@@ -155,6 +155,7 @@ Public Class InterlinkServerTests
             AddHandler c.OnMessage, Sub(s, m) got.Enqueue(m)
             AddHandler c.OnPresence, Sub(s, p) got.Enqueue(p)
             AddHandler c.OnRoster, Sub(s, r) got.Enqueue(r)
+            AddHandler c.OnIq, Sub(s, iq) got.Enqueue(iq)
         End If
         c.Connect()
         Assert.True(done.Wait(60000), "no answer to the sign-in of " & user)
@@ -204,12 +205,37 @@ Public Class InterlinkServerTests
         Got(annGot, Function(e) IsPresence(e, bobAtAnn, True), "bob online at ann")
         ann.Send(New BELREDOR.Packet.protocol.client.Message(New BELREDOR.Packet.Jid(bobAtAnn), BELREDOR.Packet.protocol.client.MessageType.chat, "hi bob"))
         Assert.Equal(annAtBob, Got(bobGot, Function(e) IsLine(e, "hi bob"), "ann's answer at bob").From.Bare)
+        SendFileAcross(ann, bobAtAnn, bob, bobGot, annAtBob)
         bob.Close()
         Got(annGot, Function(e) IsPresence(e, bobAtAnn, False), "bob offline at ann")
         bob = SignIn("127.0.0.1:14131", "bob", bobGot)
         ann.Close()
         Got(bobGot, Function(e) IsPresence(e, annAtBob, False), "ann offline at bob")
         bob.Close()
+    End Sub
+
+    ''' <summary>
+    ''' ann offers a file to bob's user of A's plug-in as her client does when files are kept on the server (serverfirst): A
+    ''' takes it on its relay (14124), and A's plug-in offers it to bob from her account on B.
+    ''' </summary>
+    Private Shared Sub SendFileAcross(ann As BELREDOR.Client.XMPPClient, bobAtAnn As String, bob As BELREDOR.Client.XMPPClient, bobGot As Concurrent.ConcurrentQueue(Of BELREDOR.Packet.protocol.XElement), annAtBob As String)
+        Dim data(20000) As Byte
+        Call New Random(7).NextBytes(data)
+        Dim offer As New BELREDOR.Packet.protocol.advanced.SIIq(BELREDOR.Packet.protocol.client.IqType.set) With {.To = New BELREDOR.Packet.Jid(bobAtAnn & "/om")}
+        offer.SI.Id = Guid.NewGuid().ToString()
+        offer.SI.File = New BELREDOR.Packet.protocol.advanced.File("across.bin", data.Length)
+        offer.SI.Profile = "http://jabber.org/protocol/si/profile/file-transfer"
+        offer.SetAttribute("hash", offer.SI.Id & "-hash")
+        offer.SetAttribute("serverfirst", "1")
+        ann.Send(offer)
+        Dim hosts As New BELREDOR.Packet.protocol.advanced.ByteStreamIq(BELREDOR.Packet.protocol.client.IqType.set) With {.To = offer.To}
+        hosts.Query.Sid = offer.SI.Id
+        ann.Send(hosts)
+        Dim up As New BELREDOR.File.FileSocket
+        AddHandler up.Connected, Sub(s) s.Send(data)
+        up.Connect("127.0.0.1", 14124, offer.GetAttribute("hash"))
+        Dim atBob = Got(bobGot, Function(e) TypeOf e Is BELREDOR.Packet.protocol.client.IQ AndAlso e.ToString().Contains("across.bin"), "ann's file offered to bob")
+        Assert.Equal(annAtBob, CType(atBob, BELREDOR.Packet.protocol.client.IQ).From.Bare)
     End Sub
 
     <Fact>
