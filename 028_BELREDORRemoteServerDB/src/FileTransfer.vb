@@ -1111,7 +1111,8 @@ Public Class FileTransfer
 
     Private Sub ConnectToServer()
         Try
-            SetFileRouter(True)
+            ' The relay takes TLS only where the partner's stream host says so (ssl; 017 reads it into IsSSLStreamFile).
+            SetFileRouter(XMPPCON.IsSSLStreamFile)
             Dim streamHost As String = XMPPCON.StreamHost
 
             ' With no stream host configured, the relay is reached on the server IP and the same

@@ -216,7 +216,8 @@ Public Class InterlinkServerTests
 
     ''' <summary>
     ''' ann offers a file to bob's user of A's plug-in as her client does when files are kept on the server (serverfirst): A
-    ''' takes it on its relay (14124), and A's plug-in offers it to bob from her account on B.
+    ''' takes it on its relay (14124), A's plug-in offers it to bob from her account on B, and he takes it from B's relay
+    ''' with the same bytes.
     ''' </summary>
     Private Shared Sub SendFileAcross(ann As BELREDOR.Client.XMPPClient, bobAtAnn As String, bob As BELREDOR.Client.XMPPClient, bobGot As Concurrent.ConcurrentQueue(Of BELREDOR.Packet.protocol.XElement), annAtBob As String)
         Dim data(20000) As Byte
@@ -236,6 +237,36 @@ Public Class InterlinkServerTests
         up.Connect("127.0.0.1", 14124, offer.GetAttribute("hash"))
         Dim atBob = Got(bobGot, Function(e) TypeOf e Is BELREDOR.Packet.protocol.client.IQ AndAlso e.ToString().Contains("across.bin"), "ann's file offered to bob")
         Assert.Equal(annAtBob, CType(atBob, BELREDOR.Packet.protocol.client.IQ).From.Bare)
+        ' bob takes it as his client does: his accept picks the bytestream method, he names the stream host he uses from
+        ' her hosts and reads the file from B's relay with the offer's hash.
+        Dim accept As New BELREDOR.Packet.protocol.advanced.SIIq(BELREDOR.Packet.protocol.client.IqType.result) With {.Id = atBob.Id, .To = atBob.From}
+        accept.SI.Id = CType(atBob, BELREDOR.Packet.protocol.client.IQ).SelectSingleElement(Of BELREDOR.Packet.protocol.advanced.SI)().Id
+        Dim method As New BELREDOR.Packet.protocol.x.Field With {.Var = "stream-method"}
+        method.AddValue("http://jabber.org/protocol/bytestreams")
+        Dim form As New BELREDOR.Packet.protocol.x.Data With {.Type = BELREDOR.Packet.protocol.x.XDataFormType.submit}
+        form.AddField(method)
+        accept.SI.FeatureNeg = New BELREDOR.Packet.protocol.advanced.FeatureNeg With {.Data = form}
+        bob.Send(accept)
+        Dim hostsAtBob = CType(Got(bobGot, Function(e) TypeOf e Is BELREDOR.Packet.protocol.client.IQ AndAlso TypeOf CType(e, BELREDOR.Packet.protocol.client.IQ).Query Is BELREDOR.Packet.protocol.advanced.ByteStream AndAlso e.From.Bare = annAtBob, "her stream hosts at bob"), BELREDOR.Packet.protocol.client.IQ)
+        Dim host = CType(hostsAtBob.Query, BELREDOR.Packet.protocol.advanced.ByteStream).GetStreamHosts().First()
+        Dim received As New IO.MemoryStream, done As New Threading.ManualResetEventSlim()
+        Dim down As New BELREDOR.File.FileSocket
+        AddHandler down.Received, Sub(s, b)
+                                      SyncLock received
+                                          received.Write(b, 0, b.Length)
+                                          If received.Length >= data.Length Then done.Set()
+                                      End SyncLock
+                                  End Sub
+        AddHandler down.Connected, Sub(s)
+                                       Dim used As New BELREDOR.Packet.protocol.advanced.ByteStreamIq(BELREDOR.Packet.protocol.client.IqType.result) With {.Id = hostsAtBob.Id, .To = hostsAtBob.From}
+                                       used.Query.Sid = accept.SI.Id
+                                       used.Query.StreamHostUsed = New BELREDOR.Packet.protocol.advanced.StreamHostUsed(host.Jid)
+                                       bob.Send(used)
+                                   End Sub
+        down.Connect(host.Host, host.Port, atBob.GetAttribute("hash"))
+        Assert.True(done.Wait(60000), "the file's bytes at bob: " & received.Length)
+        Assert.Equal(data, received.ToArray())
+        down.CloseConnection()
     End Sub
 
     <Fact>
