@@ -353,7 +353,7 @@ Public NotInheritable Class DriveFileScriptHelper
             _fileList.ClearMessageIDsOnly(False)
             _fileList.SetToJid()
             _fileList.IsTrashFiles = True
-            DirectCast(_fileList.webDrive, WebBrowser).Document.InvokeScript("showtrashfiles", (New String() {rname}))
+            DirectCast(_fileList.webDrive, WebBrowser).Document?.InvokeScript("showtrashfiles", (New String() {rname}))
             _fileList.GetDriveTrashFilesFromServer()
         Catch ex As Exception
             BELREDOR.Common.Func.LogData(ex)

@@ -204,7 +204,7 @@ Partial Public Class DriveFilesList
             _isMoveFile = True
             _toJID = Me.GetUserAndRoomJKey(_fileKey)
 
-            webDrive.Document.InvokeScript("showmovefiles", {ChangeLanguageForText("Move")})
+            webDrive.Document?.InvokeScript("showmovefiles", {ChangeLanguageForText("Move")})
             Me.GetDriveFilesForMoveFromServer()
 
         Catch ex As Exception
@@ -221,7 +221,7 @@ Partial Public Class DriveFilesList
 
             ' Toggle first, so the page and the server both receive the new state.
             mnuAllowShare.Checked = Not mnuAllowShare.Checked
-            webDrive.Document.InvokeScript("setsharedallfile", {fileKey, CBit(mnuAllowShare.Checked)})
+            webDrive.Document?.InvokeScript("setsharedallfile", {fileKey, CBit(mnuAllowShare.Checked)})
             Actions.SendDriveFileAllowToShare(fromUserKey, fileKey, mnuAllowShare.Checked, _remoteServerID)
         Catch ex As Exception
             LogData(ex)
