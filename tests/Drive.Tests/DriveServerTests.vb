@@ -150,6 +150,22 @@ Public Class DriveServerTests
         list.Dispose()
     End Sub
 
+    <Fact>
+    Public Sub TheTrashLinkAllowShareAndMoveSendTheirRequestsWithoutAPage()
+        Dim key = StoredFile("open.txt", "v1")
+        _host.ChangeDriveListTab()
+        Dim list = CType(_host.GetListForm(), DriveFilesList)
+        Call New DriveFileScriptHelper(list).TrashFiles()
+        Answer(Of PMessage)(132)
+        GetType(DriveFilesList).GetField("_fileKey", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(list, key)
+        For Each m In {"mnuAllowShare_Click", "mnuMoveFile_Click"}
+            GetType(DriveFilesList).GetMethod(m, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(list, {Nothing, EventArgs.Empty})
+        Next
+        Assert.False(Answer(Of PMessage)(129).HasAttribute("err"))
+        Answer(Of PMessage)(130)
+        list.Dispose()
+    End Sub
+
     Private Function ListedFiles(Optional folder As String = "") As List(Of DriveFile)
         Actions.SendDriveFileRequest(userKey:=_me, subFolder:=folder)
         Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of DriveFilesResponse)(Answer(Of PMessage)(125).Body).DriveFiles
@@ -242,6 +258,17 @@ Public Class DriveServerTests
 
     <Fact>
     Public Sub TheListsOwnDownloadKeepsTheDownloadedFilesLocalRow()
+        Assert.Equal("table.txt", LocalRowAfter("mnuDownload_Click"))
+    End Sub
+
+    <Fact>
+    Public Sub AFileOpenedFromTheListIsRecordedAlsoWhenNoProgramOpensIt()
+        ' Process.Start throws here (no program opens .txt): the row is kept all the same, so the watcher sees an edit.
+        Assert.Equal("table.txt", LocalRowAfter("mnuOpen_Click"))
+    End Sub
+
+    ''' <summary>The list's Open or Download on a stored file: the file's local row once it has arrived.</summary>
+    Private Function LocalRowAfter(menu As String) As String
         Dim key = StoredFile("table.txt", "v1")
         _host.ChangeDriveListTab()
         Dim list = CType(_host.GetListForm(), DriveFilesList)
@@ -255,7 +282,7 @@ Public Class DriveServerTests
                                    Next
                                End Sub
         timer.Start()
-        GetType(DriveFilesList).GetMethod("mnuDownload_Click", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(list, {Nothing, EventArgs.Empty})
+        GetType(DriveFilesList).GetMethod(menu, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(list, {Nothing, EventArgs.Empty})
         Dim local As New BELREDOR.OMDB.OMRepository(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), BELREDOR.Client.Constants.PRODUCT_FOLDER_NAME, "om.db"))
         Dim until = Now.AddSeconds(30)
         ' The page (absent here) would keep the UI thread busy: the file's offer is taken as soon as it comes.
@@ -264,9 +291,8 @@ Public Class DriveServerTests
         End While
         timer.Stop()
         list.Dispose()
-        Assert.Equal("table.txt", local.GetDriveFileByFileKeyOnly(key)?.FileName)
-
-    End Sub
+        Return local.GetDriveFileByFileKeyOnly(key)?.FileName
+    End Function
 
 End Class
 

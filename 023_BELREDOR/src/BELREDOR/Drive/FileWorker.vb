@@ -193,13 +193,12 @@ Public Class FileWorker
 
     Private Sub OpenFile(ByVal filePath As String, Optional ByVal isTrashFile As Boolean = False, Optional ByVal isVersionFile As Boolean = False)
         Try
+            If Not (isTrashFile OrElse isVersionFile) Then SaveDriveFile()
             If _isDownloadLocal Then
                 DriveFilesEventHandlers.RaiseDownloadFileToLocal(filePath)
             Else
                 Process.Start(filePath)
             End If
-            If isTrashFile OrElse isVersionFile Then Exit Sub
-            SaveDriveFile()
         Catch ex As Exception
             LogData(ex)
         End Try
