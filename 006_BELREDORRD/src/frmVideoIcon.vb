@@ -60,6 +60,31 @@ Public Class frmVideoIcon
     Private voicechat As Boolean = False
     Private remotedesktop As Boolean = False
 
+    ''' <summary>The call session through which the toolbar in remote-desktop mode sends the screen, once a second, as
+    ''' desktop frames; the shared window (frmRDReceive) of the user who views it shows the latest.</summary>
+    Public DesktopSession As BearWare.TeamTalkBase
+    Private WithEvents tmrDesktop As New System.Windows.Forms.Timer With {.Interval = 1000, .Enabled = True}
+
+    Private Sub tmrDesktop_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles tmrDesktop.Tick
+        If Not remotedesktop OrElse DesktopSession Is Nothing Then Exit Sub
+        Try
+            Dim area As Rectangle = Screen.PrimaryScreen.Bounds
+            Using bmp As New Bitmap(area.Width, area.Height, PixelFormat.Format32bppRgb), g As Graphics = Graphics.FromImage(bmp)
+                g.CopyFromScreen(area.Location, Point.Empty, area.Size)
+                Dim bits As BitmapData = bmp.LockBits(New Rectangle(Point.Empty, area.Size), ImageLockMode.ReadOnly, bmp.PixelFormat)
+                DesktopSession.SendDesktopWindow(New BearWare.DesktopWindow With {.nWidth = area.Width, .nHeight = area.Height, .bmpFormat = BearWare.BitmapFormat.BMP_RGB32,
+                    .nBytesPerLine = bits.Stride, .frameBuffer = bits.Scan0, .nFrameBufferSize = bits.Stride * area.Height}, BearWare.BitmapFormat.BMP_RGB32)
+                bmp.UnlockBits(bits)
+            End Using
+        Catch ex As Exception
+            DebugLog.Write(ex)
+        End Try
+    End Sub
+
+    Private Sub frmVideoIcon_FormClosed(ByVal sender As Object, ByVal e As FormClosedEventArgs) Handles Me.FormClosed
+        tmrDesktop.Dispose()
+    End Sub
+
     Private _chkey As String
     Private rScreen As Rectangle
 

@@ -51,13 +51,13 @@ Partial Public Class PluginHost
 
     ''' <summary>The caller's toolbar shares her window (cursor button); the callee's rings with its answer button.</summary>
     Private Function VideoToolbar(key As String, frm As frmChat, caller As Boolean) As VideoCall
-        Dim c As New VideoCall With {.Key = key, .Chat = frm, .Toolbar = New RD.frmVideoIcon(frm.To.Bare, False, isvideochat:=True, isremotedesktop:=caller)}
+        Dim c As New VideoCall With {.Key = key, .Chat = frm, .Toolbar = New RD.frmVideoIcon(frm.To.Bare, False, isvideochat:=True, isremotedesktop:=caller) With {.DesktopSession = CallSession}}
         AddHandler c.Toolbar.VoiceChatCall, Sub()
                                                 c.Toolbar.SetVoiceChatButton(False, String.Empty)
                                                 If TeamTalk() Is Nothing Then Return
                                                 SendElement(VideoCallMessage(frm.To, key, "A"))
                                                 ShowVideo(c, Subscription.SUBSCRIBE_VIDEOCAPTURE Or Subscription.SUBSCRIBE_DESKTOP)
-                                                c.View = New RD.frmRDReceive With {.Text = frm.Text}
+                                                c.View = New RD.frmRDReceive(CallSession, c.Peer) With {.Text = frm.Text}
                                                 AddHandler c.View.MouseMove, Sub(s, e) CallSession.SendDesktopInput(c.Peer, {New DesktopInput With {.uMousePosX = CUShort(e.X), .uMousePosY = CUShort(e.Y)}})
                                                 c.View.Show()
                                             End Sub

@@ -1,10 +1,11 @@
 ' Stand-in for the BearWare TeamTalk 5 server (an outside server program; not served): the server the sessions of all
 ' client programs on this machine reach on 127.0.0.1. The first session that finds no server on its port starts this
-' one in its own process. It keeps the users (unique ids), their channels and subscriptions, and hands video frames
-' and desktop input from one session to another. One line per message, fields split by tabs:
+' one in its own process. It keeps the users (unique ids), their channels and subscriptions, and hands video frames,
+' desktop frames and desktop input from one session to another. One line per message, fields split by tabs:
 '   session -> server  "cmd<TAB>VERB<TAB>args"   (LOGIN nick user, JOIN channel, SUB/UNSUB user flags, USER user,
-'                                                  VIDEO png-base64, INPUT user x y)
-'   server -> session  "R<TAB>cmd<TAB>1|0<TAB>data", and unasked "V<TAB>from<TAB>png-base64", "I<TAB>from<TAB>x<TAB>y"
+'                                                  VIDEO png-base64, DESKTOP png-base64, INPUT user x y)
+'   server -> session  "R<TAB>cmd<TAB>1|0<TAB>data", and unasked "V<TAB>from<TAB>png-base64", "D<TAB>from<TAB>png-base64",
+'                      "I<TAB>from<TAB>x<TAB>y"
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
@@ -108,10 +109,11 @@ Namespace BearWare
                     me_.Subscriptions.TryGetValue(other.ID, s)
                     data = String.Join(ControlChars.Tab, other.Nickname, other.Username, other.ChannelID, CInt(s))
                     Return True
-                Case "VIDEO"
-                    ' To those in the sender's channel who subscribe to its video.
-                    For Each t In Sessions.Where(Function(x) x IsNot me_ AndAlso x.Subscribes(me_, Subscription.SUBSCRIBE_VIDEOCAPTURE))
-                        t.Send(String.Join(ControlChars.Tab, "V", me_.ID, f(2)))
+                Case "VIDEO", "DESKTOP"
+                    ' To those in the sender's channel who subscribe to its video (its desktop).
+                    Dim kind = If(f(1) = "VIDEO", Subscription.SUBSCRIBE_VIDEOCAPTURE, Subscription.SUBSCRIBE_DESKTOP)
+                    For Each t In Sessions.Where(Function(x) x IsNot me_ AndAlso x.Subscribes(me_, kind))
+                        t.Send(String.Join(ControlChars.Tab, f(1)(0), me_.ID, f(2)))
                     Next
                     Return True
                 Case "INPUT"

@@ -3,6 +3,7 @@
 ' thread that made the session, as the SDK does.
 Imports System.IO
 Imports System.Net.Sockets
+Imports System.Runtime.InteropServices
 Imports System.Threading
 
 Namespace BearWare
@@ -10,6 +11,7 @@ Namespace BearWare
     Public Delegate Sub UserVideoFrame(nUserID As Integer, nStreamID As Integer)
     Public Delegate Sub CommandProcessing(nCmdID As Integer, bComplete As Boolean)
     Public Delegate Sub UserDesktopInput(nSrcUserID As Integer, input As DesktopInput)
+    Public Delegate Sub UserDesktopWindow(nUserID As Integer, nStreamID As Integer)
 
     Public Class TeamTalkBase
         Implements IDisposable
@@ -19,11 +21,12 @@ Namespace BearWare
         Private _tcp As TcpClient, _writer As StreamWriter
         Private _me As User
         Private ReadOnly _replies As New Dictionary(Of Integer, String())
-        Private ReadOnly _frames As New Dictionary(Of Integer, Bitmap)
+        Private ReadOnly _frames As New Dictionary(Of Integer, Bitmap), _desktops As New Dictionary(Of Integer, Bitmap)
 
         Public Event OnUserVideoCapture As UserVideoFrame
         Public Event OnCmdProcessing As CommandProcessing
         Public Event OnUserDesktopInput As UserDesktopInput
+        Public Event OnUserDesktopWindow As UserDesktopWindow
 
         Public Sub New(poll_based As Boolean)
             _context = SynchronizationContext.Current
@@ -75,6 +78,14 @@ Namespace BearWare
                             Using ms As New MemoryStream(Convert.FromBase64String(f(2)))
                                 Deliver(Me, CInt(f(1)), New Bitmap(ms))
                             End Using
+                        Case "D"
+                            Dim fromID = CInt(f(1))
+                            Using ms As New MemoryStream(Convert.FromBase64String(f(2))), bmp As New Bitmap(ms)
+                                SyncLock _desktops
+                                    _desktops(fromID) = New Bitmap(bmp)
+                                End SyncLock
+                            End Using
+                            Post(Sub() RaiseEvent OnUserDesktopWindow(fromID, 1))
                         Case "I"
                             Dim i As New DesktopInput With {.uMousePosX = CUShort(f(2)), .uMousePosY = CUShort(f(3))}
                             Post(Sub() RaiseInput(CInt(f(1)), i))
@@ -168,6 +179,42 @@ Namespace BearWare
 
         Public Function ReleaseUserVideoCaptureFrame(lpVideoFrame As VideoFrame) As Boolean
             Return lpVideoFrame.nFrameBufferSize > 0
+        End Function
+
+        ''' <summary>This session's desktop (a BMP_RGB32 frame); the server sends it to those in its channel who subscribe to
+        ''' its desktop. The frame's size in bytes, or -1 if it was not sent.</summary>
+        Public Function SendDesktopWindow(lpDesktopWindow As DesktopWindow, nConvertBmpFormat As BitmapFormat) As Integer
+            Dim w = lpDesktopWindow
+            Using bmp As New Bitmap(w.nWidth, w.nHeight, w.nBytesPerLine, Imaging.PixelFormat.Format32bppRgb, w.frameBuffer), ms As New MemoryStream
+                bmp.Save(ms, Imaging.ImageFormat.Png)
+                Return If(Request("DESKTOP", Convert.ToBase64String(ms.ToArray()))(0) = "1", w.nFrameBufferSize, -1)
+            End Using
+        End Function
+
+        ''' <summary>The last desktop frame from the user, in a buffer that ReleaseUserDesktopWindow frees; an empty frame if
+        ''' none came.</summary>
+        Public Function AcquireUserDesktopWindow(nUserID As Integer) As DesktopWindow
+            Dim bmp As Bitmap = Nothing
+            SyncLock _desktops
+                If Not _desktops.TryGetValue(nUserID, bmp) Then Return New DesktopWindow
+                _desktops.Remove(nUserID)
+            End SyncLock
+            Using bmp
+                Dim bits = bmp.LockBits(New Rectangle(Point.Empty, bmp.Size), Imaging.ImageLockMode.ReadOnly, Imaging.PixelFormat.Format32bppRgb)
+                Dim data(bits.Stride * bmp.Height - 1) As Byte
+                Marshal.Copy(bits.Scan0, data, 0, data.Length)
+                bmp.UnlockBits(bits)
+                Dim w As New DesktopWindow With {.nWidth = bmp.Width, .nHeight = bmp.Height, .bmpFormat = BitmapFormat.BMP_RGB32, .nBytesPerLine = bits.Stride,
+                                                 .frameBuffer = Marshal.AllocHGlobal(data.Length), .nFrameBufferSize = data.Length}
+                Marshal.Copy(data, 0, w.frameBuffer, data.Length)
+                Return w
+            End Using
+        End Function
+
+        Public Function ReleaseUserDesktopWindow(lpDesktopWindow As DesktopWindow) As Boolean
+            If lpDesktopWindow.frameBuffer = IntPtr.Zero Then Return False
+            Marshal.FreeHGlobal(lpDesktopWindow.frameBuffer)
+            Return True
         End Function
 
         ''' <summary>Mouse and keys for the user whose desktop this session views; the server delivers them only if that

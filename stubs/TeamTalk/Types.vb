@@ -41,6 +41,25 @@ Namespace BearWare
         Public nFrameBufferSize As Integer
     End Structure
 
+    Public Enum BitmapFormat
+        BMP_NONE = 0
+        BMP_RGB8_PALETTE = 1
+        BMP_RGB16_555 = 2
+        BMP_RGB24 = 3
+        BMP_RGB32 = 4
+    End Enum
+
+    ''' <summary>A shared desktop's frame: rows of nBytesPerLine bytes in the unmanaged frameBuffer.</summary>
+    Public Structure DesktopWindow
+        Public nWidth As Integer
+        Public nHeight As Integer
+        Public bmpFormat As BitmapFormat
+        Public nBytesPerLine As Integer
+        Public nSessionID As Integer
+        Public frameBuffer As IntPtr
+        Public nFrameBufferSize As Integer
+    End Structure
+
     Public Structure DesktopInput
         Public uMousePosX As UShort
         Public uMousePosY As UShort

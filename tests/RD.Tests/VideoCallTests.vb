@@ -5,7 +5,7 @@ Imports Xunit
 
 ''' <summary>A video call between two client programs (030's host, each in an AppDomain of its own, so that nothing but
 ''' the call server on 127.0.0.1 joins their call sessions) signed in to the server program: started and answered from
-''' the chat window, frames from the caller's camera in the callee's video window, the callee's input on the caller's
+''' the chat window, frames from the caller's camera in the callee's video window, her screen in his shared window, the callee's input on the caller's
 ''' shared window in her session, and a hang-up that closes both sides' windows.</summary>
 Public Class VideoCallTests
     Implements IClassFixture(Of ServerProcess), IDisposable
@@ -46,6 +46,9 @@ Public Class VideoCallTests
         Dim sent = alice.InsertFrame(7, 5)
         Assert.Equal("7x5 ff0a141e ff112037 ff1a2e50", sent)
         Assert.Equal(sent, bob.ShownFrame())
+        ' Her toolbar sends her screen each second: Bob's shared window shows it.
+        alice.Pump(1.5)
+        Assert.Equal(Screen.PrimaryScreen.Bounds.Size.ToString(), bob.ShownDesktop())
 
         ' Alice shares her cursor: Bob's mouse on her shared window reaches her session: it moves her pointer, with his cursor image.
         alice.Click(Nothing, "picsharecursor")
@@ -134,6 +137,19 @@ Public Class CallUser
         Dim field = GetType(frmVideoChat).GetField("bmp", BindingFlags.NonPublic Or BindingFlags.Instance)
         If Not WaitFor(Function() field.GetValue(Open(Of frmVideoChat)()) IsNot Nothing) Then Return "no frame shown"
         Return Describe(CType(field.GetValue(Open(Of frmVideoChat)()), Bitmap))
+    End Function
+
+    ''' <summary>The window thread runs (its timers tick) for the given time.</summary>
+    Public Sub Pump(seconds As Double)
+        Dim until = Now.AddSeconds(seconds)
+        WaitFor(Function() Now > until)
+    End Sub
+
+    ''' <summary>The size of the desktop frame the shared window shows.</summary>
+    Public Function ShownDesktop() As String
+        Dim field = GetType(frmRDReceive).GetField("_desktop", BindingFlags.NonPublic Or BindingFlags.Instance)
+        If Not WaitFor(Function() field.GetValue(Open(Of frmRDReceive)()) IsNot Nothing) Then Return "no desktop shown"
+        Return CType(field.GetValue(Open(Of frmRDReceive)()), Bitmap).Size.ToString()
     End Function
 
     ''' <summary>The mouse moves over the shared window.</summary>
