@@ -171,6 +171,8 @@ Partial Public Class frmReminder
             With Me.dgvReminder
                 ' An empty Type is treated as 0 before the numeric Select below.
                 If String.IsNullOrEmpty(pItmx.Type) Then pItmx.Type = 0
+                ' A personal reminder has no module id; it is listed with 0, as the week view does.
+                If Not pItmx.ModuleID.HasValue Then pItmx.ModuleID = 0
 
                 Select Case pItmx.Type
                     Case 7
