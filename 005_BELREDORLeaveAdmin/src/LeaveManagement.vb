@@ -1696,8 +1696,8 @@ Public Class LeaveManagement
             Application.DoEvents()
             _reportType = "DR"
             _leaveStatus = LeaveStatus.Approved
-            webLeave.Document.InvokeScript("loadreporttable", New String() {""})
-            webLeave.Document.InvokeScript("togglewaitload", New String() {"1"})
+            webLeave.Document?.InvokeScript("loadreporttable", New String() {""})
+            webLeave.Document?.InvokeScript("togglewaitload", New String() {"1"})
             Dim leaveTypes = Me.GetLeaveType()
             LeaveActions.GetLeaveSummaryReport("DETAILREPORT", _startDate, _endDate, leaveTypes, _leaveDuration, _leaveStatus, _followerList)
             Application.DoEvents()

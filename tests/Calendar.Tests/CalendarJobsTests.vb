@@ -88,6 +88,25 @@ Public Class CalendarJobsTests
     End Sub
 
     <Fact>
+    Public Sub PersonalRemindersAreListedInTheDayList()
+        ' Two reminders of today as the reminder dialog saves them (they have no module id).
+        For Each r In {"Dentist", "Lunch"}
+            ReminderActions.AddReminder("", 0, r, Today.AddHours(If(r = "Lunch", 12, 10)).ToString(ModRemind.DATE_CONVERTOR.GetCultureInfo()), "", "", "0", "0", "")
+        Next
+        _host.OpenListForm(PluginListClassNames.REMINDER)
+        Dim list = CType(_host.ActiveList.ListForm, frmReminder)
+        list.Show()
+        Try
+            list.DayViewClick()
+            Dim listed = list.dgvReminder.Rows.Cast(Of Windows.Forms.DataGridViewRow)().Select(Function(row) CStr(row.Cells(2).Value)).ToList()
+            Assert.Contains("Dentist", listed)
+            Assert.Contains("Lunch", listed)
+        Finally
+            list.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ReminderSavedIsListedForItsDay()
         Dim day = Today.AddDays(3)
         ' What the reminder dialog saves (a new reminder: id 0).

@@ -79,6 +79,21 @@ Public Class CalendarServerTests
             Return ids
         End Function
 
+        ''' <summary>The leave page's details report of the user's leaves on that day (its advanced search, then the details
+        ''' report): the rows of the server's answer, which the page takes from the same event.</summary>
+        Public Function DetailReportRows(day As Date, user As Long) As Integer
+            Dim rows = -1
+            Dim onAnswer As Leave.Admin.LeaveEventHandlers.MessageReceivedEventHandler =
+                Sub(m) If m.GetAttribute("leavemode") = "DETAILREPORT" Then rows = ModRemind.ToClassObject(Of Leave.Admin.LeaveSummaryDetails)(m.Body).LeaveDetailReports.Count
+            AddHandler Leave.Admin.LeaveEventHandlers.MessageReceived, onAnswer
+            Dim page As New Leave.Admin.LeaveManagement
+            page.AdvancedSearch(day, day, "", 0, 0, New List(Of Long) From {user})
+            page.LoadLeaveDetailsReport()
+            Until(Function() rows, Function(n) n >= 0)
+            RemoveHandler Leave.Admin.LeaveEventHandlers.MessageReceived, onAnswer
+            Return rows
+        End Function
+
         ''' <summary>The approval state of the user's own leaves, once one is approved.</summary>
         Public Function ApprovedLeaves() As Long()
             Return Until(Function() New OTProjectTask().GetMeetingList(ModRemind.OTDB, {"le"}, "", "", 0, New Date(1900, 1, 1), New Date(1900, 1, 1), New Date(1900, 1, 1), "", True, 0, "", Nothing).
@@ -171,6 +186,17 @@ Public Class CalendarServerTests
                  Dim approved = ben.ApprovePending()
                  Assert.Single(approved)
                  Assert.Equal(approved, ann.ApprovedLeaves())
+             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub LeaveDetailsReportIsAnsweredWithTheApprovedLeave()
+        Both(Sub(ann, annID, ben, benID)
+                 ann.SetLeaveApprover(benID, annID)
+                 Dim day = Today.AddDays(4)
+                 ann.ApplyLeave(day, benID)
+                 ben.ApprovePending()
+                 Assert.Equal(1, ben.DetailReportRows(day, annID))
              End Sub)
     End Sub
 
