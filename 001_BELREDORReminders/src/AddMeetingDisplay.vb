@@ -28,6 +28,8 @@ Partial Public Class AddMeeting
             If _eventArg.AssigneeID > 0 AndAlso _eventArg.AssigneeID <> _eventArg.CreatedBy Then
                 html.AppendFormat("<div class='ev-who'>{0}</div>", GetUserHtml(_eventArg.AssigneeID, "clear-margin-left"))
             End If
+            ' A task's notes hold its activity (submitted, approved, rejected, with the comments).
+            If _reminderType = ModRemind.ReminderType.Task Then html.Append(GetActivityHtml(_eventArg.Notes))
             html.Append("</div>")
             SetHeaderTitle()
             webMeeting.Document.InvokeScript("seteventdisplayhtml", New String() {html.ToString()})

@@ -2313,7 +2313,7 @@ Public Class Actions
             sendToServer.notes = String.Empty
 
             If tActionArgs IsNot Nothing Then
-                sendToServer.notes = tActionArgs.Comment
+                sendToServer.notes = TaskActions.ConvertTaskActivity(taskArg.Notes, tActionArgs)
                 taskArg.Notes = sendToServer.notes
             End If
 
@@ -2325,7 +2325,7 @@ Public Class Actions
             ' The local database takes the new status at once and the list reloads before the
             ' server answers. The change is undone later by OnUpdateTaskStatusResponse or
             ' OnTaskStatusTimeout if the server does not confirm it.
-            otask.UpdateTaskStatus(OTDB, serverTaskID, source, taskStatusID, remoteServerID, , isSubmittedForApproval)
+            otask.UpdateTaskStatus(OTDB, serverTaskID, source, taskStatusID, remoteServerID, taskArg.Notes, isSubmittedForApproval)
             Dim tasks As New List(Of OTProjectTaskArgs)
 
 

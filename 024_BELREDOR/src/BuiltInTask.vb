@@ -141,9 +141,9 @@ Partial Public Class BuiltInTask
     End Sub
 
     Public Sub UpdateTaskStatus(userid As Long, taskid As Long, source As String, taskstatusid As Long,
-                                isclosed As Short, projectid As Long) Implements ITask.UpdateTaskStatus
+                                isclosed As Short, projectid As Long, Optional notes As String = "") Implements ITask.UpdateTaskStatus
         Dim t As New OutputCalendar.OTProjectTask
-        t.UpdateTaskStatus(userid, taskid, taskstatusid, isclosed)
+        t.UpdateTaskStatus(userid, taskid, taskstatusid, isclosed, notes)
     End Sub
 
     Public Sub UpdateTaskSortOrder(userid As Long, taskidsortorder As String, source As String) Implements ITask.UpdateTaskSortOrder

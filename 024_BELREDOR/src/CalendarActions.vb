@@ -58,13 +58,13 @@ Public Class CalendarActions
     Return lstUsers
   End Function
 
-  Public Shared Function UpdateTaskStatus(pluginID As String, userid As Long, taskid As Long, source As String, taskstatusid As Long, isclosed As Short, projectid As Long) As List(Of String)
+  Public Shared Function UpdateTaskStatus(pluginID As String, userid As Long, taskid As Long, source As String, taskstatusid As Long, isclosed As Short, projectid As Long, Optional notes As String = "") As List(Of String)
     Dim lstUsers As List(Of String)
 
     ' Read before the status change so the caller can notify everyone attached to the task at the
     ' moment it changed.
     lstUsers = gICalendar.GetTaskAssigneeAndFollowers(userid, CStr(taskid), source, projectid)
-    gICalendar.UpdateTaskStatus(userid, taskid, source, taskstatusid, isclosed, projectid)
+    gICalendar.UpdateTaskStatus(userid, taskid, source, taskstatusid, isclosed, projectid, notes)
     Return lstUsers
   End Function
 

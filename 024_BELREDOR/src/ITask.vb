@@ -42,7 +42,7 @@ Public Interface ITask
     ''' Task IDs come as one String here, unlike the single Long taskID of UpdateTaskStatus.
     ''' </summary>
     Sub DeleteTask(userid As Long, taskids As String, source As String, projectid As Long, Optional followers As String() = Nothing)
-    Sub UpdateTaskStatus(userid As Long, taskid As Long, source As String, taskstatusid As Long, isclosed As Short, projectid As Long)
+    Sub UpdateTaskStatus(userid As Long, taskid As Long, source As String, taskstatusid As Long, isclosed As Short, projectid As Long, Optional notes As String = "")
     Sub UpdateTaskSortOrder(userid As Long, taskidsortorder As String, source As String)
     Function GetTaskAssigneeAndFollowers(userID As Long, taskids As String, source As String, projectid As Long) As List(Of String)
     Function GetTaskAssigneeAndFollowersWithTaskID(userID As Long, taskids As String, source As String, projectid As Long) As List(Of String)

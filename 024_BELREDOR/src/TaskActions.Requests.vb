@@ -10,7 +10,7 @@ Partial Public Class TaskActions
             taskid As Long, taskname As String, startdate As String, finishdate As String, taskstatusid As Long, assigneeid As Long,
             followers As String, projectid As Long, projectname As String, percentagecomplete As Short, taskpriority As Short, description As String,
             isclosed As Short, assigneename As String, groupchatkey As String, attachmentFiles As String, username As String, password As String, repeat As String,
-            duration As Long, duplicategroupchatkey As String, taskmode As String, taskkey As String, bRemote As Boolean, createdby As Long, notifyMsg As String)
+            duration As Long, duplicategroupchatkey As String, taskmode As String, taskkey As String, bRemote As Boolean, createdby As Long, notifyMsg As String, notes As String)
         Dim result As String = String.Empty
         Dim success As Boolean = True
         Dim pluginID As String = GetPluginID(source)
@@ -31,7 +31,7 @@ Partial Public Class TaskActions
                                      projectid, projectname, percentagecomplete, taskpriority, description, isclosed, source, assigneename, groupchatkey,
                                      attachmentFiles, repeat, duration, "", duplicategroupchatkey, createdby, notifyMsg, False, m.Id)
                 Case "UPDATETASKSTATUS"
-                    success = UpdateTaskStatus(userid, taskid, source, taskstatusid, isclosed, projectid, c)
+                    success = UpdateTaskStatus(userid, taskid, source, taskstatusid, isclosed, projectid, c, notes)
                     ' The plug-ins match this answer to their pending status change by the task id (021 Actions.OnUpdateTaskStatusResponse, 001 MeetingSyncActions).
                     m.Id = CStr(taskid)
                 Case "UPDATESORTORDER"

@@ -218,7 +218,7 @@ Partial Public Class TaskActions
     Public Shared Function UpdateTaskStatus(userid As Long, taskid As Long,
                                             source As String, taskstatusid As Long,
                                             isclosed As Short, Optional projectid As Long = 0,
-                                            Optional c As XmppConnection = Nothing) As Boolean
+                                            Optional c As XmppConnection = Nothing, Optional notes As String = "") As Boolean
         Dim pluginID As String = GetPluginID()
         Dim oldTInfo As BELREDOR.Plugin.TaskInfo = Nothing
         oldTInfo = CalendarActions.GetTaskDetails(pluginID, userid, taskid, source,
@@ -228,7 +228,7 @@ Partial Public Class TaskActions
             projectid = oldTInfo.ProjectID
         End If
 
-        Dim updatedusers = CalendarActions.UpdateTaskStatus(pluginID, userid, taskid, source, taskstatusid, isclosed, projectid)
+        Dim updatedusers = CalendarActions.UpdateTaskStatus(pluginID, userid, taskid, source, taskstatusid, isclosed, projectid, notes)
         If updatedusers.Count > 0 Then
             Dim sessionId = String.Empty
             If c IsNot Nothing Then
@@ -327,6 +327,7 @@ Partial Public Class TaskActions
             duplicategroupchatkey = GetVal(result, "duplicategroupchatkey", String.Empty)
             Dim createdby As Long = GetVal(result, "createdby", 0)
             Dim notifyMsg As String = GetVal(result, "notifymsg", String.Empty)
+            Dim notes As String = GetVal(result, "notes", String.Empty)
 
             Dim bRemote As Boolean
             If m.HasAttribute("remoteserver") Then
@@ -337,7 +338,7 @@ Partial Public Class TaskActions
                     taskid, taskname, startdate, finishdate, taskstatusid, assigneeid,
                     followers, projectid, projectname, percentagecomplete, taskpriority, description,
                     isclosed, assigneename, groupchatkey, attachmentFiles, username, password, repeat,
-                    duration, duplicategroupchatkey, taskmode, taskkey, bRemote, createdby, notifyMsg)
+                    duration, duplicategroupchatkey, taskmode, taskkey, bRemote, createdby, notifyMsg, notes)
         Catch ex As Exception
             BELREDOR.ValvaTec.Func.AppendFile(ex)
         End Try

@@ -55,7 +55,7 @@ Public Class TaskSyncServerTests
 
         ''' <summary>As the task list's check box ("C" completes) and approval form and icons (SubmitForApproval, Approve) do,
         ''' once the statuses have come with a full sync (the calendar list's Sync).</summary>
-        Public Sub Act(name As String, action As String)
+        Public Sub Act(name As String, action As String, Optional comment As String = "")
             Dim db As New OTDatabase(Path.Combine(PluginHost.AppDataPath, "OT.db3"))
             If New OTTaskStatus().GetTaskStatusList(db, "", 0).Count = 0 Then SyncServer.ThreadSyncTasks(-1)
             Dim until = Date.Now.AddSeconds(30)
@@ -63,7 +63,7 @@ Public Class TaskSyncServerTests
                 Threading.Thread.Sleep(500)
             End While
             Dim id = CLng(db.SelectWith("select server_task_id from om_project_task where task_name=@p0", name).Rows(0)(0))
-            If action = "C" Then Actions.UpdateTaskStatus(id, "", "C", 0) Else Actions.SaveTaskSubmitApproval(id, "", 0, action, "")
+            If action = "C" Then Actions.UpdateTaskStatus(id, "", "C", 0) Else Actions.SaveTaskSubmitApproval(id, "", 0, action, comment)
         End Sub
 
         ''' <summary>The status code (system_defined) of the user's copy of the task, once it is the one expected (a change by
@@ -78,6 +78,11 @@ Public Class TaskSyncServerTests
                 If code = expected OrElse Date.Now > until Then Return code
                 Threading.Thread.Sleep(500)
             Loop
+        End Function
+
+        ''' <summary>The task's notes (its activity) in the user's copy.</summary>
+        Public Function NotesOf(name As String) As String
+            Return CStr(New OTDatabase(Path.Combine(PluginHost.AppDataPath, "OT.db3")).SelectWith("select notes from om_project_task where task_name=@p0", name).Rows(0)(0))
         End Function
 
         ''' <summary>The status changes still waiting for the server's answer (reverted when none comes), once none is left.</summary>
@@ -114,8 +119,9 @@ Public Class TaskSyncServerTests
             ' Ben completes it and asks for approval; Ann approves (the server's seeded statuses: C, P, C).
             ben.Act("Quarterly report", "C")
             Assert.Equal("C", ann.StatusOf("Quarterly report", "C"))
-            ben.Act("Quarterly report", "SubmitForApproval")
+            ben.Act("Quarterly report", "SubmitForApproval", "Figures checked")
             Assert.Equal("P", ann.StatusOf("Quarterly report", "P"))
+            Assert.Contains("""Comment"":""Figures checked""", ann.NotesOf("Quarterly report"))
             ann.Act("Quarterly report", "Approve")
             Assert.Equal("C", ben.StatusOf("Quarterly report", "C"))
             ' The server's answers cleared the pending changes on both sides.

@@ -150,9 +150,10 @@ Public Class OTProjectTask
                 Select t.TaskID & "||" & String.Join(",", us.Distinct())).ToList()
     End Function
 
-    Public Sub UpdateTaskStatus(userID As Long, taskID As Long, taskStatusID As Long, isClosed As Short)
-        OTDB.Execute("update om_project_task set task_status_id=@p0, is_closed=@p1, modified_by=@p2, modified_date=@p3 where task_id=@p4",
-                     taskStatusID, If(isClosed <> 0, 1, 0), userID, ConvertFullDate(Now.ToUniversalTime), taskID)
+    ''' <summary>notes (the task's activity) is kept when given; empty leaves the stored notes.</summary>
+    Public Sub UpdateTaskStatus(userID As Long, taskID As Long, taskStatusID As Long, isClosed As Short, Optional notes As String = "")
+        OTDB.Execute("update om_project_task set task_status_id=@p0, is_closed=@p1, modified_by=@p2, modified_date=@p3, notes=coalesce(nullif(@p5, ''), notes) where task_id=@p4",
+                     taskStatusID, If(isClosed <> 0, 1, 0), userID, ConvertFullDate(Now.ToUniversalTime), taskID, notes)
     End Sub
 
     ''' <summary>taskIDSortOrder: "taskID:sortOrder" pairs separated by commas.</summary>
