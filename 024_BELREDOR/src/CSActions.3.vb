@@ -43,6 +43,7 @@ Partial Public Class CSActions
         Dim hostID As String = String.Empty
         Dim uid As Long
         Dim isOldAccessKeyValidation As Boolean
+        Dim isNewUser As Boolean
 
         Try
             If e.HasAttribute("dest") Then
@@ -187,6 +188,7 @@ Partial Public Class CSActions
                     from = Func.ReplaceFromData(from)
 
                     If isInvalidIPRange AndAlso Not String.IsNullOrEmpty(loginName) Then
+                        isNewUser = gLS.GetUserID(loginName) = 0
                         oUser = gLS.GetValidateUser(loginName, from, aServer.Key, hostip4, hostip, Not isSync, company, department, email, isSaveToDB, ipID, gOnlineUser.IsSaveToDB, isTwoWayAuthCode, 0, deviceID, isOldAccessKeyValidation, isSSO)
                     End If
 
@@ -281,6 +283,8 @@ Partial Public Class CSActions
             If isSaveToDB Then
                 Dim txt As String = oUser.DisplayName & "^" & String.Format("{0}@ ", oUser.UserID) & "^" & oUser.GroupName & "^"
                 UpdateUserToAll(aServer, txt, False)
+                ' A user the directory sign-in has just made is new to the company's signed-in users.
+                If isNewUser Then APICSRouter.Process(ClientProcessType.UpdateUser, oUser.CompanyID, txt & photoKey & "^0^", "")
             End If
 
             With sb

@@ -158,6 +158,8 @@ Partial Public Class CSActions
                                     End If
                                 Case Else
                             End Select
+                        ElseIf TypeOf iq.Query Is BELREDOR.Packet.protocol.iq.Admin Then
+                            MUC.RemoveOccupant(iq.From, iq)
                         ElseIf iq.SelectSingleElement(Of BELREDOR.Packet.protocol.client.Error)() IsNot Nothing AndAlso iq.SelectSingleElement(Of BELREDOR.Packet.protocol.client.Error)().Type = ErrorType.cancel Then
                             ChatRoom.SendCancelFileToOccupants(iq)
                         End If

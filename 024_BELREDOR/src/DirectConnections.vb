@@ -5,7 +5,7 @@ Imports BELREDOR.ValvaTec
 ' or log server (written from ASListener and the Direct*ApplicationServer classes, which carry the
 ' other direction): each logs in to this process's server role with frame 49 (the port and key),
 ' and hands every element it sends to the application server that login made, on a pool thread
-' as a socket's elements are.
+' as a socket's elements are (the log server's in the order sent).
 
 Public Class DirectCSConnection
     Inherits CSConnection
@@ -85,6 +85,7 @@ Public Class DirectLSConnection
 
     Public Overloads Overrides Sub Send(el As Element)
         Dim aServer = LASCollection.GetApplicationServer(gASKEY)
-        If aServer IsNot Nothing AndAlso el IsNot Nothing Then Threading.ThreadPool.QueueUserWorkItem(Sub() LSActions.ProcessData(aServer, el))
+        ' In the order sent (a user's offline messages are kept in it).
+        If aServer IsNot Nothing AndAlso el IsNot Nothing Then LSActions.ProcessData(aServer, el)
     End Sub
 End Class

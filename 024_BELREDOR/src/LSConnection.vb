@@ -153,12 +153,11 @@ Public Class LSConnection
     End Sub
 
     ''' <summary>
-    ''' Elements are handled on the thread pool so the receive path is not blocked. Processing order
-    ''' between elements is therefore not guaranteed.
+    ''' Elements are handled one after another, in the order they came (a user's offline messages at sign-in).
     ''' </summary>
     Protected Overrides Sub OnStreamElement(ByVal sender As BELREDOR.OMSockets.OMConnection, ByVal e As BELREDOR.Packet.protocol.Node)
         Try
-            ThreadPool.QueueUserWorkItem(Sub(o) ProcessData(o), e)
+            ProcessData(e)
         Catch ex As Exception
 
         End Try

@@ -124,8 +124,8 @@ Public Class MUCCollection
 
             If mucGroupChat IsNot Nothing Then
                 SyncLock _lock
-                    ' The owner flag is read before removal, while the user is still in the list.
-                    Dim user As MUCUser = mucGroupChat.UserList.Where(Function(_u As MUCUser) (_u.UserKey = ukey OrElse _u.DisplayName = name)).FirstOrDefault
+                    ' The owner flag is read before removal, while the user is still in the list (an empty name names no one).
+                    Dim user As MUCUser = mucGroupChat.UserList.Where(Function(_u As MUCUser) (_u.UserKey = ukey OrElse (name <> "" AndAlso _u.DisplayName = name))).FirstOrDefault
 
                     If user IsNot Nothing Then
                         isOwner = user.IsOwner
