@@ -12,7 +12,7 @@ Partial Public Class frmReminder
 
 #Region "Project View"
 
-    Private Sub webWeekCalendar_PreviewKeyDown(sender As Object, e As PreviewKeyDownEventArgs)
+    Private Sub webWeekCalendar_PreviewKeyDown(sender As Object, e As PreviewKeyDownEventArgs) Handles webWeekCalendar.PreviewKeyDown
         Try
             ' Ctrl+Alt combinations fail this test and also fail the Not e.Control test below, so
             ' they are ignored.

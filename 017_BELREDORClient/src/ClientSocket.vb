@@ -107,6 +107,11 @@ Public Class ClientSocket
 
     Public Overrides Sub CloseConnection()
         Authenticated = False
+        ' What is being written or still queued (the closing stream tag at sign-out) goes out first, for up to 2 s.
+        Dim until = Now.AddSeconds(2)
+        Do While _cSocket IsNot Nothing AndAlso (_sending OrElse WriteQueueCount() > 0) AndAlso Now < until
+            Threading.Thread.Sleep(10)
+        Loop
 
         Try
             If _cSocket IsNot Nothing Then

@@ -116,7 +116,7 @@ Public Class Details : Inherits frmBorder : Implements IPlugin
 #End Region
 
 #Region "Props"
-    Protected Property _listForm As List
+    Public Property _listForm As List
     Protected Property _defaultView As Boolean
     Protected Property _rootPath As String Implements IPlugin.RootPath
 #End Region

@@ -70,7 +70,7 @@ Partial Public Class PluginHost
         If cmd = CInt(CAD.STOVOICE).ToString() Then
             OnCallMessage(m)
         ElseIf cmd = CInt(CAD.AddUsersToMUC).ToString() Then
-            GroupChatWindow(m.From.Bare, Nothing)
+            GroupChatWindow(m.From.Bare, m.Subject)
         ElseIf String.IsNullOrEmpty(m.Body) OrElse cmd IsNot Nothing Then
             Return
         ElseIf m.Type = MessageType.groupchat Then
@@ -140,7 +140,7 @@ Partial Public Class PluginHost
 
 #Region "Group chats"
     ''' <summary>Asks the server to put users (ids or "name||address", "," or ";" between them) into the room; each
-    ''' gets the request from the room, which opens it.</summary>
+    ''' gets the request from the room, which opens it under the room's title (the request's subject).</summary>
     Public Sub InviteToGroupChat(groupChatKey As String, users As String)
         Dim body As New Text.StringBuilder
         For Each entry In users.Split({","c, ";"c}, StringSplitOptions.RemoveEmptyEntries)
@@ -150,10 +150,21 @@ Partial Public Class PluginHost
             End If
             body.Append(entry).Append(";"c)
         Next
-        Dim m As New Message With {.Type = MessageType.data, .To = RoomJid(groupChatKey), .Body = body.ToString()}
+        Dim m As New Message With {.Type = MessageType.data, .To = RoomJid(groupChatKey), .Body = body.ToString(), .Subject = FindGroupChat(groupChatKey)?.Text}
         m.SetAttribute("mt", CInt(CTF.OtherProcess))
         m.SetAttribute("cmd", CInt(CAD.AddUsersToMUC))
         SendElement(m)
+    End Sub
+
+    ''' <summary>Asks the room to take out the user of that room name (an admin request that sets his role to none); the room
+    ''' window notes it.</summary>
+    Public Sub RemoveFromGroupChat(groupChatKey As String, userName As String)
+        Dim item As New protocol.iq.AdminItem With {.Role = protocol.iq.RoomRole.none}
+        item.SetAttribute("nick", userName)
+        Dim admin As New protocol.iq.Admin
+        admin.AddItem(item)
+        SendElement(New IQ With {.Type = IqType.set, .To = RoomJid(groupChatKey), .Query = admin})
+        FindGroupChat(groupChatKey)?.AddLine(userName, "removed")
     End Sub
 
     Public Function FindGroupChat(groupChatKey As String) As frmChat

@@ -49,7 +49,8 @@ Public Class PluginHost
     ''' <summary>The server's answer to the plug-in request (cmd 87): the plug-ins granted to the user.</summary>
     Private _grants As Xml.Linq.XElement
     Private ReadOnly _grantsDone As New ManualResetEvent(False)
-    Private _isManagerForAll As Boolean
+    ''' <summary>The server's sign-in details (Login_Process in 024, "^"-separated): the user's and the company's settings.</summary>
+    Private _signInDetails As String() = {}
     Private _calendarMonthView As Boolean
     Private ReadOnly _notes As New Hashtable, _mails As New Hashtable, _announcements As New Hashtable, _reminders As New Hashtable
     Private ReadOnly _meetings As New Hashtable, _desks As New Hashtable, _tasks As New Hashtable
@@ -135,6 +136,8 @@ Public Class PluginHost
     ''' report: the failed connection's socket error or the server's SASL failure.
     ''' </summary>
     Public Function SignIn(server As String, port As Integer, userName As String, password As String) As String
+        ' An empty or invalid port (0) is refused at once, as an empty server is: a connection to it would wait for its timeout.
+        If port < 1 OrElse port > 65535 Then Return ConnectionState.ConnectionFailed.ToString()
         ' A refused attempt's connection is still open: it ends first, so its late Disconnected is not this attempt's status.
         If Client.XmppConnectionState <> ConnectionState.Disconnected AndAlso Client.XmppConnectionState <> ConnectionState.ConnectionFailed Then
             _signInDone.Reset()
@@ -223,13 +226,12 @@ Public Class PluginHost
             Case ConnectionState.Authenticated
                 ' The server's sign-in details: "^"-separated, field 1 the user id, 4 the display name.
                 Dim d = details.Split("^"c)
+                _signInDetails = d
                 CurrentUser = New UserInfo With {.Name = Client.Username, .Key = Client.Username, .DisplayName = Client.Username}
                 If d.Length > 4 Then
                     CurrentUser.UserId = CLng(Val(d(1)))
                     CurrentUser.DisplayName = d(4)
                 End If
-                ' IsManagerForAll is the 13th field from the end (Login_Process).
-                _isManagerForAll = d.Length > 13 AndAlso d(d.Length - 13) = "1"
             Case ConnectionState.Binded
                 CurrentUser.JKey = New Jid(details)
                 CurrentUser.Key = CurrentUser.JKey.User
@@ -293,6 +295,12 @@ Public Class PluginHost
                 SetStatus(New Jid(f(0)).User, StatusOf(f(1)))
             Next
             RaiseEvent UsersChanged()
+        ElseIf msg IsNot Nothing AndAlso msg.GetAttribute("cmd") = "254" Then
+            OnChangeNotice(msg.GetAttribute("process"), msg.GetAttribute("key"), If(msg.Body, ""))
+        ElseIf msg IsNot Nothing AndAlso msg.GetAttribute("cmd") = CInt(ValvaTec.Commands.CAD.ClientSettings).ToString() AndAlso msg.Body IsNot Nothing Then
+            ' The company's client settings asked again (ClientSettingsActions): the first 11 of them, which stand from field 14 of the sign-in details.
+            Dim f = msg.Body.Split("^"c)
+            Array.Copy(f, 0, _signInDetails, 14, Math.Min(f.Length, _signInDetails.Length - 14))
         End If
         Dim iq = TryCast(e, protocol.client.IQ)
         If TypeOf e Is protocol.client.Message OrElse (iq IsNot Nothing AndAlso Not TypeOf iq.Query Is protocol.iq.Roster AndAlso Not IsFileOffer(iq)) Then HandToPlugins(CType(e, Element))
@@ -322,22 +330,52 @@ Public Class PluginHost
         Dim roster = TryCast(iq.Query, protocol.iq.Roster)
         ' A roster marked rsid is a partner server's (the user's session there): its users reach this user as plug-in users.
         If roster Is Nothing OrElse iq.HasAttribute("rsid") Then Return
+        For Each item In roster.GetRoster()
+            ' A removal is not applied: the server sends one at each sign-in to the signed-in users outside the
+            ' signing-in user's favourites, while this list holds the whole company (usersasfile).
+            If item.Subscription <> protocol.iq.SubscriptionType.remove Then PutUser(item.Jid, item.Name, item.GetGroups().FirstOrDefault())
+        Next
+        RaiseEvent UsersChanged()
+    End Sub
+
+    ''' <summary>Adds the user of the address (its user part is the user id or key) to the list, or replaces him there.</summary>
+    Private Sub PutUser(address As Jid, name As String, group As String)
+        Dim key = address.User
+        Dim id As Long
+        Long.TryParse(key, id)
+        ' The server writes a user who has no key of its own yet as "3@ ": that user is on this user's server.
+        Dim jid = If(String.IsNullOrWhiteSpace(address.Server), New Jid(key, CurrentUser.JKey.Server, Nothing), address.BareJid)
+        Dim status = If(_statuses.ContainsKey(key), _statuses(key), UserStatus.Offline)
         SyncLock _users
-            For Each item In roster.GetRoster()
-                ' A removal is not applied: the server sends one at each sign-in to the signed-in users outside the
-                ' signing-in user's favourites, while this list holds the whole company (usersasfile).
-                If item.Subscription = protocol.iq.SubscriptionType.remove Then Continue For
-                Dim key = item.Jid.User
-                _users.RemoveAll(Function(u) u.Key = key)
-                Dim id As Long
-                Long.TryParse(key, id)
-                ' The server writes a user who has no key of its own yet as "3@ ": that user is on this user's server.
-                Dim jid = If(String.IsNullOrWhiteSpace(item.Jid.Server), New Jid(key, CurrentUser.JKey.Server, Nothing), item.Jid)
-                Dim status = If(_statuses.ContainsKey(key), _statuses(key), UserStatus.Offline)
-                _users.Add(New UserInfo With {.Key = key, .JKey = jid, .UserId = id, .Id = id, .Name = item.Name,
-                           .DisplayName = item.Name, .Groupname = item.GetGroups().FirstOrDefault(), .UserStatus = status, .Status = StatusText(status)})
-            Next
+            _users.RemoveAll(Function(u) u.Key = key)
+            _users.Add(New UserInfo With {.Key = key, .JKey = jid, .UserId = id, .Id = id, .Name = name,
+                       .DisplayName = name, .Groupname = group, .UserStatus = status, .Status = StatusText(status)})
         End SyncLock
+    End Sub
+
+    ''' <summary>The server's change notice (cmd 254, 024's APICSRouter) by its process: a user added or changed (UPDATEUSER
+    ''' "name^key^group^photo^pwflag^title") or removed (DELETEUSER, his key), a room changed (CHATROOMUPDATE, users: those
+    ''' taken out of it) or removed (CHATROOMDELETE), the company's client settings (CLIENTSETTINGS: asked again), a group
+    ''' or the whole client (UPDATEGROUP, UPDATECLIENT: the user list asked again).</summary>
+    Private Sub OnChangeNotice(process As String, key As String, users As String)
+        Select Case process
+            Case "UPDATEUSER"
+                Dim d = key.Split("^"c)
+                If New Jid(d(1)).User <> CurrentUser.Key Then PutUser(New Jid(d(1)), d(0), d(2))
+            Case "DELETEUSER"
+                SyncLock _users
+                    _users.RemoveAll(Function(u) u.Key = New Jid(key).User)
+                End SyncLock
+            Case "CHATROOMUPDATE", "CHATROOMDELETE"
+                If process = "CHATROOMDELETE" OrElse users.Split({","c}, StringSplitOptions.RemoveEmptyEntries).Any(Function(k) New Jid(k).User = CurrentUser.Key) Then OnUiThread(Sub() FindGroupChat(key)?.Close())
+            Case "CLIENTSETTINGS"
+                Dim m As New protocol.client.Message With {.Type = protocol.client.MessageType.data, .From = CurrentUser.JKey}
+                m.SetAttribute("mt", CInt(ValvaTec.Commands.CTF.OtherProcess))
+                m.SetAttribute("cmd", CInt(ValvaTec.Commands.CAD.ClientSettings))
+                SendElement(m)
+            Case "UPDATEGROUP", "UPDATECLIENT"
+                Client.RequestRoster(Client.IsUsersAsFile)
+        End Select
         RaiseEvent UsersChanged()
     End Sub
 
@@ -440,13 +478,20 @@ Public Class PluginHost
         End Try
     End Sub
 
-    ''' <summary>Shows a plug-in's detail window on its own, with this host, and keeps it by its key.</summary>
+    ''' <summary>Shows a plug-in's detail window on its own, with this host and its plug-in's list form, and keeps it by its
+    ''' key until it closes.</summary>
     Public Sub ShowDetailForm(frm As Form, Optional isNew As Boolean = False, Optional isBlink As Boolean = False) Implements Plugin.IPluginHost.ShowDetailForm
         Dim d = TryCast(frm, Plugin.IPlugin)
         If d IsNot Nothing Then
             d.Host = Me
             d.RootPath = AppDataPath
+            If TypeOf frm Is Plugin.Details Then CType(frm, Plugin.Details)._listForm = TryCast(Plugins.FirstOrDefault(Function(p) p.Assembly Is frm.GetType().Assembly)?.ListForm, Plugin.List)
             If d.Key IsNot Nothing Then _details(d.Key) = frm
+            AddHandler frm.FormClosed, Sub()
+                                           For Each k In _details.Where(Function(x) x.Value Is frm).Select(Function(x) x.Key).ToList()
+                                               _details.Remove(k)
+                                           Next
+                                       End Sub
             RaiseInitiate(frm)
         End If
         If _calendarMonthView AndAlso Form.ActiveForm IsNot Nothing AndAlso Form.ActiveForm IsNot frm AndAlso Form.ActiveForm IsNot MainForm Then frm.Owner = Form.ActiveForm
@@ -636,8 +681,11 @@ Public Class PluginHost
     Public Sub AlertNewPluginMessage(key As String, pluginName As String) Implements Plugin.IPluginHost.AlertNewPluginMessage
         Notify(pluginName, 1, True)
     End Sub
+    ''' <summary>The mails alerted (ShowNewMailAlert) that are not yet read: the Mail tab's count.</summary>
+    Private ReadOnly _unreadMails As New HashSet(Of String)
     Public Sub ShowNewMailAlert(messageID As String) Implements Plugin.IPluginHost.ShowNewMailAlert
-        Notify(Plugin.PluginNames.MAIL, 1, True)
+        _unreadMails.Add(messageID)
+        ChangeUnreadMailCount()
     End Sub
     Public Sub ShowNewNotesAlert(key As String, title As String, lastModifiedBy As String) Implements Plugin.IPluginHost.ShowNewNotesAlert
         Notify(Plugin.PluginNames.NOTES, 1, True)
@@ -645,9 +693,10 @@ Public Class PluginHost
     Public Sub ShowReminderNotification(key As String, msg As String) Implements Plugin.IPluginHost.ShowReminderNotification
         Notify(Plugin.PluginNames.MEETING, 1, True)
     End Sub
+    ''' <summary>The Mail tab counts the mails alerted that the mail log (018's, this month's table) still holds unread.</summary>
     Public Sub ChangeUnreadMailCount() Implements Plugin.IPluginHost.ChangeUnreadMailCount
-        Dim p = FindPlugin(Plugin.PluginNames.MAIL)
-        If p IsNot Nothing Then Notify(p.Name, p.Notifications)
+        _unreadMails.RemoveWhere(Function(id) Not If(BELREDOR.File.DBHelper.OMLOGDB?.GetMail(BELREDOR.File.DBHelper.GetTableName(Now), id)?.IsUnread, True))
+        Notify(Plugin.PluginNames.MAIL, _unreadMails.Count)
     End Sub
     ' The chat windows keep no recent-chats grid.
     Public Sub AddAnnouncementToRecentGrid(messageID As String, isRead As Boolean) Implements Plugin.IPluginHost.AddAnnouncementToRecentGrid
@@ -710,10 +759,16 @@ Public Class PluginHost
         InviteToGroupChat(groupChatKey, users)
     End Sub
     Public Sub RemoveUserFromGroupChat(groupChatKey As String, userName As String) Implements Plugin.IPluginHost.RemoveUserFromGroupChat
+        RemoveFromGroupChat(groupChatKey, userName)
     End Sub
+    ''' <summary>A task's change (its Assignee, by user id, or its Status) is shown in its open room window.</summary>
     Public Sub UpdateInPluginGroupChat(groupChatKey As String, attribute As String, value As String, arg As String) Implements Plugin.IPluginHost.UpdateInPluginGroupChat
+        If attribute = "Assignee" Then value = If(GetUser(CLng(Val(value)))?.DisplayName, value)
+        FindGroupChat(groupChatKey)?.AddLine(attribute, value)
     End Sub
+    ''' <summary>The answer to a message (an announcement) starts, in the chat with its sender, with the message it answers.</summary>
     Public Sub ShowReplyMessage(userID As Long, messageID As String, msg As String, receivedDate As Object) Implements Plugin.IPluginHost.ShowReplyMessage
+        ChatWindow(CStr(userID)).SetMessage(msg & Environment.NewLine, False)
     End Sub
     Public Sub AddPluginReplaceMessage(key As String, pattern As String, callback As Plugin.PluginReplaceMessageDelegate) Implements Plugin.IPluginHost.AddPluginReplaceMessage
         _replaceMessages(key) = New KeyValuePair(Of String, Plugin.PluginReplaceMessageDelegate)(pattern, callback)
@@ -890,7 +945,8 @@ Public Class PluginHost
         Return Client.IsManager
     End Function
     Public Function IsAmManagerForAll() As Boolean Implements Plugin.IPluginHost.IsAmManagerForAll, IUserHost.IsAmManagerForAll
-        Return _isManagerForAll
+        ' IsManagerForAll is the 13th field from the end.
+        Return DetailSet(-13)
     End Function
     ''' <summary>A user new to this computer: the program started with no data store yet (the plug-ins then ask for the notes as a file).</summary>
     Private ReadOnly _newUser As Boolean = Not IO.File.Exists(IO.Path.Combine(AppDataPath, "om.db"))
@@ -898,52 +954,71 @@ Public Class PluginHost
         Return _newUser
     End Function
     Public Function IsCloseInactiveChat() As Boolean Implements Plugin.IPluginHost.IsCloseInactiveChat
+        ' No field of the sign-in details carries it.
         Return False
     End Function
     Public Function IsCloseInactiveChatMin() As Integer Implements Plugin.IPluginHost.IsCloseInactiveChatMin
+        ' No field of the sign-in details carries it.
         Return 0
     End Function
     Public Function IsConvertToNetworkPath() As Boolean Implements Plugin.IPluginHost.IsConvertToNetworkPath
+        ' No field of the sign-in details carries it.
         Return False
     End Function
     Public Function IsCreateGroupchatEnabled() As Boolean Implements Plugin.IPluginHost.IsCreateGroupchatEnabled
-        Return True
+        ' CreateGroupchat is the 4th field from the end.
+        Return DetailSet(-4)
     End Function
     Public Function IsDisallowPaste() As Boolean Implements Plugin.IPluginHost.IsDisallowPaste
-        Return False
+        Return DetailSet(33)
     End Function
     Public Function IsDisplayMobileStatusOnline() As Boolean Implements Plugin.IPluginHost.IsDisplayMobileStatusOnline, IUserHost.IsMobileStatusOnline
-        Return False
+        Return DetailSet(22)
     End Function
     Public Function IsFileBlock() As Boolean Implements Plugin.IPluginHost.IsFileBlock
-        Return False
+        ' The user's BlockFile.
+        Return DetailSet(13)
     End Function
     Public Function IsHideCalendarMonthViewDisplay() As Boolean Implements Plugin.IPluginHost.IsHideCalendarMonthViewDisplay
+        ' No field of the sign-in details carries it.
         Return False
     End Function
     Public Function IsMailEnabled() As Boolean Implements Plugin.IPluginHost.IsMailEnabled
+        ' No field of the sign-in details carries it.
         Return True
     End Function
     Public Function IsMaxUsers() As Boolean Implements Plugin.IPluginHost.IsMaxUsers
+        ' No field of the sign-in details carries it.
         Return False
     End Function
     Public Function IsOboEnabled() As Boolean Implements Plugin.IPluginHost.IsOboEnabled
+        ' No field of the sign-in details carries it.
         Return False
     End Function
     Public Function IsRightSidePluginEnabled() As Boolean Implements Plugin.IPluginHost.IsRightSidePluginEnabled
+        ' No field of the sign-in details carries it.
         Return False
     End Function
     Public Function IsSaveFileOnServer() As Boolean Implements Plugin.IPluginHost.IsSaveFileOnServer
-        Return True
+        ' The company's IsSaveFile (its files kept on the server).
+        Return DetailSet(27)
     End Function
     Public Function IsTaskEnabled() As Boolean Implements Plugin.IPluginHost.IsTaskEnabled
+        ' No field of the sign-in details carries it.
         Return True
     End Function
     Public Function IsWorkflowEnabled() As Boolean Implements Plugin.IPluginHost.IsWorkflowEnabled
-        Return False
+        ' EnableWorkflow is the 2nd field from the end.
+        Return DetailSet(-2)
     End Function
     Public Function ShowDepartments() As Boolean Implements Plugin.IPluginHost.ShowDepartments
+        ' No field of the sign-in details carries it.
         Return False
+    End Function
+    ''' <summary>Whether field i of the sign-in details (counted from the end where i is negative) is set ("1").</summary>
+    Private Function DetailSet(i As Integer) As Boolean
+        If i < 0 Then i += _signInDetails.Length
+        Return i >= 0 AndAlso i < _signInDetails.Length AndAlso _signInDetails(i) = "1"
     End Function
 #End Region
 

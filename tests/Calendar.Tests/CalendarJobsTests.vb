@@ -88,6 +88,23 @@ Public Class CalendarJobsTests
     End Sub
 
     <Fact>
+    Public Sub CtrlSAndCtrlIOnTheCalendarOpenSettingsAndInformation()
+        _host.OpenListForm(PluginListClassNames.REMINDER)
+        Dim list = CType(_host.ActiveList.ListForm, frmReminder)
+        Dim shown As New List(Of String)
+        AddHandler _host.ScreenShown, Sub(n) shown.Add(n)
+        Try
+            For Each k In {Windows.Forms.Keys.S, Windows.Forms.Keys.I}
+                GetType(Windows.Forms.Control).GetMethod("OnPreviewKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).
+                    Invoke(list.Controls.Find("webWeekCalendar", True)(0), {New Windows.Forms.PreviewKeyDownEventArgs(Windows.Forms.Keys.Control Or k)})
+            Next
+            Assert.Equal({PluginNames.SETTINGS, PluginNames.INFORMATION}, shown)
+        Finally
+            list.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ReminderSavedIsListedForItsDay()
         Dim day = Today.AddDays(3)
         ' What the reminder dialog saves (a new reminder: id 0).

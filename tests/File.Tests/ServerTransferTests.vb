@@ -20,6 +20,16 @@ Public Class ServerTransferTests
 
     Public Sub New(server As ServerProcess)
         ServerProcess.CompanyUsersApart(server.Folder, "alice", "bob", "carol")
+        ' The company keeps its files on the server (a file log path: the sign-in details' IsSaveFile), so a file for a
+        ' signed-out user is kept there.
+        Using c As New SQLiteConnection("Data Source=" & IO.Path.Combine(server.Folder, "DraleZa.db3"))
+            c.Open()
+            Using cmd = c.CreateCommand()
+                cmd.CommandText = "INSERT INTO om_settings (company_id, type, value) SELECT * FROM (SELECT 1, 'LP', '' UNION ALL SELECT 1, 'SP', @p) WHERE NOT EXISTS (SELECT 1 FROM om_settings WHERE type = 'SP')"
+                cmd.Parameters.AddWithValue("@p", server.Folder)
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -95,13 +95,16 @@ Public Class ChatTests
         Assert.True(WaitFor(Function() ann.GetUserList().Any(Function(u) u.DisplayName = "cid")), "cid is not listed")
         Dim cidKey = ann.GetUserList().Single(Function(u) u.DisplayName = "cid").Key
         Assert.False(ann.IsUserOnline(cidKey))
-        ann.ChatWindow(cidKey).SetMessage("while you were out", True)
-        ' The server keeps it (its log role writes it to the database) before she comes back.
+        For Each line In {"while you were out", "second", "third"}
+            ann.ChatWindow(cidKey).SetMessage(line, True)
+        Next
+        ' The server keeps them (its log role writes them to the database) before she comes back.
         Threading.Thread.Sleep(3000)
 
         SignIn("cid")
-        Assert.True(WaitFor(Function() Chat(ann.CurrentUser.Key) IsNot Nothing AndAlso Chat(ann.CurrentUser.Key).Lines.Length > 0), "no window at sign-in")
-        Assert.EndsWith(": while you were out", Chat(ann.CurrentUser.Key).Lines(0))
+        Assert.True(WaitFor(Function() Chat(ann.CurrentUser.Key) IsNot Nothing AndAlso Chat(ann.CurrentUser.Key).Lines.Length = 3), "no window at sign-in")
+        ' In the order sent.
+        Assert.Equal({"while you were out", "second", "third"}, Chat(ann.CurrentUser.Key).Lines.Select(Function(l) l.Substring(l.IndexOf(": ") + 2)))
     End Sub
 
     ''' <summary>A plug-in's group chat (OpenGroupchatForm): the server puts the users in the room (cmd 1009), whose
@@ -113,6 +116,8 @@ Public Class ChatTests
         ann.OpenGroupchatForm("Task", key, "Task 1", "", ben.CurrentUser.Key)
         Dim annRoom = ann.FindGroupChat(key)
         Assert.True(WaitFor(Function() ben.FindGroupChat(key) IsNot Nothing AndAlso ben.FindGroupChat(key) IsNot annRoom), "no room at ben")
+        ' Under the room's title.
+        Assert.Equal("Task 1", ben.FindGroupChat(key).Text)
         annRoom.SetMessage("hello team", True)
         Dim benRoom = ben.FindGroupChat(key)
         Assert.True(WaitFor(Function() benRoom.Lines.Length = 1), "the line did not reach ben")
@@ -121,6 +126,24 @@ Public Class ChatTests
         Threading.Thread.Sleep(1000)
         Application.DoEvents()
         Assert.Equal({"ann: hello team"}, annRoom.Lines)
+    End Sub
+
+    ''' <summary>A task's room: its new assignee is shown in it, and a follower taken out of it gets its lines no more.</summary>
+    <Fact>
+    Public Sub ATaskRoomShowsItsAssigneeAndLetsAUserGo()
+        Dim ann = SignIn("ann"), ben = SignIn("ben"), cid = SignIn("cid")
+        Dim key = ann.CurrentUser.JKey.Server & "_task2"
+        ann.OpenGroupchatForm("Task", key, "Task 2", "", ben.CurrentUser.Key & ";" & cid.CurrentUser.Key)
+        Assert.True(WaitFor(Function() ben.FindGroupChat(key) IsNot Nothing AndAlso cid.FindGroupChat(key) IsNot Nothing), "no room")
+        ann.UpdateInPluginGroupChat(key, "Assignee", CStr(ben.CurrentUser.UserId), "")
+        Assert.Equal({"Assignee: ben"}, ann.FindGroupChat(key).Lines)
+        ann.RemoveUserFromGroupChat(key, "cid")
+        Threading.Thread.Sleep(1000)
+        ann.FindGroupChat(key).SetMessage("without cid", True)
+        Assert.True(WaitFor(Function() ben.FindGroupChat(key).Lines.Length = 1), "the line did not reach ben")
+        Threading.Thread.Sleep(1000)
+        Application.DoEvents()
+        Assert.Empty(cid.FindGroupChat(key).Lines)
     End Sub
 
     ''' <summary>018's transfer is one per process: ben signs in first, so the one made last is ann's; ben is shown the offer.</summary>

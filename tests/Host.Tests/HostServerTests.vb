@@ -67,13 +67,36 @@ Public Class HostServerTests
         Assert.False(String.IsNullOrWhiteSpace(ben.JKey.Server))
         Assert.Equal(UserStatus.Offline, ben.UserStatus)
 
-        Dim benHost = SignedIn("ben")
+        ' ben signs in after a refused attempt.
+        Dim benHost As New PluginHost
+        Assert.NotNull(benHost.SignIn("127.0.0.1", 14120, "ben", "wrong"))
+        Assert.Null(benHost.SignIn("127.0.0.1", 14120, "ben", "ben-pw"))
         Assert.True(SpinWait.SpinUntil(Function() ann.GetUser(ben.UserId).UserStatus = UserStatus.Online, 30000), "ben's sign-in")
         ' ben sees ann, who was signed in before him, online (the roster's statuses).
         Assert.True(SpinWait.SpinUntil(Function() If(benHost.GetUser(ann.CurrentUser.UserId)?.UserStatus, UserStatus.None) = UserStatus.Online, 30000), "ann's status")
+        ' His closing stream tag reaches the server before his connection closes: he is signed out at once.
         benHost.SignOff()
-        _hosts.Remove(benHost)
-        ' The server takes a user offline once his connection has been gone 30 s (MultiUser's sign-out timer).
-        Assert.True(SpinWait.SpinUntil(Function() ann.GetUser(ben.UserId).UserStatus = UserStatus.Offline, 60000), "ben's sign-out")
+        Assert.True(SpinWait.SpinUntil(Function() ann.GetUser(ben.UserId).UserStatus = UserStatus.Offline, 5000), "ben's sign-out")
+    End Sub
+End Class
+
+''' <summary>The server program with the directory it asks.</summary>
+Public Class FirstSignInTests
+    ''' <summary>A user whom the directory sign-in makes reaches the list of a user signed in (the server's UPDATEUSER notice).</summary>
+    <Fact>
+    Public Sub AUserTheDirectorySignInMakesJoinsTheListOfOthers()
+        Using directory As New DirectoryProcess(), server As New ServerProcess()
+            ServerProcess.CompanyUsersApart(server.Folder, "ann")
+            Dim ann As New PluginHost, eva As New PluginHost
+            Assert.Null(ann.SignIn("127.0.0.1", 14120, "ann", "ann-pw"))
+            Assert.Null(eva.SignIn("127.0.0.1", 14120, "eva", "eva-secret"))
+            Try
+                Assert.True(SpinWait.SpinUntil(Function() ann.IsUserOnline(eva.CurrentUser.Key), 10000), "eva is not listed online")
+                Assert.Equal(eva.CurrentUser.DisplayName, ann.GetUser(eva.CurrentUser.UserId).DisplayName)
+            Finally
+                ann.SignOff()
+                eva.SignOff()
+            End Try
+        End Using
     End Sub
 End Class

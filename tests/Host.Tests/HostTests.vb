@@ -123,6 +123,36 @@ Public Class HostTests
         Dim port = _server.Port
         _server.Listener.Stop()
         Assert.Equal("ConnectionFailed ConnectionRefused", _host.SignIn("127.0.0.1", port, "ann", "pw"))
+        ' An empty port (0) is refused at once.
+        Assert.Equal("ConnectionFailed", _host.SignIn("127.0.0.1", 0, "ann", "pw"))
+    End Sub
+
+    ''' <summary>The company's settings come from the sign-in details (Login_Process's fields), and again from the server's
+    ''' answer when its change notice (cmd 254) says CLIENTSETTINGS.</summary>
+    <Fact>
+    Public Sub CompanySettingsComeFromTheSignInDetailsAndAgainOnCLIENTSETTINGS()
+        Dim d = Enumerable.Repeat("0", 59).ToArray()
+        d(1) = "7" : d(4) = "Ann Smith" : d(13) = "1" : d(33) = "1"
+        _server.Accept(_server.StartSignIn(_host, "pw"), String.Join("^", d))
+        Assert.True(_host.IsFileBlock())
+        Assert.True(_host.IsDisallowPaste())
+        Assert.False(_host.IsDisplayMobileStatusOnline())
+        _server.Send("<message type=""headline"" cmd=""254"" process=""CLIENTSETTINGS"" cid=""1"" key=""""/>")
+        _server.NextMessage("1039")
+        _server.Send("<message type=""custom"" cmd=""1039""><body>^^1^1^1^1^1^1^1^1^0</body></message>")
+        Assert.True(SpinWait.SpinUntil(Function() _host.IsDisplayMobileStatusOnline(), 10000))
+    End Sub
+
+    ''' <summary>A new mail raises the Mail tab's alert and its new-mail alert: the tab counts the mail once.</summary>
+    <Fact>
+    Public Sub TheMailTabCountsUnreadMailsNotAlerts()
+        Dim mail As New PluginHost.LoadedPlugin With {.Names = {"Mail"}, .Module = New RecordingModule}
+        _host.AddPlugin(mail)
+        For Each id In {"m1", "m2"}
+            _host.SetAlertIcon("Mail", True, False, False, False)
+            _host.ShowNewMailAlert(id)
+        Next
+        Assert.Equal(2, mail.Notifications)
     End Sub
 
     <Fact>

@@ -15,6 +15,10 @@ Namespace Global.BELREDOR.Report
             End Get
         End Property
     End Class
+
+    Public Class TempDetail
+        Inherits Plugin.Details
+    End Class
 End Namespace
 
 Public Class LoadingTests
@@ -37,6 +41,21 @@ Public Class LoadingTests
         Dim list = host.GetListForm()
         Assert.Equal("BELREDOR.Report.TempList", list.GetType().FullName)
         Assert.Same(host, CObj(list).HostSet)
+    End Sub
+
+    ''' <summary>A plug-in's detail window gets its plug-in's list form (for live updates) and leaves the host's list when closed.</summary>
+    <Fact>
+    Public Sub ADetailWindowGetsItsPluginsListAndIsDroppedWhenClosed()
+        Dim host As New PluginHost
+        Dim list As New BELREDOR.Report.TempList
+        host.Plugins.Add(New PluginHost.LoadedPlugin With {.Names = {"Report"}, .Assembly = GetType(LoadingTests).Assembly, .ListForm = list})
+        Dim d As New BELREDOR.Report.TempDetail With {.Key = "d1"}
+        host.ShowDetailForm(d)
+        Assert.Same(list, d._listForm)
+        d.Close()
+        host.SetDetailActiveWindow("d1")
+        host.MoveToNextTab()
+        list.Dispose()
     End Sub
 
     <Fact>

@@ -98,9 +98,9 @@ Public Class PlayedServer
         Return signIn
     End Function
 
-    ''' <summary>Accepts the password: success, bind, session and the service list, as the server answers them.</summary>
-    Public Sub Accept(signIn As Tasks.Task(Of String))
-        Send("<success xmlns=""urn:ietf:params:xml:ns:xmpp-sasl"" Detail=""1^7^ann^0^Ann Smith""/>")
+    ''' <summary>Accepts the password: success (with the sign-in details), bind, session and the service list, as the server answers them.</summary>
+    Public Sub Accept(signIn As Tasks.Task(Of String), Optional details As String = "1^7^ann^0^Ann Smith")
+        Send("<success xmlns=""urn:ietf:params:xml:ns:xmpp-sasl"" Detail=""" & details & """/>")
         SendHeader("<bind xmlns=""urn:ietf:params:xml:ns:xmpp-bind""/>")
         Answer("<bind xmlns=""urn:ietf:params:xml:ns:xmpp-bind""><jid>7@srv/om</jid></bind>")
         Answer("")
