@@ -59,6 +59,8 @@ Public Class DeskChatModule
 
                 End If
 
+                ' desk.cfg is read again, so the chat service stored since the start is the one reached.
+                AssignServerIp()
                 ' Only the first matching row is used.
                 op.Connect(serverUserID, dt.Rows(0)("username"), strPassword, "", 0L)
             End If

@@ -38,6 +38,8 @@ Public Class DisplayModule
 
             Dim du As New DeskUser
             Dim usr As Long() = du.GetUserList().AsEnumerable().Select(Function(r) CLng(r("om_user_id"))).ToArray()
+            ' With no desk account nobody is granted the plug-in: {0} (as the task plug-in), since an empty list means all users.
+            If usr.Length = 0 Then usr = New Long(0) {}
             pluginDetail.GrandUsers = usr
             pluginDetail.IsOnPremises = False
             Dim ds As New DeskSettings

@@ -44,11 +44,14 @@ Module ModCommon
             AddDefaultSettings()
             ReadConfig()
 
-            OpenDBConnection()
+            ' Only a first start (or a start after Close) empties the lists: a plug-in reload keeps the signed-in agents.
+            If DDB Is Nothing Then
+                OperatorCollection.Init()
+                VisitorCollection.Init()
+                ReconnectOperatorCollection.Init()
+            End If
 
-            OperatorCollection.Init()
-            VisitorCollection.Init()
-            ReconnectOperatorCollection.Init()
+            OpenDBConnection()
 
             ReadSettings()
 
