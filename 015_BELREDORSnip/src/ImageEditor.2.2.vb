@@ -261,14 +261,14 @@ Partial Public Class ImageEditor
     End Sub
 
     ''' <summary>
-    ''' A RestoreItem without a bitmap stands for one drawable. Undo removes it. An item with a
+    ''' A RestoreItem without a bitmap stands for one drawable. Undo removes it (puts an erased one back). An item with a
     ''' bitmap replaces the whole picture and drops every drawable.
     ''' </summary>
     Private Sub undohappened()
         Try
             Dim r As RestoreItem = undoredo.CurrentItem
             If (r.BitmapImage Is Nothing) Then
-                m_Picture.Remove(r.NewDrawable)
+                If r.IsErased Then m_Picture.Add(r.NewDrawable) Else m_Picture.Remove(r.NewDrawable)
             Else
                 m_Picture.ClearDrawables(m_Picture)
                 ' The step keeps the picture it replaces, so a redo brings it back.
@@ -293,7 +293,7 @@ Partial Public Class ImageEditor
             Dim r As RestoreItem = undoredo.CurrentItem
 
             If (r.BitmapImage Is Nothing) Then
-                m_Picture.Add(r.NewDrawable)
+                If r.IsErased Then m_Picture.Remove(r.NewDrawable) Else m_Picture.Add(r.NewDrawable)
             Else
                 m_Picture.ClearDrawables(m_Picture)
                 Dim shown As Bitmap = CType(PicImage.Image, Bitmap)
@@ -334,7 +334,7 @@ Partial Public Class ImageEditor
             MiscGraphics.FONT_NAME = cboFontFamily.CBox.Text
             ' The new family is combined with the stored size. The size handler does the reverse
             ' and uses the stored family.
-            GetTextbox().Font = New System.Drawing.Font(cboFontFamily.CBox.Text, CSng(MiscGraphics.FONT_SIZE))
+            GetTextbox().Font = New System.Drawing.Font(cboFontFamily.CBox.Text, CSng(MiscGraphics.FONT_SIZE), MiscGraphics.GetFontStyle())
         Catch ex As Exception
             DebugLog.Write(ex)
         End Try
@@ -344,7 +344,7 @@ Partial Public Class ImageEditor
         Try
             ' Stored before the textbox update for the same reason as the family handler.
             MiscGraphics.FONT_SIZE = cboFontSize.CBox.Text
-            GetTextbox().Font = New System.Drawing.Font(MiscGraphics.FONT_NAME, CSng(cboFontSize.CBox.Text))
+            GetTextbox().Font = New System.Drawing.Font(MiscGraphics.FONT_NAME, CSng(cboFontSize.CBox.Text), MiscGraphics.GetFontStyle())
         Catch ex As Exception
             DebugLog.Write(ex)
         End Try
@@ -482,7 +482,7 @@ Partial Public Class ImageEditor
             End If
 
             ' Only drawing tools push a snapshot here. Text, Image, Pointer and Eraser are
-            ' excluded.
+            ' excluded (the eraser pushes its step in DeleteDrawing).
             If (Not m_SelectedToolButton.Equals("Text")) AndAlso (Not m_SelectedToolButton.Equals("Image")) AndAlso (
                 Not m_SelectedToolButton.Equals("Pointer")) AndAlso (Not m_SelectedToolButton.Equals("Eraser")) Then
                 ' BeginInvoke queues the snapshot on the message loop. It is taken only after this

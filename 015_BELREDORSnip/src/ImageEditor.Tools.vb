@@ -67,8 +67,11 @@ Partial Public Class ImageEditor
 
     Private Sub DeleteDrawing()
         Try
+            ' The erased mark is an undo step of its own, so Undo brings it back.
+            undoredo.AddItem(New RestoreItem With {.NewDrawable = m_Picture.SelectedDrawable, .IsErased = True})
             m_Picture.Remove(m_Picture.SelectedDrawable)
             m_Picture.SelectedDrawable = Nothing
+            ChangeUndoRedoIcon()
             _hasUnsavedChanges = True
             PicImage.Invalidate()
         Catch ex As Exception

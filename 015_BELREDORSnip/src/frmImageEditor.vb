@@ -23,6 +23,8 @@ Partial Public Class ImageEditor
     Public Class RestoreItem
         Public Property BitmapImage As Bitmap = Nothing
         Public Property NewDrawable As Drawable
+        ''' <summary>The drawable was erased (not drawn): undo puts it back, redo erases it again.</summary>
+        Public Property IsErased As Boolean
     End Class
 
     ''' <summary>
