@@ -68,6 +68,16 @@ Public Class DeskChatTests
         Assert.Equal("Invalid username or password", Accounts().GetUserByOMUserID(AgentServerUserID).Rows(0)("error_message"))
         Assert.False(SignedIn())
     End Sub
+
+    ''' <summary>The Desk's entry in the clients' list (the display module) grants it to the agents with a desk account.</summary>
+    <Fact>
+    Public Sub NobodyIsGrantedTheDeskWithoutADeskAccount()
+        Dim display = CType(Activator.CreateInstance(Desk("DisplayModule")), IDisplayModule)
+        display.Init(_host, "desk")
+        Assert.Equal({0L}, display.GetDetails().GrandUsers)
+        Accounts().AddUser(AgentServerUserID, "agent", "")
+        Assert.Equal({AgentServerUserID}, display.GetDetails().GrandUsers)
+    End Sub
 End Class
 
 ''' <summary>The server as the chat module sees it: records the group chats made and the messages sent to them.</summary>

@@ -5,9 +5,11 @@ Imports DeskServer
 Imports Xunit
 Imports ChatMessage = BELREDOR.Packet.protocol.client.Message
 
-''' <summary>The visitor chat through the server program: it loads the Desk's server half from Plugins (desk.cfg there
-''' points at the chat-service stand-in), the agent's desk account signs in when the agent signs in to the server with
-''' 017's client, a visitor's line reaches the agent as a group chat and the agent's answer reaches the visitor.</summary>
+''' <summary>The visitor chat through the server program: it loads the Desk's server half from Plugins; the agent's desk
+''' account and the chat-service stand-in's address are stored while it runs (as 029's settings dialog stores them), the
+''' account signs in at the agent's next sign-in to the server with 017's client and stays on through the plug-in request
+''' (cmd 87) that loads the changed plug-in again, a visitor's line reaches the agent as a group chat and the agent's
+''' answer reaches the visitor.</summary>
 Public Class DeskServerChatTests
 
     Private Shared Sub WaitFor(condition As Func(Of Boolean), what As String)
@@ -24,10 +26,12 @@ Public Class DeskServerChatTests
         service.Start(0)
         Dim half = Reflection.Assembly.LoadFrom(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "BELREDOR.Desk.Server.dll"))
         Try
-            Using server As New ServerProcess(Sub(folder) IO.File.WriteAllText(Path.Combine(folder, "Plugins", "desk.cfg"),
-                "<ConfigOpt><ConfigValues><OptionName>Server</OptionName><OptionValue>127.0.0.1:" & service.Port & "</OptionValue></ConfigValues></ConfigOpt>"))
+            Using server As New ServerProcess()
                 ServerProcess.CompanyUser(server.Folder, "sam")
-                Dim samID = New BELREDOR.CALTANIA.LSDb(BELREDOR.CALTANIA.LSDb.SQLiteConnectionString(Path.Combine(server.Folder, "DraleZa.db3"))).GetUser("sam").UserID
+                Dim ls As New BELREDOR.CALTANIA.LSDb(BELREDOR.CALTANIA.LSDb.SQLiteConnectionString(Path.Combine(server.Folder, "DraleZa.db3")))
+                Dim samID = ls.GetUser("sam").UserID
+                IO.File.WriteAllText(Path.Combine(server.Folder, "Plugins", "desk.cfg"),
+                    "<ConfigOpt><ConfigValues><OptionName>Server</OptionName><OptionValue>127.0.0.1:" & service.Port & "</OptionValue></ConfigValues></ConfigOpt>")
                 ' sam's desk account, as the Desk's settings dialog stores it (the password encrypted by the half).
                 Dim secret = CStr(half.GetType("BELREDOR.Desk.ServerLog", True).GetMethod("EncryptStr").Invoke(Nothing, {"secret"}))
                 Using db As New SQLiteConnection("Data Source=" & Path.Combine(server.Folder, "Plugins", "desk.db3")), cmd = db.CreateCommand()
@@ -37,6 +41,7 @@ Public Class DeskServerChatTests
                     cmd.Parameters.AddWithValue("@pw", secret)
                     cmd.ExecuteNonQuery()
                 End Using
+                ls.SaveSettings(ls.GetFirstCompanyID(), String.Empty, Now.ToString("s"), "PluginProcessDate", String.Empty)
 
                 Dim received As New BlockingCollection(Of ChatMessage)
                 Dim sam As XMPPClient = SignIn("sam", "sam-pw", received)
@@ -49,6 +54,13 @@ Public Class DeskServerChatTests
                 Dim first As ChatMessage = Nothing
                 Assert.True(received.TryTake(first, 30000), "the visitor's line never reached the agent")
                 Assert.Equal("Hello, my order is late", first.Body)
+                ' The client program's plug-in request, answered once the changed plug-in is loaded again: the chat goes on.
+                Dim granted As New Threading.ManualResetEventSlim()
+                AddHandler sam.OnMessage, Sub(s, m) If m.GetAttribute("cmd") = "87" Then granted.Set()
+                Dim request As New ChatMessage With {.Type = BELREDOR.Packet.protocol.client.MessageType.data, .From = sam.MyJid}
+                request.SetAttribute("mt", 5) : request.SetAttribute("cmd", 87)
+                sam.Send(request)
+                Assert.True(granted.Wait(30000), "no answer to the plug-in request")
 
                 Dim answer As New ChatMessage(New BELREDOR.Packet.Jid(first.From.Bare), "It ships today") With {.Type = first.Type}
                 sam.Send(answer)

@@ -120,6 +120,8 @@ Public Class ServerPluginTests
         Using t As New Timer With {.Interval = 200}
             AddHandler t.Tick, Sub()
                                    Dim form = Application.OpenForms.OfType(Of Configuration)().FirstOrDefault()
+                                   ' A configuration class that cannot be made leaves 029's message loop without a form.
+                                   If form Is Nothing AndAlso Date.Now > until Then t.Stop() : Application.ExitThread()
                                    If form Is Nothing OrElse Not form.Visible Then Return
                                    If ready(form) Then
                                        t.Stop() : saved = True : save(form)
@@ -165,6 +167,28 @@ Public Class ServerPluginTests
                 c.Open()
                 Assert.Equal("Branch B", New Data.SQLite.SQLiteCommand("SELECT identification_name FROM om_remoteserver WHERE server_ip = '127.0.0.1:14221'", c).ExecuteScalar())
             End Using
+        End Using
+    End Sub
+
+    ''' <summary>The Desk's settings (DeskConfiguration) store an agent's desk account and the chat service beside the half.</summary>
+    <Fact>
+    Public Sub ServerManager_OpensTheDesksSettings_StoresAnAgentsDeskAccount()
+        Using serverProgram As New ServerProcess()
+            Dim ann = New LSDb(LSDb.SQLiteConnectionString(Path.Combine(serverProgram.Folder, "DraleZa.db3"))).GetUser(ServerProcess.CompanyUser(serverProgram.Folder, "ann")).UserID
+            Settings(serverProgram, "Output Desk", Function(f) f.Controls.Find("dgvUsers", True).OfType(Of DataGridView)().Any(Function(g) g.RowCount > 0), Sub(f)
+                                                       Dim row = CType(f.Controls.Find("dgvUsers", True).Single(), DataGridView).Rows(0)
+                                                       row.Cells("ServerUserID").Value = ann : row.Cells("Username").Value = "agent" : row.Cells("Password").Value = "secret"
+                                                       CType(f.Controls.Find("rdoSelfHosted", True).Single(), RadioButton).Checked = True
+                                                       f.Controls.Find("txtSelfHostUrl", True).Single().Text = "127.0.0.1:8088"
+                                                       CType(f.Controls.Find("btnSave", True).Single(), Button).PerformClick()
+                                                   End Sub)
+            ' The half keeps both beside its DLL: in this process, the copy loaded first.
+            Dim half = Path.GetDirectoryName(AppDomain.CurrentDomain.GetAssemblies().First(Function(a) a.GetName().Name = "BELREDOR.Desk.Server").Location)
+            Using c As New Data.SQLite.SQLiteConnection("Data Source=" & Path.Combine(half, "desk.db3"))
+                c.Open()
+                Assert.Equal("agent", New Data.SQLite.SQLiteCommand("SELECT username FROM om_desk_user WHERE om_user_id = " & ann, c).ExecuteScalar())
+            End Using
+            Assert.Contains("<OptionValue>127.0.0.1:8088</OptionValue>", File.ReadAllText(Path.Combine(half, "desk.cfg")))
         End Using
     End Sub
 

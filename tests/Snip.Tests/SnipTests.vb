@@ -189,6 +189,38 @@ Public Class SnipTests
     End Sub
 
     <Fact>
+    Public Sub Text_KeepsItsStyleWhenItsFamilyIsChosen()
+        Dim file As String = Nothing
+        Dim ed = OpenEditor(file)
+        Click(ed, "lblText")
+        Drag(ed, 110, 20, 195, 90)
+        Click(ed, "lblFontItalic")
+        Dim box = Find(ed, "PicImage").Controls.OfType(Of TextBox)().Single()
+        Dim family = DirectCast(Find(ed, "cboFontFamily"), BELREDOR.Common.Roundedcombobox).CBox
+        family.SelectedItem = family.Items.Cast(Of String)().First(Function(n) n <> box.Font.Name)
+        GetType(ComboBox).GetMethod("OnSelectionChangeCommitted", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(family, {EventArgs.Empty})
+        MiscGraphics.FONT_ITALIC = False
+        Assert.Equal(family.Text, box.Font.Name)
+        Assert.True(box.Font.Italic)
+    End Sub
+
+    <Fact>
+    Public Sub UndoAfterAnErase_BringsTheErasedMarkBack()
+        Dim file As String = Nothing
+        Dim ed = OpenEditor(file)
+        Click(ed, "lblRectangle")
+        Drag(ed, 120, 20, 180, 80)
+        Click(ed, "lblStar")
+        Drag(ed, 10, 10, 90, 90)
+        Click(ed, "lblEraser")
+        Drag(ed, 120, 50, 120, 50)
+        Click(ed, "lblUndo")
+        Dim marks = DirectCast(GetType(ImageEditor).GetField("m_Picture", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(ed), DrawablePicture)
+        Assert.Equal({GetType(DrawableStar), GetType(DrawableRectangle)}, marks.Drawables.Select(Function(d) d.GetType()))
+        Assert.True(IsRed(Send(ed, file).GetPixel(120, 50)))
+    End Sub
+
+    <Fact>
     Public Sub Resize_TakesTheSizeOfAFreshlyDraggedRegion_CropLeavesNoGrabHandles()
         Dim file As String = Nothing
         Dim ed = OpenEditor(file)
