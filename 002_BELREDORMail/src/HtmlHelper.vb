@@ -3,7 +3,7 @@ Imports BELREDOR.Common
 
 ''' <summary>
 ''' Mail's page parts for the mail browsers (webrMail): the stylesheet, the theme colours and the
-''' script functions the forms call (settheme, getcontentheight), and the conversions a mail body
+''' script functions the forms call (settheme, getcontentheight) and the links call (openinnewtab, openurl), and the conversions a mail body
 ''' goes through before it is written into the page. The conversions are also called as
 ''' extensions of the body string (body.ReplaceToPRE(...)).
 ''' </summary>
@@ -23,7 +23,9 @@ Public Module HtmlHelper
 
     Public Function GetJavascript() As String
         Return "function settheme(theme, forecolor){document.body.className = theme; document.body.style.color = forecolor;}" & vbCrLf &
-               "function getcontentheight(){return Math.max(document.body.scrollHeight, document.body.offsetHeight);}"
+               "function getcontentheight(){return Math.max(document.body.scrollHeight, document.body.offsetHeight);}" & vbCrLf &
+               "function openinnewtab(url){if (url.indexOf('://') == -1) url = 'http://' + url; window.external.OpenURL(url);}" & vbCrLf &
+               "function openurl(url){window.external.OpenPath(url);}"
     End Function
 
     Public Function GetMailSlimScrollBarCSS() As String

@@ -18,12 +18,7 @@ Partial Public Class frmMailCompose
             If result = System.Windows.Forms.DialogResult.OK Then
                 For Each fil As String In ofdChooseFile.FileNames
                     EditMail = True
-                    Dim stringBuilder As New System.Text.StringBuilder(fil)
-                    Dim index As UShort
-                    ' The path goes in a StringBuilder because this Win32 call may write the
-                    ' icon's source path back into it. index receives the icon index.
-                    Dim iconHandle As System.IntPtr = ExtractAssociatedIcon(Me.Handle, stringBuilder, index)
-                    Dim ico As Icon = Icon.FromHandle(iconHandle)
+                    Dim ico As Icon = Icon.ExtractAssociatedIcon(fil)
                     imlfiles.Images.Add("icn" & lsvAttach.Items.Count, ico)
                     If lsvAttach.Items.Find(fil, False).Count = 0 Then
                         Dim fileName = TrimFile(System.IO.Path.GetFileName(fil))
@@ -339,6 +334,8 @@ Partial Public Class frmMailCompose
             Me.BeginInvoke(New MethodInvoker(Sub()
                                                  If Not String.IsNullOrEmpty(errorMessage) Then
                                                      UpdateErrorStatus(errorMessage)
+                                                 Else
+                                                     CloseMe()
                                                  End If
                                              End Sub))
         Catch ex As Exception

@@ -138,6 +138,11 @@ Partial Class frmMailCompose
         End Try
     End Sub
 
+    Private Sub txtMail_DragEnter(ByVal sender As Object, ByVal e As DragEventArgs) Handles txtMail.DragEnter
+        ' Files dropped on the body are copied in as attachments.
+        If e.Data.GetDataPresent(DataFormats.FileDrop) Then e.Effect = DragDropEffects.Copy
+    End Sub
+
     Private Sub txtMail_DragDrop(ByVal sender As Object, ByVal e As DragEventArgs) Handles txtMail.DragDrop
         ' Drops are ignored while the host blocks files.
         If _host.IsFileBlock Then Return

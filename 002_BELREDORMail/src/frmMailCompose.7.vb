@@ -197,8 +197,8 @@ Partial Public Class frmAddMail
 
 
     Private Sub ChangePriority()
-        ' A selected button means priority "H". Anything else means "L".
-        If tbrPriority.Selected Then
+        ' A checked button (it checks on click) means priority "H". Anything else means "L".
+        If tbrPriority.Checked Then
             _mpriority = "H"
         Else
             _mpriority = "L"

@@ -133,7 +133,7 @@ Partial Public Class frmMailDisplay
     Private Sub LoadWebrMailforDisplayMail()
         Try
             If webrMail.Document Is Nothing Then
-                webrMail.DocumentText = "<html><head><style>" & HtmlHelper.GetStyles() & "</style></head><body></body></html>"
+                webrMail.DocumentText = "<html><head><style>" & HtmlHelper.GetStyles() & "</style><script>" & HtmlHelper.GetJavascript() & "</script></head><body></body></html>"
             End If
         Catch ex As Exception
             LogData(ex)

@@ -28,6 +28,8 @@ Partial Public Class frmMailDisplay
             InitSlimScrollBars()
             SetTemplateColor()
             Me.AllowDrop = True
+            ' The body's links (openinnewtab, openurl) call this helper.
+            webrMail.ObjectForScripting = New ChatScriptHelper(Me)
 
             ' With no sorting and no sorter, attachments stay in the order they were added.
             Me.lsvFiles.Sorting = SortOrder.None
