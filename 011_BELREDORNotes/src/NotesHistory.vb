@@ -151,7 +151,7 @@ Public Class NotesHistory
 
                 .AppendFormat("<div class='notes-name'>by {0}</div>", lastModifiedByText)
                 .AppendFormat("<div class='notes-title'>{0}</div>", HttpHtmlEncode(title.Trim))
-                .AppendFormat("<div class='notes-desc'>{0}</div>", description.Trim)
+                .AppendFormat("<div class='notes-desc'>{0}</div>", description?.Trim)
                 .Append("</div>")
             End With
         Catch ex As Exception

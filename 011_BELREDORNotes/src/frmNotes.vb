@@ -1266,7 +1266,8 @@ Public Class frmNotes
                 If _rindex >= 0 Then
                     dgvFilterNotes.ClearSelection()
                     CType(dgvFilterNotes(0, _rindex), NotesTextAndImageCell).mrow = False
-                    CType(dgvFilterNotes(0, _rindex), DataGridViewCell).Selected = True
+                    dgvFilterNotes.Rows(_rindex).Selected = True
+                    dgvFilterNotes.CurrentCell = dgvFilterNotes(0, _rindex)
                     opacitydeletenote = True
                     lblDeleteNote.Image = ChangeOpacity(My.Resources.delete2, 1)
                     _rindex = -1
@@ -1367,7 +1368,8 @@ Public Class frmNotes
                 If _rindex >= 0 Then
                     dgvNotes.ClearSelection()
                     CType(dgvNotes(0, _rindex), NotesTextAndImageCell).mrow = False
-                    CType(dgvNotes(0, _rindex), DataGridViewCell).Selected = True
+                    dgvNotes.Rows(_rindex).Selected = True
+                    dgvNotes.CurrentCell = dgvNotes(0, _rindex)
                     opacitydeletenote = True
                     lblDeleteNote.Image = ChangeOpacity(My.Resources.delete2, 1)
                     _rindex = -1

@@ -266,7 +266,7 @@ Public Class MessageHandler
                     If msg.SelectSingleElement("x") IsNot Nothing AndAlso msg.SelectSingleElement("x").SelectSingleElement(GetType(BELREDOR.Packet.protocol.iq.Invite)) IsNot Nothing Then
                         MUC.SendInvitation(fromUser.Jid, msg, c)
                     End If
-                Case MessageType.data, MessageType.Plugin, MessageType.PluginRequest, MessageType.Event, MessageType.normal_message, MessageType.set
+                Case MessageType.data, MessageType.Plugin, MessageType.PluginRequest, MessageType.Event, MessageType.normal_message, MessageType.set, MessageType.S
                     ' The calendar's and the leave plug-in's requests (001, 005) name the plug-in data type in these forms.
                     ProcessData(u, c, msg)
             End Select

@@ -34,6 +34,7 @@ Partial Class SyncNotes
                 ' rows whose type is null. Only the first match is updated.
                 Dim dbNote = dbEntities.om_notes.Where(Function(n) ((n.type = note.Type) OrElse (n.type Is Nothing AndAlso String.IsNullOrEmpty(note.Type))) AndAlso (n.message_id = note.MessageID)).FirstOrDefault
                 If Not dbNote Is Nothing Then
+                    KeepBackup(dbEntities, dbNote, note)
                     If Not note.CreatedDate.HasValue Then
                         note.CreatedDate = #01/01/1900#
                     End If
@@ -73,6 +74,7 @@ Partial Class SyncNotes
             ' company are not changed.
             Dim dbNote = dbEntities.om_notes.Where(Function(n) n.note_id = note.NoteID).FirstOrDefault
             If Not dbNote Is Nothing Then
+                KeepBackup(dbEntities, dbNote, note)
                 If Not note.CreatedDate.HasValue Then
                     note.CreatedDate = #01/01/1900#
                 End If
@@ -100,6 +102,13 @@ Partial Class SyncNotes
         End Using
         Return False
     End Function
+
+    ''' <summary>The note as it stands goes to its history (om_notes_backup) before its title or text is overwritten.</summary>
+    Private Shared Sub KeepBackup(dbEntities As JalriVia, dbNote As om_notes, note As Notes)
+        If dbNote.title = note.Title AndAlso dbNote.description = note.Description Then Return
+        dbEntities.AddToom_notes_backup(New om_notes_backup With {.note_id = dbNote.note_id, .title = If(dbNote.title, ""), .description = dbNote.description,
+            .msg_format = dbNote.msg_format, .created_date = If(dbNote.lastmodifieddate, Now), .last_modified_by = dbNote.last_modifiedby})
+    End Sub
 
     Public Function UpdateTrashNotes(ByVal companyID As Long, ByVal userID As Long, ByVal notesIDs() As Long) As Boolean
         Using dbEntities As New JalriVia(_connectionString)
