@@ -96,6 +96,14 @@ Public Class MailServerTests
             Loop
         End Function
 
+        ''' <summary>Whether the compose windows have closed, within 30 s (the window's messages handled meanwhile).</summary>
+        Public Function ComposeClosed() As Boolean
+            Return Threading.SpinWait.SpinUntil(Function()
+                                                    Application.DoEvents()
+                                                    Return Not Application.OpenForms.OfType(Of frmMailCompose)().Any()
+                                                End Function, 30000)
+        End Function
+
         ''' <summary>The window's messages handled for a moment (the plug-in's timers: a mail waiting on its attachment).</summary>
         Public Sub Pump()
             Application.DoEvents()
@@ -154,7 +162,7 @@ Public Class MailServerTests
     End Sub
 
     <Fact>
-    Public Sub AMailsAttachmentReachesBenWithTheSameBytes()
+    Public Sub AMailsAttachmentReachesBenWithTheSameBytesAndAnnsComposeWindowCloses()
         AnnAndBen(Sub(ann, ben)
                  Dim bytes(2999) As Byte
                  Call New Random(7).NextBytes(bytes)
@@ -169,6 +177,7 @@ Public Class MailServerTests
                  Loop
                  Assert.Equal({"Report"}, ben.InboxSubjects())
                  Assert.Equal(bytes, IO.File.ReadAllBytes(received))
+                 Assert.True(ann.ComposeClosed(), "the compose window stayed open")
              End Sub)
     End Sub
 

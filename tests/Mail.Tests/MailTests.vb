@@ -162,6 +162,41 @@ Public Class MailTests
     End Sub
 
     <Fact>
+    Public Sub AFileDraggedOverTheMailBodyIsTakenAsACopy()
+        Dim frm As New frmMailCompose()
+        _host.ShowDetailForm(frm, True)
+        Dim e As New DragEventArgs(New DataObject(DataFormats.FileDrop, {"plan.txt"}), 0, 0, 0, DragDropEffects.All, DragDropEffects.None)
+        GetType(Control).GetMethod("OnDragEnter", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(frm.txtMail, {e})
+        Assert.Equal(DragDropEffects.Copy, e.Effect)
+        frm.Close()
+    End Sub
+
+    <Fact>
+    Public Sub AShownMailsLinksCallTheScriptHelpersOpenURL()
+        Dim shown As New frmMailDisplay()
+        _host.ShowDetailForm(shown, True)
+        shown.Show()
+        ' The link calls the page's openinnewtab, which calls OpenURL on the helper the display hands the page.
+        Assert.Contains("openinnewtab('http://x.example/a')", Pathing.ConvertUrlsToLinks("see http://x.example/a"))
+        Assert.Contains("function openinnewtab(url){if (url.indexOf('://') == -1) url = 'http://' + url; window.external.OpenURL(url);}", HtmlHelper.GetJavascript())
+        Assert.IsType(Of ChatScriptHelper)(shown.webrMail.ObjectForScripting)
+        shown.Close()
+    End Sub
+
+    <Fact>
+    Public Sub TheOlderMailFormsPriorityButtonTogglesHighAndLow()
+        Dim frm As New frmAddMail()
+        _host.ShowDetailForm(frm, True)
+        frm.Show()
+        Dim priority = Function() GetType(frmAddMail).GetField("_mpriority", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(frm)
+        frm.tbrPriority.PerformClick()
+        Assert.Equal("H", priority())
+        frm.tbrPriority.PerformClick()
+        Assert.Equal("L", priority())
+        frm.Dispose()
+    End Sub
+
+    <Fact>
     Public Sub TheOlderMailFormOpensAndItsHeaderCloseLabelClosesIt()
         Dim frm As New frmAddMail()
         _host.ShowDetailForm(frm, True)

@@ -45,24 +45,50 @@ Public Class NotesTests
                                   End Function, 10000)
     End Function
 
-    <Fact>
-    Public Sub ANotesFileIsSavedInTheLocalStoreAndShownInTheOpenList()
+    ''' <summary>ann's (7) notes list, shown empty; then a notes file from the server with her note N1 "Shopping" is taken in
+    ''' and the list shows it.</summary>
+    Private Function ShowListWithNote(ByRef grid As DataGridView) As frmNotes
         _host.CurrentUser = New BELREDOR.User.UserInfo With {.UserId = 7, .Key = "7", .Name = "ann"}
         _host.OpenListForm(Plugin.PluginListClassNames.NOTES)
         Dim list = Assert.IsType(Of frmNotes)(_host.GetListForm())
         list.Show()
-        Dim grid = CType(list.Controls.Find("dgvNotes", True).Single(), DataGridView)
-        Assert.Equal(0, grid.RowCount)
-
+        Dim g = CType(list.Controls.Find("dgvNotes", True).Single(), DataGridView)
+        Assert.Equal(0, g.RowCount)
         Dim file = IO.Path.Combine(_dir, "notes.json")
         IO.File.WriteAllText(file, JsonConvert.SerializeObject(New Plugin.SynchronizeBothNotes With {
                              .Revision = 3, .Notes = New List(Of Note) From {NewNote("N1", "Shopping", 7)}}))
         Actions.ProcessNotesFile(file)
+        Assert.True(Pump(Function() g.RowCount = 1), "the list was not reloaded")
+        grid = g
+        Return list
+    End Function
 
+    <Fact>
+    Public Sub ANotesFileIsSavedInTheLocalStoreAndShownInTheOpenList()
+        Dim grid As DataGridView = Nothing
+        Dim list = ShowListWithNote(grid)
         Assert.Equal("Shopping", NotesModule.OMDB.GetNoteByMessageID("N1").Title)
-        Assert.True(Pump(Function() grid.RowCount = 1), "the list was not reloaded")
         Assert.StartsWith("Shopping", CStr(grid(0, 0).Value))
         list.Close()
+    End Sub
+
+    <Fact>
+    Public Sub TheOwnersRightClickOnANoteRowOffersDeleteAndShare()
+        Dim grid As DataGridView = Nothing
+        Dim list = ShowListWithNote(grid)
+        Dim r = grid.GetRowDisplayRectangle(0, True)
+        GetType(Control).GetMethod("OnMouseDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(grid, {New MouseEventArgs(MouseButtons.Right, 1, r.X + 20, r.Y + 20, 0)})
+        Dim item = Function(name As String) CType(GetType(frmNotes).GetProperty(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(list), ToolStripItem)
+        Assert.True(item("mnuDeleteNote").Enabled, "Delete is disabled")
+        Assert.True(item("mnuShareNote").Enabled, "Share is disabled")
+        item("mnuDeleteNote").Owner.Hide()
+        list.Close()
+    End Sub
+
+    <Fact>
+    Public Sub TheHistoryRowOfANoteWithNoBodyIsBuilt()
+        Dim row = GetType(NotesHistory).GetMethod("GetNotesRowTemplate", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(New NotesHistory("N1"), {Now, 7L, "Shopping", Nothing, True})
+        Assert.EndsWith("<div class='notes-title'>Shopping</div><div class='notes-desc'></div></div>", CStr(row))
     End Sub
 
     <Fact>
