@@ -55,6 +55,30 @@ Public Class ServerRestTests
         End Using
     End Sub
 
+    Private Shared Function SendApi(path As String, method As String, body As String, apiKey As String) As String
+        Using web As New WebClient()
+            web.Headers("API-Key") = apiKey
+            web.Headers(HttpRequestHeader.ContentType) = "application/x-www-form-urlencoded"
+            Return web.UploadString("http://localhost:14126/" & path, method, body)
+        End Using
+    End Function
+
+    ''' <summary>api/users (UsersController) adds a user to the key's company, who signs in; then changes and deletes him.</summary>
+    <Fact>
+    Public Sub TheUsersControllerAddsChangesAndDeletesAUser()
+        Using ctx As New Entity.JalriVia(LSDb.SQLiteConnectionString(Path.Combine(_server.Folder, "DraleZa.db3")))
+            ctx.AddToom_api(New Model.om_api With {.company_id = Db().GetUser(_run.CompanyUser("gil", "Delta")).CompanyID, .name = "hr", .api_key = "key-gil"})
+            ctx.SaveChanges()
+        End Using
+        Assert.Contains("""gil""", GetApi("api/departments", "key-gil"))
+        Assert.Contains("""Success""", SendApi("api/users", "POST", "username=hal&password=hal-pw&displayname=Hal&department=Sales", "key-gil"))
+        ServerRunTests.SignIn("hal", "hal-pw").Close()
+        SendApi("api/users/hal", "PUT", "displayname=Hal+Hart", "key-gil")
+        Assert.Equal({"Hal Hart", "Sales"}, {Db().GetUser("hal").DisplayName, Db().GetGroupName(Db().GetUser("hal").GroupId)})
+        Assert.Contains("""Success""", SendApi("api/users/hal", "DELETE", "", "key-gil"))
+        Assert.Null(Db().GetUser("hal"))
+    End Sub
+
     <Fact>
     Public Sub TheRosterComesFromTheDatabase()
         Dim colleague = _run.CompanyUser("eve")
