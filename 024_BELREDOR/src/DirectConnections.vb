@@ -5,7 +5,7 @@ Imports BELREDOR.ValvaTec
 ' or log server (written from ASListener and the Direct*ApplicationServer classes, which carry the
 ' other direction): each logs in to this process's server role with frame 49 (the port and key),
 ' and hands every element it sends to the application server that login made, on a pool thread
-' as a socket's elements are.
+' (the log role's one after another, in the order sent).
 
 Public Class DirectCSConnection
     Inherits CSConnection
@@ -83,8 +83,14 @@ Public Class DirectLSConnection
         Send(DeSerializeElement(Func.BytesToString(b)))
     End Sub
 
+    ''' <summary>The last element handed on: each next one runs after it, so the log role keeps their order.</summary>
+    Private _last As Threading.Tasks.Task = Threading.Tasks.Task.CompletedTask
+
     Public Overloads Overrides Sub Send(el As Element)
         Dim aServer = LASCollection.GetApplicationServer(gASKEY)
-        If aServer IsNot Nothing AndAlso el IsNot Nothing Then Threading.ThreadPool.QueueUserWorkItem(Sub() LSActions.ProcessData(aServer, el))
+        If aServer Is Nothing OrElse el Is Nothing Then Return
+        SyncLock Me
+            _last = _last.ContinueWith(Sub(t) LSActions.ProcessData(aServer, el))
+        End SyncLock
     End Sub
 End Class
