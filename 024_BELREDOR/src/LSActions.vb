@@ -484,7 +484,7 @@ Public Class LSActions
             SaveMessageLog(fromID, m)
 
         Catch ex As Exception
-            AppendFile("*** Error in LogMessage", ex.Message)
+            AppendFile("*** Error in LogMessage", ex)
         End Try
 
     End Sub
@@ -519,7 +519,7 @@ Public Class LSActions
             SaveLog(companyID, toID, fromID, toID, message, messageID, isSecure:=True)
 
         Catch ex As Exception
-            AppendFile("*** Error in LogSecureMessage", ex.Message)
+            AppendFile("*** Error in LogSecureMessage", ex)
         End Try
 
     End Sub
@@ -528,7 +528,7 @@ Public Class LSActions
         Try
             SaveReadMessage(m)
         Catch ex As Exception
-            AppendFile("*** Error in LogReadMessage", ex.Message)
+            AppendFile("*** Error in LogReadMessage", ex)
         End Try
     End Sub
 
@@ -561,7 +561,7 @@ Public Class LSActions
 
 
         Catch ex As Exception
-            AppendFile("*** Error in SaveReadMessage", ex.Message)
+            AppendFile("*** Error in SaveReadMessage", ex)
         End Try
     End Sub
 
@@ -610,7 +610,7 @@ Public Class LSActions
             If fromuser > 0 Then CsvLog.WriteMessageReadLog(cid, fromuser, "GA", dtlog)
 
         Catch ex As Exception
-            AppendFile("*** Error in SaveReadMessage", ex.Message)
+            AppendFile("*** Error in SaveReadMessage", ex)
         End Try
     End Sub
 
@@ -660,7 +660,7 @@ Public Class LSActions
 
 
         Catch ex As Exception
-            AppendFile("*** Error in SaveReadMessage", ex.Message)
+            AppendFile("*** Error in SaveReadMessage", ex)
         End Try
     End Sub
 
@@ -704,7 +704,7 @@ Public Class LSActions
             If String.IsNullOrEmpty(dest) Then Exit Sub
             CsvLog.WriteMessageActivityLog(cid, userid, dest, dtlog)
         Catch ex As Exception
-            AppendFile("*** Error in SaveReadMessage", ex.Message)
+            AppendFile("*** Error in SaveReadMessage", ex)
         End Try
     End Sub
 
@@ -722,7 +722,7 @@ Public Class LSActions
             SaveGroupChatReadMessage(m)
 
         Catch ex As Exception
-            AppendFile("*** Error in MakeAckMessageAndSend", ex.Message)
+            AppendFile("*** Error in MakeAckMessageAndSend", ex)
         End Try
     End Sub
     Private Shared Sub MakeAckMessageAndSend(companyID As Integer, fJID As Jid, tJID As Jid, messageID As String)
@@ -738,7 +738,7 @@ Public Class LSActions
             SaveReadMessage(m)
 
         Catch ex As Exception
-            AppendFile("*** Error in MakeAckMessageAndSend", ex.Message)
+            AppendFile("*** Error in MakeAckMessageAndSend", ex)
         End Try
     End Sub
     Private Shared Sub SaveMessageLog(userId As Long, m As client.Message)
@@ -1546,7 +1546,7 @@ Public Class LSActions
             SaveNotes(m)
 
         Catch ex As Exception
-            AppendFile("*** Error in ThreadSaveNotes", ex.Message)
+            AppendFile("*** Error in ThreadSaveNotes", ex)
         End Try
     End Sub
 
@@ -1574,7 +1574,7 @@ Public Class LSActions
             CsvLog.WriteNotesLog(companyID, noteID, dtlog, dtrevision)
 
         Catch ex As Exception
-            AppendFile("*** Error in SaveReadMessage", ex.Message)
+            AppendFile("*** Error in SaveReadMessage", ex)
         End Try
     End Sub
 

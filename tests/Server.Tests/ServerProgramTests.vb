@@ -21,7 +21,7 @@ Public Class ServerProgramTests
     End Sub
 
     <Fact>
-    Public Sub TenQuickMessagesArriveInOrder()
+    Public Sub TenQuickMessagesArriveAndAreLoggedInOrder()
         Dim inbox As New BlockingCollection(Of Message)
         ' Two directory users, each signing in for the first time.
         Dim ann = ServerRunTests.SignIn("ann", "ann-secret", inbox)
@@ -36,8 +36,33 @@ Public Class ServerProgramTests
             If m.Body IsNot Nothing AndAlso m.Body.StartsWith("n") Then got.Add(m.Body)
         End While
         Assert.Equal(Enumerable.Range(1, 10).Select(Function(i) "n" & i), got)
+        ' The log role writes them to ann's CSV chat log in the same order (OfflineMessages/<company>/<user>/yyyyMM.csv).
+        Dim u = New LSDb(LSDb.SQLiteConnectionString(Path.Combine(_server.Folder, "DraleZa.db3"))).GetUser("ann")
+        Dim folder = Path.Combine(_server.Folder, "OfflineMessages", CStr(u.CompanyID), CStr(u.UserID))
+        Dim logged As String() = {}
+        Dim until = Date.Now.AddSeconds(30)
+        While logged.Length < 10 AndAlso Date.Now < until
+            Threading.Thread.Sleep(500)
+            If Directory.Exists(folder) Then logged = Directory.GetFiles(folder, "*.csv").SelectMany(Function(f) File.ReadAllLines(f)).Select(Function(l) l.Split(","c)(5)).Where(Function(b) b.StartsWith("n")).ToArray()
+        End While
+        Assert.Equal(got, logged)
         ben.Close()
         ann.Close()
+    End Sub
+
+    ''' <summary>The log role's error (a line to a user whose id is no number) goes to the server's log as the others do, not to a file of its own.</summary>
+    <Fact>
+    Public Sub AnErrorOfTheLogRoleGoesToTheServersLog()
+        Dim ben = ServerRunTests.SignIn("ben", "ben-secret")
+        ben.Send(New Message With {.Type = MessageType.chat, .To = New Jid("abc@" & ben.MyJid.Server), .Body = "to nobody"})
+        Dim log = Path.Combine(_server.Folder, "BELREDOR.Server.log")
+        Dim until = Date.Now.AddSeconds(30)
+        While Not File.ReadAllText(log).Contains("*** Error in LogMessage: Conversion from string ""abc""") AndAlso Date.Now < until
+            Threading.Thread.Sleep(500)
+        End While
+        Assert.Contains("*** Error in LogMessage: Conversion from string ""abc""", File.ReadAllText(log))
+        Assert.Empty(Directory.GetFiles(_server.Folder, "Conversion*"))
+        ben.Close()
     End Sub
 
     ''' <summary>A data message as the client listener hands it to the contact role (mt cs); the answer, which goes to dest.</summary>
