@@ -112,7 +112,8 @@ Public Class MainListener
     ''' <summary>
     ''' Lists the server plug-ins in the Plugins folder and starts each one's module (IModule.Init)
     ''' with the server's host, and its chat module (IChatModule.Init) with the host as its service host.
-    ''' Loaded again (a new plug-in process date), a running module goes on, and one the server manager disabled closes.
+    ''' Loaded again (a new plug-in process date), a running module goes on, a running chat module takes the change made beside
+    ''' the server (Reset, as ReConnect's), and one the server manager disabled closes.
     ''' </summary>
     Public Shared Sub LoadPlugins(pluginPath As String)
         PluginProcessDate = gLS?.GetSettingsByBigType(gCOMPANYID, "PluginProcessDate")?.Value
@@ -140,7 +141,11 @@ Public Class MainListener
             Dim iModule = TryCast(BELREDOR.PluginService.PluginServices.CreateInstance(p.AssemblyPath, If(PluginAction.GetModule(pluginID) Is Nothing, p.IModuleClassName, Nothing)), BELREDOR.Plugin.IModule)
             If iModule IsNot Nothing Then PluginAction.AddModule(p.AssemblyPath, iModule, details)
             Dim chat = TryCast(BELREDOR.PluginService.PluginServices.CreateInstance(p.AssemblyPath, If(PluginAction.IsChatPluginEnabled(pluginID), Nothing, p.IChatModuleClassName)), BELREDOR.Plugin.IChatModule)
-            If chat IsNot Nothing Then PluginAction.AddChatModule(p.AssemblyPath, chat)
+            If chat IsNot Nothing Then
+                PluginAction.AddChatModule(p.AssemblyPath, chat)
+            ElseIf PluginAction.ChatModules.TryGetValue(pluginID, chat) Then
+                chat.Reset()
+            End If
         Next
         gOutputPlugins = plugins
     End Sub

@@ -38,7 +38,7 @@ Public Class RSCollection
     ''' <param name="key">key cua RS client</param>
     ''' <remarks></remarks>
     Public Shared Sub Remove(ByVal key As String)
-        _remoteServers.Remove(key)
+        _remoteServers?.Remove(key) ' none where no listener started it (the server manager, 029)
     End Sub
     ''' <summary>
     ''' Check RS Client co trong List hay ko

@@ -117,19 +117,23 @@ Public Class ServerPluginHost
     Public Sub ReConnectRemoteServer(pluginID As String, remoteServerID As Long, newAccessKey As String, oldAccessKey As String, isOwner As Boolean) Implements IPluginHost.ReConnectRemoteServer
         If Not String.IsNullOrEmpty(oldAccessKey) AndAlso oldAccessKey <> newAccessKey Then RSCollection.Remove(oldAccessKey)
         PluginAction.ReconnectRemoteServer(pluginID, CStr(remoteServerID), newAccessKey, isOwner)
+        UpdatePluginToAll(pluginID)
     End Sub
 
     Public Sub SendRemoteServerDetails(pluginID As String, remoteServerID As Long, isOwner As Boolean) Implements IPluginHost.SendRemoteServerDetails
         PluginAction.SendInternalMessage(pluginID, PluginAction.RemoteServerCommand(pluginID, RemoteServerCmd.GetLocalUsers, CStr(remoteServerID), String.Empty, isOwner))
+        UpdatePluginToAll(pluginID)
     End Sub
 
     Public Sub RefreshRemoteServerDetails(pluginID As String, accessKey As String, isOwner As Boolean) Implements IPluginHost.RefreshRemoteServerDetails
         PluginAction.SendInternalMessage(pluginID, PluginAction.RemoteServerCommand(pluginID, RemoteServerCmd.RefreshRemoteServerDetails, accessKey, accessKey, isOwner))
+        UpdatePluginToAll(pluginID)
     End Sub
 
     Public Sub DeleteRemoteServer(pluginID As String, remoteServerID As Long, accessKey As String) Implements IPluginHost.DeleteRemoteServer
         RSCollection.Remove(accessKey)
         PluginAction.SendInternalMessage(pluginID, PluginAction.RemoteServerCommand(pluginID, RemoteServerCmd.RemoveRemoteServer, CStr(remoteServerID), accessKey, False))
+        UpdatePluginToAll(pluginID)
     End Sub
 
     ''' <summary>A plug-in reports a newer version of itself: the administrators are told (command 77).</summary>

@@ -451,9 +451,9 @@ Public Class AddRemoteServer
                 Dim dgvColumnName = senderGrid.Columns(e.ColumnIndex).Name
                 Select Case dgvColumnName
                     Case "Delete"
-                        ' Removing the bound row also removes or marks it in the DataTable, so
-                        ' Save no longer shares that user.
-                        senderGrid.Rows.Remove(senderGrid.Rows(e.RowIndex))
+                        ' The row leaves the bound DataTable (the grid follows), so Save no longer
+                        ' shares that user; its index in dt matches the grid row (see Save).
+                        CType(senderGrid.DataSource, DataTable).Rows.RemoveAt(e.RowIndex)
                 End Select
             End If
         Catch ex As Exception

@@ -11,6 +11,26 @@ Public Class RActions
         Next
     End Sub
 
+    ''' <summary>
+    ''' The links as the store now holds them (changed beside the running server, in 029's settings): a deleted partner's link
+    ''' drops, a new, changed or broken one connects again, and the others get our shared users and are asked for theirs.
+    ''' </summary>
+    Public Shared Sub SyncRemoteServers()
+        Dim servers = New RSServer().GetServers()
+        For Each c In RemoteServerConnectionCollection.GetRemoteServerConnections().Where(Function(x) Not servers.Any(Function(r) r.RemoteServerID = x.ServerID))
+            RemoteServerConnectionCollection.DeleteRemoteServer(c.ServerID)
+        Next
+        For Each r In servers
+            Dim c = RemoteServerConnectionCollection.GetRemoteServerConnection(r.RemoteServerID)
+            If c Is Nothing OrElse Not c.Authenticated OrElse c.ServerIP <> r.ServerIP OrElse c.ServerUser.RemoteIdentificationName <> r.IdentificationName OrElse c.ServerUser.RemoteAccessKey <> r.AccessKey Then
+                ConnectRemoteServer(r)
+            Else
+                SendLocalUsers(c.ServerUser, RemoteServerCmd.SyncLocalUsers, False)
+                SendLocalUsers(c.ServerUser, RemoteServerCmd.RemoteServerDetails, False)
+            End If
+        Next
+    End Sub
+
     ''' <summary>Signs this server in to a partner ("RS"); a failure is kept as the server's error message.</summary>
     Public Shared Sub ConnectRemoteServer(r As RSServerArgs)
         Dim su As New ServerUser With {.ServerID = r.RemoteServerID}

@@ -422,9 +422,11 @@ Public Class RSChatModule
         End Try
     End Sub
 
+    ''' <summary>The host's plug-in change (ReConnect, or the server's plug-in list loaded again after 029 changed the store).</summary>
     Public Sub Reset() Implements IChatModule.Reset
         Try
             CollectClusterUsers()
+            RActions.SyncRemoteServers()
         Catch ex As Exception
             DebugLog.Write(ex)
         End Try

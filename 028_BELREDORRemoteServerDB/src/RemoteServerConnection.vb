@@ -23,7 +23,10 @@ Public Class RemoteServerConnection
             u.Close()
         Next
         Users.Clear()
-        If ServerUser IsNot Nothing Then ServerUser.Close()
+        If ServerUser Is Nothing Then Return
+        ServerUser.Close()
+        ' Close only ends the stream; the partner's link (024 RemoteServer) keeps the socket until it is closed here.
+        ServerUser.ExClient.CloseConnection()
     End Sub
 End Class
 

@@ -16,7 +16,7 @@ Public Class SActions
     Public Shared Sub MessageToRemoteUser(U As LocalUser, msg As protocol.client.Message)
         If msg.To IsNot Nothing AndAlso msg.To.User.Contains("@") Then msg.To = New Jid(msg.To.User)
         Dim partner As String = Nothing
-        If msg.To IsNot Nothing AndAlso U.PartnerJids.TryGetValue(msg.To.Bare, partner) Then msg.To = New Jid(partner)
+        If msg.To IsNot Nothing AndAlso LocalUser.PartnerJids.TryGetValue(msg.To.Bare, partner) Then msg.To = New Jid(partner)
         Relay(U, msg)
     End Sub
 
@@ -38,7 +38,7 @@ Public Class SActions
     ''' stored path in Body) is sent to the partner user it stands for.</summary>
     Public Shared Sub SendFile(U As LocalUser, groupChatKey As String, msg As protocol.client.Message)
         Dim partner As String = Nothing
-        If String.IsNullOrEmpty(groupChatKey) AndAlso U.PartnerJids.TryGetValue(msg.To.Bare, partner) Then
+        If String.IsNullOrEmpty(groupChatKey) AndAlso LocalUser.PartnerJids.TryGetValue(msg.To.Bare, partner) Then
             Call New FileTransfer().Init(U, Nothing, New Jid(partner), msg.Body, messageID:=msg.GetAttribute("messageid"))
             Return
         End If

@@ -38,8 +38,9 @@ End Class
 Public Class LocalUser
     Inherits User
 
-    ''' <summary>The partner users' bare JIDs by the plug-in users' that stand for them here (MessageToRemoteUser).</summary>
-    Public ReadOnly PartnerJids As New Concurrent.ConcurrentDictionary(Of String, String)
+    ''' <summary>The partner users' bare JIDs by the plug-in users' that stand for them here (MessageToRemoteUser): one for all
+    ''' sessions, as the plug-in users are, so a session signed in again reaches them before they write.</summary>
+    Public Shared ReadOnly PartnerJids As New Concurrent.ConcurrentDictionary(Of String, String)
 
     Public Sub Attach(client As XMPPClient)
         ExClient = client

@@ -25,7 +25,8 @@ Public Module Program
 
     ''' <summary>
     ''' "plugins" lists the server's plug-ins as 027 finds them in its Plugins folder, each with the actions its classes
-    ''' implement; "plugins TITLE ACTION" runs one: settings opens its configuration class, enable and disable call its
+    ''' implement; "plugins TITLE ACTION" runs one: settings opens its configuration class (with a stored server's id, the
+    ''' interlink's for that server), enable and disable call its
     ''' IPluginAction (else IDownloadModule), download its IDownloadModule, which runs to Completed. The plug-in's module
     ''' gets the server's host (024) on the server's database, which stamps a change (UpdatePluginToAll) for the running
     ''' server; a disabled plug-in is kept so there (under its plug-in ID), for the server's next plug-in list.
@@ -46,7 +47,9 @@ Public Module Program
             Dim pluginID = PluginAction.GetPluginID(IO.Path.GetFileNameWithoutExtension(p.AssemblyPath))
             If p.IModuleClassName IsNot Nothing Then PluginAction.AddModule(p.AssemblyPath, PluginServices.CreateInstance(p.AssemblyPath, p.IModuleClassName), Nothing)
             If args(2) = "settings" Then
-                Application.Run(CType(PluginServices.CreateInstance(p.AssemblyPath, p.ConfigurationClassName), Form))
+                ' A further argument names what the configuration opens (the interlink: a stored server's id).
+                Application.Run(CType(If(args.Length > 3, Activator.CreateInstance(types.First(Function(t) t.FullName = p.ConfigurationClassName), CLng(args(3))),
+                                         PluginServices.CreateInstance(p.AssemblyPath, p.ConfigurationClassName)), Form))
                 Return
             End If
             If args(2) <> "download" Then gLS.SaveSettings(COMPANY_ID, String.Empty, If(args(2) = "disable", "D", "E"), pluginID, String.Empty)

@@ -130,7 +130,7 @@ Public Class InterlinkServerTests
     End Sub
 
     <Fact>
-    Public Sub ServerAsSharedUserListReachesServerBsPlugin()
+    Public Sub ServerAsSharedUserListReachesServerBsPlugin_AsDoAShareAndADeleteBesideIt()
         ' Each server knows the other (its partner's name and key); A signs in to B and sends its shared users (SyncLocalUsers).
         Using b As New ServerProcess(Sub(folder)
                                          ServerB(folder)
@@ -142,6 +142,15 @@ Public Class InterlinkServerTests
                                          End Sub)
                 ' B's link (024 RemoteServer) hands the list to B's plug-in, which takes it as A's users (RActions.ProcessRSDetailsResponse).
                 WaitFor(Function() StoredServer(b.Folder).IsNew, "A's user list on B")
+                ' A share and a delete beside the running server A (as 029 makes them) reach it at its next plug-in list.
+                Dim catID = Db(a.Folder).GetUser(ServerProcess.CompanyUser(a.Folder, "cat")).UserID
+                Dim cat = SignIn("127.0.0.1:14120", "cat")
+                ChangedBeside(a.Folder, cat, Sub() Call New RSUser().AddUsers(StoredServer(a.Folder).RemoteServerID, New List(Of RSUserArgs) From {New RSUserArgs With {.OMUserID = catID, .AccessKey = "share-cat", .IsActive = True}}))
+                WaitFor(Function() Db(b.Folder).GetUserListByRemoteServerID(StoredServer(b.Folder).RemoteServerID).Any(Function(u) u.RemoteUserID = catID), "cat's account on B")
+                Assert.NotEqual(0, LinksTo(14131))
+                ChangedBeside(a.Folder, cat, Sub() Call New RSServer().DeleteServer(StoredServer(a.Folder).RemoteServerID))
+                WaitFor(Function() LinksTo(14131) = 0, "A's link to B dropped")
+                cat.Close()
             End Using
         End Using
     End Sub
@@ -205,12 +214,19 @@ Public Class InterlinkServerTests
         Got(annGot, Function(e) IsPresence(e, bobAtAnn, True), "bob online at ann")
         ann.Send(New BELREDOR.Packet.protocol.client.Message(New BELREDOR.Packet.Jid(bobAtAnn), BELREDOR.Packet.protocol.client.MessageType.chat, "hi bob"))
         Assert.Equal(annAtBob, Got(bobGot, Function(e) IsLine(e, "hi bob"), "ann's answer at bob").From.Bare)
-        SendFileAcross(ann, bobAtAnn, bob, bobGot, annAtBob)
         bob.Close()
         Got(annGot, Function(e) IsPresence(e, bobAtAnn, False), "bob offline at ann")
         bob = SignIn("127.0.0.1:14131", "bob", bobGot)
         ann.Close()
         Got(bobGot, Function(e) IsPresence(e, annAtBob, False), "ann offline at bob")
+        ' ann signs in again: her first line and file reach bob before he writes again.
+        annGot = New Concurrent.ConcurrentQueue(Of BELREDOR.Packet.protocol.XElement)
+        ann = SignIn("127.0.0.1:14120", "ann", annGot)
+        Got(annGot, Function(e) e.GetAttribute("cmd") = "46" AndAlso e.HasAttribute("rsid"), "ann's session on B again")
+        ann.Send(New BELREDOR.Packet.protocol.client.Message(New BELREDOR.Packet.Jid(bobAtAnn), BELREDOR.Packet.protocol.client.MessageType.chat, "again bob"))
+        Got(bobGot, Function(e) IsLine(e, "again bob"), "ann's first line after her sign-in at bob")
+        SendFileAcross(ann, bobAtAnn, bob, bobGot, annAtBob)
+        ann.Close()
         bob.Close()
     End Sub
 
@@ -308,4 +324,19 @@ Public Class InterlinkServerTests
             End Using
         End Using
     End Sub
+
+    ''' <summary>A change as 029 makes it beside the running server A: the interlink's store changed and the plug-in date
+    ''' stamped (its host's UpdatePluginToAll); at A's next plug-in list (a client's cmd 87) its interlink takes it.</summary>
+    Private Shared Sub ChangedBeside(folder As String, user As BELREDOR.Client.XMPPClient, change As Action)
+        OnStore(folder, change)
+        Db(folder).SaveSettings(Db(folder).GetFirstCompanyID(), String.Empty, Now.ToString("o"), "PluginProcessDate", String.Empty)
+        Dim m As New BELREDOR.Packet.protocol.client.Message With {.Type = BELREDOR.Packet.protocol.client.MessageType.data, .From = user.MyJid}
+        m.SetAttribute("mt", 5)
+        m.SetAttribute("cmd", 87)
+        user.Send(m)
+    End Sub
+
+    Private Shared Function LinksTo(port As Integer) As Integer
+        Return Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections().Count(Function(c) c.RemoteEndPoint.Port = port AndAlso c.State = Net.NetworkInformation.TcpState.Established)
+    End Function
 End Class

@@ -113,6 +113,18 @@ Public Class RemoteServerTests
     End Sub
 
     <Fact>
+    Public Sub AddRemoteServer_Unshare_TakesTheUserOutOfTheStore()
+        Dim id = New RSServer().AddServer(0, "127.0.0.1:14221", "Branch B", "key-b", True, False)
+        Call New RSUser().AddUsers(id, New List(Of RSUserArgs) From {New RSUserArgs With {.OMUserID = 7, .AccessKey = "u7", .IsActive = True}})
+        Dim f = OpenForm(id)
+        Dim grid = Ctl(Of DataGridView)(f, "dgvUsers")
+        ' The Delete cell's click, as the grid raises it.
+        grid.GetType().GetMethod("OnCellContentClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(grid, {New DataGridViewCellEventArgs(grid.Columns("Delete").Index, 0)})
+        Run(f, "btnRSSave_Click", Nothing, EventArgs.Empty)
+        Assert.Empty(New RSUser().GetUsers(id))
+    End Sub
+
+    <Fact>
     Public Sub ChatModule_AnswersTheServerFromTheSharedUsers()
         Dim id = New RSServer().AddServer(0, "127.0.0.1:14221", "Branch B", "key-b", True, False)
         Call New RSUser().AddUsers(id, New List(Of RSUserArgs) From {New RSUserArgs With {.OMUserID = 7, .AccessKey = "u7", .IsActive = True}})
