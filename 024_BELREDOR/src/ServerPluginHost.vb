@@ -39,10 +39,16 @@ Public Class ServerPluginHost
         Return ToUserInfo(gLS.GetUserListByRemoteServerID(remoteServerID))
     End Function
 
-    ''' <summary>The partner's shared users as accounts of the server's company; the clients read the users again.</summary>
+    ''' <summary>The partner's shared users as accounts of the server's company; the signed-in clients read the users again
+    ''' (cmd 254 UPDATECLIENT) and drop those no longer shared (DELETEUSER).</summary>
     Public Sub SaveRemoteServerUsers(remoteServerID As Long, remoteUserIDs As Long(), loginNames As String(), displayNames As String(), passwords As String()) Implements IPluginServiceHost.SaveRemoteServerUsers
+        Dim before = gLS.GetUserListByRemoteServerID(remoteServerID)
         gLS.SaveRemoteServerUsers(gCOMPANYID, remoteServerID, remoteUserIDs, loginNames, displayNames, passwords)
         CSActions.AssignServerUpdatedDates()
+        APICSRouter.Process(ClientProcessType.UpdateClient, gCOMPANYID, "", "")
+        For Each u In before.Where(Function(b) Not remoteUserIDs.Contains(b.RemoteUserID.GetValueOrDefault()))
+            APICSRouter.Process(ClientProcessType.DeleteUser, gCOMPANYID, String.Format("{0}@ ", u.UserID), "")
+        Next
     End Sub
 
     Public Function GetGroups() As GroupInfo() Implements IPluginHost.GetGroups

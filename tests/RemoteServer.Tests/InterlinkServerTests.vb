@@ -145,8 +145,13 @@ Public Class InterlinkServerTests
                 ' A share and a delete beside the running server A (as 029 makes them) reach it at its next plug-in list.
                 Dim catID = Db(a.Folder).GetUser(ServerProcess.CompanyUser(a.Folder, "cat")).UserID
                 Dim cat = SignIn("127.0.0.1:14120", "cat")
+                Dim bobGot As New Concurrent.ConcurrentQueue(Of BELREDOR.Packet.protocol.XElement)
+                Dim bob = SignIn("127.0.0.1:14131", "bob", bobGot)
                 ChangedBeside(a.Folder, cat, Sub() Call New RSUser().AddUsers(StoredServer(a.Folder).RemoteServerID, New List(Of RSUserArgs) From {New RSUserArgs With {.OMUserID = catID, .AccessKey = "share-cat", .IsActive = True}}))
                 WaitFor(Function() Db(b.Folder).GetUserListByRemoteServerID(StoredServer(b.Folder).RemoteServerID).Any(Function(u) u.RemoteUserID = catID), "cat's account on B")
+                ' B's signed-in users are told to read the users again (cmd 254), so bob's list gets cat.
+                Got(bobGot, Function(e) e.GetAttribute("cmd") = "254" AndAlso e.GetAttribute("process") = "UPDATECLIENT", "the change notice at bob")
+                bob.Close()
                 Assert.NotEqual(0, LinksTo(14131))
                 ChangedBeside(a.Folder, cat, Sub() Call New RSServer().DeleteServer(StoredServer(a.Folder).RemoteServerID))
                 WaitFor(Function() LinksTo(14131) = 0, "A's link to B dropped")
