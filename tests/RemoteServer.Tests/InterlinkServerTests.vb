@@ -146,7 +146,7 @@ Public Class InterlinkServerTests
                 Dim catID = Db(a.Folder).GetUser(ServerProcess.CompanyUser(a.Folder, "cat")).UserID
                 Dim cat = SignIn("127.0.0.1:14120", "cat")
                 Dim bobGot As New Concurrent.ConcurrentQueue(Of BELREDOR.Packet.protocol.XElement)
-                Dim bob = SignIn("127.0.0.1:14131", "bob", bobGot)
+                Dim bob = SignIn("127.0.0.1:14131", ServerProcess.CompanyUser(b.Folder, "bob"), bobGot)
                 ChangedBeside(a.Folder, cat, Sub() Call New RSUser().AddUsers(StoredServer(a.Folder).RemoteServerID, New List(Of RSUserArgs) From {New RSUserArgs With {.OMUserID = catID, .AccessKey = "share-cat", .IsActive = True}}))
                 WaitFor(Function() Db(b.Folder).GetUserListByRemoteServerID(StoredServer(b.Folder).RemoteServerID).Any(Function(u) u.RemoteUserID = catID), "cat's account on B")
                 ' B's signed-in users are told to read the users again (cmd 254), so bob's list gets cat.
