@@ -135,6 +135,7 @@ Public Class ChatTests
         Dim key = ann.CurrentUser.JKey.Server & "_task2"
         ann.OpenGroupchatForm("Task", key, "Task 2", "", ben.CurrentUser.Key & ";" & cid.CurrentUser.Key)
         Assert.True(WaitFor(Function() ben.FindGroupChat(key) IsNot Nothing AndAlso cid.FindGroupChat(key) IsNot Nothing), "no room")
+        Assert.True(WaitFor(Function() ann.GetUser(ben.CurrentUser.UserId) IsNot Nothing), "ben is not in ann's list")
         ann.UpdateInPluginGroupChat(key, "Assignee", CStr(ben.CurrentUser.UserId), "")
         Assert.Equal({"Assignee: ben"}, ann.FindGroupChat(key).Lines)
         ann.RemoveUserFromGroupChat(key, "cid")
