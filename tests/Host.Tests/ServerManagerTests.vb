@@ -31,4 +31,34 @@ Public Class ServerManagerTests
             End Try
         End Using
     End Sub
+
+    ''' <summary>029's client settings saved as its dialog saves them (group chat off, edit/delete 10 minutes) read back so,
+    ''' and a user's next sign-in has group chat off.</summary>
+    <Fact>
+    Public Sub ClientSettingsSavedBy029_ReadBackAndReachTheNextSignIn()
+        Using directory As New DirectoryProcess(), server As New ServerProcess()
+            ' The server's data layer (026) in an AppDomain of its own, as ServerProcess.CompanyUsersApart runs it.
+            Dim first As New System.Data.Entity.DbModelBuilder()
+            Dim d = AppDomain.CreateDomain("029", Nothing, AppDomain.CurrentDomain.SetupInformation)
+            d.SetData("folder", server.Folder)
+            d.DoCallBack(AddressOf SaveAs029)
+            Assert.Equal("False 10", d.GetData("read"))
+            AppDomain.Unload(d)
+            Dim dan As New PluginHost
+            Assert.Null(dan.SignIn("127.0.0.1", 14120, "dan", "dan-secret"))
+            Try
+                Assert.False(dan.IsCreateGroupchatEnabled())
+            Finally
+                dan.SignOff()
+            End Try
+        End Using
+    End Sub
+
+    Private Shared Sub SaveAs029()
+        Dim db As New BELREDOR.CALTANIA.LSDb(BELREDOR.CALTANIA.LSDb.SQLiteConnectionString(Path.Combine(CStr(AppDomain.CurrentDomain.GetData("folder")), "DraleZa.db3")))
+        Dim id = db.GetFirstCompanyID()
+        db.SaveClientSettings(New BELREDOR.CALTANIA.DTO.ClientSettings With {.CompanyID = id, .CreateGroupchat = False, .EditDeleteMinutes = 10})
+        Dim cs = db.GetClientSettings(id)
+        AppDomain.CurrentDomain.SetData("read", cs.CreateGroupchat & " " & cs.EditDeleteMinutes)
+    End Sub
 End Class

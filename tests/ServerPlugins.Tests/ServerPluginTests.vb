@@ -206,7 +206,7 @@ Public Class ServerPluginTests
             frm.LoadData()
             frm.Show()
             Assert.False(CType(frm.Controls.Find("chkVoiceChat", True).Single(), CheckBox).Checked)
-            ' The stored idle minutes are the drop-down's selection; edit/delete keeps its default (no column stores its minutes).
+            ' The stored idle minutes are the drop-down's selection; edit/delete keeps its default (none stored).
             Assert.Equal("15", CType(frm.Controls.Find("cboIdle", True).Single(), ComboBox).SelectedValue)
             Assert.Equal("3", CType(frm.Controls.Find("cboEditDelete", True).Single(), ComboBox).SelectedValue)
             CType(frm.Controls.Find("chkVideoChat", True).Single(), CheckBox).Checked = False

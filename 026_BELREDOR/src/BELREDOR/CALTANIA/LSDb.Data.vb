@@ -407,12 +407,14 @@ Partial Public Class LSDb
                 .DisplayMobileStatusOnline = c.display_mobile_status_online, .ChangeProfilePicture = c.change_profile_picture, .DisableSignout = c.disable_signout,
                 .BuzzMessage = c.buzz_message, .PreviousGroupChatMessage = c.prev_gc_message, .ServerLessCommunication = c.server_less_communication,
                 .AcknowledgementMessage = c.acknowledgement_message, .DisallowPaste = c.disallow_paste, .CreateChatRoom = c.create_chatroom, .EditDeleteMessage = c.edit_delete_message,
-                .HideUserProfile = c.hide_user_profile, .DisplayAllUsersTab = c.display_all_users_tab, .ChatWindowBackground = c.chat_window_background}
+                .HideUserProfile = c.hide_user_profile, .DisplayAllUsersTab = c.display_all_users_tab, .ChatWindowBackground = c.chat_window_background,
+                .DisableExit = c.disable_exit, .CreateGroupchat = c.create_groupchat, .RecordVoice = c.record_voice, .LogAndFileStorageInLocal = c.log_and_file_storage_in_local,
+                .DonotFileAutoDownload = c.donot_file_auto_download, .EditDeleteMinutes = c.edit_delete_minutes, .DisablePersonalMessage = c.disable_personalmessage}
         End Using
     End Function
 
     ''' <summary>
-    ''' Saves the company's client settings (the ones om_client_settings has columns for).
+    ''' Saves the company's client settings.
     ''' </summary>
     Public Sub SaveClientSettings(cs As ClientSettings)
         Using db As New Entity.JalriVia(_connectionString)
@@ -428,7 +430,9 @@ Partial Public Class LSDb
             c.prev_gc_message = cs.PreviousGroupChatMessage : c.server_less_communication = cs.ServerLessCommunication
             c.acknowledgement_message = cs.AcknowledgementMessage : c.disallow_paste = cs.DisallowPaste : c.create_chatroom = cs.CreateChatRoom
             c.edit_delete_message = cs.EditDeleteMessage : c.hide_user_profile = cs.HideUserProfile : c.display_all_users_tab = cs.DisplayAllUsersTab
-            c.chat_window_background = cs.ChatWindowBackground
+            c.chat_window_background = cs.ChatWindowBackground : c.disable_exit = cs.DisableExit : c.create_groupchat = cs.CreateGroupchat
+            c.record_voice = cs.RecordVoice : c.log_and_file_storage_in_local = cs.LogAndFileStorageInLocal : c.donot_file_auto_download = cs.DonotFileAutoDownload
+            c.edit_delete_minutes = cs.EditDeleteMinutes : c.disable_personalmessage = cs.DisablePersonalMessage
             db.SaveChanges()
         End Using
     End Sub

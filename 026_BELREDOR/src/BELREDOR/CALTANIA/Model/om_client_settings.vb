@@ -31,6 +31,13 @@ Public Class om_client_settings
     Public Property hide_user_profile As Boolean?
     Public Property display_all_users_tab As Boolean?
     Public Property chat_window_background As Boolean?
+    Public Property disable_exit As Boolean?
+    Public Property create_groupchat As Boolean?
+    Public Property record_voice As Boolean?
+    Public Property log_and_file_storage_in_local As Boolean?
+    Public Property donot_file_auto_download As Boolean?
+    Public Property edit_delete_minutes As Long?
+    Public Property disable_personalmessage As Boolean?
 
 End Class
 End Namespace
