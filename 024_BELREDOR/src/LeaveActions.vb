@@ -338,10 +338,11 @@ Public Class LeaveActions
         Try
             Dim _messageKeyValue As protocol.client.Message = New protocol.client.Message()
             _messageKeyValue.From = u.Jid
-            _messageKeyValue.Type = protocol.client.MessageType.chat
+            _messageKeyValue.Type = protocol.client.MessageType.headline
             _messageKeyValue.SetAttribute("pluginid", TaskActions.GetPluginID("le"))
-            _messageKeyValue.SetAttribute("mt", CInt(MsgAttrs.MessageType.cmd))
+            _messageKeyValue.SetAttribute("mt", CInt(PacketMessageType.syncdata))
             _messageKeyValue.SetAttribute("cmd", CInt(MsgAttrs.Command.getsettings))
+            _messageKeyValue.SetAttribute("dest", String.Join(";", gOnlineUser.GetOnlineUserIDs()))
             _messageKeyValue.SetAttribute("leavemode", "SYNC")
             MessageHandler.ProcessElement(Nothing, Nothing, _messageKeyValue)
         Catch ex As Exception

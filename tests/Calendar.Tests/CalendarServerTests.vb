@@ -70,6 +70,12 @@ Public Class CalendarServerTests
                                      .TempFollowers = approver & "||", .Duration = 2, .CreatedBy = 0, .ReminderDate = New Date(1900, 1, 1)})
         End Sub
 
+        ''' <summary>The approvers the leave window offers (the user's leave settings as stored), once the given one is among them.</summary>
+        Public Function Approvers(expected As Long) As Long()
+            Return Until(Function() If(ModRemind.ToClassObject(Of UserLeaveSettings)(New OTSettings().GetSettingValue(ModRemind.OTDB, TaskActions.GetCalendarUserSettingsKey(0)))?.Approvers?.ToArray(), {}),
+                         Function(v) v.Contains(expected))
+        End Function
+
         ''' <summary>The approver's leave page: the pending leaves (once one is there) are approved; returns their ids.</summary>
         Public Function ApprovePending() As Long()
             Dim ids = Until(Function() New OTProjectTask().GetLeavePendingList(ModRemind.OTDB, _host.CurrentUser.UserId, "").Select(Function(l) l.ServerTaskID).ToArray(), Function(v) v.Length > 0)
@@ -197,6 +203,14 @@ Public Class CalendarServerTests
                  ann.ApplyLeave(day, benID)
                  ben.ApprovePending()
                  Assert.Equal(1, ben.DetailReportRows(day, annID))
+             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ApproverSavedWhileTheApplicantIsSignedInReachesHisLeaveWindow()
+        Both(Sub(ann, annID, ben, benID)
+                 ann.SetLeaveApprover(annID, benID)
+                 Assert.Contains(annID, ben.Approvers(annID))
              End Sub)
     End Sub
 
