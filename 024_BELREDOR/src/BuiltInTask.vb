@@ -63,6 +63,7 @@ Partial Public Class BuiltInTask
         targs.EstimatedHours = estimatedhours
         targs.ChatRoomKey = String.Empty
         targs.PercentageComplete = percentage
+        If source = TaskSource.Leave Then targs.TaskStatus = CStr(percentage)
         targs.TaskPriority = priority
         targs.Description = description
         targs.IsClosed = DbCommon.CBoolean(CInt(isclosed))

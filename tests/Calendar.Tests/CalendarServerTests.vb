@@ -64,10 +64,10 @@ Public Class CalendarServerTests
             Leave.Admin.LeaveActions.SaveApprover(a, Newtonsoft.Json.JsonConvert.SerializeObject(a))
         End Sub
 
-        ''' <summary>A day's leave as the event dialog sends it to its approver.</summary>
-        Public Sub ApplyLeave(day As Date, approver As Long)
+        ''' <summary>A day's leave as the event dialog sends it to its approver (self-approved, with no approver: the user himself and Approved).</summary>
+        Public Sub ApplyLeave(day As Date, approver As Long, Optional status As Long = 0)
             ReminderActions.AddEvent(New OTProjectTaskArgs With {.Source = "le", .TaskName = "", .StartDate = day, .FinishDate = day, .AssigneeID = approver,
-                                     .TempFollowers = approver & "||", .Duration = 2, .CreatedBy = 0, .ReminderDate = New Date(1900, 1, 1)})
+                                     .TempFollowers = approver & "||", .Duration = 2, .CreatedBy = 0, .PercentageComplete = status, .ReminderDate = New Date(1900, 1, 1)})
         End Sub
 
         ''' <summary>The approvers the leave window offers (the user's leave settings as stored), once the given one is among them.</summary>
@@ -211,6 +211,15 @@ Public Class CalendarServerTests
         Both(Sub(ann, annID, ben, benID)
                  ann.SetLeaveApprover(annID, benID)
                  Assert.Contains(annID, ben.Approvers(annID))
+             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub SelfApprovedLeaveIsInTheDetailsReport()
+        Both(Sub(ann, annID, ben, benID)
+                 Dim day = Today.AddDays(5)
+                 ben.ApplyLeave(day, benID, LeaveStatus.APPROVED)
+                 Assert.Equal(1, ben.DetailReportRows(day, benID))
              End Sub)
     End Sub
 
