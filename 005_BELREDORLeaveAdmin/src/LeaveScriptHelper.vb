@@ -408,6 +408,7 @@ Public NotInheritable Class LeaveScriptHelper
             ' listed both ways appears twice.
             If followers = "-1" Then
                 aryLong.AddRange(GetUserList.Select(Function(u As UserInfo) u.UserId).ToArray)
+                aryLong.Add(UserServices.GetCurrentUserID())
             Else
                 Dim ids() As String = followers.Split(","c)
                 Dim idsAfterFilter() As String = (From id As String In ids).ToArray

@@ -85,15 +85,15 @@ Public Class CalendarServerTests
             Return ids
         End Function
 
-        ''' <summary>The leave page's details report of the user's leaves on that day (its advanced search, then the details
-        ''' report): the rows of the server's answer, which the page takes from the same event.</summary>
-        Public Function DetailReportRows(day As Date, user As Long) As Integer
+        ''' <summary>The leave page's details report of the users' leaves on that day (its page's advanced search, users as the
+        ''' page names them, then the details report): the rows of the server's answer, which the page takes from the same event.</summary>
+        Public Function DetailReportRows(day As Date, users As String) As Integer
             Dim rows = -1
             Dim onAnswer As Leave.Admin.LeaveEventHandlers.MessageReceivedEventHandler =
                 Sub(m) If m.GetAttribute("leavemode") = "DETAILREPORT" Then rows = ModRemind.ToClassObject(Of Leave.Admin.LeaveSummaryDetails)(m.Body).LeaveDetailReports.Count
             AddHandler Leave.Admin.LeaveEventHandlers.MessageReceived, onAnswer
             Dim page As New Leave.Admin.LeaveManagement
-            page.AdvancedSearch(day, day, "", 0, 0, New List(Of Long) From {user})
+            Call New Leave.Admin.LeaveScriptHelper(page).AdvancedSearch(day.ToString("yyyy-MM-dd"), day.ToString("yyyy-MM-dd"), "", "0", "0", users)
             page.LoadLeaveDetailsReport()
             Until(Function() rows, Function(n) n >= 0)
             RemoveHandler Leave.Admin.LeaveEventHandlers.MessageReceived, onAnswer
@@ -202,7 +202,7 @@ Public Class CalendarServerTests
                  Dim day = Today.AddDays(4)
                  ann.ApplyLeave(day, benID)
                  ben.ApprovePending()
-                 Assert.Equal(1, ben.DetailReportRows(day, annID))
+                 Assert.Equal(1, ben.DetailReportRows(day, annID & "||"))
              End Sub)
     End Sub
 
@@ -219,7 +219,16 @@ Public Class CalendarServerTests
         Both(Sub(ann, annID, ben, benID)
                  Dim day = Today.AddDays(5)
                  ben.ApplyLeave(day, benID, LeaveStatus.APPROVED)
-                 Assert.Equal(1, ben.DetailReportRows(day, benID))
+                 Assert.Equal(1, ben.DetailReportRows(day, benID & "||"))
+             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub AllUsersReportHasTheAskingUsersOwnLeave()
+        Both(Sub(ann, annID, ben, benID)
+                 Dim day = Today.AddDays(6)
+                 ann.ApplyLeave(day, annID, LeaveStatus.APPROVED)
+                 Assert.Equal(1, ann.DetailReportRows(day, "-1"))
              End Sub)
     End Sub
 
