@@ -64,11 +64,17 @@ Public Class CalendarServerTests
             Leave.Admin.LeaveActions.SaveApprover(a, Newtonsoft.Json.JsonConvert.SerializeObject(a))
         End Sub
 
-        ''' <summary>A day's leave as the event dialog sends it to its approver.</summary>
-        Public Sub ApplyLeave(day As Date, approver As Long)
+        ''' <summary>A day's leave as the event dialog sends it to its approver (self-approved, with no approver: the user himself and Approved).</summary>
+        Public Sub ApplyLeave(day As Date, approver As Long, Optional status As Long = 0)
             ReminderActions.AddEvent(New OTProjectTaskArgs With {.Source = "le", .TaskName = "", .StartDate = day, .FinishDate = day, .AssigneeID = approver,
-                                     .TempFollowers = approver & "||", .Duration = 2, .CreatedBy = 0, .ReminderDate = New Date(1900, 1, 1)})
+                                     .TempFollowers = approver & "||", .Duration = 2, .CreatedBy = 0, .PercentageComplete = status, .ReminderDate = New Date(1900, 1, 1)})
         End Sub
+
+        ''' <summary>The approvers the leave window offers (the user's leave settings as stored), once the given one is among them.</summary>
+        Public Function Approvers(expected As Long) As Long()
+            Return Until(Function() If(ModRemind.ToClassObject(Of UserLeaveSettings)(New OTSettings().GetSettingValue(ModRemind.OTDB, TaskActions.GetCalendarUserSettingsKey(0)))?.Approvers?.ToArray(), {}),
+                         Function(v) v.Contains(expected))
+        End Function
 
         ''' <summary>The approver's leave page: the pending leaves (once one is there) are approved; returns their ids.</summary>
         Public Function ApprovePending() As Long()
@@ -79,15 +85,15 @@ Public Class CalendarServerTests
             Return ids
         End Function
 
-        ''' <summary>The leave page's details report of the user's leaves on that day (its advanced search, then the details
-        ''' report): the rows of the server's answer, which the page takes from the same event.</summary>
-        Public Function DetailReportRows(day As Date, user As Long) As Integer
+        ''' <summary>The leave page's details report of the users' leaves on that day (its page's advanced search, users as the
+        ''' page names them, then the details report): the rows of the server's answer, which the page takes from the same event.</summary>
+        Public Function DetailReportRows(day As Date, users As String) As Integer
             Dim rows = -1
             Dim onAnswer As Leave.Admin.LeaveEventHandlers.MessageReceivedEventHandler =
                 Sub(m) If m.GetAttribute("leavemode") = "DETAILREPORT" Then rows = ModRemind.ToClassObject(Of Leave.Admin.LeaveSummaryDetails)(m.Body).LeaveDetailReports.Count
             AddHandler Leave.Admin.LeaveEventHandlers.MessageReceived, onAnswer
             Dim page As New Leave.Admin.LeaveManagement
-            page.AdvancedSearch(day, day, "", 0, 0, New List(Of Long) From {user})
+            Call New Leave.Admin.LeaveScriptHelper(page).AdvancedSearch(day.ToString("yyyy-MM-dd"), day.ToString("yyyy-MM-dd"), "", "0", "0", users)
             page.LoadLeaveDetailsReport()
             Until(Function() rows, Function(n) n >= 0)
             RemoveHandler Leave.Admin.LeaveEventHandlers.MessageReceived, onAnswer
@@ -196,7 +202,33 @@ Public Class CalendarServerTests
                  Dim day = Today.AddDays(4)
                  ann.ApplyLeave(day, benID)
                  ben.ApprovePending()
-                 Assert.Equal(1, ben.DetailReportRows(day, annID))
+                 Assert.Equal(1, ben.DetailReportRows(day, annID & "||"))
+             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ApproverSavedWhileTheApplicantIsSignedInReachesHisLeaveWindow()
+        Both(Sub(ann, annID, ben, benID)
+                 ann.SetLeaveApprover(annID, benID)
+                 Assert.Contains(annID, ben.Approvers(annID))
+             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub SelfApprovedLeaveIsInTheDetailsReport()
+        Both(Sub(ann, annID, ben, benID)
+                 Dim day = Today.AddDays(5)
+                 ben.ApplyLeave(day, benID, LeaveStatus.APPROVED)
+                 Assert.Equal(1, ben.DetailReportRows(day, benID & "||"))
+             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub AllUsersReportHasTheAskingUsersOwnLeave()
+        Both(Sub(ann, annID, ben, benID)
+                 Dim day = Today.AddDays(6)
+                 ann.ApplyLeave(day, annID, LeaveStatus.APPROVED)
+                 Assert.Equal(1, ann.DetailReportRows(day, "-1"))
              End Sub)
     End Sub
 
