@@ -453,10 +453,13 @@ Public Class PluginHost
         Return TryCast(ActiveList?.ListForm, Plugin.List)
     End Function
 
-    ''' <summary>Creates the plug-in's list form once, with this host, and has the main window show it.</summary>
+    ''' <summary>Creates the plug-in's list form, with this host, and has the main window show it. A list loads its rows
+    ''' when it is made, and GetListForm gives the plug-ins only the list shown: one shown again after another's is made
+    ''' anew, with what came while it was hidden.</summary>
     Public Sub OpenListForm(className As String) Implements Plugin.IPluginHost.OpenListForm
         Dim p = FindPlugin(className)
         If p Is Nothing OrElse p.ListClassName Is Nothing Then Return
+        If p IsNot ActiveList Then p.ListForm?.Close()
         If p.ListForm Is Nothing OrElse p.ListForm.IsDisposed Then
             p.ListForm = CType(p.Assembly.CreateInstance(p.ListClassName), Form)
             Dim list = TryCast(p.ListForm, Packet.IPlugin)

@@ -52,12 +52,16 @@ Public Class MailTests
     ''' <summary>bob's mail M1 as the server hands it on, stored and listed by the module.</summary>
     Private Function ReceiveMail(list As frmMail) As DataGridView
         Dim grid = CType(list.Controls.Find("dgvMailInbox", True).Single(), DataGridView)
-        _server.Send("<message from=""9@srv/om"" to=""7@srv/om"" type=""chat"" id=""x1"" cmd=""8"" messageid=""M1"" mail="""" " &
-             "mdate=""" & UTCFormatDate(New Date(2026, 12, 1, 9, 30, 0)) & """ sub=""Budget"" toname=""ann;"" pry=""L"" ft=""Segoe UI|10"" files="""">" &
-             "<body>Please check the budget.</body></message>")
+        SendMail()
         Assert.True(Pump(Function() grid.RowCount = 1), "the mail was not listed")
         Return grid
     End Function
+
+    Private Sub SendMail()
+        _server.Send("<message from=""9@srv/om"" to=""7@srv/om"" type=""chat"" id=""x1"" cmd=""8"" messageid=""M1"" mail="""" " &
+             "mdate=""" & UTCFormatDate(New Date(2026, 12, 1, 9, 30, 0)) & """ sub=""Budget"" toname=""ann;"" pry=""L"" ft=""Segoe UI|10"" files="""">" &
+             "<body>Please check the budget.</body></message>")
+    End Sub
 
     <Fact>
     Public Sub AComposedMailWithAnAttachmentGoesToTheServerAsOneMailElement()
@@ -111,6 +115,28 @@ Public Class MailTests
         Assert.Equal("Budget", stored.Subject)
         Assert.Equal("Please check the budget.", stored.Message)
         Assert.Contains("Budget", CStr(grid(0, 0).Value))
+        list.Close()
+    End Sub
+
+    ''' <summary>ann on the Notes tab gets bob's mail (the module adds a row only to the list shown): back on the Mail tab
+    ''' it is a row of her inbox.</summary>
+    <Fact>
+    Public Sub AMailThatCameWhileTheNotesTabWasShownIsInTheInboxWhenTheMailTabIsShownAgain()
+        Dim notes As New BELREDOR.Notes.NotesModule
+        notes.Init(_host, GetType(BELREDOR.Notes.NotesModule).FullName)
+        notes.Init(_dir, IO.Path.Combine(_dir, "om.db"), IO.Path.Combine(_dir, "omlog.db"), _dir, True, True, IO.Path.Combine(_dir, "Temp"), True)
+        _host.Plugins.Add(New PluginHost.LoadedPlugin With {.Names = {"Notes"}, .Module = notes, .Assembly = notes.GetType().Assembly, .ListClassName = Plugin.PluginListClassNames.NOTES})
+        _host.OpenListForm(Plugin.PluginListClassNames.MAIL)
+        _host.GetListForm().Show()
+        _host.OpenListForm(Plugin.PluginListClassNames.NOTES)
+        SendMail()
+        Assert.True(Pump(Function() BELREDOR.File.DBHelper.OMLOGDB.GetMail(BELREDOR.File.DBHelper.GetTableName(New Date(2026, 12, 1)), "M1") IsNot Nothing), "the mail was not stored")
+
+        _host.OpenListForm(Plugin.PluginListClassNames.MAIL)
+        Dim list = Assert.IsType(Of frmMail)(_host.GetListForm())
+        list.Show()
+        Dim grid = CType(list.Controls.Find("dgvMailInbox", True).Single(), DataGridView)
+        Assert.True(Pump(Function() grid.RowCount = 1), "the mail is not in the inbox")
         list.Close()
     End Sub
 
