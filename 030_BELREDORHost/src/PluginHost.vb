@@ -230,6 +230,7 @@ Public Class PluginHost
                 CurrentUser = New UserInfo With {.Name = Client.Username, .Key = Client.Username, .DisplayName = Client.Username}
                 If d.Length > 4 Then
                     CurrentUser.UserId = CLng(Val(d(1)))
+                    CurrentUser.Name = d(4)
                     CurrentUser.DisplayName = d(4)
                 End If
             Case ConnectionState.Binded

@@ -91,6 +91,14 @@ Public Class NotesTests
         Assert.EndsWith("<div class='notes-title'>Shopping</div><div class='notes-desc'></div></div>", CStr(row))
     End Sub
 
+    ''' <summary>The signed-in user's own history row reads her display name (the sign-in details'), as another's reads his.</summary>
+    <Fact>
+    Public Sub TheUsersOwnHistoryRowReadsHerDisplayName()
+        _server.SignIn(_host)
+        Dim row = GetType(NotesHistory).GetMethod("GetNotesRowTemplate", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(New NotesHistory("N1"), {Now, 7L, "Shopping", "", False})
+        Assert.Contains("<div class='notes-name'>by Ann Smith</div>", CStr(row))
+    End Sub
+
     <Fact>
     Public Sub ANoteSharedWithTheUserArrivesFromTheServerAndIsListedAsShared()
         _server.SignIn(_host)
