@@ -62,6 +62,7 @@ Public Class PluginActions
     Public Shared Sub RefreshRemoteServerDetails(accessKey As String, isOwner As Boolean)
         Try
             PLUGIN_HOST.RefreshRemoteServerDetails(PLUGIN_ID, accessKey, isOwner)
+            RaiseRefreshServer()
         Catch ex As Exception
             DebugLog.Write(ex)
         End Try

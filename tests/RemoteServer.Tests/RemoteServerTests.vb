@@ -112,6 +112,18 @@ Public Class RemoteServerTests
         Assert.Equal($"DeleteRemoteServer rs {id} key-b", _host.Calls.Single())
     End Sub
 
+    ''' <summary>The refresh icon of a stored server (as in 029's process, where the host only hands the refresh on): the
+    ''' icon is enabled again and the grids show the store as it is now.</summary>
+    <Fact>
+    Public Sub AddRemoteServer_Refresh_ReloadsTheGrids()
+        Dim id = New RSServer().AddServer(0, "127.0.0.1:14221", "Branch B", "key-b", True, False)
+        Dim f = OpenForm(id)
+        Call New RSUser().AddUsers(id, New List(Of RSUserArgs) From {New RSUserArgs With {.OMUserID = 7, .AccessKey = "u7", .IsActive = True}})
+        Run(f, "picRefresh_Click", Nothing, EventArgs.Empty)
+        Assert.True(Ctl(Of PictureBox)(f, "picRefresh").Enabled)
+        Assert.Equal(1, Ctl(Of DataGridView)(f, "dgvUsers").Rows.Count)
+    End Sub
+
     <Fact>
     Public Sub AddRemoteServer_Unshare_TakesTheUserOutOfTheStore()
         Dim id = New RSServer().AddServer(0, "127.0.0.1:14221", "Branch B", "key-b", True, False)
