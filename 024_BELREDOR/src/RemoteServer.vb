@@ -80,6 +80,10 @@ Public Class RemoteServer
                         End If
                     Else
                         If ciq.Query IsNot Nothing AndAlso ciq.Query.GetType() Is GetType(ByteStream) Then
+                            If ciq.HasTo AndAlso ciq.To.Bare.ToLower() = ServiceDiscoItems.Streamer Then
+                                SSActions.SendStreamHost(MyBase.GetConnection(), ciq)
+                                Exit Select
+                            End If
                             If ciq.HasTo Then
                                 If ciq.Type = BELREDOR.Packet.protocol.client.IqType.set OrElse ciq.Type = BELREDOR.Packet.protocol.client.IqType.result OrElse ciq.Type = BELREDOR.Packet.protocol.client.IqType.get Then
                                     ciq.SetAttribute("rsmain", 1)
@@ -95,10 +99,13 @@ Public Class RemoteServer
                     End If
                 Case GetType(BELREDOR.Packet.protocol.iq.BindIq)
                     Dim bbiq As BELREDOR.Packet.protocol.iq.BindIq = TryCast(e, BELREDOR.Packet.protocol.iq.BindIq)
+                    CType(bbiq, BELREDOR.Packet.protocol.client.IQ).Query = New BELREDOR.Packet.protocol.iq.Bind(modCommon.CreateJID(Me.Key, modCommon.gASKEY, "om"))
                     Me.Send(CType(bbiq, BELREDOR.Packet.protocol.client.IQ).ToResult())
                 Case GetType(BELREDOR.Packet.protocol.iq.SessionIq)
                     Dim siq As BELREDOR.Packet.protocol.iq.SessionIq = TryCast(e, BELREDOR.Packet.protocol.iq.SessionIq)
                     Me.Send(CType(siq, BELREDOR.Packet.protocol.client.IQ).ToResult())
+                Case GetType(BELREDOR.Packet.protocol.iq.RosterIq)
+                    Me.Send(CType(e, BELREDOR.Packet.protocol.client.IQ).ToResult())
                     'disco from rs here
                 Case GetType(BELREDOR.Packet.protocol.iq.DiscoItemsIq)
                     ServiceDiscoItemsHandler.ProcessElement(Me, MyBase.GetConnection(), CType(e, BELREDOR.Packet.protocol.iq.DiscoItemsIq))

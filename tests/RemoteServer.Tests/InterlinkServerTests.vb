@@ -106,6 +106,22 @@ Public Class InterlinkServerTests
         End Using
     End Sub
 
+    ''' <summary>A link to A as a partner's plug-in makes it (RActions.ConnectRemoteServer, "RS"): A answers its bind with the
+    ''' link's Jid, and the link's sign-in goes on to its end (its stream host, its roster), so it is not timed out.</summary>
+    <Fact>
+    Public Sub ALinkIsBoundAndSignsInToItsEnd()
+        Using a As New ServerProcess(AddressOf ServerA)
+            OpenForm().Close()
+            RActions.ConnectRemoteServer(New RSServerArgs With {.RemoteServerID = 1, .ServerIP = "127.0.0.1:14120", .IdentificationName = "Branch A", .AccessKey = "key-a"})
+            Dim link = RemoteServerConnectionCollection.GetRemoteServerConnection(1).ServerUser.ExClient
+            Dim roster As New Threading.ManualResetEventSlim()
+            AddHandler link.OnRoster, Sub(s, r) roster.Set()
+            Assert.True(roster.Wait(50000), "the link's sign-in did not reach its roster")
+            Assert.NotNull(link.MyJid)
+            RemoteServerConnectionCollection.DeleteRemoteServer(1)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ServerAAddsServerB_AndLinksToItFromItsStoredListAfterARestart()
         ' B is added in A's plug-in settings while B is not running: A's link fails and the store says why.
