@@ -128,7 +128,7 @@ Public Class RActions
     ''' <summary>A client for the partner at "host[:port]".</summary>
     Private Shared Function NewClient(serverIP As String, loginType As String, r As RSServerArgs) As XMPPClient
         Dim ser = serverIP.Split(":"c)
-        Return New XMPPClient With {.ServerIP = ser(0), .ServerPort = If(ser.Length > 1, CInt(ser(1)), DEFAULT_PORT), .LoginType = loginType,
+        Return New XMPPClient With {.ServerIPs = serverIP, .ServerIP = ser(0), .ServerPort = If(ser.Length > 1, CInt(ser(1)), DEFAULT_PORT), .LoginType = loginType,
                                     .RemoteIdentificationName = r?.IdentificationName, .RemoteAccessKey = r?.AccessKey}
     End Function
 End Class
