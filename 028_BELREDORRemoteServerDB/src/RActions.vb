@@ -42,6 +42,7 @@ Public Class RActions
                 If state = ConnectionState.Authenticated Then
                     Call New RSServer().UpdateErrorMessage(r.RemoteServerID, "")
                     SendLocalUsers(su, RemoteServerCmd.SyncLocalUsers, False)
+                    SendLocalUsers(su, RemoteServerCmd.RemoteServerDetails, False)
                 ElseIf state = ConnectionState.ConnectionFailed Then
                     Call New RSServer().UpdateErrorMessage(r.RemoteServerID, details)
                 End If
@@ -53,18 +54,32 @@ Public Class RActions
     ''' <summary>A user shared with partner servers signs in there ("RSU") with the key stored for the share.</summary>
     Public Shared Sub Connect(companyID As Long, serverUserID As Long, serverUserJid As Jid)
         For Each c In RemoteServerConnectionCollection.GetRemoteServerConnections()
-            Dim share = New RSUser().GetUsers(c.ServerID).FirstOrDefault(Function(u) u.OMUserID = serverUserID AndAlso u.IsActive)
-            If share Is Nothing Then Continue For
-            Disconnect(c.ServerID, serverUserID, False)
-            Dim r = New RSServer().GetServer(c.ServerID)
-            Dim lu As New LocalUser With {.ServerID = c.ServerID, .ServerUserID = serverUserID, .CID = companyID, .ServerUserJid = serverUserJid,
-                                          .RemoteDisplayName = PLUGIN_SERVICE_HOST.GetUserDisplayname(serverUserID)}
-            lu.Attach(NewClient(c.ServerIP, "RSU", r))
-            lu.ExClient.Username = CStr(serverUserID)
-            lu.ExClient.Password = share.AccessKey
-            c.Users.Add(serverUserID, lu)
-            lu.ExClient.Connect()
+            Connect(c, companyID, serverUserID, serverUserJid)
         Next
+    End Sub
+
+    ''' <summary>The partner's users came (it took ours first, and answers our details request): the signed-in users shared
+    ''' with it that have no session there get one, as at their sign-in (a partner or a share taken while they are signed in).</summary>
+    Private Shared Sub ConnectSignedInUsers(serverID As Long)
+        Dim c = RemoteServerConnectionCollection.GetRemoteServerConnection(serverID)
+        If c Is Nothing Then Return
+        For Each share In New RSUser().GetUsers(serverID).Where(Function(u) u.IsActive AndAlso Not c.Users.ContainsKey(u.OMUserID) AndAlso PLUGIN_SERVICE_HOST.IsUserOnline(u.OMUserID))
+            Connect(c, PLUGIN_SERVICE_HOST.GetCompanyID(), share.OMUserID, PLUGIN_SERVICE_HOST.GetUserJID(share.OMUserID))
+        Next
+    End Sub
+
+    Private Shared Sub Connect(c As RemoteServerConnection, companyID As Long, serverUserID As Long, serverUserJid As Jid)
+        Dim share = New RSUser().GetUsers(c.ServerID).FirstOrDefault(Function(u) u.OMUserID = serverUserID AndAlso u.IsActive)
+        If share Is Nothing Then Return
+        Disconnect(c.ServerID, serverUserID, False)
+        Dim r = New RSServer().GetServer(c.ServerID)
+        Dim lu As New LocalUser With {.ServerID = c.ServerID, .ServerUserID = serverUserID, .CID = companyID, .ServerUserJid = serverUserJid,
+                                      .RemoteDisplayName = PLUGIN_SERVICE_HOST.GetUserDisplayname(serverUserID)}
+        lu.Attach(NewClient(c.ServerIP, "RSU", r))
+        lu.ExClient.Username = CStr(serverUserID)
+        lu.ExClient.Password = share.AccessKey
+        c.Users.Add(serverUserID, lu)
+        lu.ExClient.Connect()
     End Sub
 
     Public Shared Sub Disconnect(serverID As Long, serverUserID As Long, isLogout As Boolean)
@@ -102,6 +117,7 @@ Public Class RActions
         PLUGIN_SERVICE_HOST.SaveRemoteServerUsers(serverID, users.Select(Function(u) u.RemoteServerUserID).ToArray(), users.Select(Function(u) CStr(u.RemoteServerUserID)).ToArray(),
                                                   users.Select(Function(u) u.DisplayName).ToArray(), keys.ToArray())
         Call New RSServer().UpdateIsNew(serverID, True)
+        ConnectSignedInUsers(serverID)
         RaiseRefreshServer()
     End Sub
 

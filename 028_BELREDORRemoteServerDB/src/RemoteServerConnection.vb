@@ -21,6 +21,8 @@ Public Class RemoteServerConnection
     Public Sub Close()
         For Each u In Users.Copy()
             u.Close()
+            ' A session still signing in goes on after its stream's end: its socket is closed too.
+            u.ExClient.CloseConnection()
         Next
         Users.Clear()
         If ServerUser Is Nothing Then Return

@@ -341,6 +341,41 @@ Public Class InterlinkServerTests
         user.Send(m)
     End Sub
 
+    ''' <summary>
+    ''' ann (A) and bob (B) are signed in when each server's partner and share are added beside it (as 029 saves them) and
+    ''' taken at its next plug-in list: their sessions on the partner start, so each sees the other's account online. check
+    ''' gets ann, bob's account on A, bob, what bob receives and ann's account on B.
+    ''' </summary>
+    Private Shared Sub PartnersAddedWhileSignedIn(check As Action(Of BELREDOR.Client.XMPPClient, String, BELREDOR.Client.XMPPClient, Concurrent.ConcurrentQueue(Of BELREDOR.Packet.protocol.XElement), String))
+        Using a As New ServerProcess(AddressOf ServerA), b As New ServerProcess(AddressOf ServerB, 14131)
+            Dim annGot As New Concurrent.ConcurrentQueue(Of BELREDOR.Packet.protocol.XElement), bobGot As New Concurrent.ConcurrentQueue(Of BELREDOR.Packet.protocol.XElement)
+            Dim ann = SignIn("127.0.0.1:14120", ServerProcess.CompanyUser(a.Folder, "ann"), annGot)
+            Dim bob = SignIn("127.0.0.1:14131", ServerProcess.CompanyUser(b.Folder, "bob"), bobGot)
+            For Each x In {(a.Folder, ann, "127.0.0.1:14131", "Branch B", "key-b", "ann"), (b.Folder, bob, "127.0.0.1:14120", "Branch A", "key-a", "bob")}
+                Dim id = Db(x.Item1).GetUser(x.Item6).UserID
+                ChangedBeside(x.Item1, x.Item2, Sub() Call New RSUser().AddUsers(New RSServer().AddServer(0, x.Item3, x.Item4, x.Item5, True, False),
+                                                                                  New List(Of RSUserArgs) From {New RSUserArgs With {.OMUserID = id, .AccessKey = "share-" & x.Item6, .IsActive = True}}))
+            Next
+            WaitFor(Function() Db(a.Folder).GetUserListByRemoteServerID(StoredServer(a.Folder).RemoteServerID).Any(), "bob's account on A")
+            WaitFor(Function() Db(b.Folder).GetUserListByRemoteServerID(StoredServer(b.Folder).RemoteServerID).Any(), "ann's account on B")
+            Dim bobOnA = Db(a.Folder).GetUserListByRemoteServerID(StoredServer(a.Folder).RemoteServerID).Single().UserID & "@" & ann.MyJid.Server
+            Dim annOnB = Db(b.Folder).GetUserListByRemoteServerID(StoredServer(b.Folder).RemoteServerID).Single().UserID & "@" & bob.MyJid.Server
+            Got(annGot, Function(e) IsPresence(e, bobOnA, True), "bob online at ann")
+            Got(bobGot, Function(e) IsPresence(e, annOnB, True), "ann online at bob")
+            check(ann, bobOnA, bob, bobGot, annOnB)
+            ann.Close()
+            bob.Close()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub APartnerAddedWhileUsersAreSignedIn_ShowsThemOnlineToEachOther_AndALineArrivesAtOnce()
+        PartnersAddedWhileSignedIn(Sub(ann, bobOnA, bob, bobGot, annOnB)
+                                       ann.Send(New BELREDOR.Packet.protocol.client.Message(New BELREDOR.Packet.Jid(bobOnA), BELREDOR.Packet.protocol.client.MessageType.chat, "hello bob"))
+                                       Got(bobGot, Function(e) IsLine(e, "hello bob"), "ann's line at bob")
+                                   End Sub)
+    End Sub
+
     Private Shared Function LinksTo(port As Integer) As Integer
         Return Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections().Count(Function(c) c.RemoteEndPoint.Port = port AndAlso c.State = Net.NetworkInformation.TcpState.Established)
     End Function
