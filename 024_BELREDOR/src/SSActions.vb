@@ -127,7 +127,7 @@ Public Class SSActions
     ''' <summary>
     ''' Elements an application server sends: a drive file's download request is answered with the server's offer of
     ''' the file, a drive file's offer with the server's accept, an offer to a signed-out user with serverfirst with the server's
-    ''' accept (AcceptOfflineFile), as is an offer to a plug-in user; another file offer, its accept, the sender's stream hosts, the stream host used and a
+    ''' accept (AcceptOfflineFile), as is an offer to a partner server's user (his plug-in user or his account); another file offer, its accept, the sender's stream hosts, the stream host used and a
     ''' decline go on to the other side; the accept of the server's own offer brings the server's relay to the receiver.
     ''' </summary>
     Public Shared Sub ProcessData(user As XUser, e As Element)
@@ -141,7 +141,7 @@ Public Class SSActions
             Dim si As SI = iq.SelectSingleElement(Of SI)()
             If si IsNot Nothing AndAlso iq.Type = client.IqType.set AndAlso iq.HasAttribute("drivefile") Then
                 SendToUser(iq.From, DriveFileActions.AcceptDriveFile(iq, si))
-            ElseIf si IsNot Nothing AndAlso iq.Type = client.IqType.set AndAlso (iq.HasAttribute("serverfirst") AndAlso Not IsOnline(iq.To) OrElse iq.To.Server.StartsWith(GROUPFILE) OrElse TypeOf LSUserCollection.GetUser(iq.To.Bare) Is PluginUser) Then
+            ElseIf si IsNot Nothing AndAlso iq.Type = client.IqType.set AndAlso (iq.HasAttribute("serverfirst") AndAlso Not IsOnline(iq.To) OrElse iq.To.Server.StartsWith(GROUPFILE) OrElse IsPartnerUser(iq.To)) Then
                 SendToUser(iq.From, AcceptOfflineFile(iq, si))
             ElseIf si IsNot Nothing AndAlso iq.Type = client.IqType.set Then
                 SendToUser(iq.To, iq)
@@ -177,6 +177,12 @@ Public Class SSActions
     Private Shared Function IsOnline(toJid As Jid) As Boolean
         Dim lu = TryCast(LSUserCollection.GetUser(toJid.Bare), MultiUser)
         Return lu IsNot Nothing AndAlso lu.GetConnectionCount("") > 0
+    End Function
+
+    ''' <summary>A partner server's user: his plug-in user here, or his account here (a user with the partner's rsid).</summary>
+    Private Shared Function IsPartnerUser(toJid As Jid) As Boolean
+        Dim u = LSUserCollection.GetUser(toJid.Bare)
+        Return TypeOf u Is PluginUser OrElse TypeOf u Is MultiUser AndAlso CType(u, MultiUser).RemoteServerID > 0
     End Function
 
     Private Shared Function TakeServerOffer(sid As String) As Boolean
@@ -222,22 +228,24 @@ Public Class SSActions
             _offlineUploads.Remove(hash)
         End SyncLock
         ReceiveUpload(c, up.Stored, up.Size, Sub()
-                                                 If up.Dest Is Nothing Then SaveOfflineFileInfo(gCOMPANYID, Path.GetFileName(Path.GetDirectoryName(Path.GetDirectoryName(up.Stored))), up.Info) : SendToPluginUser(up) Else KeepGroupFile(up)
+                                                 If up.Dest IsNot Nothing Then KeepGroupFile(up) Else If Not SendToPluginUser(up) Then SaveOfflineFileInfo(gCOMPANYID, Path.GetFileName(Path.GetDirectoryName(Path.GetDirectoryName(up.Stored))), up.Info)
                                              End Sub)
         Return True
     End Function
 
-    ''' <summary>A file kept for a plug-in user (a partner server's user) goes to its plug-in (PluginUserFile, cmd 73) with the
-    ''' link (rsid), the sender and the stored path, and the plug-in sends it on to the partner.</summary>
-    Private Shared Sub SendToPluginUser(up As OfflineUpload)
-        Dim pu = TryCast(LSUserCollection.GetUser(up.ToJid.Bare), PluginUser)
-        If pu Is Nothing Then Return
+    ''' <summary>A file kept for a plug-in user or an account of a partner server's user goes to the interlink plug-in
+    ''' (PluginUserFile, cmd 73) with the link (rsid), the sender and the stored path, and the plug-in sends it on to the partner;
+    ''' False for another user, whose file is kept as an offline file.</summary>
+    Private Shared Function SendToPluginUser(up As OfflineUpload) As Boolean
+        If Not IsPartnerUser(up.ToJid) Then Return False
+        Dim pu = CType(LSUserCollection.GetUser(up.ToJid.Bare), MUser)
         Dim m As New client.Message With {.Type = client.MessageType.custom, .From = New Jid(up.Info.FromKey), .To = up.ToJid, .Body = up.Stored}
         m.SetAttribute("cmd", 73)
         m.SetAttribute("rsid", pu.RemoteServerID)
         If Not String.IsNullOrEmpty(up.Info.MessageID) Then m.SetAttribute("messageid", up.Info.MessageID)
-        PluginAction.SendInternalMessage(pu.PluginID, m)
-    End Sub
+        If TypeOf pu Is PluginUser Then PluginAction.SendInternalMessage(CType(pu, PluginUser).PluginID, m) Else PluginAction.SendInternalMessageForLinkedUser(UserID(up.Info.FromKey), m)
+        Return True
+    End Function
 
     ''' <summary>An upload's stream host: its bytes are stored in the file until size bytes came, then done runs and the
     ''' connection closes; a broken upload's file is deleted.</summary>

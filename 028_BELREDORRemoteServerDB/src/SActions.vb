@@ -34,17 +34,24 @@ Public Class SActions
         Relay(U, msg)
     End Sub
 
-    ''' <summary>A room's file message goes on to the partner; a file the server kept for a plug-in user (PluginUserFile, the
-    ''' stored path in Body) is sent to the partner user it stands for.</summary>
+    ''' <summary>A room's file message goes on to the partner; a file the server kept for a plug-in user or a partner user's
+    ''' account (PluginUserFile, the stored path in Body) is sent to the partner user it stands for.</summary>
     Public Shared Sub SendFile(U As LocalUser, groupChatKey As String, msg As protocol.client.Message)
         Dim partner As String = Nothing
-        If String.IsNullOrEmpty(groupChatKey) AndAlso LocalUser.PartnerJids.TryGetValue(msg.To.Bare, partner) Then
+        If String.IsNullOrEmpty(groupChatKey) AndAlso (LocalUser.PartnerJids.TryGetValue(msg.To.Bare, partner) OrElse PartnerAccount(U, msg.To, partner)) Then
             Call New FileTransfer().Init(U, Nothing, New Jid(partner), msg.Body, messageID:=msg.GetAttribute("messageid"))
             Return
         End If
         If Not String.IsNullOrEmpty(groupChatKey) Then msg.SetAttribute("chatroom", groupChatKey)
         Relay(U, msg)
     End Sub
+
+    ''' <summary>A partner user's account here (of the user's link): its login name is his id on the partner.</summary>
+    Private Shared Function PartnerAccount(U As LocalUser, account As Jid, ByRef partner As String) As Boolean
+        If Not PLUGIN_SERVICE_HOST.GetUsersByRemoteServerID(U.ServerID).Any(Function(a) a.UserID = UserID(account)) Then Return False
+        partner = PLUGIN_SERVICE_HOST.GetUserName(UserID(account)) & "@" & U.MyJid.Server
+        Return True
+    End Function
 
     Public Shared Sub CreateGroupChatInRemoteServer(U As LocalUser, pres As protocol.client.Presence)
         Relay(U, pres)

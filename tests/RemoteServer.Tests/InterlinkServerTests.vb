@@ -376,6 +376,12 @@ Public Class InterlinkServerTests
                                    End Sub)
     End Sub
 
+    ''' <summary>ann's client offers a file to bob's account on A (the user her list shows): bob gets the same bytes from B.</summary>
+    <Fact>
+    Public Sub AFileToAPartnerUsersAccount_ReachesHim()
+        PartnersAddedWhileSignedIn(Sub(ann, bobOnA, bob, bobGot, annOnB) SendFileAcross(ann, bobOnA, bob, bobGot, annOnB))
+    End Sub
+
     Private Shared Function LinksTo(port As Integer) As Integer
         Return Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections().Count(Function(c) c.RemoteEndPoint.Port = port AndAlso c.State = Net.NetworkInformation.TcpState.Established)
     End Function
