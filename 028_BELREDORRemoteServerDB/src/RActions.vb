@@ -93,12 +93,13 @@ Public Class RActions
         Return PLUGIN_SERVICE_HOST.CreateGroupChatKey(PLUGIN_ID, $"{U.ServerID}_{remoteServerUserID}_{fromBare}", U.RemoteDisplayName)
     End Function
 
-    ''' <summary>A partner asks for our details: our name and key go back with our shared users.</summary>
+    ''' <summary>A partner asks for our details: our name and key go back with our shared users; over a new link where ours to
+    ''' it is down (it sends them once signed in).</summary>
     Public Shared Sub ProcessRemoteServerDetails(msg As protocol.client.Message)
         Dim r = New RSServer().GetServerByAccessKey(msg.Id)
         If r Is Nothing Then Return
         Dim c = RemoteServerConnectionCollection.GetRemoteServerConnection(r.RemoteServerID)
-        If c IsNot Nothing Then SendLocalUsers(c.ServerUser, RemoteServerCmd.SyncLocalUsers, msg.HasAttribute("saveonly"))
+        If c Is Nothing OrElse Not c.Authenticated Then ConnectRemoteServer(r) Else SendLocalUsers(c.ServerUser, RemoteServerCmd.SyncLocalUsers, msg.HasAttribute("saveonly"))
     End Sub
 
     ''' <summary>
