@@ -58,12 +58,13 @@ Public Class RActions
         Next
     End Sub
 
-    ''' <summary>The partner's users came (it took ours first, and answers our details request): the signed-in users shared
-    ''' with it that have no session there get one, as at their sign-in (a partner or a share taken while they are signed in).</summary>
+    ''' <summary>The partner's users came (as it answers our details request, after it took ours): the signed-in users shared
+    ''' with it that have no signed-in session there get one, as at their sign-in (a partner or a share taken while they are
+    ''' signed in, or a session that signed in before the partner had their accounts).</summary>
     Private Shared Sub ConnectSignedInUsers(serverID As Long)
         Dim c = RemoteServerConnectionCollection.GetRemoteServerConnection(serverID)
         If c Is Nothing Then Return
-        For Each share In New RSUser().GetUsers(serverID).Where(Function(u) u.IsActive AndAlso Not c.Users.ContainsKey(u.OMUserID) AndAlso PLUGIN_SERVICE_HOST.IsUserOnline(u.OMUserID))
+        For Each share In New RSUser().GetUsers(serverID).Where(Function(u) u.IsActive AndAlso Not If(RemoteServerConnectionCollection.GetUser(serverID, u.OMUserID)?.isConnected, False) AndAlso PLUGIN_SERVICE_HOST.IsUserOnline(u.OMUserID))
             Connect(c, PLUGIN_SERVICE_HOST.GetCompanyID(), share.OMUserID, PLUGIN_SERVICE_HOST.GetUserJID(share.OMUserID))
         Next
     End Sub

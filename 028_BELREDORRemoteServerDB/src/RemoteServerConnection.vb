@@ -21,14 +21,10 @@ Public Class RemoteServerConnection
     Public Sub Close()
         For Each u In Users.Copy()
             u.Close()
-            ' A session still signing in goes on after its stream's end: its socket is closed too.
-            u.ExClient.CloseConnection()
         Next
         Users.Clear()
         If ServerUser Is Nothing Then Return
         ServerUser.Close()
-        ' Close only ends the stream; the partner's link (024 RemoteServer) keeps the socket until it is closed here.
-        ServerUser.ExClient.CloseConnection()
     End Sub
 End Class
 

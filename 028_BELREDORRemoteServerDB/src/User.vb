@@ -29,8 +29,11 @@ Public Class User
         ExClient.Send(el)
     End Sub
 
+    ''' <summary>Ends the stream and closes the socket: a session still signing in goes on after its stream's end.</summary>
     Public Sub Close()
-        If ExClient IsNot Nothing Then ExClient.Close()
+        If ExClient Is Nothing Then Return
+        ExClient.Close()
+        ExClient.CloseConnection()
     End Sub
 End Class
 
