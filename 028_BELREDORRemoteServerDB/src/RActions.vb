@@ -42,6 +42,7 @@ Public Class RActions
                 If state = ConnectionState.Authenticated Then
                     Call New RSServer().UpdateErrorMessage(r.RemoteServerID, "")
                     SendLocalUsers(su, RemoteServerCmd.SyncLocalUsers, False)
+                    SendLocalUsers(su, RemoteServerCmd.RemoteServerDetails, False)
                 ElseIf state = ConnectionState.ConnectionFailed Then
                     Call New RSServer().UpdateErrorMessage(r.RemoteServerID, details)
                 End If
@@ -53,18 +54,33 @@ Public Class RActions
     ''' <summary>A user shared with partner servers signs in there ("RSU") with the key stored for the share.</summary>
     Public Shared Sub Connect(companyID As Long, serverUserID As Long, serverUserJid As Jid)
         For Each c In RemoteServerConnectionCollection.GetRemoteServerConnections()
-            Dim share = New RSUser().GetUsers(c.ServerID).FirstOrDefault(Function(u) u.OMUserID = serverUserID AndAlso u.IsActive)
-            If share Is Nothing Then Continue For
-            Disconnect(c.ServerID, serverUserID, False)
-            Dim r = New RSServer().GetServer(c.ServerID)
-            Dim lu As New LocalUser With {.ServerID = c.ServerID, .ServerUserID = serverUserID, .CID = companyID, .ServerUserJid = serverUserJid,
-                                          .RemoteDisplayName = PLUGIN_SERVICE_HOST.GetUserDisplayname(serverUserID)}
-            lu.Attach(NewClient(c.ServerIP, "RSU", r))
-            lu.ExClient.Username = CStr(serverUserID)
-            lu.ExClient.Password = share.AccessKey
-            c.Users.Add(serverUserID, lu)
-            lu.ExClient.Connect()
+            Connect(c, companyID, serverUserID, serverUserJid)
         Next
+    End Sub
+
+    ''' <summary>The partner's users came (as it answers our details request, after it took ours): the signed-in users shared
+    ''' with it that have no signed-in session there get one, as at their sign-in (a partner or a share taken while they are
+    ''' signed in, or a session that signed in before the partner had their accounts).</summary>
+    Private Shared Sub ConnectSignedInUsers(serverID As Long)
+        Dim c = RemoteServerConnectionCollection.GetRemoteServerConnection(serverID)
+        If c Is Nothing Then Return
+        For Each share In New RSUser().GetUsers(serverID).Where(Function(u) u.IsActive AndAlso Not If(RemoteServerConnectionCollection.GetUser(serverID, u.OMUserID)?.isConnected, False) AndAlso PLUGIN_SERVICE_HOST.IsUserOnline(u.OMUserID))
+            Connect(c, PLUGIN_SERVICE_HOST.GetCompanyID(), share.OMUserID, PLUGIN_SERVICE_HOST.GetUserJID(share.OMUserID))
+        Next
+    End Sub
+
+    Private Shared Sub Connect(c As RemoteServerConnection, companyID As Long, serverUserID As Long, serverUserJid As Jid)
+        Dim share = New RSUser().GetUsers(c.ServerID).FirstOrDefault(Function(u) u.OMUserID = serverUserID AndAlso u.IsActive)
+        If share Is Nothing Then Return
+        Disconnect(c.ServerID, serverUserID, False)
+        Dim r = New RSServer().GetServer(c.ServerID)
+        Dim lu As New LocalUser With {.ServerID = c.ServerID, .ServerUserID = serverUserID, .CID = companyID, .ServerUserJid = serverUserJid,
+                                      .RemoteDisplayName = PLUGIN_SERVICE_HOST.GetUserDisplayname(serverUserID)}
+        lu.Attach(NewClient(c.ServerIP, "RSU", r))
+        lu.ExClient.Username = CStr(serverUserID)
+        lu.ExClient.Password = share.AccessKey
+        c.Users.Add(serverUserID, lu)
+        lu.ExClient.Connect()
     End Sub
 
     Public Shared Sub Disconnect(serverID As Long, serverUserID As Long, isLogout As Boolean)
@@ -78,12 +94,13 @@ Public Class RActions
         Return PLUGIN_SERVICE_HOST.CreateGroupChatKey(PLUGIN_ID, $"{U.ServerID}_{remoteServerUserID}_{fromBare}", U.RemoteDisplayName)
     End Function
 
-    ''' <summary>A partner asks for our details: our name and key go back with our shared users.</summary>
+    ''' <summary>A partner asks for our details: our name and key go back with our shared users; over a new link where ours to
+    ''' it is down (it sends them once signed in).</summary>
     Public Shared Sub ProcessRemoteServerDetails(msg As protocol.client.Message)
         Dim r = New RSServer().GetServerByAccessKey(msg.Id)
         If r Is Nothing Then Return
         Dim c = RemoteServerConnectionCollection.GetRemoteServerConnection(r.RemoteServerID)
-        If c IsNot Nothing Then SendLocalUsers(c.ServerUser, RemoteServerCmd.SyncLocalUsers, msg.HasAttribute("saveonly"))
+        If c Is Nothing OrElse Not c.Authenticated Then ConnectRemoteServer(r) Else SendLocalUsers(c.ServerUser, RemoteServerCmd.SyncLocalUsers, msg.HasAttribute("saveonly"))
     End Sub
 
     ''' <summary>
@@ -102,6 +119,7 @@ Public Class RActions
         PLUGIN_SERVICE_HOST.SaveRemoteServerUsers(serverID, users.Select(Function(u) u.RemoteServerUserID).ToArray(), users.Select(Function(u) CStr(u.RemoteServerUserID)).ToArray(),
                                                   users.Select(Function(u) u.DisplayName).ToArray(), keys.ToArray())
         Call New RSServer().UpdateIsNew(serverID, True)
+        ConnectSignedInUsers(serverID)
         RaiseRefreshServer()
     End Sub
 

@@ -25,8 +25,6 @@ Public Class RemoteServerConnection
         Users.Clear()
         If ServerUser Is Nothing Then Return
         ServerUser.Close()
-        ' Close only ends the stream; the partner's link (024 RemoteServer) keeps the socket until it is closed here.
-        ServerUser.ExClient.CloseConnection()
     End Sub
 End Class
 

@@ -265,7 +265,13 @@ Public Class InterlinkServerTests
         offer.SI.Profile = "http://jabber.org/protocol/si/profile/file-transfer"
         offer.SetAttribute("hash", offer.SI.Id & "-hash")
         offer.SetAttribute("serverfirst", "1")
+        ' As her client, she sends her stream hosts and the file once the offer is accepted (the server's accept, which keeps it).
+        Dim accepted As New Threading.ManualResetEventSlim()
+        AddHandler ann.OnIq, Sub(s, iq)
+                                 If iq.Id = offer.Id AndAlso iq.Type = BELREDOR.Packet.protocol.client.IqType.result Then accepted.Set()
+                             End Sub
         ann.Send(offer)
+        Assert.True(accepted.Wait(60000), "the accept of ann's offer")
         Dim hosts As New BELREDOR.Packet.protocol.advanced.ByteStreamIq(BELREDOR.Packet.protocol.client.IqType.set) With {.To = offer.To}
         hosts.Query.Sid = offer.SI.Id
         ann.Send(hosts)
@@ -355,6 +361,47 @@ Public Class InterlinkServerTests
         m.SetAttribute("mt", 5)
         m.SetAttribute("cmd", 87)
         user.Send(m)
+    End Sub
+
+    ''' <summary>
+    ''' ann (A) and bob (B) are signed in when each server's partner and share are added beside it (as 029 saves them) and
+    ''' taken at its next plug-in list: their sessions on the partner start, so each sees the other's account online. check
+    ''' gets ann, bob's account on A, bob, what bob receives and ann's account on B.
+    ''' </summary>
+    Private Shared Sub PartnersAddedWhileSignedIn(check As Action(Of BELREDOR.Client.XMPPClient, String, BELREDOR.Client.XMPPClient, Concurrent.ConcurrentQueue(Of BELREDOR.Packet.protocol.XElement), String))
+        Using a As New ServerProcess(AddressOf ServerA), b As New ServerProcess(AddressOf ServerB, 14131)
+            Dim annGot As New Concurrent.ConcurrentQueue(Of BELREDOR.Packet.protocol.XElement), bobGot As New Concurrent.ConcurrentQueue(Of BELREDOR.Packet.protocol.XElement)
+            Dim ann = SignIn("127.0.0.1:14120", ServerProcess.CompanyUser(a.Folder, "ann"), annGot)
+            Dim bob = SignIn("127.0.0.1:14131", ServerProcess.CompanyUser(b.Folder, "bob"), bobGot)
+            For Each x In {(a.Folder, ann, "127.0.0.1:14131", "Branch B", "key-b", "ann"), (b.Folder, bob, "127.0.0.1:14120", "Branch A", "key-a", "bob")}
+                Dim id = Db(x.Item1).GetUser(x.Item6).UserID
+                ChangedBeside(x.Item1, x.Item2, Sub() Call New RSUser().AddUsers(New RSServer().AddServer(0, x.Item3, x.Item4, x.Item5, True, False),
+                                                                                  New List(Of RSUserArgs) From {New RSUserArgs With {.OMUserID = id, .AccessKey = "share-" & x.Item6, .IsActive = True}}))
+            Next
+            WaitFor(Function() Db(a.Folder).GetUserListByRemoteServerID(StoredServer(a.Folder).RemoteServerID).Any(), "bob's account on A")
+            WaitFor(Function() Db(b.Folder).GetUserListByRemoteServerID(StoredServer(b.Folder).RemoteServerID).Any(), "ann's account on B")
+            Dim bobOnA = Db(a.Folder).GetUserListByRemoteServerID(StoredServer(a.Folder).RemoteServerID).Single().UserID & "@" & ann.MyJid.Server
+            Dim annOnB = Db(b.Folder).GetUserListByRemoteServerID(StoredServer(b.Folder).RemoteServerID).Single().UserID & "@" & bob.MyJid.Server
+            Got(annGot, Function(e) IsPresence(e, bobOnA, True), "bob online at ann")
+            Got(bobGot, Function(e) IsPresence(e, annOnB, True), "ann online at bob")
+            check(ann, bobOnA, bob, bobGot, annOnB)
+            ann.Close()
+            bob.Close()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub APartnerAddedWhileUsersAreSignedIn_ShowsThemOnlineToEachOther_AndALineArrivesAtOnce()
+        PartnersAddedWhileSignedIn(Sub(ann, bobOnA, bob, bobGot, annOnB)
+                                       ann.Send(New BELREDOR.Packet.protocol.client.Message(New BELREDOR.Packet.Jid(bobOnA), BELREDOR.Packet.protocol.client.MessageType.chat, "hello bob"))
+                                       Got(bobGot, Function(e) IsLine(e, "hello bob"), "ann's line at bob")
+                                   End Sub)
+    End Sub
+
+    ''' <summary>ann's client offers a file to bob's account on A (the user her list shows): bob gets the same bytes from B.</summary>
+    <Fact>
+    Public Sub AFileToAPartnerUsersAccount_ReachesHim()
+        PartnersAddedWhileSignedIn(Sub(ann, bobOnA, bob, bobGot, annOnB) SendFileAcross(ann, bobOnA, bob, bobGot, annOnB))
     End Sub
 
     Private Shared Function LinksTo(port As Integer) As Integer
