@@ -54,7 +54,8 @@ Public Class RActions
     ''' <summary>A user shared with partner servers signs in there ("RSU") with the key stored for the share.</summary>
     Public Shared Sub Connect(companyID As Long, serverUserID As Long, serverUserJid As Jid)
         For Each c In RemoteServerConnectionCollection.GetRemoteServerConnections()
-            Connect(c, companyID, serverUserID, serverUserJid)
+            Dim share = New RSUser().GetUsers(c.ServerID).FirstOrDefault(Function(u) u.OMUserID = serverUserID AndAlso u.IsActive)
+            If share IsNot Nothing Then Connect(c, share, companyID, serverUserJid)
         Next
     End Sub
 
@@ -65,13 +66,12 @@ Public Class RActions
         Dim c = RemoteServerConnectionCollection.GetRemoteServerConnection(serverID)
         If c Is Nothing Then Return
         For Each share In New RSUser().GetUsers(serverID).Where(Function(u) u.IsActive AndAlso Not If(RemoteServerConnectionCollection.GetUser(serverID, u.OMUserID)?.isConnected, False) AndAlso PLUGIN_SERVICE_HOST.IsUserOnline(u.OMUserID))
-            Connect(c, PLUGIN_SERVICE_HOST.GetCompanyID(), share.OMUserID, PLUGIN_SERVICE_HOST.GetUserJID(share.OMUserID))
+            Connect(c, share, PLUGIN_SERVICE_HOST.GetCompanyID(), PLUGIN_SERVICE_HOST.GetUserJID(share.OMUserID))
         Next
     End Sub
 
-    Private Shared Sub Connect(c As RemoteServerConnection, companyID As Long, serverUserID As Long, serverUserJid As Jid)
-        Dim share = New RSUser().GetUsers(c.ServerID).FirstOrDefault(Function(u) u.OMUserID = serverUserID AndAlso u.IsActive)
-        If share Is Nothing Then Return
+    Private Shared Sub Connect(c As RemoteServerConnection, share As RSUserArgs, companyID As Long, serverUserJid As Jid)
+        Dim serverUserID = share.OMUserID
         Disconnect(c.ServerID, serverUserID, False)
         Dim r = New RSServer().GetServer(c.ServerID)
         Dim lu As New LocalUser With {.ServerID = c.ServerID, .ServerUserID = serverUserID, .CID = companyID, .ServerUserJid = serverUserJid,
