@@ -52,13 +52,19 @@ Public Class LocalUser
         AddHandler client.OnIq, Sub(s, iq) Deliver(iq)
     End Sub
 
-    ''' <summary>The partner's user appears here as a plug-in user; the packet goes to the local user.</summary>
+    ''' <summary>The partner's user writes from his account here (of this link: its login name is his id there), where he
+    ''' has one, else he appears here as a plug-in user; the packet goes to the local user.</summary>
     Private Sub Deliver(el As protocol.XElement)
         Try
             If el.From IsNot Nothing AndAlso Not String.IsNullOrEmpty(el.From.User) Then
                 Dim partner = el.From.Bare
-                el.From = PLUGIN_SERVICE_HOST.CreateAndAddPluginUser(PLUGIN_ID, partner, ServerID, ServerUserID)
-                PartnerJids(el.From.Bare) = partner
+                Dim account = PLUGIN_SERVICE_HOST.GetUsersByRemoteServerID(ServerID).FirstOrDefault(Function(a) PLUGIN_SERVICE_HOST.GetUserName(a.UserID) = el.From.User)
+                If account IsNot Nothing Then
+                    el.From = PLUGIN_SERVICE_HOST.GetUserJID(account.UserID)
+                Else
+                    el.From = PLUGIN_SERVICE_HOST.CreateAndAddPluginUser(PLUGIN_ID, partner, ServerID, ServerUserID)
+                    PartnerJids(el.From.Bare) = partner
+                End If
             End If
             el.To = ServerUserJid
             el.SetAttribute("rsid", ServerID)

@@ -390,11 +390,12 @@ Public Class InterlinkServerTests
         End Using
     End Sub
 
+    ''' <summary>ann's line arrives at once, from her account on B (the user bob's list shows), not from a plug-in user.</summary>
     <Fact>
-    Public Sub APartnerAddedWhileUsersAreSignedIn_ShowsThemOnlineToEachOther_AndALineArrivesAtOnce()
+    Public Sub APartnerAddedWhileUsersAreSignedIn_ShowsThemOnlineToEachOther_AndALineArrivesAtOnceFromHerAccount()
         PartnersAddedWhileSignedIn(Sub(ann, bobOnA, bob, bobGot, annOnB)
                                        ann.Send(New BELREDOR.Packet.protocol.client.Message(New BELREDOR.Packet.Jid(bobOnA), BELREDOR.Packet.protocol.client.MessageType.chat, "hello bob"))
-                                       Got(bobGot, Function(e) IsLine(e, "hello bob"), "ann's line at bob")
+                                       Assert.Equal(annOnB, Got(bobGot, Function(e) IsLine(e, "hello bob"), "ann's line at bob").From.Bare)
                                    End Sub)
     End Sub
 
