@@ -296,7 +296,8 @@ Public Class PluginHost
                 SetStatus(New Jid(f(0)).User, StatusOf(f(1)))
             Next
             RaiseEvent UsersChanged()
-        ElseIf msg IsNot Nothing AndAlso msg.GetAttribute("cmd") = "254" Then
+        ElseIf msg IsNot Nothing AndAlso msg.GetAttribute("cmd") = "254" AndAlso Not msg.HasAttribute("rsid") Then
+            ' (One marked rsid is a partner server's change notice: it does not change this server's list.)
             OnChangeNotice(msg.GetAttribute("process"), msg.GetAttribute("key"), If(msg.Body, ""))
         ElseIf msg IsNot Nothing AndAlso msg.GetAttribute("cmd") = CInt(ValvaTec.Commands.CAD.ClientSettings).ToString() AndAlso msg.Body IsNot Nothing Then
             ' The company's client settings asked again (ClientSettingsActions): the first 11 of them, which stand from field 14 of the sign-in details.

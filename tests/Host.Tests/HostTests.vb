@@ -107,6 +107,19 @@ Public Class HostTests
         Assert.Equal("hi bob", CType(sent, Message).Body)
     End Sub
 
+    ''' <summary>A partner server's change notice (cmd 254 marked rsid: it reached the user's session there) leaves the list
+    ''' as it is; this server's own one changes it.</summary>
+    <Fact>
+    Public Sub APartnerServersChangeNoticeLeavesTheUserListAsItIs()
+        _server.SignIn(_host)
+        _server.Answer("<query xmlns=""jabber:iq:roster""><item jid=""9@om"" name=""Eva Evans"" subscription=""both""><group>Finance</group></item></query>")
+        Assert.True(SpinWait.SpinUntil(Function() _host.GetUserList().Count = 1, 10000), "no users")
+        _server.Send("<message type=""headline"" cmd=""254"" process=""UPDATEUSER"" rsid=""1"" cid=""1"" key=""Ben Baker^9@ ^Sales^^0^""/>")
+        _server.Send("<message type=""headline"" cmd=""254"" process=""UPDATEUSER"" cid=""1"" key=""Ann Archer^6@ ^Sales^^0^""/>")
+        Assert.True(SpinWait.SpinUntil(Function() _host.GetUserList().Count = 2, 10000), "this server's notice")
+        Assert.Equal("Eva Evans", _host.GetUser(9).DisplayName)
+    End Sub
+
     <Fact>
     Public Sub AWrongPasswordEndsTheSignInWithTheServersFailureAndARetrySignsIn()
         Dim signIn = _server.StartSignIn(_host, "wrong")
