@@ -110,9 +110,6 @@ Partial Public Class frmMailCompose : Inherits Details : Implements IMailForm
 
                 If txtMailUsers.Text.Trim.Equals("") Then txtMailUsers.Text = Me.SelectedUserKey
 
-                ' TryCast yields Nothing when the list form is not a frmMail.
-                _fMail = TryCast(Me._listForm, BELREDOR.Mail.frmMail)
-
                 If _host.IsFileBlock Then
                     tbrAttach.Visible = False
                 End If

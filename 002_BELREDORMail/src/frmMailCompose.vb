@@ -187,7 +187,12 @@ Partial Public Class frmMailCompose
 	Private _mailSentPath As String
 	Private _mailInboxPath As String
 
-	Private _fMail As frmMail
+	''' <summary>The list form this window acts on, read where it acts (Details._listForm: the list shown once the one it was given was closed).</summary>
+	Private ReadOnly Property _fMail As frmMail
+		Get
+			Return TryCast(_listForm, frmMail)
+		End Get
+	End Property
 
 	Private _receiveddate As Date
 

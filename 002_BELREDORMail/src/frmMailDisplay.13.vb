@@ -264,7 +264,6 @@ Partial Public Class frmMailDisplay
     Private Sub frmMailDisplay_Initiate() Handles Me.Initiate
         Try
             _currentUser = BELREDOR.User.UserServices.GetCurrentUser()
-            _fMail = TryCast(Me._listForm, frmMail)
             _mailSentPath = MAIL_SENT_PATH
             Dim forms = If(IsMail(), _host.MailCollection, _host.AnnouncementCollection)
             If Not forms.ContainsKey(Key) Then

@@ -25,7 +25,12 @@ Partial Public Class frmMailDisplay
     Dim _ctxt As FlatTextBox
 
 
-    Dim _fMail As BELREDOR.Mail.frmMail
+    ''' <summary>The list form this window acts on, read where it acts (Details._listForm: the list shown once the one it was given was closed).</summary>
+    ReadOnly Property _fMail As BELREDOR.Mail.frmMail
+        Get
+            Return TryCast(_listForm, frmMail)
+        End Get
+    End Property
     Dim _currentUser As UserInfo
     Dim _mldate As DateTime
     Dim _mailreadusers As String

@@ -116,7 +116,18 @@ Public Class Details : Inherits frmBorder : Implements IPlugin
 #End Region
 
 #Region "Props"
+    Private _list As List
+    ''' <summary>The list form of this window's plug-in. The host makes a list anew when its tab is shown again, so once
+    ''' the one given was closed, the one shown is fetched from the host (as frmAddReminder does) so the update still lands.</summary>
     Public Property _listForm As List
+        Get
+            If _list IsNot Nothing AndAlso _list.IsDisposed AndAlso _host?.GetListForm()?.GetType() Is _list.GetType() Then _list = _host.GetListForm()
+            Return _list
+        End Get
+        Set(value As List)
+            _list = value
+        End Set
+    End Property
     Protected Property _defaultView As Boolean
     Protected Property _rootPath As String Implements IPlugin.RootPath
 #End Region
