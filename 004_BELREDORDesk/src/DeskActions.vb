@@ -22,6 +22,7 @@ Public Class DeskActions
             If DCLIENT.IsRequestedTicket Then
                 Return
             End If
+            CURRENT_SELECTED_DEPARTMENT = department
             If DCLIENT.IsContactUser Then
                 RequestContactTicket("O", , department)
                 Return

@@ -285,6 +285,7 @@ Public Class DeskClient
             ConnectionStatus = ConnectionState.Closed
             ClearTotalCounts()
             TicketCollections.ClearTickets()
+            ModCommon.CURRENT_SELECTED_DEPARTMENT = String.Empty
             OperatorCollections.ClearOperators()
             DepartmentCollections.ClearDepartment()
             CannedResponseCollections.ClearCannedResponses()

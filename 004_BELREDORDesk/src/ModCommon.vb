@@ -31,6 +31,11 @@ Module ModCommon
     Public CURRENT_SELECTED_TAB_COUNT As Integer = 0
 
     ''' <summary>
+    ''' Department the cached tickets were asked for (its menu item's Tag), empty for All
+    ''' </summary>
+    Public CURRENT_SELECTED_DEPARTMENT As String = String.Empty
+
+    ''' <summary>
     '''  Text separator
     ''' </summary>
     Public TEXT_SEPARATOR As String = ">D>"

@@ -9,6 +9,12 @@ Partial Public Class TicketList
             ChangeLanguage()
             OnThemeChange()
             LoadDepartments()
+            ' The cached tickets are the department's asked for last (DeskActions.RequestTicket): a list made anew shows it.
+            For Each itm In mnuDepartments.Items.OfType(Of ToolStripMenuItem)().Where(Function(m) m.Tag IsNot Nothing AndAlso m.Tag.ToString() = CURRENT_SELECTED_DEPARTMENT)
+                itm.Checked = True
+                lblDepartment.Text = ChangeLanguageForText(If(itm Is mnuMyTickets, "My Tickets", itm.Text))
+                lblDepartment.Tag = itm.Tag
+            Next
             InitSlimScrollBars()
             OnHideTitle()
             LoadTicketCounts()
