@@ -140,6 +140,59 @@ Public Class MailTests
         list.Close()
     End Sub
 
+    ''' <summary>The Notes tab shown and the Mail tab again, as the main window's tabs do: the mail list is made anew.</summary>
+    Private Function MailListMadeAnew() As frmMail
+        Dim notes As New BELREDOR.Notes.NotesModule
+        notes.Init(_host, GetType(BELREDOR.Notes.NotesModule).FullName)
+        _host.Plugins.Add(New PluginHost.LoadedPlugin With {.Names = {"Notes"}, .Module = notes, .Assembly = notes.GetType().Assembly, .ListClassName = Plugin.PluginListClassNames.NOTES})
+        _host.OpenListForm(Plugin.PluginListClassNames.NOTES)
+        _host.OpenListForm(Plugin.PluginListClassNames.MAIL)
+        Dim list = CType(_host.GetListForm(), frmMail)
+        list.Show()
+        Return list
+    End Function
+
+    ''' <summary>ann opens bob's mail, goes to Notes and back, and deletes it in its window (Yes): its row leaves the inbox
+    ''' shown.</summary>
+    <Fact>
+    Public Sub AMailDeletedInItsWindowAfterATabSwitchLeavesTheInboxShown()
+        _host.OpenListForm(Plugin.PluginListClassNames.MAIL)
+        Dim first = CType(_host.GetListForm(), frmMail)
+        first.Show()
+        ReceiveMail(first)
+        Dim shown As New frmMailDisplay("M1", BELREDOR.File.DBHelper.GetTableName(New Date(2026, 12, 1)), False, True)
+        _host.ShowDetailForm(shown, True)
+        Dim list = MailListMadeAnew()
+        Dim grid = CType(list.Controls.Find("dgvMailInbox", True).Single(), DataGridView)
+        Assert.Equal(1, grid.RowCount)
+
+        Dim yes As New Windows.Forms.Timer With {.Interval = 200, .Enabled = True}
+        AddHandler yes.Tick, Sub() Application.OpenForms.OfType(Of Form)().FirstOrDefault(Function(f) f.Modal)?.Controls.OfType(Of Button)().First().PerformClick()
+        shown.mnuDelete.PerformClick()
+        yes.Dispose()
+        Assert.Equal(0, grid.RowCount)
+        list.Close()
+    End Sub
+
+    ''' <summary>ann opens a compose window, goes to Notes and back, shows Sent and sends: the mail is a row of the Sent view
+    ''' shown.</summary>
+    <Fact>
+    Public Sub AMailSentFromAWindowOpenedBeforeATabSwitchIsARowOfTheSentViewShown()
+        _host.OpenListForm(Plugin.PluginListClassNames.MAIL)
+        _host.GetListForm().Show()
+        Dim frm As New frmMailCompose()
+        _host.ShowDetailForm(frm, True)
+        frm.txtMailUsers.Text = "bob;"
+        frm.txtSubject.Text = "Plan"
+        frm.txtMail.Text = "Draft plan"
+        Dim list = MailListMadeAnew()
+        list.mnuSent.PerformClick()
+        ClickLabel(frm.lblSend)
+        _server.NextMessage("8")
+        Assert.Equal(1, list.dgvMailSent.RowCount)
+        list.Close()
+    End Sub
+
     <Fact>
     Public Sub ReplyAndForwardFillTheComposeFormFromTheShownMail()
         _host.OpenListForm(Plugin.PluginListClassNames.MAIL)
