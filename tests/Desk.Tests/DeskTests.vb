@@ -198,4 +198,23 @@ Public Class DeskTests
         settings.Close()
     End Sub
 
+    ''' <summary>With Sales chosen, the desk list made anew (another tab and back: the host closes it and makes a new one)
+    ''' shows Sales over Sales' rows.</summary>
+    <Fact>
+    Public Sub TheDeskListMadeAnewShowsTheDepartmentChosen()
+        SignIn()
+        Dim menu = CType(GetType(TicketList).GetProperty("mnuDepartments", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(ListForm()), ContextMenuStrip)
+        WaitFor(Function() menu.Items.Count = 4, "the departments")
+        menu.Items(3).PerformClick()
+        WaitFor(Function() GridSubjects().SequenceEqual({"Invoice copy"}), "Sales' open tickets")
+
+        _main.Close()
+        _main = New Main()
+        _host.MainForm = _main
+        _main.Show()
+        WaitFor(Function() Grid() IsNot Nothing, "the list made anew")
+        Assert.Equal("Sales", Find(Of Label)("lblDepartment").Text)
+        Assert.Equal({"Invoice copy"}, GridSubjects())
+    End Sub
+
 End Class
