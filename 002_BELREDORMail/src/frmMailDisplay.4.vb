@@ -26,7 +26,7 @@ Partial Public Class frmMailDisplay
 
 
     ''' <summary>The list form this window acts on, read where it acts (Details._listForm: the list shown once the one it was given was closed).</summary>
-    ReadOnly Property _fMail As BELREDOR.Mail.frmMail
+    Private ReadOnly Property _fMail As BELREDOR.Mail.frmMail
         Get
             Return TryCast(_listForm, frmMail)
         End Get
