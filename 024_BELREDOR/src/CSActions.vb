@@ -88,7 +88,14 @@ Partial Public Class CSActions
                             UserLogout(user, pre)
                         End If
                     Case PresenceType.subscribe 'user add frnd
-                        AddUserFavorite(user, pre)
+                        If pre.To Is Nothing Then
+                            ' The application role's notice that a sign-in's connection went before its answer
+                            ' (CSConnection.LoginSuccessUser): the user's session is freed as at a sign-out.
+                            pre.Type = PresenceType.unavailable
+                            UserLogout(user, pre)
+                        Else
+                            AddUserFavorite(user, pre)
+                        End If
                     Case PresenceType.unsubscribe 'user remove frnd
                         RemoveUserFavorite(user, pre)
                     Case PresenceType.offline

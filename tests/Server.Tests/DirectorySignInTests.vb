@@ -58,6 +58,31 @@ Public Class DirectorySignInTests
         End Using
     End Sub
 
+    ''' <summary>A sign-in whose connection closes before the contact role answers it (20 ms after its auth went) leaves
+    ''' its seat free: the application role's notice that the connection has gone frees it as a sign-out does.</summary>
+    <Fact>
+    Public Sub ASignInClosedBeforeItsAnswerLeavesItsSeatFree()
+        Using server As New ServerProcess()
+            Dim clients = {"ann", "ben"}.Select(Function(n) ServerRunTests.SignIn(n, n & "-secret")).ToList()
+            Dim dan As New BELREDOR.Client.XMPPClient With {.ServerIPs = "127.0.0.1:14120", .Username = "dan", .Password = "dan-secret"}
+            AddHandler dan.OnSaslStart, Sub(s, e) Threading.Tasks.Task.Delay(20).ContinueWith(Sub(t) dan.CloseConnection())
+            dan.Connect()
+            ' The directory sign-in made dan: the contact role took his sign-in.
+            Dim until = Date.Now.AddSeconds(20)
+            While Db(server).GetUser("dan") Is Nothing AndAlso Date.Now < until
+                Threading.Thread.Sleep(200)
+            End While
+            Dim cat As BELREDOR.Client.XMPPClient = Nothing
+            Do
+                Threading.Thread.Sleep(500)
+                Record.Exception(Sub() cat = ServerRunTests.SignIn("cat", "cat-secret"))
+            Loop While cat Is Nothing AndAlso Date.Now < until
+            Assert.NotNull(cat)
+            cat.Close()
+            clients.ForEach(Sub(c) c.Close())
+        End Using
+    End Sub
+
     ''' <summary>Sign-in times wait in Temp/LastLoggedIn.dat for the delayed-write timer; a restart stores them.</summary>
     <Fact>
     Public Sub AfterARestartEachUsersLastSignInIsStored()
