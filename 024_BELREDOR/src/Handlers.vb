@@ -62,6 +62,9 @@ Public Class BindHandler
 
             CType(e, client.IQ).Query = New iq.Bind(c.Jid)
             c.Send(e.ToResult)
+            ' Bound: what is sent to the user from now on (after the bind's answer) reaches this connection too, also
+            ' before its client asks for its roster.
+            c.ValidConnection = True
         Catch ex As Exception
             Func.AppendFile("BindHandler", ex)
         End Try

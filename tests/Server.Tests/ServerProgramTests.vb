@@ -50,6 +50,22 @@ Public Class ServerProgramTests
         ann.Close()
     End Sub
 
+    ''' <summary>A line sent to a user just after his sign-in, before his client asks for its roster (held back 3 s),
+    ''' reaches him: his connection takes what is sent to him once it is bound.</summary>
+    <Fact>
+    Public Sub ALineSentJustAfterASignInReachesTheUserBeforeHisRosterRequest()
+        Dim inbox As New BlockingCollection(Of Message)
+        Dim ben = ServerRunTests.SignIn("ben", "ben-secret")
+        Dim ann = ServerRunTests.SignIn("ann", "ann-secret", inbox, holdRoster:=3000)
+        ben.Send(New Message With {.Type = MessageType.chat, .To = New Jid(ann.UserKey), .Body = "welcome"})
+        Dim m As Message = Nothing
+        Do
+            Assert.True(inbox.TryTake(m, 30000), "ann received no line")
+        Loop Until m.Body = "welcome"
+        ben.Close()
+        ann.Close()
+    End Sub
+
     ''' <summary>The log role's error (a line to a user whose id is no number) goes to the server's log as the others do, not to a file of its own.</summary>
     <Fact>
     Public Sub AnErrorOfTheLogRoleGoesToTheServersLog()

@@ -20,12 +20,16 @@ Public Class ServerRunTests
         Return ServerProcess.CompanyUser(_server.Folder, name, company)
     End Function
 
-    ''' <summary>Signs in through 017's client; returns it once signed in, with the messages it receives.</summary>
-    Friend Shared Function SignIn(user As String, password As String, Optional received As BlockingCollection(Of BELREDOR.Packet.protocol.client.Message) = Nothing) As XMPPClient
+    ''' <summary>Signs in through 017's client; returns it once signed in, with the messages it receives. The client's
+    ''' roster request (after its OnLogin handlers) can be held back holdRoster ms.</summary>
+    Friend Shared Function SignIn(user As String, password As String, Optional received As BlockingCollection(Of BELREDOR.Packet.protocol.client.Message) = Nothing, Optional holdRoster As Integer = 0) As XMPPClient
         Dim client As New XMPPClient With {.ServerIPs = "127.0.0.1:14120", .Username = user, .Password = password}
         Dim done As New Threading.ManualResetEventSlim()
         Dim failure As String = Nothing
-        AddHandler client.OnLogin, Sub(s) done.Set()
+        AddHandler client.OnLogin, Sub(s)
+                                       done.Set()
+                                       Threading.Thread.Sleep(holdRoster)
+                                   End Sub
         ' The sign-in details are "^"-separated; the third is the user's key (id@server), as the client host reads them.
         AddHandler client.ServerStatusChange, Sub(s, st, details)
                                                   If st = ConnectionState.Authenticated Then client.UserKey = details.Split("^"c)(2)
