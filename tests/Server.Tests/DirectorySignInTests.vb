@@ -73,6 +73,8 @@ Public Class DirectorySignInTests
                 Threading.Thread.Sleep(200)
             End While
             Dim cat As BELREDOR.Client.XMPPClient = Nothing
+            ' (A close that comes after the answer is a dropped connection: its seat is freed 30 s later.)
+            until = Date.Now.AddSeconds(45)
             Do
                 Threading.Thread.Sleep(500)
                 Record.Exception(Sub() cat = ServerRunTests.SignIn("cat", "cat-secret"))
