@@ -42,17 +42,9 @@ Public Class ServerTransferTests
         Dim setup = AppDomain.CurrentDomain.SetupInformation
         setup.ApplicationBase = IO.Path.GetDirectoryName(GetType(HostUser).Assembly.Location)
         setup.ConfigurationFile = GetType(HostUser).Assembly.Location & ".config"
-        ' The client program opens its display (WinForms' first control) at its start, and so does each user's domain. Here
-        ' an X connection opened just as another closes can fail, and a domain whose display failed shows no offer ever:
-        ' such a domain is made anew.
-        Dim d As AppDomain, u As HostUser
-        For attempt = 1 To 5
-            d = AppDomain.CreateDomain(name, Nothing, setup)
-            u = CType(d.CreateInstanceAndUnwrap(GetType(HostUser).Assembly.FullName, GetType(HostUser).FullName), HostUser)
-            If u.OpenDisplay() Then Exit For
-            AppDomain.Unload(d)
-        Next
+        Dim d = AppDomain.CreateDomain(name, Nothing, setup)
         _domains.Add(d)
+        Dim u = CType(d.CreateInstanceAndUnwrap(GetType(HostUser).Assembly.FullName, GetType(HostUser).FullName), HostUser)
         u.SignIn(name, Folder(name))
         _users.Add(u)
         Return u
@@ -153,15 +145,6 @@ Public Class HostUser
     Private _host As PluginHost
     Private _sent As FileTransfer
     Private ReadOnly _sentDone As New ManualResetEvent(False)
-
-    Public Function OpenDisplay() As Boolean
-        Try
-            Call New Control().Dispose()
-            Return True
-        Catch ex As TypeInitializationException
-            Return False
-        End Try
-    End Function
 
     Public Sub SignIn(name As String, folder As String)
         ' Mono takes ApplicationData from XDG_CONFIG_HOME; the host and 018 fix their paths at sign-in.
