@@ -876,13 +876,15 @@ Public Class DeskClient
                 If tReply.From IsNot Nothing Then
                     ticket.DiffTime = DeskActions.GetDiffTime(tReply.PostedOn)
                     ' A customer reply sets CUpdateOn and clears LastReplied. An operator reply
-                    ' records the operator's id as the last replier.
+                    ' records the operator's id as the last replier. Either way the last reply
+                    ' takes the sender's name (and its text below), as the list's row shows it.
                     If tReply.From.IsOP = False Then
                         ticket.CUpdateOn = tReply.PostedOn
                         ticket.LastReplied.ID = String.Empty
                     Else
                         ticket.LastReplied.ID = tReply.From.Id
                     End If
+                    ticket.LastReplied.Name = tReply.From.Name
 
                     ticket.From.IsOP = tReply.From.IsOP
                 End If
@@ -890,6 +892,7 @@ Public Class DeskClient
                 ' An empty reply content keeps the previous preview text.
                 If Not String.IsNullOrEmpty(tReply.Content) Then
                     ticket.Content = tReply.Content
+                    If ticket.LastReplied IsNot Nothing Then ticket.LastReplied.Content = tReply.Content
                 End If
             End If
 
