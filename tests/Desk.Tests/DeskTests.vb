@@ -217,4 +217,30 @@ Public Class DeskTests
         Assert.Equal({"Invoice copy"}, GridSubjects())
     End Sub
 
+    ''' <summary>A reply and a status from a ticket's window opened before the list was made anew: the ticket's row in
+    ''' Progress, made from the cached ticket, shows that reply as its last one.</summary>
+    <Fact>
+    Public Sub ATicketAnsweredFromAWindowOpenedBeforeASwitchShowsItsReplyInItsNewView()
+        SignIn()
+        Dim id = CStr(Ticket("Cannot sign in")("_id"))
+        DeskActions.OpenTicketDetailIfNotExists(id, True)
+        WaitFor(Function() CollectionHelper.CheckDeskExists(id), "the ticket tab")
+        _main.Close()
+        _main = New Main()
+        _host.MainForm = _main
+        _main.Show()
+        WaitFor(Function() Grid() IsNot Nothing, "the list made anew")
+
+        Dim page = Script(CollectionHelper.GetDesk(id))
+        page.SendMessage("E", "Please try the new version.")
+        WaitFor(Function() TicketCollections.GetTicket(id).Content = "Please try the new version.", "the reply")
+        page.ChangeStatus("P")
+        WaitFor(Function() Find(Of Label)("lblProgress").Text = "Progress(2)", "the progress count")
+        Click(Find(Of Label)("lblProgress"))
+        WaitFor(Function() GridSubjects().Contains("Cannot sign in"), "the ticket in Progress")
+        Dim cell = Grid().Rows.Cast(Of DataGridViewRow).Select(Function(r) CType(r.Cells(0), BELREDOR.Common.DeskTextAndImageCell)).First(Function(c) c.TicketId = id)
+        Assert.Equal("agent", cell.FromName)
+        Assert.Equal("Please try the new version.", cell.TicketLastReply)
+    End Sub
+
 End Class
