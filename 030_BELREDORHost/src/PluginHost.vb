@@ -207,8 +207,11 @@ Public Class PluginHost
         Dim appData = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), Constants.PRODUCT_FOLDER_NAME)
         Dim fileSettings As New BELREDOR.File.Settings(Client, Nothing, 0, appData, IO.Path.Combine(appData, "om.db"), IO.Path.Combine(appData, "omlog.db"),
                                                        IO.Path.Combine(appData, "Temp"), New Version(2, 0, 70), appData)
-        ' 018's switches from this host's settings: files for a signed-out user kept on the server, chat log, local storage, auto download.
-        Dim fileSwitches As New BELREDOR.File.Settings(IsSaveFileOnServer(), True, True, False)
+        ' 018's switches: files for a signed-out user kept on the server, the chat log (kept), and from the sign-in details
+        ' 029's log and file storage in local (the 12th field from the end) and do not auto download files (the 8th).
+        Dim fileSwitches As New BELREDOR.File.Settings(IsSaveFileOnServer(), True, DetailSet(-12), DetailSet(-8))
+        ' The roster request that follows OnLogin carries the latter (nofiledownload).
+        Client.IsDonotFileAutoDownload = DetailSet(-8)
         ' 006 (calls and remote desktop) gets this host, the OM database and the temp folder.
         RD.RemoteDesktopSettings.Init(Me, IO.Path.Combine(appData, "om.db"), IO.Path.Combine(appData, "Temp"))
         _signedIn = True

@@ -54,6 +54,37 @@ Public Class ServerManagerTests
         End Using
     End Sub
 
+    ''' <summary>029's "log and file storage in local" off and "do not auto download files" on, saved as its dialog saves them:
+    ''' a user's next sign-in hands both to 018's settings, and the server answers his roster request with nofiledownload.</summary>
+    <Fact>
+    Public Sub FileSwitchesSavedBy029_ReachThe018SettingsAndTheRosterOfTheNextSignIn()
+        Using directory As New DirectoryProcess(), server As New ServerProcess()
+            Dim first As New System.Data.Entity.DbModelBuilder()
+            Dim d = AppDomain.CreateDomain("029", Nothing, AppDomain.CurrentDomain.SetupInformation)
+            d.SetData("folder", server.Folder)
+            d.DoCallBack(AddressOf SaveFileSwitchesAs029)
+            AppDomain.Unload(d)
+            Dim dan As New PluginHost
+            Dim rooms As New Concurrent.BlockingCollection(Of BELREDOR.Packet.protocol.Element)
+            AddHandler dan.Client.StreamElement, Sub(s, e) If TypeOf e Is BELREDOR.Packet.protocol.Element AndAlso CType(e, BELREDOR.Packet.protocol.Element).GetAttribute("cmd") = "44" Then rooms.Add(CType(e, BELREDOR.Packet.protocol.Element))
+            Assert.Null(dan.SignIn("127.0.0.1", 14120, "dan", "dan-secret"))
+            Try
+                Assert.False(BELREDOR.File.ModCommon.ENABLE_LOG_AND_FILE_STORAGE_IN_LOCAL)
+                Assert.True(BELREDOR.File.ModCommon.IS_DONOT_FILE_AUTO_DOWNLOAD)
+                Dim answer As BELREDOR.Packet.protocol.Element = Nothing
+                Assert.True(rooms.TryTake(answer, 30000))
+                Assert.Equal("1", answer.GetAttribute("nofiledownload"))
+            Finally
+                dan.SignOff()
+            End Try
+        End Using
+    End Sub
+
+    Private Shared Sub SaveFileSwitchesAs029()
+        Dim db As New BELREDOR.CALTANIA.LSDb(BELREDOR.CALTANIA.LSDb.SQLiteConnectionString(Path.Combine(CStr(AppDomain.CurrentDomain.GetData("folder")), "DraleZa.db3")))
+        db.SaveClientSettings(New BELREDOR.CALTANIA.DTO.ClientSettings With {.CompanyID = db.GetFirstCompanyID(), .LogAndFileStorageInLocal = False, .DonotFileAutoDownload = True})
+    End Sub
+
     Private Shared Sub SaveAs029()
         Dim db As New BELREDOR.CALTANIA.LSDb(BELREDOR.CALTANIA.LSDb.SQLiteConnectionString(Path.Combine(CStr(AppDomain.CurrentDomain.GetData("folder")), "DraleZa.db3")))
         Dim id = db.GetFirstCompanyID()
