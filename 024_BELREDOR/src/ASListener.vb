@@ -119,7 +119,9 @@ Public Class ASListener
                     StartFullSSLListen()
                     ASActions.MobileUserDefaultLogin()
                     LicenseKeyValidationInterval.SendExpireNotification()
-                    NewVersionNotification.CheckVersions()
+                    ' The update server's answer (a web request, up to its 100 s timeout) is not waited for: the server's
+                    ' start goes on to its other listeners, the Web API among them.
+                    Threading.ThreadPool.QueueUserWorkItem(Sub() NewVersionNotification.CheckVersions())
                     ToDoIntervalTask.Add("SENDMISSINGWORKFLOWNOTIFICATIONS", AddressOf ToDoPlugin.SendMissingWorkflowNotifications, 60)
 
                 Case ConnectionStatus.AUTHENTICATION_FAILED

@@ -137,3 +137,28 @@ Public Class ServerTlsPortTests
         End Using
     End Sub
 End Class
+
+''' <summary>A server whose update server (the app setting ServerClientUpdateUri, asked once the contact role is up) takes
+''' the request and does not answer: the server's start goes on, and its Web API answers while the request waits.</summary>
+Public Class ServerUpdateCheckTests
+    <Fact>
+    Public Sub TheWebApiAnswersWhileTheUpdateServerKeepsItsAnswer()
+        Dim update As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        update.Start()
+        Try
+            Using server As New ServerProcess(Sub(folder)
+                                                  Dim cfg = Path.Combine(folder, "BELREDOR.Server.exe.config")
+                                                  IO.File.WriteAllText(cfg, IO.File.ReadAllText(cfg).Replace("</configuration>", String.Format(
+                                                      "<appSettings><add key=""ServerClientUpdateUri"" value=""http://127.0.0.1:{0}/"" /></appSettings></configuration>", CType(update.LocalEndpoint, IPEndPoint).Port)))
+                                              End Sub)
+                Dim until = Date.Now.AddSeconds(30)
+                While Not ServerProcess.Listens(14126) AndAlso Date.Now < until
+                    Threading.Thread.Sleep(500)
+                End While
+                Assert.True(ServerProcess.Listens(14126), "nothing listens on 127.0.0.1:14126")
+            End Using
+        Finally
+            update.Stop()
+        End Try
+    End Sub
+End Class
