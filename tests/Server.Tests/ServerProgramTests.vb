@@ -57,7 +57,8 @@ Public Class ServerProgramTests
         ben.Send(New Message With {.Type = MessageType.chat, .To = New Jid("abc@" & ben.MyJid.Server), .Body = "to nobody"})
         Dim log = Path.Combine(_server.Folder, "BELREDOR.Server.log")
         Dim until = Date.Now.AddSeconds(30)
-        While Not File.ReadAllText(log).Contains("*** Error in LogMessage: Conversion from string ""abc""") AndAlso Date.Now < until
+        ' The log is first written by this error where nothing was logged before it (the update server's answer is not waited for).
+        While Not (File.Exists(log) AndAlso File.ReadAllText(log).Contains("*** Error in LogMessage: Conversion from string ""abc""")) AndAlso Date.Now < until
             Threading.Thread.Sleep(500)
         End While
         Assert.Contains("*** Error in LogMessage: Conversion from string ""abc""", File.ReadAllText(log))
