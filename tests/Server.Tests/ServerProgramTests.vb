@@ -73,7 +73,8 @@ Public Class ServerProgramTests
         ben.Send(New Message With {.Type = MessageType.chat, .To = New Jid("abc@" & ben.MyJid.Server), .Body = "to nobody"})
         Dim log = Path.Combine(_server.Folder, "BELREDOR.Server.log")
         Dim until = Date.Now.AddSeconds(30)
-        While Not File.ReadAllText(log).Contains("*** Error in LogMessage: Conversion from string ""abc""") AndAlso Date.Now < until
+        ' The log is first written by this error where nothing was logged before it (the update server's answer is not waited for).
+        While Not (File.Exists(log) AndAlso File.ReadAllText(log).Contains("*** Error in LogMessage: Conversion from string ""abc""")) AndAlso Date.Now < until
             Threading.Thread.Sleep(500)
         End While
         Assert.Contains("*** Error in LogMessage: Conversion from string ""abc""", File.ReadAllText(log))
@@ -151,5 +152,30 @@ Public Class ServerTlsPortTests
             End While
             Assert.Equal({True, True, True}, ports.Select(Function(p) ServerProcess.Listens(p)))
         End Using
+    End Sub
+End Class
+
+''' <summary>A server whose update server (the app setting ServerClientUpdateUri, asked once the contact role is up) takes
+''' the request and does not answer: the server's start goes on, and its Web API answers while the request waits.</summary>
+Public Class ServerUpdateCheckTests
+    <Fact>
+    Public Sub TheWebApiAnswersWhileTheUpdateServerKeepsItsAnswer()
+        Dim update As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        update.Start()
+        Try
+            Using server As New ServerProcess(Sub(folder)
+                                                  Dim cfg = Path.Combine(folder, "BELREDOR.Server.exe.config")
+                                                  IO.File.WriteAllText(cfg, IO.File.ReadAllText(cfg).Replace("</configuration>", String.Format(
+                                                      "<appSettings><add key=""ServerClientUpdateUri"" value=""http://127.0.0.1:{0}/"" /></appSettings></configuration>", CType(update.LocalEndpoint, IPEndPoint).Port)))
+                                              End Sub)
+                Dim until = Date.Now.AddSeconds(30)
+                While Not ServerProcess.Listens(14126) AndAlso Date.Now < until
+                    Threading.Thread.Sleep(500)
+                End While
+                Assert.True(ServerProcess.Listens(14126), "nothing listens on 127.0.0.1:14126")
+            End Using
+        Finally
+            update.Stop()
+        End Try
     End Sub
 End Class
