@@ -121,7 +121,10 @@ Public Class Details : Inherits frmBorder : Implements IPlugin
     ''' the one given was closed, the one shown is fetched from the host (as frmAddReminder does) so the update still lands.</summary>
     Public Property _listForm As List
         Get
-            If _list IsNot Nothing AndAlso _list.IsDisposed AndAlso _host?.GetListForm()?.GetType() Is _list.GetType() Then _list = _host.GetListForm()
+            If _list IsNot Nothing AndAlso _list.IsDisposed Then
+                Dim shown = _host?.GetListForm()
+                If shown?.GetType() Is _list.GetType() Then _list = shown
+            End If
             Return _list
         End Get
         Set(value As List)

@@ -37,13 +37,7 @@ Public Class ServerManagerTests
     <Fact>
     Public Sub ClientSettingsSavedBy029_ReadBackAndReachTheNextSignIn()
         Using directory As New DirectoryProcess(), server As New ServerProcess()
-            ' The server's data layer (026) in an AppDomain of its own, as ServerProcess.CompanyUsersApart runs it.
-            Dim first As New System.Data.Entity.DbModelBuilder()
-            Dim d = AppDomain.CreateDomain("029", Nothing, AppDomain.CurrentDomain.SetupInformation)
-            d.SetData("folder", server.Folder)
-            d.DoCallBack(AddressOf SaveAs029)
-            Assert.Equal("False 10", d.GetData("read"))
-            AppDomain.Unload(d)
+            Assert.Equal("False 10", SavedAs029(server.Folder, AddressOf SaveAs029))
             Dim dan As New PluginHost
             Assert.Null(dan.SignIn("127.0.0.1", 14120, "dan", "dan-secret"))
             Try
@@ -59,11 +53,7 @@ Public Class ServerManagerTests
     <Fact>
     Public Sub FileSwitchesSavedBy029_ReachThe018SettingsAndTheRosterOfTheNextSignIn()
         Using directory As New DirectoryProcess(), server As New ServerProcess()
-            Dim first As New System.Data.Entity.DbModelBuilder()
-            Dim d = AppDomain.CreateDomain("029", Nothing, AppDomain.CurrentDomain.SetupInformation)
-            d.SetData("folder", server.Folder)
-            d.DoCallBack(AddressOf SaveFileSwitchesAs029)
-            AppDomain.Unload(d)
+            SavedAs029(server.Folder, AddressOf SaveFileSwitchesAs029)
             Dim dan As New PluginHost
             Dim rooms As New Concurrent.BlockingCollection(Of BELREDOR.Packet.protocol.Element)
             AddHandler dan.Client.StreamElement, Sub(s, e) If TypeOf e Is BELREDOR.Packet.protocol.Element AndAlso CType(e, BELREDOR.Packet.protocol.Element).GetAttribute("cmd") = "44" Then rooms.Add(CType(e, BELREDOR.Packet.protocol.Element))
@@ -80,13 +70,30 @@ Public Class ServerManagerTests
         End Using
     End Sub
 
+    ''' <summary>Runs save with the server's data layer (026) in an AppDomain of its own, as ServerProcess.CompanyUsersApart
+    ''' runs it, on the server's database in folder; returns what save read back ("read").</summary>
+    Private Shared Function SavedAs029(folder As String, save As CrossAppDomainDelegate) As Object
+        Dim first As New System.Data.Entity.DbModelBuilder()
+        Dim d = AppDomain.CreateDomain("029", Nothing, AppDomain.CurrentDomain.SetupInformation)
+        d.SetData("folder", folder)
+        d.DoCallBack(save)
+        Dim read = d.GetData("read")
+        AppDomain.Unload(d)
+        Return read
+    End Function
+
+    ''' <summary>The server's database in the folder SavedAs029 hands to this AppDomain.</summary>
+    Private Shared Function Db029() As BELREDOR.CALTANIA.LSDb
+        Return New BELREDOR.CALTANIA.LSDb(BELREDOR.CALTANIA.LSDb.SQLiteConnectionString(Path.Combine(CStr(AppDomain.CurrentDomain.GetData("folder")), "DraleZa.db3")))
+    End Function
+
     Private Shared Sub SaveFileSwitchesAs029()
-        Dim db As New BELREDOR.CALTANIA.LSDb(BELREDOR.CALTANIA.LSDb.SQLiteConnectionString(Path.Combine(CStr(AppDomain.CurrentDomain.GetData("folder")), "DraleZa.db3")))
+        Dim db = Db029()
         db.SaveClientSettings(New BELREDOR.CALTANIA.DTO.ClientSettings With {.CompanyID = db.GetFirstCompanyID(), .LogAndFileStorageInLocal = False, .DonotFileAutoDownload = True})
     End Sub
 
     Private Shared Sub SaveAs029()
-        Dim db As New BELREDOR.CALTANIA.LSDb(BELREDOR.CALTANIA.LSDb.SQLiteConnectionString(Path.Combine(CStr(AppDomain.CurrentDomain.GetData("folder")), "DraleZa.db3")))
+        Dim db = Db029()
         Dim id = db.GetFirstCompanyID()
         db.SaveClientSettings(New BELREDOR.CALTANIA.DTO.ClientSettings With {.CompanyID = id, .CreateGroupchat = False, .EditDeleteMinutes = 10})
         Dim cs = db.GetClientSettings(id)
