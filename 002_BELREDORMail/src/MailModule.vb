@@ -625,7 +625,8 @@ Public Class MailModule
     End Function
 
     Public Sub SignIn() Implements IModule.SignIn
-
+        ' The Popup New Mail Window choice MailSettings.CloseMe stored, read once DBHelper has the user's database.
+        ISMAILPOPUP = CBool(DBHelper.OMDB.GetSettingsValue("ismailpopup", CStr(False), False))
     End Sub
 
     Public Sub Disconnect() Implements IModule.Disconnect

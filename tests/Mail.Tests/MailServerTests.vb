@@ -80,9 +80,13 @@ Public Class MailServerTests
             Loop
         End Function
 
-        ''' <summary>Popup New Mail Window in the mail settings (MailSettings.CloseMe keeps the box's state here).</summary>
+        ''' <summary>Popup New Mail Window ticked in the mail settings, which are then closed (MailSettings.CloseMe keeps and
+        ''' stores the box's state).</summary>
         Public Sub SetPopupNewMail()
-            BELREDOR.Mail.ModCommon.ISMAILPOPUP = True
+            Dim frm As New MailSettings()
+            frm.Show()
+            frm.chkPopup.Checked = True
+            frm.CloseMe()
         End Sub
 
         ''' <summary>The subjects of the mail windows open, once there is one (the window's messages handled meanwhile).</summary>
@@ -185,6 +189,15 @@ Public Class MailServerTests
     Public Sub WithPopupNewMailOnANewMailOpensInItsWindow()
         AnnAndBen(Sub(ann, ben)
                  ben.SetPopupNewMail()
+                 ann.SendMail("ben", "Lunch", "Lunch at noon?")
+                 Assert.Equal({"Lunch"}, ben.OpenMailSubjects())
+             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ThePopupChoiceStoredInMailSettingsActsAfterBensProgramStartsAgain()
+        AnnAndBen(Sub(ann, ben) ben.SetPopupNewMail())
+        AnnAndBen(Sub(ann, ben)
                  ann.SendMail("ben", "Lunch", "Lunch at noon?")
                  Assert.Equal({"Lunch"}, ben.OpenMailSubjects())
              End Sub)
