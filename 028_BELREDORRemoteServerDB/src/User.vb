@@ -41,8 +41,8 @@ End Class
 Public Class LocalUser
     Inherits User
 
-    ''' <summary>The partner users' bare JIDs by the plug-in users' that stand for them here (MessageToRemoteUser): one for all
-    ''' sessions, as the plug-in users are, so a session signed in again reaches them before they write.</summary>
+    ''' <summary>The partner's bare JIDs (its rooms') by the plug-in users' that stand for them here (MessageToRemoteUser): one for
+    ''' all sessions, as the plug-in users are, so a session signed in again reaches them before they write.</summary>
     Public Shared ReadOnly PartnerJids As New Concurrent.ConcurrentDictionary(Of String, String)
 
     Public Sub Attach(client As XMPPClient)
@@ -52,8 +52,9 @@ Public Class LocalUser
         AddHandler client.OnIq, Sub(s, iq) Deliver(iq)
     End Sub
 
-    ''' <summary>The partner's user writes from his account here (of this link: its login name is his id there), where he
-    ''' has one, else he appears here as a plug-in user; the packet goes to the local user.</summary>
+    ''' <summary>The partner's user writes from his account here (of this link: its login name is his id there); one the partner
+    ''' does not share with this server has none and reaches no user here, as a user not shared with a partner reaches none
+    ''' there (RSChatModule.OnReceived); a room of the partner appears here as a plug-in user; the packet goes to the local user.</summary>
     Private Sub Deliver(el As protocol.XElement)
         Try
             If el.From IsNot Nothing AndAlso Not String.IsNullOrEmpty(el.From.User) Then
@@ -61,6 +62,8 @@ Public Class LocalUser
                 Dim account = PLUGIN_SERVICE_HOST.GetUsersByRemoteServerID(ServerID).FirstOrDefault(Function(a) PLUGIN_SERVICE_HOST.GetUserName(a.UserID) = el.From.User)
                 If account IsNot Nothing Then
                     el.From = PLUGIN_SERVICE_HOST.GetUserJID(account.UserID)
+                ElseIf Not partner.Contains("conference.") Then
+                    Return
                 Else
                     el.From = PLUGIN_SERVICE_HOST.CreateAndAddPluginUser(PLUGIN_ID, partner, ServerID, ServerUserID)
                     PartnerJids(el.From.Bare) = partner

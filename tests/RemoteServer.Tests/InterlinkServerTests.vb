@@ -216,7 +216,7 @@ Public Class InterlinkServerTests
 
     ''' <summary>
     ''' ann (on A, 127.0.0.1:14120) and bob (on B, TLS 127.0.0.1:14131) sign in: bob sees ann online (her account on B),
-    ''' his line reaches her from the user of A's plug-in that stands for him, whom she sees online, her answer reaches
+    ''' his line reaches her from his account on A (B shares him with A), whom she sees online, her answer reaches
     ''' him from her account on B, and each sees the other go offline.
     ''' </summary>
     Private Shared Sub ChatAcross(bFolder As String, annOnB As Long)
@@ -328,10 +328,13 @@ Public Class InterlinkServerTests
                                              OnStore(folder, Sub() Call New RSServer().AddServer(0, "127.0.0.1:14120", "Branch A", "key-a", True, False))
                                          End Sub, 14131)
                 ServerProcess.CompanyUser(b.Folder, "bob")
+                ' bob is shared with A, as ann with B.
+                Dim aOnB = StoredServer(b.Folder).RemoteServerID, bobID = Db(b.Folder).GetUser("bob").UserID
+                OnStore(b.Folder, Sub() Call New RSUser().AddUsers(aOnB, New List(Of RSUserArgs) From {New RSUserArgs With {.OMUserID = bobID, .AccessKey = "share-bob", .IsActive = True}}))
                 ' B's company is the first one at its start (bob's); A links to B again and sends its shared users.
                 b.Dispose() : b.Start()
                 a.Dispose() : a.Start()
-                Dim aOnB = StoredServer(b.Folder).RemoteServerID
+                WaitFor(Function() Db(a.Folder).GetUserListByRemoteServerID(StoredServer(a.Folder).RemoteServerID).Any(Function(u) u.RemoteUserID = bobID), "bob's account on A")
                 WaitFor(Function() Db(b.Folder).GetUserListByRemoteServerID(aOnB).Any(Function(u) u.RemoteUserID = annID AndAlso u.CompanyID.HasValue), "ann's account on B")
                 Dim account = Db(b.Folder).GetUserListByRemoteServerID(aOnB).Single()
                 Assert.Equal({CStr(annID), "ann", CStr(Db(b.Folder).GetUser("bob").CompanyID)}, {account.LoginName, account.DisplayName, CStr(account.CompanyID)})
@@ -372,6 +375,7 @@ Public Class InterlinkServerTests
         Using a As New ServerProcess(AddressOf ServerA), b As New ServerProcess(AddressOf ServerB, 14131)
             Dim annGot As New Concurrent.ConcurrentQueue(Of BELREDOR.Packet.protocol.XElement), bobGot As New Concurrent.ConcurrentQueue(Of BELREDOR.Packet.protocol.XElement)
             Dim ann = SignIn("127.0.0.1:14120", ServerProcess.CompanyUser(a.Folder, "ann"), annGot)
+            ServerProcess.CompanyUser(a.Folder, "cat")
             Dim bob = SignIn("127.0.0.1:14131", ServerProcess.CompanyUser(b.Folder, "bob"), bobGot)
             For Each x In {(a.Folder, ann, "127.0.0.1:14131", "Branch B", "key-b", "ann"), (b.Folder, bob, "127.0.0.1:14120", "Branch A", "key-a", "bob")}
                 Dim id = Db(x.Item1).GetUser(x.Item6).UserID
@@ -396,6 +400,21 @@ Public Class InterlinkServerTests
         PartnersAddedWhileSignedIn(Sub(ann, bobOnA, bob, bobGot, annOnB)
                                        ann.Send(New BELREDOR.Packet.protocol.client.Message(New BELREDOR.Packet.Jid(bobOnA), BELREDOR.Packet.protocol.client.MessageType.chat, "hello bob"))
                                        Assert.Equal(annOnB, Got(bobGot, Function(e) IsLine(e, "hello bob"), "ann's line at bob").From.Bare)
+                                   End Sub)
+    End Sub
+
+    ''' <summary>cat, whom A does not share with B, writes to bob's account on A: her line reaches no user of B (B has no account
+    ''' for her), while ann's, sent after it, reaches bob.</summary>
+    <Fact>
+    Public Sub AUserNotSharedWithThePartner_DoesNotReachItsUsers()
+        PartnersAddedWhileSignedIn(Sub(ann, bobOnA, bob, bobGot, annOnB)
+                                       Dim cat = SignIn("127.0.0.1:14120", "cat")
+                                       cat.Send(New BELREDOR.Packet.protocol.client.Message(New BELREDOR.Packet.Jid(bobOnA), BELREDOR.Packet.protocol.client.MessageType.chat, "from cat"))
+                                       ann.Send(New BELREDOR.Packet.protocol.client.Message(New BELREDOR.Packet.Jid(bobOnA), BELREDOR.Packet.protocol.client.MessageType.chat, "from ann"))
+                                       Got(bobGot, Function(e) IsLine(e, "from ann"), "ann's line at bob")
+                                       Threading.Thread.Sleep(2000)
+                                       Assert.DoesNotContain(bobGot, Function(e) IsLine(e, "from cat"))
+                                       cat.Close()
                                    End Sub)
     End Sub
 
