@@ -64,17 +64,19 @@ Public Class DeskStore
         Return t
     End Function
 
-    ''' <summary>Tickets by status ("" = open, pending and in progress), newest first.</summary>
-    Public Function TicketsOf(status As String, department As String) As List(Of JObject)
+    ''' <summary>Tickets by status ("" = open, pending and in progress), newest first; department "0" (My Tickets) is
+    ''' the tickets assigned to the asking operator.</summary>
+    Public Function TicketsOf(status As String, department As String, userId As String) As List(Of JObject)
         Dim statuses = If(String.IsNullOrEmpty(status), {"O", "P", "H"}, {status})
-        Return Tickets.Where(Function(t) statuses.Contains(CStr(t("status"))) AndAlso (String.IsNullOrEmpty(department) OrElse CStr(t("department_id")) = department)) _
+        Return Tickets.Where(Function(t) statuses.Contains(CStr(t("status"))) AndAlso (String.IsNullOrEmpty(department) OrElse
+                                 If(department = "0", CStr(t("assignee")) = userId, CStr(t("department_id")) = department))) _
                       .OrderByDescending(Function(t) CStr(t("updatedon"))).ToList()
     End Function
 
     Public Function Counts(department As String, userId As String) As JArray
         Dim a As New JArray()
         For Each s In {"O", "P", "H", "C", "S", "T"}
-            a.Add(New JObject From {{"status", s}, {"count", TicketsOf(s, department).Count}})
+            a.Add(New JObject From {{"status", s}, {"count", TicketsOf(s, department, userId).Count}})
         Next
         a.Add(New JObject From {{"status", "M"}, {"count", Mentions(userId).Count}})
         Return a

@@ -144,7 +144,7 @@ Public Class TicketServer
             Case "GTC"
                 Send(s, Msg(type, "status", Store.Counts(Str(r, "department"), s.OperatorId)))
             Case "GTL", "GCONTL"
-                Dim list = Store.TicketsOf(Str(r, "status_id"), Str(r, "department"))
+                Dim list = Store.TicketsOf(Str(r, "status_id"), Str(r, "department"), s.OperatorId)
                 If Str(r, "date") <> "" Then
                     Dim before = Date.Parse(Str(r, "date"), Globalization.CultureInfo.InvariantCulture).ToUniversalTime()
                     list = list.Where(Function(t) Date.Parse(Str(t, "updatedon")).ToUniversalTime() < before).ToList()
@@ -152,7 +152,7 @@ Public Class TicketServer
                 Dim pages As New JArray() : pages.Add(New JArray(list.Take(20)))
                 Send(s, Msg(type, "data", pages, "count", New JObject From {{"status", Store.Counts(Str(r, "department"), s.OperatorId)}}))
             Case "GLMT"
-                Send(s, Msg(type, "data", New JArray(Page(Store.TicketsOf(Str(r, "status"), Str(r, "department")), Str(r, "pageno")))))
+                Send(s, Msg(type, "data", New JArray(Page(Store.TicketsOf(Str(r, "status"), Str(r, "department"), s.OperatorId), Str(r, "pageno")))))
             Case "GMENTL"
                 Send(s, Msg(type, "data", New JArray(Page(Store.Mentions(s.OperatorId), Str(r, "pageno")))))
             Case "SEARTIC"

@@ -217,6 +217,18 @@ Public Class DeskTests
         Assert.Equal({"Invoice copy"}, GridSubjects())
     End Sub
 
+    ''' <summary>My Tickets (department "0") lists and counts the tickets assigned to the signed-in agent (op1).</summary>
+    <Fact>
+    Public Sub MyTicketsListsAndCountsTheAgentsTickets()
+        SignIn()
+        CType(GetType(TicketList).GetProperty("mnuMyTickets", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(ListForm()), ToolStripMenuItem).PerformClick()
+        WaitFor(Function() GridSubjects().SequenceEqual({"Cannot sign in"}) AndAlso Find(Of Label)("lblOpen").Text = "Open(1)", "op1's open tickets")
+        Assert.Equal("Pending(0)", Find(Of Label)("lblPending").Text)
+        Assert.Equal("Closed(1)", Find(Of Label)("lblClosed").Text)
+        Click(Find(Of Label)("lblProgress"))
+        WaitFor(Function() GridSubjects().SequenceEqual({"Crash on start"}), "op1's tickets in progress")
+    End Sub
+
     ''' <summary>A reply and a status from a ticket's window opened before the list was made anew: the ticket's row in
     ''' Progress, made from the cached ticket, shows that reply as its last one.</summary>
     <Fact>
