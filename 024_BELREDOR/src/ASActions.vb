@@ -1025,6 +1025,13 @@ Public Class ASActions
             If CUser IsNot Nothing Then
                 msg.SetAttribute("cid", CUser.C_Id)
             End If
+            ' A user whose session is bound takes it now, as the log role hands a kept one over; it is kept only for a
+            ' user without one, whose roster request (which follows his bind) hands it over.
+            Dim tu = TryCast(LSUserCollection.GetUser(msg.To.Bare.ToString), MultiUser)
+            If tu IsNot Nothing AndAlso tu.UserConnections.Copy.Any(Function(uc) uc.ValidConnection) Then
+                tu.Send(XmppPack(MESSAGE_TYPE.DB_Process_Offline, msg))
+                Return
+            End If
             SendToLS(MESSAGE_TYPE.DB_Process_Offline, msg)
 
         Catch ex As Exception

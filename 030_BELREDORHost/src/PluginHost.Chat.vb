@@ -45,24 +45,28 @@ Partial Public Class PluginHost
         Return u IsNot Nothing AndAlso u.UserStatus <> UserStatus.Offline
     End Function
 
-    ''' <summary>A room message goes to the room, a user's as a chat; for a user not known to be online also as the
-    ''' offline kind (mt 17), which the server keeps and hands over at that user's next sign-in.</summary>
+    ''' <summary>A room message goes to the room, a user's as a chat; for a user not known to be online as the offline
+    ''' kind (mt 17) instead, which the server hands to his bound session at once, else keeps and hands over at his
+    ''' next sign-in.</summary>
     Public Sub SendChat(frm As frmChat, msg As String)
         If frm.IsGroupChat Then
             ' Sent to the room under this user's name, which the room gives as the sender.
             SendElement(New Message(New Jid(frm.To.User, frm.To.Server, CurrentUser.DisplayName), MessageType.groupchat, msg))
             Return
         End If
-        SendElement(New Message(frm.To, MessageType.chat, msg))
-        If IsUserOnline(frm.Key) Then Return
+        If IsUserOnline(frm.Key) Then SendElement(New Message(frm.To, MessageType.chat, msg)) : Return
         Dim m As New Message With {.Type = MessageType.data, .From = CurrentUser.JKey, .To = frm.To, .Body = msg}
         m.SetAttribute("mt", CInt(CTF.Process_OfflineMessage))
         SendElement(m)
     End Sub
 
+    ''' <summary>From the bind on, as the server sends from then on; a line before the user list waits for it.</summary>
     Private Sub Client_OnChatMessage(sender As Object, m As Message) Handles Client.OnMessage
-        If _signedIn AndAlso m.From IsNot Nothing Then OnUiThread(Sub() ShowReceived(m))
+        If Client.Binded AndAlso m.From IsNot Nothing Then OnUiThread(Sub() ShowReceived(m))
     End Sub
+
+    ''' <summary>The lines that came before the user list, shown when it comes (Nothing from then on).</summary>
+    Private _beforeRoster As New List(Of Message)
 
     ''' <summary>What the chat windows show of a received message.</summary>
     Private Sub ShowReceived(m As Message)
@@ -77,6 +81,7 @@ Partial Public Class PluginHost
             ' The room hands the sender its own message back.
             If m.From.Resource <> CurrentUser.DisplayName Then GroupChatWindow(m.From.Bare, Nothing).AddLine(m.From.Resource, m.Body)
         ElseIf m.Type = MessageType.chat OrElse m.GetAttribute("mt") = CInt(MESSAGE_TYPE.MT_OFFLINE).ToString() Then
+            If _beforeRoster IsNot Nothing Then _beforeRoster.Add(m) : Return
             Dim frm = ChatWindow(m.From.User)
             frm.AddLine(frm.Text, m.Body)
         End If

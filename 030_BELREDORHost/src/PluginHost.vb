@@ -341,6 +341,12 @@ Public Class PluginHost
             If item.Subscription <> protocol.iq.SubscriptionType.remove Then PutUser(item.Jid, item.Name, item.GetGroups().FirstOrDefault())
         Next
         RaiseEvent UsersChanged()
+        ' The lines that came before it, in their order, under their senders' names.
+        OnUiThread(Sub()
+                       Dim early = _beforeRoster
+                       _beforeRoster = Nothing
+                       early?.ForEach(AddressOf ShowReceived)
+                   End Sub)
     End Sub
 
     ''' <summary>Adds the user of the address (its user part is the user id or key) to the list, or replaces him there.</summary>

@@ -107,6 +107,31 @@ Public Class ChatTests
         Assert.Equal({"while you were out", "second", "third"}, Chat(ann.CurrentUser.Key).Lines.Select(Function(l) l.Substring(l.IndexOf(": ") + 2)))
     End Sub
 
+    ''' <summary>A line sent as its receiver signs in (his session bound, her list still showing him offline) shows once
+    ''' in his window, which bears her name, as does the line.</summary>
+    <Fact>
+    Public Sub ALineSentAsTheReceiverSignsInShowsOnceUnderTheSendersName()
+        Dim ann = SignIn("ann")
+        Assert.True(WaitFor(Function() ann.GetUserList().Any(Function(u) u.DisplayName = "ben")), "ben is not listed")
+        Dim benKey = ann.GetUserList().Single(Function(u) u.DisplayName = "ben").Key
+        Dim annChat = ann.ChatWindow(benKey)
+        Dim ben As New PluginHost With {.MainForm = New Form}
+        Dim handle = ben.MainForm.Handle
+        Dim shownOffline As Boolean
+        ' Sent at his OnLogin (bound, before his roster request).
+        AddHandler ben.Client.OnLogin, Sub(s)
+                                           shownOffline = Not ann.IsUserOnline(benKey)
+                                           ann.SendChat(annChat, "as you sign in")
+                                       End Sub
+        Assert.Null(ben.SignIn("127.0.0.1", 14120, "ben", "ben-pw"))
+        _hosts.Add(ben)
+        Assert.True(shownOffline)
+        ' His roster's answer, and the offline lines it hands over, come within these seconds.
+        WaitFor(Function() False, 4000)
+        Assert.Equal("ann", Chat(ann.CurrentUser.Key)?.Text)
+        Assert.Equal({"ann: as you sign in"}, Chat(ann.CurrentUser.Key).Lines)
+    End Sub
+
     ''' <summary>A plug-in's group chat (OpenGroupchatForm): the server puts the users in the room (cmd 1009), whose
     ''' window opens at each, and a line reaches the others under its sender's name.</summary>
     <Fact>
