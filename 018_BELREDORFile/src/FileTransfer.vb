@@ -605,7 +605,7 @@ Public Class FileTransfer
 
             AddHandler XMPPCON.OnIq, AddressOf OnIq
 
-            Dim isOfflineAccept As Boolean = _isOffline AndAlso (Not isServerFirstType OrElse _isUserOfflineFile) AndAlso (Not _isRetryFile OrElse _isRetryFile AndAlso _isUserOfflineFile) AndAlso Not _isDownloadFile
+            Dim isOfflineAccept As Boolean = _isOffline AndAlso (Not isServerFirstType OrElse _isUserOfflineFile) AndAlso (Not _isRetryFile OrElse _isRetryFile AndAlso _isUserOfflineFile) AndAlso Not _isDownloadFile AndAlso Not IS_DONOT_FILE_AUTO_DOWNLOAD
             If SilentMode AndAlso (XMPPCON.IsActive OrElse _isGroupFile OrElse _updateClient) OrElse isOfflineAccept Then
                 Acceptfile()
             End If

@@ -202,11 +202,13 @@ Public Class PluginHost
 
     Private Sub Client_OnLogin(sender As Object) Handles Client.OnLogin
         _secondsSignedIn = 0
-        ' 018 File gets the connection (its relay is the server's stream host) and the folders the plug-ins get;
-        ' this client runs no file listener of its own. The server is the current one (see IsLatestServer).
+        ' 018 File gets the connection (its relay is the server's stream host) and the folders the plug-ins get (the temp
+        ' one takes received files while 029's local storage is off), and Temp\File for its own scratch (emptied at each
+        ' sign-in; an encrypted file comes there and is decrypted into the other); this client runs no file listener of
+        ' its own. The server is the current one (see IsLatestServer).
         Dim appData = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), Constants.PRODUCT_FOLDER_NAME)
         Dim fileSettings As New BELREDOR.File.Settings(Client, Nothing, 0, appData, IO.Path.Combine(appData, "om.db"), IO.Path.Combine(appData, "omlog.db"),
-                                                       IO.Path.Combine(appData, "Temp"), New Version(2, 0, 70), appData)
+                                                       IO.Path.Combine(appData, "Temp", "File"), New Version(2, 0, 70), IO.Path.Combine(appData, "Temp"))
         ' 018's switches: files for a signed-out user kept on the server, the chat log (kept), and from the sign-in details
         ' 029's log and file storage in local (the 12th field from the end) and do not auto download files (the 8th).
         Dim fileSwitches As New BELREDOR.File.Settings(IsSaveFileOnServer(), True, DetailSet(-12), DetailSet(-8))
@@ -313,12 +315,13 @@ Public Class PluginHost
 
     ''' <summary>A file offer (SI) gets 018's receiving transfer; the transfer hands a plug-in's download on to the plug-ins
     ''' once it is kept by its hash. A user's offer that 018 does not take at once (not silent, not kept for this user
-    ''' by the server) is shown to the user, who takes it (018's Acceptfile) or declines it (CancelReceivingFile).</summary>
+    ''' by the server, or kept while 029's do not auto download is on) is shown to the user, who takes it (018's
+    ''' Acceptfile) or declines it (CancelReceivingFile).</summary>
     Private Sub Client_OnIq(sender As Object, iq As protocol.client.IQ) Handles Client.OnIq
         If Not _signedIn OrElse Not IsFileOffer(iq) Then Return
         Dim ft As New BELREDOR.File.FileTransfer()
         ft.Init(iq, Nothing, AddressOf HandToPlugins, Nothing, Nothing, Nothing, Nothing)
-        If ft.SilentMode OrElse ft.OfflineFile Then Return
+        If ft.SilentMode OrElse ft.OfflineFile AndAlso Not BELREDOR.File.ModCommon.IS_DONOT_FILE_AUTO_DOWNLOAD Then Return
         Dim from = If(GetUser(CLng(Val(iq.From.User)))?.DisplayName, iq.From.User)
         OnUiThread(Sub()
                        If MessageBox.Show(MainForm, String.Format("{0} sends you {1} ({2}).", from, ft.MinFileName, ft.GetFileSize()), "File",

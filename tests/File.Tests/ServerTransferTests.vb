@@ -7,18 +7,18 @@ Imports BELREDOR.Packet
 Imports Xunit
 
 ''' <summary>
-''' Files between users of one company through the server program (ServerProcess). Each user is the client program's host
-''' (030) in an AppDomain of its own (018 keeps its connection in shared fields) with its own data folder; the offer the
-''' host shows is answered as its user does: OK takes it, Cancel declines it.
+''' Users of one company signed in to the server program (ServerProcess). Each user is the client program's host (030) in an
+''' AppDomain of its own (018 keeps its connection in shared fields) with its own data folder; the offer the host shows is
+''' answered as its user does: OK takes it, Cancel declines it.
 ''' </summary>
-Public Class ServerTransferTests
-    Implements IClassFixture(Of ServerProcess), IDisposable
+Public MustInherit Class ServerFileUsers
+    Implements IDisposable
 
     Private ReadOnly _domains As New List(Of AppDomain)
-    Private ReadOnly _users As New List(Of HostUser)
+    Protected ReadOnly _users As New List(Of HostUser)
     Private ReadOnly _dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "servertransfer-" & Guid.NewGuid().ToString("N"))
 
-    Public Sub New(server As ServerProcess)
+    Protected Sub New(server As ServerProcess)
         ServerProcess.CompanyUsersApart(server.Folder, "alice", "bob", "carol")
         ' The company keeps its files on the server (a file log path: the sign-in details' IsSaveFile), so a file for a
         ' signed-out user is kept there.
@@ -38,7 +38,7 @@ Public Class ServerTransferTests
         IO.Directory.Delete(_dir, True)
     End Sub
 
-    Private Function SignIn(name As String) As HostUser
+    Protected Function SignIn(name As String) As HostUser
         Dim setup = AppDomain.CurrentDomain.SetupInformation
         setup.ApplicationBase = IO.Path.GetDirectoryName(GetType(HostUser).Assembly.Location)
         setup.ConfigurationFile = GetType(HostUser).Assembly.Location & ".config"
@@ -50,17 +50,27 @@ Public Class ServerTransferTests
         Return u
     End Function
 
-    Private Function Folder(name As String) As String
+    Protected Function Folder(name As String) As String
         Return IO.Path.Combine(_dir, name)
     End Function
 
-    Private Function NewFile(name As String, size As Integer) As String
+    Protected Function NewFile(name As String, size As Integer) As String
         Dim data(size - 1) As Byte
         Call New Random(size).NextBytes(data)
         Dim path = IO.Path.Combine(_dir, name)
         IO.File.WriteAllBytes(path, data)
         Return path
     End Function
+End Class
+
+''' <summary>Files between users of one company through the server program.</summary>
+Public Class ServerTransferTests
+    Inherits ServerFileUsers
+    Implements IClassFixture(Of ServerProcess)
+
+    Public Sub New(server As ServerProcess)
+        MyBase.New(server)
+    End Sub
 
     ''' <summary>Where the user's client keeps a file it received (018: Received Files\yyyyMM under its data folder).</summary>
     Private Function Received(name As String, file As String) As String
@@ -135,6 +145,75 @@ Public Class ServerTransferTests
         ' The server offers the kept file at sign-in and the client takes it unasked; its row is written once it has come.
         Assert.Equal({"R handover.bin file received"}, LogRows("carol", 1))
         Assert.Equal(IO.File.ReadAllBytes(f), IO.File.ReadAllBytes(Received("carol", f)))
+    End Sub
+End Class
+
+''' <summary>The server program with 029's "Chat Log &amp; File Storage in Local" unticked and "Do not file auto-download"
+''' ticked for its first company, stored before anyone signs in (so no client-settings cache holds others).</summary>
+Public Class FileSwitchesServer
+    Inherits ServerProcess
+
+    Public Sub New()
+        Using c As New SQLiteConnection("Data Source=" & IO.Path.Combine(Folder, "DraleZa.db3"))
+            c.Open()
+            Using cmd = c.CreateCommand()
+                cmd.CommandText = "INSERT INTO om_client_settings (company_id, log_and_file_storage_in_local, donot_file_auto_download) VALUES (1, 0, 1)"
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+    End Sub
+End Class
+
+''' <summary>Files through the server program with 029's file switches of FileSwitchesServer.</summary>
+Public Class FileSwitchesTests
+    Inherits ServerFileUsers
+    Implements IClassFixture(Of FileSwitchesServer)
+
+    Public Sub New(server As FileSwitchesServer)
+        MyBase.New(server)
+    End Sub
+
+    ''' <summary>The paths of the copies of file, whole, under the user's data folder, once one is there or seconds have passed.</summary>
+    Private Function Arrived(name As String, file As String, seconds As Integer) As String()
+        Dim until = Now.AddSeconds(seconds)
+        Do
+            Dim found = IO.Directory.GetFiles(Folder(name), IO.Path.GetFileName(file), IO.SearchOption.AllDirectories).
+                Where(Function(p) New IO.FileInfo(p).Length = New IO.FileInfo(file).Length).ToArray()
+            If found.Length > 0 OrElse Now > until Then Return found
+            Thread.Sleep(200)
+        Loop
+    End Function
+
+    <Fact>
+    Public Sub AFileKeptForASignedOutUserIsOfferedAtHisSignIn_OKTakesItAndCancelNone()
+        Dim carol = SignIn("carol"), carolJid = carol.Jid()
+        Dim alice = SignIn("alice")
+        For Each accept In {True, False}
+            carol.SignOff()
+            _users.Remove(carol)
+            Dim f = NewFile(If(accept, "taken.bin", "declined.bin"), 20000)
+            alice.SendFile(carolJid, f)
+            Assert.Equal("cancelled False timeout False failed False", alice.WaitSent(30))
+            carol = SignIn("carol")
+            Assert.EndsWith(" sends you " & IO.Path.GetFileName(f), carol.Answer(accept).Split({" ("}, StringSplitOptions.None)(0))
+            If accept Then
+                Assert.Equal(IO.File.ReadAllBytes(f), IO.File.ReadAllBytes(Arrived("carol", f, 20).Single()))
+            Else
+                Assert.Empty(Arrived("carol", f, 5))
+            End If
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub AFileTakenWhileLocalStorageIsOffGoesTo018sTempFolder()
+        Dim alice = SignIn("alice"), bob = SignIn("bob")
+        Dim f = NewFile("temp.bin", 20000)
+        alice.SendFile(bob.Jid(), f)
+        bob.Answer(True)
+        Assert.Equal("cancelled False timeout False failed False", alice.WaitSent(30))
+        Dim temp = IO.Path.Combine(Folder("bob"), "BELREDOR", "Temp", "Received Files", "temp.bin")
+        Assert.Equal({temp}, Arrived("bob", f, 20))
+        Assert.Equal(IO.File.ReadAllBytes(f), IO.File.ReadAllBytes(temp))
     End Sub
 End Class
 
