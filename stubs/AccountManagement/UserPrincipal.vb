@@ -40,8 +40,13 @@ Namespace System.DirectoryServices.AccountManagement
         End Function
 
         Private Shared Function Find(context As PrincipalContext, filter As String, op As String) As UserPrincipal
-            Dim found = New DirectorySearcher(context.Root, String.Format("(&(objectClass=person)({0}{1}))", op, filter)).FindOne()
-            Return If(found Is Nothing, Nothing, New UserPrincipal(found.GetDirectoryEntry()))
+            Dim search As New DirectorySearcher(context.Root, String.Format("(&(objectClass=person)({0}{1}))", op, filter))
+            Try
+                Dim found = search.FindOne()
+                Return If(found Is Nothing, Nothing, New UserPrincipal(found.GetDirectoryEntry()))
+            Finally
+                PrincipalContext.KeepOpen(search)
+            End Try
         End Function
 
         ''' <summary>From the entry's userAccountControl (bit 2: disabled); Nothing where the entry has none.</summary>
