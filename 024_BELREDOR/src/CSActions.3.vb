@@ -244,6 +244,10 @@ Partial Public Class CSActions
                 End If
             End If
 
+            ' The connection that asked is the user's while its answer is on its way (a dropped attempt's notice then
+            ' leaves his seat: CSActions.ProcessData).
+            Dim waiting = UnauthUserCollection.GetUser(dest)
+            If waiting IsNot Nothing Then waiting.User_Id = oUser.UserID
             If oUser.CompanyID > 0 Then
                 If Not CompanyCollection.Add(oUser.CompanyID, oUser.UserID) Then
                     Func.AppendFile(String.Format("User Limit Exceeded ({0})", oUser.CompanyID))

@@ -90,7 +90,11 @@ Partial Public Class CSActions
                     Case PresenceType.subscribe 'user add frnd
                         If pre.To Is Nothing Then
                             ' The application role's notice that a sign-in's connection went before its answer
-                            ' (CSConnection.LoginSuccessUser): the user's session is freed as at a sign-out.
+                            ' (CSConnection.LoginSuccessUser): the user's session is freed as at a sign-out, unless he has a
+                            ' connection on the application role by now (signed in again, or a sign-in let in by
+                            ' Login_Process whose answer is on its way), which keeps his seat.
+                            Dim signedIn = CType(LSUserCollection.GetUser(pre.From.Bare), MultiUser)
+                            If (signedIn IsNot Nothing AndAlso signedIn.GetConnectionCount > 0) OrElse UnauthUserCollection.CheckUserIDExists(UserID(pre.From)) Then Exit Sub
                             pre.Type = PresenceType.unavailable
                             UserLogout(user, pre)
                         Else

@@ -136,6 +136,11 @@ Public Class UnauthUserCollection
         Return _users.ContainsKey(sessionID)
     End Function
 
+    ''' <summary>True when a connection waiting for its answer was let in for the user (CSActions.Login_Process).</summary>
+    Public Shared Function CheckUserIDExists(ByVal userID As Long) As Boolean
+        Return _users.Copy.Any(Function(u) u.User_Id = userID)
+    End Function
+
     Public Shared Function GetUser(ByVal sessionID As String) As User
         If sessionID IsNot Nothing AndAlso _users.ContainsKey(sessionID) Then Return _users.Item(sessionID)
         Return Nothing

@@ -85,6 +85,41 @@ Public Class DirectorySignInTests
         End Using
     End Sub
 
+    ''' <summary>A sign-in closed before its answer and tried again at once keeps the seat of the user, who is signed in:
+    ''' the dropped attempt's notice frees no seat while he has a connection on the application role (also one let in
+    ''' whose answer is on its way), so a fourth user is still refused.</summary>
+    <Fact>
+    Public Sub ASignInClosedBeforeItsAnswerAndTriedAgainAtOnceKeepsItsSeat()
+        Using server As New ServerProcess()
+            ' dan's first sign-in makes him from the directory; he signs out.
+            ServerRunTests.SignIn("dan", "dan-secret").Close()
+            Dim clients = {"ann", "ben"}.Select(Function(n) ServerRunTests.SignIn(n, n & "-secret")).ToList()
+            ' The close at several moments: the notice reaches the contact role before, during or after the retry's sign-in.
+            For Each delay In {15, 30, 45, 60}
+                Dim dan As BELREDOR.Client.XMPPClient = Nothing
+                Dim first As New BELREDOR.Client.XMPPClient With {.ServerIPs = "127.0.0.1:14120", .Username = "dan", .Password = "dan-secret"}
+                AddHandler first.OnSaslStart, Sub(s, e) Threading.Tasks.Task.Delay(delay).ContinueWith(
+                    Sub(t)
+                        first.CloseConnection()
+                        dan = ServerRunTests.SignIn("dan", "dan-secret")
+                    End Sub)
+                first.Connect()
+                Dim until = Date.Now.AddSeconds(20)
+                While dan Is Nothing AndAlso Date.Now < until
+                    Threading.Thread.Sleep(100)
+                End While
+                Assert.NotNull(dan)
+                Threading.Thread.Sleep(1000)
+                Dim cat As BELREDOR.Client.XMPPClient = Nothing
+                Record.Exception(Sub() cat = ServerRunTests.SignIn("cat", "cat-secret"))
+                Assert.True(cat Is Nothing, "a fourth user signed in after dan's sign-in closed " & delay & " ms after its auth was tried again")
+                dan.Close()
+                Threading.Thread.Sleep(1000)
+            Next
+            clients.ForEach(Sub(c) c.Close())
+        End Using
+    End Sub
+
     ''' <summary>Sign-in times wait in Temp/LastLoggedIn.dat for the delayed-write timer; a restart stores them.</summary>
     <Fact>
     Public Sub AfterARestartEachUsersLastSignInIsStored()
