@@ -48,7 +48,9 @@ Partial Public Class DriveFilesList
     Private Sub OnThreadIQReceived(iq As IQ)
         Try
             If Not Created Then Return
-            BeginInvoke(New MethodInvoker(Sub() OnIQReceived(iq)))
+            ' A download's offer comes before 018 accepts it (FileTransfer.Init): taken at once, its worker joins the
+            ' transfer before a short file can have ended it.
+            If iq.HasAttribute("downloadfile") Then Invoke(New MethodInvoker(Sub() OnIQReceived(iq))) Else BeginInvoke(New MethodInvoker(Sub() OnIQReceived(iq)))
         Catch ex As Exception
             Func.LogData(ex)
         End Try
