@@ -481,12 +481,13 @@ Public Class NotesActions
     End Sub
 
     ''' <summary>
-    ''' Drops all per-server state, then sends one step 1 request per remote server. Each request
-    ''' carries only the local changes for that server.
+    ''' Sends one step 1 request per remote server, each replacing only its own server's state, so
+    ''' the answer to a request still in flight finds it. Each request carries only the local
+    ''' changes for that server.
     ''' </summary>
     Public Shared Sub RequestSharedNotesStep1(pluginID As String, dbPath As String)
         Try
-            ClearSharedNotesValues()
+            InitSharedNotesValues()
             Dim OMDB As New OMRepository(dbPath)
             Dim rSharedNotesList As List(Of Notes) = OMDB.GetMaxRevisionOfSharedNotesByRemoteServerID()
             Dim modifiedSharedNotes As List(Of Notes) = OMDB.GetSharedNotesChangesFromLocalDB()
