@@ -50,7 +50,8 @@ Partial Public Class DriveFilesList
             If Not Created Then Return
             ' A download's offer comes before 018 accepts it (FileTransfer.Init): taken at once, its worker joins the
             ' transfer before a short file can have ended it.
-            If iq.HasAttribute("downloadfile") Then Invoke(New MethodInvoker(Sub() OnIQReceived(iq))) Else BeginInvoke(New MethodInvoker(Sub() OnIQReceived(iq)))
+            Dim received As New MethodInvoker(Sub() OnIQReceived(iq))
+            If iq.HasAttribute("downloadfile") Then Invoke(received) Else BeginInvoke(received)
         Catch ex As Exception
             Func.LogData(ex)
         End Try
