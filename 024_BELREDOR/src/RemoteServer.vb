@@ -36,9 +36,10 @@ Public Class RemoteServer
     Protected Overrides Sub OnStreamEnd(ByVal sender As OMConnection, ByVal e As Node)
     End Sub
 
+    ''' <summary>A link's elements are handled one after another, in the order they came (a partner's user lists).</summary>
     Protected Overrides Sub OnStreamElement(ByVal sender As OMConnection, ByVal e As Node)
         Try
-            ThreadPool.QueueUserWorkItem(Sub(a) ProcessData(CType(a, Node)), e)
+            ProcessData(e)
         Catch ex As Exception
         End Try
     End Sub

@@ -122,6 +122,31 @@ Public Class InterlinkServerTests
         End Using
     End Sub
 
+    ''' <summary>B's shared users come to A over B's link several times at once (as at a link's sign-in, when B also answers
+    ''' A's details request): A keeps one account per user.</summary>
+    <Fact>
+    Public Sub APartnersUserListComingTwiceAtOnce_MakesOneAccountPerUser()
+        Using a As New ServerProcess(Sub(folder)
+                                         ServerA(folder)
+                                         OnStore(folder, Sub() Call New RSServer().AddServer(0, "127.0.0.1:14131", "Branch B", "key-b", True, False))
+                                     End Sub)
+            OpenForm().Close()
+            RActions.ConnectRemoteServer(New RSServerArgs With {.RemoteServerID = 1, .ServerIP = "127.0.0.1:14120", .IdentificationName = "Branch A", .AccessKey = "key-a"})
+            Dim link = RemoteServerConnectionCollection.GetRemoteServerConnection(1).ServerUser
+            WaitFor(Function() link.ExClient.MyJid IsNot Nothing, "the link's bind")
+            Dim list = String.Join(";", Enumerable.Range(1, 10).Select(Function(i) $"{i}|u{i}|u{i}|k"))
+            For Each body In {list, list, list, list, list & ";99|dan|dan|k"}
+                Dim m As New BELREDOR.Packet.protocol.client.Message With {.Type = BELREDOR.Packet.protocol.client.MessageType.custom, .Id = "key-b", .Body = body}
+                m.SetAttribute("cmd", 258) : m.SetAttribute("rscmd", CInt(BELREDOR.Plugin.RemoteServerCmd.SyncLocalUsers)) : m.SetAttribute("pluginid", PLUGIN_ID)
+                link.Send(m)
+            Next
+            Dim partner = StoredServer(a.Folder).RemoteServerID
+            WaitFor(Function() Db(a.Folder).GetUserListByRemoteServerID(partner).Any(Function(u) u.RemoteUserID = 99), "the last list")
+            Assert.Equal(11, Db(a.Folder).GetUserListByRemoteServerID(partner).Length)
+            RemoteServerConnectionCollection.DeleteRemoteServer(1)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ServerAAddsServerB_AndLinksToItFromItsStoredListAfterARestart()
         ' B is added in A's plug-in settings while B is not running: A's link fails and the store says why.
