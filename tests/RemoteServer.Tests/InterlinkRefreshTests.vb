@@ -38,6 +38,8 @@ Partial Public Class InterlinkServerTests
             ' The link (the server was not listening yet when its plug-in started) is made again as the host's reconnect asks.
             Command(ann, 17, partner, CStr(partner), "key-a")
             WaitFor(Function() StoredServer(a.Folder).IsNew, "the link")
+            ' Its answer to the link's own details request (a second list, after IsNew) is let come before the share.
+            Threading.Thread.Sleep(2000)
             OnStore(a.Folder, Sub() Call New RSUser().AddUsers(partner, New List(Of RSUserArgs) From {New RSUserArgs With {.OMUserID = annID, .AccessKey = "share-ann", .IsActive = True}}))
             Threading.Thread.Sleep(2000)
             Assert.False(Db(a.Folder).GetUserListByRemoteServerID(partner).Any())
