@@ -319,8 +319,7 @@ Public Class RSChatModule
                             Dim rsid As Long
                             Long.TryParse(e.GetAttribute("rsid"), rsid)
                             ' A missing or non-numeric rsid becomes 0.
-                            U = RemoteServerConnectionCollection.GetUser(rsid, UserID(msg.From))
-                            If Not IsNothing(U) Then SActions.SendFile(U, String.Empty, msg)
+                            LocalUser.SendFile(rsid, UserID(msg.From), msg)
                     End Select
                 Case GetType(protocol.client.IQ), GetType(advanced.SIIq), GetType(BELREDOR.Packet.protocol.iq.VcardIq)
                     Dim rsid As Long

@@ -45,11 +45,40 @@ Public Class LocalUser
     ''' all sessions, as the plug-in users are, so a session signed in again reaches them before they write.</summary>
     Public Shared ReadOnly PartnerJids As New Concurrent.ConcurrentDictionary(Of String, String)
 
+    ''' <summary>Files for a partner user's account (PluginUserFile) handed on while the user's session there is still signing
+    ''' in (at her sign-in, or as the partner restarts), by "server id_user id": they go once a session has signed in to its end.</summary>
+    Private Shared ReadOnly WaitingFiles As New Dictionary(Of String, List(Of protocol.client.Message))
+    Private _signedIn As Boolean
+
     Public Sub Attach(client As XMPPClient)
         ExClient = client
         AddHandler client.OnMessage, Sub(s, m) Deliver(m)
         AddHandler client.OnPresence, Sub(s, p) Deliver(p)
         AddHandler client.OnIq, Sub(s, iq) Deliver(iq)
+        AddHandler client.OnLogin, Sub(s)
+                                       Dim files As List(Of protocol.client.Message) = Nothing
+                                       SyncLock WaitingFiles
+                                           _signedIn = True
+                                           If WaitingFiles.TryGetValue($"{ServerID}_{ServerUserID}", files) Then WaitingFiles.Remove($"{ServerID}_{ServerUserID}")
+                                       End SyncLock
+                                       If files IsNot Nothing Then files.ForEach(Sub(m) SActions.SendFile(Me, String.Empty, m))
+                                   End Sub
+    End Sub
+
+    ''' <summary>The file goes from the user's session on the partner now, or once it has signed in to its end (its address
+    ''' and stream host known).</summary>
+    Public Shared Sub SendFile(serverID As Long, serverUserID As Long, msg As protocol.client.Message)
+        Dim U As LocalUser
+        SyncLock WaitingFiles
+            U = RemoteServerConnectionCollection.GetUser(serverID, serverUserID)
+            If U Is Nothing Then Return
+            If Not U._signedIn OrElse Not U.isConnected Then
+                If Not WaitingFiles.ContainsKey($"{serverID}_{serverUserID}") Then WaitingFiles($"{serverID}_{serverUserID}") = New List(Of protocol.client.Message)
+                WaitingFiles($"{serverID}_{serverUserID}").Add(msg)
+                Return
+            End If
+        End SyncLock
+        SActions.SendFile(U, String.Empty, msg)
     End Sub
 
     ''' <summary>The partner's user writes from his account here (of this link: its login name is his id there); one the partner

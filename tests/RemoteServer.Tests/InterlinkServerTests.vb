@@ -449,6 +449,15 @@ Public Class InterlinkServerTests
         PartnersAddedWhileSignedIn(Sub(ann, bobOnA, bob, bobGot, annOnB) SendFileAcross(ann, bobOnA, bob, bobGot, annOnB))
     End Sub
 
+    ''' <summary>ann signs in again and offers bob the file at once, while her session on B is still signing in: it reaches him.</summary>
+    <Fact>
+    Public Sub AFileRightAfterTheSendersSignIn_ReachesThePartnersUser()
+        PartnersAddedWhileSignedIn(Sub(ann, bobOnA, bob, bobGot, annOnB)
+                                       ann.Close()
+                                       SendFileAcross(SignIn("127.0.0.1:14120", "ann"), bobOnA, bob, bobGot, annOnB)
+                                   End Sub)
+    End Sub
+
     Private Shared Function LinksTo(port As Integer) As Integer
         Return Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections().Count(Function(c) c.RemoteEndPoint.Port = port AndAlso c.State = Net.NetworkInformation.TcpState.Established)
     End Function
