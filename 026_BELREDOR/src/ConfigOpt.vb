@@ -156,8 +156,8 @@ Public Class ConfigOpt
 
 
     ''' <summary>
-    ''' Rereads the path last given to Initialize or Store; the lock only serializes concurrent
-    ''' reloads.
+    ''' Rereads the path last given to Initialize or Store; options are read and set under the same
+    ''' lock, so none is read half-loaded.
     ''' </summary>
     Public Shared Sub Reload()
         SyncLock _lock
@@ -199,17 +199,20 @@ Public Class ConfigOpt
     Public Shared Function GetOption(ByVal Name As String, Optional ByVal DefaultValue As String = "") As String
         Dim DV As Data.DataView
         ' Any failure, including a call before Initialize, falls back to DefaultValue.
+        ' The one shared DefaultView is filtered and then read: one caller at a time.
         Try
-            DV = DSoptions.Tables("ConfigValues").DefaultView
-            ' Filter comparison follows the table's CaseSensitive setting, false by default, so
-            ' names match case-insensitively.
-            DV.RowFilter = "Name='" & Name & "'"
-            If DV.Count > 0 Then
-                ' Index 1 is the Value column.
-                Return DV(0)(1)
-            Else
-                Return DefaultValue
-            End If
+            SyncLock _lock
+                DV = DSoptions.Tables("ConfigValues").DefaultView
+                ' Filter comparison follows the table's CaseSensitive setting, false by default, so
+                ' names match case-insensitively.
+                DV.RowFilter = "Name='" & Name & "'"
+                If DV.Count > 0 Then
+                    ' Index 1 is the Value column.
+                    Return DV(0)(1)
+                Else
+                    Return DefaultValue
+                End If
+            End SyncLock
         Catch ex As Exception
 
         End Try
@@ -218,19 +221,21 @@ Public Class ConfigOpt
     End Function
 
     Public Shared Sub SetOption(ByVal Name As String, ByVal Value As String)
-        Dim DV As Data.DataView = DSoptions.Tables("ConfigValues").DefaultView
-        DV.RowFilter = "Name='" & Name & "'"
-        ' An existing name is overwritten in place, so repeated names in the file leave the last
-        ' value read.
-        If DV.Count > 0 Then
-            DV(0)(1) = Value
+        SyncLock _lock
+            Dim DV As Data.DataView = DSoptions.Tables("ConfigValues").DefaultView
+            DV.RowFilter = "Name='" & Name & "'"
+            ' An existing name is overwritten in place, so repeated names in the file leave the last
+            ' value read.
+            If DV.Count > 0 Then
+                DV(0)(1) = Value
 
-        Else
-            Dim DR As Data.DataRow = DSoptions.Tables("ConfigValues").NewRow
-            DR("Name") = Name
-            DR("Value") = Value
-            DSoptions.Tables("ConfigValues").Rows.Add(DR)
-        End If
+            Else
+                Dim DR As Data.DataRow = DSoptions.Tables("ConfigValues").NewRow
+                DR("Name") = Name
+                DR("Value") = Value
+                DSoptions.Tables("ConfigValues").Rows.Add(DR)
+            End If
+        End SyncLock
     End Sub
 
     Public Shared Sub WriteRows()

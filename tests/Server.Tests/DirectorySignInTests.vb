@@ -120,6 +120,45 @@ Public Class DirectorySignInTests
         End Using
     End Sub
 
+    ''' <summary>New directory users signing in at the same moment on a fresh server all get in, each made once, with
+    ''' one row for each department.</summary>
+    <Fact>
+    Public Sub NewDirectoryUsersSigningInAtOnceAreEachMadeOnce()
+        Using server As New ServerProcess()
+            Dim names = {"ann", "ben", "cat"}
+            Dim clients = names.Select(Function(n) Threading.Tasks.Task.Run(Function() ServerRunTests.SignIn(n, n & "-secret"))).ToList().Select(Function(t) t.Result).ToList()
+            Assert.Equal(3, Db(server).GetUserIDsByName(names).Length)
+            Assert.Equal(2, Db(server).GetGroupIDs(Db(server).GetFirstCompanyID(), {"sales", "support"}).Length)
+            clients.ForEach(Sub(c) c.Close())
+        End Using
+    End Sub
+
+    ''' <summary>A new directory user's sign-in closed 1, 3 or 5 ms after its auth and tried again at once gets him in,
+    ''' made once.</summary>
+    <Fact>
+    Public Sub ANewUsersSignInClosedAndTriedAgainAtOnceMakesHimOnce()
+        Using server As New ServerProcess()
+            For Each delay In {1, 3, 5}
+                Dim n = {"ann", "ben", "cat"}(delay \ 2)
+                Dim again As BELREDOR.Client.XMPPClient = Nothing
+                Dim first As New BELREDOR.Client.XMPPClient With {.ServerIPs = "127.0.0.1:14120", .Username = n, .Password = n & "-secret"}
+                AddHandler first.OnSaslStart, Sub(s, e) Threading.Tasks.Task.Delay(delay).ContinueWith(
+                    Sub(t)
+                        first.CloseConnection()
+                        again = ServerRunTests.SignIn(n, n & "-secret")
+                    End Sub)
+                first.Connect()
+                Dim until = Date.Now.AddSeconds(70)
+                While again Is Nothing AndAlso Date.Now < until
+                    Threading.Thread.Sleep(100)
+                End While
+                Assert.NotNull(again)
+                Assert.Single(Db(server).GetUserIDsByName({n}))
+                again.Close()
+            Next
+        End Using
+    End Sub
+
     ''' <summary>Sign-in times wait in Temp/LastLoggedIn.dat for the delayed-write timer; a restart stores them.</summary>
     <Fact>
     Public Sub AfterARestartEachUsersLastSignInIsStored()

@@ -336,11 +336,11 @@ Partial Public Class LSDb
                 .created_date = user.CreatedDate, .is_activedirectoryuser = user.IsActiveDirectoryUser,
                 .ad_domain_name = user.ADDomainName, .user_key = user.UserKey, .updated_date = Now}
             db.AddToom_user_master(u)
-            db.SaveChanges()
+            ' The user and his company row are saved together: no sign-in finds him without a company.
             If user.CompanyID.HasValue Then
-                db.om_company_user.Add(New Model.om_company_user With {.company_id = user.CompanyID.Value, .user_id = u.user_id})
-                db.SaveChanges()
+                db.om_company_user.Add(New Model.om_company_user With {.company_id = user.CompanyID.Value, .User = u})
             End If
+            db.SaveChanges()
             user.UserID = u.user_id
             Return u.user_id
         End Using

@@ -9,6 +9,8 @@ Partial Public Class LSDb
 
 #Region "Sign-in"
 
+    Private Shared ReadOnly NewUserLock As New Object()
+
     ''' <summary>
     ''' True when the stored password is the password's hash (SaltMd5AddSecret, or Md5AddSecret as
     ''' the initializer stores the default admin's).
@@ -35,15 +37,21 @@ Partial Public Class LSDb
             row = Get_OM_USER_MASTER(loginName)
             If row Is Nothing Then
                 ' An unknown user signs in through Active Directory: made in the company and
-                ' department sent, else from the directory's entry.
-                Dim adValid As Boolean
-                If Not String.IsNullOrEmpty(company) AndAlso Not String.IsNullOrEmpty(department) Then
-                    adValid = ValidateActiveDirectory(loginName, password, False, False, False, False, isSSO) AndAlso CreateCompanyAndUser(loginName, company, department, email)
-                Else
-                    adValid = ValidateActiveDirectory(loginName, password, True, False, False, False, isSSO)
-                End If
-                If Not adValid Then Return Nothing
-                Return GetValidateUser(loginName, password, serverKey, hostIP4, hostIP, isUpdate, String.Empty, String.Empty, email, isSaveToDB, ipID, isSaveOnline, True, GetUserID(loginName), deviceID, isOldAccessKeyValidation, isSSO)
+                ' department sent, else from the directory's entry; one at a time, so a sign-in
+                ' that waited finds him (and his department) made and signs in as a known user.
+                SyncLock NewUserLock
+                    row = Get_OM_USER_MASTER(loginName)
+                    If row Is Nothing Then
+                        Dim adValid As Boolean
+                        If Not String.IsNullOrEmpty(company) AndAlso Not String.IsNullOrEmpty(department) Then
+                            adValid = ValidateActiveDirectory(loginName, password, False, False, False, False, isSSO) AndAlso CreateCompanyAndUser(loginName, company, department, email)
+                        Else
+                            adValid = ValidateActiveDirectory(loginName, password, True, False, False, False, isSSO)
+                        End If
+                        If Not adValid Then Return Nothing
+                        Return GetValidateUser(loginName, password, serverKey, hostIP4, hostIP, isUpdate, String.Empty, String.Empty, email, isSaveToDB, ipID, isSaveOnline, True, GetUserID(loginName), deviceID, isOldAccessKeyValidation, isSSO)
+                    End If
+                End SyncLock
             End If
             Dim valid = PasswordMatches(row.password, password)
             If Not valid AndAlso Not String.IsNullOrEmpty(deviceID) AndAlso Not String.IsNullOrEmpty(password) Then
