@@ -40,8 +40,10 @@ Partial Public Class CSActions
             Dim curUser As User = Nothing
             Dim favoriteUsers As List(Of User) = Nothing
             gLS.GetUserAndFavoriteUsers(_userID, curUser, favoriteUsers)
-            ' A client that takes the user list as a file (usersasfile) is given every active user of its company.
-            If arg.IQ.HasAttribute("usersasfile") AndAlso curUser IsNot Nothing Then favoriteUsers = gLS.GetUserListWithPhoto(curUser.CompanyID).Where(Function(u) u.UserID <> _userID AndAlso If(u.Active, True)).ToList()
+            ' A client that takes the user list as a file (usersasfile) is given every active user of its company; a partner
+            ' server's account only where the user is shared with that partner.
+            If arg.IQ.HasAttribute("usersasfile") AndAlso curUser IsNot Nothing Then favoriteUsers = gLS.GetUserListWithPhoto(curUser.CompanyID).Where(Function(u) u.UserID <> _userID AndAlso If(u.Active, True) AndAlso
+                (If(u.RemoteServerID, 0) = 0 OrElse PluginAction.GetSyncUsers(RSActions.GetRSPluginID(), u.RemoteServerID.Value).Contains(_userID))).ToList()
 
             Dim sid As String = arg.IQ.GetAttribute("sid")
 

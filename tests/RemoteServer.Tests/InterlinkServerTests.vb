@@ -418,6 +418,19 @@ Public Class InterlinkServerTests
                                    End Sub)
     End Sub
 
+    ''' <summary>cat, whom A does not share with B, signs in: her user list (the roster and its statuses, cmd 46) holds ann
+    ''' but not bob's account.</summary>
+    <Fact>
+    Public Sub AUserNotSharedWithThePartner_DoesNotListItsUsers()
+        PartnersAddedWhileSignedIn(Sub(ann, bobOnA, bob, bobGot, annOnB)
+                                       Dim catGot As New Concurrent.ConcurrentQueue(Of BELREDOR.Packet.protocol.XElement)
+                                       Dim cat = SignIn("127.0.0.1:14120", "cat", catGot)
+                                       Dim list = Got(catGot, Function(e) TypeOf e Is BELREDOR.Packet.protocol.client.IQ AndAlso e.ToString().Contains("jid=""" & ann.MyJid.Bare & "/"), "cat's user list").ToString()
+                                       Assert.DoesNotContain(bobOnA & "/", list & Got(catGot, Function(e) e.GetAttribute("cmd") = "46", "cat's statuses").ToString())
+                                       cat.Close()
+                                   End Sub)
+    End Sub
+
     ''' <summary>ann's client offers a file to bob's account on A (the user her list shows): bob gets the same bytes from B.</summary>
     <Fact>
     Public Sub AFileToAPartnerUsersAccount_ReachesHim()
