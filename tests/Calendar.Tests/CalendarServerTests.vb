@@ -118,6 +118,19 @@ Public Class CalendarServerTests
             Until(Function() ReminderActions.OMDB.GetMaxRevision(), Function(r) r >= 0)
         End Sub
 
+        ''' <summary>A one-off reminder for a follower (remind users), saved as the event window saves it, once the server has it.</summary>
+        Public Sub SaveSharedReminder(title As String, time As Date, follower As Long)
+            ReminderActions.AddReminder("", 0, title, time.ToString(ModRemind.DATE_CONVERTOR.GetCultureInfo()), CStr(follower), "", "1", "0", "")
+            Until(Function() ReminderActions.OMDB.GetMaxRevisionOfSharedNotes(), Function(r) r >= 0)
+        End Sub
+
+        ''' <summary>The due window's reminders (time and title of each), once one is there.</summary>
+        Public Function DueWindow(seconds As Integer) As String()
+            Return Until(Function() If(ModRemind.REMINDER_NOTIFICATION?.Controls.Find("pnlMain", False).Single().Controls.OfType(Of ReminderItem)().
+                                        Select(Function(i) String.Join(" ", i.Controls.OfType(Of Windows.Forms.Label)().Select(Function(l) l.Text))).ToArray(), {}),
+                         Function(v) v.Length > 0, seconds)
+        End Function
+
         ''' <summary>A new user's first notes request (ReminderModule's, cmd 133); the reminders the notes file brings, once there.</summary>
         Public Function RemindersFromNotesFile() As String()
             ReminderActions.RequestNotesAsFile()
@@ -134,9 +147,9 @@ Public Class CalendarServerTests
             Return cal IsNot Nothing AndAlso cal.IsActive
         End Function
 
-        ''' <summary>f's value once done says it is there (within 60 s: a notice from another user is synced 30 s later).</summary>
-        Private Shared Function Until(Of T)(f As Func(Of T), done As Func(Of T, Boolean)) As T
-            Dim limit = Date.Now.AddSeconds(60)
+        ''' <summary>f's value once done says it is there (within the seconds given, 60 by default: a notice from another user is synced 30 s later).</summary>
+        Private Shared Function Until(Of T)(f As Func(Of T), done As Func(Of T, Boolean), Optional seconds As Integer = 60) As T
+            Dim limit = Date.Now.AddSeconds(seconds)
             Do
                 Dim v = f()
                 If done(v) OrElse Date.Now > limit Then Return v
@@ -247,11 +260,22 @@ Public Class CalendarServerTests
                  Dim d As AppDomain = Nothing, id As Long
                  Dim other = Client("ann", d, id, "ann-new")
                  Try
-                     Assert.Equal({"Dentist"}, other.RemindersFromNotesFile())
+                     Assert.Contains("Dentist", other.RemindersFromNotesFile())
                  Finally
                      other.SignOff()
                      AppDomain.Unload(d)
                  End Try
+             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub OneOffReminderForAFollowerFallsDueWhileItsOwnerIsAway()
+        Both(Sub(ann, annID, ben, benID)
+                 ' The first whole minute at least 20 s ahead: the server's timer matches the minute.
+                 Dim due = Today.AddMinutes(Math.Ceiling(Now.AddSeconds(20).TimeOfDay.TotalMinutes))
+                 ann.SaveSharedReminder("Team lunch", due, benID)
+                 ann.SignOff()
+                 Assert.Equal({due.ToString("g") & " ann"}, ben.DueWindow(150))
              End Sub)
     End Sub
 

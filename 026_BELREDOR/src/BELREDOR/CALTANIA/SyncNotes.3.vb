@@ -40,7 +40,6 @@ Partial Friend Class SyncNotes
         Try
             Dim MaxDate = DateAdd(DateInterval.Minute, -1, DateAdd(DateInterval.Day, 1, dt.Date))
             Using db As New JalriVia(_connectionString)
-                Dim CurDate = Now.ToUniversalTime()
                 ' The database filters on type, deletion flag and either created on or after dt or
                 ' Arg1 = "1". ToArray runs that query, so the later ConvertToTempDate filter runs
                 ' in memory, since Entity Framework cannot translate that method to SQL.
@@ -59,13 +58,14 @@ Partial Friend Class SyncNotes
                                                                   .Description = n.description,
                                                                   .MsgFormat = n.msg_format,
                                                                   .CreatedDate = n.created_date,
+                                                                  .TempDate = ConvertToTempDate(n.created_date, dt),
                                                                   .Type = n.type,
                                                                   .Arg1 = n.arg1,
                                                                   .Arg2 = n.arg2,
                                                                   .ModuleType = n.module_type,
                                                                   .ModuleID = n.module_id}).
                              ToList().
-                             Where(Function(n) ConvertToTempDate(n.CreatedDate, dt) <= CurDate OrElse n.Arg1 = "1").
+                             Where(Function(n) n.TempDate <= MaxDate OrElse n.Arg1 = "1").
                              OrderBy(Function(n) n.TempDate).
                              ToList()
             End Using

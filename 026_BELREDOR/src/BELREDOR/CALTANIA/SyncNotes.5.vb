@@ -17,8 +17,8 @@ Partial Friend Class SyncNotes
 
                 Dim notesList = (From n In objEntity.om_notes
                                  Where n.type = type And n.is_deleted = False And
-                                       (n.created_date >= dt And n.created_date <= deletedDate) And
-                                       n.arg1 = "1")
+                                       ((n.created_date >= dt And n.created_date <= deletedDate) Or
+                                       n.arg1 = "1"))
 
                 Return AssingNotes(notesList, False, Nothing)
             End Using
