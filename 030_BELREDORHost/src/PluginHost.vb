@@ -301,6 +301,14 @@ Public Class PluginHost
                 SetStatus(New Jid(f(0)).User, StatusOf(f(1)))
             Next
             RaiseEvent UsersChanged()
+        ElseIf msg IsNot Nothing AndAlso msg.GetAttribute("cmd") = CInt(ValvaTec.Commands.CAD.RequestChatRoom).ToString() AndAlso Not msg.HasAttribute("rsid") Then
+            ' The rooms (SendChatroomRequest) follow the lines the server kept for this user: the lines that came before
+            ' those are shown now, in their order, under their senders' names.
+            OnUiThread(Sub()
+                           Dim early = _beforeKept
+                           _beforeKept = Nothing
+                           early?.ForEach(AddressOf ShowReceived)
+                       End Sub)
         ElseIf msg IsNot Nothing AndAlso msg.GetAttribute("cmd") = "254" AndAlso Not msg.HasAttribute("rsid") Then
             ' (One marked rsid is a partner server's change notice: it does not change this server's list.)
             OnChangeNotice(msg.GetAttribute("process"), msg.GetAttribute("key"), If(msg.Body, ""))
@@ -344,12 +352,6 @@ Public Class PluginHost
             If item.Subscription <> protocol.iq.SubscriptionType.remove Then PutUser(item.Jid, item.Name, item.GetGroups().FirstOrDefault())
         Next
         RaiseEvent UsersChanged()
-        ' The lines that came before it, in their order, under their senders' names.
-        OnUiThread(Sub()
-                       Dim early = _beforeRoster
-                       _beforeRoster = Nothing
-                       early?.ForEach(AddressOf ShowReceived)
-                   End Sub)
     End Sub
 
     ''' <summary>Adds the user of the address (its user part is the user id or key) to the list, or replaces him there.</summary>

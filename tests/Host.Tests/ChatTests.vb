@@ -108,13 +108,14 @@ Public Class ChatTests
     End Sub
 
     ''' <summary>A line sent as its receiver signs in (his session bound, her list still showing him offline) shows once
-    ''' in his window, which bears her name, as does the line.</summary>
+    ''' in his window, which bears her name, as does the line, after the one the server kept for him before.</summary>
     <Fact>
     Public Sub ALineSentAsTheReceiverSignsInShowsOnceUnderTheSendersName()
         Dim ann = SignIn("ann")
         Assert.True(WaitFor(Function() ann.GetUserList().Any(Function(u) u.DisplayName = "ben")), "ben is not listed")
         Dim benKey = ann.GetUserList().Single(Function(u) u.DisplayName = "ben").Key
         Dim annChat = ann.ChatWindow(benKey)
+        ann.SendChat(annChat, "before you sign in")
         Dim ben As New PluginHost With {.MainForm = New Form}
         Dim handle = ben.MainForm.Handle
         Dim shownOffline As Boolean
@@ -129,7 +130,7 @@ Public Class ChatTests
         ' His roster's answer, and the offline lines it hands over, come within these seconds.
         WaitFor(Function() False, 4000)
         Assert.Equal("ann", Chat(ann.CurrentUser.Key)?.Text)
-        Assert.Equal({"ann: as you sign in"}, Chat(ann.CurrentUser.Key).Lines)
+        Assert.Equal({"ann: before you sign in", "ann: as you sign in"}, Chat(ann.CurrentUser.Key).Lines)
     End Sub
 
     ''' <summary>A plug-in's group chat (OpenGroupchatForm): the server puts the users in the room (cmd 1009), whose
