@@ -60,14 +60,14 @@ Partial Public Class PluginHost
         SendElement(m)
     End Sub
 
-    ''' <summary>From the bind on, as the server sends from then on; a line before the kept ones waits for them.</summary>
+    ''' <summary>From the bind on, as the server sends from then on; a line before the rooms (cmd 44) waits for them.</summary>
     Private Sub Client_OnChatMessage(sender As Object, m As Message) Handles Client.OnMessage
         If Client.Binded AndAlso m.From IsNot Nothing Then OnUiThread(Sub() ShowReceived(m))
     End Sub
 
-    ''' <summary>The lines that came before the kept ones (those the server kept for this user, which it hands over after the
-    ''' user list, each with the session's sid, and then the rooms, cmd 44): shown after them (Nothing from then on).</summary>
-    Private _beforeKept As New List(Of Message)
+    ''' <summary>The lines that came before the rooms (cmd 44), which the server sends after the user list and the lines it
+    ''' kept for this user (each with the session's sid): shown when they come, the kept ones first (Nothing from then on).</summary>
+    Private _beforeRooms As New List(Of Message)
 
     ''' <summary>What the chat windows show of a received message.</summary>
     Private Sub ShowReceived(m As Message)
@@ -82,7 +82,7 @@ Partial Public Class PluginHost
             ' The room hands the sender its own message back.
             If m.From.Resource <> CurrentUser.DisplayName Then GroupChatWindow(m.From.Bare, Nothing).AddLine(m.From.Resource, m.Body)
         ElseIf m.Type = MessageType.chat OrElse m.GetAttribute("mt") = CInt(MESSAGE_TYPE.MT_OFFLINE).ToString() Then
-            If _beforeKept IsNot Nothing AndAlso Not m.HasAttribute("sid") Then _beforeKept.Add(m) : Return
+            If _beforeRooms IsNot Nothing Then _beforeRooms.Add(m) : Return
             Dim frm = ChatWindow(m.From.User)
             frm.AddLine(frm.Text, m.Body)
         End If

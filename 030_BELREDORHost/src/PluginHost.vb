@@ -302,12 +302,12 @@ Public Class PluginHost
             Next
             RaiseEvent UsersChanged()
         ElseIf msg IsNot Nothing AndAlso msg.GetAttribute("cmd") = CInt(ValvaTec.Commands.CAD.RequestChatRoom).ToString() AndAlso Not msg.HasAttribute("rsid") Then
-            ' The rooms (SendChatroomRequest) follow the lines the server kept for this user: the lines that came before
-            ' those are shown now, in their order, under their senders' names.
+            ' The rooms (SendChatroomRequest) follow the user list and the lines the server kept for this user: the lines
+            ' that came before are shown now under their senders' names, the kept ones (with the session's sid) first.
             OnUiThread(Sub()
-                           Dim early = _beforeKept
-                           _beforeKept = Nothing
-                           early?.ForEach(AddressOf ShowReceived)
+                           Dim early = _beforeRooms
+                           _beforeRooms = Nothing
+                           early?.OrderBy(Function(x) Not x.HasAttribute("sid")).ToList().ForEach(AddressOf ShowReceived)
                        End Sub)
         ElseIf msg IsNot Nothing AndAlso msg.GetAttribute("cmd") = "254" AndAlso Not msg.HasAttribute("rsid") Then
             ' (One marked rsid is a partner server's change notice: it does not change this server's list.)
