@@ -19,6 +19,8 @@ Imports OM.IOSPushNotification
 
 Public Class ASActions
     Private Shared ReadOnly _lock As New Object
+    ''' <summary>A line of the offline kind is handed or kept, and a user's kept lines asked for, one at a time.</summary>
+    Friend Shared ReadOnly OfflineLock As New Object
 
     Public Shared Sub ProcessAnonymousData(ByVal uConnection As BELREDOR.OMSockets.OMConnection, ByVal b() As Byte)
         Try
@@ -1026,13 +1028,16 @@ Public Class ASActions
                 msg.SetAttribute("cid", CUser.C_Id)
             End If
             ' A user whose session is bound takes it now, as the log role hands a kept one over; it is kept only for a
-            ' user without one, whose roster request (which follows his bind) hands it over.
-            Dim tu = TryCast(LSUserCollection.GetUser(msg.To.Bare.ToString), MultiUser)
-            If tu IsNot Nothing AndAlso tu.UserConnections.Copy.Any(Function(uc) uc.ValidConnection) Then
-                tu.Send(XmppPack(MESSAGE_TYPE.DB_Process_Offline, msg))
-                Return
-            End If
-            SendToLS(MESSAGE_TYPE.DB_Process_Offline, msg)
+            ' user without one, whose roster request (which follows his bind) hands it over; the two go one at a time, so a
+            ' line kept as he signs in is kept before his request asks for it.
+            SyncLock OfflineLock
+                Dim tu = TryCast(LSUserCollection.GetUser(msg.To.Bare.ToString), MultiUser)
+                If tu IsNot Nothing AndAlso tu.UserConnections.Copy.Any(Function(uc) uc.ValidConnection) Then
+                    tu.Send(XmppPack(MESSAGE_TYPE.DB_Process_Offline, msg))
+                    Return
+                End If
+                SendToLS(MESSAGE_TYPE.DB_Process_Offline, msg)
+            End SyncLock
 
         Catch ex As Exception
             Func.AppendFile("*** Error in Process_OfflineMessage: " & ex.Message)

@@ -695,7 +695,9 @@ Public Class CSConnection
             ' This must run before cid is removed, because RequestOfflineMessage copies cid from
             ' m.
             If Not m.HasAttribute("noofflinefile") Then
-                RequestOfflineMessage(m)
+                SyncLock ASActions.OfflineLock
+                    RequestOfflineMessage(m)
+                End SyncLock
                 ' And the files the server keeps for the user (SSActions.AcceptOfflineFile).
                 SSActions.SendOfflineFiles(m.[To])
 
