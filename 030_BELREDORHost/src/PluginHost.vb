@@ -266,12 +266,18 @@ Public Class PluginHost
         Next
     End Sub
 
-    Private Sub OnUiThread(a As Action)
-        If MainForm IsNot Nothing AndAlso MainForm.IsHandleCreated Then MainForm.BeginInvoke(a) Else a()
+    Private Sub OnUiThread(a As Action, Optional wait As Boolean = False)
+        If MainForm Is Nothing OrElse Not MainForm.IsHandleCreated Then
+            a()
+        ElseIf wait Then
+            MainForm.Invoke(a)
+        Else
+            MainForm.BeginInvoke(a)
+        End If
     End Sub
 
-    ''' <summary>Hands an element received after sign-in to each plug-in's module.</summary>
-    Public Sub HandToPlugins(e As Element)
+    ''' <summary>Hands an element received after sign-in to each plug-in's module; with wait, before it returns.</summary>
+    Public Sub HandToPlugins(e As Element, Optional wait As Boolean = False)
         OnUiThread(Sub()
                        For Each p In Plugins
                            Try
@@ -280,7 +286,7 @@ Public Class PluginHost
                                Plugin.DebugLog.Write(p.Name, ex)
                            End Try
                        Next
-                   End Sub)
+                   End Sub, wait)
     End Sub
 
     ''' <summary>Messages and IQs (but the roster and file offers) go to the plug-ins; taken before 017 handles them, so the
@@ -320,7 +326,8 @@ Public Class PluginHost
     Private Sub Client_OnIq(sender As Object, iq As protocol.client.IQ) Handles Client.OnIq
         If Not _signedIn OrElse Not IsFileOffer(iq) Then Return
         Dim ft As New BELREDOR.File.FileTransfer()
-        ft.Init(iq, Nothing, AddressOf HandToPlugins, Nothing, Nothing, Nothing, Nothing)
+        ' A plug-in's download is handed on before 018 accepts it (Init): the plug-in takes it before a short file has ended.
+        ft.Init(iq, Nothing, Sub(offer) HandToPlugins(offer, True), Nothing, Nothing, Nothing, Nothing)
         If ft.SilentMode OrElse ft.OfflineFile AndAlso Not BELREDOR.File.ModCommon.IS_DONOT_FILE_AUTO_DOWNLOAD Then Return
         Dim from = If(GetUser(CLng(Val(iq.From.User)))?.DisplayName, iq.From.User)
         OnUiThread(Sub()

@@ -262,17 +262,27 @@ Public Class DriveServerTests
     End Sub
 
     <Fact>
+    Public Sub ADownloadKeepsItsLocalRowWhileTheProgramsWindowIsBusyAsItsOfferComes()
+        Assert.Equal("table.txt", LocalRowAfter("mnuDownload_Click", busy:=True))
+    End Sub
+
+    <Fact>
     Public Sub AFileOpenedFromTheListIsRecordedAlsoWhenNoProgramOpensIt()
         ' Process.Start throws here (no program opens .txt): the row is kept all the same, so the watcher sees an edit.
         Assert.Equal("table.txt", LocalRowAfter("mnuOpen_Click"))
     End Sub
 
     ''' <summary>The list's Open or Download on a stored file: the file's local row once it has arrived.</summary>
-    Private Function LocalRowAfter(menu As String) As String
+    Private Function LocalRowAfter(menu As String, Optional busy As Boolean = False) As String
         Dim key = StoredFile("table.txt", "v1")
         _host.ChangeDriveListTab()
         Dim list = CType(_host.GetListForm(), DriveFilesList)
         list.Show()
+        If busy Then
+            ' The list is the program's window, and a slow handler keeps it busy for 0.5 s as the file's offer comes.
+            _host.MainForm = list
+            AddHandler _host.Client.StreamElement, Sub(s, n) If TypeOf n Is PIQ AndAlso CType(n, PIQ).HasAttribute("drivefile") Then list.BeginInvoke(Sub() Threading.Thread.Sleep(500))
+        End If
         ' The row picked (the page's menu sets it; Mono's WebBrowser has no page); the download asks where to save a copy: a timer in its loop closes it.
         GetType(DriveFilesList).GetField("_filePath", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(list, String.Join("\", _me.Split("@"c)(0), key, "table.txt"))
         Dim timer As New Timer With {.Interval = 200}
