@@ -188,7 +188,7 @@ Partial Public Class frmMailDisplay
                 DBHelper.OMLOGDB.DeleteMail(_tablename, _msgid)
                 ' Walks rows from last to first so RemoveAt(i) cannot shift a row still to be
                 ' checked; it stops at the first row whose tag matches the message id.
-                For i As Integer = dgv.Rows.Count - 1 To 0 Step -1
+                For i As Integer = If(dgv?.Rows.Count, 0) - 1 To 0 Step -1
                     If _msgid.Equals(dgv(0, i).Tag) Then
                         With CType(dgv(0, i), MailTextAndImageCell)
                             ' Attachment files are removed from disk only for received mail; for
@@ -220,11 +220,12 @@ Partial Public Class frmMailDisplay
     Private Sub mnuDelete_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuDelete.Click
         Try
             ' The visible grid decides both the folder and the attachment path used for the
-            ' delete.
-            If _fMail.dgvMailSent.Visible Then
-                DeleteMail(_fMail.dgvMailSent, _mailSentPath)
+            ' delete. A window that popped up before the mail list was made takes the list shown, or none.
+            Dim fMail = If(_fMail, TryCast(_host.GetListForm(), frmMail))
+            If fMail?.dgvMailSent.Visible Then
+                DeleteMail(fMail.dgvMailSent, _mailSentPath)
             Else
-                DeleteMail(_fMail.dgvMailInbox, _mailInboxPath)
+                DeleteMail(fMail?.dgvMailInbox, _mailInboxPath)
             End If
         Catch ex As Exception
             Common.Func.LogData(ex)

@@ -166,12 +166,34 @@ Public Class MailTests
         Dim grid = CType(list.Controls.Find("dgvMailInbox", True).Single(), DataGridView)
         Assert.Equal(1, grid.RowCount)
 
+        DeleteAnsweringYes(shown)
+        Assert.Equal(0, grid.RowCount)
+        list.Close()
+    End Sub
+
+    ''' <summary>Delete in the mail's window, and Yes in the box it asks.</summary>
+    Private Shared Sub DeleteAnsweringYes(shown As frmMailDisplay)
         Dim yes As New Windows.Forms.Timer With {.Interval = 200, .Enabled = True}
         AddHandler yes.Tick, Sub() Application.OpenForms.OfType(Of Form)().FirstOrDefault(Function(f) f.Modal)?.Controls.OfType(Of Button)().First().PerformClick()
         shown.mnuDelete.PerformClick()
         yes.Dispose()
-        Assert.Equal(0, grid.RowCount)
-        list.Close()
+    End Sub
+
+    ''' <summary>With Popup New Mail Window on and no mail list made yet, bob's mail opens in its window: Delete there (Yes)
+    ''' removes the mail.</summary>
+    <Fact>
+    Public Sub AMailDeletedInTheWindowThatPoppedUpBeforeTheMailListIsRemoved()
+        ISMAILPOPUP = True
+        Try
+            SendMail()
+            Assert.True(Pump(Function() Application.OpenForms.OfType(Of frmMailDisplay)().Any()), "no window popped up")
+            Dim shown = Application.OpenForms.OfType(Of frmMailDisplay)().Single()
+            DeleteAnsweringYes(shown)
+            Assert.Null(BELREDOR.File.DBHelper.OMLOGDB.GetMail(BELREDOR.File.DBHelper.GetTableName(New Date(2026, 12, 1)), "M1"))
+            Assert.True(shown.IsDisposed, "the window stayed open")
+        Finally
+            ISMAILPOPUP = False
+        End Try
     End Sub
 
     ''' <summary>ann opens a compose window, goes to Notes and back, shows Sent and sends: the mail is a row of the Sent view
