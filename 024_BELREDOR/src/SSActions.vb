@@ -109,8 +109,8 @@ Public Class SSActions
             Threading.ThreadPool.QueueUserWorkItem(Sub()
                                                        Try
                                                            c.Send(IOFile.ReadAllBytes(filePath))
-                                                           ' A file kept for a signed-out user is handed over once.
-                                                           If filePath.StartsWith(gOFFLINEPATH) Then IOFile.Delete(filePath)
+                                                           ' A file kept for a signed-out user is handed over once: it and its description are deleted.
+                                                           If filePath.StartsWith(gOFFLINEPATH) Then DeleteOfflineFile(filePath)
                                                        Catch ex As Exception
                                                            Global.BELREDOR.ValvaTec.Func.AppendFile("SS-SendServerFile", ex)
                                                        End Try
@@ -128,7 +128,8 @@ Public Class SSActions
     ''' Elements an application server sends: a drive file's download request is answered with the server's offer of
     ''' the file, a drive file's offer with the server's accept, an offer to a signed-out user with serverfirst with the server's
     ''' accept (AcceptOfflineFile), as is an offer to a partner server's user (his plug-in user or his account); another file offer, its accept, the sender's stream hosts, the stream host used and a
-    ''' decline go on to the other side; the accept of the server's own offer brings the server's relay to the receiver.
+    ''' decline go on to the other side; the accept of the server's own offer brings the server's relay to the receiver, and
+    ''' a decline of a file kept for the user deletes it.
     ''' </summary>
     Public Shared Sub ProcessData(user As XUser, e As Element)
         Try
@@ -136,7 +137,7 @@ Public Class SSActions
                 DriveFileActions.SendDriveFile(CType(e, client.Message))
                 Return
             End If
-            Dim iq As client.IQ = TryCast(e, client.IQ)
+            Dim iq As client.IQ = TryCast(e, client.IQ), stored As String = Nothing
             If iq Is Nothing OrElse iq.To Is Nothing Then Return
             Dim si As SI = iq.SelectSingleElement(Of SI)()
             If si IsNot Nothing AndAlso iq.Type = client.IqType.set AndAlso iq.HasAttribute("drivefile") Then
@@ -158,6 +159,9 @@ Public Class SSActions
                 used.Query.Sid = CType(iq.Query, ByteStream).Sid
                 used.Query.StreamHostUsed = New StreamHostUsed(New Jid(ServiceDiscoItems.Streamer))
                 SendToUser(iq.From, used)
+            ElseIf iq.Type = client.IqType.error AndAlso iq.HasAttribute("offline") AndAlso TakeServerFile(iq.GetAttribute("filekey"), stored) Then
+                ' The decline (018 RejectFile) of a file kept for the user (SendOfflineFiles): it goes no further.
+                DeleteOfflineFile(stored)
             Else
                 SendToUser(iq.To, iq)
             End If
@@ -190,6 +194,19 @@ Public Class SSActions
             Return _serverOffers.Remove(sid)
         End SyncLock
     End Function
+
+    ''' <summary>The file of the server's offer by its hash (filekey), taken out of those to send.</summary>
+    Private Shared Function TakeServerFile(hash As String, ByRef stored As String) As Boolean
+        SyncLock _lock
+            Return hash IsNot Nothing AndAlso _serverFiles.TryGetValue(hash, stored) AndAlso _serverFiles.Remove(hash)
+        End SyncLock
+    End Function
+
+    ''' <summary>A kept file and its description (File\Info\&lt;sid&gt;@D@&lt;name without extension&gt;.txt) are deleted.</summary>
+    Private Shared Sub DeleteOfflineFile(stored As String)
+        IOFile.Delete(stored)
+        IOFile.Delete(Path.Combine(Path.GetDirectoryName(stored), "Info", Path.GetFileNameWithoutExtension(stored) & ".txt"))
+    End Sub
 
     Private Shared Function IsOfflineUpload(sid As String) As Boolean
         SyncLock _lock
@@ -287,7 +304,8 @@ Public Class SSActions
 
     ''' <summary>
     ''' At a user's sign-in each file kept for it is offered as an offline file (which the client takes at
-    ''' once) from its sender; the server's relay sends it and drops it.
+    ''' once) from its sender; the server's relay sends it and drops it with its description, which stays until then, so a
+    ''' file not answered is offered again at the next sign-in.
     ''' </summary>
     Public Shared Sub SendOfflineFiles(toJid As Jid)
         Try
@@ -295,9 +313,8 @@ Public Class SSActions
             If Not Directory.Exists(infoDir) Then Return
             For Each infoPath In Directory.GetFiles(infoDir, "*.txt")
                 Dim info = GetOfflineFileInfo(infoPath)
-                IOFile.Delete(infoPath)
                 Dim stored = If(info Is Nothing, "", Path.Combine(Path.GetDirectoryName(infoDir), info.SIID & "@D@" & info.Filename))
-                If Not IOFile.Exists(stored) Then Continue For
+                If Not IOFile.Exists(stored) Then IOFile.Delete(infoPath) : Continue For
                 Dim siIQ = GetSiIq(New OfflineFileSIInfo With {.FromJid = CreateJID(info.FromKey, info.FromResource), .ToJid = toJid, .Filename = info.Filename,
                     .FileLength = New FileInfo(stored).Length, .OfflineEvent = True, .MessageID = info.MessageID, .CustomFolder = info.CustomFolder, .CreatedTime = info.CreatedTime, .OrginalHash = info.OrginalHash}, "")
                 If Not String.IsNullOrEmpty(info.FileDescription) Then siIQ.SetAttribute("fdescription", info.FileDescription)
