@@ -169,8 +169,11 @@ Public Class FileSwitchesTests
     Inherits ServerFileUsers
     Implements IClassFixture(Of FileSwitchesServer)
 
+    Private ReadOnly _server As FileSwitchesServer
+
     Public Sub New(server As FileSwitchesServer)
         MyBase.New(server)
+        _server = server
     End Sub
 
     ''' <summary>The paths of the copies of file, whole, under the user's data folder, once one is there or seconds have passed.</summary>
@@ -202,6 +205,30 @@ Public Class FileSwitchesTests
                 Assert.Empty(Arrived("carol", f, 5))
             End If
         Next
+    End Sub
+
+    <Fact>
+    Public Sub AKeptFileNotAnsweredIsOfferedAgainAtTheNextSignIn_AndADeclineDeletesItFromTheServer()
+        Dim carol = SignIn("carol"), carolJid = carol.Jid()
+        carol.SignOff()
+        _users.Remove(carol)
+        Dim alice = SignIn("alice"), f = NewFile("unanswered.bin", 20000)
+        alice.SendFile(carolJid, f)
+        Assert.Equal("cancelled False timeout False failed False", alice.WaitSent(30))
+        ' Her program ends while the box is open (its sign-out sends the stream's end, then waits for the box that holds its
+        ' connection here); at her next sign-in the file is offered again and she declines it. The first box is closed last.
+        Dim first = SignIn("carol"), offered = first.Answer(False, keepOpen:=True)
+        _users.Remove(first)
+        Dim ending = Tasks.Task.Run(AddressOf first.SignOff)
+        Dim offers = {offered, SignIn("carol").Answer(False), first.Answer(False)}
+        ending.Wait(10000)
+        Assert.All(offers, Sub(o) Assert.EndsWith(" sends you unanswered.bin", o.Split({" ("}, StringSplitOptions.None)(0)))
+        Dim kept = IO.Path.Combine(_server.Folder, "OfflineMessages", "1", New Jid(carolJid).User, "File")
+        For i = 1 To 25
+            If IO.Directory.GetFiles(kept, "*", IO.SearchOption.AllDirectories).Length = 0 Then Exit For
+            Thread.Sleep(200)
+        Next
+        Assert.Empty(IO.Directory.GetFiles(kept, "*", IO.SearchOption.AllDirectories))
     End Sub
 
     <Fact>
@@ -254,15 +281,15 @@ Public Class HostUser
         Return String.Format("cancelled {0} timeout {1} failed {2}", _sent.Cancelled, _sent.TimeOut, _sent.Failed)
     End Function
 
-    ''' <summary>Waits for the offer the host shows, answers it (OK or Cancel) and gives its text.</summary>
-    Public Function Answer(accept As Boolean) As String
+    ''' <summary>Waits for the offer the host shows, answers it (OK or Cancel) or with keepOpen leaves it open, and gives its text.</summary>
+    Public Function Answer(accept As Boolean, Optional keepOpen As Boolean = False) As String
         Dim until = Now.AddSeconds(20)
         Do
             For Each f As Form In Application.OpenForms.Cast(Of Form)().ToArray()
                 If Not f.GetType().Name.Contains("MessageBox") Then Continue For
                 Dim text = f.GetType().GetFields(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).
                     Where(Function(x) x.FieldType Is GetType(String)).Select(Function(x) CStr(x.GetValue(f))).FirstOrDefault(Function(s) s IsNot Nothing AndAlso s.Contains("sends you"))
-                f.BeginInvoke(Sub() f.DialogResult = If(accept, DialogResult.OK, DialogResult.Cancel))
+                If Not keepOpen Then f.BeginInvoke(Sub() f.DialogResult = If(accept, DialogResult.OK, DialogResult.Cancel))
                 Return text
             Next
             Thread.Sleep(100)
