@@ -96,18 +96,7 @@ Public Class DirectorySignInTests
             Dim clients = {"ann", "ben"}.Select(Function(n) ServerRunTests.SignIn(n, n & "-secret")).ToList()
             ' The close at several moments: the notice reaches the contact role before, during or after the retry's sign-in.
             For Each delay In {15, 30, 45, 60}
-                Dim dan As BELREDOR.Client.XMPPClient = Nothing
-                Dim first As New BELREDOR.Client.XMPPClient With {.ServerIPs = "127.0.0.1:14120", .Username = "dan", .Password = "dan-secret"}
-                AddHandler first.OnSaslStart, Sub(s, e) Threading.Tasks.Task.Delay(delay).ContinueWith(
-                    Sub(t)
-                        first.CloseConnection()
-                        dan = ServerRunTests.SignIn("dan", "dan-secret")
-                    End Sub)
-                first.Connect()
-                Dim until = Date.Now.AddSeconds(20)
-                While dan Is Nothing AndAlso Date.Now < until
-                    Threading.Thread.Sleep(100)
-                End While
+                Dim dan = SignInClosedAndTriedAgain("dan", delay, 20)
                 Assert.NotNull(dan)
                 Threading.Thread.Sleep(1000)
                 Dim cat As BELREDOR.Client.XMPPClient = Nothing
@@ -119,6 +108,24 @@ Public Class DirectorySignInTests
             clients.ForEach(Sub(c) c.Close())
         End Using
     End Sub
+
+    ''' <summary>The user's sign-in closed delay ms after its auth and tried again at once: the second sign-in, or Nothing
+    ''' where none came within the seconds given.</summary>
+    Private Shared Function SignInClosedAndTriedAgain(name As String, delay As Integer, seconds As Integer) As BELREDOR.Client.XMPPClient
+        Dim again As BELREDOR.Client.XMPPClient = Nothing
+        Dim first As New BELREDOR.Client.XMPPClient With {.ServerIPs = "127.0.0.1:14120", .Username = name, .Password = name & "-secret"}
+        AddHandler first.OnSaslStart, Sub(s, e) Threading.Tasks.Task.Delay(delay).ContinueWith(
+            Sub(t)
+                first.CloseConnection()
+                again = ServerRunTests.SignIn(name, name & "-secret")
+            End Sub)
+        first.Connect()
+        Dim until = Date.Now.AddSeconds(seconds)
+        While again Is Nothing AndAlso Date.Now < until
+            Threading.Thread.Sleep(100)
+        End While
+        Return again
+    End Function
 
     ''' <summary>New directory users signing in at the same moment on a fresh server all get in, each made once, with
     ''' one row for each department.</summary>
@@ -140,18 +147,7 @@ Public Class DirectorySignInTests
         Using server As New ServerProcess()
             For Each delay In {1, 3, 5}
                 Dim n = {"ann", "ben", "cat"}(delay \ 2)
-                Dim again As BELREDOR.Client.XMPPClient = Nothing
-                Dim first As New BELREDOR.Client.XMPPClient With {.ServerIPs = "127.0.0.1:14120", .Username = n, .Password = n & "-secret"}
-                AddHandler first.OnSaslStart, Sub(s, e) Threading.Tasks.Task.Delay(delay).ContinueWith(
-                    Sub(t)
-                        first.CloseConnection()
-                        again = ServerRunTests.SignIn(n, n & "-secret")
-                    End Sub)
-                first.Connect()
-                Dim until = Date.Now.AddSeconds(70)
-                While again Is Nothing AndAlso Date.Now < until
-                    Threading.Thread.Sleep(100)
-                End While
+                Dim again = SignInClosedAndTriedAgain(n, delay, 70)
                 Assert.NotNull(again)
                 Assert.Single(Db(server).GetUserIDsByName({n}))
                 again.Close()
