@@ -57,9 +57,10 @@ Public Class LocalUser
         AddHandler client.OnIq, Sub(s, iq) Deliver(iq)
         AddHandler client.OnLogin, Sub(s)
                                        Dim files As List(Of protocol.client.Message) = Nothing
+                                       Dim key = $"{ServerID}_{ServerUserID}"
                                        SyncLock WaitingFiles
                                            _signedIn = True
-                                           If WaitingFiles.TryGetValue($"{ServerID}_{ServerUserID}", files) Then WaitingFiles.Remove($"{ServerID}_{ServerUserID}")
+                                           If WaitingFiles.TryGetValue(key, files) Then WaitingFiles.Remove(key)
                                        End SyncLock
                                        If files IsNot Nothing Then files.ForEach(Sub(m) SActions.SendFile(Me, String.Empty, m))
                                    End Sub
@@ -73,8 +74,9 @@ Public Class LocalUser
             U = RemoteServerConnectionCollection.GetUser(serverID, serverUserID)
             If U Is Nothing Then Return
             If Not U._signedIn OrElse Not U.isConnected Then
-                If Not WaitingFiles.ContainsKey($"{serverID}_{serverUserID}") Then WaitingFiles($"{serverID}_{serverUserID}") = New List(Of protocol.client.Message)
-                WaitingFiles($"{serverID}_{serverUserID}").Add(msg)
+                Dim key = $"{serverID}_{serverUserID}"
+                If Not WaitingFiles.ContainsKey(key) Then WaitingFiles(key) = New List(Of protocol.client.Message)
+                WaitingFiles(key).Add(msg)
                 Return
             End If
         End SyncLock
