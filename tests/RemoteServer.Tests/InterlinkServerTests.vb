@@ -290,16 +290,19 @@ Public Class InterlinkServerTests
         offer.SI.Profile = "http://jabber.org/protocol/si/profile/file-transfer"
         offer.SetAttribute("hash", offer.SI.Id & "-hash")
         offer.SetAttribute("serverfirst", "1")
-        ' As her client, she sends her stream hosts and the file once the offer is accepted (the server's accept, which keeps it).
-        Dim accepted As New Threading.ManualResetEventSlim()
+        ' As her client, she sends her stream hosts once the offer is accepted (the server's accept, which keeps it), and the
+        ' file once the server names the stream host it uses (its relay).
+        Dim hosts As New BELREDOR.Packet.protocol.advanced.ByteStreamIq(BELREDOR.Packet.protocol.client.IqType.set) With {.To = offer.To}
+        hosts.Query.Sid = offer.SI.Id
+        Dim accepted As New Threading.ManualResetEventSlim(), hostUsed As New Threading.ManualResetEventSlim()
         AddHandler ann.OnIq, Sub(s, iq)
                                  If iq.Id = offer.Id AndAlso iq.Type = BELREDOR.Packet.protocol.client.IqType.result Then accepted.Set()
+                                 If iq.Id = hosts.Id AndAlso iq.Type = BELREDOR.Packet.protocol.client.IqType.result Then hostUsed.Set()
                              End Sub
         ann.Send(offer)
         Assert.True(accepted.Wait(60000), "the accept of ann's offer")
-        Dim hosts As New BELREDOR.Packet.protocol.advanced.ByteStreamIq(BELREDOR.Packet.protocol.client.IqType.set) With {.To = offer.To}
-        hosts.Query.Sid = offer.SI.Id
         ann.Send(hosts)
+        Assert.True(hostUsed.Wait(60000), "the stream host used for ann's file")
         Dim up As New BELREDOR.File.FileSocket
         AddHandler up.Connected, Sub(s) s.Send(data)
         up.Connect("127.0.0.1", 14124, offer.GetAttribute("hash"))
