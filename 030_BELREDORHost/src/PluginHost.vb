@@ -266,14 +266,27 @@ Public Class PluginHost
         Next
     End Sub
 
+    ''' <summary>What is handed to the window thread, run there in the order it came (Mono's BeginInvoke does not keep it).</summary>
+    Private ReadOnly _uiCalls As New Concurrent.ConcurrentQueue(Of Action)
+
     Private Sub OnUiThread(a As Action, Optional wait As Boolean = False)
         If MainForm Is Nothing OrElse Not MainForm.IsHandleCreated Then
             a()
-        ElseIf wait Then
-            MainForm.Invoke(a)
-        Else
-            MainForm.BeginInvoke(a)
+            Return
         End If
+        _uiCalls.Enqueue(a)
+        If wait Then
+            MainForm.Invoke(New Action(AddressOf RunUiCalls))
+        Else
+            MainForm.BeginInvoke(New Action(AddressOf RunUiCalls))
+        End If
+    End Sub
+
+    Private Sub RunUiCalls()
+        Dim a As Action = Nothing
+        While _uiCalls.TryDequeue(a)
+            a()
+        End While
     End Sub
 
     ''' <summary>Hands an element received after sign-in to each plug-in's module; with wait, before it returns.</summary>
