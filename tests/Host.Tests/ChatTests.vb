@@ -187,6 +187,8 @@ Public Class ChatTests
     <Fact>
     Public Sub ASnipFromTheChatIsOfferedToTheUserAsAnImage()
         Dim ben = SignIn("ben"), ann = SignIn("ann")
+        ' The editor saves into the folder that the program makes as it loads its plug-ins (AddPlugin); none are loaded here.
+        IO.Directory.CreateDirectory(IO.Path.Combine(PluginHost.AppDataPath, "Temp"))
         Dim annChat = ann.ChatWindow(ben.CurrentUser.Key)
         Using t As New Timer With {.Interval = 300}
             AddHandler t.Tick, Sub()
