@@ -89,6 +89,21 @@ Public Class ChatTests
         Assert.EndsWith(": hi ann", annChat.Lines(2))
     End Sub
 
+    ''' <summary>Lines that come while the receiver's window thread is busy show in the order sent.</summary>
+    <Fact>
+    Public Sub LinesThatComeWhileTheWindowThreadIsBusyShowInTheOrderSent()
+        Dim ann = SignIn("ann"), ben = SignIn("ben")
+        Assert.True(WaitFor(Function() ann.IsUserOnline(ben.CurrentUser.Key)), "no presence of ben")
+        Dim annChat = ann.ChatWindow(ben.CurrentUser.Key)
+        Dim sent = Enumerable.Range(1, 80).Select(Function(i) "line " & i).ToArray()
+        For Each line In sent
+            ann.SendChat(annChat, line)
+        Next
+        Threading.Thread.Sleep(3000)
+        Assert.True(WaitFor(Function() Chat(ann.CurrentUser.Key) IsNot Nothing AndAlso Chat(ann.CurrentUser.Key).Lines.Length = 80), "not all lines came")
+        Assert.Equal(sent, Chat(ann.CurrentUser.Key).Lines.Select(Function(l) l.Substring(l.IndexOf(": ") + 2)))
+    End Sub
+
     <Fact>
     Public Sub AMessageToASignedOutUserOpensHerWindowAtHerNextSignIn()
         Dim ann = SignIn("ann")
