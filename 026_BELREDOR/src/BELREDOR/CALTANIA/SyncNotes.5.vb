@@ -40,7 +40,7 @@ Partial Friend Class SyncNotes
                 Dim query = (From n In objEntity.om_notes
                              Where (n.user_id = userID Or
                                    list.Contains(n.note_id)) And
-                                   n.type = type And n.is_deleted = False And (n.created_date >= startDate And n.created_date <= endDate) And n.arg1 = "1")
+                                   n.type = type And n.is_deleted = False And ((n.created_date >= startDate And n.created_date <= endDate) Or n.arg1 = "1"))
 
                 Return AssingNotes(query, False, Nothing)
             End Using
