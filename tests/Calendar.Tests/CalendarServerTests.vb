@@ -147,6 +147,16 @@ Public Class CalendarServerTests
             Return cal IsNot Nothing AndAlso cal.IsActive
         End Function
 
+        ''' <summary>The calendar settings page's link (its reset, GetICalUrl) saved with all its events (SaveMySettings) as the
+        ''' page saves it; the link, once the server's answer has stored it here too.</summary>
+        Public Function SaveICalLink() As String
+            Dim page As New CalendarSettingsScriptHelper(New CalendarSetting)
+            Dim url = page.ResetUrl()
+            page.SaveMySettings(url, "TA||ME||RE||LE", "-1", "1", "persian")
+            Until(Function() New OTSettings().GetSettingValue(ModRemind.OTDB, "user_calendars"), Function(v) If(v, "").Contains(New Uri(url).AbsolutePath))
+            Return url
+        End Function
+
         ''' <summary>f's value once done says it is there (within the seconds given, 60 by default: a notice from another user is synced 30 s later).</summary>
         Private Shared Function Until(Of T)(f As Func(Of T), done As Func(Of T, Boolean), Optional seconds As Integer = 60) As T
             Dim limit = Date.Now.AddSeconds(seconds)
@@ -276,6 +286,18 @@ Public Class CalendarServerTests
                  ann.SaveSharedReminder("Team lunch", due, benID)
                  ann.SignOff()
                  Assert.Equal({due.ToString("g") & " ann"}, ben.DueWindow(150))
+             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub CalendarLinkAnswersTheOneOffReminderAndRefusesAnotherKey()
+        Both(Sub(ann, annID, ben, benID)
+                 ' Yesterday: within the link's months, and not due in another test.
+                 ann.SaveSyncedReminder("Pharmacy", Today.AddDays(-1).AddHours(14))
+                 Dim url = ann.SaveICalLink()
+                 Assert.Contains("SUMMARY:Pharmacy", New Net.WebClient().DownloadString(url))
+                 Dim otherKey = url.Replace(New Uri(url).Segments(4), Guid.NewGuid().ToString() & "/")
+                 Assert.Contains("Invalid key.", New Net.WebClient().DownloadString(otherKey))
              End Sub)
     End Sub
 
