@@ -265,6 +265,7 @@ Partial Public Class frmMailDisplay
         Try
             _currentUser = BELREDOR.User.UserServices.GetCurrentUser()
             _mailSentPath = MAIL_SENT_PATH
+            _mailInboxPath = MAIL_INBOX_PATH
             Dim forms = If(IsMail(), _host.MailCollection, _host.AnnouncementCollection)
             If Not forms.ContainsKey(Key) Then
                 forms.Add(Key, Me)

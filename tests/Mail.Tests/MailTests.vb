@@ -57,9 +57,9 @@ Public Class MailTests
         Return grid
     End Function
 
-    Private Sub SendMail()
+    Private Sub SendMail(Optional files As String = "")
         _server.Send("<message from=""9@srv/om"" to=""7@srv/om"" type=""chat"" id=""x1"" cmd=""8"" messageid=""M1"" mail="""" " &
-             "mdate=""" & UTCFormatDate(New Date(2026, 12, 1, 9, 30, 0)) & """ sub=""Budget"" toname=""ann;"" pry=""L"" ft=""Segoe UI|10"" files="""">" &
+             "mdate=""" & UTCFormatDate(New Date(2026, 12, 1, 9, 30, 0)) & """ sub=""Budget"" toname=""ann;"" pry=""L"" ft=""Segoe UI|10"" files=""" & files & """>" &
              "<body>Please check the budget.</body></message>")
     End Sub
 
@@ -177,6 +177,37 @@ Public Class MailTests
         AddHandler yes.Tick, Sub() Application.OpenForms.OfType(Of Form)().FirstOrDefault(Function(f) f.Modal)?.Controls.OfType(Of Button)().First().PerformClick()
         shown.mnuDelete.PerformClick()
         yes.Dispose()
+    End Sub
+
+    ''' <summary>bob's mail with plan.txt (received into MailInbox), opened from ann's list: the window's save link writes
+    ''' the file's bytes where she saves it, and Delete there (Yes) removes it from MailInbox.</summary>
+    <Fact>
+    Public Sub AReceivedMailsAttachmentSavesFromItsWindowAndDeleteThereRemovesItFromMailInbox()
+        Dim received = IO.Path.Combine(MAIL_INBOX_PATH, "plan.txt"), saved = IO.Path.Combine(_dir, "saved.txt")
+        IO.File.WriteAllText(received, "the plan")
+        _host.OpenListForm(Plugin.PluginListClassNames.MAIL)
+        Dim list = CType(_host.GetListForm(), frmMail)
+        list.Show()
+        Dim grid = CType(list.Controls.Find("dgvMailInbox", True).Single(), DataGridView)
+        SendMail("plan.txt;")
+        Assert.True(Pump(Function() grid.RowCount = 1), "the mail was not listed")
+        list.ClickMailToView(0, grid, False)
+        Dim shown = Application.OpenForms.OfType(Of frmMailDisplay)().Single()
+        ' The save dialog: the path typed in its file name box, then Save.
+        Dim answer As New Windows.Forms.Timer With {.Interval = 200, .Enabled = True}
+        AddHandler answer.Tick, Sub()
+                                    Dim dialog = Application.OpenForms.OfType(Of Form)().FirstOrDefault(Function(f) f.Modal)
+                                    If dialog Is Nothing Then Return
+                                    dialog.Controls.OfType(Of ComboBox)().Single(Function(c) c.Text = "plan.txt").Text = saved
+                                    dialog.Controls.OfType(Of Button)().Single(Function(b) b.Text = "Save").PerformClick()
+                                End Sub
+        ClickLabel(shown.lnkSaveAttach)
+        answer.Dispose()
+        Assert.Equal("the plan", IO.File.ReadAllText(saved))
+
+        DeleteAnsweringYes(shown)
+        Assert.False(IO.File.Exists(received), "the attachment stayed in MailInbox")
+        list.Close()
     End Sub
 
     ''' <summary>With Popup New Mail Window on and no mail list made yet, bob's mail opens in its window: Delete there (Yes)
