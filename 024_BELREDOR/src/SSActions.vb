@@ -296,8 +296,8 @@ Public Class SSActions
         For Each d In up.Dest.Split(";"c)
             Dim toJid = CreateJID(FormatUserKey(gASKEY, UserID(d.Split("|"c)(0))))
             IOFile.Copy(up.Stored, Path.Combine(Directory.CreateDirectory(Path.Combine(GetOfflineUserDirectory(toJid.User, gCOMPANYID), "File")).FullName, Path.GetFileName(up.Stored)), True)
-            SaveOfflineFileInfo(gCOMPANYID, toJid.User, up.Info)
-            If IsOnline(toJid) Then SendOfflineFiles(toJid)
+            Dim infoPath = SaveOfflineFileInfo(gCOMPANYID, toJid.User, up.Info)
+            If IsOnline(toJid) Then SendOfflineFiles(toJid, Path.GetFileName(infoPath))
         Next
         IOFile.Delete(up.Stored)
     End Sub
@@ -305,13 +305,13 @@ Public Class SSActions
     ''' <summary>
     ''' At a user's sign-in each file kept for it is offered as an offline file (which the client takes at
     ''' once) from its sender; the server's relay sends it and drops it with its description, which stays until then, so a
-    ''' file not answered is offered again at the next sign-in.
+    ''' file not answered is offered again at the next sign-in. A group file just kept is offered alone (infoName: its description).
     ''' </summary>
-    Public Shared Sub SendOfflineFiles(toJid As Jid)
+    Public Shared Sub SendOfflineFiles(toJid As Jid, Optional infoName As String = "*.txt")
         Try
             Dim infoDir = GetFileInfoPath(gCOMPANYID, toJid.User)
             If Not Directory.Exists(infoDir) Then Return
-            For Each infoPath In Directory.GetFiles(infoDir, "*.txt")
+            For Each infoPath In Directory.GetFiles(infoDir, infoName)
                 Dim info = GetOfflineFileInfo(infoPath)
                 Dim stored = If(info Is Nothing, "", Path.Combine(Path.GetDirectoryName(infoDir), info.SIID & "@D@" & info.Filename))
                 If Not IOFile.Exists(stored) Then IOFile.Delete(infoPath) : Continue For

@@ -231,6 +231,25 @@ Public Class FileSwitchesTests
         Assert.Empty(IO.Directory.GetFiles(kept, "*", IO.SearchOption.AllDirectories))
     End Sub
 
+    ''' <summary>Alice's mail with two files to bob, who is signed in: the server keeps both for him (and he is asked about
+    ''' each, none answered yet); each is offered to him once, the first not again when the second is kept.</summary>
+    <Fact>
+    Public Sub TheFilesOfAMailKeptForASignedInUserAreEachOfferedToHimOnce()
+        Dim alice = SignIn("alice"), bob = SignIn("bob")
+        Assert.True(alice.SendMailFiles(bob.Jid(), {NewFile("first.bin", 3000), NewFile("second.bin", 20000)}, 30), "the files did not go")
+        Dim info = IO.Path.Combine(_server.Folder, "OfflineMessages", "1", New Jid(bob.Jid()).User, "File", "Info")
+        Assert.True(SpinWait.SpinUntil(Function() IO.Directory.Exists(info) AndAlso IO.Directory.GetFiles(info).Length = 2, 20000), "the server did not keep both")
+        Dim offers As New List(Of String)
+        Do
+            Dim offer = bob.Answer(True)
+            If offer = "no offer shown" Then Exit Do
+            offers.Add(offer.Split({" sends you "}, StringSplitOptions.None)(1).Split({" ("}, StringSplitOptions.None)(0))
+            ' Until the box has closed.
+            Thread.Sleep(1000)
+        Loop
+        Assert.Equal({"first.bin", "second.bin"}, offers.OrderBy(Function(o) o))
+    End Sub
+
     <Fact>
     Public Sub AFileTakenWhileLocalStorageIsOffGoesTo018sTempFolder()
         Dim alice = SignIn("alice"), bob = SignIn("bob")
@@ -275,6 +294,20 @@ Public Class HostUser
         AddHandler _sent.FileCompleted, Sub(ft) _sentDone.Set()
         _sent.Init(New Jid(toJid), path, "", False)
     End Sub
+
+    ''' <summary>Sends files to a user as a mail's attachments, as 002's compose does: each to the sender's group-file address with
+    ''' the user in dest, for his MailInbox; True once all have gone within the seconds.</summary>
+    Public Function SendMailFiles(toJid As String, paths As String(), seconds As Integer) As Boolean
+        Dim gid As New Jid(String.Format("{0}_{1}@groupfile.com", _host.CurrentUser.JKey.Server, Now.ToString("HHmmss")))
+        Dim user = New Jid(toJid).User
+        Dim done = paths.Select(Function(p, i)
+                                    Dim sent As New ManualResetEvent(False), ft As New FileTransfer
+                                    AddHandler ft.FileCompleted, Sub(x) sent.Set()
+                                    ft.Init(gid, p, "MailInbox", True, "Mfiles", False, user, user & "|O", CShort(i + 1), postAppendToTrimFile:=CStr(i + 1))
+                                    Return sent
+                                End Function).ToArray()
+        Return done.All(Function(d) d.WaitOne(seconds * 1000))
+    End Function
 
     Public Function WaitSent(seconds As Integer) As String
         If Not _sentDone.WaitOne(seconds * 1000) Then Return "not ended in " & seconds & " s"
