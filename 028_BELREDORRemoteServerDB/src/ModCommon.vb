@@ -55,10 +55,10 @@ Public Module ModCommon
         Return Split(key, "/")(0)
     End Function
 
-    ''' <summary>A file name without the unique key prefix FileTransfer puts before "_".</summary>
+    ''' <summary>A file name without the key a kept file's stored name carries before "@D@" (&lt;sid&gt;@D@&lt;name&gt;, as TrimFileName keeps it).</summary>
     Public Function ExcludeFileKey(fileName As String) As String
-        Dim i As Integer = fileName.IndexOf("_"c)
-        Return If(i >= 0, fileName.Substring(i + 1), fileName)
+        Dim i As Integer = fileName.IndexOf("@D@")
+        Return If(i >= 0, fileName.Substring(i + 3), fileName)
     End Function
 
     Public Function HRSize(bytes As Long) As String

@@ -279,7 +279,7 @@ Public Class InterlinkServerTests
     ''' <summary>
     ''' ann offers a file to bob's user of A's plug-in as her client does when files are kept on the server (serverfirst): A
     ''' takes it on its relay (14124), A's plug-in offers it to bob from her account on B, and he takes it from B's relay
-    ''' with the same bytes.
+    ''' under its own name with the same bytes.
     ''' </summary>
     Private Shared Sub SendFileAcross(ann As BELREDOR.Client.XMPPClient, bobAtAnn As String, bob As BELREDOR.Client.XMPPClient, bobGot As Concurrent.ConcurrentQueue(Of BELREDOR.Packet.protocol.XElement), annAtBob As String)
         Dim data(20000) As Byte
@@ -308,6 +308,7 @@ Public Class InterlinkServerTests
         up.Connect("127.0.0.1", 14124, offer.GetAttribute("hash"))
         Dim atBob = Got(bobGot, Function(e) TypeOf e Is BELREDOR.Packet.protocol.client.IQ AndAlso e.ToString().Contains("across.bin"), "ann's file offered to bob")
         Assert.Equal(annAtBob, CType(atBob, BELREDOR.Packet.protocol.client.IQ).From.Bare)
+        Assert.Equal("across.bin", CType(atBob, BELREDOR.Packet.protocol.client.IQ).SelectSingleElement(Of BELREDOR.Packet.protocol.advanced.SI)().File.Name)
         ' bob takes it as his client does: his accept picks the bytestream method, he names the stream host he uses from
         ' her hosts and reads the file from B's relay with the offer's hash.
         Dim accept As New BELREDOR.Packet.protocol.advanced.SIIq(BELREDOR.Packet.protocol.client.IqType.result) With {.Id = atBob.Id, .To = atBob.From}
@@ -459,9 +460,10 @@ Public Class InterlinkServerTests
                                    End Sub)
     End Sub
 
-    ''' <summary>ann's client offers a file to bob's account on A (the user her list shows): bob gets the same bytes from B.</summary>
+    ''' <summary>ann's client offers a file to bob's account on A (the user her list shows): bob is offered it under its own name
+    ''' and gets the same bytes from B.</summary>
     <Fact>
-    Public Sub AFileToAPartnerUsersAccount_ReachesHim()
+    Public Sub AFileToAPartnerUsersAccount_ReachesHimUnderItsName()
         PartnersAddedWhileSignedIn(Sub(ann, bobOnA, bob, bobGot, annOnB) SendFileAcross(ann, bobOnA, bob, bobGot, annOnB))
     End Sub
 
