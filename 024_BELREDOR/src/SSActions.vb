@@ -305,7 +305,9 @@ Public Class SSActions
     ''' <summary>
     ''' At a user's sign-in each file kept for it is offered as an offline file (which the client takes at
     ''' once) from its sender; the server's relay sends it and drops it with its description, which stays until then, so a
-    ''' file not answered is offered again at the next sign-in.
+    ''' file not answered is offered again at the next sign-in. A partner server's user (his session here signs in with his
+    ''' sign-in there) gets it from the interlink plug-in instead (SendToPluginUser), which sends it from the sender's session
+    ''' on the partner: it is handed on, and its description dropped, while the sender is signed in.
     ''' </summary>
     Public Shared Sub SendOfflineFiles(toJid As Jid)
         Try
@@ -315,6 +317,7 @@ Public Class SSActions
                 Dim info = GetOfflineFileInfo(infoPath)
                 Dim stored = If(info Is Nothing, "", Path.Combine(Path.GetDirectoryName(infoDir), info.SIID & "@D@" & info.Filename))
                 If Not IOFile.Exists(stored) Then IOFile.Delete(infoPath) : Continue For
+                If LSUserCollection.GetOnlineUserIDs().Contains(UserID(info.FromKey)) AndAlso SendToPluginUser(New OfflineUpload With {.Info = info, .Stored = stored, .ToJid = toJid}) Then IOFile.Delete(infoPath) : Continue For
                 Dim siIQ = GetSiIq(New OfflineFileSIInfo With {.FromJid = CreateJID(info.FromKey, info.FromResource), .ToJid = toJid, .Filename = info.Filename,
                     .FileLength = New FileInfo(stored).Length, .OfflineEvent = True, .MessageID = info.MessageID, .CustomFolder = info.CustomFolder, .CreatedTime = info.CreatedTime, .OrginalHash = info.OrginalHash}, "")
                 If Not String.IsNullOrEmpty(info.FileDescription) Then siIQ.SetAttribute("fdescription", info.FileDescription)

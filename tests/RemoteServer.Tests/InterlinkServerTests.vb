@@ -282,6 +282,12 @@ Public Class InterlinkServerTests
     ''' under its own name with the same bytes.
     ''' </summary>
     Private Shared Sub SendFileAcross(ann As BELREDOR.Client.XMPPClient, bobAtAnn As String, bob As BELREDOR.Client.XMPPClient, bobGot As Concurrent.ConcurrentQueue(Of BELREDOR.Packet.protocol.XElement), annAtBob As String)
+        TakeFile(bob, bobGot, annAtBob, KeepFileOnA(ann, bobAtAnn))
+    End Sub
+
+    ''' <summary>ann's file (across.bin) to bobAtAnn, as her client sends it when files are kept on the server; its bytes, once A
+    ''' has them all (its relay closes the upload).</summary>
+    Private Shared Function KeepFileOnA(ann As BELREDOR.Client.XMPPClient, bobAtAnn As String) As Byte()
         Dim data(20000) As Byte
         Call New Random(7).NextBytes(data)
         Dim offer As New BELREDOR.Packet.protocol.advanced.SIIq(BELREDOR.Packet.protocol.client.IqType.set) With {.To = New BELREDOR.Packet.Jid(bobAtAnn & "/om")}
@@ -303,9 +309,16 @@ Public Class InterlinkServerTests
         Assert.True(accepted.Wait(60000), "the accept of ann's offer")
         ann.Send(hosts)
         Assert.True(hostUsed.Wait(60000), "the stream host used for ann's file")
-        Dim up As New BELREDOR.File.FileSocket
+        Dim up As New BELREDOR.File.FileSocket, stored As New Threading.ManualResetEventSlim()
         AddHandler up.Connected, Sub(s) s.Send(data)
+        AddHandler up.Disconnected, Sub(s, e) stored.Set()
         up.Connect("127.0.0.1", 14124, offer.GetAttribute("hash"))
+        Assert.True(stored.Wait(60000), "ann's file on A")
+        Return data
+    End Function
+
+    ''' <summary>The file is offered to bob from annAtBob under the name ann sent; he takes it as his client does.</summary>
+    Private Shared Sub TakeFile(bob As BELREDOR.Client.XMPPClient, bobGot As Concurrent.ConcurrentQueue(Of BELREDOR.Packet.protocol.XElement), annAtBob As String, data As Byte())
         Dim atBob = Got(bobGot, Function(e) TypeOf e Is BELREDOR.Packet.protocol.client.IQ AndAlso e.ToString().Contains("across.bin"), "ann's file offered to bob")
         Assert.Equal(annAtBob, CType(atBob, BELREDOR.Packet.protocol.client.IQ).From.Bare)
         Assert.Equal("across.bin", CType(atBob, BELREDOR.Packet.protocol.client.IQ).SelectSingleElement(Of BELREDOR.Packet.protocol.advanced.SI)().File.Name)
@@ -473,6 +486,23 @@ Public Class InterlinkServerTests
         PartnersAddedWhileSignedIn(Sub(ann, bobOnA, bob, bobGot, annOnB)
                                        ann.Close()
                                        SendFileAcross(SignIn("127.0.0.1:14120", "ann"), bobOnA, bob, bobGot, annOnB)
+                                   End Sub)
+    End Sub
+
+    ''' <summary>bob is signed out (his session on A closed) when ann offers him a file, which A keeps for his account: at his next
+    ''' sign-in to B it is offered to him and he gets the same bytes.</summary>
+    <Fact>
+    Public Sub AFileKeptForASignedOutPartnerUser_ReachesHimAtHisNextSignIn()
+        PartnersAddedWhileSignedIn(Sub(ann, bobOnA, bob, bobGot, annOnB)
+                                       Dim gone As New Threading.ManualResetEventSlim()
+                                       AddHandler ann.OnPresence, Sub(s, p) If IsPresence(p, bobOnA, False) Then gone.Set()
+                                       bob.Close()
+                                       Assert.True(gone.Wait(60000), "bob offline at ann")
+                                       Dim data = KeepFileOnA(ann, bobOnA)
+                                       Dim gotAgain As New Concurrent.ConcurrentQueue(Of BELREDOR.Packet.protocol.XElement)
+                                       Dim again = SignIn("127.0.0.1:14131", "bob", gotAgain)
+                                       TakeFile(again, gotAgain, annOnB, data)
+                                       again.Close()
                                    End Sub)
     End Sub
 
