@@ -186,6 +186,8 @@ Partial Public Class frmMailDisplay
                 ' The database row is deleted before the grid is searched, so it is gone even if
                 ' no grid row matches, and the window and its "M_" tab still close.
                 DBHelper.OMLOGDB.DeleteMail(_tablename, _msgid)
+                ' The received files the window shows go with the mail, also where no list shown holds its row.
+                If Not _mailsent Then lsvFiles.Items.Cast(Of ListViewItem)().ToList().ForEach(Sub(li) Common.Func.DeleteFile(li.Tag))
                 ' Walks rows from last to first so RemoveAt(i) cannot shift a row still to be
                 ' checked; it stops at the first row whose tag matches the message id.
                 For i As Integer = If(dgv?.Rows.Count, 0) - 1 To 0 Step -1

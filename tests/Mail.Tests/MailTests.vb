@@ -211,17 +211,20 @@ Public Class MailTests
     End Sub
 
     ''' <summary>With Popup New Mail Window on and no mail list made yet, bob's mail opens in its window: Delete there (Yes)
-    ''' removes the mail.</summary>
+    ''' removes the mail and its file from MailInbox.</summary>
     <Fact>
     Public Sub AMailDeletedInTheWindowThatPoppedUpBeforeTheMailListIsRemoved()
         ISMAILPOPUP = True
+        Dim received = IO.Path.Combine(MAIL_INBOX_PATH, "plan.txt")
+        IO.File.WriteAllText(received, "the plan")
         Try
-            SendMail()
+            SendMail("plan.txt;")
             Assert.True(Pump(Function() Application.OpenForms.OfType(Of frmMailDisplay)().Any()), "no window popped up")
             Dim shown = Application.OpenForms.OfType(Of frmMailDisplay)().Single()
             DeleteAnsweringYes(shown)
             Assert.Null(BELREDOR.File.DBHelper.OMLOGDB.GetMail(BELREDOR.File.DBHelper.GetTableName(New Date(2026, 12, 1)), "M1"))
             Assert.True(shown.IsDisposed, "the window stayed open")
+            Assert.False(IO.File.Exists(received), "the attachment stayed in MailInbox")
         Finally
             ISMAILPOPUP = False
         End Try
