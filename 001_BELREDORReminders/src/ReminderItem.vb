@@ -25,7 +25,7 @@ Public Class ReminderItem
         _reminder = reminder
         Height = 66
         Padding = New Padding(8, 4, 8, 4)
-        lblTitle.Text = reminder.Title
+        lblTitle.Text = ReminderActions.GetEventDisplayTitle(ReminderType, reminder.Title, reminder.Details)
         lblDismiss.Text = ChangeLanguageForText("Dismiss")
         lblSnooze.Text = ChangeLanguageForText("Snooze")
         lblStatus.Text = ChangeLanguageForText("Status")

@@ -269,13 +269,14 @@ Public Class CalendarServerTests
     End Sub
 
     <Fact>
-    Public Sub OneOffReminderForAFollowerFallsDueWhileItsOwnerIsAway()
+    Public Sub OneOffReminderForAFollowerFallsDueWithItsNameWhileItsOwnerIsAway()
         Both(Sub(ann, annID, ben, benID)
                  ' The first whole minute at least 20 s ahead: the server's timer matches the minute.
                  Dim due = Today.AddMinutes(Math.Ceiling(Now.AddSeconds(20).TimeOfDay.TotalMinutes))
                  ann.SaveSharedReminder("Team lunch", due, benID)
                  ann.SignOff()
-                 Assert.Equal({due.ToString("g") & " ann"}, ben.DueWindow(150))
+                 ' The server sends the reminder's name as the message's body, with no title: the window shows that name.
+                 Assert.Equal({due.ToString("g") & " Team lunch"}, ben.DueWindow(150))
              End Sub)
     End Sub
 
