@@ -272,8 +272,23 @@ Public Class DriveServerTests
         Assert.Equal("table.txt", LocalRowAfter("mnuOpen_Click"))
     End Sub
 
-    ''' <summary>The list's Open or Download on a stored file: the file's local row once it has arrived.</summary>
-    Private Function LocalRowAfter(menu As String, Optional busy As Boolean = False) As String
+    <Fact>
+    Public Sub ADownloadsSaveAsBoxOffersTheFilesOwnNameAndSavesItsBytes()
+        Dim target = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        Dim offered As String = Nothing
+        ' The box's file name field is the one it gives the focus to; Enter saves.
+        LocalRowAfter("mnuDownload_Click", saveBox:=Sub(box)
+                                                        offered = box.ActiveControl.Text
+                                                        box.ActiveControl.Text = target
+                                                        box.AcceptButton.PerformClick()
+                                                    End Sub)
+        Assert.Equal("table.txt", offered)
+        Assert.Equal("drive file", IO.File.ReadAllText(target))
+    End Sub
+
+    ''' <summary>The list's Open or Download on a stored file: the file's local row once it has arrived (and a download's Save As
+    ''' box answered by saveBox, closed where none is given).</summary>
+    Private Function LocalRowAfter(menu As String, Optional busy As Boolean = False, Optional saveBox As Action(Of Form) = Nothing) As String
         Dim key = StoredFile("table.txt", "v1")
         _host.ChangeDriveListTab()
         Dim list = CType(_host.GetListForm(), DriveFilesList)
@@ -283,12 +298,15 @@ Public Class DriveServerTests
             _host.MainForm = list
             AddHandler _host.Client.StreamElement, Sub(s, n) If TypeOf n Is PIQ AndAlso CType(n, PIQ).HasAttribute("drivefile") Then list.BeginInvoke(Sub() Threading.Thread.Sleep(500))
         End If
-        ' The row picked (the page's menu sets it; Mono's WebBrowser has no page); the download asks where to save a copy: a timer in its loop closes it.
+        ' The row picked (the page's menu sets it; Mono's WebBrowser has no page); the download asks where to save a copy: a timer in its loop answers it.
         GetType(DriveFilesList).GetField("_filePath", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(list, String.Join("\", _me.Split("@"c)(0), key, "table.txt"))
+        If saveBox Is Nothing Then saveBox = Sub(box) box.Close()
+        Dim boxes = 0
         Dim timer As New Timer With {.Interval = 200}
         AddHandler timer.Tick, Sub()
                                    For Each f In Application.OpenForms.OfType(Of Form)().Where(Function(x) x.Modal).ToList()
-                                       f.Close()
+                                       If boxes = 0 Then saveBox(f) Else f.Close()
+                                       boxes += 1
                                    Next
                                End Sub
         timer.Start()
@@ -296,7 +314,7 @@ Public Class DriveServerTests
         Dim local As New BELREDOR.OMDB.OMRepository(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), BELREDOR.Client.Constants.PRODUCT_FOLDER_NAME, "om.db"))
         Dim until = Now.AddSeconds(30)
         ' The page (absent here) would keep the UI thread busy: the file's offer is taken as soon as it comes.
-        While local.GetDriveFileByFileKeyOnly(key) Is Nothing AndAlso Now < until
+        While (local.GetDriveFileByFileKeyOnly(key) Is Nothing OrElse (menu = "mnuDownload_Click" AndAlso boxes = 0)) AndAlso Now < until
             Application.DoEvents()
         End While
         timer.Stop()

@@ -115,9 +115,7 @@ Partial Public Class DriveFilesList
 
     ''' <summary>Saves a downloaded drive file where the user picks.</summary>
     Private Sub RequestDownloadFileToLocal(filePath As String)
-        Using dlg As New SaveFileDialog With {.FileName = Path.GetFileName(filePath)}
-            If dlg.ShowDialog(Me) = DialogResult.OK Then IO.File.Copy(filePath, dlg.FileName, True)
-        End Using
+        Actions.DownloadFileToLocal(filePath)
     End Sub
 End Class
 
