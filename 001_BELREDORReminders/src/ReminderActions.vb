@@ -179,6 +179,9 @@ Partial Friend Class ReminderActions
 
             Dim rtime As String = msg.GetAttribute("rtime")
 
+            If String.IsNullOrEmpty(title) Then
+                title = rcvduser.Name
+            End If
             'NOTE: convert msg into reminder
             Dim r As New Reminder
             r.Key = GetUniqueAlphaNumericID()

@@ -26,6 +26,8 @@ Public Class ReminderItem
         Height = 66
         Padding = New Padding(8, 4, 8, 4)
         lblTitle.Text = ReminderActions.GetEventDisplayTitle(ReminderType, reminder.Title, reminder.Details)
+        ' One another user sent (ReminderActions.ReminderUser, with no title of its own) bears its sender as title and its name as details.
+        If reminder.ReminderUserName IsNot Nothing AndAlso reminder.Title = reminder.ReminderUserName Then lblTitle.Text &= ": " & reminder.Details
         lblDismiss.Text = ChangeLanguageForText("Dismiss")
         lblSnooze.Text = ChangeLanguageForText("Snooze")
         lblStatus.Text = ChangeLanguageForText("Status")

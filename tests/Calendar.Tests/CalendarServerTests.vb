@@ -275,8 +275,8 @@ Public Class CalendarServerTests
                  Dim due = Today.AddMinutes(Math.Ceiling(Now.AddSeconds(20).TimeOfDay.TotalMinutes))
                  ann.SaveSharedReminder("Team lunch", due, benID)
                  ann.SignOff()
-                 ' The server sends the reminder's name as the message's body, with no title: the window shows that name.
-                 Assert.Equal({due.ToString("g") & " Team lunch"}, ben.DueWindow(150))
+                 ' The server sends the reminder's name as the message's body, with no title: the window shows its sender and that name.
+                 Assert.Equal({due.ToString("g") & " ann: Team lunch"}, ben.DueWindow(150))
              End Sub)
     End Sub
 
