@@ -349,7 +349,7 @@ Public Class ICalController
                 sDate = reminderDateTime.Date
             End If
 
-            While sDate < eDate
+            While sDate <= eDate
                 Dim isCorrectDate As Boolean = True
 
                 Dim sourceDateTime = sDate
