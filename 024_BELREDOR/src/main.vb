@@ -69,12 +69,12 @@ Public Class main
         Try
             MainTimerStop()
             _mainTimer = New System.Timers.Timer()
-            _mainTimer.Enabled = True
             ' One-shot timer: each retry builds a fresh timer, so a slow check cannot overlap the
             ' next tick.
             _mainTimer.AutoReset = False
             _mainTimer.Interval = _timerInterval
             AddHandler _mainTimer.Elapsed, AddressOf MainTimerElapsed
+            _mainTimer.Enabled = True
         Catch ex As Exception
             AppendLog(ex)
         End Try
