@@ -4,8 +4,8 @@ Imports Newtonsoft.Json
 ''' CAD.UserCalendar: the other calendars a user shows (OutputCalendar.UserCalendarSettings, kept as JSON in
 ''' om_user_calendar). Modes as the calendar client reads them: LIST answers the stored list,
 ''' ADD stores the calendar of the body (a UserCalendarDetailArgs), ACTIVE its shown flag, DELETE removes the calendar
-''' whose key is the message id, SETTINGS the user's own settings of the body (a UserCalendarMySettings: the iCal link
-''' and its events, the departments); ADD, ACTIVE, DELETE and SETTINGS are echoed back.
+''' whose key is the message id, SETTINGS the user's own settings of the body (a UserCalendarMySettings: the iCal link,
+''' its events and the leave-accept notice, the departments, the calendar type); ADD, ACTIVE, DELETE and SETTINGS are echoed back.
 ''' </summary>
 Public NotInheritable Class UserCalendarActions
 
@@ -40,6 +40,7 @@ Public NotInheritable Class UserCalendarActions
                     If mine Is Nothing Then Return
                     settings.ICal = mine.ICal
                     settings.Departments = mine.Departments
+                    settings.CalendarType = mine.CalendarType
                     Save(db, stored, CUser.User_Id, settings)
                 Case Else
                     Return

@@ -346,6 +346,7 @@ End Class
 Public Class UserCalendarMySettings
     Public Departments() As String
     Public ICal As CalendarICalArgs = New CalendarICalArgs
+    Public CalendarType As String = "persian"
 End Class
 
 ''' <summary>
@@ -369,6 +370,7 @@ Public Class CalendarICalArgs
     ''' </summary>
     Public URL As String = String.Empty
     Public Events() As String
+    Public LeaveAcceptNotify As Boolean = True
 End Class
 
 Public Class NotifyUsersArgs
