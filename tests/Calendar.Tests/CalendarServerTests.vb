@@ -147,14 +147,22 @@ Public Class CalendarServerTests
             Return cal IsNot Nothing AndAlso cal.IsActive
         End Function
 
-        ''' <summary>The calendar settings page's link (its reset, GetICalUrl) saved with all its events (SaveMySettings) as the
-        ''' page saves it; the link, once the server's answer has stored it here too.</summary>
-        Public Function SaveICalLink() As String
+        ''' <summary>The calendar settings page's link (its reset, GetICalUrl) saved with all its events, the leave-accept notice
+        ''' and the calendar type (SaveMySettings) as the page saves them; the link, once the server's answer has stored it here too.</summary>
+        Public Function SaveICalLink(Optional notify As String = "1", Optional type As String = "persian") As String
             Dim page As New CalendarSettingsScriptHelper(New CalendarSetting)
             Dim url = page.ResetUrl()
-            page.SaveMySettings(url, "TA||ME||RE||LE", "-1", "1", "persian")
+            page.SaveMySettings(url, "TA||ME||RE||LE", "-1", notify, type)
             Until(Function() New OTSettings().GetSettingValue(ModRemind.OTDB, "user_calendars"), Function(v) If(v, "").Contains(New Uri(url).AbsolutePath))
             Return url
+        End Function
+
+        ''' <summary>The calendar's request at sign-in (LIST); the leave-accept notice and calendar type the settings page shows
+        ''' from the server's answer, once it is stored.</summary>
+        Public Function MySettingsFromServer() As String
+            ReminderActions.RequestUserCalendars()
+            Dim s = Until(Function() ModRemind.ToClassObject(Of UserCalendarSettings)(If(New OTSettings().GetSettingValue(ModRemind.OTDB, "user_calendars"), "")), Function(v) v IsNot Nothing)
+            Return s?.ICal.LeaveAcceptNotify & " " & s?.CalendarType
         End Function
 
         ''' <summary>f's value once done says it is there (within the seconds given, 60 by default: a notice from another user is synced 30 s later).</summary>
@@ -299,6 +307,23 @@ Public Class CalendarServerTests
                  Assert.Contains("SUMMARY:Pharmacy", New Net.WebClient().DownloadString(url))
                  Dim otherKey = url.Replace(New Uri(url).Segments(4), Guid.NewGuid().ToString() & "/")
                  Assert.Contains("Invalid key.", New Net.WebClient().DownloadString(otherKey))
+             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub CalendarSettingsComeBackAtTheNextSignIn()
+        Both(Sub(ann, annID, ben, benID)
+                 Dim url = ann.SaveICalLink("0", "gregorian")
+                 ' Ann's next sign-in in a user folder without her settings: what the page shows comes from the server.
+                 Dim d As AppDomain = Nothing, id As Long
+                 Dim other = Client("ann", d, id, "ann-next")
+                 Try
+                     Assert.Equal("False gregorian", other.MySettingsFromServer())
+                     Assert.Contains("BEGIN:VCALENDAR", New Net.WebClient().DownloadString(url))
+                 Finally
+                     other.SignOff()
+                     AppDomain.Unload(d)
+                 End Try
              End Sub)
     End Sub
 
