@@ -63,3 +63,30 @@ Public Class ServerRunTests
         Return New LSDb(LSDb.SQLiteConnectionString(Path.Combine(_server.Folder, "DraleZa.db3"))).GetUser(name).UserID
     End Function
 End Class
+
+Public Class ServerStartTests
+    ''' <summary>
+    ''' The server's start (main's one-shot timer) runs once also where its thread is slow against the clock: libfaketime
+    ''' runs the program's clock 60 times fast (before the mend its first listener start ran twice, 3 of 3 runs, and
+    ''' 14120 did not listen).
+    ''' </summary>
+    <Fact>
+    Public Sub TheServerStartsOnceWithItsClockSpedUp()
+        Dim preload = Directory.GetDirectories("/usr/lib").Select(Function(d) Path.Combine(d, "faketime", "libfaketimeMT.so.1")).First(AddressOf IO.File.Exists)
+        Dim env = {"LD_PRELOAD", preload, "FAKETIME", "+0 x60", "FAKETIME_NO_CACHE", "1"}
+        For i = 0 To env.Length - 1 Step 2
+            Environment.SetEnvironmentVariable(env(i), env(i + 1))
+        Next
+        Try
+            Using server As New ServerProcess()
+                Assert.True(ServerProcess.Listens())
+                Dim log = Path.Combine(server.Folder, "BELREDOR.Server.log")
+                Assert.DoesNotContain("another listener", If(IO.File.Exists(log), IO.File.ReadAllText(log), ""))
+            End Using
+        Finally
+            For i = 0 To env.Length - 1 Step 2
+                Environment.SetEnvironmentVariable(env(i), Nothing)
+            Next
+        End Try
+    End Sub
+End Class
