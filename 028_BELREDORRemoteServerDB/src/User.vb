@@ -45,8 +45,9 @@ Public Class LocalUser
     ''' all sessions, as the plug-in users are, so a session signed in again reaches them before they write.</summary>
     Public Shared ReadOnly PartnerJids As New Concurrent.ConcurrentDictionary(Of String, String)
 
-    ''' <summary>Files for a partner user's account (PluginUserFile) handed on while the user's session there is still signing
-    ''' in (at her sign-in, or as the partner restarts), by "server id_user id": they go once a session has signed in to its end.</summary>
+    ''' <summary>Files for a partner user's account (PluginUserFile) handed on while the user has no session there (she is signed
+    ''' out) or it is still signing in (at her sign-in, or as the partner restarts), by "server id_user id": they go once a
+    ''' session has signed in to its end.</summary>
     Private Shared ReadOnly WaitingFiles As New Dictionary(Of String, List(Of protocol.client.Message))
     Private _signedIn As Boolean
 
@@ -66,14 +67,13 @@ Public Class LocalUser
                                    End Sub
     End Sub
 
-    ''' <summary>The file goes from the user's session on the partner now, or once it has signed in to its end (its address
+    ''' <summary>The file goes from the user's session on the partner now, or once one has signed in to its end (its address
     ''' and stream host known).</summary>
     Public Shared Sub SendFile(serverID As Long, serverUserID As Long, msg As protocol.client.Message)
         Dim U As LocalUser
         SyncLock WaitingFiles
             U = RemoteServerConnectionCollection.GetUser(serverID, serverUserID)
-            If U Is Nothing Then Return
-            If Not U._signedIn OrElse Not U.isConnected Then
+            If U Is Nothing OrElse Not U._signedIn OrElse Not U.isConnected Then
                 Dim key = $"{serverID}_{serverUserID}"
                 If Not WaitingFiles.ContainsKey(key) Then WaitingFiles(key) = New List(Of protocol.client.Message)
                 WaitingFiles(key).Add(msg)
