@@ -307,8 +307,8 @@ Public Class SSActions
     ''' once) from its sender; the server's relay sends it and drops it with its description, which stays until then, so a
     ''' file not answered is offered again at the next sign-in. A group file just kept is offered alone (infoName: its description).
     ''' A partner server's user (his session here signs in with his sign-in there) gets it from the interlink plug-in
-    ''' instead (SendToPluginUser), which sends it from the sender's session on the partner: it is handed on, and its
-    ''' description dropped, while the sender is signed in.
+    ''' instead (SendToPluginUser), which sends it from the sender's session on the partner (once she has one, if she is
+    ''' signed out): it is handed on, and its description dropped, as his session signs in.
     ''' </summary>
     Public Shared Sub SendOfflineFiles(toJid As Jid, Optional infoName As String = "*.txt")
         Try
@@ -318,7 +318,7 @@ Public Class SSActions
                 Dim info = GetOfflineFileInfo(infoPath)
                 Dim stored = If(info Is Nothing, "", Path.Combine(Path.GetDirectoryName(infoDir), info.SIID & "@D@" & info.Filename))
                 If Not IOFile.Exists(stored) Then IOFile.Delete(infoPath) : Continue For
-                If LSUserCollection.GetOnlineUserIDs().Contains(UserID(info.FromKey)) AndAlso SendToPluginUser(New OfflineUpload With {.Info = info, .Stored = stored, .ToJid = toJid}) Then IOFile.Delete(infoPath) : Continue For
+                If SendToPluginUser(New OfflineUpload With {.Info = info, .Stored = stored, .ToJid = toJid}) Then IOFile.Delete(infoPath) : Continue For
                 Dim siIQ = GetSiIq(New OfflineFileSIInfo With {.FromJid = CreateJID(info.FromKey, info.FromResource), .ToJid = toJid, .Filename = info.Filename,
                     .FileLength = New FileInfo(stored).Length, .OfflineEvent = True, .MessageID = info.MessageID, .CustomFolder = info.CustomFolder, .CreatedTime = info.CreatedTime, .OrginalHash = info.OrginalHash}, "")
                 If Not String.IsNullOrEmpty(info.FileDescription) Then siIQ.SetAttribute("fdescription", info.FileDescription)

@@ -506,6 +506,29 @@ Public Class InterlinkServerTests
                                    End Sub)
     End Sub
 
+    ''' <summary>As above, but ann has signed out too (her session on B closed) when bob signs in again: the file reaches him once
+    ''' she signs in again.</summary>
+    <Fact>
+    Public Sub AFileKeptForASignedOutPartnerUser_ReachesHimWhenItsSignedOutSenderSignsInAgain()
+        PartnersAddedWhileSignedIn(Sub(ann, bobOnA, bob, bobGot, annOnB)
+                                       Dim gone As New Threading.ManualResetEventSlim()
+                                       AddHandler ann.OnPresence, Sub(s, p) If IsPresence(p, bobOnA, False) Then gone.Set()
+                                       bob.Close()
+                                       Assert.True(gone.Wait(60000), "bob offline at ann")
+                                       Dim data = KeepFileOnA(ann, bobOnA), links = LinksTo(14131)
+                                       ann.Close()
+                                       WaitFor(Function() LinksTo(14131) < links, "ann's session on B closed")
+                                       Dim gotAgain As New Concurrent.ConcurrentQueue(Of BELREDOR.Packet.protocol.XElement)
+                                       Dim again = SignIn("127.0.0.1:14131", "bob", gotAgain)
+                                       ' His session on A has asked for its rooms (cmd 44), when A looks at what it keeps for him.
+                                       Got(gotAgain, Function(e) e.GetAttribute("cmd") = "44" AndAlso e.HasAttribute("rsid"), "bob's session on A")
+                                       Dim annAgain = SignIn("127.0.0.1:14120", "ann")
+                                       TakeFile(again, gotAgain, annOnB, data)
+                                       annAgain.Close()
+                                       again.Close()
+                                   End Sub)
+    End Sub
+
     Private Shared Function LinksTo(port As Integer) As Integer
         Return Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections().Count(Function(c) c.RemoteEndPoint.Port = port AndAlso c.State = Net.NetworkInformation.TcpState.Established)
     End Function
