@@ -121,8 +121,18 @@ Public Class CalendarServerTests
         ''' <summary>A one-off reminder for a follower (remind users), saved as the event window saves it, once the server has it.</summary>
         Public Sub SaveSharedReminder(title As String, time As Date, follower As Long)
             ReminderActions.AddReminder("", 0, title, time.ToString(ModRemind.DATE_CONVERTOR.GetCultureInfo()), CStr(follower), "", "1", "0", "")
-            Until(Function() ReminderActions.OMDB.GetMaxRevisionOfSharedNotes(), Function(r) r >= 0)
+            Until(Function() ReminderActions.OMDB.GetSharedNotesChangesFromLocalDB().Count, Function(n) n = 0)
         End Sub
+
+        ''' <summary>The key of the user's reminder of this title.</summary>
+        Public Function ReminderKey(title As String) As String
+            Return ReminderActions.OMDB.GetReminderforValue(_host.CurrentUser.UserId, title).Key
+        End Function
+
+        ''' <summary>Whether the client's database holds a note of this key.</summary>
+        Public Function HoldsNote(key As String) As Boolean
+            Return ReminderActions.OMDB.GetNoteByMessageID(key) IsNot Nothing
+        End Function
 
         ''' <summary>The due window's reminders (time and title of each), once one is there.</summary>
         Public Function DueWindow(seconds As Integer) As String()
@@ -271,6 +281,24 @@ Public Class CalendarServerTests
                  Dim other = Client("ann", d, id, "ann-new")
                  Try
                      Assert.Contains("Dentist", other.RemindersFromNotesFile())
+                 Finally
+                     other.SignOff()
+                     AppDomain.Unload(d)
+                 End Try
+             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub NewComputerGetsTheRemindersSharedWithTheUserAndNotAnotherUsersOwn()
+        Both(Sub(ann, annID, ben, benID)
+                 ' Ben's reminder for himself only (as the event window saves one without followers) and one for Ann.
+                 ben.SaveSharedReminder("Renew parking permit", Today.AddDays(2).AddHours(9), benID)
+                 ben.SaveSharedReminder("Quarterly report", Today.AddDays(2).AddHours(11), annID)
+                 Dim d As AppDomain = Nothing, id As Long
+                 Dim other = Client("ann", d, id, "ann-other")
+                 Try
+                     Assert.Contains("Quarterly report", other.RemindersFromNotesFile())
+                     Assert.False(other.HoldsNote(ben.ReminderKey("Renew parking permit")))
                  Finally
                      other.SignOff()
                      AppDomain.Unload(d)

@@ -68,16 +68,15 @@ Partial Friend Class SyncNotes
             Using objEntity As New Entity.JalriVia(_connectionString)
                 Dim list = GetNotesUserList(objEntity, userID)
 
-                ' VB's And binds tighter than Or, so this matches any of three cases: shared,
-                ' unowned (user_id 0), undeleted and untyped notes; notes last modified by userID
-                ' with msg_format "7"; or every "R" note, deleted or not.
+                ' The shared notes (user_id 0) the user has a row in: the untyped ones not deleted,
+                ' those he last modified with msg_format "7", and the reminders ("R"), deleted or not.
                 Dim notesList = (From n In objEntity.om_notes
                                  Where list.Contains(n.note_id) And
                                        n.user_id = 0 And
-                                       n.is_deleted = False And (n.type = "" Or n.type Is Nothing) Or
+                                       (n.is_deleted = False And (n.type = "" Or n.type Is Nothing) Or
                                        n.last_modifiedby = userID And
                                        n.msg_format = "7" Or
-                                       n.type = "R")
+                                       n.type = "R"))
 
                 ' Runs while objEntity is still open, before the Using disposes it.
                 Return AssingNotes(notesList, isRemoteServer, objEntity)
