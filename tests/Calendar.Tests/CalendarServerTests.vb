@@ -281,31 +281,19 @@ Public Class CalendarServerTests
     End Sub
 
     <Fact>
-    Public Sub NewComputerGetsTheUsersRemindersAsNotesFile()
+    Public Sub NewComputerGetsTheUsersRemindersAndThoseSharedWithHimAndNotAnotherUsersOwn()
         Both(Sub(ann, annID, ben, benID)
                  ann.SaveSyncedReminder("Dentist", Today.AddDays(2).AddHours(10))
-                 ' Ann's first sign-in on another computer (a user folder without notes).
-                 Dim d As AppDomain = Nothing, id As Long
-                 Dim other = Client("ann", d, id, "ann-new")
-                 Try
-                     Assert.Contains("Dentist", other.RemindersFromNotesFile())
-                 Finally
-                     other.SignOff()
-                     AppDomain.Unload(d)
-                 End Try
-             End Sub)
-    End Sub
-
-    <Fact>
-    Public Sub NewComputerGetsTheRemindersSharedWithTheUserAndNotAnotherUsersOwn()
-        Both(Sub(ann, annID, ben, benID)
                  ' Ben's reminder for himself only (as the event window saves one without followers) and one for Ann.
                  ben.SaveSharedReminder("Renew parking permit", Today.AddDays(2).AddHours(9), benID)
                  ben.SaveSharedReminder("Quarterly report", Today.AddDays(2).AddHours(11), annID)
                  Dim d As AppDomain = Nothing, id As Long
+                 ' Ann's first sign-in on another computer (a user folder without notes).
                  Dim other = Client("ann", d, id, "ann-other")
                  Try
-                     Assert.Contains("Quarterly report", other.RemindersFromNotesFile())
+                     Dim reminders = other.RemindersFromNotesFile()
+                     Assert.Contains("Dentist", reminders)
+                     Assert.Contains("Quarterly report", reminders)
                      Assert.False(other.HoldsNote(ben.ReminderKey("Renew parking permit")))
                  Finally
                      other.SignOff()

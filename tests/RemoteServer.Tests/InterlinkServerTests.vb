@@ -490,41 +490,31 @@ Public Class InterlinkServerTests
     End Sub
 
     ''' <summary>bob is signed out (his session on A closed) when ann offers him a file, which A keeps for his account: at his next
-    ''' sign-in to B it is offered to him and he gets the same bytes.</summary>
-    <Fact>
-    Public Sub AFileKeptForASignedOutPartnerUser_ReachesHimAtHisNextSignIn()
-        PartnersAddedWhileSignedIn(Sub(ann, bobOnA, bob, bobGot, annOnB)
-                                       Dim gone As New Threading.ManualResetEventSlim()
-                                       AddHandler ann.OnPresence, Sub(s, p) If IsPresence(p, bobOnA, False) Then gone.Set()
-                                       bob.Close()
-                                       Assert.True(gone.Wait(60000), "bob offline at ann")
-                                       Dim data = KeepFileOnA(ann, bobOnA)
-                                       Dim gotAgain As New Concurrent.ConcurrentQueue(Of BELREDOR.Packet.protocol.XElement)
-                                       Dim again = SignIn("127.0.0.1:14131", "bob", gotAgain)
-                                       TakeFile(again, gotAgain, annOnB, data)
-                                       again.Close()
-                                   End Sub)
-    End Sub
-
-    ''' <summary>As above, but ann has signed out too (her session on B closed) when bob signs in again: the file reaches him once
+    ''' sign-in to B it is offered to him and he gets the same bytes; where ann has signed out too (her session on B closed), once
     ''' she signs in again.</summary>
-    <Fact>
-    Public Sub AFileKeptForASignedOutPartnerUser_ReachesHimWhenItsSignedOutSenderSignsInAgain()
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub AFileKeptForASignedOutPartnerUser_ReachesHimOnceBothAreSignedIn(senderSignsOut As Boolean)
         PartnersAddedWhileSignedIn(Sub(ann, bobOnA, bob, bobGot, annOnB)
                                        Dim gone As New Threading.ManualResetEventSlim()
                                        AddHandler ann.OnPresence, Sub(s, p) If IsPresence(p, bobOnA, False) Then gone.Set()
                                        bob.Close()
                                        Assert.True(gone.Wait(60000), "bob offline at ann")
                                        Dim data = KeepFileOnA(ann, bobOnA), links = LinksTo(14131)
-                                       ann.Close()
-                                       WaitFor(Function() LinksTo(14131) < links, "ann's session on B closed")
+                                       If senderSignsOut Then
+                                           ann.Close()
+                                           WaitFor(Function() LinksTo(14131) < links, "ann's session on B closed")
+                                       End If
                                        Dim gotAgain As New Concurrent.ConcurrentQueue(Of BELREDOR.Packet.protocol.XElement)
                                        Dim again = SignIn("127.0.0.1:14131", "bob", gotAgain)
-                                       ' His session on A has asked for its rooms (cmd 44), when A looks at what it keeps for him.
-                                       Got(gotAgain, Function(e) e.GetAttribute("cmd") = "44" AndAlso e.HasAttribute("rsid"), "bob's session on A")
-                                       Dim annAgain = SignIn("127.0.0.1:14120", "ann")
+                                       If senderSignsOut Then
+                                           ' His session on A has asked for its rooms (cmd 44), when A looks at what it keeps for him.
+                                           Got(gotAgain, Function(e) e.GetAttribute("cmd") = "44" AndAlso e.HasAttribute("rsid"), "bob's session on A")
+                                           ann = SignIn("127.0.0.1:14120", "ann")
+                                       End If
                                        TakeFile(again, gotAgain, annOnB, data)
-                                       annAgain.Close()
+                                       If senderSignsOut Then ann.Close()
                                        again.Close()
                                    End Sub)
     End Sub
