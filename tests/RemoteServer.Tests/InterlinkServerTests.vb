@@ -501,8 +501,9 @@ Public Class InterlinkServerTests
                                        AddHandler ann.OnPresence, Sub(s, p) If IsPresence(p, bobOnA, False) Then gone.Set()
                                        bob.Close()
                                        Assert.True(gone.Wait(60000), "bob offline at ann")
-                                       Dim data = KeepFileOnA(ann, bobOnA), links = LinksTo(14131)
+                                       Dim data = KeepFileOnA(ann, bobOnA)
                                        If senderSignsOut Then
+                                           Dim links = LinksTo(14131)
                                            ann.Close()
                                            WaitFor(Function() LinksTo(14131) < links, "ann's session on B closed")
                                        End If

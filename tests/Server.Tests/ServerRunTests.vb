@@ -73,9 +73,9 @@ Public Class ServerStartTests
     <Fact>
     Public Sub TheServerStartsOnceWithItsClockSpedUp()
         Dim preload = Directory.GetDirectories("/usr/lib").Select(Function(d) Path.Combine(d, "faketime", "libfaketimeMT.so.1")).First(AddressOf IO.File.Exists)
-        Dim env = {"LD_PRELOAD", preload, "FAKETIME", "+0 x60", "FAKETIME_NO_CACHE", "1"}
-        For i = 0 To env.Length - 1 Step 2
-            Environment.SetEnvironmentVariable(env(i), env(i + 1))
+        Dim env As New Dictionary(Of String, String) From {{"LD_PRELOAD", preload}, {"FAKETIME", "+0 x60"}, {"FAKETIME_NO_CACHE", "1"}}
+        For Each v In env
+            Environment.SetEnvironmentVariable(v.Key, v.Value)
         Next
         Try
             Using server As New ServerProcess()
@@ -84,8 +84,8 @@ Public Class ServerStartTests
                 Assert.DoesNotContain("another listener", If(IO.File.Exists(log), IO.File.ReadAllText(log), ""))
             End Using
         Finally
-            For i = 0 To env.Length - 1 Step 2
-                Environment.SetEnvironmentVariable(env(i), Nothing)
+            For Each v In env
+                Environment.SetEnvironmentVariable(v.Key, Nothing)
             Next
         End Try
     End Sub
