@@ -102,7 +102,7 @@ Partial Public Class AddMeeting
             End If
 
             ' "le" always clears the key, overriding what was set above.
-            If projectTask.source = "le" Then
+            If projectTask IsNot Nothing AndAlso projectTask.source = "le" Then
                 _parentKey = String.Empty
             End If
 
