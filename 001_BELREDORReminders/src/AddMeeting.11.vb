@@ -307,6 +307,7 @@ Partial Public Class AddMeeting
             End If
             If _width > 0 AndAlso _height > 0 Then
                 Me.Width = _width
+                Me.Height = _height
             Else
                 ' This centres on the virtual screen and rounds half to even. For example, (1920 -
                 ' 797) / 2 = 561.5 becomes 562.
