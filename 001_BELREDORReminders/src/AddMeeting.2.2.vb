@@ -205,7 +205,12 @@ Partial Public Class AddMeeting
     Public Sub CloseForm(Optional ByVal isDirectCloseTab As Boolean = False)
 
         Try
+            Dim closed As Boolean = False
+            Dim onClosed As FormClosedEventHandler = Sub(s, ev) closed = True
+            AddHandler Me.FormClosed, onClosed
             Me.Close()
+            RemoveHandler Me.FormClosed, onClosed
+            If Not closed AndAlso Not Me.IsDisposed Then Return
             Me.Dispose(True)
             ' The tab is closed only when the form sits inside the host's tab view.
             If _defaultView OrElse Not TopLevel Then
