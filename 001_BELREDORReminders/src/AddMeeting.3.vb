@@ -241,7 +241,7 @@ Partial Public Class AddMeeting
                 .Append("<div id='rangefinishbox' class='half-day-box'>")
                 .Append("<label id='crangefinishday' class='caption s-caption'></label><br>")
                 .Append("<div class='half-day p-right-30 active' onclick='javascript: tooglehalfdayleave(""rangefinishday"", event);'>")
-                .Append("<span id='rangefinishday' onclick='javascript: tooglehalfdayleave(""rangefinishday"", event);' class='display-day'>{0}</span>")
+                .Append("<span id='rangefinishday' onclick='javascript: tooglehalfdayleave(""rangefinishday"", event);' class='display-day'></span>")
                 .Append("<div class='caret-box' onclick='javascript: event.stopPropagation(); showackusers(""finishday"", 33);'>")
                 .Append("<span class='caret'></span>")
                 .Append("</div>")
