@@ -345,9 +345,11 @@ Partial Public Class AddMeeting
             ' The initial page is written only when no document exists yet.
             If webMeeting.Document Is Nothing Then
                 Dim initialHtml As String = String.Format("<html><body onkeydown='onbodykeydown(event)' onkeyup='onbodykeyup(event)'>{0}</body></html>", GetMeetingHTML())
-                webMeeting.DocumentText = initialHtml
-
-                webMeeting.Document.Write(initialHtml)
+                ' The blank page gives a document at once, and the page is written into it (a later
+                ' DocumentText load would replace it). With no document the write is skipped, so the
+                ' scripting object below is still assigned.
+                webMeeting.Navigate("about:blank")
+                webMeeting.Document?.Write(initialHtml)
             End If
             ' The scripting object is assigned only once. It backs the window.external calls made
             ' from the page.
