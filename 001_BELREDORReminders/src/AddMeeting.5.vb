@@ -229,8 +229,8 @@ Partial Public Class AddMeeting
     Private Function GetAttachmentLiHtml(fileFullPath As String, closeImg As String, Optional ByVal isNew As Boolean = False, Optional ByVal needCloseImg As Boolean = True) As String
         Try
             ' The path lands in single-quoted attributes and script arguments, so single quotes
-            ' are escaped first.
-            fileFullPath = EscapeSingleQuotes(fileFullPath.Trim())
+            ' are escaped after the file check and the URI have used the raw path.
+            fileFullPath = fileFullPath.Trim()
             Dim fileURL = BELREDOR.Plugin.ConvertApostrophe((New System.Uri(fileFullPath, True)).AbsoluteUri)
 
             Dim fileNotExists = String.Empty
@@ -239,6 +239,7 @@ Partial Public Class AddMeeting
             If (Not System.IO.File.Exists(fileFullPath)) Then
                 fileNotExists = "nofile"
             End If
+            fileFullPath = EscapeSingleQuotes(fileFullPath)
 
             Dim sb As New System.Text.StringBuilder()
 
@@ -395,7 +396,7 @@ Partial Public Class AddMeeting
                 For Each activity In activities
                     Dim actBy = UserServices.GetUser(Val(activity.ActionBy))
 
-                    Dim msg As String
+                    Dim msg As String = String.Empty
 
                     ' Other action types leave msg empty, so only the name is shown.
                     Select Case activity.ActionType
@@ -415,7 +416,7 @@ Partial Public Class AddMeeting
                     .Append("<div class='activity-text'>")
                     ' The user name and comment come from data, so they are HTML-encoded before
                     ' entering the markup.
-                    .AppendFormat("<b>{0}</b> {1}", System.Web.HttpUtility.HtmlEncode(actBy.Name), msg)
+                    .AppendFormat("<b>{0}</b> {1}", System.Web.HttpUtility.HtmlEncode(If(actBy IsNot Nothing, actBy.Name, String.Empty)), msg)
                     .Append("</div>")
 
                     If Not String.IsNullOrEmpty(activity.Comment) Then
