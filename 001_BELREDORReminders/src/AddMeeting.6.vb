@@ -235,7 +235,7 @@ Inherits Plugin.Details
             If ULeaveSettings IsNot Nothing Then validApproverCount = ULeaveSettings.Approvers.Where(
                                                                       Function(a) a <> currentUserID).Count()
             If ULeaveSettings IsNot Nothing AndAlso validApproverCount > 0 Then
-                defaultApprover = ULeaveSettings.Approvers(0)
+                defaultApprover = ULeaveSettings.Approvers.First(Function(a) a <> currentUserID OrElse PHost.IsAmManager())
 
                 If ULeaveSettings.Approvers.Count > 1 Then
                     lastApprover = (New OTProjectTask()).GetLastLeaveApprover(OTDB, currentUserID)
@@ -246,7 +246,7 @@ Inherits Plugin.Details
                     End If
                 End If
 
-                ' The precedence is: first the first configured approver, then the last-used
+                ' The precedence is: first the first configured approver the user may choose, then the last-used
                 ' approver, then the preset assignee. Each later rule overrides the earlier one.
                 ' The assignee wins only if it is a configured approver, is not the current user,
                 ' and still resolves to a user.
