@@ -363,8 +363,11 @@ Partial Public Class AddMeeting
             If webMeeting.Document Is Nothing Then
                 Dim docMeeting As String = String.Format("<html><body onkeydown='onbodykeydown(event)' onkeyup='onbodykeyup(event)'>{0}</body></html>", GetMeetingHTML)
 
-                webMeeting.DocumentText = docMeeting
-                webMeeting.Document.Write(docMeeting)
+                ' The blank page gives a document at once, and the page is written into it (a later
+                ' DocumentText load would replace it). With no document the write is skipped, so the
+                ' scripting object below is still assigned.
+                webMeeting.Navigate("about:blank")
+                webMeeting.Document?.Write(docMeeting)
 
             End If
 
