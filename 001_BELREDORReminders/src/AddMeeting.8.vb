@@ -188,12 +188,13 @@ Partial Public Class AddMeeting
 
     Public Overloads Function OpenAttachment()
         Try
-            Dim ofdMeeting As New OpenFileDialog
-            ofdMeeting.Multiselect = True
+            Using ofdMeeting As New OpenFileDialog
+                ofdMeeting.Multiselect = True
 
-            If (ofdMeeting.ShowDialog() = DialogResult.OK) Then
-                AddAttachments(ofdMeeting.FileNames, True)
-            End If
+                If (ofdMeeting.ShowDialog() = DialogResult.OK) Then
+                    AddAttachments(ofdMeeting.FileNames, True)
+                End If
+            End Using
         Catch ex As Exception
             Common.Func.LogData(ex)
         End Try
@@ -218,14 +219,16 @@ Partial Public Class AddMeeting
 
     Private Function GetAttachmentLiHtml(fileFullPath As String, closeImg As String, Optional isNew As Boolean = False, Optional needCloseImg As Boolean = True) As String
         Try
-            fileFullPath = EscapeSingleQuotes(fileFullPath.Trim())
-
-            Dim filePath As String = ConvertApostrophe(New Uri(fileFullPath, True).AbsoluteUri)
+            fileFullPath = fileFullPath.Trim()
 
             Dim ncStr As String = String.Empty
             If Not IO.File.Exists(fileFullPath) Then
                 ncStr = "nofile"
             End If
+
+            fileFullPath = EscapeSingleQuotes(fileFullPath)
+
+            Dim filePath As String = ConvertApostrophe(New Uri(fileFullPath, True).AbsoluteUri)
 
             Dim strA As New StringBuilder
             strA.AppendFormat("<li class='{6}' fpath='{0}' fname='{3}' isnew='{2}'><span onclick=""window.external.OpenOrDownloadFile('{5}','{4}')"">{1}</span> ", fileFullPath, IO.Path.GetFileName(fileFullPath), CBit(isNew), IO.Path.GetFileName(fileFullPath), filePath, Me.GroupChatKey, ncStr)
@@ -364,6 +367,7 @@ Partial Public Class AddMeeting
 
                 For Each a As TaskActionArgs In activities
                     user = UserServices.GetUser(CLng(Val(a.ActionBy)))
+                    strAction = String.Empty
                     Select Case a.ActionType
                         Case "SubmitForApproval"
                             strAction = ChangeLanguageForText("submitted task for approval")
@@ -384,7 +388,7 @@ Partial Public Class AddMeeting
 
                     ' Title line: User + update summary
                     .Append("<div class='activity-text'>")
-                    .AppendFormat("<b>{0}</b> {1}", System.Net.WebUtility.HtmlEncode(user.Name), strAction)
+                    .AppendFormat("<b>{0}</b> {1}", System.Net.WebUtility.HtmlEncode(If(user IsNot Nothing, user.Name, String.Empty)), strAction)
                     .Append("</div>")
 
                     ' Comment (optional, if exists)
