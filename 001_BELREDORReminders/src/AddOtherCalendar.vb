@@ -94,10 +94,9 @@ Public Class AddOtherCalendar
       If webCalendar.Document Is Nothing Then
         Dim html As String = $"<html><body>{Me.GetHtml()}</body></html>"
 
-        webCalendar.DocumentText = html
-        ' DocumentText loads asynchronously, so the markup is also written into the current
-        ' document at once. The later steps in Load need the elements and the head to exist right
-        ' away.
+        webCalendar.Navigate("about:blank")
+        ' The blank page provides a document at once, and the markup is written into it directly.
+        ' The later steps in Load need the elements and the head to exist right away.
         webCalendar.Document.Write(html)
       End If
 
