@@ -800,12 +800,10 @@ Public Class CalendarMonthView
 
             Select Case selectedTab
                 Case "W"
-                    ' Steps back to the Sunday of the week and then forward one day, so the week
-                    ' runs Monday to Sunday. A Sunday input has DayOfWeek 0, so it stays put and
-                    ' then moves forward one day: the range becomes the following Monday through
-                    ' the Sunday after it.
-                    curDate = curDate.AddDays(CInt(curDate.DayOfWeek) * -1)
-                    _wcStartDate = curDate.AddDays(1)
+                    ' Steps back to the Monday on or before the date, so the week runs Monday to
+                    ' Sunday. A Sunday input steps back six days and stays in its own week.
+                    curDate = curDate.AddDays(((CInt(curDate.DayOfWeek) + 6) Mod 7) * -1)
+                    _wcStartDate = curDate
                     _wcEndDate = _wcStartDate.AddDays(6)
                 Case "D"
                     _wcStartDate = curDate
@@ -1255,9 +1253,9 @@ Public Class CalendarMonthView
                             Case RepeatOptions.Weekday
                                 currentStartDate = currentStartDate.AddDays(1)
                                 ' Weekday repeats skip days with no working days according to the
-                                ' leave calendar. This reads _uLeaveSettings.Calendar, so leave
-                                ' settings must be loaded.
-                                If LeaveActions.Weekdays(_uLeaveSettings.Calendar, scalendarStartDate, scalendarStartDate, False, False, #1/1/1900#, #1/1/1900#) = 0 Then
+                                ' leave calendar. This reads _uLeaveSettings.Calendar, so without
+                                ' leave settings no day is skipped.
+                                If _uLeaveSettings IsNot Nothing AndAlso LeaveActions.Weekdays(_uLeaveSettings.Calendar, scalendarStartDate, scalendarStartDate, False, False, #1/1/1900#, #1/1/1900#) = 0 Then
                                     a1 = False
                                 End If
                             Case RepeatOptions.Week
@@ -1586,7 +1584,9 @@ Public Class CalendarMonthView
             If Me.WebCalendar.Document Is Nothing Then
                 Dim hText As String
                 hText = String.Format("<html><body>{0}</body></html>", GetCalendarHtml())
-                Me.WebCalendar.DocumentText = hText
+                ' The blank page gives a document at once; a DocumentText load would later replace
+                ' the written page.
+                Me.WebCalendar.Navigate("about:blank")
                 Me.WebCalendar.Document.Write(hText)
             End If
 
@@ -1974,6 +1974,8 @@ Public Class CalendarMonthView
 
         Catch ex As Exception
             LogData(ex)
+        Finally
+            msg.Dispose()
         End Try
     End Sub
 
@@ -2418,7 +2420,7 @@ Public Class CalendarMonthView
         Try
             If pnlContainer.Controls.Count = 0 Then Exit Sub
 
-            For i As Short = 0 To pnlContainer.Controls.Count - 1
+            For i As Short = pnlContainer.Controls.Count - 1 To 0 Step -1
                 Dim [ctype] As Type = pnlContainer.Controls(i).GetType
                 If [ctype] = GetType(BELREDOR.Leave.Admin.LeaveManagement) OrElse [ctype] = GetType(CalendarSetting) Then
                     Dim ctrl As Form = pnlContainer.Controls.Item(i)
