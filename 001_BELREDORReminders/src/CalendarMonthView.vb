@@ -696,10 +696,10 @@ Partial Public Class CalendarMonthView
             _calendarType = selectedTab
             Select Case selectedTab
                 Case "W"
-                    ' Week view steps back to the Sunday of cDate's week, then adds one day to
-                    ' reach Monday. Example: Wednesday the 10th goes to Sunday the 7th, giving a
-                    ' range from Monday the 8th to Sunday the 14th.
-                    [cDate] = [cDate].AddDays(CInt([cDate].DayOfWeek) * -1)
+                    ' Week view steps back to the Sunday before the Monday of cDate's week, then
+                    ' adds one day to reach Monday. Example: Wednesday the 10th goes to Sunday the
+                    ' 7th, giving a range from Monday the 8th to Sunday the 14th.
+                    [cDate] = [cDate].AddDays((((CInt([cDate].DayOfWeek) + 6) Mod 7) + 1) * -1)
                     _wcStartDate = [cDate].AddDays(1)
                     _wcEndDate = _wcStartDate.AddDays(6)
                 ' Day view uses one date for both ends. The range checks compare .Date, so the
@@ -872,7 +872,7 @@ Partial Public Class CalendarMonthView
             ' The holiday list is rebuilt only on a full load in direct mode ("D"). Single-event
             ' draws from AddNewEvent and leave results from the server reuse the _holidayList from
             ' the last full load when they add the holiday-event class.
-            If loadHolidays AndAlso TaskMode = "D" AndAlso _uLeaveSettings IsNot Nothing Then
+            If loadHolidays AndAlso TaskMode = "D" AndAlso _uLeaveSettings IsNot Nothing AndAlso _uLeaveSettings.Calendar IsNot Nothing Then
                 _holidayList.Clear()
                 ' Every-year holidays are always kept, whatever year is stored with them. Dated
                 ' holidays are kept only when they fall inside the grid. This needs
@@ -1103,8 +1103,8 @@ Partial Public Class CalendarMonthView
                             Case 4
                                 repeatdate = repeatdate.AddDays(1)
                                 ' Weekdays returns 0 for a day the leave calendar treats as
-                                ' non-working. This path needs _uLeaveSettings to be loaded.
-                                If Plugin.LeaveActions.Weekdays(_uLeaveSettings.Calendar, mStartDate, mStartDate, False, False, #1/1/1900#, #1/1/1900#) = 0 Then isdaterepeat = False
+                                ' non-working. Without leave settings no day is skipped.
+                                If _uLeaveSettings IsNot Nothing AndAlso Plugin.LeaveActions.Weekdays(_uLeaveSettings.Calendar, mStartDate, mStartDate, False, False, #1/1/1900#, #1/1/1900#) = 0 Then isdaterepeat = False
                             Case 1 : repeatdate = repeatdate.AddDays(7)
                             Case 2 : repeatdate = repeatdate.AddMonths(1)
                             Case 3 : repeatdate = repeatdate.AddYears(1)
@@ -1380,14 +1380,15 @@ Partial Public Class CalendarMonthView
         End Try
     End Sub
     ''' <summary>
-    ''' Runs only while there is no document yet. The same markup is also written straight into the
-    ''' document, which AssignStyleSheet works on next within the same Load.
+    ''' Runs only while there is no document yet. The blank page gives a document at once and the
+    ''' markup is written straight into it (a DocumentText load would later replace it), which
+    ''' AssignStyleSheet works on next within the same Load.
     ''' </summary>
     Public Sub BrowserControlDocumentWrite()
         Try
             If webCalendar.Document Is Nothing Then
                 Dim htmlString As String = String.Format("<html><body>{0}</body></html>", GetCalendarHtml())
-                webCalendar.DocumentText = htmlString
+                webCalendar.Navigate("about:blank")
                 webCalendar.Document.Write(htmlString)
             End If
             ' window.external calls in the markup reach _calendarScript, and it is set only once.
@@ -1714,6 +1715,8 @@ Partial Public Class CalendarMonthView
             End If
         Catch ex As Exception
             LogData(ex)
+        Finally
+            drawingImage.Dispose()
         End Try
     End Sub
     Private Sub RemoveCalendarEvent()
@@ -1763,6 +1766,9 @@ Partial Public Class CalendarMonthView
                 cMsg.SetAttribute("deletetask", "1")
                 cMsg.SetAttribute("source", source)
                 cMsg.SetAttribute("projectid", projectID)
+                If _currentRemoteServerID > 0 Then
+                    cMsg.SetAttribute("rsid", _currentRemoteServerID)
+                End If
                 cMsg.Body = otMeeting.GroupChatKey
                 ModRemind.PHost.SendMessageToMyPlugin("Task", cMsg)
             Else
@@ -2093,7 +2099,8 @@ Partial Public Class CalendarMonthView
     Private Sub ClearPanelCointainer()
         Try
             If Me.pnlContainer.Controls.Count = 0 Then Exit Sub
-            For i As Int16 = 0 To pnlContainer.Controls.Count - 1
+            ' Backwards: disposing a form takes it out of Controls.
+            For i As Int16 = pnlContainer.Controls.Count - 1 To 0 Step -1
                 Dim controlName As Type = Me.pnlContainer.Controls(i).GetType
                 If controlName = GetType(BELREDOR.Leave.Admin.LeaveManagement) OrElse controlName = GetType(CalendarSetting) Then
                     Dim frm As Form = pnlContainer.Controls.Item(i)
