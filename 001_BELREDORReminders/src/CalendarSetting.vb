@@ -538,10 +538,10 @@ Public Class CalendarSetting
                 ' Runs only while no document exists, so a second call never rewrites the page. If
                 ' GetHtml fails it returns Nothing and the body is written empty.
                 Dim str As String = String.Format("<html><body>{0}</body></html>", GetHtml())
-                webCalendar.DocumentText = str
-                ' DocumentText loads asynchronously, so the page is also written straight into the
-                ' current document; without this the script injection and InvokeScript calls later
-                ' in Load would not find the page's elements.
+                webCalendar.Navigate("about:blank")
+                ' The blank page supplies a document, and the page is written straight into it;
+                ' without this the script injection and InvokeScript calls later in Load would not
+                ' find the page's elements.
                 webCalendar.Document.Write(str)
             End If
 
