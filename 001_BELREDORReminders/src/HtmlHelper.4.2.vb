@@ -315,7 +315,7 @@ Partial Public Class HtmlHelper
              Chr(10) & "  leavedurationchange(cboduration);" &
              Chr(10) & "  if(isrange == '0'){" &
              Chr(10) & "    firsthalfday.className = firsthalfday.className.replace(/active/g, '');" &
-             Chr(10) & "    secondhalfday.className = firsthalfday.className.replace(/active/g, '');" &
+             Chr(10) & "    secondhalfday.className = secondhalfday.className.replace(/active/g, '');" &
              Chr(10) & "    firstfullday.className = firstfullday.className.replace(/active/g, '');" &
              Chr(10) & "" &
              Chr(10) & "    if(isfirsthalfday=='1'){" &
