@@ -1015,7 +1015,7 @@ display:none;
 padding-top:3px;
 }
 }
-@media all and (max-width:500px) {
+@media not all and (min-width:500px) {
 .week-day-max {
 display:none;
 }
