@@ -330,7 +330,7 @@ function selectleaveoptions(leavetype, duration, isfirsthalfday, issecondhalfday
   leavedurationchange(cboduration);
   if(isrange == '0'){
     firsthalfday.className = firsthalfday.className.replace(/active/g, '');
-    secondhalfday.className = firsthalfday.className.replace(/active/g, '');
+    secondhalfday.className = secondhalfday.className.replace(/active/g, '');
     firstfullday.className = firstfullday.className.replace(/active/g, '');
 
     if(isfirsthalfday=='1'){
