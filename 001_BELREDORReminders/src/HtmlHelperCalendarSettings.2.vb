@@ -2322,6 +2322,7 @@ function checkandaddleavepending(id, html) {
   }else{
     par.innerHTML += html;
   }
+  checkleavesavailable();
   rearrangeheight();
 }
 function resetnonworkingdaymenus() {
@@ -2341,6 +2342,7 @@ function keydownnonworkingdaymenu() {
   var lis = ul.getElementsByTagName('li');
   var ismatched = false;
   var nextindx = 0;
+  while (nextindx < lis.length - 1 && lis[nextindx].style.display == 'none') nextindx++;
 
   for (i = 0; i < lis.length; i++) {
     if (lis[i].style.display != 'none') {
@@ -2362,6 +2364,7 @@ function keyupnonworkingdaymenu() {
   var lis = ul.getElementsByTagName('li');
   var ismatched = false;
   var nextindx = lis.length -1;
+  while (nextindx > 0 && lis[nextindx].style.display == 'none') nextindx--;
 
   for (i = lis.length - 1; i >= 0; i--) {
     if (lis[i].style.display != 'none') {
