@@ -3161,6 +3161,7 @@ function checkandaddleavepending(id, html) {
   }else{
     par.innerHTML += html;
   }
+  checkleavesavailable();
   rearrangeheight();
 }
 /* Non Working Days are seven checkbox toggles now, one per weekday, each carrying the
