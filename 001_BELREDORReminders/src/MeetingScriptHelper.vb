@@ -195,7 +195,8 @@ Public NotInheritable Class MeetingScriptHelper
                     projectName = String.Empty
                     If _meetingDetail.ULeaveSettings IsNot Nothing Then _
                         Dim numberOfApprovers As Int16 = _meetingDetail.ULeaveSettings.Approvers.Count
-                    isApprover = _meetingDetail.ULeaveSettings.Approvers.Contains(currentUserID)
+                    If _meetingDetail.ULeaveSettings IsNot Nothing Then _
+                        isApprover = _meetingDetail.ULeaveSettings.Approvers.Contains(currentUserID)
                     ' AndAlso binds tighter than OrElse, so this reads: an originated leave, or a
                     ' new leave with settings where either there are no approvers, or the assignee
                     ' is blank or the current user and the current user is an approver. Only those
@@ -1157,12 +1158,12 @@ Public NotInheritable Class MeetingScriptHelper
     Private Function ConvertToValidTime(time As String) As String
         Try
             ' Normalises typed times. "." becomes ":", and four digits without am/pm split after
-            ' two: "1430" becomes "14:30". Under a 12-hour culture one or two digits above 12 get
-            ' ":00", and lower values get " AM".
+            ' two, three after one: "1430" becomes "14:30", "930" "9:30". Under a 12-hour culture
+            ' one or two digits above 12 get ":00", and lower values get " AM".
             If time.Contains(".") Then time = time.Replace(".", ":")
             If Not String.IsNullOrEmpty(time) AndAlso time.IndexOf(":") = -1 Then
                 If time.Length > 2 Then
-                    If time.IndexOf("am", StringComparison.OrdinalIgnoreCase) = -1 AndAlso time.IndexOf("pm", StringComparison.OrdinalIgnoreCase) = -1 Then time = String.Format("{0}:{1}", time.Substring(0, 2), time.Substring(2))
+                    If time.IndexOf("am", StringComparison.OrdinalIgnoreCase) = -1 AndAlso time.IndexOf("pm", StringComparison.OrdinalIgnoreCase) = -1 Then time = String.Format("{0}:{1}", time.Substring(0, If(time.Length = 3, 1, 2)), time.Substring(If(time.Length = 3, 1, 2)))
 
                 ElseIf Globalization.CultureInfo.CurrentCulture.DateTimeFormat.ShortTimePattern.Contains("tt") Then
                     Dim hrTime As Int16
