@@ -376,7 +376,7 @@ Public Module ModRemind
             ' Each letter is removed anywhere in the key, not only at the front, and the removals
             ' run in this order. Any change to the prefixes in ToMeetingKey must be checked
             ' against this order.
-            meetingKey = meetingKey.Replace("M", "").Replace("L", "").Replace("T", "").Replace("OT", "")
+            meetingKey = meetingKey.Replace("OT", "").Replace("M", "").Replace("L", "").Replace("T", "")
             ' The text before "_" is the meeting ID and the text after it is the server ID. When
             ' there is no "_", remoteServerID keeps the value the caller passed in.
             Dim values() As String = Split(meetingKey, "_")
@@ -393,12 +393,12 @@ Public Module ModRemind
 
     Public Function ToEventSource(ByVal key As String) As String
         Dim eSource As String = String.Empty
-        ' Only the first character of the key is compared. Keys that do not start with M or L give
+        ' Only the first character of the key is compared. Keys that do not start with M, L or O give
         ' an empty source.
         Select Case Mid(key, 1, 1)
             Case "M" : eSource = "mt"
             Case "L" : eSource = "le"
-            Case "OT" : eSource = "ot"
+            Case "O" : eSource = "ot"
         End Select
         Return eSource
     End Function
