@@ -10,6 +10,7 @@ Public Class OtherCalendars
     Private Shared _startDate As Date
     Private Shared _endDate As Date
     Private Shared _isSynced As Boolean
+    Private Shared ReadOnly _eventsLock As New Object()
 
     ''' <summary>
     ''' A colour's position in this array sets its style number, so reordering or inserting entries
@@ -50,7 +51,11 @@ Public Class OtherCalendars
     Public Shared Function GetCalendarEvents() As List(Of Reminder)
         Try
             Dim otherEvents As New List(Of Reminder)
-            For Each item In OTHER_CALENDAR_EVENTS
+            Dim snapshot As List(Of OtherCalendarDetails)
+            SyncLock _eventsLock
+                snapshot = New List(Of OtherCalendarDetails)(OTHER_CALENDAR_EVENTS)
+            End SyncLock
+            For Each item In snapshot
                 Dim calendarEvents As List(Of Reminder) = ReadCalendarCollection(item.Key, item.CalendarCollection, item.Color)
                 If calendarEvents IsNot Nothing Then otherEvents.AddRange(calendarEvents)
             Next
@@ -178,8 +183,10 @@ Public Class OtherCalendars
             clndr = DDay.iCal.iCalendar.LoadFromFile(clndrFile)
             ' ClearEvents may have emptied the list while the download ran; the loaded calendar is
             ' then discarded.
-            If OTHER_CALENDAR_EVENTS Is Nothing Then Return Nothing
-            OTHER_CALENDAR_EVENTS.Add(New OtherCalendarDetails() With {.Key = key, .Url = url, .CalendarCollection = clndr, .Color = color})
+            SyncLock _eventsLock
+                If OTHER_CALENDAR_EVENTS Is Nothing Then Return Nothing
+                OTHER_CALENDAR_EVENTS.Add(New OtherCalendarDetails() With {.Key = key, .Url = url, .CalendarCollection = clndr, .Color = color})
+            End SyncLock
 
             Dim result As IList(Of Occurrence)
             result = clndr.GetOccurrences(_startDate, _endDate)
@@ -221,9 +228,9 @@ Public Class OtherCalendars
                 Dim dateStart As Date = i.Period.StartTime.Local
                 Dim dateEnd As Date = i.Period.EndTime.Local
                 Dim dateCreated As Date = #1/1/1900#
-                ' An event that starts at midnight has its end pulled back one day: an all-day
+                ' An event that starts and ends at midnight has its end pulled back one day: an all-day
                 ' event on the 5th ending at 00:00 on the 6th is stored as ending on the 5th.
-                If dateStart.Hour = 0 AndAlso dateStart.Minute = 0 Then dateEnd = DateAdd(DateInterval.Day, -1, dateEnd)
+                If dateStart.Hour = 0 AndAlso dateStart.Minute = 0 AndAlso dateEnd.Hour = 0 AndAlso dateEnd.Minute = 0 Then dateEnd = DateAdd(DateInterval.Day, -1, dateEnd)
                 If icomp.Created IsNot Nothing Then dateCreated = icomp.Created.Local
 
                 ' The key joins the UID with the start time, so each occurrence of a recurring
@@ -280,7 +287,9 @@ Public Class OtherCalendars
 
     Public Shared Sub RemoveUserCalendar(key As String)
         Try
-            OTHER_CALENDAR_EVENTS.RemoveAll(Function(c) c.Key = key)
+            SyncLock _eventsLock
+                OTHER_CALENDAR_EVENTS.RemoveAll(Function(c) c.Key = key)
+            End SyncLock
         Catch ex As Exception
             LogData(ex)
         End Try
@@ -294,7 +303,10 @@ Public Class OtherCalendars
             Select Case mode
                 Case "ADD"
                     If Not uCalendarArg.IsActive Then Exit Sub
-                    Dim calendarEvents As OtherCalendarDetails = OTHER_CALENDAR_EVENTS.Where(Function(c) c.Key = uCalendarArg.Key).FirstOrDefault()
+                    Dim calendarEvents As OtherCalendarDetails
+                    SyncLock _eventsLock
+                        calendarEvents = OTHER_CALENDAR_EVENTS.Where(Function(c) c.Key = uCalendarArg.Key).FirstOrDefault()
+                    End SyncLock
                     ' An entry already loaded with the same URL and colour is left as it is.
                     If calendarEvents IsNot Nothing AndAlso calendarEvents.Url = uCalendarArg.URL AndAlso
                     calendarEvents.Color = uCalendarArg.Color Then Exit Sub
