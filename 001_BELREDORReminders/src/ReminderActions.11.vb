@@ -346,7 +346,7 @@ Partial Class ReminderActions
                   Dim s As String = DateKeyFormat(snoozeTime)
                   If dc = s Then
                      If CheckTaskClosed(itm) Then
-                        Return
+                        Continue For
                      End If
                      ReminderDisplay(itm, dc, result)
                      Continue For
@@ -398,7 +398,7 @@ Partial Class ReminderActions
             End Select
             If dateTo = d1 AndAlso lalertTime = lrecTime Then
                If CheckTaskClosed(itm) Then
-                  Return
+                  Continue For
                End If
                ReminderDisplay(itm, dc, result)
                Dim ln As String = itm.ModuleType
