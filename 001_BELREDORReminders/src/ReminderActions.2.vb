@@ -145,12 +145,8 @@ Partial Class ReminderActions
         Try
             Dim shortTimeFormat As String = System.Globalization.CultureInfo.CurrentUICulture.DateTimeFormat.ShortTimePattern
             Dim duration As String = String.Empty
-            If startTime.Hour > 0 OrElse startTime.Minute > 0 Then
-                duration = $"{startTime.ToString(shortTimeFormat)}"
-            End If
-            If Not String.IsNullOrEmpty(duration) Then duration += " - "
-            If finishTime.Hour > 0 OrElse finishTime.Minute > 0 Then
-                duration += $"{finishTime.ToString(shortTimeFormat)}"
+            If startTime.Hour > 0 OrElse startTime.Minute > 0 OrElse finishTime.Hour > 0 OrElse finishTime.Minute > 0 Then
+                duration = $"{startTime.ToString(shortTimeFormat)} - {finishTime.ToString(shortTimeFormat)}"
             End If
             If Not String.IsNullOrEmpty(duration) Then
                 duration = $"{duration}{postSep}"
