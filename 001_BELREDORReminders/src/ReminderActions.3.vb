@@ -158,11 +158,7 @@ Partial Class ReminderActions
 
             Dim shortTimePattern As String = CultureInfo.CurrentUICulture.DateTimeFormat.ShortTimePattern
             Dim time As String = String.Empty
-            If startTime.Hour > 0 OrElse startTime.Minute > 0 Then time = startTime.ToString(shortTimePattern)
-
-            If Not String.IsNullOrEmpty(time) Then time &= " - "
-
-            If finishTime.Hour > 0 OrElse finishTime.Minute > 0 Then time &= finishTime.ToString(shortTimePattern)
+            If startTime.Hour > 0 OrElse startTime.Minute > 0 OrElse finishTime.Hour > 0 OrElse finishTime.Minute > 0 Then time = String.Format("{0} - {1}", startTime.ToString(shortTimePattern), finishTime.ToString(shortTimePattern))
 
             If Not String.IsNullOrEmpty(time) Then time = String.Format("{0}{1}", time, postSep)
 
@@ -315,6 +311,7 @@ AddToQueue:
                 If otaskArg.RemoteServerID = 0 Then
                     userInfo = GetUser(byuserID)
                 Else
+                    userInfo = Nothing
                     byuserID = currentUserOTDBID
                     leaveRequestedUserName = otaskArg.ModifiedByName
                 End If
