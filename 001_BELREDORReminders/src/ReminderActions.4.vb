@@ -25,7 +25,7 @@ Partial Friend Class ReminderActions
             Dim userName As String
             Dim by As UserInfo = Nothing
 
-            Dim ltype As LeaveTypeArgs = uLeaveSettings.LeaveTypes.Where(Function(lt) lt.ID = oTaskArg.LeaveTypeID).FirstOrDefault
+            Dim ltype As LeaveTypeArgs = uLeaveSettings.LeaveTypes?.Where(Function(lt) lt.ID = oTaskArg.LeaveTypeID).FirstOrDefault
 
             Dim sb As New StringBuilder
             sb.Append("<div class='notify_container notify-task notify-leave'>")
@@ -122,7 +122,7 @@ Partial Friend Class ReminderActions
                         End Select
                         sb.AppendFormat("<div class='notify-caption'>{0}</div>", byText)
                         sb.AppendFormat("<div class='notify-text notify-assignee'><img class='middle' src=""{1}"">{0}, <span class='small'>{2}</span></div>",
-                            userName, userImagePath, ToFullDateTimeFormat2(oTaskArg.ModifiedDate))
+                            ReplaceHtmlTags(If(userName, String.Empty)), userImagePath, ToFullDateTimeFormat2(oTaskArg.ModifiedDate))
                     End If
                     If (Not String.IsNullOrEmpty(oTaskArg.Notes)) Then
                         sb.AppendFormat("<div class='notify-caption stacked-cap'>{0}</div>", ChangeLanguageForText("Comments"))
