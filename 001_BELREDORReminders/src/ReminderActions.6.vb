@@ -98,7 +98,7 @@ Partial Class ReminderActions
                                 ' Included when the snooze has the same date key as now, or lies
                                 ' after now and no later than minTime.
                                 If (isSameDateKey = isSameDateSnoozeKeyTemp) OrElse (DateTime.Compare(snoozeTimeTemp, dateNowWithoutSecs) > 0 AndAlso DateTime.Compare(snoozeTimeTemp, minTime) <= 0) Then
-                                    If CheckTaskClosed([rem]) Then Exit Sub
+                                    If CheckTaskClosed([rem]) Then Continue For
                                     remList.Add([rem])
                                     Continue For
                                 End If
@@ -164,7 +164,7 @@ Partial Class ReminderActions
                         ' The upper bound is exclusive here, unlike the snooze check above, which
                         ' includes minTime.
                         If dateOnly = dateOnlyWithZero OrElse (DateTime.Compare(dateTemp, dateNowWithoutSecs) > 0 AndAlso DateTime.Compare(dateTemp, minTime) < 0) Then
-                            If CheckTaskClosed([rem]) Then Exit Sub
+                            If CheckTaskClosed([rem]) Then Continue For
                             remList.Add([rem])
                         End If
                     End If
