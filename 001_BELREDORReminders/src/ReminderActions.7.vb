@@ -134,7 +134,7 @@ Partial Friend Class ReminderActions
                     End If
                 End If
 
-                Dim leaveType = uLeaveSettings.LeaveTypes.Where(Function(c) c.Id = eventArg.Repeat).FirstOrDefault
+                Dim leaveType = uLeaveSettings.LeaveTypes?.Where(Function(c) c.Id = eventArg.Repeat).FirstOrDefault
                 sbInfo.Append("<div class='sep'></div>")
                 Dim msgStatus As String
                 ' The sender's user part must be a numeric user ID. Otherwise CType throws and the
