@@ -267,6 +267,7 @@ Partial Class ReminderActions
                 End If
                 If Not String.IsNullOrEmpty(finalWordMonth) Then
                     finalMonth = ConvertWordMonth(finalWordMonth)
+                    If finalMonth = "0" Then finalMonth = String.Empty
                 End If
                 If Not String.IsNullOrEmpty(finalEndWordMonth) Then
                     finalEndMonth = ConvertWordMonth(finalEndWordMonth)
@@ -276,11 +277,11 @@ Partial Class ReminderActions
                 End If
                 If String.IsNullOrEmpty(finalEndMonth) Then
                     finalEndMonth = finalMonth
-                    ' With no months given and the end day smaller than the start day ("28 to 3"),
-                    ' the end goes into next month. The year comes from that date, so December
-                    ' rolls into January of next year.
+                    ' With no end month given and the end day smaller than the start day ("28 to 3"),
+                    ' the end goes into the month after the start month. The year comes from that
+                    ' date, so December rolls into January of next year.
                     If endDay > 0 AndAlso startDay > endDay Then
-                        endDateTime = Now.Date.AddMonths(1)
+                        endDateTime = ConvertToDate(1, finalMonth, startDateTime.Year).AddMonths(1)
                         finalEndMonth = endDateTime.Month
                     End If
                 End If
@@ -412,9 +413,9 @@ Partial Class ReminderActions
                     End If
                 End If
             ElseIf startingTime.Year > 1900 Then
-                ' An end meridiem that differs from the current "pm" today is taken as the next
+                ' An "am" end today, when it is now "pm" or the start is "pm", is taken as the next
                 ' day, e.g. "11pm to 1am" ends tomorrow.
-                If sDate.Date = Now.Date AndAlso currentMeridiem = "pm" AndAlso currentMeridiem <> meridiem Then
+                If sDate.Date = Now.Date AndAlso meridiem = "am" AndAlso (currentMeridiem = "pm" OrElse startingTime.Hour >= 12) Then
                     sDate = sDate.Date.AddDays(1)
                 End If
             End If
