@@ -415,7 +415,7 @@ Partial Friend Class ReminderActions
                         snoozeDateKey = DateKeyFormat(snoozetime)
                         If dateKey = snoozeDateKey Then
                             If CheckTaskClosed(ritem) Then
-                                Exit Sub
+                                Continue For
                             End If
                             ReminderDisplay(ritem, dateKey, ddateKey)
                             Continue For
@@ -465,7 +465,7 @@ Partial Friend Class ReminderActions
 
                 If (EndDT = StartDT) AndAlso currDate = recurrDate Then
                     If CheckTaskClosed(ritem) Then
-                        Exit Sub
+                        Continue For
                     End If
                     ReminderDisplay(ritem, dateKey, ddateKey)
                     If ritem.ModuleType = "TD" Then
