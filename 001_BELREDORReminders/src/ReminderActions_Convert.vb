@@ -246,8 +246,8 @@ Partial Class ReminderActions
             ' source must not be Nothing. Equals would throw, and the Catch below would end the
             ' whole run.
             Dim isServerMeeting As Boolean = source.Equals("ot")
-            ' Declared outside the loop, so it keeps the last user resolved. The photo lookup
-            ' further down receives that user.
+            ' Declared outside the loop. The photo lookup further down receives the user resolved
+            ' for that recipient, if any.
             Dim asigeeUser As BELREDOR.User.UserInfo = Nothing
             For Each oTaskArg As OTProjectTaskArgs In oTaskArgs
                 Dim assigneeID As Long = oTaskArg.AssigneeID
@@ -350,6 +350,7 @@ Partial Class ReminderActions
                 For Each nUser In notificationusers
                     nickName = String.Empty
                     userPhoto = String.Empty
+                    asigeeUser = Nothing
                     Dim msg = New client.Message
 
                     ' A UserID of 0 is treated as the current user.
