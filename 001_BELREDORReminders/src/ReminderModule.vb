@@ -704,19 +704,19 @@ Public Class ReminderModule
             Dim tasktype As String = msg.GetAttribute("tasktype")
             Dim fromPlugin As Boolean = msg.HasAttribute("fromplugin")
             Dim projTskId As String = String.Empty
-            Dim assignee As Short
+            Dim assignee As Long
 
             ' msg.Id has two meanings. Without a tasktype it names a user, whose id becomes the
-            ' assignee; CShort throws for ids above 32767. With a tasktype it is a project name.
+            ' assignee. With a tasktype it is a project name.
             If String.IsNullOrEmpty(tasktype) Then
-                assignee = CShort(UserID(msg.Id))
+                assignee = CLng(UserID(msg.Id))
             Else
                 projTskId = msg.Id
             End If
 
             ' The assignee attribute overrides the value above. Val returns 0 for non-numeric
-            ' text, and a value outside Short range throws.
-            If msg.HasAttribute("assignee") Then assignee = CType(Val(msg.GetAttribute("assignee")), Short)
+            ' text, and a value outside Long range throws.
+            If msg.HasAttribute("assignee") Then assignee = CType(Val(msg.GetAttribute("assignee")), Long)
             If msg.HasAttribute("taskboard") AndAlso CBool(msg.GetAttribute("taskboard")) = True Then
                 boardview = CBool(msg.GetAttribute("taskboard"))
                 PHost.SetTaskBoardView(True)
