@@ -316,6 +316,7 @@ Public Class ReminderNotification
 
             ' Items are cleared only after the loop has sent the seen messages and collected the
             ' meeting IDs.
+            Call DisposeReminderItems()
             pnlMain.Controls.Clear()
             Dim omRepository As New OMRepository(OM_DB_PATH)
             ' This clears the stored snooze times of all reminders, not only the listed ones.
@@ -379,6 +380,12 @@ Public Class ReminderNotification
             LogData(ex)
         End Try
     End Sub
+    Private Sub DisposeReminderItems()
+        For i = pnlMain.Controls.Count - 1 To 0 Step -1
+            Dim item = TryCast(pnlMain.Controls(i), ReminderItem)
+            If item IsNot Nothing Then Call OnReminderClosed(item, True)
+        Next
+    End Sub
     Private Sub ResetSnoozeMenus()
         Try
             tsmSnooze10mins.Checked = False
@@ -419,6 +426,7 @@ Public Class ReminderNotification
 
             ReminderActions.SnoozeAll(soonzeTime, keyList, meetingList, attendee_meetingList, meetingStatusList)
 
+            Call DisposeReminderItems()
             pnlMain.Controls.Clear()
             Call CloseMe()
 
