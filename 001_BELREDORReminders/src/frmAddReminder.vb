@@ -98,6 +98,7 @@ Public Class frmAddReminder
     Public _userslist As List(Of BELREDOR.User.UserInfo) = UserServices.GetUserList()
 
     Private _currentUser As UserInfo
+    Private ReadOnly _rowFont As New Font("Segoe UI", 11, FontStyle.Regular)
 
     Public Sub New()
         ' This call is required by the designer.
@@ -236,7 +237,7 @@ Public Class frmAddReminder
     Private Sub frmAddReminder_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed
         Try
             RemoveHandlers()
-            _host.ReminderCollection().Remove(Key)
+            If _host.ReminderCollection().ContainsKey(Key) AndAlso Object.ReferenceEquals(_host.ReminderCollection()(Key), Me) Then _host.ReminderCollection().Remove(Key)
         Catch ex As Exception
             Func.LogData(ex)
         End Try
@@ -337,7 +338,7 @@ Public Class frmAddReminder
             End If
 
             If e.KeyCode = Keys.Escape Then
-                _host.ReminderCollection().Remove(Key)
+                If Object.ReferenceEquals(_host.ReminderCollection()(Key), Me) Then _host.ReminderCollection().Remove(Key)
                 Close()
                 Dispose(True)
 
@@ -386,7 +387,7 @@ Public Class frmAddReminder
         Try
             Dim width As Integer = e.FormattedValue.ToString().Length
             Dim txtLoc As New Point(e.CellBounds.X + 10, e.CellBounds.Y + 3)
-            Dim fnt As New Font("Segoe UI", 9, FontStyle.Regular)
+            Using fnt As New Font("Segoe UI", 9, FontStyle.Regular)
             txtLoc = New Point(e.CellBounds.X + 16, e.CellBounds.Y + 3)
             If DirectCast(dgv(0, e.RowIndex), PlainTextAndImageCell).Image.Width = 5 Then
                 e.Graphics.DrawImageUnscaled(DirectCast(dgv(0, e.RowIndex), PlainTextAndImageCell).Image, e.CellBounds.X + 5, e.CellBounds.Y + 6)
@@ -400,6 +401,7 @@ Public Class frmAddReminder
             Else
                 TextRenderer.DrawText(e.Graphics, dgv(e.ColumnIndex, e.RowIndex).Value.ToString(), fnt, txtLoc, Color.Black)
             End If
+            End Using
         Catch ex As Exception
             Func.LogData(ex)
         End Try
@@ -456,7 +458,7 @@ Public Class frmAddReminder
                 Dim row() As String = New String() {itm.name}
                 dgvUsers.Rows.Add(row)
 
-                Dim fnt4 As New Font("Segoe UI", 11, FontStyle.Regular)
+                Dim fnt4 As Font = _rowFont
                 dgvUsers.Rows(iRank).Height = 20
 
                 dgvUsers(0, iRank).ReadOnly = True
@@ -1078,6 +1080,9 @@ Public Class frmAddReminder
             End If
         Next
 
+        _Emails.AddRange(_removeEmails.Where(Function(x) x IsNot Nothing))
+        _removeEmails.Clear()
+
         ' Empty userKeys means nobody was chosen, so only the chips are cleared.
         If userKeys.Equals("") Then
             txtUser.Focus()
@@ -1212,14 +1217,14 @@ Public Class frmAddReminder
             If Not Errorflag Then
                 ' The list form may have been closed while this dialog stayed open. A fresh one is
                 ' fetched from the host so the update still lands.
-                If _fReminder.IsDisposed Then
+                If _fReminder Is Nothing OrElse _fReminder.IsDisposed Then
                     Dim item As PlugIn.List = ModRemind.PHost.GetListForm()
                     If (Not item Is Nothing) AndAlso item.GetType.Equals(GetType(frmReminder)) Then
                         _fReminder = DirectCast(item, frmReminder)
                     End If
                 End If
 
-                If (Not BolExist) AndAlso (Not _fReminder.IsDisposed) Then
+                If (Not BolExist) AndAlso (Not _fReminder Is Nothing) AndAlso (Not _fReminder.IsDisposed) Then
 
                     If IsAddRec Then
 
