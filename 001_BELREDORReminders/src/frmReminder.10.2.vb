@@ -80,6 +80,7 @@ Partial Public Class frmReminder
                     Select CombineChatroomNameWithCount(rm.c, rm.a)).ToList()
         Catch ex As Exception
             LogData(ex)
+            Return New List(Of ProjectMenuArgs)
         End Try
     End Function
     Private Function CombineChatroomNameWithCount(c As ChatRoomInfo,
