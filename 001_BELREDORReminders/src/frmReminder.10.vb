@@ -204,6 +204,7 @@ Partial Public Class frmReminder
             Return chatroomMenus
         Catch ex As Exception
             LogData(ex)
+            Return New List(Of ProjectMenuArgs)
         End Try
     End Function
 
