@@ -103,8 +103,7 @@ Partial Public Class frmReminder
             Dim currentDate As DateTime = Date.Now
             If Not String.IsNullOrEmpty(MsgreminderOption) Then
                 ' Preset options add a fixed offset and drop seconds and milliseconds: at
-                ' 10:07:42, "15mins" gives 10:22:00. eType is still 0 on this path because
-                ' displayName is only read further down.
+                ' 10:07:42, "15mins" gives 10:22:00. eType is set from displayName as below.
                 If MsgreminderOption = "5mins" Then
                     currentDate = currentDate.AddMinutes(5)
                     nextDate = New DateTime(currentDate.Year, currentDate.Month, currentDate.Day, currentDate.Hour, currentDate.Minute, 0, 0)
@@ -125,6 +124,7 @@ Partial Public Class frmReminder
                     DisplayReminder(_iCalendar.GetSelReminderDate(), 0, 1, False, False, 0, msg)
                     Exit Sub
                 End If
+                eType = If(displayName.ToLower().Equals("me"), 0, 1)
                 AddReminderFromChatWindow(CStr(nextDate), eType, title, displayName, chatkey)
                 Exit Sub
             End If
@@ -136,15 +136,16 @@ Partial Public Class frmReminder
             Else
                 eType = 1
             End If
-            ' These are case-sensitive substring tests taken in this order, so a message
-            ' containing both "mins" and "at" is read as a relative time.
+            ' These are case-sensitive substring tests taken in this order ("at" only as a
+            ' separate word), so a message containing both "mins" and "at" is read as a relative
+            ' time.
             If msg.Contains("mins") Then
                 ' Reads the two characters just before " mins" at the end of the message, so
                 ' "remind me in 15 mins" adds 15 minutes.
                 Dim min As String = msg.Substring(msg.Length - 7, 2)
                 currentDate = currentDate.AddMinutes(CType(min, Integer))
                 nextDate = New DateTime(currentDate.Year, currentDate.Month, currentDate.Day, currentDate.Hour, currentDate.Minute, 0, 0)
-            ElseIf msg.Contains("at") Then
+            ElseIf (" " & msg & " ").Contains(" at ") Then
                 Dim hor, minu As String
                 minu = "0"
                 If msg.Contains(":") Then
@@ -165,10 +166,12 @@ Partial Public Class frmReminder
 
                 Dim ss = msg.Substring(msg.Length - 2, 2)
                 ss = ss.Trim()
-                ' PM adds 12 to the hour. An hour outside 0 to 23 makes the DateTime constructor
-                ' throw, and the catch reports Invalid Reminder.
+                ' PM adds 12 to hours 1 to 11 and 12 AM becomes 0. An hour outside 0 to 23 makes
+                ' the DateTime constructor throw, and the catch reports Invalid Reminder.
                 If ss.ToUpper().Equals("PM") = True Then
-                    hor = CStr(12 + CInt(hor))
+                    hor = CStr(12 + (CInt(hor) Mod 12))
+                ElseIf ss.ToUpper().Equals("AM") = True Then
+                    hor = CStr(CInt(hor) Mod 12)
                 End If
                 nextDate = New DateTime(currentDate.Year, currentDate.Month, currentDate.Day, CType(hor, Integer), CType(minu, Integer), 0, 0)
 
@@ -200,16 +203,21 @@ Partial Public Class frmReminder
                     hor = Split(hor, ":")(0)
 
                 Else
-                    hor = data(2).Substring(0, 2)
+                    hor = data(2).Substring(0, 2).ToLower().Replace("p", "").Replace("a", "").Trim()
                 End If
                 ' Only the Month of this date is used; the day and year are fixed.
                 Dim lDate As Date = ToDateTime("01-" + data(0) + "-2011")
                 Dim mnth As Integer = lDate.Month
 
                 If data(2).ToUpper().Contains("PM") = True Then
-                    hor = CStr(12 + CInt(hor))
+                    hor = CStr(12 + (CInt(hor) Mod 12))
+                ElseIf data(2).ToUpper().Contains("AM") = True Then
+                    hor = CStr(CInt(hor) Mod 12)
                 End If
                 nextDate = New DateTime(currentDate.Year, mnth, CType(days, Integer), CType(hor, Integer), CType(minuteText, Integer), 0, 0)
+            Else
+                _host.ShowReminderNotification(chatkey, "Invalid Reminder")
+                Exit Sub
             End If
             AddReminderFromChatWindow(CStr(nextDate), eType, title, displayName, chatkey)
         Catch ex As Exception
