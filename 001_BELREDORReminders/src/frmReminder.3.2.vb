@@ -161,8 +161,9 @@ Partial Public Class frmReminder
 
                 End Select
 
-                ' The preset path returns before the recipient check below, so eType is still 0
-                ' here.
+                ' The preset path returns before the recipient check below, so eType is set here
+                ' in the same way.
+                eType = If(displayName.ToLower.Equals("me"), 0, 1)
                 AddReminderFromChatWindow(lDate, eType, title, displayName, chatkey)
 
                 Return
@@ -178,8 +179,8 @@ Partial Public Class frmReminder
                 eType = 1
             End If
 
-            ' These are plain substring tests in this order, so the first keyword found anywhere
-            ' in the text picks the branch.
+            ' These are substring tests in this order ("at" only as a separate word), so the first
+            ' keyword found in the text picks the branch.
             If msg.Contains("mins") Then
                 Dim data As String
                 ' Reads the two characters that sit 7 from the end. "in 10 mins" gives "10".
@@ -187,7 +188,7 @@ Partial Public Class frmReminder
                 d = d.AddMinutes(CInt(data))
                 lDate = New DateTime(d.Year, d.Month, d.Day, d.Hour, d.Minute, 0, 0)
 
-            ElseIf msg.Contains("at") Then
+            ElseIf (" " & msg & " ").Contains(" at ") Then
                 Dim data As String
                 Dim minu As String = "0"
                 If msg.Contains(":") Then
@@ -201,10 +202,12 @@ Partial Public Class frmReminder
                     data = msg.Substring(msg.Length - 4, 2).Trim()
                 End If
 
-                ' PM adds 12, so "at 3PM" becomes hour 15. "12PM" gives 24, which DateTime
-                ' rejects, so the catch reports an invalid reminder.
+                ' PM adds 12, so "at 3PM" becomes hour 15. "12PM" gives hour 12 and "12AM"
+                ' gives hour 0.
                 If (msg.Substring(msg.Length - 2, 2).Trim().ToUpper.Equals("PM")) Then
-                    data = CStr(12 + CInt(data))
+                    data = CStr(12 + CInt(data) Mod 12)
+                ElseIf (msg.Substring(msg.Length - 2, 2).Trim().ToUpper.Equals("AM")) AndAlso CInt(data) = 12 Then
+                    data = "0"
                 End If
 
                 lDate = New DateTime(d.Year, d.Month, d.Day, CInt(data), CInt(minu), 0, 0)
@@ -232,7 +235,7 @@ Partial Public Class frmReminder
                     min = Split(minute, ":")(1)
                     minute = Split(minute, ":")(0)
                 Else
-                    minute = values(2).Substring(0, 2)
+                    minute = values(2).Substring(0, 2).ToLower.Replace("p", "").Replace("a", "").Trim
                 End If
 
                 ' Only the month of this parsed date is used; the day and year in the string are
@@ -240,12 +243,17 @@ Partial Public Class frmReminder
                 Dim month As Integer = ToDateTime("01-" & values(0) & "-2011").Month
 
                 If values(2).ToUpper.Contains("PM") Then
-                    minute = 12 + CInt(minute)
+                    minute = 12 + CInt(minute) Mod 12
+                ElseIf values(2).ToUpper.Contains("AM") AndAlso CInt(minute) = 12 Then
+                    minute = "0"
                 End If
 
                 ' Here hour holds the day and minute holds the hour. "Oct 17 10:30PM" gives
                 ' October 17 at 22:30 in the current year.
                 lDate = New DateTime(d.Year, month, CInt(hour), CInt(minute), CInt(min), 0, 0)
+            Else
+                _host.ShowReminderNotification(chatkey, "Invalid Reminder")
+                Return
             End If
 
             AddReminderFromChatWindow(lDate, eType, title, displayName, chatkey)
