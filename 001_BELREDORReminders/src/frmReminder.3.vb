@@ -46,14 +46,14 @@ Partial Public Class frmReminder
     End Function
 
     ''' <summary>
-    ''' Falls back to a plain rectangle when the diameter is zero or not smaller than the width or
-    ''' height. With height 20 and radius 10 the diameter equals the height, so a plain rectangle is
+    ''' Falls back to a plain rectangle when the diameter is zero or larger than the width or
+    ''' height. With height 20 and radius 10 the diameter equals the height, so a full pill is
     ''' returned.
     ''' </summary>
     Private Shared Function DvRoundRect(r As Rectangle, radius As Integer) As System.Drawing.Drawing2D.GraphicsPath
         Dim p As New System.Drawing.Drawing2D.GraphicsPath()
         Dim d As Integer = radius * 2
-        If d <= 0 OrElse r.Width <= d OrElse r.Height <= d Then
+        If d <= 0 OrElse r.Width < d OrElse r.Height < d Then
             p.AddRectangle(r)
             Return p
         End If
@@ -409,10 +409,12 @@ Partial Public Class frmReminder
             ' The top row's caption is kept in dvalue before it is overwritten with AM/PM.
             DirectCast(dgvReminder(2, dgvReminder.FirstDisplayedScrollingRowIndex), ReminderTextAndImageCell).dvalue = dgvReminder(1, dgvReminder.FirstDisplayedScrollingRowIndex).Value
             dgvReminder(1, dgvReminder.FirstDisplayedScrollingRowIndex).Value = IIf(tmp = Nothing, "AM", "PM")
-            If dgvReminder(0, CInt(Me.Tag)).Value = Nothing Then
-                dgvReminder(1, CInt(Me.Tag)).Value = DirectCast(dgvReminder(2, CInt(Me.Tag)), ReminderTextAndImageCell).priority
-            Else
-                dgvReminder(1, CInt(Me.Tag)).Value = "00"
+            If CInt(Me.Tag) <> dgvReminder.FirstDisplayedScrollingRowIndex Then
+                If dgvReminder(0, CInt(Me.Tag)).Value = Nothing Then
+                    dgvReminder(1, CInt(Me.Tag)).Value = DirectCast(dgvReminder(2, CInt(Me.Tag)), ReminderTextAndImageCell).priority
+                Else
+                    dgvReminder(1, CInt(Me.Tag)).Value = "00"
+                End If
             End If
             ' The top row is remembered so the next scroll can restore its caption.
             Me.Tag = dgvReminder.FirstDisplayedScrollingRowIndex
@@ -433,12 +435,12 @@ Partial Public Class frmReminder
 
     Sub ClearReminderByIndex(ByVal indx As Short, Optional ByVal reminderDate As Date = #1/1/1900#, Optional ByVal edit As Boolean = False)
         ' The cleared cell gets a 1x1 bitmap rather than no image.
-        Dim clrx As New Bitmap(1, 1)
         Try
             ' -1 is the not-found index returned by the row lookups.
             If Not indx = -1 AndAlso dgvReminder.RowCount > 0 Then
                 dgvReminder.Rows(indx).Cells(2).Value = String.Empty
                 CurrentRowIndex = indx
+                Dim clrx As New Bitmap(1, 1)
                 DirectCast(dgvReminder(2, indx), ReminderTextAndImageCell).Image = clrx
                 DirectCast(dgvReminder(2, indx), ReminderTextAndImageCell).ReminderID = 0
                 DirectCast(dgvReminder(2, indx), ReminderTextAndImageCell).ReminderType = -1
