@@ -34,9 +34,9 @@ Partial Public Class frmReminder
         Dim path As New GraphicsPath()
         Dim d As Integer = radius * 2
 
-        ' When the diameter is not smaller than both sides, the arcs would overlap, so a plain
+        ' When the diameter is larger than either side, the arcs would overlap, so a plain
         ' rectangle is used instead.
-        If d <= 0 OrElse r.Width <= d OrElse r.Height <= d Then
+        If d <= 0 OrElse r.Width < d OrElse r.Height < d Then
             path.AddRectangle(r)
             Return path
         End If
@@ -428,10 +428,12 @@ Partial Public Class frmReminder
             ' it.
             CType(dgvReminder(2, dgvReminder.FirstDisplayedScrollingRowIndex), BELREDOR.Common.ReminderTextAndImageCell).dvalue = dgvReminder(1, dgvReminder.FirstDisplayedScrollingRowIndex).Value
             dgvReminder(1, dgvReminder.FirstDisplayedScrollingRowIndex).Value = IIf(strAmPm = Nothing, "AM", "PM")
-            If dgvReminder(0, Tag).Value = Nothing Then
-                dgvReminder(1, Tag).Value = CType(dgvReminder(2, Tag), BELREDOR.Common.ReminderTextAndImageCell).priority
-            Else
-                dgvReminder(1, Tag).Value = "00"
+            If Tag <> dgvReminder.FirstDisplayedScrollingRowIndex Then
+                If dgvReminder(0, Tag).Value = Nothing Then
+                    dgvReminder(1, Tag).Value = CType(dgvReminder(2, Tag), BELREDOR.Common.ReminderTextAndImageCell).priority
+                Else
+                    dgvReminder(1, Tag).Value = "00"
+                End If
             End If
             ' The form's Tag keeps the index of the row that currently shows the AM/PM caption, so
             ' it must be updated last, after that earlier row has had its value put back.
@@ -454,10 +456,10 @@ Partial Public Class frmReminder
     End Sub
     'this function clear reminder according to row index
     Public Sub ClearReminderByIndex(ByVal indx As Short, Optional ByVal reminderDate As Date = #1/1/1900#, Optional ByVal edit As Boolean = False)
-        ' A blank 1x1 bitmap replaces the icon so Image is not left null.
-        Dim bm As New Bitmap(1, 1)
         Try
             If indx <> -1 AndAlso dgvReminder.RowCount > 0 Then
+                ' A blank 1x1 bitmap replaces the icon so Image is not left null.
+                Dim bm As New Bitmap(1, 1)
                 dgvReminder(2, indx).Value = String.Empty
                 CurrentRowIndex = indx
                 CType(dgvReminder(2, indx), BELREDOR.Common.ReminderTextAndImageCell).Image = bm
