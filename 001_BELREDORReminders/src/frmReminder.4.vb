@@ -493,9 +493,9 @@ Partial Public Class frmReminder
             Next counter
             'Based on the condition load the appropriate item
             If IsDateToday Then 'Build 7
-                ' This needs the scan to have found a row at or after the current minute. If none
-                ' was found, currentIndex is -1 and Rows(-1) throws into the catch, skipping the
-                ' header update.
+                ' This uses the row found at or after the current minute. If none was found, the
+                ' last row is used.
+                If currentIndex = -1 Then currentIndex = Me.dgvReminder.RowCount - 1
                 Me.dgvReminder.CurrentCell = Me.dgvReminder.Rows(currentIndex).Cells(2)
                 Me.dgvReminder.Rows(currentIndex).Selected = True
                 Me.dgvReminder.FirstDisplayedScrollingRowIndex = currentIndex
@@ -528,8 +528,7 @@ Partial Public Class frmReminder
                     DeleteEventMeeting(eventId, "mt", remoteServerId)
 
                 Case 9
-                    ' Type 9 always passes server 0, not the calendar's remote server ID.
-                    DeleteEventMeeting(eventId, "ot", 0L)
+                    DeleteEventMeeting(eventId, "ot", remoteServerId)
 
                 Case 8
                     DeleteEventMeeting(eventId, String.Empty, remoteServerId)
@@ -557,7 +556,11 @@ Partial Public Class frmReminder
                 opacityInterval = CDec(0.5)
             End If
 
-            Me.lblDeleteReminder.Image = ChangeOpacity(My.Resources.delete2, opacityInterval)
+            Using deleteImage = My.Resources.delete2
+                Dim oldImage = Me.lblDeleteReminder.Image
+                Me.lblDeleteReminder.Image = ChangeOpacity(deleteImage, opacityInterval)
+                If oldImage IsNot Nothing AndAlso oldImage IsNot Me.lblDeleteReminder.Image Then oldImage.Dispose()
+            End Using
         Catch ex As Exception
             LogData(ex)
         End Try
