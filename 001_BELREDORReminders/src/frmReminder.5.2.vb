@@ -222,10 +222,10 @@ Partial Public Class frmReminder
                         durationSinceLastKeyPress = Now - _parentPluginKeyTime
 
                         ' Ctrl+R followed by Ctrl+N within the window opens a new meeting instead
-                        ' of the Notes tab. Only the Seconds and Milliseconds parts of the gap are
-                        ' checked: 0.4 s passes, 1.2 s does not. The key press is not suppressed
+                        ' of the Notes tab. The whole gap is checked: 0.4 s passes, 1.2 s does
+                        ' not. The key press is not suppressed
                         ' on this path.
-                        If durationSinceLastKeyPress.Seconds = 0 AndAlso durationSinceLastKeyPress.Milliseconds < 600 AndAlso _parentPluginKey = Keys.R Then
+                        If durationSinceLastKeyPress.TotalMilliseconds < 600 AndAlso _parentPluginKey = Keys.R Then
                             ' Meeting
                             NewMeeting()
                         Else
