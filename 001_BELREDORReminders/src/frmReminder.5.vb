@@ -193,9 +193,9 @@ Partial Public Class frmReminder
                     Case Keys.N
                         Dim _time As TimeSpan = Now - _parentPluginKeyTime
                         ' Ctrl+R followed quickly by Ctrl+N opens a new meeting. The test uses the
-                        ' Seconds and Milliseconds parts of the gap, so a gap of 0.4 s matches.
+                        ' whole gap in milliseconds, so a gap of 0.4 s matches.
                         ' Any other Ctrl+N switches to the notes tab.
-                        If _time.Seconds = 0 AndAlso _time.Milliseconds < 600 AndAlso _parentPluginKey = Keys.R Then
+                        If _time.TotalMilliseconds < 600 AndAlso _parentPluginKey = Keys.R Then
                             NewMeeting()
                         Else
                             PHost.ChangeNotesListTab()
