@@ -504,7 +504,7 @@ JUMP_TO_NEXT_ROW:
 
     Private Sub OnAssignEventSortOrder(eventDate As Date, cEventList As List(Of BELREDOR.OMDB.DTO.Reminder))
         Try
-            AssignEventSortOrder(Now.Date, cEventList)
+            AssignEventSortOrder(eventDate, cEventList)
         Catch ex As Exception
             LogData(ex)
         End Try
