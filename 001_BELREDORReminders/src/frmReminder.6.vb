@@ -405,7 +405,7 @@ Nextj:
 
     Private Sub OnAssignEventSortOrder(eventDate As DateTime, cEventList As List(Of BELREDOR.OMDB.DTO.Reminder))
         Try
-            AssignEventSortOrder(Now.Date, cEventList)
+            AssignEventSortOrder(eventDate, cEventList)
         Catch ex As Exception
             LogData(ex)
         End Try
