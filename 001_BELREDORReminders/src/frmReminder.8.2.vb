@@ -328,6 +328,7 @@ Partial Public Class frmReminder
             End Select
 
             If Not String.IsNullOrEmpty(text) Then
+                text = ReplaceHtmlTags(text)
                 html = String.Format("<span class='project-name {2}'>{1}{0}</span>", text, imgHtml, nameClass)
             End If
 
