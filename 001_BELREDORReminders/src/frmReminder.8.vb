@@ -399,7 +399,7 @@ Partial Public Class frmReminder
                     cls = "ot-project-name"
             End Select
             If Not String.IsNullOrEmpty(projName) Then
-                sprj = String.Format("<span class='project-name {2}'>{1}{0}</span>", projName, img, cls)
+                sprj = String.Format("<span class='project-name {2}'>{1}{0}</span>", ReplaceHtmlTags(projName), img, cls)
             End If
 
             Return sprj
