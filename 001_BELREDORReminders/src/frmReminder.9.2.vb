@@ -272,13 +272,12 @@ Partial Public Class frmReminder
         Try
             Dim eventID As Long = _iCalendar.GetEventID()
             Dim remoteServerID As Long = _iCalendar.GetRemoteServerID()
-            ' Tasks are deleted without passing remoteServerID, so the default 0 is used. Unknown
-            ' types fall through to DeleteReminder.
+            ' Unknown types fall through to DeleteReminder.
             Select Case _iCalendar.GetEventType()
                 Case BELREDOR.OMDB.DTO.ContentType.meeting
                     DeleteEventMeeting(eventID, "mt", remoteServerID)
                 Case BELREDOR.OMDB.DTO.ContentType.task
-                    DeleteEventMeeting(eventID, "ot")
+                    DeleteEventMeeting(eventID, "ot", remoteServerID)
                 Case BELREDOR.OMDB.DTO.ContentType.reminder
                     DeleteEventMeeting(eventID, String.Empty, remoteServerID)
                 Case BELREDOR.OMDB.DTO.ContentType.leave
@@ -603,10 +602,9 @@ Partial Public Class frmReminder
                     Case Keys.N
                         Dim Duration As TimeSpan = Now - _parentPluginKeyTime
                         ' Ctrl+N starts a new meeting only when the last Ctrl+R came just before
-                        ' it: the seconds part of the gap is 0 and the milliseconds part is under
-                        ' 600, e.g. a 0.4 s gap qualifies and a 0.7 s gap does not. Otherwise
-                        ' Ctrl+N switches to the notes tab.
-                        If (Duration.Seconds = 0 AndAlso Duration.Milliseconds < 600) AndAlso _parentPluginKey = Keys.R Then
+                        ' it: the whole gap is under 600 ms, e.g. a 0.4 s gap qualifies and a
+                        ' 0.7 s gap does not. Otherwise Ctrl+N switches to the notes tab.
+                        If Duration.TotalMilliseconds < 600 AndAlso _parentPluginKey = Keys.R Then
                             NewMeeting()
                         Else
                             ModRemind.PHost.ChangeNotesListTab()
