@@ -342,13 +342,13 @@ Partial Public Class frmReminder
             Dim meetingID As Long = _iCalendar.GetEventID()
             Dim remoteServerID As Long = _iCalendar.GetRemoteServerID()
 
-            ' OKR deletion sends no remote server ID, so it uses 0. Types not listed are handled
+            ' Types not listed are handled
             ' as plain reminders.
             Select Case _iCalendar.GetEventType
                 Case TaskTypes.EventMeetings
                     DeleteEventMeeting(meetingID, "mt", remoteServerID)
                 Case TaskTypes.EventOKR
-                    DeleteEventMeeting(meetingID, "ot")
+                    DeleteEventMeeting(meetingID, "ot", remoteServerID)
                 Case TaskTypes.EventLeaves
                     DeleteEventMeeting(meetingID, String.Empty, remoteServerID)
                 Case TaskTypes.EventLeavesApplication
