@@ -16,6 +16,7 @@ Public Class frmReminderDisplay
 
     Dim _mCount As Integer
     Dim _messageID As String
+    Dim _reminderKey As String
 
     ''' <summary>
     ''' This constructor sets no message ID, so a seen report is sent only if the caller sets
@@ -56,6 +57,7 @@ Public Class frmReminderDisplay
 
         If pItmx IsNot Nothing Then _messageID = pItmx.Key
 
+        _reminderKey = _messageID
         ReminderDisplayCollection.Add(_messageID, Me)
 
         lblRmdMeTime.Text = ToSystemDateTimeFormat(ToDateTime(ltime))
@@ -109,8 +111,8 @@ Public Class frmReminderDisplay
     Private Sub frmReminderDisplay_FormClosed(ByVal sender As Object, ByVal e As FormClosedEventArgs) Handles MyBase.FormClosed
         Try
             tmrDelay.Enabled = False
-            ' Remove must run before SendReminderSeenMessage, because that call clears _messageID.
-            ReminderDisplayCollection.Remove(_messageID)
+            ' Remove uses the key saved at registration, because SendReminderSeenMessage clears _messageID.
+            ReminderDisplayCollection.Remove(_reminderKey)
             SendReminderSeenMessage()
         Catch ex As Exception
             LogData(ex)
