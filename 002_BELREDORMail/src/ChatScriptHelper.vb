@@ -25,8 +25,13 @@ Public NotInheritable Class ChatScriptHelper
 
     Public Sub OpenPath(url As String)
         Try
-            url = Common.UNCHelper.GetUNCPath(url)
-            Process.Start("explorer.exe", url)
+            ' The page's links hand over a file URI ("file:///C:/a/b.txt"); the checks below take a local path.
+            url = Common.UNCHelper.GetUNCPath(Common.Func.ConvertFileUriToLocalPath(url))
+            If Directory.Exists(url) Then
+                Process.Start("explorer.exe", url)
+            ElseIf IO.File.Exists(url) Then
+                Process.Start("explorer.exe", "/select, " + url)
+            End If
         Catch ex As Exception
             Common.Func.LogData(ex)
         End Try
@@ -58,6 +63,7 @@ Public NotInheritable Class ChatScriptHelper
             Return ""
         Catch ex As Exception
             Common.Func.LogData(ex)
+            Return ""
         End Try
     End Function
 
