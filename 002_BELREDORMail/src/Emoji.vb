@@ -148,9 +148,13 @@ Public Class Emoji
 
      Private Sub Panel1_Paint(ByVal sender As System.Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Panel1.Paint
           'drawing selected rectangle on Panel1
-          BELREDOR.Common.GraphicsHelper.DrawRoundedRectangle(e.Graphics, New Pen(Color.LightBlue, 1.0F), Panel1.ClientRectangle, 2)
+          Using borderPen As New Pen(Color.LightBlue, 1.0F)
+               BELREDOR.Common.GraphicsHelper.DrawRoundedRectangle(e.Graphics, borderPen, Panel1.ClientRectangle, 2)
+          End Using
           ' Highlights the cell under the last recorded mouse position.
-          BELREDOR.Common.GraphicsHelper.DrawRoundedRectangleByAddArc(e.Graphics, New Pen(Color.LightBlue, 1.0F), GetRectangle, 5)
+          Using cellPen As New Pen(Color.LightBlue, 1.0F)
+               BELREDOR.Common.GraphicsHelper.DrawRoundedRectangleByAddArc(e.Graphics, cellPen, GetRectangle, 5)
+          End Using
      End Sub
      Private Sub Panel1_MouseMove(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Panel1.MouseMove
           _currentPos = e.Location 'catch mouse current position
