@@ -83,6 +83,8 @@ Public Class FileWorker
         Catch ex As Exception
             If ex.Message.Contains("Cannot access a disposed object") Then
                 RemoveFileHandler()
+            Else
+                LogData(ex)
             End If
         End Try
 
