@@ -152,10 +152,10 @@ Partial Public Class frmMail
                         Dim span = Now - _parentPluginKeyTime
 
                         ' Ctrl+M then Ctrl+N acts as a chord for a new mail. For example, a Ctrl+N
-                        ' 450 ms after Ctrl+M gives Seconds 0 and Milliseconds 450 and opens a new
+                        ' 450 ms after Ctrl+M gives a total of 450 ms and opens a new
                         ' mail. A slower Ctrl+N, or one without a prior Ctrl+M, switches to the
                         ' notes tab instead.
-                        If span.Seconds = 0 AndAlso span.Milliseconds < 600 AndAlso _parentPluginKey = Keys.M Then
+                        If span.TotalMilliseconds < 600 AndAlso _parentPluginKey = Keys.M Then
                             AddMail()
                         Else
                             PLUGIN_HOST.ChangeNotesListTab()
@@ -174,14 +174,15 @@ Partial Public Class frmMail
                     ' A 40 px panel means the local search box is open. The typed key replaces its
                     ' text in lower case with the caret at the end; otherwise the host's search
                     ' box receives the key.
+                    Dim keychar As Char = If(e.KeyCode = Keys.Decimal, "."c, ChrW(e.KeyCode))
                     If pnlSearchMail.Height >= 40 Then
-                        Dim tmpchar As String = ChrW(e.KeyCode)
+                        Dim tmpchar As String = keychar
                         txtSearch.TBox.Text = tmpchar.ToLower()
                         txtSearch.TBox.SelectionStart = Len(txtSearch.TBox.Text)
                         txtSearch.TBox.SelectionLength = 0
-                        OnSearchMails(ChrW(e.KeyCode))
+                        OnSearchMails(keychar)
                     Else
-                        _host.ShowSearchBox(ChrW(e.KeyCode))
+                        _host.ShowSearchBox(keychar)
                     End If
 
                 Case Keys.Enter
@@ -189,8 +190,9 @@ Partial Public Class frmMail
                     HideSearchBox()
 
                 Case Keys.Up
-                    ' Grids with two rows or fewer keep the default arrow handling.
-                    If sender.Rows.Count <= 2 Then Exit Sub
+                    ' Grids with two rows or fewer keep the default arrow handling, and so does the
+                    ' first row, which has nothing above it.
+                    If sender.Rows.Count <= 2 OrElse sender.CurrentRow.Index - 1 < 0 Then Exit Sub
                     Dim rindex As Integer = sender.CurrentRow.Index
                     sender(0, rindex).Selected = False
                     ' The hover flag moves together with the selection, so only the new current
@@ -492,6 +494,8 @@ Partial Public Class frmMail
             EndPreviousMailTimer()
         Catch ex As Exception
             LogData(ex)
+            ToggleLoadingLabel(False)
+            EndPreviousMailTimer()
         End Try
     End Sub
     Private Sub EndPreviousMailTimer()
@@ -537,6 +541,7 @@ Partial Public Class frmMail
             Return True
         Catch ex As Exception
             LogData(ex)
+            Return True
         End Try
     End Function
 
