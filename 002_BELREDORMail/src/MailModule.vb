@@ -66,10 +66,11 @@ Public Class MailModule
     Private Function SetWindows10() As Boolean
         Dim Result As Boolean
         Try
-            Dim CurrentVersionKey As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows NT\CurrentVersion")
-            ' A missing key or value ends in the empty Catch and leaves IS_WINDOWS_10 unchanged.
-            Dim _sProductName As String = CurrentVersionKey.GetValue("ProductName")
-            IS_WINDOWS_10 = _sProductName.StartsWith("Windows 10")
+            Using CurrentVersionKey As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows NT\CurrentVersion")
+                ' A missing key or value ends in the empty Catch and leaves IS_WINDOWS_10 unchanged.
+                Dim _sProductName As String = CurrentVersionKey.GetValue("ProductName")
+                IS_WINDOWS_10 = _sProductName.StartsWith("Windows 10")
+            End Using
 
         Catch ex As Exception
 
@@ -131,7 +132,8 @@ Public Class MailModule
                 Case 48 ' Mail read
                     Dim msgid = msg.GetAttribute("msgid")
                     Dim sentto = msg.GetAttribute("tname")
-                    Dim sendBy = UserServices.GetUser(UserID(msg.From.ToString())).Name
+                    Dim sendByUser = UserServices.GetUser(UserID(msg.From.ToString()))
+                    Dim sendBy = If(sendByUser IsNot Nothing, sendByUser.Name, Nothing)
 
                     DBHelper.OMLOGDB.UpdateReadUserMail(sentto, msgid, UserID(msg.From.Bare))
 
@@ -404,7 +406,7 @@ Public Class MailModule
                             ' Popup New Mail Window: the mail, saved as read, opens in its window.
                             PLUGIN_HOST.ShowDetailForm(New frmMailDisplay(msgID, DBHelper.GetTableName(dt), False, False), False)
                         End If
-                        PLUGIN_HOST.ShowNewMailAlert(msg.GetAttribute("messageid"))
+                        PLUGIN_HOST.ShowNewMailAlert(msgID)
                     End If
                 End If
 
