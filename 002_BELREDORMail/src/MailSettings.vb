@@ -10,6 +10,8 @@ Public Class MailSettings
     ''' </summary>
     Private Const CORNER_RADIUS As Integer = 10
 
+    Private isClosing As Boolean
+
     Public Sub New()
         InitializeComponent()
     End Sub
@@ -98,6 +100,8 @@ Public Class MailSettings
     End Sub
 
     Public Sub CloseMe()
+        If isClosing Then Return
+        isClosing = True
         Try
             Dim lstSettings As New List(Of OMDB.DTO.Settings)
             If chkPopup.CheckState = CheckState.Checked Then
@@ -117,6 +121,7 @@ Public Class MailSettings
             Me.Close()
             Me.Dispose(True)
         Catch ex As Exception
+            isClosing = False
             LogData(ex)
         End Try
     End Sub
