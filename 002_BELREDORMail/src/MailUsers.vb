@@ -28,10 +28,11 @@ Partial Public Class MailUsers
     End Sub
     Private Sub MailUsers_Paint(sender As Object, e As System.Windows.Forms.PaintEventArgs) Handles MyBase.Paint
         Dim rectf As New RectangleF(6, 1, CType(Me.Width, Single), CType(Me.Height, Single))
-        Dim lgBrush As Brush = New Drawing2D.LinearGradientBrush(Me.ClientRectangle, ColorTranslator.FromHtml("#e5f1fe"), ColorTranslator.FromHtml(" #e5f1fe"), Drawing2D.LinearGradientMode.Vertical)
+        Using lgBrush As Brush = New Drawing2D.LinearGradientBrush(Me.ClientRectangle, ColorTranslator.FromHtml("#e5f1fe"), ColorTranslator.FromHtml(" #e5f1fe"), Drawing2D.LinearGradientMode.Vertical)
 
-        Using pen As New Pen(Color.LightYellow, 1)
-            GraphicsHelper.FillRoundedRectangle(e.Graphics, New Rectangle(Me.ClientRectangle.X, Me.ClientRectangle.Y, Me.ClientRectangle.Width, Me.ClientRectangle.Height), lgBrush, 8)
+            Using pen As New Pen(Color.LightYellow, 1)
+                GraphicsHelper.FillRoundedRectangle(e.Graphics, New Rectangle(Me.ClientRectangle.X, Me.ClientRectangle.Y, Me.ClientRectangle.Width, Me.ClientRectangle.Height), lgBrush, 8)
+            End Using
         End Using
     End Sub
     ''' <summary>
