@@ -72,6 +72,7 @@ Friend NotInheritable Class ToDoTask
                 tInfo.MailMessage = mailMessage
                 tInfo.MessageID = mailMessage.Id
                 tInfo.IsOffline = mailMessage.HasAttribute("offmsg")
+                tInfo.FileCount = CShort(fileList.Length)
                 _taskList.Add(tInfo)
                 AddTrimFiles(tInfo, fileList)
             End SyncLock
@@ -157,7 +158,7 @@ Friend NotInheritable Class ToDoTask
                 Dim offFileCount As Short = OfflineFileActions.OfflineFilesCount(tInfo.MessageID)
                 'If Not file received within 25 sec, remove it
                 If tInfo.PrevProgressCount < 25 Then
-                    If offFileCount < tInfo.Files.Count Then
+                    If offFileCount < tInfo.FileCount Then
                         tInfo.PrevProgressCount += 1S
                         Return
                     End If
@@ -254,8 +255,8 @@ Friend NotInheritable Class ToDoTask
                     End If
                 End If
             Next
-            ' An empty error string reports success. Per-group send errors are caught in SendMail
-            ' and do not reach here.
+            ' An empty error string reports success. Per-group send errors are logged in SendMail
+            ' and passed on to the handler below.
             EventHandlers.RaiseSentMail(tInfo.MessageID, String.Empty)
         Catch ex As Exception
             LogData(ex)
@@ -276,6 +277,7 @@ Friend NotInheritable Class ToDoTask
             User.UserServices.SendMessage(xm)
         Catch ex As Exception
             LogData(ex)
+            Throw
         End Try
     End Sub
 
@@ -301,6 +303,7 @@ Friend NotInheritable Class TaskInfo
     Public PrevProgress As Short
     Public PrevProgressCount As Short
     Public IsOffline As Boolean
+    Public FileCount As Short
     ''' <summary>
     ''' "S" means send to recipients and "R" means received mail.
     ''' </summary>
