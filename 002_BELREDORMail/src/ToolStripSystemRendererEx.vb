@@ -4,8 +4,8 @@ Public Class ToolStripSystemRendererEx
     Public Sub New(ByVal container As System.ComponentModel.IContainer)
         MyClass.New()
 
-        If (container IsNot Nothing) Then
-            container.Add(Me)
+        If (container IsNot Nothing) AndAlso TypeOf CObj(Me) Is System.ComponentModel.IComponent Then
+            container.Add(DirectCast(CObj(Me), System.ComponentModel.IComponent))
         End If
 
     End Sub
