@@ -23,29 +23,30 @@ Partial Public Class frmAddMail
         Try
             Dim alength As Integer = e.FormattedValue.ToString.Length
             Dim _location As New Point(e.CellBounds.X + 10, e.CellBounds.Y + 3)
-            Dim _font As New Font("Segoe UI", 9, FontStyle.Regular)
+            Using _font As New Font("Segoe UI", 9, FontStyle.Regular)
 
-            If CType(dgv(0, e.RowIndex), PlainTextAndImageCell).IsGroup Then
-                _location = New Point(e.CellBounds.X + 18, e.CellBounds.Y + 3)
-                e.Graphics.DrawImage(CType(dgv(0, e.RowIndex), PlainTextAndImageCell).Image, e.CellBounds.X + 2, e.CellBounds.Y + 3, 14, 14)
-            Else
-                _location = New Point(e.CellBounds.X + 16, e.CellBounds.Y + 3)
-
-                ' An image 5 px wide is drawn at its own size. Any other presence image is scaled
-                ' to 8x8 so the dots line up.
-                If CType(dgv(0, e.RowIndex), PlainTextAndImageCell).Image.Width = 5 Then
-                    e.Graphics.DrawImageUnscaled(CType(dgv(0, e.RowIndex), PlainTextAndImageCell).Image, e.CellBounds.X + 5, e.CellBounds.Y + 6)
+                If CType(dgv(0, e.RowIndex), PlainTextAndImageCell).IsGroup Then
+                    _location = New Point(e.CellBounds.X + 18, e.CellBounds.Y + 3)
+                    e.Graphics.DrawImage(CType(dgv(0, e.RowIndex), PlainTextAndImageCell).Image, e.CellBounds.X + 2, e.CellBounds.Y + 3, 14, 14)
                 Else
-                    e.Graphics.DrawImage(CType(dgv(0, e.RowIndex), PlainTextAndImageCell).Image, e.CellBounds.X + 3, e.CellBounds.Y + 6, 8, 8)
-                End If
-            End If
+                    _location = New Point(e.CellBounds.X + 16, e.CellBounds.Y + 3)
 
-            ' Selected rows show white text so it stays readable on the selection colour.
-            If dgv(e.ColumnIndex, e.RowIndex).Selected Then
-                TextRenderer.DrawText(e.Graphics, dgv(e.ColumnIndex, e.RowIndex).Value.ToString, _font, _location, Color.White)
-            Else
-                TextRenderer.DrawText(e.Graphics, dgv(e.ColumnIndex, e.RowIndex).Value.ToString, _font, _location, Color.Black)
-            End If
+                    ' An image 5 px wide is drawn at its own size. Any other presence image is scaled
+                    ' to 8x8 so the dots line up.
+                    If CType(dgv(0, e.RowIndex), PlainTextAndImageCell).Image.Width = 5 Then
+                        e.Graphics.DrawImageUnscaled(CType(dgv(0, e.RowIndex), PlainTextAndImageCell).Image, e.CellBounds.X + 5, e.CellBounds.Y + 6)
+                    Else
+                        e.Graphics.DrawImage(CType(dgv(0, e.RowIndex), PlainTextAndImageCell).Image, e.CellBounds.X + 3, e.CellBounds.Y + 6, 8, 8)
+                    End If
+                End If
+
+                ' Selected rows show white text so it stays readable on the selection colour.
+                If dgv(e.ColumnIndex, e.RowIndex).Selected Then
+                    TextRenderer.DrawText(e.Graphics, dgv(e.ColumnIndex, e.RowIndex).Value.ToString, _font, _location, Color.White)
+                Else
+                    TextRenderer.DrawText(e.Graphics, dgv(e.ColumnIndex, e.RowIndex).Value.ToString, _font, _location, Color.Black)
+                End If
+            End Using
 
         Catch ex As Exception
             BELREDOR.Common.Func.LogData(ex)
@@ -383,11 +384,13 @@ Partial Public Class frmAddMail
     ''' </summary>
     Public Function ReplaceEmojiImgToSymbol(htm As HtmlElement) As String
         Try
+            Dim html As String = htm.InnerHtml
             For Each img As HtmlElement In htm.GetElementsByTagName("img")
                 Dim tooltip As String = img.GetAttribute("title")
 
-                htm.InnerHtml = htm.OuterHtml.Replace(img.OuterHtml, ":" & tooltip & ":")
+                html = html.Replace(img.OuterHtml, ":" & tooltip & ":")
             Next
+            htm.InnerHtml = html
             ReplaceEmojiImgToSymbol = htm.InnerHtml
         Catch ex As Exception
         End Try
