@@ -342,7 +342,11 @@ Partial Public Class frmAddMail
                         lsvAttach.Items.Clear()
 
                         For Each item As ListViewItem In lsvFiles.Items
-                            ficons = Icon.ExtractAssociatedIcon(item.Tag)
+                            If IO.File.Exists(item.Tag) Then
+                                ficons = Icon.ExtractAssociatedIcon(item.Tag)
+                            Else
+                                ficons = My.Resources.mail_32_new
+                            End If
                             imlfiles.Images.Add("icn" & lsvAttach.Items.Count, ficons)
 
                             Dim trimfname As String = TrimFile(item.Name)
@@ -396,7 +400,7 @@ Partial Public Class frmAddMail
                             End If
                         Next
 
-                        sb.Append(ChangeLanguageForText("To:") & " " & Mid(s, 1, s.Length - 1) & vbCrLf)
+                        sb.Append(ChangeLanguageForText("To:") & " " & Mid(s, 1, Math.Max(s.Length - 1, 0)) & vbCrLf)
                     End If
                     If (Me.FLPanelCCUsers.Controls.Count > 0) Then
                         For Each ctrl As Label In Me.FLPanelCCUsers.Controls
@@ -411,7 +415,7 @@ Partial Public Class frmAddMail
                             End If
                         Next
 
-                        sb.Append(ChangeLanguageForText("CC:") & " " & Mid(cs, 1, cs.Length - 1) & vbCrLf)
+                        sb.Append(ChangeLanguageForText("CC:") & " " & Mid(cs, 1, Math.Max(cs.Length - 1, 0)) & vbCrLf)
                     End If
 
                     sb.Append(vbCrLf)
