@@ -49,7 +49,9 @@ Partial Public Class frmAddMail
             ' indexes still to be visited. Controls that are not MailUsers stay in the panel.
             For i As Integer = fTo.Controls.Count - 1 To 0 Step -1
                 If TypeOf fTo.Controls.Item(i) Is MailUsers Then
-                    fTo.Controls.Remove(fTo.Controls.Item(i))
+                    Dim c As Control = fTo.Controls.Item(i)
+                    fTo.Controls.Remove(c)
+                    c.Dispose()
                 End If
             Next
             Mailusers.Clear()
@@ -158,7 +160,9 @@ Partial Public Class frmAddMail
         Try
             For i As Integer = flp.Controls.Count - 1 To 0 Step -1
                 If TypeOf flp.Controls.Item(i) Is MailUsers Then
-                    flp.Controls.Remove(flp.Controls.Item(i))
+                    Dim c As Control = flp.Controls.Item(i)
+                    flp.Controls.Remove(c)
+                    c.Dispose()
                 End If
             Next
         Catch ex As Exception
@@ -245,6 +249,8 @@ Partial Public Class frmAddMail
 
 #Region "Functions"
 
+    Private Declare Function DestroyIcon Lib "user32.dll" (ByVal hIcon As IntPtr) As Boolean
+
     Private Function IsStringEqual(ByVal tagText As String, ByVal tagType As String) As Boolean
         ' The comparison ignores case.
         If String.Compare(tagText, tagType, True) <> 0 Then
@@ -298,7 +304,9 @@ Partial Public Class frmAddMail
                         ' An icon is added for every selected file, even when no list item is
                         ' added for it.
                         imlfiles.Images.Add("icn" & lsvAttach.Items.Count, ict16)
-                        If lsvAttach.Items.Find(fl, False).Count = 0 Then
+                        ict16.Dispose()
+                        DestroyIcon(hIcon)
+                        If lsvAttach.Items.Find(Path.GetFileName(fl), False).Count = 0 Then
                             Dim fi As String = TrimFile(Path.GetFileName(fl))
                             Dim lsvItem As ListViewItem = Me.lsvAttach.Items.Add(fi, fi, "icn" & lsvAttach.Items.Count)
                             ' Tag keeps the full source path. The displayed text is trimmed, and
@@ -402,19 +410,20 @@ Partial Public Class frmAddMail
         sfdAnnounce.RestoreDirectory = True
         If sfdAnnounce.ShowDialog() = DialogResult.OK Then
             Dim sb As New StringBuilder()
-            sb.AppendLine("{\rtf1\ansi\ansicpg1252\deff0\deflang1033{\b " & PRODUCT_NAME.ToUpper() & " ANNOUNCEMENT \b0 \line")
+            sb.AppendLine("{\rtf1\ansi\ansicpg1252\deff0\deflang1033{\b " & PRODUCT_NAME.ToUpper() & " ANNOUNCEMENT \b0}\line")
             sb.AppendLine("-----------------------------------------------------\line")
             sb.AppendLine("\b Date: \b0")
             sb.AppendLine(_receiveddate & "\line")
             sb.AppendLine("\b Announcement From: \b0")
             If _files <> "" Then
                 sb.AppendLine(_from & "\line")
-                sb.Append("\b Files Attached:  \b0}")
+                sb.Append("\b Files Attached:  \b0 ")
                 sb.Append(_files & "\par")
             Else
                 sb.AppendLine(_from & "\par")
             End If
-            sb.AppendLine(_rmsg)
+            sb.AppendLine(_rmsg.Replace("\", "\\").Replace("{", "\{").Replace("}", "\}"))
+            sb.AppendLine("}")
             System.IO.File.WriteAllText(sfdAnnounce.FileName, sb.ToString())
         End If
     End Sub
@@ -437,7 +446,7 @@ Partial Public Class frmAddMail
                 If _mailsent Then
                     strMail.AppendLine("Mail To: ")
                     ' Every control in both recipient panels is cast to Label. Any other control
-                    ' type throws, and the empty handler below ends printing without a message.
+                    ' type throws, and the handler below logs the error and ends printing.
                     For Each uh As Label In FLPanelUsers.Controls
                         mailFrom &= uh.Text & ","
                     Next
@@ -478,6 +487,7 @@ Partial Public Class frmAddMail
             WebPrint.Document.Body.InnerHtml &= webrMail.Document.Body.InnerHtml
             WebPrint.ShowPrintDialog()
         Catch ex As Exception
+            LogData(ex)
         End Try
     End Sub
 
@@ -489,14 +499,14 @@ Partial Public Class frmAddMail
             sfdAnnounce.RestoreDirectory = True
             If sfdAnnounce.ShowDialog = Windows.Forms.DialogResult.OK Then
                 Dim sb As New StringBuilder()
-                sb.AppendLine("{\rtf1\ansi\ansicpg1252\deff0\deflang1033{\b " & PRODUCT_NAME & " ANNOUNCEMENT \b0 \line")
+                sb.AppendLine("{\rtf1\ansi\ansicpg1252\deff0\deflang1033{\b " & PRODUCT_NAME & " ANNOUNCEMENT \b0}\line")
                 sb.AppendLine("-----------------------------------------------------\line")
                 sb.AppendLine("\b Date: \b0")
                 sb.AppendLine(_receiveddate & "\line")
                 sb.AppendLine("\b Announcement From: \b0")
                 If Not _fileattach.Trim.Equals("") Then
                     sb.AppendLine(_from & "\line")
-                    sb.Append("\b Files Attached:  \b0}")
+                    sb.Append("\b Files Attached:  \b0 ")
                     ' The last character of the attachment list is dropped as its trailing
                     ' separator.
                     sb.AppendLine(Mid(_fileattach, 1, Len(_fileattach) - 1) & "\line")
@@ -507,16 +517,19 @@ Partial Public Class frmAddMail
                 ' the stripped text. Only uppercase tags are matched.
                 _rmsg = _rmsg.Replace("&nbsp;", " ")
                 _rmsg = _rmsg.Replace("<P>", "").Replace("</P>", "")
+                ' Backslashes and braces in the text are escaped, so it is kept as written.
+                Dim rtfText As String = _rmsg.Replace("\", "\\").Replace("{", "\{").Replace("}", "\}")
                 If _rmsg.Contains("<BR>") Then
                     ' Breaks become "|" before splitting, so a literal "|" in the message also
                     ' starts a new RTF line.
-                    Dim b() As String = _rmsg.Replace("<BR>", "|").Split("|")
+                    Dim b() As String = rtfText.Replace("<BR>", "|").Split("|")
                     For i As Integer = 0 To UBound(b)
                         sb.AppendLine(b(i) & "\line")
                     Next
                 Else
-                    sb.AppendLine(_rmsg & "\line")
+                    sb.AppendLine(rtfText & "\line")
                 End If
+                sb.AppendLine("}")
                 System.IO.File.WriteAllText(sfdAnnounce.FileName, sb.ToString())
             End If
         Catch ex As Exception
