@@ -191,6 +191,7 @@ Partial Public Class frmAddMail
             _mldate = Now
             If lsvAttach.Items.Count > 0 Then
                 _files = ""
+                _afiles = ""
                 For Each item As ListViewItem In lsvAttach.Items
                     ' Mail attachments not already under MAIL_SENT_PATH are copied into the sent
                     ' box. The tag is then replaced with the copy's path, so a later send does not
@@ -241,6 +242,7 @@ Partial Public Class frmAddMail
             SendMail()
         Catch ex As Exception
             LogData(ex)
+            UpdateErrorStatus(ex.Message)
         End Try
     End Sub
 
