@@ -226,7 +226,7 @@ Partial Public Class frmAddMail
                 Return
             End If
             Dim thecss As String = String.Empty
-            Me.webrMail.Document.InvokeScript("settheme", New String() {thecss, ColorTranslator.ToHtml(Template.FORE_COLOR)})
+            wBrowser.Document.InvokeScript("settheme", New String() {thecss, ColorTranslator.ToHtml(Template.FORE_COLOR)})
             Dim doc As mshtml.IHTMLDocument2 = DirectCast(wBrowser.Document.DomDocument, mshtml.IHTMLDocument2)
             ' Inserted after all existing sheets, so theme rules override earlier ones of equal
             ' specificity.
@@ -416,7 +416,7 @@ Partial Public Class frmAddMail
     End Function
     Private Sub pnlccLine_Paint(sender As Object, e As PaintEventArgs) Handles pnlccLine.Paint
         If FLPanelCCUsers.Controls.Count > 0 Then
-            DrawLine(pnlLine, e)
+            DrawLine(pnlccLine, e)
         End If
     End Sub
 
