@@ -201,7 +201,8 @@ Partial Public Class frmAddMail
             DisablePanelforDragDrop(True)
             pnlhtml.Enabled = True
             txtMail.Focus()
-        Catch
+        Catch ex As Exception
+            LogData(ex)
         End Try
     End Sub
 
@@ -213,6 +214,11 @@ Partial Public Class frmAddMail
 
     Private Sub txtMail_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles txtMail.KeyDown
         Try
+            If ((e.Control AndAlso e.KeyCode = Keys.V AndAlso Not e.Alt) OrElse (e.Shift AndAlso e.KeyCode = Keys.Insert)) AndAlso _host.IsDisallowPaste() Then
+                e.Handled = True
+                e.SuppressKeyPress = True
+                Return
+            End If
             If e.Alt Then
                 Select Case e.KeyCode
                     Case Keys.S
@@ -232,7 +238,7 @@ Partial Public Class frmAddMail
             End If
             ' The carriage return is appended at the end of the text, not at the caret.
             If e.Shift AndAlso e.KeyCode = Keys.Enter Then txtMail.AppendText(vbCr)
-            If e.Control AndAlso Not e.Alt AndAlso e.KeyCode = Keys.LineFeed Then
+            If e.Control AndAlso Not e.Alt AndAlso e.KeyCode = Keys.Enter Then
                 txtMail.AppendText(vbCr)
             End If
             EditMail = True
@@ -325,7 +331,7 @@ Partial Public Class frmAddMail
             End If
 
             If e.Control AndAlso e.KeyCode >= Keys.F2 AndAlso e.KeyCode <= Keys.F12 AndAlso Not e.Alt Then
-                SendPresetMessage("Ctrl+" & Chr(e.KeyCode))
+                SendPresetMessage("Ctrl+" & BuildFunctionKey(e.KeyCode))
             Else
                 ' Ctrl+letter presets are sent before the Ctrl+X, Z, V, C and A edits below, so
                 ' those keys do both.
@@ -364,7 +370,7 @@ Partial Public Class frmAddMail
             If e.Control AndAlso e.KeyCode = Keys.A AndAlso Not e.Alt Then
                 txtMail.SelectAll()
             End If
-            If e.KeyCode >= Keys.F2 AndAlso e.KeyCode <= Keys.F12 Then
+            If Not e.Shift AndAlso Not e.Control AndAlso e.KeyCode >= Keys.F2 AndAlso e.KeyCode <= Keys.F12 Then
                 SendPresetMessage(BuildFunctionKey(e.KeyCode))
             End If
             If e.Shift AndAlso e.KeyCode >= Keys.F2 AndAlso e.KeyCode <= Keys.F12 Then
