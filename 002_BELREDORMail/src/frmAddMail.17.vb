@@ -321,13 +321,13 @@ Partial Public Class frmAddMail
     End Sub
 
     ''' <summary>
-    ''' This acts on the first selected item. With no selection, the index throws and the error is
-    ''' logged. A path missing on disk is downloaded by file name alone.
+    ''' This acts on the item saved by the last right-click. With no saved item, the access throws
+    ''' and the error is logged. A path missing on disk is downloaded by file name alone.
     ''' </summary>
     Private Sub mnuOpen_Click(ByVal sender As System.Object,
           ByVal e As System.EventArgs) Handles mnuOpen.Click
         Try
-            Dim filePath As String = CStr(lsvFiles.SelectedItems(0).Tag)
+            Dim filePath As String = CStr(_lvw.Tag)
             Dim fileName As String = IO.Path.GetFileName(filePath)
             If IO.File.Exists(filePath) Then
                 Process.Start(filePath)
@@ -343,7 +343,7 @@ Partial Public Class frmAddMail
     Private Sub mnuOpenFolder_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuOpenFolder.Click
 
         Try
-            Dim filePath As String = CStr(lsvFiles.SelectedItems(0).Tag)
+            Dim filePath As String = CStr(_lvw.Tag)
             Dim fileName As String = IO.Path.GetFileName(filePath)
             If IO.File.Exists(filePath) Then
                 ' "/select," makes Explorer open the containing folder with the file highlighted.
