@@ -103,6 +103,7 @@ Partial Public Class frmAddMail
                 _mailsent = True
             End If
             _tablename = ss(2)
+            If String.IsNullOrEmpty(tablename) Then tablename = _tablename
         End If
 
         Dim mail As UserLog = DBHelper.OMLOGDB.GetAnnouncementLogforRecentTab(msgid, tablename)
