@@ -143,20 +143,23 @@ Partial Public Class frmAddMail
             ' separator is ignored.
             If seldItem.Contains(TEXT_SEPARATOR) Then
                 Dim userStr As String() = Split(seldItem, TEXT_SEPARATOR)
-                If IsUserExists(userStr(0)) = False Then
+                If IsUserExists(userStr(0)) = False AndAlso Not String.Format(";{0}", txtCCusers.Text).Contains(String.Format(";{0};", userStr(0))) Then
                     ' Drop coordinates are screen points and must be converted to client points
                     ' before hit-testing. A drop goes to Cc only when the grandparent of the
                     ' control under the cursor has the Tag "CC".
                     If FindControlAtPoint(Me, Me.PointToClient(New System.Drawing.Point(e.X, e.Y))).Parent.Parent.Tag = "CC" Then
                         AddMailUserBox(userStr(0), True)
+                        txtCCusers.Text &= userStr(0) & ";"
                     Else
                         AddMailUserBox(userStr(0), False)
+                        txtMailUsers.Text &= userStr(0) & ";"
                     End If
-                    ' The trailing ";" keeps the format that IsUserExists relies on.
-                    txtMailUsers.Text &= userStr(0) & ";"
+                    ' The id is recorded, with the trailing ";" the checks above rely on, in the
+                    ' list of the panel it went to, so a second drop into either panel is rejected.
                 End If
             End If
         Catch ex As Exception
+            LogData(ex)
         End Try
     End Sub
 
@@ -385,7 +388,7 @@ Partial Public Class frmAddMail
                 txtCCusers.Text &= ";"
             End If
             Dim temp2() As String
-            temp2 = Split(msgUsers2, ";")
+            temp2 = Split(txtCCusers.Text, ";")
             txtMailUserCC2.Size = New Size(txtMailUserCC2.Size.Width, 24)
             ' This walks backwards for the same reason as the To panel loop.
             For i = FLPanelCC.Controls.Count - 1 To 0 Step -1
@@ -393,7 +396,7 @@ Partial Public Class frmAddMail
                     FLPanelCC.Controls.Remove(FLPanelCC.Controls(i))
                 End If
             Next
-            For idx = 0 To UBound(temp2)
+            For idx = 0 To UBound(temp2) - 1
 
                 AddMailUserBox(temp2(idx), True)
             Next
