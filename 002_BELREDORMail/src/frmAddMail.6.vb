@@ -129,10 +129,14 @@ Partial Public Class frmAddMail
                         If System.IO.File.Exists(fpath) Then
                             bIcon = System.Drawing.Icon.ExtractAssociatedIcon(fpath)
                         End If
+                        Dim exIcon As Icon = bIcon
                         If bIcon Is Nothing Then
                             bIcon = My.Resources.mail_32_new
                         End If
                         imlfiles.Images.Add("icn" & index, bIcon)
+                        If exIcon IsNot Nothing Then
+                            exIcon.Dispose()
+                        End If
                         Dim fname As String = TrimFile(sNewFN)
                         Dim lst = lsvFiles.Items.Add(sNewFN, fname, "icn" & index)
                         lst.Tag = fpath
@@ -166,8 +170,8 @@ ten:
             txtMail.Visible = False
             webrMail.Visible = True
             html = _rmsg
-            html = html.Replace(vbCr, "")
             html = html.Replace(vbCrLf, "<br>")
+            html = html.Replace(vbCr, "")
             html = HtmlHelper.ReplaceToPRE(html, _txtformat, Common.Func.IsRTL(html))
             html = HtmlHelper.ReplaceRegisteredSign(html)
             If _isApiNotify Then
