@@ -66,13 +66,13 @@ Partial Public Class frmAddMail
                     ' the first entry match.
                     If Not IsContiainAllUsers(ToUsers) AndAlso Not ToUsers.Contains("(") AndAlso Not ("" & Microsoft.VisualBasic.Chr(59) & ToUsers).Contains("" & Microsoft.VisualBasic.Chr(59) & "" & userName & "" & Microsoft.VisualBasic.Chr(59)) Then
                         If isRead Then
-                            If _tusers.Contains(userData(0)) AndAlso Not userName.Equals("") Then
+                            If (";" & _tusers & ";").Contains(";" & userData(0) & ";") AndAlso Not userName.Equals("") Then
                                 readccLabels.Add(userName)
                             Else
                                 isCCExist = True
                             End If
                         Else
-                            If _tusers.Contains(userData(0)) AndAlso Not userName.Equals("") Then
+                            If (";" & _tusers & ";").Contains(";" & userData(0) & ";") AndAlso Not userName.Equals("") Then
                                 ccLabels.Add(userName)
                             Else
                                 isCCExist = True
@@ -80,14 +80,14 @@ Partial Public Class frmAddMail
                         End If
                     Else
                         If isRead Then
-                            If TogUsers.Contains(userName & ";") AndAlso Not userName.Equals("") Then
+                            If TogUsers.Contains(";" & userName & ";") AndAlso Not userName.Equals("") Then
                                 dataLabel.Add(userName)
                             Else
                                 isToExist = True
                             End If
 
                         Else
-                            If TogUsers.Contains(userName & ";") AndAlso Not userName.Equals("") Then
+                            If TogUsers.Contains(";" & userName & ";") AndAlso Not userName.Equals("") Then
                                 toLabels.Add(userName)
                             Else
                                 isToExist = True
@@ -110,7 +110,7 @@ Partial Public Class frmAddMail
             ' Non-numeric names in TogUsers become unread direct labels. Numeric ids and empty
             ' pieces from the wrapping semicolons are skipped.
             If isToExist OrElse Not TogUsers.Equals("") Then
-                Dim lUser = TogUsers.Split(";"c).Where(Function(u) Not IsNumeric(u) AndAlso Not u.Equals("") AndAlso (Not dataLabel.Contains(u) OrElse Not dataLabel.Contains(u + ";")))
+                Dim lUser = TogUsers.Split(";"c).Where(Function(u) Not IsNumeric(u) AndAlso Not u.Equals("") AndAlso (Not dataLabel.Contains(u) AndAlso Not dataLabel.Contains(u + ";")))
                 lUser.ToList().ForEach(Sub(user)
                                            toLabels.Add(user)
                                        End Sub)
