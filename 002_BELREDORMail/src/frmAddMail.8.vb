@@ -406,8 +406,7 @@ Partial Public Class frmAddMail
                         receivedusers = String.Format("{0};{1}", row.FromName, row.ToName)
                     Else
                         receivedusers = row.ToName
-                        receivedusers = receivedusers.Replace(lblSender.Text + ";", "")
-                        receivedusers = receivedusers.Replace(";" + lblSender.Text, "")
+                        receivedusers = String.Join(";", receivedusers.Split(";"c).Where(Function(s) s <> lblSender.Text).ToArray())
                     End If
                 Else
                     receivedusers += row.readusers
@@ -617,7 +616,7 @@ Partial Public Class frmAddMail
                                 End If
 
                                 If grouplist Is Nothing AndAlso Not IsEqualToAllUsers(arr(i)) Then
-                                    tStr = tStr.Replace(arr(i) & ";", "")
+                                    tStr = (";" & tStr).Replace(";" & arr(i) & ";", ";").Substring(1)
                                 End If
                             End If
                         End If
