@@ -31,6 +31,8 @@ Partial Public Class frmAddMail
                     If u Is Nothing Then
                         ' Only entries containing "(" are looked up as chat group menu items or
                         ' groups, after ConvertToGroupName.
+                        cg = Nothing
+                        g = Nothing
                         If sUserList(i).Contains("(") Then
                             cg = mnuChatGroups.DropDownItems.Find(ConvertToGroupName(sUserList(i)), True)
                         End If
@@ -42,7 +44,7 @@ Partial Public Class frmAddMail
                                 ' An entry is removed only when it is not a user, chat group,
                                 ' "Online Users", group, or the all-users value.
                                 If g Is Nothing AndAlso Not IsEqualToAllUsers(sUserList(i)) Then
-                                    usrName = usrName.Replace(sUserList(i) + ";", "")
+                                    usrName = (";" + usrName).Replace(";" + sUserList(i) + ";", ";").Substring(1)
                                 End If
                             End If
                         End If
@@ -124,7 +126,7 @@ Partial Public Class frmAddMail
                         End Try
                         ' An entry counts as CC only if it is in the CC list and not in the To
                         ' list, so To takes precedence.
-                        If ccUsers.Contains(chatgroupx) AndAlso Not toupr.Contains(chatgroupx) Then
+                        If (";" + ccUsers).Contains(";" + usrName(i) + ";") AndAlso Not (";" + toupr).Contains(";" + usrName(i) + ";") Then
                             isCC = True
                         Else
                             isCC = False
@@ -247,7 +249,7 @@ Partial Public Class frmAddMail
 
             If Not _ccchatgroupusers.Equals("") Then
                 _ccchatgroup.Split(";").ToList.ForEach(Sub(s)
-                                                           _cgname = _cgname.Replace(s + ";", "")
+                                                           If Not s.Equals("") Then _cgname = _cgname.Replace(s + ";", "")
                                                        End Sub)
                 If Not Strings.Right(_cgname, 1).Equals(";") Then
                     If Not _cgname.Equals("") Then
