@@ -38,7 +38,7 @@ Public Class frmAlert
             ModCommon.ALERTCOUNT = 2
             AlertIndex = 2
         Else
-            ModCommon.ALERTCOUNT = ModCommon.ALERTFORMS.Count
+            ModCommon.ALERTCOUNT = ModCommon.ALERTFORMS.Count + 1
             AlertIndex = ModCommon.ALERTCOUNT
         End If
         ' Each slot sits 60 px higher. For example, index 2 gives wBottom + 20 and index 3 gives
