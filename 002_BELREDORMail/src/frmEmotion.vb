@@ -32,7 +32,9 @@ Partial Public Class frmEmotion
 
     Private Sub MouseHoverLabel(ByVal sender As Object, ByVal e As System.EventArgs)
         Dim lbl As Label = CType(sender, Label)
-        GraphicsHelper.DrawRoundedRectangle(lbl.CreateGraphics(), New Pen(Color.LightBlue, 1), lbl.ClientRectangle(), 3)
+        Using g As Graphics = lbl.CreateGraphics(), pen As Pen = New Pen(Color.LightBlue, 1)
+            GraphicsHelper.DrawRoundedRectangle(g, pen, lbl.ClientRectangle(), 3)
+        End Using
     End Sub
 
     Private Sub MouseLeaveLabel(ByVal sender As Object, ByVal e As System.EventArgs)
