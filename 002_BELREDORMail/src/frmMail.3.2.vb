@@ -45,7 +45,7 @@ Partial Public Class frmMail
             ' logged.
             rr.s = Mid(rr.s, 1, rr.s.Length - 1).Replace(";;", ";")
             If Strings.Right(rr.s, 1).Equals(";") Then
-                rr.s = rr.s.Replace(";", "")
+                rr.s = Mid(rr.s, 1, rr.s.Length - 1)
             End If
             ' The whole row is one string with the fields subject, users, date, files, priority
             ' and message joined by _delimiter. The filter overload splits on the same delimiter
@@ -151,6 +151,7 @@ Partial Public Class frmMail
             DirectCast(dgvMailInbox.Item(0, _rcnt), MailTextAndImageCell).checked = False
             dgvMailInbox.Item(0, _rcnt).ToolTipText = ""
             Dim boldFont As New System.Drawing.Font("Microsoft Sans Serif", 8.0!, System.Drawing.FontStyle.Bold)
+            boldFont.Dispose()
             ' _unreadmail is never cleared here, so an unread mail added twice is listed twice,
             ' each id followed by ";".
             If unread = True Then
@@ -438,8 +439,9 @@ Partial Public Class frmMail
         Dim mdate As String = "", mto As String = "", msubject As String = "", _
             mmessage As String = "", mfile1 As String = "", mpriority As String = "", _
             unread As String = ""
+        Dim fs As IO.FileStream = Nothing
         Try
-            Dim fs As New IO.FileStream(mfile.FullName, IO.FileMode.Open, IO.FileAccess.Read)
+            fs = New IO.FileStream(mfile.FullName, IO.FileMode.Open, IO.FileAccess.Read)
             ' With no resolver, the file's DTD or external entities are not fetched while it is
             ' loaded.
             xmlDoc.XmlResolver = Nothing
@@ -486,6 +488,8 @@ Partial Public Class frmMail
             fs.Close()
         Catch ex As Exception
             Func.LogData(ex)
+        Finally
+            If fs IsNot Nothing Then fs.Close()
         End Try
     End Sub
 
