@@ -42,9 +42,9 @@ Partial Public Class frmMail
             users.Split(";"c).ToList().ForEach(AddressOf ts.togori)
             ' Drops the last character of the built list, then folds ";;" into ";".
             ts.strto = Mid(ts.strto, 1, ts.strto.Length - 1).Replace(";;", ";")
-            ' If a ';' is still trailing, every ';' in the list is removed, not only the last one.
+            ' If a ';' is still trailing, only that last one is removed.
             If (Strings.Right(ts.strto, 1).Equals(";")) Then
-                ts.strto = ts.strto.Replace(";", "")
+                ts.strto = Mid(ts.strto, 1, ts.strto.Length - 1)
             End If
             ' One cell holds six fields in this order: subject, recipients, date, files, priority,
             ' decoded preview. The filter overload relies on this order, reading 0, 1 and 5.
@@ -161,6 +161,7 @@ Partial Public Class frmMail
                 ' whether an ID is already there.
                 _unreadmail = _unreadmail + mdate + ";"
             End If
+            myFont.Dispose()
 
         Catch ex As Exception
             Common.Func.LogData(ex)
@@ -468,8 +469,9 @@ Partial Public Class frmMail
         Dim attachement As String = ""       'attachement
         Dim priority As String = ""          'Priority
         Dim readusers As String = ""
+        Dim str As FileStream = Nothing
         Try
-            Dim str As New FileStream(mfile.FullName, FileMode.Open, FileAccess.Read)
+            str = New FileStream(mfile.FullName, FileMode.Open, FileAccess.Read)
             ' With no resolver, the file cannot make the loader fetch external DTDs or entities.
             document.XmlResolver = Nothing
             document.Load(str)
@@ -511,6 +513,8 @@ Partial Public Class frmMail
             str.Close()
         Catch ex As Exception
             Common.Func.LogData(ex)
+        Finally
+            If str IsNot Nothing Then str.Close()
         End Try
     End Sub
 
@@ -532,13 +536,13 @@ Partial Public Class frmMail
     Private Sub OnsearchKey(sender As Object, e As System.Windows.Forms.KeyEventArgs)
         Try
             If e.KeyCode = Keys.Down Then
-                If dgvFilterMail.CurrentRow.Index + 1 >= 0 OrElse dgvFilterMail.Rows.Count >= 2 Then
+                If dgvFilterMail.CurrentRow.Index + 1 < dgvFilterMail.Rows.Count Then
                     ' Saved before the selection moves so the old cell's own Selected flag can be
                     ' cleared.
                     Dim oldsel As Integer = dgvFilterMail.CurrentRow.Index
-                    dgvFilterMail.Rows(dgvFilterMail.CurrentRow.Index + 1).Selected = True
-                    ' CurrentRow has not moved yet, so Index + 1 is still the newly selected row.
-                    CType(dgvFilterMail.Item(0, dgvFilterMail.CurrentRow.Index + 1), BELREDOR.Common.MailTextAndImageCell).Selected = True
+                    dgvFilterMail.CurrentCell = dgvFilterMail.Rows(oldsel + 1).Cells(0)
+                    ' oldsel + 1 is the newly selected row.
+                    CType(dgvFilterMail.Item(0, oldsel + 1), BELREDOR.Common.MailTextAndImageCell).Selected = True
                     CType(dgvFilterMail.Item(0, oldsel), BELREDOR.Common.MailTextAndImageCell).Selected = False
                     dgvFilterMail.Refresh()
                     ' Handled, so the grid's default Down-key handling does not move the selection
