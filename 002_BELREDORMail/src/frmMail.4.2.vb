@@ -199,11 +199,11 @@ Partial Public Class frmMail
             Dim rfVal As String = e.FormattedValue.ToString()
             Dim Val() As String
             Dim l As Integer = rfVal.Length
-            Dim fb As New Font("Segoe UI", 11, FontStyle.Bold)
-            Dim f1 As New Font("Segoe UI", 11, FontStyle.Regular)
-            Dim fd As New Font("Segoe UI", 8, FontStyle.Regular)
-            Dim fc2 As New Font("Segoe UI", 8, FontStyle.Regular)
-            Dim fsd As New Font("Segoe UI", 9, FontStyle.Regular)
+            Static fb As New Font("Segoe UI", 11, FontStyle.Bold)
+            Static f1 As New Font("Segoe UI", 11, FontStyle.Regular)
+            Static fd As New Font("Segoe UI", 8, FontStyle.Regular)
+            Static fc2 As New Font("Segoe UI", 8, FontStyle.Regular)
+            Static fsd As New Font("Segoe UI", 9, FontStyle.Regular)
             Dim data As String = rfVal.Replace("&amp;", "&").Replace("&nbsp;", " ")
             Dim spaceForStar As Integer = 50
             ' The cell text holds fields separated by "<D<": 0 is the subject, 1 the name, 2 the
@@ -239,7 +239,7 @@ Partial Public Class frmMail
                     d = dt.Date
                 Else
                     ' This takes the raw text before the first space as the date.
-                    d = Mid(Val(2), 1, InStr(Val(2), " ") - 1)
+                    d = Split(Val(2), " ")(0)
                 End If
                 If dgv.Height < dgv.Rows.GetRowsHeight(DataGridViewElementStates.Visible) Then
                     ' A full date is wider than a time, so it starts 5 px further left than the
@@ -267,7 +267,7 @@ Partial Public Class frmMail
             If Not String.IsNullOrEmpty(DirectCast(dgv(0, e.RowIndex), MailTextAndImageCell).file) Then
                 Dim Val2() As String
                 Val2 = Split(dgv(0, e.RowIndex).Value, "<D<")
-                Dim fontSubject As New Font("Segoe UI", 11, FontStyle.Regular)
+                Static fontSubject As New Font("Segoe UI", 11, FontStyle.Regular)
                 If String.IsNullOrEmpty(Val2(0).Trim) Then Val2(0) = "No Subject"
                 ' The attachment mark goes 60 px right of the subject width. That width is
                 ' measured with the 11pt regular font, whatever font the subject is drawn in.
@@ -475,9 +475,9 @@ Partial Public Class frmMail
                     ViewMail(dgvMailInbox(0, row), False, newtab, reply, replyall, forward, print)
                     ' The unread list is message IDs each followed by ";". For example, "12;34;"
                     ' becomes "34;" once mail 12 is opened.
-                    _unreadmail = Replace(_unreadmail, dgvMailInbox(0, row).Tag & ";", "")
+                    If _unreadmail IsNot Nothing Then _unreadmail = Mid(Replace(";" & _unreadmail, ";" & dgvMailInbox(0, row).Tag & ";", ";"), 2)
                     DBHelper.OMLOGDB.UpdateReadMail(DirectCast(dgvMailInbox(0, row), MailTextAndImageCell).tablename, dgvMailInbox(0, row).Tag)
-                    Dim mailreadfont As New Font("Microsoft Sans Serif", 8, FontStyle.Regular)
+                    Static mailreadfont As New Font("Microsoft Sans Serif", 8, FontStyle.Regular)
                     ' When the unread list has never been set, the alert and tray icons are left
                     ' as they are. They are removed only when it is set and empty.
                     If _unreadmail IsNot Nothing Then
