@@ -568,7 +568,7 @@ Partial Public Class frmMail
                     ' _unreadmail is a list of tags, each ending in ";". For example, "a;b;"
                     ' becomes "a;" after opening b. Only inbox rows are marked read. Search
                     ' results are not.
-                    _unreadmail = Replace(_unreadmail, CType(dgvMailInbox.Item(0, row), MailTextAndImageCell).Tag & ";", "")
+                    If _unreadmail IsNot Nothing Then _unreadmail = Mid(Replace(";" & _unreadmail, ";" & CType(dgvMailInbox.Item(0, row), MailTextAndImageCell).Tag & ";", ";"), 2)
                     DBHelper.OMLOGDB.UpdateReadMail(CType(dgvMailInbox.Item(0, row), MailTextAndImageCell).tablename, CType(dgvMailInbox.Item(0, row), MailTextAndImageCell).Tag)
                     ' Alerts are cleared only when the list has become empty. A list that is
                     ' Nothing leaves them in place.
@@ -609,7 +609,7 @@ Partial Public Class frmMail
     Public Function CheckMailExists(ByVal messageID As String) As Boolean
         Try
 
-            Return GetActiveGrid().Rows.Cast(Of DataGridViewRow).Where(Function(m) (CType(m.Cells(0), MailTextAndImageCell).Tag).Equals(messageID)).Count() > 0
+            Return GetActiveGrid().Rows.Cast(Of DataGridViewRow).Where(Function(m) (CType(m.Cells(0), MailTextAndImageCell).Tag & String.Empty).Equals(messageID)).Count() > 0
 
         Catch ex As Exception
             Func.LogData(ex)
