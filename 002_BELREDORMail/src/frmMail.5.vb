@@ -139,10 +139,10 @@ Partial Public Class frmMail
                     Case Keys.N
 
                         ' Ctrl+M followed by Ctrl+N within 600 ms opens a new mail. A lone Ctrl+N
-                        ' switches to the notes tab. Seconds and Milliseconds are components of
-                        ' the span, so a 0.4 s gap gives 0 and 400.
+                        ' switches to the notes tab. TotalMilliseconds covers the whole span, so
+                        ' a 0.4 s gap gives 400.
                         Dim dtAfter = Now - _parentPluginKeyTime
-                        If (dtAfter.Seconds = 0 AndAlso dtAfter.Milliseconds < 600) AndAlso _parentPluginKey = Keys.M Then
+                        If (dtAfter.TotalMilliseconds < 600) AndAlso _parentPluginKey = Keys.M Then
                             AddMail()
                         Else
                             PLUGIN_HOST.ChangeNotesListTab()
@@ -168,14 +168,14 @@ Partial Public Class frmMail
             If (e.KeyCode >= Keys.A AndAlso e.KeyCode <= Keys.Z) OrElse (e.KeyCode >= Keys.D0 AndAlso e.KeyCode <= Keys.D9) OrElse e.KeyCode = Keys.Decimal Then
                 ' 40 is the full height of the search panel. Below that, the host's search box is
                 ' used instead.
+                Dim key As String = If(e.KeyCode = Keys.Decimal, Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator, ChrW(e.KeyCode).ToString())
                 If pnlSearchMail.Height >= 40 Then
-                    Dim key As String = ChrW(e.KeyCode)
                     txtSearch.TBox.Text = key.ToLower()
                     txtSearch.TBox.SelectionStart = Len(txtSearch.TBox.Text)
                     txtSearch.TBox.SelectionLength = 0
-                    OnSearchMails(ChrW(e.KeyCode))
+                    OnSearchMails(key)
                 Else
-                    _host.ShowSearchBox(ChrW(e.KeyCode))
+                    _host.ShowSearchBox(key)
                 End If
             Else
 
@@ -189,16 +189,14 @@ Partial Public Class frmMail
                     Case Keys.Up
 
                         ' sender is late-bound, so Rows, CurrentRow and mrow are resolved at run
-                        ' time. Grids with two rows or fewer ignore the arrow keys.
-                        If sender.Rows.Count <= 2 Then Exit Sub
+                        ' time. Grids with two rows or fewer ignore the arrow keys, and so does the
+                        ' first row, which has nothing above it.
+                        If sender.Rows.Count <= 2 OrElse sender.CurrentRow.Index - 1 < 0 Then Exit Sub
 
                         Dim _rowindex As Integer = sender.CurrentRow.Index
                         sender(0, _rowindex).Selected = False
                         sender(0, _rowindex).mrow = False
 
-
-                        ' On the first row the highlight is cleared but the current cell does not
-                        ' move.
                         If sender.CurrentRow.Index - 1 >= 0 Then
                             sender(0, sender.CurrentRow.Index - 1).mrow = True
                             sender(0, sender.CurrentRow.Index - 1).Selected = True
@@ -502,6 +500,8 @@ Partial Public Class frmMail
 
         Catch ex As Exception
             LogData(ex)
+            ToggleLoadingLabel(False)
+            EndPreviousMailTimer()
         End Try
     End Sub
 
