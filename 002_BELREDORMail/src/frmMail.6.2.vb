@@ -80,8 +80,7 @@ Partial Public Class frmMail
                     Case Keys.N
                         Dim h As TimeSpan
                         h = Now - _parentPluginKeyTime
-                        If h.Seconds = 0 AndAlso
-                            h.Milliseconds < 600 AndAlso
+                        If h.TotalMilliseconds < 600 AndAlso
                             _parentPluginKey = Keys.M Then
                             AddMail()
                         Else
@@ -126,6 +125,8 @@ Partial Public Class frmMail
                         ' With two rows or fewer this exits before SuppressKeyPress, so the grid's
                         ' own arrow handling moves the row instead.
                         If sender.Rows.Count <= 2 Then Exit Sub
+                        ' On the first row there is nothing above, so the key is ignored.
+                        If sender.CurrentRow.Index - 1 < 0 Then Exit Sub
                         Dim l_CurrentRowIndex As Integer
                         l_CurrentRowIndex = sender.CurrentRow.Index
                         ' Both the grid selection and the cell's mrow flag are cleared, so the old
@@ -224,7 +225,7 @@ Partial Public Class frmMail
                     ClickMailToView(dgvFilterMail.SelectedRows(0).Index, dgvFilterMail, False, False, False, False, False)
                     Exit Sub
                 Case Keys.Up
-                    If sender.Rows.Count <= 2 Then Exit Sub
+                    If sender.Rows.Count <= 2 OrElse sender.CurrentRow.Index - 1 < 0 Then Exit Sub
                     Dim l_CurrentRowIndex As Integer
                     l_CurrentRowIndex = sender.CurrentRow.Index
                     sender(0, l_CurrentRowIndex).Selected = False
