@@ -17,10 +17,10 @@ Partial Public Class frmMail
             ' The month limit is picked in the same order as the active grid: filter, then sent,
             ' then inbox.
             Dim maxMonth As Int16 = If(IsFilterVisible, _filterMonthCount, If(_mailsent, _sentMonthCount, _inboxMonthCount))
-            ' Older months load on their own only when the list has rows, shows no scrollbar and
-            ' the month limit has not been reached. An empty list never triggers this. Both
+            ' Older months load on their own when the list shows no scrollbar and the month
+            ' limit has not been reached, including when the list is empty. Both
             ' branches hide the "more" label.
-            If CheckScrollbarShowing(dgv) = False AndAlso CheckMonthExceed(maxMonth) = False AndAlso dgv.Rows.Count > 0 Then
+            If CheckScrollbarShowing(dgv) = False AndAlso CheckMonthExceed(maxMonth) = False Then
                 ToggleMoreLabel(False)
                 ToggleLoadingLabel(True)
                 StartPreviousMailTimer()
@@ -461,10 +461,10 @@ Partial Public Class frmMail
             Else
                 loc = New Point(pluginLocation.X + lblSettings.Location.X - CInt(frm.Width / 2), pluginLocation.Y + lblSettings.Location.Y + lblSettings.Height + 100)
             End If
-            ' Keeps the popup inside the working area. For example, width 1920, popup 400 and X
-            ' 1700 moves X to 1510.
-            If (loc.X + frm.Width) > r.Width Then
-                loc.X = r.Width - frm.Width - 10
+            ' Keeps the popup inside the working area. For example, right edge 1920, popup 400
+            ' and X 1700 moves X to 1510.
+            If (loc.X + frm.Width) > r.Right Then
+                loc.X = r.Right - frm.Width - 10
             End If
             frm.Location = loc
             frm.Show()
