@@ -63,9 +63,9 @@ Partial Public Class frmMail
                 End If
             End If
 
-            ' The load-more label appears only when every row fits without a scrollbar, the month
-            ' limit has not been reached and the grid holds at least one row.
-            If Not CheckScrollbarShowing(activegrid) AndAlso Not CheckMonthExceed(monthcount) AndAlso activegrid.Rows.Count > 0 Then
+            ' The load-more label appears when every row fits without a scrollbar and the month
+            ' limit has not been reached, also when the grid is empty.
+            If Not CheckScrollbarShowing(activegrid) AndAlso Not CheckMonthExceed(monthcount) Then
                 ToggleMoreLabel(True)
             Else
                 ToggleMoreLabel(False)
@@ -506,9 +506,9 @@ Partial Public Class frmMail
                 popupLeftCorner = New Point(windowLocation.X + lblSettings.Location.X - (mailSettings.Width / 2), windowLocation.Y + lblSettings.Location.Y + lblSettings.Height + 100)
             End If
 
-            ' If the popup would run past the working-area width, it is pulled back so its right
+            ' If the popup would run past the working area's right edge, it is pulled back so its right
             ' edge sits 10 px inside.
-            If popupLeftCorner.X + mailSettings.Width > usableArea.Width Then popupLeftCorner.X = usableArea.Width - mailSettings.Width - 10
+            If popupLeftCorner.X + mailSettings.Width > usableArea.Right Then popupLeftCorner.X = usableArea.Right - mailSettings.Width - 10
 
             mailSettings.Location = popupLeftCorner
             mailSettings.Show()
