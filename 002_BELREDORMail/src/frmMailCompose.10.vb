@@ -36,7 +36,9 @@ Partial Public Class frmMailCompose
                 If Not dgvUsers.Visible Then Return
                 ' With fewer than two rows there is no row below the first to move to.
                 If dgvUsers.Rows.Count < 2 Then Return
-                CType(dgvUsers(Col.TextBefore, dgvUsers.CurrentCell.RowIndex + 1), PlainTextAndImageCell).Selected = True
+                If dgvUsers.CurrentCell.RowIndex + 1 < dgvUsers.RowCount Then
+                    CType(dgvUsers(Col.TextBefore, dgvUsers.CurrentCell.RowIndex + 1), PlainTextAndImageCell).Selected = True
+                End If
                 dgvUsers.Focus()
                 e.SuppressKeyPress = True
             End If
@@ -457,7 +459,6 @@ Partial Public Class frmMailCompose
     Private Sub mnuPasteSend_Click(sender As Object, e As EventArgs) Handles mnuPasteSend.Click
         Try
             TrimClipboardText()
-            txtMail.Paste()
         Catch ex As Exception
             LogData(ex)
         End Try
