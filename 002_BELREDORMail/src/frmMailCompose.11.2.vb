@@ -27,7 +27,9 @@ Partial Public Class frmMailCompose
                 If dgvUsers.Rows.Count < 2 Then Exit Sub
                 ' This selects the row after the current cell. With fewer than two rows there is
                 ' nothing to step to, so the key falls through to the text box.
-                DirectCast(dgvUsers(0, dgvUsers.CurrentCell.RowIndex + 1), PlainTextAndImageCell).Selected = True
+                If dgvUsers.CurrentCell.RowIndex + 1 < dgvUsers.RowCount Then
+                    DirectCast(dgvUsers(0, dgvUsers.CurrentCell.RowIndex + 1), PlainTextAndImageCell).Selected = True
+                End If
                 dgvUsers.Focus()
                 e.SuppressKeyPress = True
             End If
@@ -433,7 +435,6 @@ Partial Public Class frmMailCompose
     Private Sub mnuPasteSend_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         Try
             TrimClipboardText()
-            txtMail.Paste()
         Catch ex As Exception
             LogData(ex)
         End Try
