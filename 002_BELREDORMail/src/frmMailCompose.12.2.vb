@@ -83,7 +83,11 @@ Partial Class frmMailCompose
 
     Private Sub mnuRemoveFile_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuRemoveFile.Click
         Try
+            ' The icons are drawn by item index (lsvattach_DrawItem), so the removed item's icon
+            ' leaves the image list with it and the later items keep their own icons.
+            Dim iconIndex As Integer = _lvw.Index
             lsvAttach.Items.Remove(_lvw)
+            If iconIndex >= 0 AndAlso iconIndex < imlfiles.Images.Count Then imlfiles.Images.RemoveAt(iconIndex)
             ' Once the last attachment is removed, hide the attachment panel and recompute the top
             ' height. pnlCompose always follows pnlTop.
             If lsvAttach.Items.Count = 0 Then
@@ -149,31 +153,37 @@ Partial Class frmMailCompose
         Dim files() As String
 
         files = CType(e.Data.GetData(DataFormats.FileDrop, True), String())
-        ' An exception on any file stops the remaining dropped files and is not logged.
+        ' An exception on one file is logged and the remaining dropped files are still added.
         Try
 
             For Each file As String In files
+                Try
 
-                Dim icn As Icon = Icon.ExtractAssociatedIcon(file)
+                    Dim icn As Icon = Icon.ExtractAssociatedIcon(file)
 
-                ' The image key uses the item count before the new item is added, so the item
-                ' added on the next line gets the same key. With two items already listed, both
-                ' use "icn2".
-                imlfiles.Images.Add("icn" & lsvAttach.Items.Count, icn)
+                    ' The image key uses the item count before the new item is added, so the item
+                    ' added on the next line gets the same key. With two items already listed, both
+                    ' use "icn2".
+                    imlfiles.Images.Add("icn" & lsvAttach.Items.Count, icn)
 
-                Dim shortfile As String = TrimFile(Path.GetFileName(file))
-                Dim lItem As ListViewItem = lsvAttach.Items.Add(shortfile, shortfile, "icn" & lsvAttach.Items.Count)
-                ' Tag holds the full path that is opened on click; Name holds the bare file name.
-                lItem.Tag = Path.GetDirectoryName(file) & "\" & Path.GetFileName(file)
-                lItem.Name = Path.GetFileName(file)
-                pnlAttach.Visible = True
-                Adjustfilespace()
+                    Dim shortfile As String = TrimFile(Path.GetFileName(file))
+                    Dim lItem As ListViewItem = lsvAttach.Items.Add(shortfile, shortfile, "icn" & lsvAttach.Items.Count)
+                    ' Tag holds the full path that is opened on click; Name holds the bare file name.
+                    lItem.Tag = Path.GetDirectoryName(file) & "\" & Path.GetFileName(file)
+                    lItem.Name = Path.GetFileName(file)
+                    pnlAttach.Visible = True
+                    Adjustfilespace()
 
+                Catch ex As System.Exception
+                    LogData(ex)
+                End Try
             Next
+        Catch ex As System.Exception
+            LogData(ex)
+        Finally
             DisablePanelforDragDrop(True)
             pnlhtml.Enabled = True
             txtMail.Focus()
-        Catch
         End Try
 
     End Sub
@@ -207,8 +217,13 @@ Partial Class frmMailCompose
                 txtMail.AppendText(Chr(13))
             End If
 
-            If e.Control AndAlso Not e.Alt AndAlso e.KeyCode = Keys.LineFeed Then
+            If e.Control AndAlso Not e.Alt AndAlso e.KeyCode = Keys.Return Then
                 txtMail.AppendText(Chr(13))
+            End If
+
+            ' Ctrl+Z is handled in txtMail_PreviewKeyDown, so the text box's own undo is skipped.
+            If e.Control AndAlso Not e.Alt AndAlso e.KeyCode = Keys.Z Then
+                e.SuppressKeyPress = True
             End If
 
             ' Set on any key, including keys that do not change the text.
@@ -317,7 +332,7 @@ Partial Class frmMailCompose
             ' for Ctrl+A through Ctrl+Z. The preset is sent before the Cut, Undo, Copy and Select
             ' All handling below, and those still run afterwards.
             If e.Control AndAlso (e.KeyCode >= 113 AndAlso e.KeyCode <= 123) AndAlso Not e.Alt Then
-                SendPresetMessage("Ctrl+" & Chr(e.KeyCode))
+                SendPresetMessage("Ctrl+" & BuildFunctionKey(e.KeyCode))
             ElseIf e.Control AndAlso (e.KeyCode >= 65 AndAlso e.KeyCode <= 90) AndAlso Not e.Alt Then
                 SendPresetMessage("Ctrl+" & Chr(e.KeyCode))
             End If
@@ -356,7 +371,7 @@ Partial Class frmMailCompose
                 txtMail.SelectAll()
             End If
 
-            If e.KeyCode >= 113 AndAlso e.KeyCode <= 123 Then
+            If Not e.Shift AndAlso Not e.Control AndAlso e.KeyCode >= 113 AndAlso e.KeyCode <= 123 Then
                 SendPresetMessage(BuildFunctionKey(e.KeyCode))
             End If
 
@@ -696,7 +711,7 @@ Partial Class frmMailCompose
                     If Not dgvUsers.Visible Then Exit Select
                     ' Moves the selection to the row after the current one, which needs at least
                     ' two rows.
-                    If dgvUsers.Rows.Count < 2 Then Exit Select
+                    If dgvUsers.Rows.Count < 2 OrElse dgvUsers.CurrentCell.RowIndex >= dgvUsers.Rows.Count - 1 Then Exit Select
 
                     CType(dgvUsers(0, dgvUsers.CurrentCell.RowIndex + 1), BELREDOR.Common.PlainTextAndImageCell).Selected = True
 
@@ -760,7 +775,7 @@ Partial Class frmMailCompose
             If e.KeyCode = Keys.Escape Then e.Handled = True
             If e.KeyCode = Keys.Down Then
                 If Not dgvUsers.Visible Then Return
-                If dgvUsers.Rows.Count < 2 Then Return
+                If dgvUsers.Rows.Count < 2 OrElse dgvUsers.CurrentCell.RowIndex >= dgvUsers.Rows.Count - 1 Then Return
 
                 CType(dgvUsers(0, dgvUsers.CurrentCell.RowIndex + 1), BELREDOR.Common.PlainTextAndImageCell).Selected = True
 
