@@ -160,10 +160,13 @@ Partial Public Class frmMailCompose
     Private Sub mnuCopyUsers_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles mnuCopyUsers.Click
         Try
             Dim users As String = ""
-            Dim mUsers As String = ccusers
+            ' The list of the box the menu belongs to, as the paste item takes it: "a;b;".
+            users = If(ccusers, txtCCusers.Text, txtMailUsers.Text)
 
-            Clipboard.Clear()
-            Clipboard.SetText(users, TextDataFormat.UnicodeText)
+            If Not String.IsNullOrEmpty(users) Then
+                Clipboard.Clear()
+                Clipboard.SetText(users, TextDataFormat.UnicodeText)
+            End If
         Catch ex As Exception
             LogData(ex)
         End Try
