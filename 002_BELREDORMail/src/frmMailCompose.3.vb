@@ -292,6 +292,7 @@ Partial Public Class frmMailCompose
                 _mailsent = True
             End If
             _tablename = _str(2)
+            tablename = _str(2)
         End If
 
         Dim _ann As UserLog = OMLOGDB.GetAnnouncementLogforRecentTab(msgid, tablename)
