@@ -162,20 +162,22 @@ Partial Public Class frmMailCompose
             ' field is the id.
             If dt.Contains(TEXT_SEPARATOR) Then
                 Dim v = Split(dt, TEXT_SEPARATOR)
-                If Not IsUserExists(v(0)) Then
+                If Not IsUserExists(v(0)) AndAlso Not String.Format(";{0}", txtCCusers.Text).Contains(String.Format(";{0};", v(0))) Then
                     ' The grandparent of the control under the drop point decides the target. A
                     ' Tag of "CC" puts the chip in the CC panel; anything else puts it in To.
                     If FindControlAtPoint(Me, Me.PointToClient(New Point(e.X, e.Y))).Parent.Parent.Tag = "CC" Then
                         AddMailUserBox(v(0), True)
+                        txtCCusers.Text += v(0) & ";"
                     Else
                         AddMailUserBox(v(0), False)
+                        txtMailUsers.Text += v(0) & ";"
                     End If
-                    ' The id is recorded here whether it went to To or CC, so IsUserExists rejects
-                    ' a second drop of the same id into either panel.
-                    txtMailUsers.Text += v(0) & ";"
+                    ' The id is recorded in the list of the panel it went to, and both lists are
+                    ' checked above, so a second drop of the same id into either panel is rejected.
                 End If
             End If
         Catch ex As Exception
+            LogData(ex)
         End Try
     End Sub
 
