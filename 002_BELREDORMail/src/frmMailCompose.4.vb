@@ -405,15 +405,15 @@ Partial Public Class frmMailCompose : Inherits Details : Implements IMailForm
     Function HTMLToText(ByVal HTMLCode As String) As String
         Try
             ' Remove new lines since they are not visible in HTML    
-            HTMLCode = HTMLCode.Replace("\n", " ")
+            HTMLCode = HTMLCode.Replace(vbLf, " ")
 
             ' Remove tab spaces    
-            HTMLCode = HTMLCode.Replace("\t", " ")
+            HTMLCode = HTMLCode.Replace(vbTab, " ")
 
             ' Remove multiple white spaces from HTML    
             HTMLCode = HTMLCode.Replace(vbCr, "").Replace(vbLf, vbCrLf)
 
-            HTMLCode = Regex.Replace(HTMLCode, "\\s+", "  ")
+            HTMLCode = Regex.Replace(HTMLCode, "\s+", " ")
 
             ' Remove HEAD tag    
             HTMLCode = Regex.Replace(HTMLCode, "<head.*?</head>", "", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
@@ -447,9 +447,9 @@ Partial Public Class frmMailCompose : Inherits Details : Implements IMailForm
             Next
 
             ' Check if there are line breaks (<BR>) or paragraph (<P>)   
-            sbHTML.Replace("<br>", "\n<br>")
-            sbHTML.Replace("<br ", "\n<br ")
-            sbHTML.Replace("<p ", "\n<p ")
+            sbHTML.Replace("<br>", vbLf & "<br>")
+            sbHTML.Replace("<br ", vbLf & "<br ")
+            sbHTML.Replace("<p ", vbLf & "<p ")
             ' Finally, remove all HTML tags and return plain text   
             HTMLCode = sbHTML.ToString.Replace("<br>", vbCrLf).Replace("<BR>", vbCrLf).Replace("&nbsp;", " ")
             ' The lookahead checks only how the tag name starts, so any tag beginning with one of
