@@ -408,13 +408,13 @@ Partial Public Class frmAddMail : Inherits BELREDOR.Plugin.Details
   Public Function HTMLToText(ByVal HTMLCode As String) As String
     Try
       ' Remove new lines since they are not visible in HTML
-      HTMLCode = HTMLCode.Replace("\n", " ")
+      HTMLCode = HTMLCode.Replace(vbLf, " ")
       ' Remove tab spaces
-      HTMLCode = HTMLCode.Replace("\t", " ")
+      HTMLCode = HTMLCode.Replace(vbTab, " ")
       ' Normalize line breaks
       HTMLCode = HTMLCode.Replace(vbCr, "").Replace(vbLf, vbCrLf)
       ' Remove multiple white spaces from HTML
-      HTMLCode = System.Text.RegularExpressions.Regex.Replace(HTMLCode, "\\s+", "  ")
+      HTMLCode = System.Text.RegularExpressions.Regex.Replace(HTMLCode, "\s+", " ")
       ' Remove HEAD tag
       HTMLCode = System.Text.RegularExpressions.Regex.Replace(HTMLCode, "<head.*?</head>", "", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
       ' Remove any JavaScripts
