@@ -141,6 +141,8 @@ Partial Public Class frmMailCompose
                             imgIcon = My.Resources.mail_32_new
                         End If
                         imlfiles.Images.Add("icn" & i, imgIcon)
+                        imgIcon.Dispose()
+                        imgIcon = Nothing
                         TrimFile(filename)
 
                         lvitem.Tag = fullfile
@@ -370,11 +372,12 @@ Partial Public Class frmMailCompose
             Dim uList = UserServices.GetUserList()
             Dim gList = UserServices.GetGroupList()
 
-            ' A leading ";" lets the first id match ";id;". Ids must still end with ";" to be
-            ' found. For example, "3;x:7;" matches user or group 3 and 7.
+            ' A leading ";" lets the first id match ";id;", and a trailing ";" lets the last one
+            ' match. For example, "3;x:7" matches user or group 3 and 7.
             If Not inboxName.StartsWith(";") Then
                 inboxName = ";" & inboxName
             End If
+            If Not inboxName.EndsWith(";") Then inboxName &= ";"
 
             listUsers = (
                 From a In uList
@@ -480,12 +483,13 @@ Partial Public Class frmMailCompose
             Dim listOutBoxNames = New List(Of String)()
             Dim sentName As String
             Dim mUsers As List(Of String) = New List(Of String)()
+            Dim tusersBounded As String = ";" & _tusers & ";"
 
             Dim hasInBox = False
             Dim hasOutBox = False
 
             ' An empty or Nothing TogUsers becomes ";". Otherwise the value is wrapped as ";a;b;",
-            ' so every name can be matched with a trailing ";".
+            ' so every name can be matched as a whole ";name;" entry.
             If Not Strings.Right(TogUsers, 1).Equals(";") Then
                 TogUsers = TogUsers & ";"
             End If
@@ -525,13 +529,13 @@ Partial Public Class frmMailCompose
                     Not ToUsers.Contains("(") AndAlso
                     Not (";" & ToUsers).Contains(";" & sentName & ";") Then
                     If resent Then
-                        If _tusers.Contains(nameAr(0)) AndAlso Not sentName.Equals("") Then
+                        If (tusersBounded.Contains(";" & nameAr(0) & ";") OrElse tusersBounded.Contains(":" & nameAr(0) & ";")) AndAlso Not sentName.Equals("") Then
                             mUsers.Add(sentName)
                         Else
                             hasInBox = True
                         End If
                     Else
-                        If _tusers.Contains(nameAr(0)) AndAlso Not sentName.Equals("") Then
+                        If (tusersBounded.Contains(";" & nameAr(0) & ";") OrElse tusersBounded.Contains(":" & nameAr(0) & ";")) AndAlso Not sentName.Equals("") Then
                             listOutBoxNames.Add(sentName)
                         Else
                             hasInBox = True
@@ -539,13 +543,13 @@ Partial Public Class frmMailCompose
                     End If
                 Else
                     If resent Then
-                        If TogUsers.Contains(sentName & ";") AndAlso Not sentName.Equals("") Then
+                        If TogUsers.Contains(";" & sentName & ";") AndAlso Not sentName.Equals("") Then
                             listGroups.Add(sentName)
                         Else
                             hasOutBox = True
                         End If
                     Else
-                        If TogUsers.Contains(sentName & ";") AndAlso Not sentName.Equals("") Then
+                        If TogUsers.Contains(";" & sentName & ";") AndAlso Not sentName.Equals("") Then
                             listUsers.Add(sentName)
                         Else
                             hasOutBox = True
