@@ -132,6 +132,7 @@ Partial Public Class frmMailCompose : Inherits BELREDOR.Plugin.Details
                         ' The image key uses the split index, so keys can skip numbers where empty
                         ' entries were passed over.
                         imlfiles.Images.Add("icn" & i.ToString, ii)
+                        ii.Dispose()
 
 
                         TrimFile(newFileName)
@@ -334,9 +335,10 @@ Partial Public Class frmMailCompose : Inherits BELREDOR.Plugin.Details
             Dim tuserList As String = _tusers
             Dim usersArrayList As List(Of User.UserInfo) = UserServices.GetUserList()
             Dim groupList As List(Of User.GroupInfo) = UserServices.GetGroupList()
-            ' A leading ";" lets the first id match the ";id;" test. The last id matches only if
-            ' the list ends with ";".
+            ' A leading ";" lets the first id match the ";id;" test, and a trailing ";" lets the
+            ' last id match.
             If Not tuserList.StartsWith(";") Then tuserList = ";" & tuserList
+            If Not tuserList.EndsWith(";") Then tuserList &= ";"
             mailconnected = usersArrayList.Where(Function(u) tuserList.Contains(";" & u.UserId & ";")).Select(Function(u) u.Name).ToList
             mailconnectedgroup = groupList.Where(Function(u) tuserList.Contains(";" & u.GroupID & ";")).Select(Function(u) u.Groupname).ToList
             ' Entries that are not ids in _tusers are kept as plain addresses, and empty entries
@@ -434,6 +436,7 @@ Partial Public Class frmMailCompose : Inherits BELREDOR.Plugin.Details
                     ' the name.
                     Dim parts As String() = currentUser.Split("|"c)
                     Dim usernam As String = String.Empty
+                    isccaddress = False
 
                     If IsNumeric(parts(0)) Then
                         Dim groupUser As User.UserInfo = User.UserServices.GetUser(CType(parts(0), Long))
@@ -454,7 +457,7 @@ Partial Public Class frmMailCompose : Inherits BELREDOR.Plugin.Details
                         ' cc is connected
                         If isccaddress Then
                             ' sent report to cc user who is connected
-                            If _tusers.Contains(parts(0)) AndAlso Not usernam.Equals("") Then
+                            If ((";" & _tusers & ";").Contains(";" & parts(0) & ";") OrElse (";" & _tusers & ";").Contains(":" & parts(0) & ";")) AndAlso Not usernam.Equals("") Then
                                 mailconnected.Add(usernam)
                             Else
                                 mailAddressNotConnected = True
@@ -463,7 +466,7 @@ Partial Public Class frmMailCompose : Inherits BELREDOR.Plugin.Details
                             ' to report
                         Else
                             ' sent report ,need to view the address of connected users
-                            If _tusers.Contains(parts(0)) AndAlso Not usernam.Equals("") Then
+                            If ((";" & _tusers & ";").Contains(";" & parts(0) & ";") OrElse (";" & _tusers & ";").Contains(":" & parts(0) & ";")) AndAlso Not usernam.Equals("") Then
                                 mailaddressconnected.Add(usernam)
 
                             Else
@@ -473,7 +476,7 @@ Partial Public Class frmMailCompose : Inherits BELREDOR.Plugin.Details
                         End If
                     Else
                         If isccaddress Then
-                            If TogUsers.Contains(usernam & ";") AndAlso Not usernam.Equals("") Then
+                            If TogUsers.Contains(";" & usernam & ";") AndAlso Not usernam.Equals("") Then
                                 mailconnectedgroupcc.Add(usernam)
                             Else
                                 mailAddressCCNotConnected = True
@@ -481,7 +484,7 @@ Partial Public Class frmMailCompose : Inherits BELREDOR.Plugin.Details
 
                             ' sent report for the to group names.
                         Else
-                            If TogUsers.Contains(usernam & ";") AndAlso Not usernam.Equals("") Then
+                            If TogUsers.Contains(";" & usernam & ";") AndAlso Not usernam.Equals("") Then
                                 mailconnectedgroupToInList.Add(usernam)
                             Else
                                 mailAddressCCNotConnected = True
