@@ -102,7 +102,7 @@ Partial Public Class frmMailCompose
             Dim isccuser As Boolean
             ' A group counts as CC only when it is in CC and not in To. A group in both is sent as
             ' To.
-            If ccuserwithGroup.Contains(cgName) AndAlso Not allUserAndGroup.Contains(cgName) Then
+            If (";" & ccuserwithGroup).Contains(";" & arrUser(i) & ";") AndAlso Not (";" & allUserAndGroup).Contains(";" & arrUser(i) & ";") Then
               isccuser = True
             Else
               isccuser = False
@@ -231,7 +231,7 @@ Partial Public Class frmMailCompose
       If Not _ccchatgroupusers.Equals("") Then
         ' CC group names in _cgname are replaced by their member names. For example, "Sales;" with
         ' members "Ann;Bob;" becomes "Ann;Bob;".
-        _ccchatgroup.Split(";").ToList.ForEach(Sub(s) _cgname = _cgname.Replace(s & ";", ""))
+        _ccchatgroup.Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries).ToList.ForEach(Sub(s) _cgname = _cgname.Replace(s & ";", ""))
         ' A separator is added only when the list is non-empty and does not already end with ";".
         If Not Strings.Right(_cgname, 1).Equals(";") AndAlso Not _cgname.Equals("") Then _cgname &= ";"
         _cgname &= _ccchatgroupusers
@@ -304,6 +304,8 @@ Partial Public Class frmMailCompose
       _mldate = Now
 
       If lsvAttach.Items.Count > 0 Then
+        _files = ""
+        _afiles = ""
         Dim lsv As ListViewItem
         For Each lsv In lsvAttach.Items
           ' For mail, attachments outside the sent folder are copied there, and the item then
@@ -343,7 +345,7 @@ Partial Public Class frmMailCompose
         Else
           ' Recipients are the names part of the Tag without its last ";". For example,
           ' "Ann;Bob;<<k1;k2;" gives "Ann;Bob".
-          DBHelper.SaveAnnouncementLog(Now, 0, "S", Mid(Strings.Split(txtMailUsers.Tag, "<<")(0), 1, Len(Strings.Split(txtMailUsers.Tag, "<<")(0)) - 1), _currentUser.Name, _messageId, replyformat, _afiles, _files, txtMailUsers.Text, False, "", "", GetTextFormat, 0, False)
+          DBHelper.SaveAnnouncementLog(Now, 0, "S", Mid(Strings.Split(txtMailUsers.Tag, "<<")(0), 1, Math.Max(Len(Strings.Split(txtMailUsers.Tag, "<<")(0)) - 1, 0)), _currentUser.Name, _messageId, replyformat, _afiles, _files, txtMailUsers.Text, False, "", "", GetTextFormat, 0, False)
         End If
 
         PLUGIN_HOST.AddAnnouncementToRecentGrid(_messageId, False)
@@ -536,7 +538,7 @@ Partial Public Class frmMailCompose
     txtMailUsers.Text.Split(";"c).ToList.ForEach(Sub(s) cgname &= s & ";")
 
     If Not _chatgroupusers.Equals("") Then
-      _chatgroup.Split(";").ToList.ForEach(Sub(s) cgname = cgname.Replace(s & ";", ""))
+      _chatgroup.Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries).ToList.ForEach(Sub(s) cgname = cgname.Replace(s & ";", ""))
       If Not Strings.Right(cgname, 1).Equals(";") AndAlso Not cgname.Equals("") Then cgname &= ";"
       cgname &= _chatgroupusers
     End If
