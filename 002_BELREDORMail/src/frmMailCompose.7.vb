@@ -90,6 +90,7 @@ Partial Public Class frmAddMail
                             _host.Saveofflinemsg(_mldate, _currentUser.UserId, 0, sbOff.ToString(), _currentUser.Name, _messageId, sb.ToString(), IIf(Me.Tag.Equals("A"), "", "MailInbox"), _j.ToString, "", "", False, IIf(Me.Tag.Equals("A"), True, False), IsMail(), True, "", itm.Name, itm.Tag, "", "", 0, "", True, "", "", "", False, "", False, "", False, False)
                         Next
                         SendMailToUser()
+                        Exit Sub
                     Else
                         For Each fitem As ListViewItem In lsvAttach.Items
                             ' Attachments whose file no longer exists are skipped and not counted.
@@ -103,8 +104,8 @@ Partial Public Class frmAddMail
                         Next
                     End If
                 End If
-                ' This runs after either branch whenever attachments exist, even when no recipient
-                ' was collected.
+                ' This runs whenever attachments exist, even when no recipient was collected, except
+                ' after a mail sent above while disconnected, which is not queued to be sent again.
                 ToDoTask.Add(_currentUser.Key, _mailServersList, _files, GetXmppMessage(), _messageId)
             Else
                 ' Without attachments, the mail is sent straight away.
@@ -315,10 +316,10 @@ Partial Public Class frmAddMail
             End If
 
             If (";" & lst.Text).Contains(";" & username & ";") Then
-                lst.Text = Replace(lst.Text, username & ";", "")
-                ' Microsoft.VisualBasic Replace returns Nothing when the result is empty, so the
-                ' Tag is reset to "" on the next line.
-                lst.Tag = Replace(lst.Tag, username & ";", "")
+                lst.Text = RemoveListEntry(lst.Text, username)
+                ' Only whole entries are removed. The Tag is reset to "" on the next line if it
+                ' comes back as Nothing.
+                lst.Tag = RemoveListEntry(lst.Tag, username)
                 If lst.Tag Is Nothing Then lst.Tag = ""
                 ' A name containing "(" is treated as a group entry, and its menu tick is cleared.
                 If username.Contains("(") Then
@@ -398,6 +399,13 @@ Partial Public Class frmAddMail
         End Try
 
     End Sub
+
+    Private Function RemoveListEntry(ByVal list As String, ByVal entry As String) As String
+        ' Matches an entry only after a ";", after "<<" or at the start of the list.
+        list = Replace(";" & list, ";" & entry & ";", ";")
+        list = Replace(list, "<<" & entry & ";", "<<")
+        Return Mid(list, 2)
+    End Function
 
     Private Sub AddMailUserBox(ByVal username As String, ByVal cc As Boolean)
 
