@@ -94,10 +94,10 @@ Partial Public Class frmMailCompose
                         End Try
 
 
-                        ' A group counts as CC only when its name appears in the CC text but not
-                        ' in the To text. This is a plain substring test, unlike the ";"-delimited
-                        ' test used for single users below.
-                        If cmu.Contains(mu) AndAlso Not ccuserselect.Contains(mu) Then
+                        ' A group counts as CC only when its entry is in the CC text but not in
+                        ' the To text, matched as whole ";"-delimited entries as for single users
+                        ' below.
+                        If (";" & cmu).Contains(";" & mtoArr(stoIndex) & ";") AndAlso Not (";" & ccuserselect).Contains(";" & mtoArr(stoIndex) & ";") Then
                             isccselect = True
                         Else
                             isccselect = False
@@ -225,7 +225,7 @@ Partial Public Class frmMailCompose
             ' When CC chat groups were expanded, their group names in _cgname are replaced by the
             ' member names, so the CC list carries users rather than group names.
             If Not _ccchatgroupusers.Equals("") Then
-                Dim lst = _ccchatgroup.Split(New [Char]() {";"c}).ToList()
+                Dim lst = _ccchatgroup.Split(New [Char]() {";"c}, StringSplitOptions.RemoveEmptyEntries).ToList()
                 lst.ForEach(Sub(s)
                                 _cgname = _cgname.Replace(s & ";", "")
                             End Sub)
@@ -301,6 +301,8 @@ Partial Public Class frmMailCompose
             _mldate = Now()
 
             If lsvAttach.Items.Count > 0 Then
+                _files = ""
+                _afiles = ""
                 For Each lvi As ListViewItem In lsvAttach.Items
                     If IsMail() Then
                         ' Only files not already under the sent folder are copied, so resending an
@@ -341,7 +343,7 @@ Partial Public Class frmMailCompose
                     Dim ugrp As String() = Split(CStr(txtMailUsers.Tag), "<<")
                     ' Only the name half of the tag is logged, without its final ";". For example,
                     ' "Ann;Bob;<<k1;k2;" is logged as "Ann;Bob".
-                    DBHelper.SaveAnnouncementLog(Now(), 0, "S", Mid(ugrp(0), 1, Len(ugrp(0)) - 1), _currentUser.Name, _messageId, mbody, _afiles, _files, txtMailUsers.Text, False, "", "", GetTextFormat(), 0, False)
+                    DBHelper.SaveAnnouncementLog(Now(), 0, "S", Mid(ugrp(0), 1, Math.Max(Len(ugrp(0)) - 1, 0)), _currentUser.Name, _messageId, mbody, _afiles, _files, txtMailUsers.Text, False, "", "", GetTextFormat(), 0, False)
                 End If
                 PLUGIN_HOST.AddAnnouncementToRecentGrid(_messageId, False)
 
@@ -535,7 +537,7 @@ Partial Public Class frmMailCompose
         ' Chat group names in the To list are replaced by their member names, in the same way
         ' GetUserkeys does for CC.
         If Not _chatgroupusers.Equals("") Then
-            Dim lst = _chatgroup.Split(New [Char]() {";"c}).ToList()
+            Dim lst = _chatgroup.Split(New [Char]() {";"c}, StringSplitOptions.RemoveEmptyEntries).ToList()
             lst.ForEach(Sub(s)
                             tousers = tousers.Replace(s & ";", "")
                         End Sub)
