@@ -29,7 +29,7 @@ Partial Public Class frmMailCompose
         Try
             ' The image always comes from column 0 of the row, whichever column is being painted.
             Dim cell As PlainTextAndImageCell = DirectCast(dgv.Item(0, e.RowIndex), PlainTextAndImageCell)
-            Dim newFont As System.Drawing.Font = New System.Drawing.Font("Segoe UI", 9, System.Drawing.FontStyle.Regular)
+            Using newFont As System.Drawing.Font = New System.Drawing.Font("Segoe UI", 9, System.Drawing.FontStyle.Regular)
 
             Dim textValue As String = dgv.Item(e.ColumnIndex, e.RowIndex).Value.ToString()
             Dim imageValue As Image = cell.Image
@@ -82,6 +82,7 @@ Partial Public Class frmMailCompose
             ' Selected cells draw white text to contrast with the selection background.
             textColor = If(dgv.Item(e.ColumnIndex, e.RowIndex).Selected, Color.White, Color.Black)
             TextRenderer.DrawText(e.Graphics, textValue, newFont, textLoction, textColor)
+            End Using
         Catch ex As Exception
             LogData(ex)
         End Try
@@ -278,7 +279,7 @@ Partial Public Class frmMailCompose
                         ' A To or CC panel at 55 px or more has been expanded to two rows.
                         ' Attachment strips under 66 px are still one row.
                         If pnlto.Size.Height >= 55 Then
-                            GetPanelTopHeight(False)
+                            pnlTop.Height = GetPanelTopHeight(False)
                         End If
                         If pnlCC.Size.Height >= 55 AndAlso pnlAttach.Height < 66 Then
                             pnlTop.Height = GetPanelTopHeight(False)
@@ -405,17 +406,21 @@ Partial Public Class frmMailCompose
     Public Function ReplaceEmojiImgToSymbol(ByVal htm As HtmlElement) As String
         Try
             Dim contents = htm
+            Dim html As String = htm.InnerHtml
             For Each item As HtmlElement In contents.GetElementsByTagName("img")
                 Dim title As String = item.GetAttribute("title")
                 ' Each emoji image becomes its title wrapped in colons. For example, title "smile"
-                ' gives ":smile:".
-                htm.InnerHtml = htm.OuterHtml.Replace(item.OuterHtml, ":" & title & ":")
+                ' gives ":smile:". The content is set once, after the loop over its images.
+                html = html.Replace(item.OuterHtml, ":" & title & ":")
             Next
+            htm.InnerHtml = html
 
             Return htm.InnerHtml
         Catch ex As Exception
+            LogData(ex)
+            If htm IsNot Nothing Then Return htm.InnerHtml
         End Try
-        ' Returns Nothing if any step throws.
+        ' Returns Nothing if no element was given.
         Return Nothing
     End Function
 
