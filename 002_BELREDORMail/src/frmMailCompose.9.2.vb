@@ -6,7 +6,7 @@ Partial Public Class frmMailCompose
             ' The image and IsGroup always come from column 0 of the row, whichever column is
             ' painted. Column 0 must hold PlainTextAndImageCell cells.
             Dim cell As BELREDOR.Common.PlainTextAndImageCell = dgv(0, e.RowIndex)
-            Dim fnt As New Font("Segoe UI", 9, FontStyle.Regular)
+            Using fnt As New Font("Segoe UI", 9, FontStyle.Regular)
             Dim s As String = dgv(e.ColumnIndex, e.RowIndex).Value.ToString()
             Dim img As Image = cell.Image
 
@@ -40,6 +40,7 @@ Partial Public Class frmMailCompose
             ' Selected cells draw white text so it stays readable on the selection colour.
             Dim textColor As Color = If(dgv(e.ColumnIndex, e.RowIndex).Selected, Color.White, Color.Black)
             TextRenderer.DrawText(e.Graphics, s, fnt, textLocation, textColor)
+            End Using
         Catch ex As Exception
             BELREDOR.Common.Func.LogData(ex)
         End Try
@@ -330,14 +331,18 @@ Partial Public Class frmMailCompose
     Public Function ReplaceEmojiImgToSymbol(ByVal htm As HtmlElement) As String
         Try
             Dim ele As HtmlElement = htm
+            Dim html As String = htm.InnerHtml
             ' Each img element is replaced by its title between colons, so title "smile" becomes
-            ' ":smile:".
+            ' ":smile:". The content is set once, after the loop over its images.
             For Each imgstring As HtmlElement In ele.GetElementsByTagName("img")
                 Dim m_title As String = imgstring.GetAttribute("title")
-                htm.InnerHtml = htm.OuterHtml.Replace(imgstring.OuterHtml, ":" & m_title & ":")
+                html = html.Replace(imgstring.OuterHtml, ":" & m_title & ":")
             Next
+            htm.InnerHtml = html
             Return htm.InnerHtml
         Catch ex As Exception
+            BELREDOR.Common.Func.LogData(ex)
+            Return If(htm Is Nothing, Nothing, htm.InnerHtml)
         End Try
     End Function
     Private Sub ShowComposeMail(ByVal replymail As Boolean, Optional ByVal replyall As Boolean = False)
