@@ -10,6 +10,8 @@ Partial Public Class frmMailCompose
 
 #Region "Private Function"
 
+    Private Declare Function DestroyIconHandle Lib "user32.dll" Alias "DestroyIcon" (ByVal hIcon As IntPtr) As Boolean
+
     Private Sub AttachFile()
         Dim iconIndex As UShort
         Try
@@ -23,14 +25,16 @@ Partial Public Class frmMailCompose
                 If res = DialogResult.OK Then
                     For Each fn As String In .FileNames
                         EditMail = True
-                        Dim newstring As New Text.StringBuilder(fn)
-                        ' The icon call takes a StringBuilder because the Win32 path argument is a
-                        ' writable buffer.
-                        Dim iconOfFile As Icon = Icon.FromHandle(ExtractAssociatedIcon(Me.Handle, newstring, iconIndex))
-                        ' The image key "icn" plus the current item count matches the key given to
-                        ' the item below. For example, with 2 items the key is "icn2".
-                        imlfiles.Images.Add("icn" & Me.lsvAttach.Items.Count, iconOfFile)
-                        If lsvAttach.Items.Find(fn, False).Count = 0 Then
+                        If lsvAttach.Items.Find(IO.Path.GetFileName(fn), False).Count = 0 Then
+                            Dim newstring As New Text.StringBuilder(fn)
+                            ' The icon call takes a StringBuilder because the Win32 path argument is a
+                            ' writable buffer.
+                            Dim hIcon As IntPtr = ExtractAssociatedIcon(Me.Handle, newstring, iconIndex)
+                            Dim iconOfFile As Icon = Icon.FromHandle(hIcon)
+                            ' The image key "icn" plus the current item count matches the key given to
+                            ' the item below. For example, with 2 items the key is "icn2".
+                            imlfiles.Images.Add("icn" & Me.lsvAttach.Items.Count, iconOfFile)
+                            DestroyIconHandle(hIcon)
                             Dim fi = TrimFile(IO.Path.GetFileName(fn))
                             Dim i = lsvAttach.Items.Add(fi, fi, "icn" & lsvAttach.Items.Count)
                             ' Tag keeps the full path. Sending reads it to copy and list the
@@ -299,6 +303,7 @@ Partial Public Class frmMailCompose
             If lsvAttach.Items.Count > 0 Then
 
                 _files = ""
+                _afiles = ""
                 For Each lstr As System.Windows.Forms.ListViewItem In lsvAttach.Items
                     ' Copies a file into the sent box only when its path is not already under
                     ' MAIL_SENT_PATH, so a file that is already there is not copied again. Tag and
@@ -573,7 +578,9 @@ Partial Public Class frmMailCompose
                 If Not dgvUsers.Visible Then Exit Sub
                 ' Moves into the suggestion grid at the next row, so at least 2 rows are needed.
                 If dgvUsers.Rows.Count < 2 Then Exit Sub
-                DirectCast(dgvUsers(0, dgvUsers.CurrentCell.RowIndex + 1), PlainTextAndImageCell).Selected = True
+                Dim nextRow As Integer = If(dgvUsers.CurrentCell Is Nothing, 0, dgvUsers.CurrentCell.RowIndex + 1)
+                If nextRow >= dgvUsers.Rows.Count Then Exit Sub
+                DirectCast(dgvUsers(0, nextRow), PlainTextAndImageCell).Selected = True
                 dgvUsers.Focus()
                 e.SuppressKeyPress = True
                 Exit Sub
