@@ -56,7 +56,9 @@ Partial Public Class frmMailDisplay
             End If
 
             ' Fallback: NAudio with MediaFoundationReader (handles m4a/aac)
-            TryPlayWithNAudio(audioPath, index)
+            If Not TryPlayWithNAudio(audioPath, index) Then
+                StopAudioPlayback()
+            End If
 
         Catch ex As Exception
             Func.LogData(ex)
