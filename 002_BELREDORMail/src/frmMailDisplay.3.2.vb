@@ -20,13 +20,12 @@ Partial Public Class frmMailDisplay
             End If
 
             Dim _user As UserInfo
-            ' A numeric entry is looked up by ID, but the label shows the ID text itself, not the
-            ' user name.
+            ' A numeric entry is looked up by ID, and the label shows the user name.
             If IsNumeric(s) Then
                 _user = Nothing
                 _user = GetUser(CInt(s))
                 If _user IsNot Nothing Then
-                    FLPanelUsers.Controls.Add(GetUserLabel(s, System.Drawing.Color.Black))
+                    FLPanelUsers.Controls.Add(GetUserLabel(_user.Name, System.Drawing.Color.Black))
                 End If
             Else
                 _user = GetUserByName(s)
@@ -73,7 +72,7 @@ Partial Public Class frmMailDisplay
             Dim lstOfflineCCUsers As New List(Of String)
             Dim reValue As Boolean = False
             Dim _reValue As Boolean = False
-            ' Makes TogUsers end with ";" so the Contains(u + ";") tests below also match its last
+            ' Wraps TogUsers in ";" so the Contains(";" + u + ";") tests below match its first and last
             ' name. This runs before the empty-list exit, so TogUsers is normalised even when
             ' nothing is shown.
             If Not Microsoft.VisualBasic.Right(TogUsers, 1).Equals(";") Then TogUsers += ";"
@@ -104,15 +103,14 @@ Partial Public Class frmMailDisplay
                     ' first entry match, and a name matches only when a ";" follows it.
                     If Not IsContiainAllUsers(ToUsers) AndAlso Not ToUsers.Contains("(") AndAlso Not ((";" & ToUsers).Contains(";" & u & ";")) Then
                         If isRead Then
-                            ' This is a plain substring test on the raw first field, so an ID that
-                            ' appears inside a longer entry of _tusers also matches.
-                            If _tusers.Contains(arr(0)) AndAlso Not u.Equals("") Then
+                            ' The raw first field must match a whole ";"-delimited entry of _tusers.
+                            If (";" & _tusers & ";").Contains(";" & arr(0) & ";") AndAlso Not u.Equals("") Then
                                 lstOfflineCCUsers.Add(u)
                             Else
                                 reValue = True
                             End If
                         Else
-                            If _tusers.Contains(arr(0)) AndAlso Not u.Equals("") Then
+                            If (";" & _tusers & ";").Contains(";" & arr(0) & ";") AndAlso Not u.Equals("") Then
                                 lstOnlineCCUsers.Add(u)
                             Else
                                 reValue = True
@@ -120,13 +118,13 @@ Partial Public Class frmMailDisplay
                         End If
                     Else
                         If isRead Then
-                            If TogUsers.Contains(u + ";") AndAlso Not u.Equals("") Then
+                            If TogUsers.Contains(";" + u + ";") AndAlso Not u.Equals("") Then
                                 lstOfflineUsers.Add(u)
                             Else
                                 _reValue = True
                             End If
                         Else
-                            If TogUsers.Contains(u + ";") AndAlso Not u.Equals("") Then
+                            If TogUsers.Contains(";" + u + ";") AndAlso Not u.Equals("") Then
                                 lstOnlineUsers.Add(u)
                             Else
                                 _reValue = True
@@ -147,10 +145,10 @@ Partial Public Class frmMailDisplay
 
             End If
             ' After the normalisation above, TogUsers is at least ";" and never empty, so this
-            ' branch always runs. Every TogUsers entry not found in ToUsers is added to the CC
-            ' list.
+            ' branch always runs. Every non-empty TogUsers entry not found in ToUsers is added to
+            ' the CC list.
             If _reValue OrElse Not TogUsers.Equals("") Then
-                TogUsers.Split(CChar(";")).Where(Function(user) Not ((";" & ToUsers).Contains(";" & user & ";"))).ToList.ForEach(Sub(u)
+                TogUsers.Split(CChar(";")).Where(Function(user) Not user.Equals("") AndAlso Not ((";" & ToUsers).Contains(";" & user & ";"))).ToList.ForEach(Sub(u)
                                                                                                                                      lstOnlineCCUsers.Add(u)
                                                                                                                                  End Sub)
 
@@ -229,6 +227,8 @@ Partial Public Class frmMailDisplay
                     Dim User As UserInfo = GetUser(CLng(members(0)))
                     If User IsNot Nothing Then
                         username = User.Name
+                    Else
+                        Exit Sub
                     End If
                 Else
                     username = members(0)
