@@ -49,7 +49,7 @@ Partial Public Class frmMailDisplay
                 _User = GetUser(CInt(st))
 
                 If Not _User Is Nothing Then
-                    Me.FLPanelUsers.Controls.Add(GetUserLabel(st, Color.Black))
+                    Me.FLPanelUsers.Controls.Add(GetUserLabel(_User.Name, Color.Black))
                 End If
             Else
                 Dim _User As User.UserInfo = GetUserByName(st)
@@ -133,13 +133,13 @@ Partial Public Class frmMailDisplay
                 'To User
                 If Not IsContiainAllUsers(ToUsers) AndAlso Not ToUsers.Contains("(") AndAlso Not (";" & ToUsers).Contains(";" & userName & ";") Then
                     If Rb Then
-                        If _tusers.Contains(tstr(0)) AndAlso Not userName.Equals("") Then
+                        If (";" & _tusers & ";").Contains(";" & tstr(0) & ";") AndAlso Not userName.Equals("") Then
                             RToUsers.Add(userName)
                         Else
                             flgTo = True
                         End If
                     Else
-                        If _tusers.Contains(tstr(0)) AndAlso Not userName.Equals("") Then
+                        If (";" & _tusers & ";").Contains(";" & tstr(0) & ";") AndAlso Not userName.Equals("") Then
                             ToOneUsers.Add(userName)
                         Else
                             flgTo = True
@@ -147,13 +147,13 @@ Partial Public Class frmMailDisplay
                     End If
                 Else
                     If Rb Then
-                        If Me.TogUsers.Contains(userName & ";") AndAlso Not userName.Equals("") Then
+                        If Me.TogUsers.Contains(";" & userName & ";") AndAlso Not userName.Equals("") Then
                             ToGroupUsers.Add(userName)
                         Else
                             flgCC = True
                         End If
                     Else
-                        If Me.TogUsers.Contains(userName & ";") AndAlso Not userName.Equals("") Then
+                        If Me.TogUsers.Contains(";" & userName & ";") AndAlso Not userName.Equals("") Then
                             CCOneUsers.Add(userName)
                         Else
                             flgCC = True
@@ -230,7 +230,8 @@ Partial Public Class frmMailDisplay
             Dim tstr() As String = st.Split(New Char() {"|"c})
             If IsNumeric(tstr(0)) Then
                 Dim _User As User.UserInfo = GetUser(CLng(tstr(0)))
-                If Not _User Is Nothing Then userName = _User.Name
+                If _User Is Nothing Then Return
+                userName = _User.Name
             Else
                 userName = tstr(0)
             End If
