@@ -316,8 +316,7 @@ Partial Public Class frmMailDisplay
                         usersToReceived = String.Format("{0};{1}", mail.FromName, mail.ToName)
                     Else
                         usersToReceived = mail.ToName
-                        usersToReceived = usersToReceived.Replace(lblSender.Text & ";", "")
-                        usersToReceived = usersToReceived.Replace(";" & lblSender.Text, "")
+                        usersToReceived = String.Join(";", usersToReceived.Split(";"c).Where(Function(s) s <> lblSender.Text).ToArray())
                     End If
                 Else
                     usersToReceived += mail.readusers
