@@ -126,7 +126,7 @@ Partial Public Class frmMailDisplay
                                         If iccm = True Then
                                             _ccchatgroupusers &= info.Name & ";"
                                             selccname &= ModCommon.UserID(info.Key) & ";"
-                                            If Not selctname.Contains(Gupname) Then
+                                            If Not (";" & selctname).Contains(";" & Gupname & ";") Then
                                                 selctname &= Gupname & ";"
                                             End If
                                         Else
@@ -167,7 +167,7 @@ Partial Public Class frmMailDisplay
                                             selectedusers &= info.Key & ";"
                                             If iccm = True Then
                                                 selccname &= ModCommon.UserID(info.Key) & ";"
-                                                If Not selctname.Contains(Gupname) Then
+                                                If Not (";" & selctname).Contains(";" & Gupname & ";") Then
                                                     selctname &= Gupname & ";"
                                                 End If
                                             Else
@@ -219,7 +219,7 @@ Partial Public Class frmMailDisplay
             ' replaced by those users' names.
             _cgname = selctname
             If Not _ccchatgroupusers.Equals("") Then
-                _ccchatgroup.Split(";").ToList.ForEach(Sub(s) _cgname = _cgname.Replace(s & ";", ""))
+                _ccchatgroup.Split(";").Where(Function(s) Not String.IsNullOrEmpty(s)).ToList.ForEach(Sub(s) _cgname = _cgname.Replace(s & ";", ""))
                 ' Keeps a ";" between what remains and the appended CC user names, unless nothing
                 ' remains.
                 If Not Strings.Right(_cgname, 1).Equals(";") AndAlso Not _cgname.Equals("") Then
@@ -341,6 +341,7 @@ Partial Public Class frmMailDisplay
 
         Catch ex As Exception
             BELREDOR.Common.Func.LogData(ex)
+            Throw
         End Try
     End Sub
 
@@ -356,11 +357,11 @@ Partial Public Class frmMailDisplay
             fstyleB = "B"
             fstyleI = tformat & "I"
             fstyleU = "U"
-            tformat = fname & "|" & fsize & "|" & fcolor & "|" & fstyleB & fstyleI & fstyleU
+            tformat = fname & fsize & fcolor & fstyleB & fstyleI & fstyleU
             If tformat.Equals("Segoe UI|14|black|") Then tformat = String.Empty
             If Not String.IsNullOrEmpty(tformat) AndAlso tformat.EndsWith("|") Then tformat = Mid(tformat, 1, tformat.Length - 1)
             If IsRTL() Then
-                tformat = fname & "|" & fsize & "|" & fcolor & "|" & fstyleB & fstyleI & fstyleU & "R"
+                tformat = fname & fsize & fcolor & fstyleB & fstyleI & fstyleU & "R"
             End If
             Return tformat
             Return tformat
@@ -484,6 +485,7 @@ Partial Public Class frmMailDisplay
                 ModCommon.CreateGroupFileKey()
                 If _host.GetServerDisconnect() Then
                     SendMailToUser()
+                    Exit Sub
                 Else
                     allcount += 1
                     Dim ft As New BELREDOR.File.FileTransfer()
@@ -581,8 +583,11 @@ Partial Public Class frmMailDisplay
     End Function
 
     Private Sub ChangePriority()
-        _mpriority = "H"
-        _mpriority = "L"
+        If _mpriority = "H" Then
+            _mpriority = "L"
+        Else
+            _mpriority = "H"
+        End If
     End Sub
 
     Private Sub tKeyDown(ByVal txt As FlatTextBox)
