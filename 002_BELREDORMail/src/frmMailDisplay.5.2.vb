@@ -122,7 +122,7 @@ Partial Public Class frmMailDisplay
                                             tempulst += UserID(user.Key) & ";"
                                             ' The group name is recorded once however many of its
                                             ' members are added.
-                                            If Not tempmlst.Contains(uname) Then
+                                            If Not (";" + tempmlst).Contains(";" + uname + ";") Then
                                                 tempmlst += uname & ";"
                                             End If
 
@@ -171,7 +171,7 @@ Partial Public Class frmMailDisplay
                                     _uname += user.Key & ";"
                                     If isBcc Then
                                         tempulst += UserID(user.Key) & ";"
-                                        If Not tempmlst.Contains(uname) Then
+                                        If Not (";" + tempmlst).Contains(";" + uname + ";") Then
                                             tempmlst += uname & ";"
                                         End If
                                     Else
@@ -224,7 +224,7 @@ Partial Public Class frmMailDisplay
             ' appended.
             _cgname = tempmlst
             If Not _ccchatgroupusers.Equals("") Then
-                _ccchatgroup.Split(";"c).ToList().ForEach(Sub(s) _cgname = _cgname.Replace(s + ";", ""))
+                _ccchatgroup.Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries).ToList().ForEach(Sub(s) _cgname = _cgname.Replace(s + ";", ""))
                 ' A ";" is added only when something remains, so the appended names stay apart
                 ' from the last entry without starting with an empty one.
                 If Not Strings.Right(_cgname, 1).Equals(";") AndAlso Not _cgname.Equals("") Then
@@ -358,7 +358,7 @@ Partial Public Class frmMailDisplay
             UserServices.SendMessage(m)
         Catch ex As Exception
             LogData(ex)
-
+            Throw
         End Try
     End Sub
     Private Function GetTextFormat() As String
@@ -380,7 +380,7 @@ Partial Public Class frmMailDisplay
             ''UnderLine
             sUnderline = "U"
 
-            sTextFormat = sFontfamily & "|" & sFontSize & "|" & sFontColor & "|" & sBold & sItalic & sUnderline
+            sTextFormat = sFontfamily & sFontSize & sFontColor & sBold & sItalic & sUnderline
             If sTextFormat.Equals("Segoe UI|14|black|") Then
                 sTextFormat = String.Empty
             End If
@@ -391,7 +391,7 @@ Partial Public Class frmMailDisplay
             ' A right-to-left input language rebuilds the string with an "R" flag after the style
             ' flags, replacing the result above.
             If IsRTL() Then
-                sTextFormat = sFontfamily & "|" & sFontSize & "|" & sFontColor & "|" & sBold & sItalic & sUnderline & "R"
+                sTextFormat = sFontfamily & sFontSize & sFontColor & sBold & sItalic & sUnderline & "R"
             End If
             GetTextFormat = sTextFormat
             Return sTextFormat
@@ -531,6 +531,7 @@ Partial Public Class frmMailDisplay
                 ModCommon.CreateGroupFileKey()
                 If _host.GetServerDisconnect() Then
                     SendMailToUser()
+                    Exit Sub
                 Else
                     s = s + 1
 
@@ -624,9 +625,11 @@ Partial Public Class frmMailDisplay
 
 
     Private Sub ChangePriority()
-
-        _mpriority = "H"
-        _mpriority = "L"
+        If _mpriority = "H" Then
+            _mpriority = "L"
+        Else
+            _mpriority = "H"
+        End If
     End Sub
 
     Private Sub tKeyDown(ByVal txt As FlatTextBox)
