@@ -117,7 +117,7 @@ Partial Public Class frmMailDisplay
             ' Group rows get a 14x14 icon with the text at +18. Other rows draw a 5-pixel-wide
             ' image unscaled, or scale it to 8x8, with the text at +16.
             Dim celllocation As New Point(e.CellBounds.X + 10, e.CellBounds.Y + 3)
-            Dim drawFont As New Font("Segoe UI", 9, FontStyle.Regular)
+            Using drawFont As New Font("Segoe UI", 9, FontStyle.Regular)
             If CType(dgv(0, e.RowIndex), PlainTextAndImageCell).IsGroup = True Then
                 celllocation = New Point(e.CellBounds.X + 18, e.CellBounds.Y + 3)
                 e.Graphics.DrawImage(CType(dgv(0, e.RowIndex), PlainTextAndImageCell).Image, e.CellBounds.X + 2, e.CellBounds.Y + 3, 14, 14)
@@ -135,6 +135,7 @@ Partial Public Class frmMailDisplay
             Else
                 TextRenderer.DrawText(e.Graphics, CStr(dgv(e.ColumnIndex, e.RowIndex).Value), drawFont, celllocation, Color.Black)
             End If
+            End Using
 
         Catch ex As Exception
             LogData(ex)
@@ -154,20 +155,20 @@ Partial Public Class frmMailDisplay
             End If
 
             If String.IsNullOrEmpty(targetString) = True Then Exit Sub
-            ' The pattern puts a space before the typed text, so a name only matches where a space
-            ' comes right before the typed text. Like treats any ?, *, # or [ the user types as a
-            ' wildcard.
+            ' The pattern puts a space before the typed text, so a name matches where the typed
+            ' text starts a word in it; a space is put before each name so a match at its very
+            ' start is found too. Like treats any ?, *, # or [ the user types as a wildcard.
             Dim tempstring As String = " " & UCase(targetString)
             ' At most 50 matches are taken, highest Rank first.
             Dim matchedUsers As IEnumerable(Of MailUser) = From c In _Emails _
-                                                Where c.name Like "*" & tempstring & "*" _
+                                                Where (" " & UCase(c.name)) Like "*" & tempstring & "*" _
                                                 Select c _
                                                 Order By c.Rank Descending _
                                                 Take 50
 
             For Each UserValue As MailUser In matchedUsers
                 Dim s As String() = New String() {UserValue.name}
-                Dim searchFont As Font = New Font("Segoe UI", 11, FontStyle.Regular)
+                Using searchFont As Font = New Font("Segoe UI", 11, FontStyle.Regular)
 
                 If UserValue.userid <> 0 Then
 
@@ -185,6 +186,7 @@ Partial Public Class frmMailDisplay
                     End If
                 End If
                 i = i + 1
+                End Using
 
             Next
             _ctxt = txtb
@@ -416,7 +418,9 @@ Partial Public Class frmMailDisplay
     Private Sub ReplyAllUsers()
         Try
             If FLPanelUsers.Controls.Count > 0 Then
-                For Each lb As Label In FLPanelUsers.Controls
+                ' Only the name labels are read, from a copy of the list, since adding a user
+                ' adds a chip to the panel.
+                For Each lb As Label In FLPanelUsers.Controls.OfType(Of Label)().ToList()
                     ' The current user is skipped, and a trailing ";" is stripped before the name
                     ' is added again.
                     If Not (lb.Text.Equals(_currentUser.Name)) Then
@@ -427,7 +431,7 @@ Partial Public Class frmMailDisplay
                 Next
             End If
             If FLPanelCCUsers.Controls.Count > 0 Then
-                For Each lb1 As Label In FLPanelCCUsers.Controls
+                For Each lb1 As Label In FLPanelCCUsers.Controls.OfType(Of Label)().ToList()
                     If Not (lb1.Text.Equals(_currentUser.Name)) Then
                         If lb1.Text.Trim.EndsWith(";") = True Then lb1.Text = Mid(lb1.Text, 1, lb1.Text.Length - 1)
 
@@ -460,19 +464,23 @@ Partial Public Class frmMailDisplay
         Return htm
     End Function
     Public Function ReplaceEmojiImgToSymbol(ByVal htm As HtmlElement) As String
+        Dim strString As String = Nothing
         Try
-            Dim strString As String
             Dim objHTMLElement As HtmlElement = htm
+            strString = htm.InnerHtml
             ' Each emoji image is replaced by its title between colons, as ":title:".
             For Each objInnerImageElement As HtmlElement In objHTMLElement.GetElementsByTagName("img")
                 Dim strTitle As String = objInnerImageElement.GetAttribute("title")
-                htm.InnerHtml = htm.OuterHtml.Replace(objInnerImageElement.OuterHtml, ":" + strTitle + ":")
+                strString = strString.Replace(objInnerImageElement.OuterHtml, ":" + strTitle + ":")
 
             Next
+            htm.InnerHtml = strString
             strString = htm.InnerHtml
             Return strString
         Catch ex As Exception
+            LogData(ex)
         End Try
+        Return strString
     End Function
     Private Sub ShowComposeMail(ByVal replymail As Boolean, Optional ByVal replyall As Boolean = False)
         Try
@@ -547,8 +555,15 @@ Partial Public Class frmMailDisplay
                 Next
             End With
             ' Mailusers is emptied after the chips are removed, so the new selection is not
-            ' dropped as duplicates.
+            ' dropped as duplicates. Names still shown in the other panel are registered again.
             Mailusers.Clear()
+            Dim otherFlp As FlowLayoutPanel = If(isadded, Me.FLPanelUsers, Me.FLPanelCCUsers)
+            For Each ctl As Control In otherFlp.Controls
+                If TypeOf ctl Is MailUsers Then
+                    Dim otherName As String = DirectCast(ctl, MailUsers).lblUserName.Text
+                    If Not Mailusers.Contains(otherName) Then Mailusers.Add(otherName, otherName)
+                End If
+            Next
 
             If userKeys.Equals("") Then Exit Sub
 
