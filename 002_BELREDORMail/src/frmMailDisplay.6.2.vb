@@ -119,7 +119,7 @@ Partial Public Class frmMailDisplay
         Try
             Dim s As Integer = e.FormattedValue.ToString.Length
             Dim p As Point = New Point(e.CellBounds.X + 10, e.CellBounds.Y + 3)
-            Dim myfont As New Font("Segoe UI", 9, FontStyle.Regular)
+            Using myfont As New Font("Segoe UI", 9, FontStyle.Regular)
             If CType(dgv(0, e.RowIndex), Common.PlainTextAndImageCell).IsGroup Then
                 p = New Point(e.CellBounds.X + 18, e.CellBounds.Y + 3)
                 e.Graphics.DrawImage(CType(dgv(0, e.RowIndex), Common.PlainTextAndImageCell).Image, e.CellBounds.X + 2, e.CellBounds.Y + 3, 14, 14)
@@ -139,6 +139,7 @@ Partial Public Class frmMailDisplay
             Else
                 TextRenderer.DrawText(e.Graphics, dgv.Item(e.ColumnIndex, e.RowIndex).Value.ToString(), myfont, p, Color.Black)
             End If
+            End Using
         Catch ex As Exception
             LogData(ex)
         End Try
@@ -162,10 +163,10 @@ Partial Public Class frmMailDisplay
             End If
             Dim strkey As String = " " & UCase(username)
 
-            ' The leading space in strkey means a name matches only where the typed text follows a
-            ' space inside it, so a match at the very start of a name is not found. Only the 50
-            ' highest-ranked matches are kept.
-            Dim mails = (From m As MailUser In _Emails Where m.name.ToUpper.Contains(strkey)).Select(Function(c) c).OrderByDescending(Function(c) c.Rank).Take(50)
+            ' The leading space in strkey means a name matches where the typed text starts a word
+            ' in it; a space is put before each name so a match at its very start is found too.
+            ' Only the 50 highest-ranked matches are kept.
+            Dim mails = (From m As MailUser In _Emails Where (" " & m.name.ToUpper).Contains(strkey)).Select(Function(c) c).OrderByDescending(Function(c) c.Rank).Take(50)
 
 
             For Each mail As MailUser In mails
@@ -180,6 +181,7 @@ Partial Public Class frmMailDisplay
 
                     End If
                 End If
+                f.Dispose()
                 i += 1
             Next
             _ctxt = txtb
@@ -394,9 +396,9 @@ Partial Public Class frmMailDisplay
     Private Sub ReplyAllUsers()
         Try
             If FLPanelUsers.Controls.Count > 0 Then
-                ' Every control in the panel must be a Label. Any other control fails the cast,
-                ' and the catch ends the loop for both lists.
-                For Each ctl As Label In FLPanelUsers.Controls
+                ' Only the Label controls in the panel are read, from a copy of the list, since
+                ' adding a user changes the panel's controls.
+                For Each ctl As Label In FLPanelUsers.Controls.OfType(Of Label)().ToList()
 
                     ' The current user is left out, and a trailing ";" is removed before the name
                     ' is added again.
@@ -410,7 +412,7 @@ Partial Public Class frmMailDisplay
             End If
 
             If FLPanelCCUsers.Controls.Count > 0 Then
-                For Each ctl As Label In FLPanelCCUsers.Controls
+                For Each ctl As Label In FLPanelCCUsers.Controls.OfType(Of Label)().ToList()
 
                     If Not ctl.Text.Equals(_currentUser.Name) Then
                         If ctl.Text.Trim.EndsWith(";") Then
@@ -450,20 +452,23 @@ Partial Public Class frmMailDisplay
     End Function
 
     Public Function ReplaceEmojiImgToSymbol(htm As HtmlElement) As String
+        Dim newHtml As String = Nothing
         Try
             Dim htmlContainer As HtmlElement = htm
+            newHtml = htm.InnerHtml
 
             For Each img As HtmlElement In htmlContainer.GetElementsByTagName("img")
                 Dim title As String = img.GetAttribute("title")
                 ' Each emoji image is replaced by its title wrapped in colons.
-                htm.InnerHtml = htm.OuterHtml.Replace(img.OuterHtml, ":" & title & ":")
+                newHtml = newHtml.Replace(img.OuterHtml, ":" & title & ":")
             Next
+            htm.InnerHtml = newHtml
 
-            ' If an exception occurs, the function returns Nothing.
             Return htm.InnerHtml
         Catch ex As Exception
+            LogData(ex)
         End Try
-
+        Return newHtml
     End Function
 
     Private Sub ShowComposeMail(replymail As Boolean, Optional replyall As Boolean = False)
@@ -534,7 +539,11 @@ Partial Public Class frmMailDisplay
                     fpnl.Controls.Remove(fpnl.Controls(i))
                 End If
             Next
+            ' Names still shown in the other panel are registered again.
             Mailusers.Clear()
+            For Each other As MailUsers In If(usecc, FLPanelUsers, FLPanelCCUsers).Controls.OfType(Of MailUsers)()
+                If Not Mailusers.Contains(other.lblUserName.Text) Then Mailusers.Add(other.lblUserName.Text, other.lblUserName.Text)
+            Next
 
             ' With no selected keys the target list stays empty, and the selection form is not
             ' disposed here.
@@ -735,7 +744,7 @@ Partial Public Class frmMailDisplay
         sfdAnnounce.RestoreDirectory = True
         If sfdAnnounce.ShowDialog() = DialogResult.OK Then
             Dim sb As New StringBuilder()
-            sb.AppendLine("{\rtf1\ansi\ansicpg1252\deff0\deflang1033{\b " & PRODUCT_NAME.ToUpper() & " ANNOUNCEMENT \b0 \line")
+            sb.AppendLine("{\rtf1\ansi\ansicpg1252\deff0\deflang1033{\b " & PRODUCT_NAME.ToUpper() & " ANNOUNCEMENT \b0}\line")
             sb.AppendLine("-----------------------------------------------------\line")
             sb.AppendLine("\b Date: \b0")
             sb.AppendLine(CStr(_receiveddate) & "\line")
@@ -744,15 +753,21 @@ Partial Public Class frmMailDisplay
             ' line ends the paragraph.
             If _files <> "" Then
                 sb.AppendLine(_from & "\line")
-                sb.Append("\b Files Attached:  \b0}")
+                sb.Append("\b Files Attached:  \b0 ")
                 sb.Append(_files & "\par")
             Else
                 sb.AppendLine(_from & "\par")
             End If
-            sb.AppendLine(_rmsg)
+            sb.AppendLine(EscapeRtf(_rmsg))
+            sb.AppendLine("}")
             ' WriteAllText replaces any file already at the chosen path.
             System.IO.File.WriteAllText(sfdAnnounce.FileName, sb.ToString())
         End If
     End Sub
+
+    Private Function EscapeRtf(ByVal text As String) As String
+        If text Is Nothing Then Return String.Empty
+        Return text.Replace("\", "\\").Replace("{", "\{").Replace("}", "\}")
+    End Function
 #End Region
 End Class
