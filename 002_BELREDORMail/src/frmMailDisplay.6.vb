@@ -19,19 +19,21 @@ Partial Public Class frmMailDisplay
             Return
         End If
         Dim str As System.Text.StringBuilder = New System.Text.StringBuilder()
-        str.AppendLine("{\rtf1\ansi\ansicpg1252\deff0\deflang1033{\b " & PRODUCT_NAME.ToUpper() & " ANNOUNCEMENT \b0 \line")
+        str.AppendLine("{\rtf1\ansi\ansicpg1252\deff0\deflang1033{\b " & PRODUCT_NAME.ToUpper() & " ANNOUNCEMENT \b0}\line")
         str.AppendLine("-----------------------------------------------------\line")
         str.AppendLine("\b Date: \b0")
         str.AppendLine(Me._receiveddate & "\line")
         str.AppendLine("\b Announcement From: \b0")
         If (Me._files <> "") Then
             str.AppendLine(_from + "\line")
-            str.Append("\b Files Attached:  \b0}")
+            str.Append("\b Files Attached:  \b0 ")
             str.Append(_files + "\par")
         Else
             str.AppendLine(_from + "\par")
         End If
-        str.AppendLine((Me._rmsg))
+        ' Backslashes and braces in the text are escaped, so it is kept as written.
+        str.AppendLine(Me._rmsg.Replace("\", "\\").Replace("{", "\{").Replace("}", "\}"))
+        str.AppendLine("}")
         File.WriteAllText(sfdAnnounce.FileName, str.ToString())
     End Sub
     Private Sub mnuPrint_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles mnuPrint.Click
@@ -96,7 +98,11 @@ Partial Public Class frmMailDisplay
                 ' The print browser gets an empty page with the print font style, and the header
                 ' and mail body are written into its Body below.
                 WebPrint.DocumentText = "<html><body style=" & Chr(34) & "margin-top: 3px; overflow: auto;FONT-FAMILY: Segoe UI;font-size:10pt;" & Chr(34) & "></body></html>"
-                WebPrint.Document.Write("<html><body style=" & Chr(34) & "margin-top: 3px; overflow: auto;FONT-FAMILY: Segoe UI;font-size:10pt;" & Chr(34) & "></body></html>")
+                ' Waits for that page, at most 5 seconds: a browser without an engine never loads it.
+                Dim waitUntil As Date = Now.AddSeconds(5)
+                Do While (WebPrint.Document Is Nothing OrElse WebPrint.ReadyState <> WebBrowserReadyState.Complete) AndAlso Now < waitUntil
+                    Application.DoEvents()
+                Loop
             End If
             WebPrint.Document.Body.InnerHtml = ""
             WebPrint.Document.Body.InnerHtml = sb.ToString()
@@ -116,14 +122,14 @@ Partial Public Class frmMailDisplay
             sfdAnnounce.RestoreDirectory = True
             If sfdAnnounce.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
                 Dim str As System.Text.StringBuilder = New System.Text.StringBuilder()
-                str.AppendLine("{\rtf1\ansi\ansicpg1252\deff0\deflang1033{\b " & PRODUCT_NAME + " ANNOUNCEMENT \b0 \line")
+                str.AppendLine("{\rtf1\ansi\ansicpg1252\deff0\deflang1033{\b " & PRODUCT_NAME + " ANNOUNCEMENT \b0}\line")
                 str.AppendLine("-----------------------------------------------------\line")
                 str.AppendLine("\b Date: \b0")
                 str.AppendLine(Me._receiveddate & "\line")
                 str.AppendLine("\b Announcement From: \b0")
                 If Not _fileattach.Trim().Equals("") Then
                     str.AppendLine(_from + "\line")
-                    str.Append("\b Files Attached:  \b0}")
+                    str.Append("\b Files Attached:  \b0 ")
                     ' Mid drops the last character of the attachment list; for example, "a.txt;"
                     ' is written as "a.txt".
                     str.AppendLine(Mid(_fileattach, 1, Len(_fileattach) - 1) + "\line")
@@ -134,16 +140,19 @@ Partial Public Class frmMailDisplay
                 ' or forward from this window sees.
                 _rmsg = _rmsg.Replace("&nbsp;", " ")
                 _rmsg = _rmsg.Replace("<P>", "").Replace("</P>", "")
+                ' Backslashes and braces in the text are escaped, so it is kept as written.
+                Dim rtfText As String = _rmsg.Replace("\", "\\").Replace("{", "\{").Replace("}", "\}")
                 If _rmsg.Contains("<BR>") Then
                     ' Each <BR> becomes an RTF line break. It is mapped to '|' before splitting,
                     ' so any '|' already in the text also starts a new line.
-                    Dim strarr As String() = _rmsg.Replace("<BR>", "|").Split("|"c)
+                    Dim strarr As String() = rtfText.Replace("<BR>", "|").Split("|"c)
                     For i As Integer = 0 To UBound(strarr)
                         str.AppendLine(strarr(i) + "\line")
                     Next
                 Else
-                    str.AppendLine(_rmsg + "\line")
+                    str.AppendLine(rtfText + "\line")
                 End If
+                str.AppendLine("}")
                 File.WriteAllText(sfdAnnounce.FileName, str.ToString())
             End If
         Catch ex As Exception
@@ -385,11 +394,14 @@ Partial Public Class frmMailDisplay
         Dim res As Boolean = True
 
         Try
-            MsgBox(ChangeLanguageForText("Please specify recipients!"), vbInformation, PRODUCT_NAME)
-            res = False
-            MsgBox(ChangeLanguageForText("Message has no content!"), vbInformation, PRODUCT_NAME)
-            Me.webrMail.Focus()
-            res = False
+            If Me.FLPanelUsers.Controls.Count = 0 AndAlso Me.FLPanelCCUsers.Controls.Count = 0 Then
+                MsgBox(ChangeLanguageForText("Please specify recipients!"), vbInformation, PRODUCT_NAME)
+                res = False
+            ElseIf Me.webrMail.Document Is Nothing OrElse Me.webrMail.Document.Body Is Nothing OrElse String.IsNullOrWhiteSpace(Me.webrMail.Document.Body.InnerText) Then
+                MsgBox(ChangeLanguageForText("Message has no content!"), vbInformation, PRODUCT_NAME)
+                Me.webrMail.Focus()
+                res = False
+            End If
         Catch ex As Exception
             LogData(ex)
         End Try
