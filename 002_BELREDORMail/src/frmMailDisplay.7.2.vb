@@ -70,10 +70,14 @@ Partial Public Class frmMailDisplay
                 End If
             End If
             ' The print browser has no document until it first loads, so a blank styled body is
-            ' written first to give Body a target.
+            ' loaded first to give Body a target; the wait for it is at most 5 seconds, since a
+            ' browser without an engine never loads it.
             If WebPrint.Document Is Nothing Then
                 WebPrint.DocumentText = "<html><body style=" + Chr(34) + "margin-top: 3px; overflow: auto;FONT-FAMILY: Segoe UI;font-size:10pt;" + Chr(34) + "></body></html>"
-                WebPrint.Document.Write("<html><body style=" + Chr(34) + "margin-top: 3px; overflow: auto;FONT-FAMILY: Segoe UI;font-size:10pt;" + Chr(34) + "></body></html>")
+                Dim waitUntil As Date = Now.AddSeconds(5)
+                Do While (WebPrint.Document Is Nothing OrElse WebPrint.ReadyState <> WebBrowserReadyState.Complete) AndAlso Now < waitUntil
+                    Application.DoEvents()
+                Loop
             End If
             WebPrint.Document.Body.InnerHtml = ""
             WebPrint.Document.Body.InnerHtml = sb.ToString
@@ -100,14 +104,14 @@ Partial Public Class frmMailDisplay
             sfdAnnounce.RestoreDirectory = True
             If sfdAnnounce.ShowDialog = Windows.Forms.DialogResult.OK Then
                 Dim sRTF As New StringBuilder
-                sRTF.AppendLine("{\rtf1\ansi\ansicpg1252\deff0\deflang1033{\b " + PRODUCT_NAME + " ANNOUNCEMENT \b0 \line")
+                sRTF.AppendLine("{\rtf1\ansi\ansicpg1252\deff0\deflang1033{\b " + PRODUCT_NAME + " ANNOUNCEMENT \b0}\line")
                 sRTF.AppendLine("-----------------------------------------------------\line")
                 sRTF.AppendLine("\b Date: \b0")
                 sRTF.AppendLine(_receiveddate + "\line")
                 sRTF.AppendLine("\b Announcement From: \b0")
                 If Not _fileattach.Trim.Equals("") Then
                     sRTF.AppendLine(_from + "\line")
-                    sRTF.Append("\b Files Attached:  \b0}")
+                    sRTF.Append("\b Files Attached:  \b0 ")
                     ' Drops the trailing separator of the attachment list, as in the print header.
                     sRTF.AppendLine(Mid(_fileattach, 1, Len(_fileattach) - 1) + "\line")
                 Else
@@ -119,16 +123,19 @@ Partial Public Class frmMailDisplay
                 ' These replacements are case-sensitive; only upper-case <P>, </P> and <BR> are
                 ' matched.
                 _rmsg = _rmsg.Replace("<P>", "").Replace("</P>", "")
+                ' Backslashes and braces in the text are escaped, so it is kept as written.
+                Dim rtfText As String = _rmsg.Replace("\", "\\").Replace("{", "\{").Replace("}", "\}")
                 If _rmsg.Contains("<BR>") Then
                     ' Each <BR> becomes "|" before splitting, so a "|" already in the text also
                     ' starts a new RTF line.
-                    Dim lines() As String = _rmsg.Replace("<BR>", "|").Split("|")
+                    Dim lines() As String = rtfText.Replace("<BR>", "|").Split("|")
                     For i As Integer = 0 To UBound(lines)
                         sRTF.AppendLine(lines(i) + "\line")
                     Next
                 Else
-                    sRTF.AppendLine(_rmsg + "\line")
+                    sRTF.AppendLine(rtfText + "\line")
                 End If
+                sRTF.AppendLine("}")
 
                 IO.File.WriteAllText(sfdAnnounce.FileName, sRTF.ToString)
             End If
@@ -389,11 +396,14 @@ Partial Public Class frmMailDisplay
     Private Function IsValidMail() As Boolean
         Dim result As Boolean = True
         Try
-            MsgBox(ChangeLanguageForText("Please specify recipients!"), MsgBoxStyle.Information, PRODUCT_NAME)
-            result = False
-            MsgBox(ChangeLanguageForText("Message has no content!"), MsgBoxStyle.Information, PRODUCT_NAME)
-            webrMail.Focus()
-            result = False
+            If FLPanelUsers.Controls.Count = 0 AndAlso FLPanelCCUsers.Controls.Count = 0 Then
+                MsgBox(ChangeLanguageForText("Please specify recipients!"), MsgBoxStyle.Information, PRODUCT_NAME)
+                result = False
+            ElseIf webrMail.Document Is Nothing OrElse webrMail.Document.Body Is Nothing OrElse String.IsNullOrWhiteSpace(webrMail.Document.Body.InnerText) Then
+                MsgBox(ChangeLanguageForText("Message has no content!"), MsgBoxStyle.Information, PRODUCT_NAME)
+                webrMail.Focus()
+                result = False
+            End If
         Catch ex As Exception
             LogData(ex)
         End Try
