@@ -191,7 +191,7 @@ Partial Public Class frmMailDisplay
                 Exit Sub
             End If
             Dim theme As String = String.Empty
-            webrMail.Document.InvokeScript("settheme", New String(1) {theme, ColorTranslator.ToHtml(Template.FORE_COLOR)})
+            wBrowser.Document.InvokeScript("settheme", New String(1) {theme, ColorTranslator.ToHtml(Template.FORE_COLOR)})
             ' add a new stylesheet after the existing ones and set its css
             Dim doc As mshtml.IHTMLDocument2 = CType(wBrowser.Document.DomDocument, mshtml.IHTMLDocument2)
             ' Passing styleSheets.length as the index appends the sheet, so its rules override
@@ -311,7 +311,7 @@ Partial Public Class frmMailDisplay
 
     Private Sub pnlccLine_Paint(sender As Object, e As PaintEventArgs) Handles pnlccLine.Paint
         If FLPanelCCUsers.Controls.Count > 0 Then
-            DrawLine(pnlLine, e)
+            DrawLine(pnlccLine, e)
         End If
     End Sub
 
