@@ -158,7 +158,7 @@ Partial Public Class frmMailDisplay
                 Return
             End If
             Dim ctlStyleSheet As String = String.Empty
-            webrMail.Document.InvokeScript("settheme", {ctlStyleSheet, ColorTranslator.ToHtml(FORE_COLOR)})
+            wBrowser.Document.InvokeScript("settheme", {ctlStyleSheet, ColorTranslator.ToHtml(FORE_COLOR)})
             Dim htmlDoc As mshtml.IHTMLDocument2 = CType(wBrowser.Document.DomDocument, mshtml.IHTMLDocument2)
 
             ' Creating the sheet at the current count places it last, so the theme rules override
@@ -259,7 +259,7 @@ Partial Public Class frmMailDisplay
 
 
     Private Sub pnlccLine_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles pnlccLine.Paint
-        If FLPanelCCUsers.Controls.Count > 0 Then DrawLine(pnlLine, e)
+        If FLPanelCCUsers.Controls.Count > 0 Then DrawLine(pnlccLine, e)
     End Sub
 
 
@@ -413,7 +413,7 @@ Partial Public Class frmMailDisplay
         Try
             Dim printLen As Integer
             Dim stringForPage As String
-            Dim printFont As Font
+            Dim printFont As Font = Me.Font
             Dim strFormat As StringFormat
             Dim Item As ListViewItem
             strFormat = New StringFormat()
