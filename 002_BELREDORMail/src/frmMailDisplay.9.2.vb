@@ -143,10 +143,11 @@ Partial Public Class frmMailDisplay
             If fName.Length > 50 Then
                 fName = Strings.Left(fName, 46)
                 fileName = String.Format("{0}{1}", fName, ext)
+                path = IO.Path.Combine(ModCommon.MAIL_SENT_PATH, fileName)
             End If
 
-            ' This first check uses the name as received, before any shortening; the numbered
-            ' names in the loop below use the shortened name.
+            ' This first check uses the name after any shortening, as do the numbered names in
+            ' the loop below.
             If IO.File.Exists(path) Then
                 ' Strips a trailing "(n)" or "()" so a copy of "report(3).pdf" is renamed
                 ' "report(1).pdf", "report(2).pdf" and so on, not "report(3)(1).pdf".
@@ -481,8 +482,8 @@ Partial Public Class frmMailDisplay
 
     Private Sub mnuOpen_Click(sender As Object, e As EventArgs) Handles mnuOpen.Click
         Try
-            ' Acts on SelectedItems(0); with nothing selected the index throws and is only logged.
-            Dim sPath As String = CType(lsvFiles.SelectedItems(0).Tag, String)
+            ' Acts on the right-clicked item kept in _lvw; any error is only logged.
+            Dim sPath As String = CType(_lvw.Tag, String)
             Dim fileName As String = IO.Path.GetFileName(sPath)
             If IO.File.Exists(sPath) Then
                 Process.Start(sPath)
@@ -497,7 +498,8 @@ Partial Public Class frmMailDisplay
 
     Private Sub mnuOpenFolder_Click(sender As Object, e As EventArgs) Handles mnuOpenFolder.Click
         Try
-            Dim sPath As String = CType(lsvFiles.SelectedItems(0).Tag, String)
+            ' Acts on the right-clicked item kept in _lvw, as Open does.
+            Dim sPath As String = CType(_lvw.Tag, String)
             Dim fileName As String = IO.Path.GetFileName(sPath)
             If IO.File.Exists(sPath) Then
                 'Creating new process for explore file on window
