@@ -151,7 +151,7 @@ Partial Public Class frmMailDisplay
 
             ' Try DirectShow first, then fall back to NAudio if DirectShow fails
             If Not TryPlayWithDirectShow(filePath, index) Then
-                TryPlayWithNAudio(filePath, index)
+                If Not TryPlayWithNAudio(filePath, index) Then StopAudioPlayback()
             End If
 
         Catch ex As Exception
