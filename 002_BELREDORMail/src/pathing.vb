@@ -58,23 +58,27 @@ Public NotInheritable Class Pathing
             Dim appendPath As String = If(pos > -1, local.Substring(pos + 1), String.Empty)
             ' Backslashes are doubled and apostrophes escaped because WQL string literals treat
             ' backslash as an escape character.
-            Dim q As New ManagementObjectSearcher("SELECT Name FROM Win32_share WHERE Path ='" & folderName.Replace("\", "\\").Replace("'", "\'") & "'")
-            ' A share is used only when exactly one matches. With none or several, the path is
-            ' returned unchanged.
-            If q.Get.Count = 1 Then
-                For Each share As ManagementObject In q.Get
-                    uncPath = TryCast(share("Name"), String)
-                    ' For example, share "Data" on computer HOST gives "\\HOST\Data", and then
-                    ' "\\HOST\Data\Reports\a.doc".
-                    uncPath = String.Format("\\{0}\{1}", SystemInformation.ComputerName, uncPath)
-                    If String.IsNullOrEmpty(appendPath) Then Exit For
-                    uncPath = String.Format("{0}\{1}", uncPath, appendPath)
-                    Exit For
-                Next
-            End If
+            Using q As New ManagementObjectSearcher("SELECT Name FROM Win32_share WHERE Path ='" & folderName.Replace("\", "\\").Replace("'", "\'") & "'")
+                Using results As ManagementObjectCollection = q.Get
+                    ' A share is used only when exactly one matches. With none or several, the path is
+                    ' returned unchanged.
+                    If results.Count = 1 Then
+                        For Each share As ManagementObject In results
+                            uncPath = TryCast(share("Name"), String)
+                            ' For example, share "Data" on computer HOST gives "\\HOST\Data", and then
+                            ' "\\HOST\Data\Reports\a.doc".
+                            uncPath = String.Format("\\{0}\{1}", SystemInformation.ComputerName, uncPath)
+                            If String.IsNullOrEmpty(appendPath) Then Exit For
+                            uncPath = String.Format("{0}\{1}", uncPath, appendPath)
+                            Exit For
+                        Next
+                    End If
+                End Using
+            End Using
             Return uncPath
         Catch ex As Exception
             Func.LogData(ex)
+            Return local
         End Try
     End Function
     ''' <summary>
