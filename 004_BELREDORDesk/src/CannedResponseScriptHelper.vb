@@ -60,7 +60,10 @@ Public Class CannedResponseScriptHelper
   Public Sub OpenURL(ByVal url As String)
 
     Try
-      Diagnostics.Process.Start(url)
+      Dim target As System.Uri = Nothing
+      If System.Uri.TryCreate(url, System.UriKind.Absolute, target) AndAlso (target.Scheme = System.Uri.UriSchemeHttp OrElse target.Scheme = System.Uri.UriSchemeHttps) Then
+        Diagnostics.Process.Start(target.AbsoluteUri)
+      End If
     Catch ex As Exception
       Common.Func.LogData(ex)
     End Try
