@@ -62,6 +62,7 @@ Namespace DB.SQLite
                 End Using
             End Using
 
+            Return True
         End Function
 
         Public Function [Select](ByVal query As String) As DataTable
@@ -79,6 +80,7 @@ Namespace DB.SQLite
                     Try
                         datatable = helper.[Select](query)
                     Catch ex As Exception
+                        Throw
                     End Try
 
                     connection.Close()
