@@ -318,12 +318,13 @@ Public Class DeskConfiguration
 
         Catch ex As Exception
             DebugLog.Write(ex)
+            hasError = True
         Finally
             Me.Cursor = Cursors.Default
             btnSave.Enabled = True
 
-            ' Only the duplicate check sets hasError, so the dialog closes with OK after an
-            ' exception as well.
+            ' The duplicate check and an exception both set hasError, so the dialog closes with
+            ' OK only after a complete save.
             If Not hasError Then
                 Me.DialogResult = DialogResult.OK
                 Me.Close()
@@ -434,6 +435,8 @@ Public Class DeskConfiguration
             op.Connect(ip, port)
         Catch ex As Exception
             DebugLog.Write(ex)
+            Me.Cursor = Cursors.Default
+            btnTestConnection.Enabled = True
         End Try
     End Sub
 
@@ -502,7 +505,7 @@ Public Class DeskConfiguration
                                                          UpdateErrorMessageToRow(sender, details)
                                                  End Select
                                                  If Not s = ConnectionState.Open Then
-                                                     RemoveHandler sender.ServerStatusChange, AddressOf OnTestServerStatusChange
+                                                     RemoveHandler sender.ServerStatusChange, AddressOf OnTestUserAccountStatusChange
                                                  End If
 
 
@@ -579,15 +582,18 @@ Public Class DeskConfiguration
         ' The top half of the header, less 1 px on each side so grid lines stay visible.
         r.Height = (r.Height / 2) - 2
 
-        e.Graphics.FillRectangle(New SolidBrush(dgvUsers.ColumnHeadersDefaultCellStyle.BackColor), r)
-        Dim verticalCenter As New StringFormat
+        Using backBrush As New SolidBrush(dgvUsers.ColumnHeadersDefaultCellStyle.BackColor)
+            e.Graphics.FillRectangle(backBrush, r)
+        End Using
+        Using verticalCenter As New StringFormat, foreBrush As New SolidBrush(dgvUsers.ColumnHeadersDefaultCellStyle.ForeColor)
         ' Example: with Username 200 and Password 180, wLogin is 380. A caption 150 wide then
         ' moves right by 115.
         r.X += (wLogin - ts.Width) / 2
         verticalCenter.LineAlignment = StringAlignment.Center
         e.Graphics.DrawString(strHeader, dgvUsers.ColumnHeadersDefaultCellStyle.Font, _
-                              New SolidBrush(dgvUsers.ColumnHeadersDefaultCellStyle.ForeColor), _
+                              foreBrush, _
                               r, verticalCenter)
+        End Using
     End Sub
 
     Private Sub dgvUsers_CellPainting(sender As Object, e As DataGridViewCellPaintingEventArgs) Handles dgvUsers.CellPainting
