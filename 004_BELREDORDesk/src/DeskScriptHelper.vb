@@ -180,17 +180,17 @@ Partial Public NotInheritable Class DeskScriptHelper
             Dim target As Uri = Nothing
             If Not TryGetWebUri(url, target) Then Exit Sub
 
-            Dim fileName As String = IO.Path.GetFileName(url)
-            Dim filePath As String = IO.Path.Combine(DESK_TEMP_FILE_PATH, fileName)
+            Dim filePath As String = GetAttachmentCachePath(target)
 
-            If Not IO.File.Exists(filePath) Then
+            If filePath IsNot Nothing AndAlso Not IO.File.Exists(filePath) Then
+                IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(filePath))
                 BELREDOR.Common.Modcommon.SetSecurityProtocol()
                 Using wc As New System.Net.WebClient
                     wc.DownloadFile(url, filePath)
                 End Using
             End If
 
-            If (IO.File.Exists(filePath)) Then
+            If filePath IsNot Nothing AndAlso IO.File.Exists(filePath) Then
                 url = filePath
             End If
 
@@ -482,6 +482,21 @@ Partial Public NotInheritable Class DeskScriptHelper
     Private Sub TestHTML()
         Console.WriteLine(_tDetail.webTicket.Document.Body.InnerHtml)
     End Sub
+
+    Private Shared Function GetAttachmentCachePath(ByVal target As Uri) As String
+        Dim fileName As String = Uri.UnescapeDataString(target.Segments(target.Segments.Length - 1)).TrimEnd("/"c)
+        For Each c As Char In IO.Path.GetInvalidFileNameChars()
+            fileName = fileName.Replace(c, "_"c)
+        Next
+        fileName = fileName.Trim().TrimEnd("."c)
+        If String.IsNullOrEmpty(fileName) Then Return Nothing
+
+        Dim hash As String
+        Using sha As System.Security.Cryptography.SHA256 = System.Security.Cryptography.SHA256.Create()
+            hash = BitConverter.ToString(sha.ComputeHash(System.Text.Encoding.UTF8.GetBytes(target.AbsoluteUri))).Replace("-", "")
+        End Using
+        Return IO.Path.Combine(DESK_TEMP_FILE_PATH, hash, fileName)
+    End Function
 
     Private Shared Function TryGetWebUri(ByVal url As String, ByRef result As Uri) As Boolean
         result = Nothing
