@@ -170,6 +170,7 @@ function showackusers(mid, adjusttop) {
   var lielements = acklist.getElementsByTagName(""li"");
   if (lielements.length == 0) return;
   var popover = getElementsByClassName(pop, 'popover-content')[0];
+  pop.style.display = 'block';
   if (pop.offsetHeight > 200) {
     if (popover) {
       popover.style.height = '200px';
@@ -535,12 +536,14 @@ function onreplykeydown(that, eve) {
           moveupoperator();
           return false;
         }
+        break;
       case 40:  //down arrow
         if (_atShow) {
           eve.preventDefault();
           movedownoperator();
           return false;
         }
+        break;
       case 46://delete
           copydesks();
         timercallresizeticketchat();
@@ -1242,8 +1245,11 @@ function insertreplybox(str, first, stream, done) {
   // Get the current cursor position (you can use range and selection API for this)
   var selection = window.getSelection();
   var range = selection.getRangeAt(0);  // Get the current selection range
-  var start = range.startOffset;
-  var end = range.endOffset;
+  var preRange = range.cloneRange();
+  preRange.selectNodeContents(box);
+  preRange.setEnd(range.startContainer, range.startOffset);
+  var start = preRange.toString().length;
+  var end = start + range.toString().length;
 
   if (start === end) {
     if (first == '1'){
@@ -1269,14 +1275,14 @@ function insertreplybox(str, first, stream, done) {
     }
   } else {
     // Insert the new string at the current cursor position
-    var before = text.substring(0, start);
-    var after = text.substring(end);
-    box.innerText = before + str + after;  // Update the text content
+    range.deleteContents();
+    var insertedNode = document.createTextNode(str);
+    range.insertNode(insertedNode);  // Replace the selected content
 
     // Optionally, move the cursor after the inserted text
     var newRange = document.createRange();
-    newRange.setStart(range.startContainer, start + str.length);
-    newRange.setEnd(range.startContainer, start + str.length);
+    newRange.setStartAfter(insertedNode);
+    newRange.collapse(true);
 
     // Update the selection range
     selection.removeAllRanges();
@@ -1371,12 +1377,12 @@ window.onclick = function (e) {
   var target = e.target || e.srcElement;
   if (target) {
     var par = target.parentNode;
-    var parentclass;
+    var parentclass = '';
     if (par) {
-      parentclass = target.parentNode.className;
+      parentclass = target.parentNode.className || '';
     }
     var classname = target.className;
-    var classnameparent = target.parentNode.className;
+    var classnameparent = parentclass;
 
     /* the slim scrollbar's rail and thumb are real divs inside the popover, so a
        click on the bar - or the click that ends a drag on it - reaches here and
