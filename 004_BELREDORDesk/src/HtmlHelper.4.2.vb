@@ -650,7 +650,7 @@ function veetsplitterMouseDown(e) {
 }
 function veetsplitterMouseUp(e) {
   window.removeEventListener('mousemove', veetsplitterMouseMove, true);
-  window.removeEventListener('mouseup', veetsplitterMouseUp, true);
+  window.removeEventListener('mouseup', veetsplitterMouseUp, false);
 }
 function veetsplitterMouseMove(e) {
   e.preventDefault();
