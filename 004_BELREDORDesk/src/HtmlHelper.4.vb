@@ -682,7 +682,7 @@ function veetsplitterMouseDown(e) {
 }
 function veetsplitterMouseUp(e) {
   window.removeEventListener('mousemove', veetsplitterMouseMove, true);
-  window.removeEventListener('mouseup', veetsplitterMouseUp, true);
+  window.removeEventListener('mouseup', veetsplitterMouseUp, false);
   /* the drag resized #ticket-chats - re-measure now rather than on the next tick */
   if (typeof slimbarpoll == 'function') slimbarpoll();
 }
