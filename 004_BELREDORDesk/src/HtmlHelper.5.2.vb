@@ -59,7 +59,7 @@ function togglevisitorinfo(that, manualclick) {
 
   if (img.src.indexOf('arrow-r-activeb.png') > -1 || img.src.indexOf('arrow-r-active1.png') > -1) {
      //tinfo.className = tinfo.className.replace('open', '');
-     img.src = img.src.replace('arrow-r-activeb.png', 'arrow-l-active1.png');
+     img.src = img.src.replace('arrow-r-activeb.png', 'arrow-l-active1.png').replace('arrow-r-active1.png', 'arrow-l-active1.png');
       //document.body.className = document.body.className.replace('ticket-info-show', '');
     togglebodytinfoclass(0);
     //p1.style.removeProperty('margin-right');
@@ -121,7 +121,7 @@ function showticketmore() {
   var more = getElementsByClassName(document, 'recent-ticket-more')[0];
   var ul = getElementsByClassName(document, 'recent-ticket-list')[0];
   if (!ul) return;
-  if (ul.style.display == 'inline') {
+  if (ul.style.display == 'block') {
     more.style.display = 'block';
   } else {
     more.style.display = 'none';
