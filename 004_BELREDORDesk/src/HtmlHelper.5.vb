@@ -70,7 +70,7 @@ function togglevisitorinfo(that, manualclick) {
 
   if (img.src.indexOf('arrow-r-activeb.png') > -1 || img.src.indexOf('arrow-r-active1.png') > -1) {
      //tinfo.className = tinfo.className.replace('open', '');
-     img.src = img.src.replace('arrow-r-activeb.png', 'arrow-l-active1.png');
+     img.src = img.src.replace('arrow-r-activeb.png', 'arrow-l-active1.png').replace('arrow-r-active1.png', 'arrow-l-active1.png');
       //document.body.className = document.body.className.replace('ticket-info-show', '');
     togglebodytinfoclass(0);
     //p1.style.removeProperty('margin-right');
@@ -134,7 +134,7 @@ function showticketmore() {
   var more = getElementsByClassName(document, 'recent-ticket-more')[0];
   var ul = getElementsByClassName(document, 'recent-ticket-list')[0];
   if (!ul) return;
-  if (ul.style.display == 'inline') {
+  if (ul.style.display == 'block' || ul.style.display == 'inline') {
     more.style.display = 'block';
   } else {
     more.style.display = 'none';
@@ -825,7 +825,7 @@ function resetoperators() {
   var lielements = acklist.getElementsByTagName("li");
   if (lielements.length == 0) return;
 
-  for (var i = 0; i < lielements.length - 1; i++) {
+  for (var i = 0; i < lielements.length; i++) {
       lielements[i].style.display = 'block';
   }
 }
