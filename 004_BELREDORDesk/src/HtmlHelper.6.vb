@@ -32,6 +32,7 @@ function showackusers(mid, adjusttop, left) {
   var lielements = acklist.getElementsByTagName(""li"");
   if (lielements.length == 0) return;
   var popover = getElementsByClassName(pop, 'popover-content')[0];
+  pop.style.display = 'block';
   if (pop.offsetHeight > 200) {
     if (popover) {
       popover.style.height = '200px';
@@ -239,9 +240,9 @@ function togglecontact(val) {
   txtcompany.removeAttribute(""disabled"");
   if (val == 1) {
     contact.style.display = 'inline';
-    txtname.className = txtname.className + 'disabled';
-    txtemail.className = txtemail.className + 'disabled';
-    txtcompany.className = txtcompany.className + 'disabled';
+    txtname.className = txtname.className + ' disabled';
+    txtemail.className = txtemail.className + ' disabled';
+    txtcompany.className = txtcompany.className + ' disabled';
     txtname.setAttribute('disabled', 'disabled');
     txtemail.setAttribute('disabled', 'disabled');
     txtcompany.setAttribute('disabled', 'disabled');
