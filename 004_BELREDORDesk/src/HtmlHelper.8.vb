@@ -490,7 +490,7 @@ background-color:")
         css.Add(partnerColor)
         css.Add(";
 }
-body.dark-theme  .btn-closed, .btn-closed:hover,.btn-closed:focus,.btn-closed.focus{
+body.dark-theme  .btn-closed, body.dark-theme .btn-closed:hover,body.dark-theme .btn-closed:focus,body.dark-theme .btn-closed.focus{
 background-color: rgb(199,80,80);
 border-color: rgb(199,80,80);
 }
