@@ -343,7 +343,7 @@ Partial Public Class ImproveReplyForm
 
             ' A multiline TextBox breaks lines only on CRLF, so bare LF is widened; the
             ' literal text VbCrLf is also turned into a line break.
-            Dim q As String = If(text, String.Empty).Replace("VbCrLf", vbCrLf).Replace(vbLf, vbCrLf)
+            Dim q As String = If(text, String.Empty).Replace("VbCrLf", vbCrLf).Replace(vbCrLf, vbLf).Replace(vbLf, vbCrLf)
 
             ' The first chunk always replaces the box, whatever isStream says, and loses its
             ' leading spaces.
