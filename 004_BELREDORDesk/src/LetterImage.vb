@@ -28,18 +28,19 @@ Public Class LetterImage
             Using strf As New StringFormat()
                 strf.Alignment = StringAlignment.Center
                 Dim letterPic As Bitmap = New Bitmap(20, 20)
-                Dim fnt As Font = New Font("Arial", fontSize)
-                Dim graphic As Graphics = Graphics.FromImage(letterPic)
+                Using fnt As Font = New Font("Arial", fontSize), graphic As Graphics = Graphics.FromImage(letterPic)
                 ' Starting the box at y=3 lowers the 8-point letter inside the 20x20 tile.
                 ' StringFormat centers it horizontally.
                 Dim rec As New Rectangle(0, recPointY, 20, 20)
-                Dim fcolor As New SolidBrush(GetLetterColor(name))
+                Using fcolor As New SolidBrush(GetLetterColor(name)), whiteBrush As New SolidBrush(Color.White)
                 graphic.FillRectangle(fcolor, 0, 0, 20, 20)
-                graphic.DrawString(sourChar.ToUpper(), fnt, New SolidBrush(Color.White), rec, strf)
+                graphic.DrawString(sourChar.ToUpper(), fnt, whiteBrush, rec, strf)
+                End Using
+                End Using
                 ' The file is named by the first letter as given, so every name with the same
                 ' initial writes the same file.
                 letterPic.Save(imgPath)
-                ' Using disposes only the StringFormat. The returned bitmap stays with the caller.
+                ' Using disposes the drawing objects. The returned bitmap stays with the caller.
                 ' On failure the function returns Nothing.
                 Return letterPic
             End Using
