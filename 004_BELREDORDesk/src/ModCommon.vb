@@ -83,6 +83,7 @@ Module ModCommon
 
     Public Function ChangeLanguageForText(ByVal str As String) As String
         Try
+            If PLUGIN_HOST Is Nothing Then Return str
             Return PLUGIN_HOST.ConvertTextLanguage(str)
         Catch ex As Exception
             LogData("ChangeLanguageForText", ex)
@@ -200,7 +201,7 @@ Module ModCommon
             If val IsNot Nothing AndAlso IsDate(val) = True Then
                 Return CDate(val)
             Else
-                val = New Date(1900, 1, 1)
+                Return New Date(1900, 1, 1)
             End If
         Catch
         End Try
@@ -281,9 +282,12 @@ Module ModCommon
         Return graphPath
     End Function
 
+    Private ReadOnly UniqueIdGen As New Random()
+
     Public Function GetUniqueID() As String
-        Dim gen As New Random()
-        Return gen.Next().ToString()
+        SyncLock UniqueIdGen
+            Return UniqueIdGen.Next().ToString()
+        End SyncLock
     End Function
 
     Public Sub FillRoundedRectangle(graphics As Graphics, rectangle As Rectangle, brush As Brush, radius As Integer)
