@@ -79,7 +79,7 @@ Public Class NewDeskConfiguration
 				Dim protocol As String = String.Empty
 				Dim port As String = WebServerPort(ConfigOpt.GetOption("WebServerURL", ""), protocol)
 				If String.IsNullOrEmpty(protocol) Then
-					protocol = "http"
+					protocol = "https"
 				End If
 				If String.IsNullOrEmpty(port) Then
 					port = CStr(443)
@@ -101,6 +101,7 @@ Public Class NewDeskConfiguration
 
 		Catch ex As Exception
 			DebugLog.Write(ex)
+			cancel = True
 		Finally
 			Me.Cursor = Cursors.Default
 
