@@ -425,7 +425,7 @@ Public Class NewTicket
               company = GetVal(contact, "company")
               ' The contact ID sits inside a JavaScript string inside an href attribute. It is
               ' therefore script-escaped first and then HTML-encoded.
-              .AppendFormat("<li id='o_{0}' n='{1}' e='{2}' c='{3}' class='popover-item'><a href='javascript:assigncontact(""{4}"");'>{1}<{2}></a></li>", HtmlEncode(contactID), _
+              .AppendFormat("<li id='o_{0}' n='{1}' e='{2}' c='{3}' class='popover-item'><a href='javascript:assigncontact(""{4}"");'>{1}&lt;{2}&gt;</a></li>", HtmlEncode(contactID), _
                             HtmlEncode(contactName), HtmlEncode(email), HtmlEncode(company), HtmlEncode(ScriptStringEncode(contactID)))
             Next
           End If
@@ -534,7 +534,7 @@ Public Class NewTicket
           Dim closeImg = HtmlHelper.EmbedImageToSourcePath(My.Resources.closegc, "closegc.png", True)
           Dim builder As New StringBuilder()
           For Each filePath In Openfiledlg.FileNames
-            builder.AppendFormat("<li fpath='{0}'>{1} <img src=""{2}"" onclick='javascript: removeattachment(this)' /></li>", filePath, Path.GetFileName(filePath), closeImg)
+            builder.AppendFormat("<li fpath='{0}'>{1} <img src=""{2}"" onclick='javascript: removeattachment(this)' /></li>", HtmlEncode(filePath), HtmlEncode(Path.GetFileName(filePath)), closeImg)
           Next
 
           webTicket.Document.InvokeScript("addattachment", New String() {builder.ToString()})
