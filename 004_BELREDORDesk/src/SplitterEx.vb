@@ -32,10 +32,11 @@ Public Class SplitterEX
 		End With
 
 		Using VisibleBrush As New SolidBrush(BackColor)
-			Dim bg = New SolidBrush(Template.BACKGROUND_COLOR)
+			Using bg As New SolidBrush(Template.BACKGROUND_COLOR)
 
-			e.Graphics.FillRectangle(bg, ReadRec)
-			e.Graphics.FillRectangle(VisibleBrush, SplitLine)
+				e.Graphics.FillRectangle(bg, ReadRec)
+				e.Graphics.FillRectangle(VisibleBrush, SplitLine)
+			End Using
 		End Using
 	End Sub
 End Class
