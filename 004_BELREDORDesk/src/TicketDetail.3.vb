@@ -211,7 +211,9 @@ Partial Public Class TicketDetail
             For Each msg As Object In objData
                 Dim reply As TicketReply = DeskActions.ParseTicketReply(msg)
                 ' Inserting at index 0 reverses the order in which the server sent the page.
-                messages.Insert(0, reply)
+                If reply IsNot Nothing Then
+                    messages.Insert(0, reply)
+                End If
             Next
             ' _pageNo is a Short. The loader index is one less than the current page, for
             ' example page 3 hides loader 2.
@@ -378,7 +380,7 @@ Partial Public Class TicketDetail
             Dim responseTicketID As String = CStr(ModCommon.GetVal(response, "ticketid"))
             Dim replyData As Object = ModCommon.GetVals(response, "replydata")
             Dim assigneeID As String = CStr(ModCommon.GetVal(ModCommon.GetVals(replyData, "from"), "toid"))
-            If String.IsNullOrEmpty(responseTicketID) OrElse String.IsNullOrEmpty(assigneeID) Then
+            If String.IsNullOrEmpty(responseTicketID) OrElse String.IsNullOrEmpty(assigneeID) OrElse responseTicketID <> _ticketID Then
                 Return
             End If
             ' If the assignee is not a known operator, neither the header nor the message is
