@@ -253,7 +253,7 @@ Partial Public Class TicketDetail
                     Case "N"
                         Dim replyContent As String = reply.Content
                         reply.Content = ""
-                        If Not reply.From Is Nothing AndAlso reply.From.Id.ToString = assigneeID Then
+                        If Not reply.From Is Nothing AndAlso reply.From.Id.ToString = assigneeID AndAlso OperatorCollections.GetOperator(assigneeID) IsNot Nothing Then
                             reply.Content = String.Format("This ticket has been assigned to {0}  by operator {1}", OperatorCollections.GetOperator(reply.From.Id.ToString).UserName, OperatorCollections.GetOperator(assigneeID).UserName)
                         Else
 
@@ -271,7 +271,7 @@ Partial Public Class TicketDetail
 
 
                             If String.IsNullOrEmpty(toName) AndAlso Not String.IsNullOrEmpty(assigneeID) Then
-                                reply.Content = String.Format("System has assigned this ticket to {0}", OperatorCollections.GetOperator(assigneeID).UserName)
+                                reply.Content = String.Format("System has assigned this ticket to {0}", System.Net.WebUtility.HtmlEncode(assigneeID))
                             ElseIf Not String.IsNullOrEmpty(assigneeID) AndAlso Not String.IsNullOrEmpty(fromName) Then
                                 reply.Content = String.Format("{0} has assigned this ticket to {1}", fromName, toName)
                             ElseIf Not String.IsNullOrEmpty(toName) AndAlso Not String.IsNullOrEmpty(assigneeID) Then 'if assignee is operator then assigning by system
@@ -343,8 +343,8 @@ Partial Public Class TicketDetail
 
                         If Not String.IsNullOrEmpty(reply.Content) OrElse hasFiles Then
                             .AppendFormat("<div id='m_{1}' class='message {0}' {2}>", divOrigin, reply.Id, edittmsg)
-                            Dim IsHTMLTagsAvailable As Boolean = reply.Content.IndexOf("<html") > -1
-                            Dim content As String = StringHelper.NewLineToBr(StringHelper.ReplaceToHTML(StringHelper.StripBodyHtml(reply.Content)), IsHTMLTagsAvailable)
+                            Dim IsHTMLTagsAvailable As Boolean = reply.Content IsNot Nothing AndAlso reply.Content.IndexOf("<html") > -1
+                            Dim content As String = StringHelper.NewLineToBr(StringHelper.ReplaceToHTML(StringHelper.StripBodyHtml(If(reply.Content, String.Empty))), IsHTMLTagsAvailable)
                             If String.IsNullOrEmpty(content) AndAlso Not hasFiles Then Exit Function
                             content = StringHelper.ReplaceToPRE(content, reply.IsHtml)
                             If reply.Source = "E" AndAlso Not IsOpMessage Then
