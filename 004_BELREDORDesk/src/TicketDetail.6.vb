@@ -417,7 +417,7 @@ Partial Public Class TicketDetail
     ''' keeps _currentStatus. Pending maps to H, Progress to P, Open to O and Closed to C.
     ''' </summary>
     Private Function GetSubmittedStatus() As String
-        Dim submitted As String
+        Dim submitted As String = _currentStatus
         Try
             Dim status As String = _currentStatus
             'check if user updated the status from dropdown element, then carry put to submited status
