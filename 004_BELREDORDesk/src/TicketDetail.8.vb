@@ -108,9 +108,10 @@ Partial Public Class TicketDetail
                 ' Image.FromStream needs its stream open for the image's lifetime, so Save must
                 ' run inside this Using block.
                 Using ms As New System.IO.MemoryStream(bytes)
-                    Dim img As Image = Image.FromStream(ms)
-                    ' Save the image to a file
-                    img.Save(outputPath, System.Drawing.Imaging.ImageFormat.Png)
+                    Using img As Image = Image.FromStream(ms)
+                        ' Save the image to a file
+                        img.Save(outputPath, System.Drawing.Imaging.ImageFormat.Png)
+                    End Using
                 End Using
             End If
 
@@ -130,9 +131,10 @@ Partial Public Class TicketDetail
             Dim bytes As Byte() = Convert.FromBase64String(base64String)
 
             Using ms As New System.IO.MemoryStream(bytes)
-                Dim img As Image = Image.FromStream(ms)
-                ' Save the image to a file
-                img.Save(outputPath, System.Drawing.Imaging.ImageFormat.Png)
+                Using img As Image = Image.FromStream(ms)
+                    ' Save the image to a file
+                    img.Save(outputPath, System.Drawing.Imaging.ImageFormat.Png)
+                End Using
             End Using
         Catch ex As Exception
             LogData(ex)
@@ -208,7 +210,10 @@ Partial Public Class TicketDetail
             ' reply box when nothing is selected, as alternatereply. Any other text sends only the
             ' selection, as suggestreply.
             If String.IsNullOrEmpty(improveReplyText) AndAlso mnuImproveReply.Text = ChangeLanguageForText("Improve Reply") Then improveReplyText = GetContentInReplyBox()
-            If String.IsNullOrEmpty(improveReplyText) Then Return
+            If String.IsNullOrEmpty(improveReplyText) Then
+                ToggleTicketProcessingStatus(False)
+                Return
+            End If
 
             Dim jsonData As New Packet.protocol.client.Message()
             jsonData.SetAttribute("chatkey", key)
@@ -320,10 +325,9 @@ Partial Public Class TicketDetail
                 Dim txt As String = Clipboard.GetText(TextDataFormat.UnicodeText)
                 If (String.IsNullOrEmpty(txt)) Then Return
 
-                'Copy with bold, link, etc format
-                If Clipboard.ContainsText(TextDataFormat.Html) Then
-                    txt = RemoveHTMLTag(Clipboard.GetText)
-                Else
+                ' Copied with bold, link, etc format (a web page): the plain text is what the page
+                ' showed, and pasteHtmlAtCaret sets it as text (innerText), so it is pasted as it is.
+                If Not Clipboard.ContainsText(TextDataFormat.Html) Then
                     txt = StringHelper.ReplaceAmpLT(txt)
                     txt = StringHelper.ReplaceAmpGT(txt)
                 End If
