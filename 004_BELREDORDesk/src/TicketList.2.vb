@@ -125,9 +125,9 @@ Partial Public Class TicketList
             ' Each page holds 20 rows. Page 2 skips the first 40 matches and shows matches 41 to
             ' 60.
             startindex = searchpageno * 20
-            ' Subject and usernames are lowered but searchText is not, so those three match only
-            ' when searchText is already lowercase. Comments and tags match in any case.
-            Dim filteredItems As List(Of ServerTicket) = TicketCollections.GetTickets.Where(Function(s) (s.Subject IsNot Nothing AndAlso s.Subject.ToLower.Contains(searchText)) OrElse s.AssigneeUser.Username.ToLower.Contains(searchText) OrElse s.CreatorUser.Username.ToLower.Contains(searchText) OrElse s.Comments.IndexOf(searchText, StringComparison.OrdinalIgnoreCase) >= 0 OrElse s.Tags.IndexOf(searchText, StringComparison.OrdinalIgnoreCase) >= 0).ToList()
+            ' Subject, usernames and searchText are all lowered for those three, so they match in
+            ' any case. Comments and tags match in any case.
+            Dim filteredItems As List(Of ServerTicket) = TicketCollections.GetTickets.Where(Function(s) (s.Subject IsNot Nothing AndAlso s.Subject.ToLower.Contains(searchText.ToLower)) OrElse s.AssigneeUser.Username.ToLower.Contains(searchText.ToLower) OrElse s.CreatorUser.Username.ToLower.Contains(searchText.ToLower) OrElse s.Comments.IndexOf(searchText, StringComparison.OrdinalIgnoreCase) >= 0 OrElse s.Tags.IndexOf(searchText, StringComparison.OrdinalIgnoreCase) >= 0).ToList()
             searchtotalcount = filteredItems.Count
             For Each ticket As ServerTicket In filteredItems
 
