@@ -467,9 +467,9 @@ Partial Public Class TicketList
                 lblMentions.Refresh()
                 SortGrid()
             End If
-            ' cnt counts only the tickets in this response and is compared with the overall total.
-            ' For example, 20 received of 35 shows "more" on the mentions tab.
-            If cnt < DCLIENT.MentionsTotalCount Then
+            ' The rows loaded in the grid so far are compared with the overall total.
+            ' For example, 20 loaded of 35 shows "more" on the mentions tab.
+            If dgvTicket.Rows.Count < DCLIENT.MentionsTotalCount Then
                 If IsMentionsTabSelected Then
                     ToggleMoreLabel(True)
                 End If
