@@ -155,7 +155,9 @@ Partial Public Class TicketList
                     If lblDeptText = ChangeLanguageForText("My Tickets") OrElse _
                         lblDeptText = ChangeLanguageForText("All") Then
                     Else
-                        If deptId = lblDepartment.Tag Then
+                        Dim ticketType As String = sTicket.Status
+                        If DCLIENT.IsContactUser Then ticketType = ToContactTicketType(ticketType)
+                        If deptId = lblDepartment.Tag AndAlso CURRENT_SELECTED_TAB.Equals(ticketType) Then
                             AddTicketToGrid(sTicket, True)
                         Else
                             RemoveTicket(ticketID)
@@ -231,11 +233,18 @@ Partial Public Class TicketList
             End If
 
             ' A ticket leaving the shown tab is removed. A ticket entering it is added only if it
-            ' is already in TicketCollections.
+            ' is already in TicketCollections and passes the department or My Tickets filter.
             If CURRENT_SELECTED_TAB.Equals(fromStatus) Then
                 RemoveTicket(ticketID)
             ElseIf CURRENT_SELECTED_TAB.Equals(toStatus) Then
                 Dim sTicket = TicketCollections.GetTicket(ticketID)
+                Dim lblDeptText = lblDepartment.Text()
+                If lblDeptText Is Nothing Then lblDeptText = String.Empty
+                If lblDeptText.Equals(ChangeLanguageForText("My Tickets")) Then
+                    If sTicket IsNot Nothing AndAlso sTicket.Assignee <> DCLIENT.UserID Then Exit Sub
+                ElseIf Not lblDeptText.Equals(ChangeLanguageForText("All")) Then
+                    If sTicket IsNot Nothing AndAlso sTicket.DepartmentId <> lblDepartment.Tag Then Exit Sub
+                End If
                 If sTicket IsNot Nothing Then AddTicketToGrid(sTicket, True)
             End If
         Catch ex As Exception
