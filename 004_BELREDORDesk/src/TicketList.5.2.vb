@@ -127,7 +127,11 @@ Partial Public Class TicketList
                 SortGrid()
             End If
             ' More is offered only while fewer rows are shown than the tab's total.
-            CheckAndShowMoreLabel(totalTicketsCount)
+            If totalTicketsCount <= Int16.MaxValue Then
+                CheckAndShowMoreLabel(CShort(totalTicketsCount))
+            ElseIf dgvTicket.Rows.Count < totalTicketsCount Then
+                ToggleMoreLabel(True)
+            End If
             If dgvTicket.Rows.Count = 0 AndAlso totalTicketsCount = 0 Then
                 ShowNoTicket()
 
