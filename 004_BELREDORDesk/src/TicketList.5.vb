@@ -152,7 +152,7 @@ Partial Public Class TicketList
 				SortGrid()
 			End If
 
-			CheckAndShowMoreLabel(totalTicketsCount)
+			CheckAndShowMoreLabel(CShort(Math.Min(totalTicketsCount, Short.MaxValue)))
 
 			' The grid can be empty while the server total is above zero. Then only mentions,
 			' closed, spam and trash are fetched, starting at row 0. Open, progress and pending
