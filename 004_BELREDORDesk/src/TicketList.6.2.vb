@@ -695,11 +695,11 @@ Partial Public Class TicketList
             ' history even when the response carries no data.
             _isShowingTicketHistory = True
             Dim data As Object = GetVals(response, "data"),
-                totalCount As Int16 = CShort(GetVal(response, "count"))
-
-            If data Is Nothing Then Return
+                totalCount As Integer = CInt(GetVal(response, "count"))
 
             ToggleLoadingLabel(False)
+            If data Is Nothing Then Return
+
             ToggleMoreLabel(False)
 
             ' Page 1 replaces the grid contents; later history pages append to it.
