@@ -41,12 +41,15 @@ Partial Public Class TicketList
             ' click close the history view.
             _isShowingTicketHistory = True
             Dim value = GetVals(response, "data")
-            ' A count that does not fit a Short (above 32767) throws here and is logged, so no
-            ' rows are added.
-            Dim totalTicketCount = CShort(GetVal(response, "count"))
-            ' With no data it returns here, leaving the loading label shown and the grid
+            ' A count that is not a valid number throws here and is logged, so no rows are
+            ' added.
+            Dim totalTicketCount = CInt(GetVal(response, "count"))
+            ' With no data it hides the loading label and returns here, leaving the grid
             ' unchanged.
-            If value Is Nothing Then Return
+            If value Is Nothing Then
+                ToggleLoadingLabel(False)
+                Return
+            End If
             ToggleLoadingLabel(False)
             ToggleMoreLabel(False)
             ' Page 1 replaces the grid contents; later pages append to it.
@@ -322,6 +325,7 @@ Friend NotInheritable Class ToDoQueueTask
                 If isNew Then _taskList.Add(tInfo)
             End SyncLock
         Catch ex As Exception
+            LogData(ex)
         End Try
     End Sub
     Public Shared Sub Remove(ByVal key As String)
@@ -329,7 +333,9 @@ Friend NotInheritable Class ToDoQueueTask
             ' GetTask returns Nothing for an unknown key, and removing Nothing from the list does
             ' nothing.
             If _taskList Is Nothing Then Return
-            _taskList.Remove(GetTask(key))
+            SyncLock _lock
+                _taskList.Remove(GetTask(key))
+            End SyncLock
         Catch ex As Exception
             LogData(ex)
         End Try
@@ -342,7 +348,9 @@ Friend NotInheritable Class ToDoQueueTask
     Public Shared Function GetTask(ByVal key As String) As TaskQueueInfo
         Dim tInfo As TaskQueueInfo = Nothing
         Try
-            If CheckTaskExists(key) Then tInfo = _taskList.Where(Function(t) t.Key = key).FirstOrDefault
+            SyncLock _lock
+                If CheckTaskExists(key) Then tInfo = _taskList.Where(Function(t) t.Key = key).FirstOrDefault
+            End SyncLock
         Catch ex As Exception
         End Try
         Return tInfo
@@ -350,7 +358,9 @@ Friend NotInheritable Class ToDoQueueTask
 
 
     Public Shared Function GetTasks() As TaskQueueInfo()
-        Return _taskList.ToArray()
+        SyncLock _lock
+            Return _taskList.ToArray()
+        End SyncLock
     End Function
     Public Shared Function GetTasksCount() As Integer
         Return _taskList.Count
@@ -365,11 +375,17 @@ Friend NotInheritable Class ToDoQueueTask
             Dim tInfo As TaskQueueInfo = GetTask(key)
             If tInfo IsNot Nothing Then
                 tInfo.IsProcess = True
-                While tInfo.ElementQueue.Count > 0
-                    Dim [response] As Object = tInfo.ElementQueue.Dequeue()
+                Do
+                    Dim [response] As Object
+                    SyncLock _lock
+                        If tInfo.ElementQueue.Count = 0 Then
+                            Remove(key)
+                            Exit Do
+                        End If
+                        [response] = tInfo.ElementQueue.Dequeue()
+                    End SyncLock
                     DoTask(tInfo, [response])
-                End While
-                Remove(key)
+                Loop
             End If
         Catch ex As Exception
             LogData(ex)
