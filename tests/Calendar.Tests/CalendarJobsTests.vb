@@ -204,6 +204,13 @@ Public Class CalendarJobsTests
 
     <Fact>
     Public Sub LeaveAppliedIsApprovedByItsApprover()
+        ' The leave window proposes an approver other than the applicant (no manager), though he is listed first.
+        Dim proposed As Long
+        Using w As New AddMeeting(0, ModRemind.ReminderType.Leave) With {.ULeaveSettings = New UserLeaveSettings With {.Approvers = New List(Of Long) From {Me_, 9}}}
+            w.SetDefaultApprover(proposed)
+        End Using
+        Assert.Equal(9L, proposed)
+
         Dim day = Today.AddDays(5)
         ' The applicant's request for a day off.
         ReminderActions.AddEvent(New OTProjectTaskArgs With {.Source = "le", .TaskName = "", .StartDate = day, .FinishDate = day, .AssigneeID = Me_,
