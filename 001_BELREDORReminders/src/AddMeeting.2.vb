@@ -225,8 +225,12 @@ Partial Public Class AddMeeting
     Public Sub CloseForm(Optional ByVal isDirectCloseTab As Boolean = False)
 
         Try
-
+            Dim closed As Boolean = False
+            Dim onClosed As FormClosedEventHandler = Sub(s, ev) closed = True
+            AddHandler Me.FormClosed, onClosed
             Me.Close()
+            RemoveHandler Me.FormClosed, onClosed
+            If Not closed AndAlso Not Me.IsDisposed Then Return
             Me.Dispose(True)
             ' The tab is removed only when the form is hosted as a tab. A top-level window just
             ' closes.
