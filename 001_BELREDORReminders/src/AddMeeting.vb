@@ -197,6 +197,7 @@ Partial Public Class AddMeeting
 
             If _width > 0 AndAlso _height > 0 Then
                 Width = _width
+                Height = _height
             Else
 
                 ' Example: virtual screen width 1920 and Width 796 give _left = 960 - 398 = 562.
