@@ -202,10 +202,10 @@ Partial Public Class AddMeeting : Inherits BELREDOR.Plugin.Details
             ' becomes the assignee and the approver picker is toggled off.
             If Not ULeaveSettings Is Nothing Then _managerCount = (From ma In ULeaveSettings.Approvers Where ma <> cUserID).Count
             If Not ULeaveSettings Is Nothing AndAlso _managerCount > 0 Then
-                ' Precedence runs from the first approver, to the last used approver (only when
-                ' several exist), to _defaultAssignee if it is a listed approver and GetUser
-                ' resolves it.
-                defaultApprover = ULeaveSettings.Approvers(0)
+                ' Precedence runs from the first approver the user may choose, to the last used
+                ' approver (only when several exist), to _defaultAssignee if it is a listed
+                ' approver and GetUser resolves it.
+                defaultApprover = (From ma In ULeaveSettings.Approvers Where ma <> cUserID OrElse PHost.IsAmManager).First
 
                 If ULeaveSettings.Approvers.Count > 1 Then
                     Dim lastApprover As Long = New OTProjectTask().GetLastLeaveApprover(OTDB, cUserID)
