@@ -96,7 +96,7 @@ Public Class AddOtherCalendar
             ' user typed.
             If webCalendar.Document Is Nothing Then
                 Dim str As String = String.Format("<html><body>{0}</body></html>", GetHtml())
-                webCalendar.DocumentText = str
+                webCalendar.Navigate("about:blank")
                 webCalendar.Document.Write(str)
             End If
 
