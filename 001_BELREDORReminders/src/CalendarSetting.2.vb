@@ -543,10 +543,10 @@ Public Class CalendarSetting : Inherits BELREDOR.Plugin.frmBorder
       ' Load the document structure into the browser, first time only.
 
       If webCalendar.Document Is Nothing Then
-        ' Everything after this in Load uses the DOM in the same call. The markup is also written
-        ' directly, without waiting for navigation to complete.
+        ' Everything after this in Load uses the DOM in the same call. The blank page supplies a
+        ' document at once, and the markup is written straight into it.
         Dim html As String = $"<html><body>{GetHtml()}</body></html>"
-        webCalendar.DocumentText = html
+        webCalendar.Navigate("about:blank")
         webCalendar.Document.Write(html)
       End If
 
