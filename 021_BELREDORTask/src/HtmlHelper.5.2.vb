@@ -318,6 +318,7 @@ function showackusers(mid, adjusttop) {
   //var lielements = acklist.getElementsByTagName("li");
   //if (lielements.length == 0) return;
   var popover = getElementsByClassName(pop, 'popover-content')[0];
+  pop.style.display = 'block';
   if (pop.offsetHeight > 200) {
     if (popover) {
       popover.style.height = '200px';
