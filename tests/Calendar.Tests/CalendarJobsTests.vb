@@ -42,6 +42,8 @@ Public Class CalendarJobsTests
         RemoveHandler TaskEventHandlers.BeforeTaskSendMessage, _onSend
         ReminderScheduler.EndTimer()
         _calendar.SignOff()
+        ' The leave module keeps its OT.db3 until SignOff, else the next test's leave calls reach this test's file.
+        _leave.SignOff()
         SQLiteConnection.ClearAllPools()
     End Sub
 
@@ -119,6 +121,27 @@ Public Class CalendarJobsTests
             Next
             Assert.Equal({PluginNames.SETTINGS, PluginNames.INFORMATION}, shown)
         Finally
+            list.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub CtrlNAMinuteAfterCtrlROnTheDayListOpensNoNewMeeting()
+        _host.OpenListForm(PluginListClassNames.REMINDER)
+        Dim list = CType(_host.ActiveList.ListForm, frmReminder)
+        list.Show()
+        Dim keyDown = GetType(Windows.Forms.Control).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Try
+            keyDown.Invoke(list.dgvReminder, {New Windows.Forms.KeyEventArgs(Windows.Forms.Keys.Control Or Windows.Forms.Keys.R)})
+            ' A minute (and 0.2 s) passes before Ctrl+N: no chord, so it goes to the Notes tab.
+            Dim pressed = GetType(frmReminder).GetField("_parentPluginKeyTime", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+            pressed.SetValue(list, CDate(pressed.GetValue(list)).AddSeconds(-60.2))
+            keyDown.Invoke(list.dgvReminder, {New Windows.Forms.KeyEventArgs(Windows.Forms.Keys.Control Or Windows.Forms.Keys.N)})
+            Assert.Empty(Windows.Forms.Application.OpenForms.OfType(Of AddMeeting)())
+        Finally
+            For Each f In Windows.Forms.Application.OpenForms.OfType(Of AddMeeting)().ToList()
+                f.Dispose()
+            Next
             list.Dispose()
         End Try
     End Sub
