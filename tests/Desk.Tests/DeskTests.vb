@@ -198,6 +198,16 @@ Public Class DeskTests
         settings.Close()
     End Sub
 
+    ''' <summary>The assistant's improved email reply, shown in the dialog and sent from it, keeps its line breaks.</summary>
+    <Fact>
+    Public Sub TheImprovedReplyKeepsItsLineBreaks()
+        Using f As New ImproveReplyForm("Hi")
+            f.AppendImprovedReply("Dear Fay," & vbCrLf & "it works now.", True, False)
+            f.AppendImprovedReply(vbLf & "Agent", True, True)
+            Assert.Equal("Dear Fay," & vbCrLf & "it works now." & vbCrLf & "Agent", f.ImprovedText)
+        End Using
+    End Sub
+
     ''' <summary>With Sales chosen, the desk list made anew (another tab and back: the host closes it and makes a new one)
     ''' shows Sales over Sales' rows.</summary>
     <Fact>
