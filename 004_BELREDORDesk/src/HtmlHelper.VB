@@ -479,7 +479,7 @@ background-color:<%= BACKGROUND_COLOR %>;
 body.dark-theme  .ticket-processing{
 background-color:<%= BACKGROUND_COLOR %>;
 }
-body.dark-theme  .btn-closed, .btn-closed:hover,.btn-closed:focus,.btn-closed.focus{
+body.dark-theme  .btn-closed, body.dark-theme .btn-closed:hover,body.dark-theme .btn-closed:focus,body.dark-theme .btn-closed.focus{
 background-color: rgb(199,80,80);
 border-color: rgb(199,80,80);
 }
