@@ -101,8 +101,8 @@ Partial Public Class TicketList
             Dim sTicket As ServerTicket
             ToggleLoadingLabel(False)
             Dim tickets As Object = GetVals(response, "data")
-            ' Only tickets in this response are counted. For example, a batch of 20 out of a total
-            ' of 45 shows "@mentions(20)" and keeps More visible.
+            ' Only tickets in this response are counted for the label. For example, a batch of 20 out
+            ' of a total of 45 shows "@mentions(20)"; More stays while fewer rows are loaded.
             Dim mentionsCount As Integer = 0
             ' A missing "data" list returns with the loading label already hidden.
             If tickets Is Nothing Then
@@ -123,7 +123,7 @@ Partial Public Class TicketList
                 lblMentions.Refresh()
                 SortGrid()
             End If
-            If mentionsCount < DCLIENT.MentionsTotalCount AndAlso IsMentionsTabSelected() Then
+            If dgvTicket.Rows.Count < DCLIENT.MentionsTotalCount AndAlso IsMentionsTabSelected() Then
                 ToggleMoreLabel(True)
             End If
         Catch ex As Exception
@@ -285,7 +285,9 @@ Partial Public Class TicketList
                         Case ChangeLanguageForText("My Tickets"), ChangeLanguageForText("All")
                             Return
                         Case Else
-                            If (deptid = lblDepartment.Tag) Then
+                            Dim status As String = ticket.Status
+                            If (DCLIENT.IsContactUser()) Then status = ToContactTicketType(status)
+                            If (deptid = lblDepartment.Tag AndAlso CURRENT_SELECTED_TAB = status) Then
                                 AddTicketToGrid(ticket, True)
                                 Return
                             End If
@@ -351,12 +353,19 @@ Partial Public Class TicketList
                 If fromStatus = toStatus Then Return
             End If
             ' A ticket leaving the selected tab is removed. One entering it is added only if it is
-            ' already in the ticket collection.
+            ' already in the ticket collection and passes the department or My Tickets filter.
             If (CURRENT_SELECTED_TAB.Equals(fromStatus)) Then
                 RemoveTicket(id)
             ElseIf (CURRENT_SELECTED_TAB.Equals(toStatus)) Then
                 Dim sTicket As ServerTicket = GetTicket(id)
                 If (sTicket Is Nothing) Then Return
+                Select Case lblDepartment.Text
+                    Case ChangeLanguageForText("My Tickets")
+                        If (Not sTicket.Assignee = DCLIENT.UserID) Then Return
+                    Case ChangeLanguageForText("All")
+                    Case Else
+                        If (sTicket.DepartmentId <> lblDepartment.Tag) Then Return
+                End Select
                 AddTicketToGrid(sTicket, True)
             End If
         Catch ex As Exception
