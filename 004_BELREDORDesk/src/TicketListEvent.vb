@@ -56,6 +56,7 @@ Friend NotInheritable Class ToDoQueueTask
 
             End SyncLock
         Catch ex As Exception
+            mdl.Func.LogData(ex)
         End Try
 
     End Sub
@@ -74,7 +75,9 @@ Friend NotInheritable Class ToDoQueueTask
             ' unchanged.
             If _taskList Is Nothing Then Return
 
-            _taskList.Remove(GetTask(key))
+            SyncLock _lock
+                _taskList.Remove(GetTask(key))
+            End SyncLock
         Catch ex As Exception
             mdl.Func.LogData(ex)
         End Try
@@ -96,9 +99,11 @@ Friend NotInheritable Class ToDoQueueTask
         Dim tReturn As TaskQueueInfo = Nothing
         Try
             ' Returns Nothing when no entry has this key, otherwise the first match.
-            If CheckTaskExists(key) Then
-                tReturn = (From t As TaskQueueInfo In _taskList Where t.Key = key).FirstOrDefault
-            End If
+            SyncLock _lock
+                If CheckTaskExists(key) Then
+                    tReturn = (From t As TaskQueueInfo In _taskList Where t.Key = key).FirstOrDefault
+                End If
+            End SyncLock
         Catch ex As Exception
 
         End Try
@@ -108,7 +113,9 @@ Friend NotInheritable Class ToDoQueueTask
 
     Public Shared Function GetTasks() As TaskQueueInfo()
         ' Returns a copy, so callers can loop over it while DoTask removes entries from the list.
-        Return _taskList.ToArray
+        SyncLock _lock
+            Return _taskList.ToArray
+        End SyncLock
     End Function
 
     Public Shared Function GetTasksCount() As Integer
@@ -128,15 +135,22 @@ Friend NotInheritable Class ToDoQueueTask
 
             ' Responses are handled in arrival order. Count is checked again on each pass, so
             ' responses queued during the drain are handled too.
-            While tInfo.ElementQueue.Count > 0
-                Dim response As Object = tInfo.ElementQueue.Dequeue
+            Do
+                Dim response As Object
+                ' The entry is dropped under the same lock that finds its queue empty, so a
+                ' response Add queues meanwhile is not lost; a later Add for the key starts a new
+                ' one. IsProcess is never cleared here.
+                SyncLock _lock
+                    If tInfo.ElementQueue.Count = 0 Then
+                        Remove(key) ' Remove helper after load data finally :
+                        Exit Do
+                    End If
+                    response = tInfo.ElementQueue.Dequeue
+                End SyncLock
                 ' Each response's errors are caught inside the inner DoTask, so one failing
                 ' response does not stop the rest.
                 DoTask(tInfo, response)
-            End While
-            ' The entry is dropped once its queue is empty, and a later Add for the key starts a
-            ' new one. IsProcess is never cleared here.
-            Remove(key) ' Remove helper after load data finally :
+            Loop
         Catch ex As Exception
             mdl.Func.LogData(ex)
         End Try
