@@ -227,7 +227,8 @@ Public Class DeskTests
         Assert.Equal({"Invoice copy"}, GridSubjects())
     End Sub
 
-    ''' <summary>My Tickets (department "0") lists and counts the tickets assigned to the signed-in agent (op1).</summary>
+    ''' <summary>My Tickets (department "0") lists and counts the tickets assigned to the signed-in agent (op1); a ticket of
+    ''' no one's (the agent's mention) put to Pending is counted there but stays out of the list.</summary>
     <Fact>
     Public Sub MyTicketsListsAndCountsTheAgentsTickets()
         SignIn()
@@ -237,6 +238,17 @@ Public Class DeskTests
         Assert.Equal("Closed(1)", Find(Of Label)("lblClosed").Text)
         Click(Find(Of Label)("lblProgress"))
         WaitFor(Function() GridSubjects().SequenceEqual({"Crash on start"}), "op1's tickets in progress")
+
+        Dim id = CStr(Ticket("Invoice copy")("_id"))
+        Click(Find(Of Label)("lblMentions"))
+        WaitFor(Function() TicketCollections.GetTicket(id) IsNot Nothing, "the agent's mention")
+        Click(Find(Of Label)("lblPending"))
+        WaitFor(Function() Grid().Rows.Count = 0, "op1's empty pending tab")
+        DeskActions.OpenTicketDetailIfNotExists(id, True)
+        WaitFor(Function() CollectionHelper.CheckDeskExists(id), "the ticket tab")
+        Script(CollectionHelper.GetDesk(id)).ChangeStatus("H")
+        WaitFor(Function() Find(Of Label)("lblPending").Text = "Pending(1)", "the pending count")
+        Assert.Empty(GridSubjects())
     End Sub
 
     ''' <summary>A reply and a status from a ticket's window opened before the list was made anew: the ticket's row in
