@@ -249,6 +249,26 @@ Public Class MailTests
         list.Close()
     End Sub
 
+    ''' <summary>ann mails bob, bob leaves the user list (the server's DELETEUSER) and then reads it: his read notice still
+    ''' marks him as a reader of the sent mail.</summary>
+    <Fact>
+    Public Sub AReadNoticeFromAUserNoLongerListedStillMarksTheSentMailRead()
+        Dim frm As New frmMailCompose()
+        _host.ShowDetailForm(frm, True)
+        frm.txtMailUsers.Text = "bob;"
+        frm.txtSubject.Text = "Plan"
+        frm.txtMail.Text = "Draft plan"
+        ClickLabel(frm.lblSend)
+        Dim id = _server.NextMessage("8").GetAttribute("messageid")
+        Dim table = BELREDOR.File.DBHelper.GetTableName(Now)
+        Dim readers = Function() BELREDOR.File.DBHelper.OMLOGDB.GetMail(table, id).readusers
+        Assert.Equal("9|U;", readers())
+        _server.Send("<message type=""headline"" cmd=""254"" process=""DELETEUSER"" cid=""1"" key=""9@srv""/>")
+        Assert.True(Pump(Function() _host.GetUserList().Count = 0), "bob is still listed")
+        _server.Send("<message from=""9@srv/om"" to=""7@srv/om"" cmd=""48"" msgid=""" & id & """ tname=""" & table & """/>")
+        Assert.True(Pump(Function() readers() = "9|R;"), "the read mark was lost: " & readers())
+    End Sub
+
     <Fact>
     Public Sub ReplyAndForwardFillTheComposeFormFromTheShownMail()
         _host.OpenListForm(Plugin.PluginListClassNames.MAIL)
