@@ -57,9 +57,9 @@ Public Class MailTests
         Return grid
     End Function
 
-    Private Sub SendMail(Optional files As String = "")
+    Private Sub SendMail(Optional files As String = "", Optional toname As String = "ann;")
         _server.Send("<message from=""9@srv/om"" to=""7@srv/om"" type=""chat"" id=""x1"" cmd=""8"" messageid=""M1"" mail="""" " &
-             "mdate=""" & UTCFormatDate(New Date(2026, 12, 1, 9, 30, 0)) & """ sub=""Budget"" toname=""ann;"" pry=""L"" ft=""Segoe UI|10"" files=""" & files & """>" &
+             "mdate=""" & UTCFormatDate(New Date(2026, 12, 1, 9, 30, 0)) & """ sub=""Budget"" toname=""" & toname & """ pry=""L"" ft=""Segoe UI|10"" files=""" & files & """>" &
              "<body>Please check the budget.</body></message>")
     End Sub
 
@@ -291,6 +291,45 @@ Public Class MailTests
         Assert.Contains("Subject: Budget", forward.txtMail.Text)
         shown.Close()
         list.Close()
+    End Sub
+
+    ''' <summary>bob's mail to ann and jimbob: its window lists both names whole (only bob's own entry is left out).</summary>
+    <Fact>
+    Public Sub AReceivedMailsWindowListsTheOtherRecipientsNamesWhole()
+        Dim table = BELREDOR.File.DBHelper.GetTableName(New Date(2026, 12, 1))
+        SendMail(toname:="ann;jimbob;")
+        Assert.True(Pump(Function() BELREDOR.File.DBHelper.OMLOGDB.GetMail(table, "M1") IsNot Nothing), "the mail was not stored")
+        Dim shown As New frmMailDisplay("M1", table, False, True)
+        _host.ShowDetailForm(shown, True)
+        shown.Show()
+        Assert.True(Pump(Function() shown.lblSubjd.Text = "Budget"), "the mail was not shown")
+        Assert.Equal({"ann;", "jimbob"}, shown.FLPanelUsers.Controls.OfType(Of Label)().Select(Function(l) l.Text).ToArray())
+        shown.Close()
+    End Sub
+
+    ''' <summary>bob's announcement saved from its window (Save As): the RTF file keeps the text's backslashes and braces
+    ''' and closes its groups.</summary>
+    <Fact>
+    Public Sub AnAnnouncementSavedAsRtfKeepsItsTextAndClosesItsGroups()
+        Dim saved = IO.Path.Combine(_dir, "saved.rtf")
+        Dim shown As New frmMailDisplay("A1", "bob", New Jid("9@srv"), New Date(2026, 12, 1), "", "Plans are in C:\plans\{2027}", "", False, "", Nothing, 0)
+        _host.ShowDetailForm(shown, True)
+        shown.Show()
+        shown.sfdAnnounce.FileName = "saved.rtf"
+        Dim answer As New Windows.Forms.Timer With {.Interval = 200, .Enabled = True}
+        AddHandler answer.Tick, Sub()
+                                    Dim dialog = Application.OpenForms.OfType(Of Form)().FirstOrDefault(Function(f) f.Modal)
+                                    If dialog Is Nothing Then Return
+                                    dialog.Controls.OfType(Of ComboBox)().Single(Function(c) c.Text = "saved.rtf").Text = saved
+                                    dialog.Controls.OfType(Of Button)().Single(Function(b) b.Text = "Save").PerformClick()
+                                End Sub
+        shown.mnuSave.PerformClick()
+        answer.Dispose()
+        Dim rtf = IO.File.ReadAllText(saved)
+        Assert.Contains("Plans are in C:\\plans\\\{2027\}", rtf)
+        Dim bare = rtf.Replace("\\", "").Replace("\{", "").Replace("\}", "")
+        Assert.Equal(bare.Count(Function(c) c = "{"c), bare.Count(Function(c) c = "}"c))
+        shown.Close()
     End Sub
 
     <Fact>
