@@ -490,8 +490,8 @@ Partial Public Class frmMailDisplay
 
     Private Sub mnuOpen_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuOpen.Click
         Try
-            ' SelectedItems(0) throws when nothing is selected; that exception is logged.
-            Dim fullPath As String = lsvFiles.SelectedItems(0).Tag
+            ' Acts on the right-clicked item kept in _lvw; any error is only logged.
+            Dim fullPath As String = _lvw.Tag
             Dim fileName As String = Path.GetFileName(fullPath)
             If IO.File.Exists(fullPath) Then
                 System.Diagnostics.Process.Start(fullPath)
@@ -507,7 +507,8 @@ Partial Public Class frmMailDisplay
 
     Private Sub mnuOpenFolder_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuOpenFolder.Click
         Try
-            Dim fullPath As String = lsvFiles.SelectedItems(0).Tag
+            ' Acts on the right-clicked item kept in _lvw, as Open does.
+            Dim fullPath As String = _lvw.Tag
             Dim fileName As String = Path.GetFileName(fullPath)
             If IO.File.Exists(fullPath) Then
                 ' Explorer's /select opens the folder with the file highlighted. The path is
