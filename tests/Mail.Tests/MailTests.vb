@@ -377,6 +377,47 @@ Public Class MailTests
         shown.Close()
     End Sub
 
+    ''' <summary>A sent mail to bob and carl, its list of names ending in ";": the Sent row names both, apart.</summary>
+    <Fact>
+    Public Sub ASentRowKeepsTheRecipientsApart()
+        _host.OpenListForm(Plugin.PluginListClassNames.MAIL)
+        Dim list = CType(_host.GetListForm(), frmMail)
+        list.Show()
+        list.AddMailSendGrid("S1", BELREDOR.Common.Modcommon.ToFullDate(New Date(2026, 12, 1, 9, 30, 0)), "bob;carl;", "Plan", "", "", "body", False)
+        Assert.Contains("<D<bob;carl<D<", CStr(list.dgvMailSent(0, 0).Value))
+        list.Close()
+    End Sub
+
+    ''' <summary>Down in the host's search box, then Enter: the mail opened is the one on the next result row.</summary>
+    <Fact>
+    Public Sub DownInTheSearchBoxMovesToTheNextResult()
+        _host.OpenListForm(Plugin.PluginListClassNames.MAIL)
+        Dim list = CType(_host.GetListForm(), frmMail)
+        list.Show()
+        Dim grid = list.dgvFilterMail
+        For Each id In {"M1", "M2", "M3"}
+            list.AddMailFilterInGrid(id, BELREDOR.Common.Modcommon.ToFullDate(New Date(2026, 12, 1)), "bob", "9", "Budget " & id, "", "", "body", False, False)
+        Next
+        grid.CurrentCell = grid(0, 0)
+        Dim down = Sub() GetType(frmMail).GetMethod("OnsearchKey", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(list, {Nothing, New KeyEventArgs(Keys.Down)})
+        down()
+        down()
+        Assert.Equal(2, grid.CurrentRow.Index)
+        list.Close()
+    End Sub
+
+    ''' <summary>The body's menu item Paste: the clipboard's text is in the body once.</summary>
+    <Fact>
+    Public Sub TheBodysPasteItemPastesTheClipboardOnce()
+        Dim frm As New frmMailCompose()
+        _host.ShowDetailForm(frm, True)
+        frm.Show()
+        Clipboard.SetText("See the plan")
+        frm.mnuPasteSend.PerformClick()
+        Assert.Equal("See the plan", frm.txtMail.Text)
+        frm.Dispose()
+    End Sub
+
     <Fact>
     Public Sub TheOlderMailFormsPriorityButtonTogglesHighAndLow()
         Dim frm As New frmAddMail()
