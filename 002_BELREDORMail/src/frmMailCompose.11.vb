@@ -172,12 +172,12 @@ Partial Public Class frmMailCompose
         Try
             Dim result As String
 
-            Dim _userList As String
-
-            result = ""
-            _userList = ccusers
-            System.Windows.Forms.Clipboard.Clear()
-            System.Windows.Forms.Clipboard.SetText(result, TextDataFormat.UnicodeText)
+            ' The list of the box the menu belongs to, as the paste item takes it: "a;b;".
+            result = If(ccusers, txtCCusers.Text, txtMailUsers.Text)
+            If Not String.IsNullOrEmpty(result) Then
+                System.Windows.Forms.Clipboard.Clear()
+                System.Windows.Forms.Clipboard.SetText(result, TextDataFormat.UnicodeText)
+            End If
         Catch ex As Exception
             Call LogData(ex)
         End Try
