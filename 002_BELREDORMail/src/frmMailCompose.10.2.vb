@@ -18,9 +18,9 @@ Partial Public Class frmMailCompose
             If result = System.Windows.Forms.DialogResult.OK Then
                 For Each fil As String In ofdChooseFile.FileNames
                     EditMail = True
-                    Dim ico As Icon = Icon.ExtractAssociatedIcon(fil)
-                    imlfiles.Images.Add("icn" & lsvAttach.Items.Count, ico)
-                    If lsvAttach.Items.Find(fil, False).Count = 0 Then
+                    If lsvAttach.Items.Find(Path.GetFileName(fil), False).Count = 0 Then
+                        Dim ico As Icon = Icon.ExtractAssociatedIcon(fil)
+                        imlfiles.Images.Add("icn" & lsvAttach.Items.Count, ico)
                         Dim fileName = TrimFile(System.IO.Path.GetFileName(fil))
                         Dim lvw As ListViewItem = lsvAttach.Items.Add(fileName, fileName, "icn" & lsvAttach.Items.Count)
                         ' Tag keeps the full path, which SaveReplyMail reads and may replace. Name
@@ -290,6 +290,7 @@ Partial Public Class frmMailCompose
             _mldate = Now
             If lsvAttach.Items.Count > 0 Then
                 _files = ""
+                _afiles = ""
                 For Each lvi As ListViewItem In lsvAttach.Items
                     ' In mail mode, attachments not already in the sent folder are copied there,
                     ' and the item's Tag and Name then point at the copy.
@@ -563,7 +564,9 @@ Partial Public Class frmMailCompose
                     If dgvUsers.Rows.Count < 2 Then
                         Exit Sub
                     End If
-                    CType(Me.dgvUsers.Item(0, dgvUsers.CurrentCell.RowIndex + 1), PlainTextAndImageCell).Selected = True
+                    If dgvUsers.CurrentCell.RowIndex + 1 < dgvUsers.RowCount Then
+                        CType(Me.dgvUsers.Item(0, dgvUsers.CurrentCell.RowIndex + 1), PlainTextAndImageCell).Selected = True
+                    End If
                     dgvUsers.Focus()
                     e.SuppressKeyPress = True
                 End If
