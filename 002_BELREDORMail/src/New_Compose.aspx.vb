@@ -94,6 +94,7 @@ Partial Public Class frmMailCompose
                             _host.Saveofflinemsg(_mldate, _currentUser.UserId, 0, tmp1.ToString(), _currentUser.Name, _messageId, tmpUsers.ToString(), IIf(Me.Tag.Equals("A"), "", "MailInbox"), gid.ToString(), "", "", False, IIf(Me.Tag.Equals("A"), True, False), IsMail(), True, "", lt.Name, lt.Tag, "", "", 0, "", True, "", "", "", False, "", False, "", False, False)
                         Next
                         SendMailToUser()
+                        Exit Sub
                     Else
                         Dim _count As Int16 = 0
                         For Each lt As ListViewItem In lsvAttach.Items
@@ -109,8 +110,8 @@ Partial Public Class frmMailCompose
                     End If
                 End If
                 ' Queues the mail with the server map, files and message for this sender. This
-                ' runs whether the attachments were saved offline, started as transfers or
-                ' skipped.
+                ' runs whether the attachments were started as transfers or skipped; a mail sent
+                ' above while disconnected is not queued to be sent again.
                 ToDoTask.Add(_currentUser.Key, _mailServersList, _files, GetXmppMessage(), _messageId)
             Else
                 SendMailToUser()
@@ -304,8 +305,9 @@ Partial Public Class frmMailCompose
             If Not txtMail.Tag.Equals("") AndAlso Not Strings.Right(txtMail.Tag, 1).Equals(";") Then txtMail.Tag &= ";"
 
             If (";" + txtMail.Text).Contains(";" + username + ";") Then
-                txtMail.Text = Replace(txtMail.Text, username + ";", "")
-                txtMail.Tag = Replace(txtMail.Tag, username + ";", "")
+                ' Only whole entries are removed.
+                txtMail.Text = RemoveListEntry(txtMail.Text, username)
+                txtMail.Tag = RemoveListEntry(txtMail.Tag, username)
                 ' Keeps Tag a string so the Tag.Equals calls on the next removal don't throw.
                 If Nothing Is txtMail.Tag Then txtMail.Tag = ""
 
@@ -385,6 +387,13 @@ Partial Public Class frmMailCompose
             Func.LogData(ex)
         End Try
     End Sub
+
+    Private Function RemoveListEntry(ByVal list As String, ByVal entry As String) As String
+        ' Matches an entry only after a ";", after "<<" or at the start of the list.
+        list = Replace(";" & list, ";" & entry & ";", ";")
+        list = Replace(list, "<<" & entry & ";", "<<")
+        Return Mid(list, 2)
+    End Function
 
     Private Sub AddMailUserBox(ByVal username As String, ByVal cc As Boolean)
         Try
