@@ -244,6 +244,7 @@ Partial Public Class frmMailCompose
             End If
 
             _tablename = splitVal(2)
+            tablename = splitVal(2)
 
         End If
 
