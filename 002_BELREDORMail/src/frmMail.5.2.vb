@@ -28,9 +28,9 @@ Partial Public Class frmMail
 
             'update changes to the bold variable inside the unread mail
             If Not String.IsNullOrEmpty(_unreadmail) AndAlso rowindex > -1 Then
-                ' _unreadmail is a list of ids each followed by ";", so removing "id;" takes out
-                ' exactly one entry.
-                _unreadmail = Replace(_unreadmail, dgvMailInbox(0, rowindex).Tag & ";", "")
+                ' _unreadmail is a list of ids each followed by ";"; only the whole entry "id;" is
+                ' taken out, so "12;2;" becomes "12;" after opening 2.
+                _unreadmail = Mid(Replace(";" & _unreadmail, ";" & dgvMailInbox(0, rowindex).Tag & ";", ";"), 2)
                 OMLOGDB.UpdateReadMail(CType(dgvMailInbox.Item(0, rowindex), BELREDOR.Common.MailTextAndImageCell).tablename, dgvMailInbox(0, rowindex).Tag)
             End If
 
@@ -147,7 +147,7 @@ Partial Public Class frmMail
             ' Only mails still listed as unread change the read flag, the host count and the
             ' icons.
             If _unreadmail.Contains(dgvMailInbox(0, j).Tag & ";") Then
-                _unreadmail = Replace(_unreadmail, dgvMailInbox(0, j).Tag & ";", "")
+                _unreadmail = Mid(Replace(";" & _unreadmail, ";" & dgvMailInbox(0, j).Tag & ";", ";"), 2)
                 OMLOGDB.UpdateReadMail(CType(dgvMailInbox.Item(0, j), BELREDOR.Common.MailTextAndImageCell).tablename, dgvMailInbox(0, j).Tag)
                 Dim Font As Font = New Font("Microsoft Sans Serif", 8, FontStyle.Regular)
                 _host.ChangeUnreadMailCount()
