@@ -418,6 +418,23 @@ Public Class MailTests
         frm.Dispose()
     End Sub
 
+    ''' <summary>Paste "abob;bob;" in the To box, remove bob's chip, Copy: the To list and the clipboard keep "abob;" whole.</summary>
+    <Fact>
+    Public Sub RemovingAChipInTheToBoxKeepsTheOtherNamesWholeAndCopyCopiesThem()
+        Dim frm As New frmMailCompose()
+        _host.ShowDetailForm(frm, True)
+        frm.Show()
+        GetType(Control).GetMethod("OnMouseDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(frm.txtMailUser2.TBox, {New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)})
+        Clipboard.SetText("abob;bob;")
+        frm.mnuPasteUsers.PerformClick()
+        ClickLabel(frm.FLPanelTo.Controls.OfType(Of MailUsers)().Single(Function(c) c.uname = "bob").lblClose)
+        Assert.Equal("abob;", frm.txtMailUsers.Text)
+        Clipboard.SetText("x")
+        frm.mnuCopyUsers.PerformClick()
+        Assert.Equal("abob;", Clipboard.GetText())
+        frm.Dispose()
+    End Sub
+
     <Fact>
     Public Sub TheOlderMailFormsPriorityButtonTogglesHighAndLow()
         Dim frm As New frmAddMail()
