@@ -1716,8 +1716,12 @@ Public Class Actions
 
     Public Shared Sub DeleteTaskFromCalendar(m As client.Message)
         Try
+            Dim remoteServerID As Long
+            If m.HasAttribute("rsid") Then
+                Long.TryParse(m.GetAttribute("rsid"), remoteServerID)
+            End If
             SyncServer.DeleteTask(UserServices.GetCurrentUserID, m.Id, "ot",
-                            m.GetAttribute("projectid"), m.Body, 0)
+                            m.GetAttribute("projectid"), m.Body, remoteServerID)
 
 
         Catch ex As Exception
