@@ -170,6 +170,16 @@ Public Class CalendarJobsTests
     End Sub
 
     <Fact>
+    Public Sub TimeTypedWithoutSeparatorIsReadInTheEventWindow()
+        Dim day = Today.AddDays(4)
+        ' The page's start-time check with "930" typed for 9:30 and "1100" for 11:00.
+        Using w As New AddMeeting(0, ModRemind.ReminderType.Meeting)
+            Dim checkedStart = New MeetingScriptHelper(w).ValidateStartTime(day.ToString("d", ModRemind.DATE_CONVERTOR.GetCultureInfo()), "930", "1100")
+            Assert.EndsWith("||" & TaskActions.DisplayRomeTimeFormat(day.AddHours(9.5)), CStr(checkedStart))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub MeetingIsSentWithItsInviteesAndAnInviteesCopyIsStoredOnReceipt()
         Dim day = Today.AddDays(2)
         ' The organizer saves a meeting with two invitees: one request to the server carries them.
