@@ -180,6 +180,17 @@ Public Class CalendarJobsTests
     End Sub
 
     <Fact>
+    Public Sub EventKeysGiveBackTheirIdAndSource()
+        ' An event's key (ToMeetingKey) is read back for its id, server and source, "ot" too.
+        For Each source In {"mt", "le", "ot"}
+            Dim rsid As Long
+            Assert.Equal(42L, ModRemind.ToMeetingID(ModRemind.ToMeetingKey(42, source, 3), rsid))
+            Assert.Equal({3L}, {rsid})
+            Assert.Equal(source, ModRemind.ToEventSource(ModRemind.ToMeetingKey(42, source)))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub MeetingIsSentWithItsInviteesAndAnInviteesCopyIsStoredOnReceipt()
         Dim day = Today.AddDays(2)
         ' The organizer saves a meeting with two invitees: one request to the server carries them.
