@@ -46,4 +46,33 @@ Public Class OtherCalendarsTests
         Assert.Equal(monday.AddDays(2).AddHours(9).AddMinutes(15), received(2).EndTime)
         Assert.Equal("other1", received(0).HostIp)
     End Sub
+
+    ' A timed event that starts at midnight keeps its end on its own day.
+    <Fact>
+    Public Sub EventFromMidnightEndsOnItsDay()
+        Dim dir As String = Path.Combine(Path.GetTempPath(), "cal-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        Dim ics As String = Path.Combine(dir, "night.ics")
+        IO.File.WriteAllText(ics, String.Join(vbCrLf, "BEGIN:VCALENDAR", "BEGIN:VEVENT", "UID:backup-1", "SUMMARY:Backup",
+            "DTSTART:" & Date.Today.ToString("yyyyMMdd") & "T000000", "DTEND:" & Date.Today.ToString("yyyyMMdd") & "T013000", "END:VEVENT", "END:VCALENDAR", ""))
+
+        ModRemind.APP_TEMP_PATH = dir
+        Dim received As List(Of Reminder) = Nothing
+        Dim done As New ManualResetEvent(False)
+        Dim handler As EventHandlers.UserLeavesEventHandler =
+            Sub(lst, completed)
+                If lst IsNot Nothing AndAlso lst.Any(Function(r) r.HostIp = "night1") Then received = lst.Where(Function(r) r.HostIp = "night1").ToList() : done.Set()
+            End Sub
+        AddHandler EventHandlers.UserLeaves, handler
+        Try
+            OtherCalendars.GetThreadEvents(Date.Today, Date.Today)
+            SpinWait.SpinUntil(Function() ModRemind.OTHER_CALENDAR_EVENTS IsNot Nothing, 5000)
+            OtherCalendars.RefreshICSFile(New UserCalendarDetailArgs With {.Key = "night1", .URL = New Uri(ics).AbsoluteUri, .IsActive = True, .Color = "#E91E63"})
+            Assert.True(done.WaitOne(10000), "no events were read from the .ics file")
+        Finally
+            RemoveHandler EventHandlers.UserLeaves, handler
+        End Try
+
+        Assert.Equal({Date.Today, Date.Today.AddMinutes(90)}, {received.Single().StartTime, received.Single().EndTime})
+    End Sub
 End Class
