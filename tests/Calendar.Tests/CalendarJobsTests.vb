@@ -90,6 +90,21 @@ Public Class CalendarJobsTests
     End Sub
 
     <Fact>
+    Public Sub NewEventAskedForAUserOpensTheEventWindow()
+        ' Another plug-in asks the calendar for a new event with a user (user ids run past 32767).
+        Dim ask As New Message With {.Id = "40000@srv"}
+        ask.SetAttribute("newtask", "1")
+        _calendar.OnReceived(ask)
+        Try
+            Assert.Single(Windows.Forms.Application.OpenForms.OfType(Of AddMeeting)())
+        Finally
+            For Each f In Windows.Forms.Application.OpenForms.OfType(Of AddMeeting)().ToList()
+                f.Dispose()
+            Next
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub PersonalRemindersAreListedInTheDayList()
         ' Two reminders of today as the reminder dialog saves them (they have no module id).
         For Each r In {"Dentist", "Lunch"}
