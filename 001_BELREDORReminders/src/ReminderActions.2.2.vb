@@ -152,7 +152,7 @@ Partial Friend Class ReminderActions
             If Not String.IsNullOrEmpty(json) Then
                 Dim settings As UserLeaveSettings = ToClassObject(Of UserLeaveSettings)(json)
 
-                If settings IsNot Nothing Then
+                If settings IsNot Nothing AndAlso settings.LeaveTypes IsNot Nothing Then
 
                     otTaskStatuses.AddRange(settings.LeaveTypes.Select(Function(l) New OTTaskStatusArgs With {
                                                                                    .TaskStatusId = l.Id,
