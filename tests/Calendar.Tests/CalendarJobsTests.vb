@@ -42,6 +42,8 @@ Public Class CalendarJobsTests
         RemoveHandler TaskEventHandlers.BeforeTaskSendMessage, _onSend
         ReminderScheduler.EndTimer()
         _calendar.SignOff()
+        ' The leave module keeps its OT.db3 until SignOff, else the next test's leave calls reach this test's file.
+        _leave.SignOff()
         SQLiteConnection.ClearAllPools()
     End Sub
 
@@ -88,6 +90,21 @@ Public Class CalendarJobsTests
     End Sub
 
     <Fact>
+    Public Sub NewEventAskedForAUserOpensTheEventWindow()
+        ' Another plug-in asks the calendar for a new event with a user (user ids run past 32767).
+        Dim ask As New Message With {.Id = "40000@srv"}
+        ask.SetAttribute("newtask", "1")
+        _calendar.OnReceived(ask)
+        Try
+            Assert.Single(Windows.Forms.Application.OpenForms.OfType(Of AddMeeting)())
+        Finally
+            For Each f In Windows.Forms.Application.OpenForms.OfType(Of AddMeeting)().ToList()
+                f.Dispose()
+            Next
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub PersonalRemindersAreListedInTheDayList()
         ' Two reminders of today as the reminder dialog saves them (they have no module id).
         For Each r In {"Dentist", "Lunch"}
@@ -124,6 +141,27 @@ Public Class CalendarJobsTests
     End Sub
 
     <Fact>
+    Public Sub CtrlNAMinuteAfterCtrlROnTheDayListOpensNoNewMeeting()
+        _host.OpenListForm(PluginListClassNames.REMINDER)
+        Dim list = CType(_host.ActiveList.ListForm, frmReminder)
+        list.Show()
+        Dim keyDown = GetType(Windows.Forms.Control).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Try
+            keyDown.Invoke(list.dgvReminder, {New Windows.Forms.KeyEventArgs(Windows.Forms.Keys.Control Or Windows.Forms.Keys.R)})
+            ' A minute (and 0.2 s) passes before Ctrl+N: no chord, so it goes to the Notes tab.
+            Dim pressed = GetType(frmReminder).GetField("_parentPluginKeyTime", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+            pressed.SetValue(list, CDate(pressed.GetValue(list)).AddSeconds(-60.2))
+            keyDown.Invoke(list.dgvReminder, {New Windows.Forms.KeyEventArgs(Windows.Forms.Keys.Control Or Windows.Forms.Keys.N)})
+            Assert.Empty(Windows.Forms.Application.OpenForms.OfType(Of AddMeeting)())
+        Finally
+            For Each f In Windows.Forms.Application.OpenForms.OfType(Of AddMeeting)().ToList()
+                f.Dispose()
+            Next
+            list.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ReminderSavedIsListedForItsDay()
         Dim day = Today.AddDays(3)
         ' What the reminder dialog saves (a new reminder: id 0).
@@ -144,6 +182,27 @@ Public Class CalendarJobsTests
         ' The reminder window snoozes the one it shows by that reminder's key.
         ReminderActions.UpdateSnoozeTime(ReminderActions.OMDB.GetReminder(Uid(), day, day).First(Function(r) r.Title = "Lunch").Key, day.AddHours(11), ModRemind.ReminderType.Reminder)
         Assert.Equal({"Lunch"}, ReminderActions.OMDB.GetReminder(Uid(), day, day).Where(Function(r) r.SnoozeTime.HasValue AndAlso r.SnoozeTime.Value.Year > 1900).Select(Function(r) r.Title))
+    End Sub
+
+    <Fact>
+    Public Sub TimeTypedWithoutSeparatorIsReadInTheEventWindow()
+        Dim day = Today.AddDays(4)
+        ' The page's start-time check with "930" typed for 9:30 and "1100" for 11:00.
+        Using w As New AddMeeting(0, ModRemind.ReminderType.Meeting)
+            Dim checkedStart = New MeetingScriptHelper(w).ValidateStartTime(day.ToString("d", ModRemind.DATE_CONVERTOR.GetCultureInfo()), "930", "1100")
+            Assert.EndsWith("||" & TaskActions.DisplayRomeTimeFormat(day.AddHours(9.5)), CStr(checkedStart))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EventKeysGiveBackTheirIdAndSource()
+        ' An event's key (ToMeetingKey) is read back for its id, server and source, "ot" too.
+        For Each source In {"mt", "le", "ot"}
+            Dim rsid As Long
+            Assert.Equal(42L, ModRemind.ToMeetingID(ModRemind.ToMeetingKey(42, source, 3), rsid))
+            Assert.Equal({3L}, {rsid})
+            Assert.Equal(source, ModRemind.ToEventSource(ModRemind.ToMeetingKey(42, source)))
+        Next
     End Sub
 
     <Fact>
@@ -204,6 +263,13 @@ Public Class CalendarJobsTests
 
     <Fact>
     Public Sub LeaveAppliedIsApprovedByItsApprover()
+        ' The leave window proposes an approver other than the applicant (no manager), though he is listed first.
+        Dim proposed As Long
+        Using w As New AddMeeting(0, ModRemind.ReminderType.Leave) With {.ULeaveSettings = New UserLeaveSettings With {.Approvers = New List(Of Long) From {Me_, 9}}}
+            w.SetDefaultApprover(proposed)
+        End Using
+        Assert.Equal(9L, proposed)
+
         Dim day = Today.AddDays(5)
         ' The applicant's request for a day off.
         ReminderActions.AddEvent(New OTProjectTaskArgs With {.Source = "le", .TaskName = "", .StartDate = day, .FinishDate = day, .AssigneeID = Me_,

@@ -57,9 +57,9 @@ Public Class MailTests
         Return grid
     End Function
 
-    Private Sub SendMail(Optional files As String = "")
+    Private Sub SendMail(Optional files As String = "", Optional toname As String = "ann;")
         _server.Send("<message from=""9@srv/om"" to=""7@srv/om"" type=""chat"" id=""x1"" cmd=""8"" messageid=""M1"" mail="""" " &
-             "mdate=""" & UTCFormatDate(New Date(2026, 12, 1, 9, 30, 0)) & """ sub=""Budget"" toname=""ann;"" pry=""L"" ft=""Segoe UI|10"" files=""" & files & """>" &
+             "mdate=""" & UTCFormatDate(New Date(2026, 12, 1, 9, 30, 0)) & """ sub=""Budget"" toname=""" & toname & """ pry=""L"" ft=""Segoe UI|10"" files=""" & files & """>" &
              "<body>Please check the budget.</body></message>")
     End Sub
 
@@ -249,6 +249,26 @@ Public Class MailTests
         list.Close()
     End Sub
 
+    ''' <summary>ann mails bob, bob leaves the user list (the server's DELETEUSER) and then reads it: his read notice still
+    ''' marks him as a reader of the sent mail.</summary>
+    <Fact>
+    Public Sub AReadNoticeFromAUserNoLongerListedStillMarksTheSentMailRead()
+        Dim frm As New frmMailCompose()
+        _host.ShowDetailForm(frm, True)
+        frm.txtMailUsers.Text = "bob;"
+        frm.txtSubject.Text = "Plan"
+        frm.txtMail.Text = "Draft plan"
+        ClickLabel(frm.lblSend)
+        Dim id = _server.NextMessage("8").GetAttribute("messageid")
+        Dim table = BELREDOR.File.DBHelper.GetTableName(Now)
+        Dim readers = Function() BELREDOR.File.DBHelper.OMLOGDB.GetMail(table, id).readusers
+        Assert.Equal("9|U;", readers())
+        _server.Send("<message type=""headline"" cmd=""254"" process=""DELETEUSER"" cid=""1"" key=""9@srv""/>")
+        Assert.True(Pump(Function() _host.GetUserList().Count = 0), "bob is still listed")
+        _server.Send("<message from=""9@srv/om"" to=""7@srv/om"" cmd=""48"" msgid=""" & id & """ tname=""" & table & """/>")
+        Assert.True(Pump(Function() readers() = "9|R;"), "the read mark was lost: " & readers())
+    End Sub
+
     <Fact>
     Public Sub ReplyAndForwardFillTheComposeFormFromTheShownMail()
         _host.OpenListForm(Plugin.PluginListClassNames.MAIL)
@@ -271,6 +291,45 @@ Public Class MailTests
         Assert.Contains("Subject: Budget", forward.txtMail.Text)
         shown.Close()
         list.Close()
+    End Sub
+
+    ''' <summary>bob's mail to ann and jimbob: its window lists both names whole (only bob's own entry is left out).</summary>
+    <Fact>
+    Public Sub AReceivedMailsWindowListsTheOtherRecipientsNamesWhole()
+        Dim table = BELREDOR.File.DBHelper.GetTableName(New Date(2026, 12, 1))
+        SendMail(toname:="ann;jimbob;")
+        Assert.True(Pump(Function() BELREDOR.File.DBHelper.OMLOGDB.GetMail(table, "M1") IsNot Nothing), "the mail was not stored")
+        Dim shown As New frmMailDisplay("M1", table, False, True)
+        _host.ShowDetailForm(shown, True)
+        shown.Show()
+        Assert.True(Pump(Function() shown.lblSubjd.Text = "Budget"), "the mail was not shown")
+        Assert.Equal({"ann;", "jimbob"}, shown.FLPanelUsers.Controls.OfType(Of Label)().Select(Function(l) l.Text).ToArray())
+        shown.Close()
+    End Sub
+
+    ''' <summary>bob's announcement saved from its window (Save As): the RTF file keeps the text's backslashes and braces
+    ''' and closes its groups.</summary>
+    <Fact>
+    Public Sub AnAnnouncementSavedAsRtfKeepsItsTextAndClosesItsGroups()
+        Dim saved = IO.Path.Combine(_dir, "saved.rtf")
+        Dim shown As New frmMailDisplay("A1", "bob", New Jid("9@srv"), New Date(2026, 12, 1), "", "Plans are in C:\plans\{2027}", "", False, "", Nothing, 0)
+        _host.ShowDetailForm(shown, True)
+        shown.Show()
+        shown.sfdAnnounce.FileName = "saved.rtf"
+        Dim answer As New Windows.Forms.Timer With {.Interval = 200, .Enabled = True}
+        AddHandler answer.Tick, Sub()
+                                    Dim dialog = Application.OpenForms.OfType(Of Form)().FirstOrDefault(Function(f) f.Modal)
+                                    If dialog Is Nothing Then Return
+                                    dialog.Controls.OfType(Of ComboBox)().Single(Function(c) c.Text = "saved.rtf").Text = saved
+                                    dialog.Controls.OfType(Of Button)().Single(Function(b) b.Text = "Save").PerformClick()
+                                End Sub
+        shown.mnuSave.PerformClick()
+        answer.Dispose()
+        Dim rtf = IO.File.ReadAllText(saved)
+        Assert.Contains("Plans are in C:\\plans\\\{2027\}", rtf)
+        Dim bare = rtf.Replace("\\", "").Replace("\{", "").Replace("\}", "")
+        Assert.Equal(bare.Count(Function(c) c = "{"c), bare.Count(Function(c) c = "}"c))
+        shown.Close()
     End Sub
 
     <Fact>
@@ -316,6 +375,64 @@ Public Class MailTests
         Assert.Contains("function openinnewtab(url){if (url.indexOf('://') == -1) url = 'http://' + url; window.external.OpenURL(url);}", HtmlHelper.GetJavascript())
         Assert.IsType(Of ChatScriptHelper)(shown.webrMail.ObjectForScripting)
         shown.Close()
+    End Sub
+
+    ''' <summary>A sent mail to bob and carl, its list of names ending in ";": the Sent row names both, apart.</summary>
+    <Fact>
+    Public Sub ASentRowKeepsTheRecipientsApart()
+        _host.OpenListForm(Plugin.PluginListClassNames.MAIL)
+        Dim list = CType(_host.GetListForm(), frmMail)
+        list.Show()
+        list.AddMailSendGrid("S1", BELREDOR.Common.Modcommon.ToFullDate(New Date(2026, 12, 1, 9, 30, 0)), "bob;carl;", "Plan", "", "", "body", False)
+        Assert.Contains("<D<bob;carl<D<", CStr(list.dgvMailSent(0, 0).Value))
+        list.Close()
+    End Sub
+
+    ''' <summary>Down in the host's search box, then Enter: the mail opened is the one on the next result row.</summary>
+    <Fact>
+    Public Sub DownInTheSearchBoxMovesToTheNextResult()
+        _host.OpenListForm(Plugin.PluginListClassNames.MAIL)
+        Dim list = CType(_host.GetListForm(), frmMail)
+        list.Show()
+        Dim grid = list.dgvFilterMail
+        For Each id In {"M1", "M2", "M3"}
+            list.AddMailFilterInGrid(id, BELREDOR.Common.Modcommon.ToFullDate(New Date(2026, 12, 1)), "bob", "9", "Budget " & id, "", "", "body", False, False)
+        Next
+        grid.CurrentCell = grid(0, 0)
+        Dim down = Sub() GetType(frmMail).GetMethod("OnsearchKey", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(list, {Nothing, New KeyEventArgs(Keys.Down)})
+        down()
+        down()
+        Assert.Equal(2, grid.CurrentRow.Index)
+        list.Close()
+    End Sub
+
+    ''' <summary>The body's menu item Paste: the clipboard's text is in the body once.</summary>
+    <Fact>
+    Public Sub TheBodysPasteItemPastesTheClipboardOnce()
+        Dim frm As New frmMailCompose()
+        _host.ShowDetailForm(frm, True)
+        frm.Show()
+        Clipboard.SetText("See the plan")
+        frm.mnuPasteSend.PerformClick()
+        Assert.Equal("See the plan", frm.txtMail.Text)
+        frm.Dispose()
+    End Sub
+
+    ''' <summary>Paste "abob;bob;" in the To box, remove bob's chip, Copy: the To list and the clipboard keep "abob;" whole.</summary>
+    <Fact>
+    Public Sub RemovingAChipInTheToBoxKeepsTheOtherNamesWholeAndCopyCopiesThem()
+        Dim frm As New frmMailCompose()
+        _host.ShowDetailForm(frm, True)
+        frm.Show()
+        GetType(Control).GetMethod("OnMouseDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(frm.txtMailUser2.TBox, {New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)})
+        Clipboard.SetText("abob;bob;")
+        frm.mnuPasteUsers.PerformClick()
+        ClickLabel(frm.FLPanelTo.Controls.OfType(Of MailUsers)().Single(Function(c) c.uname = "bob").lblClose)
+        Assert.Equal("abob;", frm.txtMailUsers.Text)
+        Clipboard.SetText("x")
+        frm.mnuCopyUsers.PerformClick()
+        Assert.Equal("abob;", Clipboard.GetText())
+        frm.Dispose()
     End Sub
 
     <Fact>
