@@ -38,6 +38,9 @@ Public Class ServerProcess
     Public Sub Start()
         Dim psi As New ProcessStartInfo("mono", "BELREDOR.Server.exe") With {.WorkingDirectory = Folder, .UseShellExecute = False}
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        ' The server keeps its company's client settings cache under ApplicationData (XDG_CONFIG_HOME): its own folder,
+        ' so a server of an earlier test's company does not hand its cache to this one.
+        psi.EnvironmentVariables("XDG_CONFIG_HOME") = Folder
         _process = Process.Start(psi)
         Dim until = Date.Now.AddSeconds(90)
         While Not Listens(_port) AndAlso Date.Now < until
@@ -65,6 +68,7 @@ Public Class ServerProcess
         Next
         Dim psi As New ProcessStartInfo("mono", "BELREDOR.ServerManager.exe " & String.Join(" ", args.Select(Function(a) """" & a & """"))) With {.WorkingDirectory = Folder, .UseShellExecute = False, .RedirectStandardOutput = True}
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        psi.EnvironmentVariables("XDG_CONFIG_HOME") = Folder
         Using p = Process.Start(psi)
             Dim lines = p.StandardOutput.ReadToEnd().Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
             p.WaitForExit()
