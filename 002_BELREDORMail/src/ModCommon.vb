@@ -182,4 +182,11 @@ Module ModCommon
     Public Sub RemoveSystemTrayIcon()
         PLUGIN_HOST.SetSystemTrayIcon(Nothing)
     End Sub
+
+    ' Removes a whole ";"-ended entry of a recipient list, matched only after a ";", after "<<" or at its start.
+    Public Function RemoveListEntry(ByVal list As String, ByVal entry As String) As String
+        list = Replace(";" & list, ";" & entry & ";", ";")
+        list = Replace(list, "<<" & entry & ";", "<<")
+        Return Mid(list, 2)
+    End Function
 End Module

@@ -388,13 +388,6 @@ Partial Public Class frmMailCompose
         End Try
     End Sub
 
-    Private Function RemoveListEntry(ByVal list As String, ByVal entry As String) As String
-        ' Matches an entry only after a ";", after "<<" or at the start of the list.
-        list = Replace(";" & list, ";" & entry & ";", ";")
-        list = Replace(list, "<<" & entry & ";", "<<")
-        Return Mid(list, 2)
-    End Function
-
     Private Sub AddMailUserBox(ByVal username As String, ByVal cc As Boolean)
         Try
             ' The sender's own name is blanked, so only the input box is re-added below.

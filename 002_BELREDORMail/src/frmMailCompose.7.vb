@@ -400,13 +400,6 @@ Partial Public Class frmAddMail
 
     End Sub
 
-    Private Function RemoveListEntry(ByVal list As String, ByVal entry As String) As String
-        ' Matches an entry only after a ";", after "<<" or at the start of the list.
-        list = Replace(";" & list, ";" & entry & ";", ";")
-        list = Replace(list, "<<" & entry & ";", "<<")
-        Return Mid(list, 2)
-    End Function
-
     Private Sub AddMailUserBox(ByVal username As String, ByVal cc As Boolean)
 
         Try
