@@ -174,7 +174,7 @@ Public Class TicketRouter
             For Each ticketid In CollectionHelper.GetDeskKeys()
                 desk = CollectionHelper.GetDesk(ticketid)
 
-                If Not desk.Created Then Exit Sub
+                If Not desk.Created Then Continue For
 
                 desk.OnThreadMessageReceived(response)
             Next
@@ -230,8 +230,9 @@ Public Class TicketRouter
 
                 ' This runs only when the response has no ticketid. It looks the desk up by
                 ' the contact's cid instead.
-                For Each ticketID In CollectionHelper.GetDeskKeys()
-                    If CollectionHelper.GetDesk(ticketID).VisitorID = visitorID Then
+                For Each deskKey As String In CollectionHelper.GetDeskKeys()
+                    If CollectionHelper.GetDesk(deskKey).VisitorID = visitorID Then
+                        ticketID = deskKey
                         Exit For
                     End If
                 Next
