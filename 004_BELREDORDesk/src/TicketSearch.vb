@@ -309,6 +309,10 @@ Public Class TicketSearch
         End Try
     End Sub
 
+    Private Sub TicketSearch_Disposed(sender As Object, e As System.EventArgs) Handles Me.Disposed
+        RemoveHandlers()
+    End Sub
+
     Private Sub OnThemeChange()
         ' Suspend and Resume sit outside the Try so layout resumes even when the restyle fails.
         Me.SuspendLayout()
