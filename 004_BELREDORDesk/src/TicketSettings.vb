@@ -146,7 +146,7 @@ Public Class TicketSettings
             End If
 
             lnkSignout.Text = ModCommon.ChangeLanguageForText("Signout")
-            lblGeneralTitle.Text = ModCommon.ChangeLanguageForText("Ticket Settings")
+            lblGeneralTitle.Text = String.Format("{0} - {1}", ModCommon.DCLIENT.DisplayName, ModCommon.ChangeLanguageForText("Ticket Settings"))
             Label1.Text = ModCommon.ChangeLanguageForText("Auto Open Ticket on receiving message for")
             chkAutoClose.Text = ModCommon.ChangeLanguageForText("Auto Close the ticket window, If inactive for")
             chkImproveReply.Text = ModCommon.ChangeLanguageForText("Use Improve Reply for Email Reply")
