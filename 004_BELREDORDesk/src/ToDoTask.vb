@@ -47,11 +47,13 @@ Friend NotInheritable Class ToDoTask
 	''' <param name="key">任務關鍵字</param>
 	Public Shared Sub Remove(key As String)
 		Try
-			Dim tInfo As TaskInfo = GetTask(key)
+			SyncLock _lock
+				Dim tInfo As TaskInfo = GetTask(key)
 
-			If (tInfo IsNot Nothing) Then
-				_taskList.Remove(tInfo)
-			End If
+				If (tInfo IsNot Nothing) Then
+					_taskList.Remove(tInfo)
+				End If
+			End SyncLock
 		Catch ex As Exception
 			LogData(ex)
 		End Try
@@ -61,7 +63,9 @@ Friend NotInheritable Class ToDoTask
 	''' <param name="tInfo">任務資訊</param>
 	Public Shared Sub Remove(tInfo As TaskInfo)
 		Try
-			_taskList.Remove(tInfo)
+			SyncLock _lock
+				_taskList.Remove(tInfo)
+			End SyncLock
 		Catch ex As Exception
 			LogData(ex)
 		End Try
@@ -70,7 +74,9 @@ Friend NotInheritable Class ToDoTask
 	''' <summary> 檢查任務是否存在 </summary>
 	''' <param name="key">任務關鍵字</param>
 	Public Shared Function CheckTaskExists(key As String) As Boolean
-		Return (From t As TaskInfo In _taskList Where t.Key = key).Count() > 0
+		SyncLock _lock
+			Return (From t As TaskInfo In _taskList Where t.Key = key).Count() > 0
+		End SyncLock
 	End Function
 
 	''' <summary> 取得任務 </summary>
@@ -80,9 +86,11 @@ Friend NotInheritable Class ToDoTask
 
 		Try
 			' Returns Nothing when no task has the key, and also when any exception occurs.
-			If (CheckTaskExists(key)) Then
-				result = (From t As TaskInfo In _taskList Where t.Key = key).FirstOrDefault()
-			End If
+			SyncLock _lock
+				If (CheckTaskExists(key)) Then
+					result = (From t As TaskInfo In _taskList Where t.Key = key).FirstOrDefault()
+				End If
+			End SyncLock
 		Catch ex As Exception
 		End Try
 
