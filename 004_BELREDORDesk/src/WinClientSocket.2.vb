@@ -31,6 +31,7 @@ Public Class WinClientSocket
   Public Function Connect(ByVal server As String, ByVal port As Integer) As Boolean
 
     ' An IPv6 socket, once dual mode is set below, can reach both IPv4 and IPv6 servers.
+    If _cSocket IsNot Nothing Then _cSocket.Close()
     _cSocket = New System.Net.Sockets.Socket(System.Net.Sockets.AddressFamily.InterNetworkV6, System.Net.Sockets.SocketType.Stream, System.Net.Sockets.ProtocolType.Tcp)
 
     ' Configure the socket to be dual stack (Default state of the socket is single stack),
@@ -48,6 +49,7 @@ Public Class WinClientSocket
 
 
     ' if server is IP Address then set connect end point target to it
+    Try
     If IsIPAddress(server) Then
       Dim ep As System.Net.IPEndPoint = New System.Net.IPEndPoint(System.Net.IPAddress.Parse(server), port)
       connectEventArgs.RemoteEndPoint = ep
@@ -59,6 +61,10 @@ Public Class WinClientSocket
       Dim ep As System.Net.IPEndPoint = New System.Net.IPEndPoint(targetServer.AddressList(0), port)  ' V6? will throw Exception if noway to convert
       connectEventArgs.RemoteEndPoint = ep
     End If
+    Catch
+      _cSocket.Close()
+      Throw
+    End Try
 
 
     AddHandler connectEventArgs.Completed, AddressOf connectEventArgs_Completed
@@ -138,6 +144,7 @@ Public Class WinClientSocket
     Catch e As Exception
 
       ' when remote socket close called; not absolutely flow through here.
+      bytesRead = 0
 
     End Try
 
