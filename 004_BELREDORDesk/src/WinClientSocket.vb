@@ -16,6 +16,8 @@ Public Class WinClientSocket
     Private _cSocket As Socket
     Private _useProxyServer As Boolean
     Private _useFileServer As Boolean
+    Private _sending As Boolean
+    Private ReadOnly _sendLock As New Object
 
     Private Function IsIPAddress(ByVal addrString As String) As Boolean
         Try
@@ -35,12 +37,15 @@ Public Class WinClientSocket
         Try
 
             _cSocket = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
+            _sending = False
             Dim connectEventArgs As New SocketAsyncEventArgs()
             ' Without useproxy ,wanted server address and port should be first
             _useProxyServer = False
             connectEventArgs.RemoteEndPoint = New DnsEndPoint(server, port)
             AddHandler connectEventArgs.Completed, AddressOf connectEventArgs_Completed
-            _cSocket.ConnectAsync(connectEventArgs)
+            If Not _cSocket.ConnectAsync(connectEventArgs) Then
+                connectEventArgs_Completed(_cSocket, connectEventArgs)
+            End If
             Return True
         Catch ex As Exception
             LogData(ex)
@@ -179,6 +184,12 @@ Public Class WinClientSocket
             ' When not connected the message is dropped, not queued.
             If _cSocket.Connected Then
                 WriteQueueAdd(m)
+                SyncLock _sendLock
+                    If _sending Then
+                        Return
+                    End If
+                    _sending = True
+                End SyncLock
                 SendFromQueue()
             End If
         Catch ex As Exception
@@ -248,7 +259,13 @@ Public Class WinClientSocket
 
     Private Sub SendFromQueue()
         Try
-            Dim m As Message = WriteQueuePull()
+            Dim m As Message
+            SyncLock _sendLock
+                m = WriteQueuePull()
+                If m Is Nothing Then
+                    _sending = False
+                End If
+            End SyncLock
             If m IsNot Nothing Then
                 SendBegin(m)
             End If
