@@ -49,7 +49,9 @@ Public Class Login
                 stxtUsername.ChangeForeColor()
             End If
             'move caret to password
-            stxtPassw.Focus()
+            stxtPassw.Visible = True
+            stxtShadowPassw.Visible = False
+            Me.ActiveControl = stxtPassw.TBox
         Catch ex As Exception
             LogData(ex)
         End Try
