@@ -624,8 +624,8 @@ function collectnonworkingdays() {
   return nwdays;
 }
 function arrayincludes(arr, k) {
-  for (var i = 0; i < this.length; i++) {
-    if (this[i] === k || (this[i] !== this[i] && k !== k)) {
+  for (var i = 0; i < arr.length; i++) {
+    if (arr[i] === k || (arr[i] !== arr[i] && k !== k)) {
       return true;
     }
   }
@@ -1064,7 +1064,7 @@ function updateeventstatus(id, approvedcaption) {
   var tr = document.getElementById('le_' + id);
   if(!tr) return;
   var alltds = tr.getElementsByTagName("td");
-  alltds[4].innerHTML = approvedcaption;
+  alltds[7].innerHTML = approvedcaption;
 }
 function changedate(dtype) {
   var txtsdate = document.getElementById('txtstartdate');
