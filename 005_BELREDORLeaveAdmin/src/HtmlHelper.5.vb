@@ -1158,7 +1158,7 @@ function updateeventstatus(id, approvedcaption) {
   var tr = document.getElementById('le_' + id);
   if(!tr) return;
   var alltds = tr.getElementsByTagName(""td"");
-  alltds[4].innerHTML = approvedcaption;
+  alltds[7].innerHTML = approvedcaption;
 }
 function changedate(dtype) {
   var txtsdate = document.getElementById('txtstartdate');
