@@ -1878,8 +1878,16 @@ Public Class LeaveManagement
         Try
             Dim filePart As String = String.Format("_{0}_{1}", _startDate.ToString("ddMMMyyyy", CultureInfo.InvariantCulture), _endDate.ToString("ddMMMyyyy", CultureInfo.InvariantCulture))
             If _reportType = "DR" Then
+                If _exportDetailReportList Is Nothing Then
+                    MessageBox.Show(ChangeLanguageForText("There is no data to export"))
+                    Return
+                End If
                 SaveReportFile(String.Format("DetailReport{0}.csv", filePart), _exportDetailReportList.ToArray)
             Else
+                If _exportSummaryReportList Is Nothing Then
+                    MessageBox.Show(ChangeLanguageForText("There is no data to export"))
+                    Return
+                End If
                 SaveReportFile(String.Format("SummaryReport{0}.csv", filePart), _exportSummaryReportList.ToArray)
             End If
         Catch ex As Exception
@@ -1893,7 +1901,7 @@ Public Class LeaveManagement
     ''' </summary>
     Private Function SaveReportFile(ByVal fileName As String, ByVal reports As Object()) As Boolean
         Try
-            Dim saveReport As New SaveFileDialog
+            Using saveReport As New SaveFileDialog
             saveReport.AddExtension = True
             saveReport.CheckPathExists = True
             saveReport.ValidateNames = True
@@ -1915,6 +1923,7 @@ Public Class LeaveManagement
             Else
                 Return False
             End If
+            End Using
         Catch ex As Exception
             BELREDOR.Common.Func.LogData(ex)
         End Try
