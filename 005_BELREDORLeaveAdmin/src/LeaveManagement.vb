@@ -1926,8 +1926,16 @@ Public Class LeaveManagement
             Dim additionTitle As String = String.Format("_{0}_{1}", Me._startDate.ToString("ddMMMyyyy", Globalization.CultureInfo.InvariantCulture), Me._endDate.ToString("ddMMMyyyy", Globalization.CultureInfo.InvariantCulture))
             If Me._reportType = "DR" Then
                 ' Exports the list from the last reply of that report type; no new query is made.
+                If _exportDetailReportList Is Nothing Then
+                    MessageBox.Show(ChangeLanguageForText("There is no data to export"))
+                    Exit Sub
+                End If
                 SaveReportFile(String.Format("DetailReport{0}.csv", additionTitle), _exportDetailReportList.ToArray())
             Else
+                If _exportSummaryReportList Is Nothing Then
+                    MessageBox.Show(ChangeLanguageForText("There is no data to export"))
+                    Exit Sub
+                End If
                 SaveReportFile(String.Format("SummaryReport{0}.csv", additionTitle), _exportSummaryReportList.ToArray())
             End If
         Catch ex As Exception
@@ -1937,24 +1945,25 @@ Public Class LeaveManagement
 
     Private Function SaveReportFile(fileName As String, reports() As Object) As Boolean
         Try
-            Dim saveFileDialog As New SaveFileDialog()
-            saveFileDialog.AddExtension = True
-            saveFileDialog.CheckPathExists = True
-            saveFileDialog.ValidateNames = True
-            saveFileDialog.ShowHelp = True
-            saveFileDialog.DefaultExt = "csv"
-            saveFileDialog.FileName = fileName
-            saveFileDialog.Filter = "CSV files(*.csv)|*.csv"
-            If saveFileDialog.ShowDialog() = DialogResult.OK Then
-                'save here
-                Dim csv As New CSVImportExport
-                ' An existing file is overwritten (append is False), and Encoding.UTF8 writes a
-                ' byte order mark first.
-                Using sw As New System.IO.StreamWriter(saveFileDialog.FileName, False, System.Text.Encoding.UTF8)
-                    sw.Write(csv.CsvFromDatatable(reports))
-                End Using
-                Return True
-            End If
+            Using saveFileDialog As New SaveFileDialog()
+                saveFileDialog.AddExtension = True
+                saveFileDialog.CheckPathExists = True
+                saveFileDialog.ValidateNames = True
+                saveFileDialog.ShowHelp = True
+                saveFileDialog.DefaultExt = "csv"
+                saveFileDialog.FileName = fileName
+                saveFileDialog.Filter = "CSV files(*.csv)|*.csv"
+                If saveFileDialog.ShowDialog() = DialogResult.OK Then
+                    'save here
+                    Dim csv As New CSVImportExport
+                    ' An existing file is overwritten (append is False), and Encoding.UTF8 writes a
+                    ' byte order mark first.
+                    Using sw As New System.IO.StreamWriter(saveFileDialog.FileName, False, System.Text.Encoding.UTF8)
+                        sw.Write(csv.CsvFromDatatable(reports))
+                    End Using
+                    Return True
+                End If
+            End Using
             ' Cancelling the dialog returns False. An exception also ends as False, the default of
             ' Boolean.
             Return False
