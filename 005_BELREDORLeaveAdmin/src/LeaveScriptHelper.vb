@@ -111,7 +111,7 @@ Public NotInheritable Class LeaveScriptHelper
 
     ''' <summary>
     ''' holidays is "date||name||everyYear" entries joined by ";", with everyYear "1" for a yearly
-    ''' holiday. nonWorkingDays is a comma list. Any holiday entry with fewer than three fields
+    ''' holiday. nonWorkingDays is a comma list. Any non-empty holiday entry with fewer than three fields
     ''' throws, and nothing is saved.
     ''' </summary>
     Public Sub SaveCalendarSettings(ByVal startTime As String, ByVal nonWorkingDays As String, ByVal holidays As String)
@@ -121,6 +121,7 @@ Public NotInheritable Class LeaveScriptHelper
             cltSettings.NonWorkingDays() = Split(nonWorkingDays, ",")
             Dim Arr() = Split(holidays, ";")
             For Each ar As String In Arr
+                If String.IsNullOrEmpty(ar) Then Continue For
                 Dim Arr1() As String = Split(ar, "||")
                 Dim hlday As New HolidaysArgs
                 Dim dt As Date = ConvertDateString(GetCultureInfo, Arr1(0))
