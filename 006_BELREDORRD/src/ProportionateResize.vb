@@ -49,6 +49,9 @@ Public Class ProportionateResize
     Public Sub New()
         MyBase.New()
 
+        ' This call is required by the designer.
+        InitializeComponent()
+
         'Make form have proper size
         Height = heightRatio * Width / widthRatio
 
@@ -91,25 +94,25 @@ Public Class ProportionateResize
                     ' bottom edges move the right side instead.
                     Case WMSZ_LEFT, WMSZ_RIGHT
                         'Caclulate right and bottom
-                        rc.Bottom = rc.Top + CInt(heightRatio * Width / widthRatio)
+                        rc.Bottom = rc.Top + CInt(heightRatio * (rc.Right - rc.Left) / widthRatio)
                         Exit Select
                     Case WMSZ_TOP, WMSZ_BOTTOM
                         'Calculate left and right
-                        rc.Right = rc.Left + CInt(widthRatio * Height / heightRatio)
+                        rc.Right = rc.Left + CInt(widthRatio * (rc.Bottom - rc.Top) / heightRatio)
                         Exit Select
                     Case WMSZ_BOTTOM + WMSZ_RIGHT, WMSZ_BOTTOM + WMSZ_LEFT
                         'Calculate bottom
-                        rc.Bottom = rc.Top + CInt(heightRatio * Width / widthRatio)
+                        rc.Bottom = rc.Top + CInt(heightRatio * (rc.Right - rc.Left) / widthRatio)
                         Exit Select
                     ' Dragging the top-left corner moves the left edge, so the right edge stays
                     ' where it is.
                     Case WMSZ_TOP + WMSZ_LEFT
                         'Calculate left
-                        rc.Left = rc.Right - CInt(widthRatio * Height / heightRatio)
+                        rc.Left = rc.Right - CInt(widthRatio * (rc.Bottom - rc.Top) / heightRatio)
                         Exit Select
                     Case WMSZ_TOP + WMSZ_RIGHT
                         'Calculate Right
-                        rc.Right = rc.Left + CInt(widthRatio * Height / heightRatio)
+                        rc.Right = rc.Left + CInt(widthRatio * (rc.Bottom - rc.Top) / heightRatio)
                         Exit Select
                 End Select
                 ' Writing the adjusted rectangle back into lParam is what makes Windows use it as
@@ -120,7 +123,7 @@ Public Class ProportionateResize
             'again sending same message to base class
             MyBase.WndProc(m)
         Catch e As Exception
-
+            DebugLog.Write(e)
         End Try
     End Sub
 
