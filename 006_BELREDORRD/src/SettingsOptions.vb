@@ -68,8 +68,8 @@ Friend Class SettingsOptions
     End Function
 
     ''' <summary>
-    ''' Writes every public property of settingObject under its Description key. Always returns
-    ''' True, even when saving threw and the error was only logged.
+    ''' Writes every public property of settingObject under its Description key. Returns True
+    ''' on success, and False when saving threw and the error was logged.
     ''' </summary>
     Private Shared Function SetSettings(ByVal settingObject As Object) As Boolean
 
@@ -90,6 +90,7 @@ Friend Class SettingsOptions
             ModRD.OMDB.SaveSettings(settings)
         Catch ex As Exception
             DebugLog.Write(ex)
+            Return False
         End Try
         Return True
     End Function
