@@ -84,15 +84,15 @@ Public Class ValidateDevice
             Boolean.TryParse(voicechat.successduplex, option_Duplex)
             Dim sucInputDevice, sucOutputDevice As String
             ' The saved successful pair is reused without a new test only when both names, both
-            ' IDs and the duplex flag all match the request. Otherwise every combination is
-            ' searched.
+            ' IDs and the duplex flag all match the request and the requested pair's own test has
+            ' not failed. Otherwise every combination is searched.
             sucInputDevice = voicechat.successInputDeviceName : sucOutputDevice = voicechat.successOutputDeviceName
             'load voice chat option's input , output and duplex then test
             If String.IsNullOrEmpty(sucInputDevice) OrElse String.IsNullOrEmpty(sucOutputDevice) OrElse
                 inputDeviceName <> sucInputDevice OrElse outputDeviceName <> sucOutputDevice OrElse
                 outputDeviceID <> voicechat.successOutputDeviceID OrElse
                 inputDeviceID <> voicechat.successInputDeviceID OrElse
-                option_Duplex <> isDuplex Then
+                option_Duplex <> isDuplex OrElse Not isSuccess Then
                 ' Pass 0 searches with the requested device names, and pass 1 repeats the search
                 ' with the system default names. Each pass tries the input under WASAPI, WinMM and
                 ' DirectSound against the output under the same three, which gives 9 pairs per
@@ -119,10 +119,10 @@ Public Class ValidateDevice
                                 SaveSuccessVoiceChatOption(isDuplex, testInputDeviceID, inputDeviceName, testOutputDeviceID, outputDeviceName)
                                 Dim listSetting As New List(Of OMDB.DTO.Settings)
                                 ' Stored settings change only for a device the user chose
-                                ' explicitly whose ID has changed. A success in pass 1 means a
+                                ' explicitly, in pass 0 when its ID has changed. A success in pass 1 means a
                                 ' default was used, so the setting is reset to the default device
                                 ' (-1).
-                                If Not isDefaultInput AndAlso newInputDeviceID <> inputDeviceID Then
+                                If Not isDefaultInput AndAlso (firstGetDefault = 1 OrElse newInputDeviceID <> inputDeviceID) Then
                                     If firstGetDefault = 0 Then
                                         listSetting.Add(New OMDB.DTO.Settings With {.Type = "inputdeviceid", .Value = newInputDeviceID})
                                     Else
@@ -130,7 +130,7 @@ Public Class ValidateDevice
                                         listSetting.Add(New OMDB.DTO.Settings With {.Type = "inputdevicename", .Value = "Default Input Device"})
                                     End If
                                 End If
-                                If Not isDefaultOutput AndAlso newOutputDeviceID <> outputDeviceID Then
+                                If Not isDefaultOutput AndAlso (firstGetDefault = 1 OrElse newOutputDeviceID <> outputDeviceID) Then
                                     If firstGetDefault = 0 Then
                                         listSetting.Add(New OMDB.DTO.Settings With {.Type = "outputdeviceid", .Value = newOutputDeviceID})
                                     Else
@@ -284,12 +284,13 @@ Public Class ValidateDevice
             spt.nMaxGainDB = SpeexDSPConstants.DEFAULT_AGC_GAINMAXDB
             spt.bEnableDenoise = SpeexDSPConstants.DEFAULT_DENOISE_ENABLE
             spt.nMaxNoiseSuppressDB = SpeexDSPConstants.DEFAULT_DENOISE_SUPPRESS
+            spt.bEnableEchoCancellation = isEchoCancel
             spt.nEchoSuppress = SpeexDSPConstants.DEFAULT_ECHO_SUPPRESS
             spt.nEchoSuppressActive = SpeexDSPConstants.DEFAULT_ECHO_SUPPRESS_ACTIVE
         End If
-        ' The test runs with one channel, and duplex mode is requested on every check whatever
-        ' isDuplex is.
-        ptrloopback = TeamTalkBase.StartSoundLoopbackTest(inputDeviceID, outputDeviceID, inputSampleRate, 1, True, spt)
+        ' The test runs with one channel, and duplex mode is requested only when isDuplex is
+        ' True.
+        ptrloopback = TeamTalkBase.StartSoundLoopbackTest(inputDeviceID, outputDeviceID, inputSampleRate, 1, isDuplex, spt)
         TeamTalkBase.CloseSoundLoopbackTest(ptrloopback)
         ' A zero handle means the test could not be started on these devices.
         Return Not ptrloopback = IntPtr.Zero

@@ -73,6 +73,7 @@ Namespace BearWare
         Public nMaxGainDB As Integer
         Public bEnableDenoise As Boolean
         Public nMaxNoiseSuppressDB As Integer
+        Public bEnableEchoCancellation As Boolean
         Public nEchoSuppress As Integer
         Public nEchoSuppressActive As Integer
     End Structure
