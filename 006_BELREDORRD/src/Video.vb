@@ -67,6 +67,7 @@ Public Class Video : Inherits PanelEx
             If local_bitmap IsNot Nothing Then
 
                 local_bitmap.Dispose()
+                local_bitmap = Nothing
             End If
             Dim exist As BearWare.VideoFrame = Nothing
             If videoframes.TryGetValue(nUserID, exist) Then
@@ -74,7 +75,6 @@ Public Class Video : Inherits PanelEx
                 videoframes.Remove(nUserID)
             End If
             Camera = True
-            ttclient.ReleaseUserVideoCaptureFrame(exist)
             Dim vid_bmp As Bitmap = Nothing
             exist = ttclient.AcquireUserVideoCaptureFrame(nUserID, vid_bmp)
             ' A frame with an empty buffer is neither shown nor stored, so the next frame has
@@ -98,6 +98,7 @@ Public Class Video : Inherits PanelEx
     Private Sub ttclient_OnCmdProcessing(nCmdID As Integer, bComplete As Boolean)
         If nCmdID = unsubscribe_cmdid Then
             If bComplete Then
+                RemoveHandler ttclient.OnCmdProcessing, AddressOf ttclient_OnCmdProcessing
                 Videochataccess = False
             End If
         End If
@@ -118,6 +119,7 @@ Public Class Video : Inherits PanelEx
         Try
             ' The handler is attached before DoUnsubscribe so that the completion of that command
             ' is not missed.
+            RemoveHandler ttclient.OnCmdProcessing, AddressOf ttclient_OnCmdProcessing
             AddHandler ttclient.OnCmdProcessing, AddressOf ttclient_OnCmdProcessing
             Videochataccess = False
             Dim user As BearWare.User = Nothing
