@@ -289,6 +289,7 @@ Public Class frmRDResize
             End Select
 
         Catch ex As Exception
+            DebugLog.Write(ex)
         End Try
     End Sub
 
