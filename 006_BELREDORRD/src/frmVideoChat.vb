@@ -24,6 +24,8 @@ Public Class frmVideoChat
     Dim _close As Boolean = False
     Protected Const HWND_TOPMOST = -1
     Protected Const SW_SHOW = 5
+    Protected Const SWP_NOSIZE As UInteger = &H1
+    Protected Const SWP_NOMOVE As UInteger = &H2
     Dim _left As Integer = 0
     Dim _top As Integer = 0
 
@@ -138,7 +140,7 @@ Public Class frmVideoChat
             If Me.WindowState = FormWindowState.Minimized Then
                 Me.WindowState = FormWindowState.Normal
             End If
-            SetWindowPos(Me.Handle, HWND_TOPMOST, Me.Left, Me.Top, Me.Width, Me.Height, SW_SHOW)
+            SetWindowPos(Me.Handle, HWND_TOPMOST, Me.Left, Me.Top, Me.Width, Me.Height, SWP_NOMOVE Or SWP_NOSIZE)
             ShowWindow(Me.Handle, SW_SHOW)
             Me.BringToFront()
         Catch ex As Exception
@@ -198,6 +200,23 @@ Public Class frmVideoChat
         Try
             ControlMoverOrResizer.isresized = False
             _close = True
+            RemoveHandler ttclient.OnCmdProcessing, AddressOf Me.ttclient_OnCmdProcessing
+            If Me.bmp IsNot Nothing Then
+                Me.bmp.Dispose()
+                Me.bmp = Nothing
+            End If
+            If Me.ownbmp IsNot Nothing Then
+                Me.ownbmp.Dispose()
+                Me.ownbmp = Nothing
+            End If
+            For Each vf As BearWare.VideoFrame In Me.videoframes.Values
+                Me.ttclient.ReleaseUserVideoCaptureFrame(vf)
+            Next
+            Me.videoframes.Clear()
+            For Each vf As BearWare.VideoFrame In Me.ownvideoframes.Values
+                Me.ttclient.ReleaseUserVideoCaptureFrame(vf)
+            Next
+            Me.ownvideoframes.Clear()
             ' Closes the companion icon form together with the call window.
             If frm IsNot Nothing Then
                 frm.Close()
@@ -230,15 +249,16 @@ Public Class frmVideoChat
     Public Function ChangeOpacity(ByVal img As Image, ByVal opacityvalue As Single) As Bitmap
         Try
             Dim bmp As New Bitmap(img.Width, img.Height)
-            Dim graphics__1 As Graphics = Graphics.FromImage(bmp)
-            Dim colormatrix As New Imaging.ColorMatrix()
-            ' Matrix33 scales alpha only; 0.5 turns a fully opaque pixel (255) into about 127 and
-            ' leaves the colours unchanged.
-            colormatrix.Matrix33 = opacityvalue
-            Dim imgAttribute As New Imaging.ImageAttributes()
-            imgAttribute.SetColorMatrix(colormatrix, Imaging.ColorMatrixFlag.[Default], Imaging.ColorAdjustType.Bitmap)
-            graphics__1.DrawImage(img, New Rectangle(0, 0, bmp.Width, bmp.Height), 0, 0, img.Width, img.Height, GraphicsUnit.Pixel, imgAttribute)
-            graphics__1.Dispose()
+            Using graphics__1 As Graphics = Graphics.FromImage(bmp)
+                Dim colormatrix As New Imaging.ColorMatrix()
+                ' Matrix33 scales alpha only; 0.5 turns a fully opaque pixel (255) into about 127 and
+                ' leaves the colours unchanged.
+                colormatrix.Matrix33 = opacityvalue
+                Using imgAttribute As New Imaging.ImageAttributes()
+                    imgAttribute.SetColorMatrix(colormatrix, Imaging.ColorMatrixFlag.[Default], Imaging.ColorAdjustType.Bitmap)
+                    graphics__1.DrawImage(img, New Rectangle(0, 0, bmp.Width, bmp.Height), 0, 0, img.Width, img.Height, GraphicsUnit.Pixel, imgAttribute)
+                End Using
+            End Using
             Return bmp
         Catch ex As Exception
             DebugLog.Write(ex)
@@ -332,6 +352,7 @@ Public Class frmVideoChat
     End Sub
     Public Sub CloseVideoChatWindow(ByVal closedbysender As Boolean)
         Try
+            RemoveHandler ttclient.OnCmdProcessing, AddressOf Me.ttclient_OnCmdProcessing
             AddHandler ttclient.OnCmdProcessing, AddressOf Me.ttclient_OnCmdProcessing
             Videochataccess = False
             ' 0 is sent when the user is unknown or has neither flag. The intercept flag is used
@@ -360,9 +381,9 @@ Public Class frmVideoChat
     End Sub
     Protected Overrides Sub WndProc(ByRef message As Message)
         MyBase.WndProc(message)
-        ' On the borderless form, a press anywhere in the client area is reported as a caption
+        ' On the top-level form, a press anywhere in the client area is reported as a caption
         ' hit, so dragging the video moves the window.
-        If message.Msg = Me.WM_NCHITTEST AndAlso message.Result = CType(Me.HTCLIENT, IntPtr) Then
+        If message.Msg = Me.WM_NCHITTEST AndAlso Me.TopLevel AndAlso message.Result = CType(Me.HTCLIENT, IntPtr) Then
             message.Result = CType(Me.HTCAPTION, IntPtr)
         End If
     End Sub
