@@ -145,7 +145,7 @@ Public Class frmVideoIcon
     ''' </summary>
     Sub ChangeWindowTop()
         Try
-            SetWindowPos(Me.Handle, HWND_TOPMOST, rScreen.Width - Me.Width, rScreen.Height - Me.Height, Me.Width, Me.Height, SWP_NOACTIVATE)
+            SetWindowPos(Me.Handle, HWND_TOPMOST, rScreen.Right - Me.Width, rScreen.Bottom - Me.Height, Me.Width, Me.Height, SWP_NOACTIVATE)
         Catch ex As Exception
             DebugLog.Write(ex)
         End Try
@@ -160,14 +160,15 @@ Public Class frmVideoIcon
 
         Try
             Dim bmp As New Bitmap(img.Width, img.Height)
-            Dim graphic As Graphics = Graphics.FromImage(bmp)
-            Dim colormatrix As New ColorMatrix()
-            colormatrix.Matrix33 = opacityvalue
-            Dim imgAttribute As New ImageAttributes()
-            imgAttribute.SetColorMatrix(colormatrix, ColorMatrixFlag.[Default], ColorAdjustType.Bitmap)
-            graphic.DrawImage(img, New Rectangle(0, 0, bmp.Width, bmp.Height), 0, 0, img.Width, img.Height,
-             GraphicsUnit.Pixel, imgAttribute)
-            graphic.Dispose()
+            Using graphic As Graphics = Graphics.FromImage(bmp)
+                Dim colormatrix As New ColorMatrix()
+                colormatrix.Matrix33 = opacityvalue
+                Using imgAttribute As New ImageAttributes()
+                    imgAttribute.SetColorMatrix(colormatrix, ColorMatrixFlag.[Default], ColorAdjustType.Bitmap)
+                    graphic.DrawImage(img, New Rectangle(0, 0, bmp.Width, bmp.Height), 0, 0, img.Width, img.Height,
+                     GraphicsUnit.Pixel, imgAttribute)
+                End Using
+            End Using
             Return bmp
         Catch ex As Exception
             DebugLog.Write(ex)
