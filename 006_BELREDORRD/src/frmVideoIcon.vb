@@ -335,7 +335,7 @@ Public Class frmVideoIcon
     ''' </summary>
     Public Sub ChangeWindowTop()
         Try
-            SetWindowPos(Me.Handle, HWND_TOPMOST, rScreen.Width - Me.Width, rScreen.Height - Me.Height, Me.Width, Me.Height, SWP_NOACTIVATE)
+            SetWindowPos(Me.Handle, HWND_TOPMOST, rScreen.Right - Me.Width, rScreen.Bottom - Me.Height, Me.Width, Me.Height, SWP_NOACTIVATE)
         Catch ex As Exception
             DebugLog.Write(ex)
         End Try
@@ -352,14 +352,20 @@ Public Class frmVideoIcon
     Function ChangeOpacity(ByVal img As Image, ByVal opacityvalue As Single) As Bitmap
         Try
             Dim bmp As New Bitmap(img.Width, img.Height)
-            Dim gfx As Graphics = Graphics.FromImage(bmp)
-            Dim colormatrix As New ColorMatrix()
-            colormatrix.Matrix33 = opacityvalue
-            Dim imgAttribute As New ImageAttributes()
-            imgAttribute.SetColorMatrix(colormatrix, ColorMatrixFlag.[Default], ColorAdjustType.Bitmap)
-            gfx.DrawImage(img, New Rectangle(0, 0, bmp.Width, bmp.Height), 0, 0, img.Width, _
-            img.Height, GraphicsUnit.Pixel, imgAttribute)
-            gfx.Dispose()
+            Try
+                Using gfx As Graphics = Graphics.FromImage(bmp)
+                    Dim colormatrix As New ColorMatrix()
+                    colormatrix.Matrix33 = opacityvalue
+                    Using imgAttribute As New ImageAttributes()
+                        imgAttribute.SetColorMatrix(colormatrix, ColorMatrixFlag.[Default], ColorAdjustType.Bitmap)
+                        gfx.DrawImage(img, New Rectangle(0, 0, bmp.Width, bmp.Height), 0, 0, img.Width, _
+                        img.Height, GraphicsUnit.Pixel, imgAttribute)
+                    End Using
+                End Using
+            Catch
+                bmp.Dispose()
+                Throw
+            End Try
             Return bmp
         Catch ex As Exception
             DebugLog.Write(ex)
