@@ -144,8 +144,8 @@ Public Class ChatCommandStringHelper
     ''' <returns>below and to the character left </returns>
     Public Shared Function CurrentCharacterPosition(ByVal tBox As TextBox) As Point
         Try
-            ' Measures the whole text, with a 5-pixel shift.
-            Return CurrentCharacterPosition(tBox, tBox.Text, 5)
+            ' Measures the text before the caret, with a 5-pixel shift.
+            Return CurrentCharacterPosition(tBox, GetTextUntilCurPosition(tBox), 5)
         Catch ex As Exception
             Func.LogData(ex)
         End Try
