@@ -25,8 +25,7 @@ Public Class CurveUser
         Set(ByVal value As Boolean)
             _canDelete = value
             lblClose.Visible = value
-            ' SetSize reads lblClose.Visible, so the chip is resized after the close button is
-            ' shown or hidden.
+            ' The chip is resized after the close button is shown or hidden.
             SetSize()
         End Set
     End Property
@@ -37,6 +36,7 @@ Public Class CurveUser
         Set(ByVal value As Boolean)
             _nameBold = value
             lblDisplayname.Font = New Font(lblDisplayname.Font, IIf(value, FontStyle.Bold, FontStyle.Regular))
+            SetSize()
         End Set
     End Property
     Sub New(ByVal displayname As String)
@@ -51,18 +51,19 @@ Public Class CurveUser
         ' A 10 px gap is added when the close button shows, otherwise 5 px. With a 60 px name and
         ' a 16 px close label the width is 86 or 65. The height always follows the auto-sized name
         ' label.
-        Me.Size = New Size(lblDisplayname.Width + IIf(lblClose.Visible, lblClose.Width + 10, 5), lblDisplayname.Height)
+        Me.Size = New Size(lblDisplayname.Width + IIf(_canDelete, lblClose.Width + 10, 5), lblDisplayname.Height)
     End Sub
 #End Region
 #Region "Paint"
     Private Sub MailUsers_Paint(ByVal sender As Object, ByVal e As PaintEventArgs) Handles Me.Paint
         Dim rect As New RectangleF(6, 1, Me.Width, Me.Height)
-        Dim gradientBrush As Brush = New LinearGradientBrush(Me.ClientRectangle, ColorTranslator.FromHtml("#e5f1fe"), ColorTranslator.FromHtml(" #e5f1fe"), LinearGradientMode.Vertical)
+        Using gradientBrush As Brush = New LinearGradientBrush(Me.ClientRectangle, ColorTranslator.FromHtml("#e5f1fe"), ColorTranslator.FromHtml(" #e5f1fe"), LinearGradientMode.Vertical)
 
 
         Using bordercolor As New Pen(Color.LightYellow, 1.0F)
 
             GraphicsHelper.FillRoundedRectangle(e.Graphics, New Rectangle(ClientRectangle.X, ClientRectangle.Y, ClientRectangle.Width, ClientRectangle.Height), gradientBrush, 8)
+        End Using
         End Using
 
     End Sub
@@ -151,6 +152,7 @@ Public Class CurveUser
         ' The style is reset to Regular here, so set NameBold or call SetRole after this if the
         ' name should stay bold.
         lblDisplayname.Font = New Font(lblDisplayname.Font.FontFamily, fontSize, FontStyle.Regular)
+        SetSize()
     End Sub
 #End Region
 
