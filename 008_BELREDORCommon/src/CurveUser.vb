@@ -46,6 +46,7 @@ Public Class CurveUser
         Set(ByVal value As Boolean)
             _nameBold = value
             lblDisplayname.Font = New Font(lblDisplayname.Font, IIf(value, FontStyle.Bold, FontStyle.Regular))
+            Me.SetSize()
         End Set
         Get
             Return _nameBold
@@ -74,17 +75,18 @@ Public Class CurveUser
     Private Sub SetSize()
         ' Width is the name label plus the close label and 10 px when the close label shows, else
         ' plus 5. Example: name 80 and close 16 give 106, or 85 when hidden.
-        Me.Size = New Size(lblDisplayname.Width + IIf(lblClose.Visible, lblClose.Width + 10, 5), lblDisplayname.Height)
+        Me.Size = New Size(lblDisplayname.Width + IIf(_canDelete, lblClose.Width + 10, 5), lblDisplayname.Height)
     End Sub
 
     Private Sub MailUsers_Paint(sender As Object, e As PaintEventArgs) Handles Me.Paint
         Dim rectIRF As New RectangleF(6, 1, Me.Width, Me.Height)
 
-        Dim br2 As Brush = New LinearGradientBrush(Me.ClientRectangle, ColorTranslator.FromHtml("#e5f1fe"), ColorTranslator.FromHtml(" #e5f1fe"), LinearGradientMode.Vertical)
+        Using br2 As Brush = New LinearGradientBrush(Me.ClientRectangle, ColorTranslator.FromHtml("#e5f1fe"), ColorTranslator.FromHtml(" #e5f1fe"), LinearGradientMode.Vertical)
 
         Using gp3 As New Pen(Color.LightYellow, 1)
 
             GraphicsHelper.FillRoundedRectangle(e.Graphics, New Rectangle(Me.ClientRectangle.X, Me.ClientRectangle.Y, Me.ClientRectangle.Width, Me.ClientRectangle.Height), br2, 8)
+        End Using
         End Using
     End Sub
 #End Region
@@ -184,6 +186,7 @@ Public Class CurveUser
         ' This resets the style to Regular. Call it before SetRole or NameBold, or the bold name
         ' is lost.
         lblDisplayname.Font = New Font(lblDisplayname.Font.FontFamily, fontSize, FontStyle.Regular)
+        Me.SetSize()
     End Sub
 
 #End Region
