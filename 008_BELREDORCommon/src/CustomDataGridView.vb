@@ -148,8 +148,13 @@ Public Class CustomDataGridView
         Return ToColor("#0078D7")
     End Function
 
+    Private _cellFont As Font
+
     Private Function GetFont() As Font
-        Return New Font("Segoe UI", 11, FontStyle.Regular)
+        If _cellFont Is Nothing Then
+            _cellFont = New Font("Segoe UI", 11, FontStyle.Regular)
+        End If
+        Return _cellFont
     End Function
 
     Private Function GetRowHeight() As Short
