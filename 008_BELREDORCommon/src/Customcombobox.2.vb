@@ -21,6 +21,9 @@ Public Class Customcombobox
             ' Width - 1 and Height - 1 keep the one-pixel outline inside the control, because
             ' DrawRectangle covers one pixel beyond the given size.
             g.DrawRectangle(p, 0, 0, Me.Width - 1, Me.Height - 1)
+            b.Dispose()
+            p.Dispose()
+            g.Dispose()
 
         End If
 
