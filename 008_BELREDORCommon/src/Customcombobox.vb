@@ -14,6 +14,9 @@ Public Class Customcombobox
             ' After each native paint, a 1-px frame is drawn inside the client edges; Width - 1
             ' and Height - 1 keep it inside.
             G.DrawRectangle(Pen, 0, 0, Width - 1, Height - 1)
+            Brush.Dispose()
+            Pen.Dispose()
+            G.Dispose()
         End If
     End Sub
 End Class
