@@ -371,7 +371,7 @@ function getpinmessage(key) {
   var par = document.getElementById('pin_' + key);
   if (!par) return '';
   var pindesc = getElementsByClassName(par, ""pin-desc"")[0];
-  return pindesc.innerText;
+  return pindesc ? pindesc.innerText : '';
 }
 function showfullpinmessage(that) {
   var par = that.parentElement.parentElement;
@@ -849,7 +849,7 @@ document.addEventListener('click', function(e){
 
 sugSearchInput.addEventListener('paste', function(e){
   var text = (e.clipboardData || window.clipboardData).getData('text');
-  if(text && text.trim()){
+  if(text && text.trim() && SUGGESTION_FILES){
     text = text.trim();
     for(var i=0;i<SUGGESTION_FILES.length;i++){
       if(SUGGESTION_FILES[i].Name.toLowerCase()===text.toLowerCase()){
