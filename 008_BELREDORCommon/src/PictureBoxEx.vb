@@ -2,6 +2,7 @@ Public Class PictureBoxEx
     Inherits PictureBox
 
     Private _orgImage As Image
+    Private _opacityImage As Image
     <System.ComponentModel.Category("Appearance")>
     <System.ComponentModel.RefreshProperties(System.ComponentModel.RefreshProperties.All)>
     Public Property OrgImage() As Image
@@ -30,6 +31,11 @@ Public Class PictureBoxEx
     ''' </summary>
     Private Sub SetOpacityImage()
 
-        Image = ChangeOpacity(OrgImage, 0.7F)
+        Dim oldOpacityImage As Image = _opacityImage
+        _opacityImage = ChangeOpacity(OrgImage, 0.7F)
+        Image = _opacityImage
+        If oldOpacityImage IsNot Nothing AndAlso oldOpacityImage IsNot _opacityImage AndAlso oldOpacityImage IsNot _orgImage Then
+            oldOpacityImage.Dispose()
+        End If
     End Sub
 End Class
