@@ -309,7 +309,9 @@ Public Class ProviderImageHelper
         ' The file is opened read-only and closed on return, so it is not held open by this
         ' method.
         Using fs As New FileStream(path, FileMode.Open, FileAccess.Read)
-            Return Image.FromStream(fs)
+            Using src As Image = Image.FromStream(fs)
+                Return New System.Drawing.Bitmap(src)
+            End Using
         End Using
     End Function
 End Class
