@@ -116,9 +116,9 @@ Public Class RoundedPanel
     End Function
 
     Protected Overrides Sub OnPaintBackground(e As PaintEventArgs)
-        ' The entire area is cleared with the fill color, including the corners outside the
-        ' rounded path, so BackColor is never painted here.
-        e.Graphics.Clear(_fillColor)
+        ' The entire area is cleared with the parent's color, so the corners outside the
+        ' rounded path match the parent and BackColor is never painted here.
+        e.Graphics.Clear(ResolveParentBackColor())
     End Sub
 
     Protected Overrides Sub OnPaint(e As PaintEventArgs)
@@ -169,6 +169,10 @@ Public Class RoundedPanel
     Private Function GetRoundedPath(rect As Rectangle, radius As Integer) As GraphicsPath
         Dim gp As New GraphicsPath()
         Dim d As Integer = radius * 2
+        If d <= 0 Then
+            gp.AddRectangle(rect)
+            Return gp
+        End If
 
         ' Top Left Corner
         gp.AddArc(rect.X, rect.Y, d, d, 180, 90)
@@ -195,11 +199,11 @@ Public Class RoundedPanel
         ' Left vertical line (rounded)
         gp.AddLine(rect.X, rect.Bottom, rect.X, rect.Y + radius)
         ' Top Left Corner
-        gp.AddArc(rect.X, rect.Y, d, d, 180, 90)
+        If d > 0 Then gp.AddArc(rect.X, rect.Y, d, d, 180, 90)
         ' Top line
         gp.AddLine(rect.X + radius, rect.Y, rect.Right - radius, rect.Y)
         ' Top Right Corner
-        gp.AddArc(rect.Right - d, rect.Y, d, d, 270, 90)
+        If d > 0 Then gp.AddArc(rect.Right - d, rect.Y, d, d, 270, 90)
         ' Right vertical line (rounded)
         gp.AddLine(rect.Right, rect.Y + radius, rect.Right, rect.Bottom)
 
