@@ -103,9 +103,9 @@ Public Class RoundedPanel
     End Function
 
     Protected Overrides Sub OnPaintBackground(e As PaintEventArgs)
-        ' The whole client area, corners included, is cleared to FillColor; the rounding shows
-        ' only through the border.
-        e.Graphics.Clear(_fillColor)
+        ' The whole client area is cleared to the parent's background, so the corners outside
+        ' the rounded path show it.
+        e.Graphics.Clear(ResolveParentBackColor())
     End Sub
 
     Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
@@ -152,6 +152,10 @@ Public Class RoundedPanel
     Private Function GetRoundedPath(rect As Rectangle, radius As Integer) As GraphicsPath
         Dim path As New GraphicsPath()
         Dim d As Integer = radius * 2
+        If d <= 0 Then
+            path.AddRectangle(rect)
+            Return path
+        End If
 
         path.AddArc(rect.X, rect.Y, d, d, 180, 90) ' top-left
         path.AddArc(rect.Right - d, rect.Y, d, d, 270, 90) ' top-right
@@ -172,9 +176,9 @@ Public Class RoundedPanel
         ' Start at bottom-left, up to the top-left corner
         path.AddLine(rect.X, rect.Bottom, rect.X, rect.Y + radius)
 
-        path.AddArc(rect.X, rect.Y, d, d, 180, 90) ' top-left corner
+        If d > 0 Then path.AddArc(rect.X, rect.Y, d, d, 180, 90) ' top-left corner
         path.AddLine(rect.X + radius, rect.Y, rect.Right - radius, rect.Y) ' top edge
-        path.AddArc(rect.Right - d, rect.Y, d, d, 270, 90) ' top-right corner
+        If d > 0 Then path.AddArc(rect.Right - d, rect.Y, d, d, 270, 90) ' top-right corner
 
         path.AddLine(rect.Right, rect.Y + radius, rect.Right, rect.Bottom) ' right side
 
