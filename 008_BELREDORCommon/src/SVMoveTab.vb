@@ -97,6 +97,7 @@ Public Class SVMoveTab
 
     Public Sub SetToolTip(str As String)
         Try
+            labelToolTip.Dispose()
             labelToolTip = New ToolTip
             labelToolTip.SetToolTip(lblDoubleArrow, str)
         Catch ex As Exception
