@@ -748,7 +748,7 @@ Public Class SlimGridScrollBar
     'If the grid is set to overlay scroll mode: the Grid case
     If _overlayContent Then
       If Me._grid Is Nothing OrElse Me._grid.IsDisposed Then Return False
-      viewH = Me._grid.DisplayRectangle.Height
+      viewH = Me._grid.DisplayRectangle.Height - If(Me._grid.ColumnHeadersVisible, Me._grid.ColumnHeadersHeight, 0)
       totalH = 0
       posY = 0
 
@@ -1509,7 +1509,7 @@ Public Class SlimGridScrollBar
       If rowIdx < top Then
         Me._grid.FirstDisplayedScrollingRowIndex = rowIdx
       Else
-        Dim viewH As Integer = Me._grid.DisplayRectangle.Height
+        Dim viewH As Integer = Me._grid.DisplayRectangle.Height - If(Me._grid.ColumnHeadersVisible, Me._grid.ColumnHeadersHeight, 0)
         Dim used As Integer = 0, lastVisible As Integer = top
         ' This counts rows from the top that fit completely in the view. A row crossing the
         ' bottom edge is not counted.
@@ -1522,11 +1522,12 @@ Public Class SlimGridScrollBar
         Next
         If rowIdx > lastVisible Then
           Dim accum As Integer = 0, newTop As Integer = rowIdx
-          ' It walks upward from the current row, adding visible row heights until they reach
-          ' the view height, and that row becomes the new top. Example: a 100 px view with 22 px
-          ' rows stops after five rows, four above the current one.
+          ' It walks upward from the current row, adding visible row heights while they still
+          ' fit in the view height, and the last row that fits becomes the new top. Example: a
+          ' 100 px view with 22 px rows stops after four rows, three above the current one.
           For i As Integer = rowIdx To 0 Step -1
             If Me._grid.Rows(i).Visible Then
+              If i <> rowIdx AndAlso accum + Me._grid.Rows(i).Height > viewH Then Exit For
               accum += Me._grid.Rows(i).Height
               newTop = i
               If accum >= viewH Then Exit For
