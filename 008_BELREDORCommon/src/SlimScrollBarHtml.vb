@@ -566,6 +566,12 @@ function slimbardropghostrails() {
   }
 }
 
+/* True while el still hangs off this document, however far up it was cut loose. */
+function slimbarattached(el) {
+  while (el && el != document) el = el.parentNode;
+  return !!el;
+}
+
 /* Picks up new targets, drops closed ones and re-measures only when a target's
    own geometry actually moved - a new message, an image that finished loading,
    a resize or a tab switch. Otherwise it returns after a handful of reads. */
@@ -589,7 +595,7 @@ function slimbarpoll() {
     }
     for (i = SLIM_TARGETS.length - 1; i >= 0; i--) {
       t = SLIM_TARGETS[i];
-      if (t.el && !t.el.parentNode) {          /* the pane was closed */
+      if (t.el && !slimbarattached(t.el)) {    /* the pane was closed */
         if (t.rail.parentNode) t.rail.parentNode.removeChild(t.rail);
         SLIM_TARGETS.splice(i, 1);
         continue;
