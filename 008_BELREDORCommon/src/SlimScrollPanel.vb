@@ -58,7 +58,11 @@ Public Class SlimScrollPanel
 
 #Region "Attach scrollbars to the parent panel"
     Private Sub AttachScrollBarsToParent()
-        If Parent Is Nothing Then Return
+        If Parent Is Nothing Then
+            If _vScrollBar IsNot Nothing AndAlso _vScrollBar.Parent IsNot Nothing Then _vScrollBar.Parent.Controls.Remove(_vScrollBar)
+            If _hScrollBar IsNot Nothing AndAlso _hScrollBar.Parent IsNot Nothing Then _hScrollBar.Parent.Controls.Remove(_hScrollBar)
+            Return
+        End If
 
         If _vScrollBar IsNot Nothing AndAlso _vScrollBar.Parent IsNot Parent Then
             If _vScrollBar.Parent IsNot Nothing Then _vScrollBar.Parent.Controls.Remove(_vScrollBar)
@@ -263,6 +267,7 @@ Public Class SlimScrollPanel
         _hookedControls.Add(ctrl)
         AddHandler ctrl.MouseWheel, AddressOf Child_MouseWheel
         AddHandler ctrl.ControlAdded, AddressOf Child_ControlAdded
+        AddHandler ctrl.ControlRemoved, AddressOf Child_ControlRemoved
         ' Nested children are hooked too, so wheel events deep in the tree still refresh the
         ' bars.
         For Each c As Control In ctrl.Controls
@@ -275,6 +280,7 @@ Public Class SlimScrollPanel
         _hookedControls.Remove(ctrl)
         RemoveHandler ctrl.MouseWheel, AddressOf Child_MouseWheel
         RemoveHandler ctrl.ControlAdded, AddressOf Child_ControlAdded
+        RemoveHandler ctrl.ControlRemoved, AddressOf Child_ControlRemoved
         For Each c As Control In ctrl.Controls
             UnhookChild(c)
         Next
@@ -282,6 +288,10 @@ Public Class SlimScrollPanel
 
     Private Sub Child_ControlAdded(sender As Object, e As ControlEventArgs)
         HookChild(e.Control)
+    End Sub
+
+    Private Sub Child_ControlRemoved(sender As Object, e As ControlEventArgs)
+        UnhookChild(e.Control)
     End Sub
 
     Private Sub Child_MouseWheel(sender As Object, e As MouseEventArgs)
@@ -305,6 +315,16 @@ Public Class SlimScrollPanel
 
             If _hScrollBar IsNot Nothing AndAlso _hScrollBar.Parent IsNot Nothing Then
                 _hScrollBar.Parent.Controls.Remove(_hScrollBar)
+            End If
+
+            If _vScrollBar IsNot Nothing Then
+                _vScrollBar.Dispose()
+                _vScrollBar = Nothing
+            End If
+
+            If _hScrollBar IsNot Nothing Then
+                _hScrollBar.Dispose()
+                _hScrollBar = Nothing
             End If
         End If
         MyBase.Dispose(disposing)
