@@ -43,9 +43,9 @@ Public Class SplitterEX
         ' gives an inner area of 6 rows.
         If String.IsNullOrEmpty(Template.TEMPLATE_FILE_NAME) OrElse NoTemplateFile Then
 
-            Rect = New Rectangle(ClipRect.X, ClipRect.Y, ClipRect.Width, Me.Height)
+            Rect = New Rectangle(ClipRect.X, 0, ClipRect.Width, Me.Height)
 
-            RectLeft = New Rectangle(ClipRect.X, ClipRect.Y + 2, ClipRect.Width, Me.Height - 4)
+            RectLeft = New Rectangle(ClipRect.X, 2, ClipRect.Width, Me.Height - 4)
 
             Dim _bcolor As Color = Template.CHAT_TOOLBAR_COLOR
             ' NoTemplateFile switches the band from the toolbar color to the chat background
@@ -62,10 +62,10 @@ Public Class SplitterEX
             ' With a template, the body is MainColor with a 5-pixel BackColor strip on each side.
             Rect = New Rectangle(ClipRect.X, ClipRect.Y, ClipRect.Width, Me.Height)
 
-            RectLeft = New Rectangle(ClipRect.X, ClipRect.Y, 5, Me.Height)
-            ' The right strip is positioned from the clip width, so it sits at the control edge
-            ' only when the clip starts at zero.
-            RectRight = New Rectangle(ClipRect.Width - 5, ClipRect.Y, 5, Me.Height)
+            RectLeft = New Rectangle(0, 0, 5, Me.Height)
+            ' The strips are positioned from the control bounds, so they sit at the control edges
+            ' whatever part of the control is being repainted.
+            RectRight = New Rectangle(Me.Width - 5, 0, 5, Me.Height)
             ' draw the splitter itself
             Using B As SolidBrush = New SolidBrush(MainColor)
                 e.Graphics.FillRectangle(B, Rect)
