@@ -54,8 +54,8 @@ Public Class SplitterEX
         ' A band of col 2 pixels deep frames a BackColor centre at top and bottom; e.g. height 10
         ' gives a centre 6 tall starting 2 pixels down.
         If String.IsNullOrEmpty(Template.TEMPLATE_FILE_NAME) OrElse NoTemplateFile = True Then
-            mainRect = New Rectangle(rClip.X, rClip.Y, rClip.Width, Me.Height)
-            oneRect = New Rectangle(rClip.X, rClip.Y + CInt(2), rClip.Width, Me.Height - CInt(4))
+            mainRect = New Rectangle(rClip.X, 0, rClip.Width, Me.Height)
+            oneRect = New Rectangle(rClip.X, CInt(2), rClip.Width, Me.Height - CInt(4))
 
             Dim col As Color = Template.CHAT_TOOLBAR_COLOR
             ' NoTemplateFile uses the chat background colour instead of the toolbar colour.
@@ -72,8 +72,8 @@ Public Class SplitterEX
             ' MainColor fills the strip, then 5-pixel BackColor bands cover the left and right
             ' edges.
             mainRect = New Rectangle(rClip.X, rClip.Y, rClip.Width, Me.Height)
-            oneRect = New Rectangle(rClip.X, rClip.Y, 5, Me.Height)
-            twoRect = New Rectangle(rClip.Width - 5, rClip.Y, 5, Me.Height)
+            oneRect = New Rectangle(0, 0, 5, Me.Height)
+            twoRect = New Rectangle(Me.Width - 5, 0, 5, Me.Height)
             Using brush As New SolidBrush(MainColor)
                 e.Graphics.FillRectangle(brush, mainRect)
             End Using
