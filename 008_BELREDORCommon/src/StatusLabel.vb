@@ -30,7 +30,10 @@ Public Class StatusLabel
 
             End Using
 
-
+            backgroundBrush.Dispose()
+            foreBrush.Dispose()
+            format.Dispose()
+            someFont.Dispose()
         Catch ex As Exception
             Func.LogData(ex)
         End Try
@@ -79,7 +82,14 @@ Public Class StatusLabel
     ''' </summary>
     Private Sub ThreadStatusTimerElapsed()
         Try
-            If Me.IsDisposed = True Then Exit Sub
+            If Me.IsDisposed = True Then
+                Dim pendingTimer As Timers.Timer = _statusTimer
+                If pendingTimer Is Nothing = False Then
+                    pendingTimer.Stop()
+                    pendingTimer.Dispose()
+                End If
+                Exit Sub
+            End If
             Me.BeginInvoke(New MethodInvoker(Sub() StatusTimerElapsed()))
         Catch ex As Exception
             Func.LogData(ex)
