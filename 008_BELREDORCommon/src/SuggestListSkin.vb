@@ -198,6 +198,21 @@ Public Class SuggestListSkin
                 _bar = Nothing
             End If
 
+            ' A card built by this skin is taken down and the grid put back in its place.
+            If _ownsCard AndAlso _card IsNot Nothing AndAlso _grid IsNot Nothing Then
+                Dim parent As Control = _card.Parent
+                _card.Controls.Remove(_grid)
+                If parent IsNot Nothing Then
+                    _grid.Dock = DockStyle.None
+                    _grid.Bounds = _card.Bounds
+                    _grid.Visible = _card.Visible
+                    parent.Controls.Add(_grid)
+                    parent.Controls.SetChildIndex(_grid, parent.Controls.GetChildIndex(_card))
+                    parent.Controls.Remove(_card)
+                End If
+                _card.Dispose()
+            End If
+
             _grid = Nothing
             _card = Nothing
             _ownsCard = False
