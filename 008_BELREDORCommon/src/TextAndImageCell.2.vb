@@ -58,11 +58,28 @@ Public Class TextAndImageCell
     Public Property Rank As Long
 
     Public Overrides Function Clone() As Object
-        ' Only the image and its size are copied here; this method assigns none of the other
-        ' properties above.
+        ' The image, its size and the properties above are copied here.
         Dim DataGridViewCellClone As TextAndImageCell = TryCast(MyBase.Clone(), TextAndImageCell)
         DataGridViewCellClone._imageValue = Me._imageValue
         DataGridViewCellClone._imageSize = Me._imageSize
+        With DataGridViewCellClone
+            .mrow = Me.mrow : .dblclickrow = Me.dblclickrow : .mouseoverrow = Me.mouseoverrow
+            .mouserightclickrow = Me.mouserightclickrow : .User = Me.User : .GroupName = Me.GroupName
+            .CustomChatGroupName = Me.CustomChatGroupName : .status = Me.status : .LeaveChatroom = Me.LeaveChatroom
+            .role = Me.role : .chatroomUserscount = Me.chatroomUserscount : .ModelName = Me.ModelName
+            .chatroomid = Me.chatroomid : .message = Me.message : .messageId = Me.messageId
+            .UserId = Me.UserId : .sortorder = Me.sortorder : .Key = Me.Key : .Expand = Me.Expand
+            .Recentcount = Me.Recentcount : .incoming = Me.incoming : .NewMessage = Me.NewMessage
+            .IsAcknowledgement = Me.IsAcknowledgement : .IsTyping = Me.IsTyping : .IsDraft = Me.IsDraft
+            .LastMessage = Me.LastMessage : .TypingMessage = Me.TypingMessage : .DraftMessage = Me.DraftMessage
+            .ckey = Me.ckey : .CustomGroupId = Me.CustomGroupId : .FromName = Me.FromName
+            .IsUnread = Me.IsUnread : .IsDelivered = Me.IsDelivered : .IsServerDelivered = Me.IsServerDelivered
+            .IsEdit = Me.IsEdit : .IsTerminalClient = Me.IsTerminalClient : .DeviceImage = Me.DeviceImage
+            .IsCustomgroup = Me.IsCustomgroup : .IsUsersSearch = Me.IsUsersSearch
+            .MessageUpdatedDate = Me.MessageUpdatedDate : .IsDefaultGroup = Me.IsDefaultGroup
+            .IsMessage = Me.IsMessage : .MsgDate = Me.MsgDate : .MsgDateOnly = Me.MsgDateOnly
+            .Mailsent = Me.Mailsent : .Rank = Me.Rank
+        End With
         Return DataGridViewCellClone
     End Function
 
