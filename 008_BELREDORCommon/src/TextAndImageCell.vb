@@ -88,12 +88,16 @@ Public Class NotesTextAndImageCell
             cellBounds.X += 5
             graphics.SetClip(cellBounds)
             ' The theme flag picks the dark or light highlight image.
-            graphics.DrawImage(IIf(Template.IS_DARK_THEME, My.Resources.bg3, My.Resources.bg), cellBounds)
+            Using bmp As Image = If(Template.IS_DARK_THEME, My.Resources.bg3, My.Resources.bg)
+                graphics.DrawImage(bmp, cellBounds)
+            End Using
         ElseIf Me.mrow Then
             cellBounds.Width -= 5
             cellBounds.X += 5
             graphics.SetClip(cellBounds)
-            graphics.DrawImage(IIf(Template.IS_DARK_THEME, My.Resources.bg3_1, My.Resources.bg_mouse), cellBounds)
+            Using bmp As Image = If(Template.IS_DARK_THEME, My.Resources.bg3_1, My.Resources.bg_mouse)
+                graphics.DrawImage(bmp, cellBounds)
+            End Using
         End If
 
         graphics.EndContainer(g)
