@@ -52,7 +52,7 @@ Public Class UndoTextBox
                 ' change.
                 ignoreChange = True
                 Me.Text = storage(storage.Count - 2)
-                storage.RemoveAt(storage.Count - 2)
+                storage.RemoveAt(storage.Count - 1)
                 Me.SelectionStart = Me.Text.Length
                 ignoreChange = False
             Else
