@@ -42,7 +42,7 @@ Public Class UndoTextBox
    End Sub
 
    ''' <summary>
-   ''' Restores the second-to-last entry and removes it; e.g. [a, ab, abc] becomes [a, abc] with
+   ''' Removes the last entry and restores the one before it; e.g. [a, ab, abc] becomes [a, ab] with
    ''' text ab. With one entry or none, the text and history are cleared.
    ''' </summary>
    Public Sub Undo()
@@ -50,8 +50,8 @@ Public Class UndoTextBox
          If storage.Count > 1 Then
             ' ignoreChange stops the restored text being recorded as a new entry.
             ignoreChange = True
-            Text = storage(storage.Count - 2)
-            storage.RemoveAt(storage.Count - 2)
+            storage.RemoveAt(storage.Count - 1)
+            Text = storage(storage.Count - 1)
             Me.SelectionStart = Text.Length
             ignoreChange = False
          Else
