@@ -97,6 +97,9 @@ Public Class UserSelectionTextBox
 
     Private _isAppliedTheme As Boolean
 
+    Private Shared ReadOnly _rowFont As New Font("Segoe UI", 11, FontStyle.Regular)
+    Private Shared ReadOnly _cellTextFont As New Font("Segoe UI", 9, FontStyle.Regular)
+
     Public Sub New()
         ' Parent is normally still Nothing while the constructor runs, so Load resolves it again
         ' when ParentControl has not been set.
@@ -277,7 +280,7 @@ Public Class UserSelectionTextBox
             For Each ru As SearchUser In matchingUsers
 
                 dgvUsers.Rows.Add(ru.Name)
-                Dim columnFont As New Font("Segoe UI", 11, FontStyle.Regular)
+                Dim columnFont As Font = _rowFont
                 dgvUsers.Rows.Item(index).Height = height
                 dgvUsers(0, index).ReadOnly = True
                 dgvUsers(0, index).Style.Font = columnFont
@@ -347,7 +350,8 @@ Public Class UserSelectionTextBox
                     dgvUsers.BringToFront()
                 End If
             End If
-        Catch
+        Catch ex As Exception
+            LogData(ex)
         End Try
     End Sub
     ''' <summary>
@@ -405,7 +409,7 @@ Public Class UserSelectionTextBox
             ' Text starts 30 pixels in, clear of the 24-pixel image drawn 2 pixels from the left
             ' edge.
             Dim loc As Point = New Point(e.CellBounds.X + 30, e.CellBounds.Y + 9)
-            Dim of2 As Font = New Font("Segoe UI", 9, FontStyle.Regular)
+            Dim of2 As Font = _cellTextFont
             Dim textSize As Size = TextRenderer.MeasureText(dgv(e.ColumnIndex, e.RowIndex).Value, of2)
             e.Graphics.DrawImage(DirectCast(dgv(0, e.RowIndex), PlainTextAndImageCell).Image, e.CellBounds.X + 2, e.CellBounds.Y + 2, 24, 24)
             If dgv(e.ColumnIndex, e.RowIndex).Selected Then
@@ -452,7 +456,7 @@ Public Class UserSelectionTextBox
                     If (dgvUsers.Rows.Count < 2) Then
                         Exit Select
                     End If
-                    DirectCast(dgvUsers(0, dgvUsers.CurrentCell.RowIndex + 1), PlainTextAndImageCell).Selected = True
+                    dgvUsers.CurrentCell = dgvUsers(0, dgvUsers.CurrentCell.RowIndex + 1)
                     dgvUsers.Focus()
                     e.SuppressKeyPress = True
                     Exit Select
@@ -475,7 +479,7 @@ Public Class UserSelectionTextBox
                 Case Keys.Up
                     If (dgvUsers.Rows.Count <= 2) Then Exit Select
                     If (dgvUsers.CurrentRow.Index - 1 > -1) Then
-                        DirectCast(dgvUsers(0, dgvUsers.CurrentCell.RowIndex - 1), PlainTextAndImageCell).Selected = True
+                        dgvUsers.CurrentCell = dgvUsers(0, dgvUsers.CurrentCell.RowIndex - 1)
                         dgvUsers.Focus()
                     End If
                     e.SuppressKeyPress = True
@@ -501,7 +505,7 @@ Public Class UserSelectionTextBox
                 Case Keys.Down
                     If (dgvUsers.Rows.Count <= 2) Then Exit Select
                     If (dgvUsers.CurrentCell.RowIndex + 1 < dgvUsers.RowCount) Then
-                        DirectCast(dgvUsers(0, dgvUsers.CurrentCell.RowIndex + 1), PlainTextAndImageCell).Selected = True
+                        dgvUsers.CurrentCell = dgvUsers(0, dgvUsers.CurrentCell.RowIndex + 1)
                         dgvUsers.Focus()
                     End If
                     e.SuppressKeyPress = True
@@ -641,6 +645,7 @@ Public Class UserSelectionTextBox
                 If TypeOf FLPUser.Controls(i) Is CurveUser Then
                     Dim cu = DirectCast(FLPUser.Controls(i), CurveUser)
                     FLPUser.Controls.Remove(cu)
+                    cu.Dispose()
                 End If
             Next
 
@@ -670,6 +675,8 @@ Public Class UserSelectionTextBox
                             RemoveHandler cu.UpdateRole, AddressOf UpdateRoleInSelectedUser
                             RemoveSelectedUser(displayname)
                             FLPUser.Controls.Remove(cu)
+                            ' The chip raised this call, so it is disposed once its handler has returned.
+                            If IsHandleCreated Then BeginInvoke(New MethodInvoker(AddressOf cu.Dispose)) Else cu.Dispose()
                             Exit For
                         End If
                     End If
