@@ -114,7 +114,7 @@ Public Class VoiceAudioSettings
     ''' </summary>
     Public Shared Function RdProBitrate(quality As Integer) As Integer
         Select Case quality
-            Case QUALITY_LOW_BANDWIDTH : Return MAX_SPEAKER_VOLUME
+            Case QUALITY_LOW_BANDWIDTH : Return 16000
             Case QUALITY_HIGH         : Return 48000
             ' Balanced and any value outside 0..2 both get 32000.
             Case Else                 : Return 32000
