@@ -169,9 +169,9 @@ Public Class frmSelectUsers
                         If _selectedusers.Trim.Contains(u.Groupname & " (") OrElse isContainsAllUsers Then
                             groupNodeCheckState = CheckBoxState.Checked
                         End If
-                        ' The name must be followed by ";" to count. For "Ann;Bob" the constructor
-                        ' makes "Ann;Bob;", so "Bob;" matches the last entry too.
-                        If _selectedusers.Trim.Contains(u.Name & ";") OrElse
+                        ' The name must equal a whole ";"-separated entry, so "JoAnn;" does not tick
+                        ' "Ann".
+                        If _selectedusers.Split(";"c).Select(Function(s) s.Trim).Contains(u.Name) OrElse
                                 _selectedusers.Trim.Contains(u.Groupname & " (") OrElse
                                 isContainsAllUsers Then
                             userNodeCheckState = CheckBoxState.Checked
