@@ -269,6 +269,8 @@ Friend Class CsvLog
             Dim endDate As Date
             Dim currentDate As Date = Now.ToUniversalTime
 
+            ' No anchor message, so counting starts from the newest row.
+            lastMessageIDMatched = True
             logFName = ModCommon.LOG_PATH
             logFName = Path.Combine(logFName, folderName, String.Format("{0}.csv", currentDate.ToString("yyyyMM", CultureInfo.InvariantCulture)))
             dRDet = ReadLog(logFName, "", maxDays, totMessage, searchUserID, isMatched, lastMessageIDMatched, endDate)
@@ -430,9 +432,9 @@ Friend Class CsvLog
 
             logDir = New DirectoryInfo(dirPath)
             Dim flNames As FileInfo() = logDir.GetFiles("*.*")
-            ' A user search starts counting at once. The flag carries over between files, while
+            ' A user or count search starts counting at once. The flag carries over between files, while
             ' the count limit applies per file.
-            If searchUserID > 0 Then lastMessageIDMatched = True
+            If searchUserID > 0 OrElse totMessages > 0 Then lastMessageIDMatched = True
             For Each fi In flNames
                 Try
                     ' totMessages above the Int16 range throws for every file. The recursive
