@@ -9,6 +9,7 @@ Friend Class FileListener : Inherits Listener
     Private _forWeb As Boolean = False
     Private _ipEndPt As IPEndPoint
     Private _connectionCnt As Int16
+    Private _listening As Boolean = False
 
     Public Sub New()
     End Sub
@@ -17,6 +18,7 @@ Friend Class FileListener : Inherits Listener
         Try
             _ipEndPt = ipEndPt
             _p = processAnonymousData
+            _listening = True
             If _socket IsNot Nothing Then
                 _socket.Close()
                 _socket = Nothing
@@ -28,7 +30,8 @@ Friend Class FileListener : Inherits Listener
             _socket.Listen(50)
             _socket.BeginAccept(AddressOf WinSocketClientConnect, Nothing)
         Catch ex As Exception
-
+            LogData("*** Error on StartListen: " & ex.Message)
+            Throw
         End Try
     End Sub
 
@@ -39,14 +42,18 @@ Friend Class FileListener : Inherits Listener
             _connectionCnt = 0
         Catch ex As Exception
             _connectionCnt += 1
-            If _connectionCnt < 5 Then
-                StartListen(_ipEndPt, _p)
+            If _listening AndAlso _connectionCnt < 5 Then
+                Try
+                    StartListen(_ipEndPt, _p)
+                Catch ex2 As Exception
+                End Try
             End If
         End Try
     End Sub
 
     Public Overrides Sub EndListen()
         Try
+            _listening = False
             _socket.Close()
         Catch ex As Exception
             LogData("*** Error on EndListen: " & ex.Message)
