@@ -53,7 +53,7 @@ Friend Class FileSocket : Inherits XmppConnection
                 sendData(1) = &HFF
             End If
 
-            _cSocket.BeginSend(sendData, 0, sendData.Length, SocketFlags.None, AddressOf OnSendAuthReply, Nothing)
+            _cSocket.BeginSend(sendData, 0, sendData.Length, SocketFlags.None, AddressOf OnSendAuthReply, sendData)
         Catch ex As Exception
             CloseConnection()
         End Try
@@ -62,9 +62,13 @@ Friend Class FileSocket : Inherits XmppConnection
     Private Sub OnSendAuthReply(ByVal ar As IAsyncResult)
         Try
             _cSocket.EndSend(ar)
+            If CType(ar.AsyncState, Byte())(1) = &HFF Then
+                CloseConnection()
+                Return
+            End If
             _cSocket.BeginReceive(_readBuffer, 0, SERVER_BUFFER_SEND_SIZE, SocketFlags.None, AddressOf OnRequestProxyConnectionReceiveServer, Nothing)
         Catch ex As Exception
-
+            CloseConnection()
         End Try
     End Sub
 
@@ -112,7 +116,8 @@ Friend Class FileSocket : Inherits XmppConnection
 
             ReceiveBegin()
         Catch ex As Exception
-
+            CloseConnection()
+            RaiseEvent_Disconnected(Nothing)
         End Try
     End Sub
 
@@ -228,11 +233,16 @@ Friend Class FileSocket : Inherits XmppConnection
     Public Overrides Sub Send(ByVal m As Message)
         Try
             If _cSocket.Connected = False Then Exit Sub
-            Dim length As Integer = WriteQueueCount()
+            Dim startSend As Boolean = False
+            SyncLock _lock
+                WriteQueueAdd(m, 0)
+                If Not _sending Then
+                    _sending = True
+                    startSend = True
+                End If
+            End SyncLock
 
-            WriteQueueAdd(m, 0)
-
-            If length = 0 Then SendFromQueue()
+            If startSend Then SendFromQueue()
         Catch ex As Exception
 
         End Try
@@ -276,7 +286,11 @@ Friend Class FileSocket : Inherits XmppConnection
 
     Private Sub SendFromQueue()
         Try
-            Dim m As Message = WriteQueuePull
+            Dim m As Message
+            SyncLock _lock
+                m = WriteQueuePull
+                If m Is Nothing Then _sending = False
+            End SyncLock
             If m IsNot Nothing Then SendBegin(m)
         Catch ex As Exception
             LogData("*** Error in SendFromQueue: ", ex)
