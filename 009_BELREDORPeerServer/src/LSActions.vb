@@ -706,7 +706,7 @@ Friend Class LSActions
             logDetails.IsHTML = CBit(isHTML)
             logDetails.IsReactedMessage = CBit(isReactedMessage)
             logDetails.TableName = tableName
-            logDetails.IsVotedMessage = CStr(isVotededMessage)
+            logDetails.IsVotedMessage = CBit(isVotededMessage)
             CsvLog.AlwaysWriteLog(cdest, logDetails)
         Catch ex As Exception
             LogData("*** Error in SaveChatRoomLog", ex)
@@ -1216,6 +1216,7 @@ Friend Class LSActions
                         End Try
                     Next
                 End If
+                Exit For
             Next
 
             Dim sc As New client.Message()
