@@ -184,6 +184,7 @@ Friend Class MUC
                 End If
                 Dim updatedMsg As Message = CType(CType(msg, Element).Clone(), Message)
                 If CType(updatedMsg, XElement).To Is Nothing OrElse Not CType(updatedMsg, XElement).To.HasResource Then
+                    If sendingMucUser Is Nothing Then Return
                     CType(updatedMsg, XElement).From = CType(sendingMucUser.UserPresence, XElement).To
                 Else
                     CType(updatedMsg, XElement).From = CType(updatedMsg, XElement).To
@@ -251,7 +252,12 @@ Friend Class MUC
             CType(groupMsg, XElement).To = uJid
             CType(groupMsg, XElement).From = gJId
             CType(groupMsg, Element).SetAttribute("cmd", 80)
-            c.Send(groupMsg)
+            If c IsNot Nothing Then
+                c.Send(groupMsg)
+            Else
+                Dim u As User = GetUser(ModCommon.UserID(uJid.Bare))
+                If u IsNot Nothing Then u.Send(groupMsg)
+            End If
         Catch ex As Exception
             LogData("*** Error in SendAddGroupchatRequest", ex)
         End Try
@@ -382,7 +388,8 @@ Friend Class MUC
             Dim item As New protocol.iq.AdminItem
             Dim senderKey As String = uJid.Bare.ToString
             senderNick = gc.UserList.Where(Function(u) u.UserKey = senderKey).FirstOrDefault
-            kickUser = gc.UserList.Where(Function(u) (CType(u.UserPresence, XElement).To.Resource = iq.Query.SelectSingleElement("item").GetAttribute("nick"))).SingleOrDefault
+            kickUser = gc.UserList.Where(Function(u) (CType(u.UserPresence, XElement).To.Resource = iq.Query.SelectSingleElement("item").GetAttribute("nick"))).FirstOrDefault
+            If kickUser Is Nothing Then Return
             Dim userList As MUCUser() = gc.UserList.Where(Function(u) u.UserKey <> kickUser.UserKey).ToArray
             Dim sender As XUser = CType(GetUser(ModCommon.UserID(senderKey)), XUser)
             Dim targetUser As XUser = CType(GetUser(ModCommon.UserID(kickUser.UserKey)), XUser)
@@ -401,7 +408,7 @@ Friend Class MUC
             Dim selfItem As New protocol.iq.Status With {.Code = 307}
             x.AddChild(selfItem)
             newUser.AddChild(x)
-            targetUser.Send(CType(newUser, Element))
+            If targetUser IsNot Nothing Then targetUser.Send(CType(newUser, Element))
 
 
             Dim iqResult As client.IQ = New client.IQ()
@@ -566,6 +573,7 @@ Friend Class MUC
                 Dim sender_userKey As String = uJid.Bare.ToString
                 Dim userList As MUCUser() = gc.UserList.Where(Function(u) u.UserKey <> sender_userKey).ToArray
                 Dim sendingMucUser As MUCUser = gc.UserList.Where(Function(u) u.UserKey = sender_userKey).FirstOrDefault
+                If sendingMucUser Is Nothing Then Return
                 CType(iq, XElement).From = CType(sendingMucUser.UserPresence, XElement).To
                 Dim mUser As XUser
                 For Each muser_ As MUCUser In userList
