@@ -93,9 +93,8 @@ Friend Class MUCCollection
             Else
                 mucGroupChat.AddUser(ukey, pre, False)
             End If
+            _hasGroupChat = True
         End SyncLock
-
-        _hasGroupChat = True
 
         Return mucGroupChat
     End Function 'Add
@@ -113,13 +112,15 @@ Friend Class MUCCollection
 
     Public Shared Sub Remove(key As String)
         Try
-            Dim mucGroupChat As MUCGroupChat = GetGroupChat(key)
-            If mucGroupChat IsNot Nothing Then
-                mucGroupChat.StopMessageTimer()
-            End If
+            SyncLock _lock
+                Dim mucGroupChat As MUCGroupChat = GetGroupChat(key)
+                If mucGroupChat IsNot Nothing Then
+                    mucGroupChat.StopMessageTimer()
+                End If
 
-            _groupChat.Remove(key)
-            _hasGroupChat = _groupChat.Count > 0
+                _groupChat.Remove(key)
+                _hasGroupChat = _groupChat.Count > 0
+            End SyncLock
         Catch ex As Exception
             Common.Func.LogData("*** Error in MUCCollection-Remove", ex)
         End Try
@@ -145,13 +146,13 @@ Friend Class MUCCollection
                         isOwner = userItem.IsOwner
                     End If
                     mucGroupChat.RemoveUser(ukey)
-                End SyncLock
 
-                ' The room is dropped when it is empty, or when the owner leaves before any
-                ' message was counted.
-                If mucGroupChat.UserList.Count = 0 OrElse (isOwner AndAlso mucGroupChat.MessageCount = 0) Then
-                    Remove(mucGroupChat.Key)
-                End If
+                    ' The room is dropped when it is empty, or when the owner leaves before any
+                    ' message was counted.
+                    If mucGroupChat.UserList.Count = 0 OrElse (isOwner AndAlso mucGroupChat.MessageCount = 0) Then
+                        Remove(mucGroupChat.Key)
+                    End If
+                End SyncLock
             End If
         Catch ex As Exception
             Common.Func.LogData("*** Error in MUCCollection-RemoveUser", ex)
@@ -187,18 +188,22 @@ Friend Class MUCCollection
     Public Shared Sub AddExpiredGroupChat(key As String)
         Try
             ' The list keeps each key at most once.
-            If Not CheckExpiredGroupChatExists(key) Then
-                _expiredGroupChat.Add(key)
-            End If
+            SyncLock _lock
+                If Not CheckExpiredGroupChatExists(key) AndAlso Not CheckGroupChatExists(key) Then
+                    _expiredGroupChat.Add(key)
+                End If
+            End SyncLock
         Catch ex As Exception
         End Try
     End Sub 'AddExpiredGroupChat
 
     Public Shared Sub RemoveExpiredGroupChat(key As String)
         Try
-            If CheckExpiredGroupChatExists(key) Then
-                _expiredGroupChat.Remove(key)
-            End If
+            SyncLock _lock
+                If CheckExpiredGroupChatExists(key) Then
+                    _expiredGroupChat.Remove(key)
+                End If
+            End SyncLock
         Catch ex As Exception
         End Try
     End Sub 'RemoveExpiredGroupChat
@@ -213,7 +218,9 @@ Friend Class MUCCollection
 
     Public Shared Sub RemoveAllExpiredGroupChat(key As String)
         Try
-            _expiredGroupChat.Clear()
+            SyncLock _lock
+                _expiredGroupChat.Clear()
+            End SyncLock
         Catch ex As Exception
         End Try
     End Sub 'RemoveAllExpiredGroupChat
@@ -369,7 +376,9 @@ Friend Class MUCGroupChat
             ' harmless on an already stopped timer.
             StopMessageTimer()
 
-            UserList.Clear()
+            SyncLock _lock
+                UserList.Clear()
+            End SyncLock
             MessageCount = 0
             MessageList.Clear()
 
