@@ -172,13 +172,13 @@ Class SafeList(Of T)
 
     Public Function GetEnumeratorGeneric() As System.Collections.Generic.IEnumerator(Of T) Implements System.Collections.Generic.IEnumerable(Of T).GetEnumerator
         Using readLock As New AcquireReadLock(_rwLock)
-            Return _dict.GetEnumerator()
+            Return New List(Of T)(_dict).GetEnumerator()
         End Using
     End Function
 
     Function GetEnumerator() As System.Collections.IEnumerator Implements System.Collections.IEnumerable.GetEnumerator
         Using readLock As New AcquireReadLock(_rwLock)
-            Return _dict.GetEnumerator()
+            Return New List(Of T)(_dict).GetEnumerator()
         End Using
     End Function
 
