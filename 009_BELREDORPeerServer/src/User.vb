@@ -123,9 +123,9 @@ MustInherit Class User
         Try
             If _userConnection IsNot Nothing Then
                 _userConnection.CloseConnection()
-                _userConnection = Nothing
             End If
             Me.Dispose()
+            _userConnection = Nothing
         Catch
         End Try
     End Sub
