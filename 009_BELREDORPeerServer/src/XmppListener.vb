@@ -26,7 +26,7 @@ Friend Class XmppListener
 
     ''' <summary>
     ''' Any existing socket is closed first, so calling this again rebinds the port. Errors here
-    ''' are swallowed, so a failed bind leaves no log.
+    ''' are logged, and the socket created by this call is closed.
     ''' </summary>
     Public Overrides Sub StartListen(ByVal ipEndPt As IPEndPoint, ByVal processAnonymousData As OMConnection.ProcessAnonymousDataDeligate)
         Try
@@ -45,6 +45,11 @@ Friend Class XmppListener
             _socket.Listen(50)
             _socket.BeginAccept(New AsyncCallback(AddressOf WinSocketClientConnect), _socket)
         Catch ex As Exception
+            BELREDOR.Common.Func.LogData("*** Error on StartListen: " + ex.Message)
+            If _socket IsNot Nothing Then
+                _socket.Close()
+                _socket = Nothing
+            End If
         End Try
     End Sub
 
@@ -77,6 +82,11 @@ Friend Class XmppListener
                     s += vbCrLf + ex.StackTrace.ToString()
                 End If
                 BELREDOR.Common.Func.LogData("*** Error on WinSocketClientConnect: " + s)
+                Try
+                    _socket.BeginAccept(New AsyncCallback(AddressOf WinSocketClientConnect), _socket)
+                Catch ex3 As Exception
+                    BELREDOR.Common.Func.LogData("*** Error on WinSocketClientConnect BeginAccept: " + ex3.Message)
+                End Try
             End If
         End Try
     End Sub
