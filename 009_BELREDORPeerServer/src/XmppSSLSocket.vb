@@ -11,8 +11,8 @@ Class XmppSSLSocket : Inherits XmppConnection
     Protected _stream As IO.Stream
     Dim _processAnonymousData As OMConnection.ProcessAnonymousDataDeligate
     Dim _sending As Boolean
-    Dim _emptyQueue As Boolean
     Dim _remoteEndPoint As Net.EndPoint
+    Dim _sendLock As New Object
 
     Sub New(ByVal ClientConnection As IO.Stream, ByVal processAnonymousData As OMConnection.ProcessAnonymousDataDeligate, ByVal remoteEndPoint As Net.EndPoint)
         Try
@@ -75,7 +75,7 @@ Class XmppSSLSocket : Inherits XmppConnection
         Try
             _stream.Flush()
             _stream = New System.Net.Security.SslStream(_stream)
-            CType(_stream, System.Net.Security.SslStream).AuthenticateAsServer(certificate, False, Security.Authentication.SslProtocols.Tls, False)
+            CType(_stream, System.Net.Security.SslStream).AuthenticateAsServer(certificate, False, Security.Authentication.SslProtocols.Tls12, False)
             ResetStreamParser()
         Catch ex As Exception
             Func.LogData(ex)
@@ -86,6 +86,7 @@ Class XmppSSLSocket : Inherits XmppConnection
         Try
             _processAnonymousData.Invoke(Me, b)
         Catch ex As Exception
+            Func.LogData(ex)
         End Try
     End Sub
 
@@ -150,14 +151,13 @@ Class XmppSSLSocket : Inherits XmppConnection
     Public Overrides Sub Send(ByVal m As Message)
         Try
             If _stream IsNot Nothing AndAlso _stream.CanWrite Then
-                Dim queuecount As Integer = WriteQueueCount()
                 WriteQueueAdd(m, 1024)
-
-                If queuecount = 0 AndAlso _sending = False Then
-                    SendFromQueue()
-                ElseIf _emptyQueue And _sending = False Then
-                    SendFromQueue()
-                End If
+                ' One send at a time: while one is under way the message only waits in the queue.
+                SyncLock _sendLock
+                    If _sending Then Return
+                    _sending = True
+                End SyncLock
+                SendFromQueue()
             End If
         Catch ex As Exception
         End Try
@@ -192,20 +192,18 @@ Class XmppSSLSocket : Inherits XmppConnection
             _stream.Flush()
         Catch
         Finally
-            _sending = False
             SendFromQueue()
         End Try
     End Sub
 
     Private Sub SendFromQueue()
         Try
-            Dim m As Message = WriteQueuePull()
-            If m IsNot Nothing Then
-                _emptyQueue = False
-                SendBegin(m)
-            Else
-                _emptyQueue = True
-            End If
+            Dim m As Message
+            SyncLock _sendLock
+                m = WriteQueuePull()
+                If m Is Nothing Then _sending = False
+            End SyncLock
+            If m IsNot Nothing Then SendBegin(m)
         Catch ex As Exception
             Func.LogData("*** Error in SendFromQueue: " & ex.Message)
         End Try
