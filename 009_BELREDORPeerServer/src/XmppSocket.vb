@@ -7,7 +7,7 @@ Class XmppSocket : Inherits XmppConnection
     Protected _connection As System.Net.Sockets.Socket
     Dim _processAnonymousData As OMConnection.ProcessAnonymousDataDeligate
     Dim _sending As Boolean
-    Dim _emptyQueue As Boolean
+    Private ReadOnly _sendLock As New Object
 
     Sub New(ByVal ClientConnection As System.Net.Sockets.Socket, ByVal processAnonymousData As OMConnection.ProcessAnonymousDataDeligate)
         Try
@@ -67,6 +67,9 @@ Class XmppSocket : Inherits XmppConnection
         Try
             _processAnonymousData.Invoke(Me, b)
         Catch ex As Exception
+            Func.LogData(ex)
+            CloseConnection()
+            RaiseEvent_Disconnected(Nothing)
         End Try
     End Sub
 
@@ -86,7 +89,10 @@ Class XmppSocket : Inherits XmppConnection
             If Authenticated = False Then AnonymousConnections.Remove(AnonymousConnectionId)
             Authenticated = False
             If _connection IsNot Nothing Then
-                _connection.Shutdown(Net.Sockets.SocketShutdown.Both)
+                Try
+                    _connection.Shutdown(Net.Sockets.SocketShutdown.Both)
+                Catch
+                End Try
                 _connection.Close()
                 _connection = Nothing
             End If
@@ -127,17 +133,16 @@ Class XmppSocket : Inherits XmppConnection
     Public Overrides Sub Send(ByVal m As Message)
         Try
             If _connection IsNot Nothing AndAlso _connection.Connected Then
-                Dim queuecount As Integer = WriteQueueCount()
                 WriteQueueAdd(m, 1024)
-
-                If queuecount = 0 And _sending = False Then
-                    SendFromQueue()
-                ElseIf _emptyQueue And _sending = False Then
-                    SendFromQueue()
-                End If
+                ' One send at a time: while one is under way the message only waits in the queue.
+                SyncLock _sendLock
+                    If _sending Then Return
+                    _sending = True
+                End SyncLock
+                SendFromQueue()
             End If
         Catch ex As Exception
-            Func.LogData("***** Error PeerListener-Not Send >> " & _connection.RemoteEndPoint.ToString & " - " & Func.BytesToString(m.Buffer) & ", " & ex.Message)
+            Func.LogData("***** Error PeerListener-Not Send >> " & Convert.ToString(RemoteEndPoint()) & " - " & Func.BytesToString(m.Buffer) & ", " & ex.Message)
         End Try
     End Sub
 
@@ -172,7 +177,6 @@ Class XmppSocket : Inherits XmppConnection
                 SendBegin(m)
                 Return
             End If
-            _sending = False
             SendFromQueue()
         Catch ex As Exception
             Try
@@ -187,13 +191,12 @@ Class XmppSocket : Inherits XmppConnection
 
     Private Sub SendFromQueue()
         Try
-            Dim m As Message = WriteQueuePull()
-            If m IsNot Nothing Then
-                _emptyQueue = False
-                SendBegin(m)
-            Else
-                _emptyQueue = True
-            End If
+            Dim m As Message
+            SyncLock _sendLock
+                m = WriteQueuePull()
+                If m Is Nothing Then _sending = False
+            End SyncLock
+            If m IsNot Nothing Then SendBegin(m)
         Catch ex As Exception
             Func.LogData("*** Error in SendFromQueue: " & ex.Message)
         End Try
