@@ -17,7 +17,7 @@ Public Enum UserStatus
     <Description("Meeting")> Meeting = 5
     <Description("Online")> Online = 6
     <Description("Offline")> Offline = 7
-    <Description("Offline")> Mobile = 8
+    <Description("Mobile")> Mobile = 8
     <Description("Inactive")> Inactive = 9
 End Enum
 
