@@ -144,6 +144,7 @@ Public Class Actions
                     ' the event still fires.
                     If fAddNote IsNot Nothing Then
                         fAddNote.DoSaveSharedNotes(messageID, isSharedNotes, fShareNotes.SharedUserList)
+                        fShareNotes.Dispose()
                         Exit Sub
                     End If
                 End If
