@@ -471,7 +471,7 @@ function highlight(word, node)
 	if (!node)
 		node = document.body;
 	
-	var re = new RegExp(word, "i"); // regular expression of the search term
+	var re = new RegExp(word.replace(/[.*+?^${}()|[\]\\]/g, '\\$&'), "i"); // regular expression of the search term
 	
 	for (node=node.firstChild; node; node=node.nextSibling)
 	{	
@@ -686,7 +686,7 @@ function selectsearchtext(messageid){
   var spanindx=-1;      
 
   for (var i = 0; i < children.length; i++) {
-      if (children[i].getAttribute('id').indexOf("highlight_span") > -1) // any attribute could be used here
+      if ((children[i].getAttribute('id') || '').indexOf("highlight_span") > -1) // any attribute could be used here
       {
           spanindx=children[i].getAttribute('id').replace("highlight_span","")-1;
         break;
@@ -1137,7 +1137,7 @@ function textarea2pre(el)
 	
 	// If a pre has already been created for this textarea element then use it
 	if (el.nextSibling && el.nextSibling.id && el.nextSibling.id.match(/pre_/i))
-		var pre = el.nextsibling;
+		var pre = el.nextSibling;
 	else
 		var pre = document.createElement("pre");
 	
