@@ -60,7 +60,7 @@ Public Class NotesModule
         Try
             Dim Chars As String = "ABCDEFGHIJKLMNOPQRSTUVWXYZ0123456789"
             Dim Stringsize As Int16 = Chars.Length
-            Dim Random As New Random
+            Static Random As New Random
             Dim newRandom As New System.Text.StringBuilder
             For I As Int32 = 1 To 6
                 ' The upper bound of Next is exclusive, so pos is 0 to 35.
@@ -135,10 +135,10 @@ Public Class NotesModule
                     Dim arrSharedIDs As String() = Split(msg.Body, ",")
                     For index As Integer = 0 To arrSharedIDs.Length - 1
                         Long.TryParse(arrSharedIDs(index), nSharedID)
-                        ' An empty or non-numeric entry parses as 0 and exits the whole method, so
-                        ' "12,,7" syncs only 12.
+                        ' An empty or non-numeric entry parses as 0 and is skipped, so
+                        ' "12,,7" syncs 12 and 7.
                         If (nSharedID = 0) Then
-                            Exit Sub
+                            Continue For
                         End If
                         NotesActions.SyncRemoteServerSharedNotes(PLUGIN_ID, OM_DB_PATH, nSharedID)
                     Next
