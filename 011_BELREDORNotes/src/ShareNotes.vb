@@ -395,11 +395,12 @@ Public Class ShareNotes
 
     Private Sub RenderCellRoleText(e As DataGridViewCellPaintingEventArgs, ByVal dgv As DataGridView)
         Try
-            Dim cellFont As New System.Drawing.Font("Segoe UI", 9, FontStyle.Regular)
+            Using cellFont As New System.Drawing.Font("Segoe UI", 9, FontStyle.Regular)
             Dim fgcolor As Color = If(dgv.Item(e.ColumnIndex, e.RowIndex).Selected, Color.Black, Color.Black)
             Dim s As String = If((dgv.Item(e.ColumnIndex, e.RowIndex).Value), "").ToString()
             Dim rect As New Rectangle(e.CellBounds.X + 10, e.CellBounds.Y, e.CellBounds.Width - 14, e.CellBounds.Height)
             TextRenderer.DrawText(e.Graphics, s, cellFont, rect, fgcolor, TextFormatFlags.EndEllipsis Or TextFormatFlags.NoPrefix Or TextFormatFlags.VerticalCenter)
+            End Using
 
 
         Catch ex As Exception
@@ -421,8 +422,7 @@ Public Class ShareNotes
                 Dim rect As Rectangle = e.CellBounds
                 If cellText IsNot Nothing AndAlso Not String.IsNullOrEmpty(cellText.ToString()) Then
 
-                    Dim cellFont As New Font("Segoe UI", 10, FontStyle.Regular)
-                    Dim textFormat As StringFormat = New StringFormat()
+                    Using cellFont As New Font("Segoe UI", 10, FontStyle.Regular), textFormat As StringFormat = New StringFormat()
                     textFormat.Alignment = StringAlignment.Center
                     Dim rectFb As RectangleF = New RectangleF(0, 0, rect.Width, rect.Height)
                     Dim rectf1 As RectangleF = New RectangleF(rect.Width / 2, 1, rect.Width, rect.Height)
@@ -504,12 +504,10 @@ Public Class ShareNotes
 
                     End Select
 
-                    Dim myBrush As New LinearGradientBrush(rectFb, Color1, Color1, LinearGradientMode.Vertical)
-                    Using myPen As New Pen(Color.LightYellow, 1)
+                    Using myBrush As New LinearGradientBrush(rectFb, Color1, Color1, LinearGradientMode.Vertical), myPen As New Pen(Color.LightYellow, 1)
 
-                        Dim font1 As New Font("Segoe UI", 10, FontStyle.Regular)
+                        Using font1 As New Font("Segoe UI", 10, FontStyle.Regular), myBrush1 As New SolidBrush(Color.Black)
                         Dim font2 As Font = cboRole.Font
-                        Dim myBrush1 As New SolidBrush(Color.Black)
                         If e.ColumnIndex = 0 Then
 
                             TextRenderer.DrawText(e.Graphics, cellText, font1, drawPoint, Color.Black)
@@ -517,8 +515,10 @@ Public Class ShareNotes
                             drawPoint.Y += 1
                             TextRenderer.DrawText(e.Graphics, cellText, font2, drawPoint, Color.Black)
                         End If
+                        End Using
 
 
+                    End Using
                     End Using
                 End If
             End If
@@ -533,7 +533,7 @@ Public Class ShareNotes
             Dim cellText As String = e.FormattedValue.ToString()
             Dim cellW As Integer = cellText.Length
             Dim textLocation As Point = New Point(e.CellBounds.X + 4, e.CellBounds.Y + 3)
-            Dim font2 As New Font("Segoe UI", 9, FontStyle.Regular)
+            Using font2 As New Font("Segoe UI", 9, FontStyle.Regular)
             If dgv.Item(e.ColumnIndex, e.RowIndex).Selected Then
                 TextRenderer.DrawText(e.Graphics, dgv.Item(e.ColumnIndex, e.RowIndex).Value.ToString(), font2, textLocation, Color.White)
 
@@ -541,6 +541,7 @@ Public Class ShareNotes
                 TextRenderer.DrawText(e.Graphics, dgv.Item(e.ColumnIndex, e.RowIndex).Value.ToString(), font2, textLocation, Color.Black)
 
             End If
+            End Using
 
         Catch ex As Exception
             LogData(ex)
@@ -628,11 +629,6 @@ Public Class ShareNotes
     Private Sub lblSaveNotes_Click(sender As System.Object, e As System.EventArgs) Handles lblSaveNotes.Click
         Try
             Dim uinfo As UserInfo
-            If (SharedUserList Is Nothing) Then
-                SharedUserList = New List(Of NotesUser)()
-            Else
-                SharedUserList.Clear()
-            End If
             Me.Cursor = Cursors.WaitCursor
             Dim dt As DataTable = dgvShareNotes.DataSource
             Dim hasOwner As Boolean = False
@@ -650,6 +646,11 @@ Public Class ShareNotes
                 txtUser.TBox.Focus()
                 Exit Sub
             End If
+            If (SharedUserList Is Nothing) Then
+                SharedUserList = New List(Of NotesUser)()
+            Else
+                SharedUserList.Clear()
+            End If
             For Each dr As DataRow In dt.Rows
                 If (Not (IsDBNull(dr("UserDisplayName"))) AndAlso Not (dr("UserDisplayName") = "")) Then
 
@@ -657,7 +658,7 @@ Public Class ShareNotes
                     If (uinfo IsNot Nothing) Then
                         ' The default is written back into the table as well as into the saved
                         ' entry.
-                        If String.IsNullOrEmpty(dr("Role")) Then
+                        If IsDBNull(dr("Role")) OrElse String.IsNullOrEmpty(dr("Role")) Then
                             dr("Role") = "R"
                         End If
                         ' The first row for each UserID wins; later rows for the same user are
