@@ -178,10 +178,8 @@ Partial Public Class StickyNotes
             msg = r.Replace(msg, "$2").Replace("&nbsp;", " &nbsp;")
             Dim regex_url As String = "((www\.|(http|https|ftp|sftp|news|file)+\:\/\/)[&#95;.a-z0-9-_]+[\.a-z0-9\/&#95;:_@=.+?,##!%&~-]*[^.|\'|\""|\# |!|\(|?|,| |>|<|;|\)|\n|\r|\r\n]*)"
             Dim r_url As Regex = New Regex(regex_url, RegexOptions.IgnoreCase)
-            If msg.Contains("http://") OrElse msg.Contains("https://") Then
-                Return r_url.Replace(msg, "<a   href=""$1"" >$1</a>")
-            End If
-            Return r_url.Replace(msg, "<a   href=""https://$1"" >$1</a>")
+            ' Only a bare www address gets a scheme; a link with its own scheme keeps it.
+            Return r_url.Replace(msg, Function(m) "<a   href=""" & If(m.Groups(1).Value.StartsWith("www", StringComparison.OrdinalIgnoreCase), "https://", "") & m.Groups(1).Value & """ >" & m.Groups(1).Value & "</a>").Replace(" &nbsp;", "&nbsp;")
         Catch
             Return msg
         End Try
@@ -208,7 +206,7 @@ Partial Public Class StickyNotes
         Try
             If _isDoubleClicked Then
                 Dim ts As TimeSpan = Now - _doubleClickTime
-                If ts.Seconds = 0 AndAlso ts.Milliseconds < 600 AndAlso (_mousePosition.Equals(New Point(pEvtObj.clientX, pEvtObj.clientY))) Then
+                If ts.TotalMilliseconds < 600 AndAlso (_mousePosition.Equals(New Point(pEvtObj.clientX, pEvtObj.clientY))) Then
                     SelectElemntText(pEvtObj)
                 End If
             End If
@@ -394,28 +392,28 @@ Partial Public Class StickyNotes
         Try
             If pEvtObj.ctrlKey AndAlso pEvtObj.keyCode = 67 Then
                 webNote.Document.ExecCommand("copy", False, Nothing)
-                pEvtObj.SuppressKeyPress = True
+                pEvtObj.returnValue = False
                 Exit Sub
             ElseIf pEvtObj.ctrlKey AndAlso pEvtObj.keyCode = 70 Then
                 SearchChat(True)
-                pEvtObj.SuppressKeyPress = True
+                pEvtObj.returnValue = False
                 Exit Sub
             ElseIf pEvtObj.shiftKey AndAlso pEvtObj.keyCode = 45 Then
                 If PLUGIN_HOST.IsDisallowPaste() Then
-                    pEvtObj.SuppressKeyPress = True
+                    pEvtObj.returnValue = False
                     Exit Sub
                 End If
             ElseIf pEvtObj.keyCode = 27 Then
                 CloseSearchPanel()
                 Exit Sub
             ElseIf pEvtObj.altKey AndAlso pEvtObj.keyCode = 115 Then
-                pEvtObj.SuppressKeyPress = True
+                pEvtObj.returnValue = False
                 CloseStickyNotes(False)
             ElseIf pEvtObj.ctrlKey AndAlso pEvtObj.keyCode = 86 Then
                 If PLUGIN_HOST.IsDisallowPaste() Then
-                    pEvtObj.SuppressKeyPress = True
+                    pEvtObj.returnValue = False
                 ElseIf Not Clipboard.ContainsText(Windows.Forms.TextDataFormat.Text) Then
-                    pEvtObj.SuppressKeyPress = True
+                    pEvtObj.returnValue = False
                 End If
             End If
             If Not pEvtObj.ctrlKey AndAlso Not pEvtObj.keyCode = 38 AndAlso Not pEvtObj.keyCode = 40 Then
@@ -572,7 +570,7 @@ Partial Public Class StickyNotes
     Private Sub CheckWindowLocation()
         Try
             Dim updateLocation As Boolean
-            Dim iPoint As New Point(CHAT_LEFT, CHAT_TOP)
+            Dim iPoint As New Point(Me.Location.X, Me.Location.Y)
             Dim virt_scrWidth As Short = SystemVirtualScreenWidth()
             Dim virt_scrHeight As Short = SystemVirtualScreenHeight()
             If iPoint.X + Me.Width >= virt_scrWidth Then
@@ -1217,7 +1215,7 @@ Partial Public Class StickyNotes
                 End If
                 If _nextFind Then
                     Dim ret As Boolean = FindNext(txtSearchLog.Text)
-                    If Not ret AndAlso FindPrevious(txtSearchLog.Text) Then
+                    If Not ret Then
                         FindPrevious(txtSearchLog.Text)
                         _nextFind = False
                     End If
@@ -1337,14 +1335,15 @@ Partial Public Class StickyNotes
                 lblnotifyRemind.BackColor = Color.Transparent
                 lblnotifyRemind.ForeColor = Color.Transparent
                 Dim rectF1 As New RectangleF(6, 1, lblnotifyRemind.Width, lblnotifyRemind.Height)
-                Dim brushShape As SolidBrush = New SolidBrush(Color.FromArgb(75, 215, 215, 215))
-                Dim brushText As SolidBrush = New SolidBrush(Color.FromArgb(255, 170, 170, 170))
-                Dim format As StringFormat = New StringFormat()
-                format.Alignment = StringAlignment.Near
-                Dim notifyFont As Font = New Font(lblnotifyRemind.Font.Name, lblnotifyRemind.Font.Size, FontStyle.Regular)
-                Using basePen As System.Drawing.Pen = New Pen(Color.LightYellow, 1)
-                    GraphicsHelper.FillRoundedRectangle(e.Graphics, New Rectangle(lblnotifyRemind.ClientRectangle.X, lblnotifyRemind.ClientRectangle.Y, lblnotifyRemind.ClientRectangle.Width, lblnotifyRemind.ClientRectangle.Height), brushShape, HTLEFT)
-                    e.Graphics.DrawString(lblnotifyRemind.Text, lblnotifyRemind.Font, brushText, rectF1, format)
+                Using brushShape As SolidBrush = New SolidBrush(Color.FromArgb(75, 215, 215, 215)),
+                      brushText As SolidBrush = New SolidBrush(Color.FromArgb(255, 170, 170, 170)),
+                      format As StringFormat = New StringFormat(),
+                      notifyFont As Font = New Font(lblnotifyRemind.Font.Name, lblnotifyRemind.Font.Size, FontStyle.Regular)
+                    format.Alignment = StringAlignment.Near
+                    Using basePen As System.Drawing.Pen = New Pen(Color.LightYellow, 1)
+                        GraphicsHelper.FillRoundedRectangle(e.Graphics, New Rectangle(lblnotifyRemind.ClientRectangle.X, lblnotifyRemind.ClientRectangle.Y, lblnotifyRemind.ClientRectangle.Width, lblnotifyRemind.ClientRectangle.Height), brushShape, HTLEFT)
+                        e.Graphics.DrawString(lblnotifyRemind.Text, lblnotifyRemind.Font, brushText, rectF1, format)
+                    End Using
                 End Using
             End If
         Catch ex As Exception
@@ -1645,7 +1644,7 @@ Partial Public Class StickyNotes
 
     Private Sub mnuOrderedList_Click(sender As Object, e As EventArgs) Handles mnuOrderedList.Click
         Try
-            Me.webNote.Document.ExecCommand("insertUnorderedList", False, Nothing)
+            Me.webNote.Document.ExecCommand("insertOrderedList", False, Nothing)
         Catch ex As Exception
             LogData(ex)
         End Try
@@ -1701,6 +1700,7 @@ Partial Public Class StickyNotes
             RemoveHandler PluginEvents.UpdateNotes, AddressOf OnUpdateNotes
             RemoveHandler BELREDOR.Notes.EventHandlers.SavedSharedNotes, AddressOf OnSavedSharedNotes
             RemoveHandler BELREDOR.Notes.EventHandlers.CanceledSharedNotes, AddressOf OnCanceledSharedNotes
+            RemoveHandler PluginEvents.ReloadNotes, AddressOf ThreadReloadNotes
         Catch ex As Exception
             LogData(ex)
         End Try
