@@ -264,7 +264,8 @@ Public Class StickyNotesColor
 
     Private Sub lblnewnote_Paint(sender As Object, e As PaintEventArgs) Handles lblNewNote.Paint
         ' Draws a one-pixel gray separator along the label's top edge.
-        Dim MyPen As New Pen(Color.Gray, 1)
-        e.Graphics.DrawLine(MyPen, 0, 0, lblNewNote.Width, 0)
+        Using MyPen As New Pen(Color.Gray, 1)
+            e.Graphics.DrawLine(MyPen, 0, 0, lblNewNote.Width, 0)
+        End Using
     End Sub
 End Class
