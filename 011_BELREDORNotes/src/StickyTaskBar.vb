@@ -9,7 +9,11 @@ Public Class StickyTaskBar
     ''' </summary>
     Dim WM_QUERYENDSESSION As Integer = 17
     ''' <summary>
-    ''' Never cleared, so every later close also skips closing the notes.
+    ''' Windows sends this message, 22, with a zero WParam when the session end is cancelled.
+    ''' </summary>
+    Dim WM_ENDSESSION As Integer = 22
+    ''' <summary>
+    ''' Cleared again when the session end is cancelled, so later closes still close the notes.
     ''' </summary>
     Dim _systemShutdown As Boolean = False
     
@@ -90,6 +94,8 @@ Public Class StickyTaskBar
         ' Set before base handling so that the Closing event that follows already sees it.
         If m.Msg = WM_QUERYENDSESSION Then
             _systemShutdown = True
+        ElseIf m.Msg = WM_ENDSESSION AndAlso m.WParam = IntPtr.Zero Then
+            _systemShutdown = False
         End If
         MyBase.WndProc(m)
     End Sub
