@@ -71,6 +71,8 @@ Partial Public Class frmAddNote
                 txtSubject.Tag = drNotes.Title
                 _noteMessageID = kkey
                 _islockedSticky = drNotes.IsLockedStickyNotes.Value
+                _isSticky = drNotes.IsStickyNotes.Value
+                ToggleStickyIcon()
                 _notes = drNotes.Description
                 CheckRole()
             End If
@@ -323,6 +325,7 @@ Partial Public Class frmAddNote
                     ' paste is disallowed.
                     If pEvtObj.keyCode = 45 AndAlso _host.IsDisallowPaste Then     'shift+ insert - paste
                         pEvtObj.cancelBubble = True
+                        pEvtObj.returnValue = False
 
                         Exit Sub
                     End If
@@ -541,7 +544,7 @@ Partial Public Class frmAddNote
 
                 ' A click within 600 ms of a double click, at the same client point, acts as a
                 ' triple click and selects the whole element's text.
-                If diffTime.Seconds = 0 AndAlso diffTime.Milliseconds < 600 AndAlso _mousePosition.Equals(New Point(pEvtObj.clientX, pEvtObj.clientY)) Then
+                If diffTime.TotalMilliseconds < 600 AndAlso _mousePosition.Equals(New Point(pEvtObj.clientX, pEvtObj.clientY)) Then
 
                     SelectElemntText(pEvtObj)
 
