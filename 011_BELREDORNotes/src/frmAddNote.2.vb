@@ -276,7 +276,7 @@ Partial Public Class frmAddNote
 
             lblSavingStatus.StartStatusTimer()
             Me.Text = GetNotesSubject(HttpHtmlEncode(txtSubject.FullText))
-            lblTitle.Text = Me.Text
+            lblTitle.Text = GetNotesSubject(txtSubject.FullText)
             If IsNewNote() Then
 
                 'save for new note 
@@ -422,7 +422,7 @@ Partial Public Class frmAddNote
 
 
     Private Sub txtSearchLog_GotFocus(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtSearchLog.GotFocus
-        If txtSearchLog.Text = "Search" Then txtSearchLog.Text = String.Empty
+        If txtSearchLog.Text = ChangeLanguageForText("Search") Then txtSearchLog.Text = String.Empty
     End Sub
 
     Private Sub frmAddNote_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
@@ -504,10 +504,8 @@ Partial Public Class frmAddNote
                 ' the search turns round, so Enter cycles through the matches.
                 If (_nextFind) Then
                     If (Not FindNext(txtSearchLog.Text)) Then
-                        If Me.FindPrevious(txtSearchLog.Text) Then
-                            Me.FindPrevious(txtSearchLog.Text)
-                            _nextFind = False
-                        End If
+                        Me.FindPrevious(txtSearchLog.Text)
+                        _nextFind = False
                     End If
                 Else
                     If Not _nextFind Then
