@@ -214,7 +214,7 @@ Partial Public Class frmAddNote
             End SyncLock
             lblSavingStatus.StartStatusTimer()
             Me.Text = GetNotesSubject(Func.HttpHtmlEncode(txtSubject.FullText))
-            Me.lblTitle.Text = Me.Text
+            Me.lblTitle.Text = GetNotesSubject(txtSubject.FullText)
             If IsNewNote() Then
                 oNotes = New BELREDOR.OMDB.DTO.Notes
                 oNotes.Title = txtSubject.FullText
@@ -331,8 +331,8 @@ Partial Public Class frmAddNote
 
 #Region " Private method "
     Private Sub txtSearchLog_GotFocus(sender As Object, e As System.EventArgs)
-        ' The placeholder is removed only when the box holds the literal text "Search".
-        If txtSearchLog.Text = "Search" Then
+        ' The placeholder is removed only when the box holds the translated text "Search".
+        If txtSearchLog.Text = ChangeLanguageForText("Search") Then
             txtSearchLog.Text = String.Empty
         End If
     End Sub
@@ -403,7 +403,7 @@ Partial Public Class frmAddNote
                 ' still has earlier matches switches to searching backward, and the reverse also
                 ' holds.
                 If _nextFind Then
-                    If FindNext(txtSearchLog.Text) = False AndAlso FindPrevious(txtSearchLog.Text) = True Then
+                    If FindNext(txtSearchLog.Text) = False Then
                         FindPrevious(txtSearchLog.Text)
                         _nextFind = False
                     End If
@@ -422,6 +422,7 @@ Partial Public Class frmAddNote
                 e.SuppressKeyPress = True
             End If
         Catch ex As Exception
+            LogData(ex)
         End Try
     End Sub
 #End Region
