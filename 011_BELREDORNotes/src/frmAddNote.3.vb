@@ -191,10 +191,10 @@ Partial Public Class frmAddNote
 
             Dim startIndex As Integer = 0
             Dim endIndex As Integer = input.Length
-            For i As Integer = position To 1 Step -1
+            For i As Integer = position - 1 To 0 Step -1
                 Dim c As Char = input(i)
                 If c = " "c OrElse c = ControlChars.Lf Then
-                    startIndex = i
+                    startIndex = i + 1
                     Exit For
                 End If
             Next
@@ -362,6 +362,10 @@ Partial Public Class frmAddNote
                                                     Me.lblnotifyRemind.ClientRectangle.Width, Me.lblnotifyRemind.ClientRectangle.Height), myBrush, 10)
                     e.Graphics.DrawString(lblnotifyRemind.Text, lblnotifyRemind.Font, myBrush1, rectBackground, newStringFormat)
                 End Using
+                myBrush.Dispose()
+                myBrush1.Dispose()
+                newStringFormat.Dispose()
+                myFont.Dispose()
             End If
         Catch ex As Exception
             LogData(ex)
@@ -695,15 +699,17 @@ Partial Public Class frmAddNote
             Dim sPattern1 As String = "((www\.|(http|https|ftp|sftp|news|file)+\:\/\/)[&#95;.a-z0-9-_]+[\.a-z0-9\/&#95;:_@=.+?,##!%&~-]*[^.|\'|\""|\# |!|\(|?|,| |>|<|;|\)|\n|\r|\r\n]*)"
             Dim r1 As New Regex(sPattern1, RegexOptions.IgnoreCase)
 
-            If (msg.Contains("http://") OrElse msg.Contains("https://")) Then
-                Return r1.Replace(msg, "<a  " & " href=""$1"" >$1</a>")
-            Else
-                Return r1.Replace(msg, "<a  " & " href=""https://$1"" >$1</a>")
-            End If
+            Return r1.Replace(msg, AddressOf BuildLinkForMatch)
 
         Catch
             Return msg
         End Try
+    End Function
+
+    Private Shared Function BuildLinkForMatch(ByVal m As Match) As String
+        Dim url As String = m.Groups(1).Value
+        Dim prefix As String = If(url.StartsWith("www", StringComparison.OrdinalIgnoreCase), "https://", "")
+        Return "<a  " & " href=""" & prefix & url & """ >" & url & "</a>"
     End Function
 
 #End Region
