@@ -12,7 +12,8 @@ Partial Public Class frmAddNote
 
     Private Sub DisposeNotesHistory()
         Try
-            For Each ctrl As Control In pnlHistory.Controls
+            For i As Integer = pnlHistory.Controls.Count - 1 To 0 Step -1
+                Dim ctrl As Control = pnlHistory.Controls(i)
                 If ctrl.GetType().Equals(GetType(NotesHistory)) Then
                     Dim ucnotesHistory As NotesHistory = DirectCast(ctrl, NotesHistory)
                     ' History controls are closed before being disposed. Every child is then
@@ -239,7 +240,7 @@ Partial Public Class frmAddNote
     Private Sub mnuOrderedList_Click(ByVal sender As Object, _
     ByVal e As EventArgs) Handles mnuOrderedList.Click
         Try
-            webNote.Document.ExecCommand("insertUnorderedList", False, Nothing)
+            webNote.Document.ExecCommand("insertOrderedList", False, Nothing)
         Catch ex As Exception
             Func.LogData(ex)
         End Try
