@@ -28,7 +28,7 @@ Partial Public Class frmAddNote
         Try
             ' Only NotesHistory children are closed before being disposed. Other child controls
             ' are just disposed.
-            For Each ctl As System.Windows.Forms.Control In pnlHistory.Controls
+            For Each ctl As System.Windows.Forms.Control In pnlHistory.Controls.Cast(Of System.Windows.Forms.Control)().ToList()
                 If ctl.GetType().Equals(GetType(NotesHistory)) Then
                     CType(ctl, NotesHistory).Close()
                 End If
@@ -252,7 +252,7 @@ Partial Public Class frmAddNote
 
     Private Sub mnuOrderedList_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuOrderedList.Click
         Try
-            webNote.Document.ExecCommand("insertUnorderedList", False, Nothing)
+            webNote.Document.ExecCommand("insertOrderedList", False, Nothing)
         Catch ex As Exception
             LogData(ex)
         End Try
@@ -385,6 +385,7 @@ Partial Public Class frmAddNote
     Private Sub OnDeleteNotes(ByVal messageID As String)
         Try
             If IsDisposed Then Exit Sub
+            If _noteMessageID <> messageID Then Exit Sub
             ' The event may be raised off the UI thread. BeginInvoke queues CloseNotes on the
             ' form's thread and returns at once.
             Me.BeginInvoke(New MethodInvoker(Sub()
