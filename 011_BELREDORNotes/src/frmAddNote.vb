@@ -81,6 +81,8 @@ Partial Public Class frmAddNote
                 Me.txtSubject.Tag = notes.Title
                 _noteMessageID = kkey
                 _islockedSticky = notes.IsLockedStickyNotes
+                _isSticky = notes.IsStickyNotes
+                ToggleStickyIcon()
                 _notes = notes.Description
                 CheckRole()
             End If
@@ -365,6 +367,7 @@ Partial Public Class frmAddNote
                     Case Keys.Insert
                         If _host.IsDisallowPaste() Then
                             pEvtObj.cancelBubble = True
+                            pEvtObj.returnValue = False
                         End If
                 End Select
             Else
@@ -575,7 +578,7 @@ Partial Public Class frmAddNote
             ' element's text.
             If _isDoubleClicked Then
                 Dim span = Now - _doubleClickTime
-                If span.Seconds = 0 AndAlso span.Milliseconds < 600 AndAlso _mousePosition.Equals(New Drawing.Point(pEvtObj.clientX, pEvtObj.clientY)) Then
+                If span.TotalMilliseconds < 600 AndAlso _mousePosition.Equals(New Drawing.Point(pEvtObj.clientX, pEvtObj.clientY)) Then
                     SelectElemntText(pEvtObj)
                 End If
             End If
