@@ -51,6 +51,8 @@ Public Class frmNotes
     ''' not on the current row.
     ''' </summary>
     Dim _messageid As String = ""
+    Dim _cellHeadFont As New Font("Segoe UI", 12, FontStyle.Regular)
+    Dim _cellSubFont As New Font("Segoe UI", 9, FontStyle.Regular)
 
 
 #Region " FORM LOAD "
@@ -105,6 +107,8 @@ Public Class frmNotes
             RemoveControlsHandler()
             Me.dgvNotes.Dispose()
             Me.EndScrollbarTimer()
+            _cellHeadFont.Dispose()
+            _cellSubFont.Dispose()
         Catch ex As Exception
             LogData(ex)
         End Try
@@ -343,7 +347,7 @@ Public Class frmNotes
                         note.UserID = GetCurrentUser.UserId
                         note.MessageID = GetUniqueAlphaNumericID()
                         note.NoteID = omdb.AddNote(note)
-                        AddNotesToGrid(title, description, dgvNotes.RowCount, note.MessageID, , note.IsStickyNotes, , False, , note.IsStar)
+                        Me.Invoke(New MethodInvoker(Sub() AddNotesToGrid(title, description, dgvNotes.RowCount, note.MessageID, , note.IsStickyNotes, , False, , note.IsStar)))
                     End If
                 End If
             Next
@@ -423,7 +427,7 @@ Public Class frmNotes
         Try
             Me.BeginInvoke(New MethodInvoker(Sub()
                                                  If Me.Created Then
-                                                     LoadNotes(resultArgNotes.ModifiedNotes)
+                                                     LoadNotes(resultArgNotes?.ModifiedNotes)
                                                  End If
 
                                                  ToggleSyncStatus(False)
@@ -539,7 +543,7 @@ Public Class frmNotes
                 End If
             End If
             DirectCast(Me.dgvNotes.Item(0, notesc), NotesTextAndImageCell).IsStar = isstarnote
-            DirectCast(Me.dgvNotes.Item(0, notesc), NotesTextAndImageCell).NotesUsersCount = notesusers.Count
+            DirectCast(Me.dgvNotes.Item(0, notesc), NotesTextAndImageCell).NotesUsersCount = If(notesusers IsNot Nothing, notesusers.Count, 0)
             DirectCast(Me.dgvNotes.Item(0, notesc), NotesTextAndImageCell).LastModifiedDate = lastmodifieddate
             DirectCast(Me.dgvNotes.Item(0, notesc), NotesTextAndImageCell).Stickynotes = isstickynotes
             DirectCast(Me.dgvNotes.Item(0, notesc), NotesTextAndImageCell).RemoteServerID = remoteServerID
@@ -627,6 +631,7 @@ Public Class frmNotes
                     Me.dgvFilterNotes.Rows(arrnum).Selected = False
                     DirectCast(Me.dgvFilterNotes.Item(0, arrnum), NotesTextAndImageCell).IsStar = DirectCast(Me.dgvNotes.Item(0, row.Index), NotesTextAndImageCell).IsStar
                     DirectCast(Me.dgvFilterNotes.Item(0, arrnum), NotesTextAndImageCell).NotesUsersCount = DirectCast(Me.dgvNotes.Item(0, row.Index), NotesTextAndImageCell).NotesUsersCount
+                    DirectCast(Me.dgvFilterNotes.Item(0, arrnum), NotesTextAndImageCell).LastModifiedDate = DirectCast(Me.dgvNotes.Item(0, row.Index), NotesTextAndImageCell).LastModifiedDate
                     DirectCast(Me.dgvFilterNotes.Item(0, arrnum), NotesTextAndImageCell).NotesTitle = DirectCast(Me.dgvNotes.Item(0, row.Index), NotesTextAndImageCell).NotesTitle
                     Me.dgvFilterNotes.Item(0, arrnum).Tag = "Notes"
                     DirectCast(Me.dgvFilterNotes.Item(0, arrnum), NotesTextAndImageCell).Stickynotes = DirectCast(Me.dgvNotes.Item(0, row.Index), NotesTextAndImageCell).Stickynotes
@@ -658,9 +663,11 @@ Public Class frmNotes
         Try
             If Me.dgvFilterNotes.Visible Then
                 Dim index As Int16 = GetRowIndex(fileName, Me.dgvFilterNotes)
-                Me.dgvFilterNotes.Item(0, index).Value = ModCommon.ConvertToNoSubject(title) & _sep & ModCommon.ConvertToNoDetails(HtmlHelper.RemoveHTMLTag(details))
-                Me.dgvFilterNotes.Rows(index).Selected = True
-                Me.dgvFilterNotes.Refresh()
+                If index > -1 Then
+                    Me.dgvFilterNotes.Item(0, index).Value = ModCommon.ConvertToNoSubject(title) & _sep & ModCommon.ConvertToNoDetails(HtmlHelper.RemoveHTMLTag(details))
+                    Me.dgvFilterNotes.Rows(index).Selected = True
+                    Me.dgvFilterNotes.Refresh()
+                End If
             End If
             Dim indexNotes As Int32 = GetRowIndex(fileName, Me.dgvNotes)
             If indexNotes = -1 Then Exit Sub
@@ -789,8 +796,8 @@ Public Class frmNotes
             Dim msgid As String = String.Empty
             Dim notesname As String = String.Empty
             notesname = Split(formattedValue, _sep)(0)
-            Dim _HeadFont As New Font("Segoe UI", 12, FontStyle.Regular)
-            Dim _SubFont As New Font("Segoe UI", 9, FontStyle.Regular)
+            Dim _HeadFont As Font = _cellHeadFont
+            Dim _SubFont As Font = _cellSubFont
 
             Dim _FFlags As TextFormatFlags = TextFormatFlags.NoPrefix Or TextFormatFlags.WordBreak
             Dim _FFlagsmsg As TextFormatFlags = TextFormatFlags.NoPrefix Or TextFormatFlags.WordBreak
@@ -1146,6 +1153,7 @@ Public Class frmNotes
                 If _rindex >= 0 Then
                     Me.dgvFilterNotes.ClearSelection()
                     DirectCast(CType(Me.dgvFilterNotes.Item(0, _rindex), NotesTextAndImageCell), NotesTextAndImageCell).mrow = False
+                    Me.dgvFilterNotes.CurrentCell = Me.dgvFilterNotes.Item(0, _rindex)
                     CType(Me.dgvFilterNotes.Item(0, _rindex), NotesTextAndImageCell).Selected = True
                     opacitydeletenote = True
                     Me.lblDeleteNote.Image = BELREDOR.Common.Modcommon.ChangeOpacity(My.Resources.delete2, 1)
@@ -1245,6 +1253,7 @@ Public Class frmNotes
                 If _rindex >= 0 Then
                     Me.dgvNotes.ClearSelection()
                     DirectCast(CType(Me.dgvNotes.Item(0, _rindex), NotesTextAndImageCell), NotesTextAndImageCell).mrow = False
+                    Me.dgvNotes.CurrentCell = Me.dgvNotes.Item(0, _rindex)
                     CType(Me.dgvNotes.Item(0, _rindex), NotesTextAndImageCell).Selected = True
                     opacitydeletenote = True
                     Me.lblDeleteNote.Image = BELREDOR.Common.Modcommon.ChangeOpacity(My.Resources.delete2, 1)
@@ -1387,7 +1396,7 @@ Public Class frmNotes
                             Exit Sub
                         Else
                             Dim _timespan As TimeSpan = Now - _parentPluginKeyTime
-                            If _timespan.Seconds = 0 AndAlso _timespan.Milliseconds < 600 Then
+                            If _timespan.TotalMilliseconds < 600 Then
                                 addnote()
                             Else
                                 PLUGIN_HOST.ChangeNotesListTab()
@@ -1515,7 +1524,7 @@ Public Class frmNotes
     Private Sub OnsearchKey(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs)
         Try
             If e.KeyCode = Keys.Down Then
-                If (Me.dgvFilterNotes.CurrentRow.Index + 1) < 0 AndAlso dgvFilterNotes.Rows.Count < 2 Then Exit Sub
+                If (Me.dgvFilterNotes.CurrentRow.Index + 1) >= dgvFilterNotes.Rows.Count Then Exit Sub
                 dgvFilterNotes.Focus()
                 Dim currow As Int32 = Me.dgvFilterNotes.CurrentRow.Index
                 CType(Me.dgvFilterNotes.Item(0, (Me.dgvFilterNotes.CurrentRow.Index + 1)), NotesTextAndImageCell).Selected = True
