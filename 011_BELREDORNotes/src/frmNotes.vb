@@ -80,6 +80,7 @@ Public Class frmNotes
     Private _cardTitleFont As Font = NotesCardStyle.TitleFont(9.75F)
     Private _cardDetailFont As New Font("Segoe UI", 9.0F, FontStyle.Regular)
     Private _cardMetaFont As New Font("Segoe UI", 8.25F, FontStyle.Regular)
+    Private _rowStyleFont As New Font("Trebuchet MS", 9.0F, FontStyle.Regular)
 
     ''' <summary>
     ''' Every cell is owner-drawn, so double buffering is turned on for the form, its children and
@@ -385,7 +386,7 @@ Public Class frmNotes
                     ' notes by this ID.
                     note.MessageID = NotesModule.GetUniqueAlphaNumericID()
                     note.NoteID = NotesModule.OMDB.AddNote(note)
-                    AddNotesToGrid(title, description, dgvNotes.RowCount, note.MessageID, , note.IsStickyNotes.Value, , , , note.IsStar.Value)
+                    Invoke(New MethodInvoker(Sub() AddNotesToGrid(title, description, dgvNotes.RowCount, note.MessageID, , note.IsStickyNotes.Value, , , , note.IsStar.Value)))
                 End If
             Next
             'Even if title is empty we will delete that note
@@ -455,7 +456,7 @@ Public Class frmNotes
         Try
             BeginInvoke(New MethodInvoker(Sub()
                                               If Me.Created Then
-                                                  LoadNotes(resultArgNotes.ModifiedNotes)
+                                                  LoadNotes(If(resultArgNotes IsNot Nothing, resultArgNotes.ModifiedNotes, ""))
                                               End If
                                               ToggleSyncStatus(False)
                                           End Sub))
@@ -547,7 +548,7 @@ Public Class frmNotes
             Dim row As String() = New String() {ConvertToNoSubject(title) + _sep + ConvertToNoDetails(Mid(RemoveHTMLTag(notesdetail), 1, 60))}
             dgvNotes.Rows.Add(row)
 
-            Dim dfntNotesTextfnt As Font = New Font("Trebuchet MS", 9.0F, FontStyle.Regular)
+            Dim dfntNotesTextfnt As Font = _rowStyleFont
             dgvNotes.Rows(notesc).Height = NOTE_ROW_HEIGHT
             dgvNotes(0, notesc).ReadOnly = True
             dgvNotes(0, notesc).Style.ForeColor = Color.FromArgb(72, 113, 248)
@@ -571,7 +572,7 @@ Public Class frmNotes
                 End If
             End If
             CType(dgvNotes(0, notesc), NotesTextAndImageCell).IsStar = isstarnote
-            CType(dgvNotes(0, notesc), NotesTextAndImageCell).NotesUsersCount = lstNotesUser.Count
+            CType(dgvNotes(0, notesc), NotesTextAndImageCell).NotesUsersCount = If(lstNotesUser IsNot Nothing, lstNotesUser.Count, 0)
             CType(dgvNotes(0, notesc), NotesTextAndImageCell).LastModifiedDate = lastmodifieddate
             CType(dgvNotes(0, notesc), NotesTextAndImageCell).Stickynotes = isstickynotes
             CType(dgvNotes(0, notesc), NotesTextAndImageCell).RemoteServerID = remoteServerID
@@ -649,7 +650,7 @@ Public Class frmNotes
             For Each drow As DataGridViewRow In dgvNotes.Rows
                 If dgvNotes(0, drow.Index).Value.ToString.ToLower.Contains(str.ToLower) OrElse CType(dgvNotes(0, drow.Index), NotesTextAndImageCell).NotesTitle.ToString.ToLower.Contains(str.ToLower) Then
                     dgvFilterNotes.Rows.Add(dgvNotes(0, drow.Index).Value)
-                    Dim dfntNotesTextfnt As Font = New Font("Trebuchet MS", 9.0F, FontStyle.Regular)
+                    Dim dfntNotesTextfnt As Font = _rowStyleFont
                     dgvFilterNotes.Rows(idx).Height = NOTE_ROW_HEIGHT
                     dgvFilterNotes(0, idx).ReadOnly = True
                     dgvFilterNotes(0, idx).Style.ForeColor = Color.FromArgb(72, 113, 248)
@@ -1454,9 +1455,9 @@ Public Class frmNotes
             Dim count As Integer = userList.Count
 
             If count = 1 Then
-                _host.ShowChatForm(userKeys, GetNotesMessage(dgvNotes.CurrentRow.Index))
+                _host.ShowChatForm(userKeys, GetNotesMessage(GetVisibleGrid().CurrentRow.Index))
             ElseIf count > 1 Then
-                _host.ShowGroupChatForm(userList, GetNotesMessage(dgvNotes.CurrentRow.Index))
+                _host.ShowGroupChatForm(userList, GetNotesMessage(GetVisibleGrid().CurrentRow.Index))
             End If
             HideFilterNotes()
             fSelectUsers.Dispose()
@@ -1502,8 +1503,8 @@ Public Class frmNotes
                         e.SuppressKeyPress = True
                         Exit Sub
                     ' Ctrl+N is a two-press chord. The first press only arms it. A second press
-                    ' opens a new note when the elapsed time has a seconds part of 0 and a
-                    ' milliseconds part under 600, such as 0.45 s. A slower second press switches
+                    ' opens a new note when less than 600 ms in total have elapsed, such as
+                    ' 0.45 s. A slower second press switches
                     ' to the notes list tab.
                     Case Keys.N
                         If _parentPluginKey = Keys.None Then
@@ -1513,7 +1514,7 @@ Public Class frmNotes
                             Exit Sub
                         Else
                             Dim ts As TimeSpan = Now - _parentPluginKeyTime
-                            If ts.Seconds = 0 AndAlso ts.Milliseconds < 600 Then
+                            If ts.TotalMilliseconds < 600 Then
                                 addnote()
                             Else
                                 PLUGIN_HOST.ChangeNotesListTab()
@@ -1636,7 +1637,7 @@ Public Class frmNotes
     Private Sub OnsearchKey(ByVal sender As System.Object, ByVal e As System.Windows.Forms.KeyEventArgs)
         Try
             If e.KeyCode = Keys.Down Then
-                If dgvFilterNotes.CurrentRow.Index + 1 >= 0 OrElse dgvFilterNotes.Rows.Count > 1 Then
+                If dgvFilterNotes.CurrentRow.Index + 1 < dgvFilterNotes.Rows.Count Then
                     dgvFilterNotes.Focus()
                     Dim rindex = dgvFilterNotes.CurrentRow.Index
                     CType(dgvFilterNotes(0, dgvFilterNotes.CurrentRow.Index + 1), DataGridViewCell).Selected = True
