@@ -40,8 +40,8 @@ Public Class frmFont
 
 #Region "Events"
     Private Sub frmFont_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
-        RemoveHandler cboFont.CBox.SelectionChangeCommitted, AddressOf cboFont_SelectedValueChanged
-        RemoveHandler cboFontSize.CBox.SelectionChangeCommitted, AddressOf cboFontSize_SelectedValueChanged
+        RemoveHandler cboFont.CBox.SelectedValueChanged, AddressOf cboFont_SelectedValueChanged
+        RemoveHandler cboFontSize.CBox.SelectedValueChanged, AddressOf cboFontSize_SelectedValueChanged
     End Sub
 
     Private Sub frmFont_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
