@@ -12,6 +12,7 @@ Public Class Common
     ''' </summary>
     Private Const UNIQUE_ALPHANUMERIC_SIZE As Short = 6
     Private Const UNIQUE_ALPHANUMERIC_DATA As String = "ABCDEFGHIJKLMNOPQRSTUVWXYZ0123456789"
+    Private Shared ReadOnly SharedRandomGen As New Random()
 #End Region
 
 
@@ -24,15 +25,17 @@ Public Class Common
         Try
             Dim chars As String = UNIQUE_ALPHANUMERIC_DATA
             Dim charsLen As Short = CShort(chars.Length)
-            Dim randomGen As New Random()
+            Dim randomGen As Random = SharedRandomGen
 
             Dim sb As New System.Text.StringBuilder()
+            SyncLock randomGen
             For counter As Integer = 1 To UNIQUE_ALPHANUMERIC_SIZE
                 ' The upper bound of Random.Next is exclusive, so the index runs from 0 to 35 and
                 ' Substring always stays inside the 36 characters.
                 Dim randomindx As Integer = randomGen.[Next](0, charsLen)
                 sb.Append(UNIQUE_ALPHANUMERIC_DATA.Substring(randomindx, 1))
             Next
+            End SyncLock
 
             ''Add the Date Based Time (HHmmss) - 6 Length based Numeric
             sb.Append(Now.ToString("HHmmss", System.Globalization.CultureInfo.InvariantCulture))
@@ -108,7 +111,7 @@ Public Class Common
     ''' <remarks></remarks>
     Public Shared Function Is_Above_1_9_33_Server(ByVal curServerVersion As Version) As Boolean
         Dim oldVersion As New Version(1, 9, 33)
-        Return Common.IsLatestServer(curServerVersion, oldVersion)
+        Return Common.IsLatestServer(curServerVersion, oldVersion) OrElse oldVersion.Equals(curServerVersion)
     End Function
 
     ''' <summary>
