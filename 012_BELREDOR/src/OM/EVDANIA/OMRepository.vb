@@ -265,13 +265,16 @@ Partial Public Class OMRepository
                         If item Is Nothing Then
                             userPhoto = New om_user_photo With {.photo_id = 0, .user_id = userID, .server_user_id = photo.ServerUserID, .photo_key = photo.PhotoKey, .photo_format = photo.PhotoFormat}
                             context.AddToom_user_photo(userPhoto)
+                            photoRepository(userID) = userPhoto
                         Else
                             item.photo_key = photo.PhotoKey
                             If Not String.IsNullOrEmpty(photo.PhotoFormat) Then
                                 item.photo_format = photo.PhotoFormat
                             End If
 
-                            context.Entry(item).State = System.Data.Entity.EntityState.Modified
+                            If context.Entry(item).State <> System.Data.Entity.EntityState.Added Then
+                                context.Entry(item).State = System.Data.Entity.EntityState.Modified
+                            End If
                         End If
                     End If
                 Next
