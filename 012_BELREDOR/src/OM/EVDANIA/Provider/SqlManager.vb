@@ -15,7 +15,7 @@ Namespace OMDB.Provider
 
                 ' A Nothing name becomes an empty string, which is bound as @p0 and matches no
                 ' table.
-                Dim tableExists As Boolean = context.Database.SqlQuery(Of Integer)(_sql, If(tableName, String.Empty)).FirstOrDefault <> 0
+                Dim tableExists As Boolean = context.Database.SqlQuery(Of Long)(_sql, If(tableName, String.Empty)).FirstOrDefault <> 0
 
                 Return tableExists
             Catch ex As Exception
@@ -27,7 +27,7 @@ Namespace OMDB.Provider
 
             Dim _sql As String = "SELECT count(*) from sqlite_master where type = 'index' and tbl_name= @p0 and name =@p1"
 
-            Dim tableExists As Boolean = context.Database.SqlQuery(Of Integer)(_sql, If(tableName, String.Empty), If(indexName, String.Empty)).FirstOrDefault <> 0
+            Dim tableExists As Boolean = context.Database.SqlQuery(Of Long)(_sql, If(tableName, String.Empty), If(indexName, String.Empty)).FirstOrDefault <> 0
 
             Return tableExists
 
@@ -86,7 +86,6 @@ Namespace OMDB.Provider
                 For Each column In columnList
                     ' Each column has its own Try, so one failing column does not stop the rest.
                     Try
-                        AddColumnIfNotExists(context, createTableQry, column.ColumnName, column.Sql)
                         Dim list As New List(Of String) From {
                             String.Format("[{0}]", column.ColumnName),
                             String.Format(" {0} ", column.ColumnName),
