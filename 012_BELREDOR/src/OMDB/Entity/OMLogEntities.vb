@@ -93,9 +93,10 @@ Public Class OMLogEntities
     End Sub
     Private Sub ConnectionStateChange(sender As Object, e As System.Data.StateChangeEventArgs)
         If e.CurrentState = ConnectionState.Open Then
-            Dim command = Database.Connection.CreateCommand()
-            command.CommandText = "PRAGMA journal_mode = WAL"
-            command.ExecuteNonQuery()
+            Using command = Database.Connection.CreateCommand()
+                command.CommandText = "PRAGMA journal_mode = WAL"
+                command.ExecuteNonQuery()
+            End Using
         End If
     End Sub
 
@@ -268,10 +269,11 @@ Public Class OMLogEntities
         If Not Me.disposedValue Then
             If disposing Then
             End If
+            ' Detaching lets the connection stop referencing this context. Removing a handler that is
+            ' no longer attached has no effect.
+            RemoveHandler Database.Connection.StateChange, AddressOf ConnectionStateChange
+            MyBase.Dispose(disposing)
         End If
-        ' Detaching lets the connection stop referencing this context. Removing a handler that is
-        ' no longer attached has no effect.
-        RemoveHandler Database.Connection.StateChange, AddressOf ConnectionStateChange
         Me.disposedValue = True
     End Sub
 
