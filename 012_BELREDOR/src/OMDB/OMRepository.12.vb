@@ -34,19 +34,20 @@ Partial Public Class OMRepository
                 End If
                 'If user is selected then will active again
                 For Each user In cGroupUsers
+                    Dim storedGroupName As String = Left(user.GroupName, 100)
                     ' A row is reused only when group, user ID, group name and chat room key all
                     ' match; anything else is added as a new row.
                     Dim temp = (From g In context.om_custom_group_user_new
                                             Where g.custom_group_id = customGroupID AndAlso
                                             g.server_user_id = user.ServerUserID AndAlso
-                                            g.group_name = user.GroupName AndAlso
+                                            g.group_name = storedGroupName AndAlso
                                             g.chatroom_key = user.ChatroomKey).FirstOrDefault()
                     If temp Is Nothing Then
                         ' Add new user to DB
                         Dim newUser As New om_custom_group_user_new With {
                             .custom_group_id = customGroupID,
                             .server_user_id = user.ServerUserID,
-                            .group_name = Left(user.GroupName, 100),
+                            .group_name = storedGroupName,
                             .chatroom_key = user.ChatroomKey,
                             .is_active = True
                         }
