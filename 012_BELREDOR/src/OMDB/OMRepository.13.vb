@@ -35,13 +35,14 @@ Partial Public Class OMRepository
     Public Function AddChatRoom(ByVal cRoom As ChatRoom) As Integer
         Using dbEntity As New OMEntities(_connectionString)
             Dim chtRoom As om_chatroom = Nothing
-            ' A failed lookup is swallowed and leaves chtRoom Nothing, so the call goes on to
-            ' insert a new row.
+            ' A failed lookup is passed on to the caller, so no new row is inserted.
             Try
-                ' A room matches on its old key or on its new key, so a renamed room is updated
-                ' rather than added twice.
-                chtRoom = (From g In dbEntity.om_chatroom Where g.chatroom_key = cRoom.ChatRoomKey OrElse g.chatroom_new_key = cRoom.NewChatRoomKey).FirstOrDefault()
+                ' A room matches on its old key or on its non-empty new key, so a renamed room is
+                ' updated rather than added twice.
+                Dim hasNewKey As Boolean = Not String.IsNullOrEmpty(cRoom.NewChatRoomKey)
+                chtRoom = (From g In dbEntity.om_chatroom Where g.chatroom_key = cRoom.ChatRoomKey OrElse (hasNewKey AndAlso g.chatroom_new_key = cRoom.NewChatRoomKey)).FirstOrDefault()
             Catch
+                Throw
             End Try
             ReplaceChatRoomNullValues(cRoom, False)
             If (chtRoom Is Nothing) Then
