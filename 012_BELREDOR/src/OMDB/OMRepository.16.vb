@@ -17,6 +17,7 @@ Partial Public Class OMRepository
                 Return chatrromId
             End Using
         Catch e As Exception
+            DebugLog.LogData(e)
             ' A failure returns Nothing, the same as no match.
             Return Nothing
         End Try
@@ -59,6 +60,7 @@ Partial Public Class OMRepository
             End Using
 
         Catch e As Exception
+            DebugLog.LogData(e)
             Return Nothing
         End Try
     End Function
