@@ -12,6 +12,7 @@ Partial Public Class OMRepository
                 Return GetChatRoomUsers(context, roomID)
             End Using
         Catch ex As Exception
+            DebugLog.LogData(ex)
 
             ' Failure returns Nothing, not an empty list.
             Return Nothing
@@ -29,9 +30,10 @@ Partial Public Class OMRepository
                          Select u.server_user_id).FirstOrDefault()
             End Using
         Catch ex As Exception
-            ' In VB, Nothing becomes 0 for a Long, so a failed query returns the same value as a
-            ' room with no owner row.
-            Return Nothing
+            ' A failed query is logged and rethrown, so it cannot be confused with a room that
+            ' has no owner row.
+            DebugLog.LogData(ex)
+            Throw
         End Try
     End Function
 
