@@ -49,7 +49,7 @@ Partial Public Class OMRepository
                         cu.server_user_id = userID).Count > 0
             End Using
         Catch ex As Exception
-
+            DebugLog.LogData(ex)
         End Try
 
         Return False
@@ -162,7 +162,7 @@ Partial Public Class OMRepository
 
             End Using
         Catch ex As Exception
-
+            DebugLog.LogData(ex)
             ' An empty table gives an empty list, while Nothing means the query failed.
             Return Nothing
         End Try
@@ -416,12 +416,12 @@ Partial Public Class OMRepository
             If setting IsNot Nothing Then
 
                 'update setting
-                setting.Value = value
+                setting.Value = Left(value, 100)
+                setting.BigValue = value
             Else
                 ' A new entry keeps at most 100 characters in Value and the full text in BigValue.
                 ' For example, a 250-character value gives a 100-character Value and a
-                ' 250-character BigValue. An existing entry gets only Value, untruncated, and its
-                ' BigValue is left as it was.
+                ' 250-character BigValue. An existing entry is updated the same way.
                 _allSettings.Add(New Settings() With {.Type = type, .Value = Left(value, 100), .BigValue = value})
             End If
 
