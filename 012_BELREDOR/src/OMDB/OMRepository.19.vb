@@ -100,11 +100,11 @@ Partial Public Class OMRepository
                     ' or Nothing.
                     files = files.Where(Function(f) String.IsNullOrEmpty(f.room_key))
                 End If
-                files = files.Where(Function(f) f.file_key = dFile.FileKey)
+                files = files.Where(Function(f) String.Equals(f.file_key, dFile.FileKey, StringComparison.OrdinalIgnoreCase))
                 Dim file As om_drive_files = files.FirstOrDefault
                 If file Is Nothing Then
-                    ' New rows store the file key lower-cased, while the lookup above uses the key
-                    ' as given.
+                    ' New rows store the file key lower-cased, while the lookup above ignores
+                    ' case.
                     uFiles = New om_drive_files With {.user_id = dFile.UserID, .room_key = dFile.RoomKey, .file_key = dFile.FileKey.ToLower, .file_name = dFile.FileName, .file_path = dFile.FilePath, .modified_date = Now, .file_size = dFile.FileSize, .version_key = dFile.VersionKey, .created_by = dFile.CreatedBy, .created_by_name = dFile.CreatedByName, .role = dFile.Role, .remote_server_id = dFile.RemoteServerID, .last_access_date = Now}
                     ctx.AddToom_drive_files(uFiles)
                 Else
