@@ -99,8 +99,7 @@ Partial Public Class OMRepository
     End Function
 
     ''' <summary>
-    ''' On any exception this ends without a Return, so callers get Nothing rather than an empty
-    ''' list.
+    ''' On any exception the error is logged and callers get an empty list.
     ''' </summary>
     Public Function GetMaxRevisionOfSharedNotesByRemoteServerID() As List(Of Notes)
         Try
@@ -118,6 +117,8 @@ Partial Public Class OMRepository
                 Return groupedList
             End Using
         Catch ex As Exception
+            DebugLog.LogData(ex)
+            Return New List(Of Notes)
         End Try
 
     End Function
