@@ -36,7 +36,7 @@ Partial Public Class OMRepository
 
     ''' <summary>
     ''' Inserts when no row has chat.AIChatID, otherwise updates that row. A failed lookup is
-    ''' swallowed and also leads to an insert.
+    ''' passed on to the caller.
     ''' </summary>
     Public Function AddAIChat(chat As AIChat) As Integer
         Using db As New OMEntities(_connectionString)
@@ -44,6 +44,7 @@ Partial Public Class OMRepository
             Try
                 aiChat = db.om_ai_chat.Where(Function(g) g.aichat_id = chat.AIChatID).FirstOrDefault()
             Catch ex As Exception
+                Throw
             End Try
             If aiChat Is Nothing Then
                 aiChat = New om_ai_chat With {
