@@ -120,12 +120,12 @@ Namespace OMDB
         End Sub
 
         ''' <summary>
-        ''' Stamps only the shared note whose server_note_id matches, leaving other pending shared
-        ''' notes at -1.
+        ''' Stamps only the shared notes of this remote server (remote_server_id), leaving pending
+        ''' shared notes of other servers at -1.
         ''' </summary>
         Public Sub UpdateSharedNotesLatestRevision(ByVal remoteServerID As Long, ByVal rev As Integer)
             Try
-                Dim sql As String = String.Format("update om_notes set revision={0} where server_note_id={1} and user_id=0", rev, remoteServerID)
+                Dim sql As String = String.Format("update om_notes set revision={0} where remote_server_id={1} and user_id=0", rev, remoteServerID)
                 ExecuteSqlCommand(sql)
 
             Catch ex As Exception
@@ -159,7 +159,7 @@ Namespace OMDB
                 End If
 
             Catch ex As Exception
-
+                DebugLog.LogData(ex)
             End Try
             Return Nothing
         End Function
