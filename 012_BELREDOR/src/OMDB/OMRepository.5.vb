@@ -56,7 +56,7 @@ Partial Public Class OMRepository
                 ' An empty type also matches notes whose type is null. Deleted notes are always
                 ' left out.
                 Return AssingNotes(db.om_notes _
-                                   .Where(Function(n) (n.type = type OrElse (type = "" AndAlso n.type Is Nothing)) AndAlso (noteIds.Contains(n.note_id) OrElse n.user_id > 0) AndAlso n.is_deleted = False))
+                                   .Where(Function(n) (n.type = type OrElse (type = "" AndAlso n.type Is Nothing)) AndAlso (noteIds.Contains(n.note_id) OrElse (n.user_id > 0 AndAlso n.user_id = userID)) AndAlso n.is_deleted = False))
             End Using
         Catch ex As Exception
             DebugLog.LogData(ex)
