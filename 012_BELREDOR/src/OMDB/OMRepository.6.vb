@@ -84,7 +84,7 @@ Partial Public Class OMRepository
                 db.SaveChanges()
             End Using
         Catch ex As Exception
-
+            DebugLog.LogData(ex)
         End Try
     End Sub
 
