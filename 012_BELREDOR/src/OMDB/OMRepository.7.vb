@@ -58,13 +58,15 @@ Partial Public Class OMRepository
         ' False only for missing module criteria; every other path returns True.
         If String.IsNullOrEmpty(moduleType) OrElse moduleID = 0 Then Return False
         Using context As New Entity.OMEntities(_connectionString)
-            ' Only the first note of the module is flagged, even if the module owns several.
-            Dim note = context.om_notes.FirstOrDefault(Function(n) n.module_type <> "" AndAlso n.module_type = moduleType AndAlso n.module_id > 0 AndAlso n.module_id = moduleID)
-            If note Is Nothing Then Return True
-            note.last_modifiedby = userID
-            note.lastmodifieddate = Now
-            note.is_deleted = True
-            note.revision = -1
+            ' Every note of the module is flagged.
+            Dim notes = context.om_notes.Where(Function(n) n.module_type <> "" AndAlso n.module_type = moduleType AndAlso n.module_id > 0 AndAlso n.module_id = moduleID).ToList
+            If notes.Count = 0 Then Return True
+            For Each note In notes
+                note.last_modifiedby = userID
+                note.lastmodifieddate = Now
+                note.is_deleted = True
+                note.revision = -1
+            Next
             context.SaveChanges()
         End Using
         Return True
