@@ -97,6 +97,7 @@ Partial Public Class OMRepository
             AssignNotesUser(userNotes)
             Return (userNotes)
         Catch ex As Exception
+            DebugLog.LogData(ex)
         End Try
     End Function
 
@@ -221,7 +222,7 @@ Partial Public Class OMRepository
         End Try
     End Sub
 
-    Private Shared ReadOnly _saveSettingsLock As Object
+    Private Shared ReadOnly _saveSettingsLock As New Object()
     ''' <summary>
     ''' Upserts one setting per type and returns its settings_id. When duplicate rows exist for a
     ''' type, the one with the lowest settings_id is kept and the rest are removed. Those removals
