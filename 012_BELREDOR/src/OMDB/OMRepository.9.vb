@@ -203,7 +203,8 @@ Partial Public Class OMRepository
                                    }).ToList
                 Return results
             End Using
-        Catch
+        Catch ex As Exception
+            DebugLog.LogData(ex)
             Return Nothing
         End Try
     End Function
@@ -283,6 +284,7 @@ Partial Public Class OMRepository
                 Return models
             End Using
         Catch ex As Exception
+            DebugLog.LogData(ex)
             Return Nothing
         End Try
     End Function
