@@ -38,7 +38,8 @@ Partial Public Class OMRepository
                 dc.SaveChanges()
             End Using
         Catch ex As Exception
-
+            DebugLog.LogData(ex)
+            Throw
         End Try
 
     End Sub
@@ -63,9 +64,9 @@ Partial Public Class OMRepository
                             If notesuser.IsStar Is Nothing Then
                                 notesuser.IsStar = False
                             End If
-                            ' A stored row with user_id 0 matches any incoming user of the same
-                            ' note, and its user_id is left unchanged.
-                            Dim od = notesuserdb.Where(Function(u) u.note_id = note.NoteID AndAlso (u.user_id = 0 OrElse u.user_id = notesuser.UserID)).FirstOrDefault
+                            ' A stored row with user_id 0 matches only an incoming user of the same
+                            ' note with user id 0 and the same display name.
+                            Dim od = notesuserdb.Where(Function(u) u.note_id = note.NoteID AndAlso u.user_id = notesuser.UserID AndAlso (u.user_id <> 0 OrElse u.user_display_name = notesuser.UserDisplayName)).FirstOrDefault
                             If od Is Nothing Then
                                 ' An inactive incoming user with no stored row is dropped instead
                                 ' of being inserted.
