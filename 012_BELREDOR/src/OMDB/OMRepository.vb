@@ -239,11 +239,11 @@ Partial Public Class OMRepository
     End Function
 
     Public Function UpdateIsSentInReminder(ByVal [key] As String) As Boolean
-        _iReminder.UpdateIsSentInReminder(Me, [key])
+        Return _iReminder.UpdateIsSentInReminder(Me, [key])
     End Function
 
     Public Function UpdateDateInReminder(ByVal [key] As String, ByVal newkey As String) As Boolean
-        _iReminder.UpdateDateInReminder(Me, [key], newkey)
+        Return _iReminder.UpdateDateInReminder(Me, [key], newkey)
     End Function
 
     ''' <summary>
