@@ -134,8 +134,8 @@ Public Class OTTaskStatus
                 sql.AppendFormat("INSERT INTO om_task_status (status_id, status_name, text_color, bg_color, is_closed, system_defined, modified_date, source, remote_server_id) VALUES  ({0}, '{1}', '{2}', '{3}', {4}, '{5}', '{6}', '{7}', {8});", arg.TaskStatusId, arg.TaskStatusName, DbCommon.ToSQL(arg.TextColor), DbCommon.ToSQL(arg.BgColor), DbCommon.CBit(arg.IsClosed), DbCommon.ToSQL(arg.SystemDefined), DbCommon.ConvertFullDate(arg.ModifiedDate), DbCommon.ToSQL(arg.Source), remoteServerID)
             Else
                 ' An update leaves is_closed, system_defined and source unchanged. It matches on
-                ' id and server only, not source.
-                sql.AppendFormat("update om_task_status set status_name='{1}', text_color='{2}', bg_color='{3}', modified_date='{4}' where status_id={0} and remote_server_id={5};", arg.TaskStatusId, arg.TaskStatusName, DbCommon.ToSQL(arg.TextColor), DbCommon.ToSQL(arg.BgColor), DbCommon.ConvertFullDate(arg.ModifiedDate), remoteServerID)
+                ' id, server and source.
+                sql.AppendFormat("update om_task_status set status_name='{1}', text_color='{2}', bg_color='{3}', modified_date='{4}' where status_id={0} and remote_server_id={5}{6};", arg.TaskStatusId, arg.TaskStatusName, DbCommon.ToSQL(arg.TextColor), DbCommon.ToSQL(arg.BgColor), DbCommon.ConvertFullDate(arg.ModifiedDate), remoteServerID, SourceCondition(source))
             End If
         Next
         ' Inserts and updates go out as one batch, and deletes run afterwards.
@@ -145,9 +145,14 @@ Public Class OTTaskStatus
 
         ' delete item
         If Not dlist Is Nothing AndAlso dlist.Count > 0 Then
-            DeleteTaskStatus(OTDB, dlist, remoteServerID)
+            OTDB.Execute(String.Format("DELETE FROM om_task_status where status_id in({0}) and remote_server_id={1}{2}", String.Join(",", dlist), remoteServerID, SourceCondition(source)))
         End If
     End Sub
+
+    Private Function SourceCondition(ByVal source As String) As String
+        If source = "-1" Then Return String.Empty
+        Return String.Format(" and source='{0}'", DbCommon.ToSQL(source))
+    End Function
 
     Public Sub DeleteTaskStatus(ByVal OTDB As OTDatabase, ByVal taskStatusIDs As Long(), Optional remoteServerID As Long = 0)
         ' Deletes only rows on the given remote server.
