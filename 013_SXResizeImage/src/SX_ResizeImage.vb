@@ -59,6 +59,8 @@ Public Class SX_ResizeImage
                     ' Image.FromStream needs the stream open for the image's whole lifetime, so
                     ' the source image is disposed before the stream is closed.
                     objImageSource.Dispose()
+                Else
+                    strMessage = "File is empty!"
                 End If
                 objFileStream.Close()
             Else
@@ -72,6 +74,9 @@ Public Class SX_ResizeImage
             ' An empty string means success.
             Return strMessage
         Catch exc As Exception
+            If Not IsNothing(objNewimage) Then objNewimage.Dispose()
+            If Not IsNothing(objImageSource) Then objImageSource.Dispose()
+            If Not IsNothing(objFileStream) Then objFileStream.Close()
             Me.Write_Log("Error on resize image:" & exc.Message)
             Return "Error on resize image:" & exc.Message
         End Try
@@ -125,7 +130,7 @@ Public Class SX_ResizeImage
             If Not mLogPath = "" Then
                 If Not strContent = "" Then
                     'Them thong tin thoi gian vao noi dung
-                    strContent = Now() & " :: " & strContent
+                    strContent = Now() & " :: " & strContent & vbCrLf
                     My.Computer.FileSystem.WriteAllText(mLogPath, strContent, True)
                 End If
             End If
