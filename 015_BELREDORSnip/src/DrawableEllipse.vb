@@ -43,10 +43,10 @@ Public Class DrawableEllipse
         Try
 
             If IsSelected Then
-                ' shadowsize is 7 whenever IsShadow is set. This mirrors the 7 px translate that
+                ' shadowsize is 7 whenever IsShadow is set and the fill is not transparent. This mirrors the 7 px translate that
                 ' ApplyShadow applies when it draws a shadow, and it shifts the handles and their
                 ' hit boxes by the same amount.
-                If IsShadow = True Then shadowsize = 7 Else shadowsize = 0
+                If IsShadow = True AndAlso Not FillColor.Equals(Color.Transparent) Then shadowsize = 7 Else shadowsize = 0
                 ApplyShadow(gr)
 
                 X1 = rect.X
@@ -95,11 +95,12 @@ Public Class DrawableEllipse
                     gr.FillPath(br, shadowpath)
                 End Using
 
-                Dim matrix As New Drawing2D.Matrix()
+                Using matrix As New Drawing2D.Matrix()
                 ' The path is moved only after the shadow fill, so the fill and outline that
                 ' follow land up and left of the shadow and leave it showing at the lower right.
                 matrix.Translate(-7, -7)
                 shadowpath.Transform(matrix)
+                End Using
             End If
             ' Fill comes before the outline so the outline stays on top.
             Using shadowfill As New SolidBrush(Me.FillColor)
