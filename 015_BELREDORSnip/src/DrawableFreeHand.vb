@@ -26,6 +26,10 @@ Public Class DrawableFreeHand
         MyBase.New(fore_color, New Color, line_width)
         ' The path starts as one segment between the two given corners. NewPoint appends each
         ' later point.
+        Me.X1 = new_x1
+        Me.Y1 = new_y1
+        Me.X2 = new_x2
+        Me.Y2 = new_y2
         mousePath.AddLine(new_x1, new_y1, new_x2, new_y2)
         startpoint.X = Me.X1
         startpoint.Y = Me.Y1
@@ -71,11 +75,7 @@ Public Class DrawableFreeHand
 
 
     Public Overrides Function GetBounds() As Rectangle
-        Return New Rectangle( _
-            Math.Min(X1, X2), _
-            Math.Min(Y1, Y2), _
-            Math.Abs(X2 - X1), _
-            Math.Abs(Y2 - Y1))
+        Return Rectangle.Round(mousePath.GetBounds())
     End Function
 
 
@@ -125,7 +125,7 @@ Public Class DrawableFreeHand
         ' The total angle should be 2 * PI or -2 * PI if
         ' the point is in the polygon and close to zero
         ' if the point is outside the polygon.
-        Return (Math.Abs(total_angle) > 0.0000001)
+        Return (Math.Abs(total_angle) > Math.PI)
     End Function
 
     ''' <summary>
@@ -160,8 +160,8 @@ Public Class DrawableFreeHand
         If MiscGraphics.Hmousedown Then
             Dim pt As New Point(x, y)
             mousePath.AddLine(pt.X, pt.Y, pt.X, pt.Y)
-            endpoint.X = Me.X2
-            endpoint.Y = Me.Y2
+            endpoint.X = pt.X
+            endpoint.Y = pt.Y
         End If
     End Sub
 
