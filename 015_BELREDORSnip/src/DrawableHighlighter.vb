@@ -152,7 +152,7 @@ Public Class DrawableHighlighter
             ' The cursor and the resize flags are refreshed on every move, whether or not a drag
             ' is under way.
             If rcLT.Contains(pt) Then
-                Cursor.Current = Cursors.SizeNESW
+                Cursor.Current = Cursors.SizeNWSE
                 MiscGraphics.resizee = True
                 MiscGraphics.Resizeall = False
             ElseIf rcRT.Contains(pt) Then
@@ -164,7 +164,7 @@ Public Class DrawableHighlighter
                 MiscGraphics.resizee = True
                 MiscGraphics.Resizeall = False
             ElseIf rcRB.Contains(pt) Then
-                Cursor.Current = Cursors.SizeNESW
+                Cursor.Current = Cursors.SizeNWSE
                 MiscGraphics.resizee = True
                 MiscGraphics.Resizeall = False
             ElseIf rect.Contains(pt) Then
