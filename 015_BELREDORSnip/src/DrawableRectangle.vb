@@ -53,7 +53,7 @@ Public Class DrawableRectangle
 		Try
 			If IsSelected Then
 				ApplyShadow(gr)
-				If Me.IsShadow Then
+				If Me.IsShadow AndAlso Not FillColor.Equals(Color.Transparent) Then
 					shadowsize = 7
 				Else
 					shadowsize = 0
@@ -105,11 +105,12 @@ Public Class DrawableRectangle
 					pgr.InterpolationColors = cb
 					gr.FillPath(pgr, shadowpath)
 				End Using
-				Dim matrix As New System.Drawing.Drawing2D.Matrix()
-				' The shape itself is filled and outlined 7 pixels up and left of rect, which
-				' leaves the shadow showing below and to the right.
-				matrix.Translate(-7.0F, -7.0F)
-				shadowpath.Transform(matrix)
+				Using matrix As New System.Drawing.Drawing2D.Matrix()
+					' The shape itself is filled and outlined 7 pixels up and left of rect, which
+					' leaves the shadow showing below and to the right.
+					matrix.Translate(-7.0F, -7.0F)
+					shadowpath.Transform(matrix)
+				End Using
 			End If
 			Using brush As New SolidBrush(FillColor)
 				gr.FillPath(brush, shadowpath)
@@ -217,7 +218,7 @@ Public Class DrawableRectangle
 				MiscGraphics.resizee = True
 				MiscGraphics.Resizeall = False
 			ElseIf rcRB.Contains(pt) Then
-				If Not Windows.Forms.Cursor.Current.ToString.Contains("SizeNESW") Then
+				If Not Windows.Forms.Cursor.Current.ToString.Contains("SizeNWSE") Then
 					Windows.Forms.Cursor.Current = Cursors.SizeNWSE
 				End If
 				MiscGraphics.resizee = True
