@@ -92,8 +92,8 @@ Public Class DrawableStar
 
 
 			If rcLT.Contains(pt) Then
-				If Not Windows.Forms.Cursor.Current.ToString.Contains("SizeNESW") Then
-					Windows.Forms.Cursor.Current = Cursors.SizeNESW
+				If Not Windows.Forms.Cursor.Current.ToString.Contains("SizeNWSE") Then
+					Windows.Forms.Cursor.Current = Cursors.SizeNWSE
 				End If
 				MiscGraphics.resizee = True
 				MiscGraphics.Resizeall = False
@@ -110,8 +110,8 @@ Public Class DrawableStar
 				MiscGraphics.resizee = True
 				MiscGraphics.Resizeall = False
 			ElseIf rcRB.Contains(pt) Then
-				If Not Windows.Forms.Cursor.Current.ToString.Contains("SizeNESW") Then
-					Windows.Forms.Cursor.Current = Cursors.SizeNESW
+				If Not Windows.Forms.Cursor.Current.ToString.Contains("SizeNWSE") Then
+					Windows.Forms.Cursor.Current = Cursors.SizeNWSE
 				End If
 				MiscGraphics.resizee = True
 				MiscGraphics.Resizeall = False
@@ -267,7 +267,7 @@ Public Class DrawableStar
 		pts = GetStarPoints()
 		If IsSelected Then
 			ApplyShadow(gr)
-			If Me.IsShadow Then
+			If Me.IsShadow AndAlso Not FillColor.Equals(Color.Transparent) Then
 				shadowsize = 7
 			Else
 				shadowsize = 0
@@ -347,9 +347,10 @@ Public Class DrawableStar
 					pgr.InterpolationColors = cb
 					gr.FillPath(pgr, shadowpath)
 				End Using
-				Dim matrix As New System.Drawing.Drawing2D.Matrix()
-				matrix.Translate(-7.0F, -7.0F)
-				shadowpath.Transform(matrix)
+				Using matrix As New System.Drawing.Drawing2D.Matrix()
+					matrix.Translate(-7.0F, -7.0F)
+					shadowpath.Transform(matrix)
+				End Using
 			End If
 			Using brush As New SolidBrush(FillColor)
 				gr.FillPath(brush, shadowpath)
