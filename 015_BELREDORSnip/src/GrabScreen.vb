@@ -55,6 +55,7 @@ Public Class GrabScreen
     End Sub
 
     Private Sub GrabScreen_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
+        If _img2 IsNot Nothing Then _img2.Dispose()
         Func.FlushMemory()
     End Sub
 
@@ -119,7 +120,7 @@ Public Class GrabScreen
             If _startPos <> Nothing Then
                 ' Each move draws on a fresh clone of the frozen capture, so earlier rectangles do
                 ' not pile up.
-                Using bmp As Bitmap = DirectCast(Me._img2.Clone(), Bitmap)
+                Dim bmp As Bitmap = DirectCast(Me._img2.Clone(), Bitmap)
                     Using g As Graphics = Graphics.FromImage(bmp)
                         g.CompositingQuality = Drawing2D.CompositingQuality.HighQuality
                         g.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
@@ -147,8 +148,9 @@ Public Class GrabScreen
                             g.DrawRectangle(blackPen, New Rectangle(e.X, e.Y, (_startPos.X - e.X), (_startPos.Y - e.Y)))
                             boundsRect = New Rectangle(e.X, e.Y, (_startPos.X - e.X), (_startPos.Y - e.Y))
                         End If
-                        Me.BackgroundImage = Nothing
+                        Dim oldImg As Image = Me.BackgroundImage
                         Me.BackgroundImage = bmp
+                        If oldImg IsNot Nothing AndAlso oldImg IsNot _img2 Then oldImg.Dispose()
                         blackPen.Dispose()
                         blackBrush.Dispose()
                         g.Dispose()
@@ -157,7 +159,6 @@ Public Class GrabScreen
                         Application.DoEvents()
                         regionDrawn = True
                     End Using
-                End Using
             End If
         Catch ex As Exception
             DebugLog.Write(ex.StackTrace)
@@ -174,7 +175,9 @@ Public Class GrabScreen
                 _startPos = Nothing
                 OpenImageEditor()
 
+                Dim lastImg As Image = Me.BackgroundImage
                 Me.BackgroundImage = Nothing
+                If lastImg IsNot Nothing AndAlso lastImg IsNot _img2 Then lastImg.Dispose()
 
         Catch ex As Exception
             DebugLog.Write(ex.StackTrace)
@@ -192,7 +195,9 @@ Public Class GrabScreen
             fileName = _filepath & "\" & Replace(Now.ToString.Replace("/", "-"), ":", ".") & ".png"
             ' The clip is written to disk before the editor opens, because LoadImage receives only
             ' the folder and the file name.
-            _sc.CaptureDeskTopRectangle(boundsRect, Me.Left).Save(fileName, Imaging.ImageFormat.Png)
+            Using clip As Image = _sc.CaptureDeskTopRectangle(boundsRect, Me.Left)
+                clip.Save(fileName, Imaging.ImageFormat.Png)
+            End Using
             Me.Hide()
             ' BeginInvoke queues LoadImage to run after this handler returns, once the form is
             ' already hidden.
@@ -202,6 +207,8 @@ Public Class GrabScreen
                                              End Sub))
         Catch ex As Exception
             DebugLog.Write(ex.StackTrace)
+            Me.Hide()
+            MessageBox.Show(ex.Message)
         End Try
     End Sub
 
