@@ -53,7 +53,7 @@ Try
 				m_selectDrawTemp = m_Picture.SelectedDrawable
 
 				If Not m_Picture.SelectedDrawable.IsAt(e.X, e.Y) OrElse Not MiscGraphics.resizee = True Then
-					If Not (TypeOf m_selectDrawTemp Is DrawableTextBox) OrElse Not (TypeOf m_selectDrawTemp Is DrawableBubble) Then
+					If Not (TypeOf m_selectDrawTemp Is DrawableTextBox) AndAlso Not (TypeOf m_selectDrawTemp Is DrawableBubble) Then
 						m_Picture.SelectedDrawable = Nothing
 					End If
 				Else
@@ -402,7 +402,7 @@ Try
 		m_NewDrawable._textbox.Focus()
 	End If
 Catch ex As Exception
-
+	DebugLog.Write(ex)
 End Try
 End Sub
 
@@ -425,7 +425,10 @@ Try
 			End If
 		End If
 	End If
-
+Catch ex As Exception
+	DebugLog.Write(ex)
+End Try
+Try
 	If Not m_NewDrawable Is Nothing Then
 		If TypeOf m_NewDrawable Is DrawableTextBox OrElse TypeOf m_NewDrawable Is DrawableBubble Then
 			If m_NewDrawable._textbox.Focused OrElse m_NewDrawable._textbox.Visible = True Then
@@ -458,6 +461,7 @@ Try
 	' Redraw so hidden borders and removed marks disappear.
 	PicImage.Invalidate()
 Catch ex As Exception
+	DebugLog.Write(ex)
 End Try
 End Sub
 
