@@ -79,7 +79,9 @@ Partial Public Class ImageEditor
             ' open on the path that saveimage later deletes and rewrites.
             localStream = New FileStream(filename, FileMode.Open, FileAccess.Read)
             PicImage.Tag = filename
-            PicImage.Image = Image.FromStream(localStream)
+            Using loadedImage As Image = Image.FromStream(localStream)
+                PicImage.Image = New Bitmap(loadedImage)
+            End Using
             localStream.Close()
 
             MaximumSize = New System.Drawing.Size(Screen.PrimaryScreen.WorkingArea.Width, Screen.PrimaryScreen.WorkingArea.Height)
@@ -151,7 +153,7 @@ Partial Public Class ImageEditor
             MaximumSize = New System.Drawing.Size(Screen.PrimaryScreen.WorkingArea.Width, Screen.PrimaryScreen.WorkingArea.Height)
             AddUndoStack()
 
-            Me.Size = New Size(img.Width + 100, img.Height + 100)
+            Me.Size = New Size(newImage.Width + 100, newImage.Height + 100)
             Me.CenterToScreen()
             Me.ResumeLayout()
             Me.BringToFront()
@@ -189,7 +191,9 @@ Partial Public Class ImageEditor
             PicImage.Invalidate()
             ' The file at Tag must be rewritten first, because the host or the SendImage handler
             ' receives that path, not the in-memory image.
-            saveimage()
+            If Not saveimage() Then
+                Return
+            End If
 
             ' _openchat is only set when OpenChat was called with this editor's own chat key.
             If Not _openchat.Equals("") Then
@@ -276,7 +280,7 @@ Partial Public Class ImageEditor
         Dim info As RestoreItem = New RestoreItem()
         ' A full bitmap snapshot is stored when there is nothing to draw or the tool changes the
         ' whole image; otherwise only the newest drawable is recorded.
-        If ((m_Picture.Drawables.Count = 0) OrElse (m_SelectedToolButton.Equals("Crop") OrElse (m_SelectedToolButton.Equals("resize")))) Then
+        If ((m_Picture.Drawables.Count = 0) OrElse (m_SelectedToolButton.Equals("Crop") OrElse (m_SelectedToolButton.Equals("Resize")))) Then
             info = Me.GetTempImage
             Return info
         End If
@@ -288,7 +292,7 @@ Partial Public Class ImageEditor
         End Try
     End Function
 
-    Private Sub saveimage()
+    Private Function saveimage() As Boolean
         Try
 
         Dim bounds As Rectangle = m_Picture.GetBounds
@@ -306,12 +310,17 @@ Partial Public Class ImageEditor
             m_Picture.Draw(g)
 
         End Using
-        Func.DeleteFile(PicImage.Tag)
-        PicImage.Image.Save(PicImage.Tag, ImageFormat.Png)
+        Using pngStream As New MemoryStream()
+            PicImage.Image.Save(pngStream, ImageFormat.Png)
+            Func.DeleteFile(PicImage.Tag)
+            File.WriteAllBytes(CStr(PicImage.Tag), pngStream.ToArray())
+        End Using
+        Return True
         Catch ex As Exception
             DebugLog.Write(ex)
         End Try
-    End Sub
+        Return False
+    End Function
 
     Private Sub ReloadNewImage()
         Try
@@ -342,9 +351,15 @@ Partial Public Class ImageEditor
             localStream = New FileStream(PicImage.Tag, System.IO.FileMode.Open, System.IO.FileAccess.Read)
 
             ' The old image is released from the box before the file is read again.
+            Dim oldImage As Image = PicImage.Image
             PicImage.Image = Nothing
+            If oldImage IsNot Nothing Then
+                oldImage.Dispose()
+            End If
             PicImage.Invalidate()
-            PicImage.Image = Image.FromStream(localStream)
+            Using loadedImage As Image = Image.FromStream(localStream)
+                PicImage.Image = New Bitmap(loadedImage)
+            End Using
             localStream.Close()
         Catch ex As Exception
             DebugLog.Write(ex)
@@ -361,7 +376,7 @@ Partial Public Class ImageEditor
         PicImage.Invalidate()
         Me.SaveFileDialog1.Filter = "PNG Files|*.png"
         SaveFileDialog1.FilterIndex = 2
-        Me.SaveFileDialog1.DefaultExt = "*.png"
+        Me.SaveFileDialog1.DefaultExt = "png"
         Me.SaveFileDialog1.RestoreDirectory = True
         If Me.SaveFileDialog1.ShowDialog() = Windows.Forms.DialogResult.OK Then
 
