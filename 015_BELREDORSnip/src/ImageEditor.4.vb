@@ -369,7 +369,7 @@ Partial Public Class ImageEditor
             End If
             ' The width and height are trimmed before X and Y are raised to 0. With an
             ' 800-pixel-wide image, X = 750 and Width = 100 become Width = 50. A rectangle
-            ' starting at X = -20 keeps its width and is moved right, not trimmed.
+            ' starting at X = -20 loses those 20 pixels of width and starts at 0.
             If croprect.Right > PicImage.Image.Width Then
                 croprect.Width = PicImage.Image.Width - croprect.X
             End If
@@ -377,9 +377,11 @@ Partial Public Class ImageEditor
                 croprect.Height = PicImage.Image.Height - croprect.Y
             End If
             If croprect.X < 0 Then
+                croprect.Width += croprect.X
                 croprect.X = 0
             End If
             If croprect.Y < 0 Then
+                croprect.Height += croprect.Y
                 croprect.Y = 0
             End If
             AdjustResizeRects()
