@@ -21,7 +21,7 @@ Partial Public Class DownloadModule
 
     Public Function NeedMySQL() As Boolean Implements Plugin.IDownloadModule.NeedMySQL
         Dim res As Boolean
-        Dim dType As String = ConfigOpt.GetOption("MySQLServiceType", "")
+        Dim dType As String = GetMySQLServiceType()
 
         If dType = "D" Then
             res = True
@@ -663,7 +663,7 @@ Partial Public Class DownloadModule
                     Console.WriteLine(response)
                 End Using
             Catch ex As Exception
-
+                DebugLog.Write(ex)
             End Try
         End If
 
@@ -696,7 +696,7 @@ Partial Public Class DownloadModule
 
     Private Sub ProcessFile(filename As String)
         Try
-            Dim myProcess As New Process()
+            Using myProcess As New Process()
             Dim startInfo As New ProcessStartInfo()
 
             If Not Environment.OSVersion.Version.Major < 6 Then
@@ -714,6 +714,7 @@ Partial Public Class DownloadModule
             myProcess.Start()
 
             myProcess.WaitForExit()
+            End Using
         Catch ex As Exception
             DebugLog.Write(ex)
         End Try
