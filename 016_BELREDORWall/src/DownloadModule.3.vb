@@ -77,7 +77,7 @@ Partial Public Class DownloadModule
 
         RaiseEvent SetProgressValue(0)
 
-        Dim myProcess As New Process()
+        Using myProcess As New Process()
         Dim startInfo As New ProcessStartInfo
 
         startInfo.FileName = msiFilename
@@ -92,6 +92,7 @@ Partial Public Class DownloadModule
         RaiseEvent SetProgressValue(1)
 
         myProcess.WaitForExit()
+        End Using
 
         RaiseEvent SetProgressValue(2)
 
