@@ -318,7 +318,9 @@ Public Class WallConfig
 
     Private Sub lstUsers_ItemChecked(sender As Object, e As ItemCheckedEventArgs) Handles lstUsers.ItemChecked
         ' Checked groups are shown in bold so the selection stands out.
+        Dim oldFont As Font = e.Item.Font
         e.Item.Font = New Font(lstUsers.Font, IIf(e.Item.Checked, FontStyle.Bold, FontStyle.Regular))
+        If oldFont IsNot Nothing AndAlso oldFont IsNot lstUsers.Font Then oldFont.Dispose()
     End Sub
 
     Private Sub LoadRestrictionGroups(restrictionGroups As String)
@@ -337,7 +339,7 @@ Public Class WallConfig
 
             For Each grInfo In groups
                 ' IMAGE.GROUP is index 0 in SmallIconImageList, the group icon.
-                Dim item = Me.lstUsers.Items.Add(String.Format(grInfo.GroupName), IMAGE.GROUP)
+                Dim item = Me.lstUsers.Items.Add(grInfo.GroupName, IMAGE.GROUP)
                 item.Tag = grInfo.GroupID
 
                 If restrictedGroups Is Nothing OrElse restrictedGroups.Count = 0 Then Continue For
