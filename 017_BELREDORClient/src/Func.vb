@@ -107,7 +107,7 @@ Public Class Func
             Dim l3(l2 - 1) As Byte
 
             If ZCompress(l3, l2, Data, Data.Length) = 0 Then
-                ReDim Data(l2 + 1)
+                ReDim Data(Math.Max(l2 + 1, 22))
 
                 'l is the original size(2 bytes)
                 Data(0) = Convert.ToByte((l And &HFF00) >> 8)
@@ -136,10 +136,12 @@ Public Class Func
         Try
             l = Data(0) * 256 Or Data(1)
 
-            Dim Data2(UBound(Data) - 3) As Byte
-            Buffer.BlockCopy(Data, 2, Data2, 0, UBound(Data) - 2)
-            ReDim Data(l - 1)
-            ZUncompress(Data, l, Data2, UBound(Data2) + 1)
+            Dim Data2(UBound(Data) - 2) As Byte
+            Buffer.BlockCopy(Data, 2, Data2, 0, UBound(Data) - 1)
+            Dim Data3(l - 1) As Byte
+            If ZUncompress(Data3, l, Data2, UBound(Data2) + 1) = 0 Then
+                Data = Data3
+            End If
             Data2 = Nothing
 
             Decompress = Data
@@ -275,7 +277,7 @@ Public Class Func
         Catch ex As Exception
             AppendFile("***Error in Decrypt:", ex)
 
-            Return ex.Message
+            Return String.Empty
         End Try
     End Function
 
@@ -294,7 +296,7 @@ Public Class Func
         Catch ex As Exception
             AppendFile("***Error in Encrypt:", ex)
 
-            Return ex.Message
+            Return String.Empty
         End Try
     End Function
 
