@@ -6,7 +6,7 @@ Public Class PacketGrabber
     Friend m_connection As XMPPClient = Nothing
 
     Public Sub Clear()
-        SyncLock Me
+        SyncLock m_grabbing
             m_grabbing.Clear()
         End SyncLock
     End Sub
