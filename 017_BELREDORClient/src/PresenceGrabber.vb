@@ -27,12 +27,10 @@ Public Class PresenceGrabber
             If m_grabbing.ContainsKey(key) Then
                 Return
             End If
-        End SyncLock
 
-        Dim td As New TrackerData
-        td.cb = cb
-        td.data = cbArg
-        SyncLock m_grabbing
+            Dim td As New TrackerData
+            td.cb = cb
+            td.data = cbArg
             m_grabbing.Add(key, td)
         End SyncLock
     End Sub
