@@ -171,7 +171,7 @@ Public Class SaslHandler
                 _xmppClient.FireOnAuthError(TryCast(e, Packet.protocol.Element))
             End If
         Catch ex As Exception
-
+            AppendFile(ex)
         End Try
     End Sub
 
@@ -470,7 +470,7 @@ Public Class SaslHandler
                     streams = iq.Query.SelectElements("streamhost")
                     count = CShort(streams.Count)
                     ndx = 0
-                    While ndx <= count
+                    While ndx < count
                         stream = CType(streams(ndx), Packet.protocol.advanced.StreamHost)
                         If stream IsNot Nothing Then
                             If Not String.IsNullOrEmpty(stream.Host) Then
