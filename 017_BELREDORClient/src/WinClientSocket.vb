@@ -12,6 +12,8 @@ Inherits OMConnection
     Private _connectionReadError As String = "Unable to read data from the transport connection:"
     Private _connectionWriteError As String = "Unable to write data to the transport connection:"
     Private _receiveBuffer As Byte()
+    Private _sendLock As New Object
+    Private _sending As Boolean
 #End Region
 
     Private Function IsIPAddress(ByVal addrString As String) As Boolean
@@ -31,12 +33,17 @@ Inherits OMConnection
 
             Dim connectEventArgs As New System.Net.Sockets.SocketAsyncEventArgs
             _useProxyServer = False
+            SyncLock _sendLock
+                _sending = False
+            End SyncLock
 
             connectEventArgs.RemoteEndPoint = New System.Net.DnsEndPoint(server, port)
 
             AddHandler connectEventArgs.Completed, AddressOf connectEventArgs_Completed
 
-            _cSocket.ConnectAsync(connectEventArgs)
+            If Not _cSocket.ConnectAsync(connectEventArgs) Then
+                connectEventArgs_Completed(_cSocket, connectEventArgs)
+            End If
 
             ' True only means the connect was started. The outcome arrives later in
             ' connectEventArgs_Completed, as Connected or as an error connection event.
@@ -88,6 +95,8 @@ Inherits OMConnection
             _cSocket.BeginReceive(_receiveBuffer, 0, _receiveBuffer.Length, Net.Sockets.SocketFlags.None, New System.AsyncCallback(AddressOf ReceiveCallBack), _receiveBuffer)
         Catch ex As Exception
             Func.AppendFile(ex)
+            Me.CloseConnection()
+            Me.RaiseEvent_Disconnected(Nothing)
         End Try
     End Sub
     Private Sub ReceiveCallBack(ByVal asyn As IAsyncResult)
@@ -186,6 +195,10 @@ Inherits OMConnection
             Try
                 ' this is fast and should happen on this thread to preserve order of messages
                 Me.WriteQueueAdd(m, 0)
+                SyncLock _sendLock
+                    If _sending Then Return
+                    _sending = True
+                End SyncLock
                 Me.SendFromQueue()
             Catch ex As Exception
                 Return
@@ -243,7 +256,11 @@ Inherits OMConnection
     End Sub
     Private Sub SendFromQueue()
         Try
-            Dim m As Message = Me.WriteQueuePull()
+            Dim m As Message
+            SyncLock _sendLock
+                m = Me.WriteQueuePull()
+                If m Is Nothing Then _sending = False
+            End SyncLock
             ' An empty queue ends the send chain; the next Send starts it again.
             If Not m Is Nothing Then Me.SendBegin(m)
         Catch e As Exception
