@@ -33,6 +33,7 @@ Public MustInherit Class XMPPConnection
         Try
             ' Any previous connection is closed before a new one replaces it.
             If Not _userConnection Is Nothing Then
+                DetachHandlers(_userConnection)
                 _userConnection.CloseConnection()
             End If
 
@@ -66,15 +67,24 @@ Public MustInherit Class XMPPConnection
 
                 ' Handlers are detached so the dropped connection cannot call back into this
                 ' object.
-                RemoveHandler _userConnection.Received, AddressOf OnReceived
-                RemoveHandler _userConnection.Disconnected, AddressOf onDisconnected
-                RemoveHandler _userConnection.ErrorConnection, AddressOf OnServerErrorConnecttion
+                DetachHandlers(_userConnection)
 
                 ' Clearing the field makes a second Dispose call do nothing.
                 _userConnection = Nothing
             End If
         Catch
         End Try
+    End Sub
+
+    Private Sub DetachHandlers(ByVal conn As OMConnection)
+        RemoveHandler conn.Received, AddressOf OnReceived
+        RemoveHandler conn.Disconnected, AddressOf onDisconnected
+        RemoveHandler conn.ErrorConnection, AddressOf OnServerErrorConnecttion
+        Dim cs As ClientSocket = TryCast(conn, ClientSocket)
+        If cs IsNot Nothing Then
+            RemoveHandler cs.Connected, AddressOf ServerConnected
+            RemoveHandler cs.Received_Anonymous, AddressOf OnReceived_Anonymous
+        End If
     End Sub
 
 End Class
