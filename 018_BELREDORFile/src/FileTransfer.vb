@@ -1946,7 +1946,6 @@ Public Class FileTransfer
 
             sfdMoveFile = New SaveFileDialog
             Dim fpath As String = GetPath()
-            Process.Start(System.IO.Path.Combine(fpath, FileName))
             Dim se As String = System.IO.Path.GetExtension(System.IO.Path.Combine(fpath, FileName))
             sfdMoveFile.Filter = "All files (*.*) |*.*"
             sfdMoveFile.FilterIndex = 2
@@ -2319,6 +2318,7 @@ Public Class FileTransfer
             End Using
         Catch ex As Exception
             Common.Func.LogData(ex)
+            Throw
         End Try
     End Sub
 
