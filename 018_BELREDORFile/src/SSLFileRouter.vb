@@ -64,6 +64,7 @@ Public Class SSLFileRouter
             AddHandler _cSocket.Connected, AddressOf RaiseEvent_Connected
             AddHandler _cSocket.Received, AddressOf Received_Anonymous
             AddHandler _cSocket.Disconnected, AddressOf RaiseEvent_Disconnected
+            AddHandler _cSocket.ErrorConnection, AddressOf RaiseEvent_ErrorConnection
 
             Dim svr As String = ModCommon.XMPPCON.StreamHost
             If String.IsNullOrEmpty(svr) Then
@@ -87,8 +88,8 @@ Public Class SSLFileRouter
             End If
             _cSocket = c
             AddHandler _cSocket.Received, AddressOf RaiseEvent_Received
-            AddHandler _cSocket.Disconnected, AddressOf RaiseEvent_ErrorConnection
-            AddHandler _cSocket.ErrorConnection, AddressOf RaiseEvent_Disconnected
+            AddHandler _cSocket.Disconnected, AddressOf RaiseEvent_Disconnected
+            AddHandler _cSocket.ErrorConnection, AddressOf RaiseEvent_ErrorConnection
             AddHandler _cSocket.Sent, AddressOf RaiseEvent_Sent
         Catch ex As Exception
             Func.AppendFile(ex)
@@ -159,6 +160,7 @@ Public Class SSLFileRouter
             RemoveHandler _cSocket.Received_Anonymous, AddressOf Received_Anonymous
 
             RemoveHandler _cSocket.Received, AddressOf RaiseEvent_Received
+            RemoveHandler _cSocket.Received, AddressOf Received_Anonymous
             RemoveHandler _cSocket.Sent, AddressOf RaiseEvent_Sent
             RemoveHandler _cSocket.Disconnected, AddressOf RaiseEvent_Disconnected
             RemoveHandler _cSocket.ErrorConnection, AddressOf RaiseEvent_ErrorConnection
