@@ -83,13 +83,13 @@ Public Class Func
 
     Public Shared Function Compress(ByVal Data As Byte()) As Byte()
         Try
-            Dim sLen As Short = CShort(Data.Length)
+            Dim sLen As Integer = Data.Length
             If sLen < 23 Then Return Data
             Dim dLen As Integer = CInt(sLen + sLen * 0.01 + 12)
             Dim destz As Byte() = New Byte(dLen - 1) {}
             Dim flag2 As Integer = ZCompress(destz, dLen, Data, Data.Length)
             If flag2 = 0 Then
-                Data = New Byte(dLen + 1) {}
+                Data = New Byte(Math.Max(dLen + 1, 22)) {}
                 '<addlen>+<compressed>
                 Data(0) = Convert.ToByte((sLen And &HFF00) >> 8)
                 Data(1) = Convert.ToByte(sLen And &HFF)
@@ -106,12 +106,16 @@ Public Class Func
     Public Shared Function Decompress(ByVal Data As Byte()) As Byte()
         If Data.Length < 23 Then Return Data
         Try
-            Dim sNew As Short = CInt(Data(0)) * 256 + CInt(Data(1))
-            Dim sValueZ As Byte() = New Byte(UBound(Data) - 3) {}
-            Buffer.BlockCopy(Data, 2, sValueZ, 0, UBound(Data) - 2)
+            Dim sNew As Integer = CInt(Data(0)) * 256 + CInt(Data(1))
+            Dim sValueZ As Byte() = New Byte(UBound(Data) - 2) {}
+            Buffer.BlockCopy(Data, 2, sValueZ, 0, UBound(Data) - 1)
             Data = New Byte(sNew - 1) {}
             Dim flag As Integer = ZUncompress(Data, sNew, sValueZ, UBound(sValueZ) + 1)
             sValueZ = Nothing
+            If flag <> 0 Then
+                AppendFile("***Error in Decompress: code " & flag)
+                Return Nothing
+            End If
             Return Data
         Catch ex As Exception
             AppendFile("***Error in Decompress:" & ex.Message)
@@ -271,7 +275,7 @@ Public Class Func
     Public Shared Function Decrypt(ByVal stringToDecrypt As String, ByVal sEncryptionKey As String) As String
         Dim messin As Byte() = New Byte(stringToDecrypt.Length) {}
         Try
-            key = Encoding.UTF8.GetBytes(Left(sEncryptionKey, 8))
+            Dim key As Byte() = Encoding.UTF8.GetBytes(Left(sEncryptionKey, 8))
             Dim des As New DESCryptoServiceProvider()
             messin = Convert.FromBase64String(stringToDecrypt)
             Dim ms As New MemoryStream()
@@ -282,13 +286,13 @@ Public Class Func
             Return utf8.GetString(ms.ToArray())
         Catch ex As Exception
             AppendFile("***Error in Decrypt:" & ex.Message)
-            Return ex.Message
+            Return String.Empty
         End Try
     End Function
 
     Public Shared Function Encrypt(ByVal stringToEncrypt As String, ByVal SEncryptionKey As String) As String
         Try
-            key = Encoding.UTF8.GetBytes(Left(SEncryptionKey, 8))
+            Dim key As Byte() = Encoding.UTF8.GetBytes(Left(SEncryptionKey, 8))
             Dim des As New DESCryptoServiceProvider()
             Dim inputByteArray As Byte() = Encoding.UTF8.GetBytes(stringToEncrypt)
             Dim ms As New MemoryStream()
@@ -526,7 +530,7 @@ Public Class Packet
             Try
                 Return _d.TransformFinalBlock(b, 0, b.Length)
             Catch ex As Exception
-                Return New Byte(0) {}
+                Return Nothing
             End Try
         End SyncLock
     End Function
