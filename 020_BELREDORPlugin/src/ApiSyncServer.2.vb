@@ -307,7 +307,7 @@ Public Class ApiSyncServer
 
 
             Using client As New HttpClient()
-                add = serverAddress & "?userid=" & BELREDOR.User.UserServices.GetCurrentUser.UserId & "&messageid=" & messageID
+                add = serverAddress & "?userid=" & BELREDOR.User.UserServices.GetCurrentUser.UserId & "&messageid=" & Uri.EscapeDataString(messageID)
                 Dim res As HttpResponseMessage = client.GetAsync(add).Result
                 If res.IsSuccessStatusCode Then
                     Dim resST As NotesHistoryResponse = JsonConvert.DeserializeObject(Of NotesHistoryResponse)(res.Content.ReadAsStringAsync().Result)
