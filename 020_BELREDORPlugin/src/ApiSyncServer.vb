@@ -261,7 +261,7 @@ Public Class ApiSyncServer
             Dim url_renamed As String = String.Format("{0}/ntapi/noteshistory", pluginHost.GetServerIpPort())
             Dim posturl As String = url_renamed
             Using client As New HttpClient()
-                posturl = url_renamed & "?userid=" & GetCurrentUser().UserId & "&messageid=" & messageID
+                posturl = url_renamed & "?userid=" & GetCurrentUser().UserId & "&messageid=" & Uri.EscapeDataString(messageID)
                 Dim response As HttpResponseMessage = client.GetAsync(posturl).Result
                 If response.IsSuccessStatusCode Then
                     Dim result As NotesHistoryResponse = JsonConvert.DeserializeObject(Of NotesHistoryResponse)(response.Content.ReadAsStringAsync().Result)
