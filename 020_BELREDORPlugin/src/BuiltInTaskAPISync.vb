@@ -122,6 +122,7 @@ Public Class BuiltInTaskAPISync
     ''' on failure and on exception.
     ''' </summary>
     Public Function AddTask(ByVal pTaskArg As PostTaskArg) As Boolean
+        Dim isRaised As Boolean = False
         Try
             Dim requestUrl As String = String.Format("{0}/oapi/outputtask", PluginHost.GetServerIpPort())
             Dim isSuccess As Boolean
@@ -155,9 +156,13 @@ Public Class BuiltInTaskAPISync
             End Using
 
             '' Raise event
+            isRaised = True
             RaiseAddResponse(isSuccess, pTaskArg, responseStatus)
         Catch ex As Exception
             DebugLog.Write(ex)
+            If Not isRaised Then
+                RaiseAddResponse(False, pTaskArg, String.Empty)
+            End If
         End Try
         Return False
     End Function
@@ -384,7 +389,7 @@ Public Class BuiltInTaskAPISync
                     Dim jsonStr As String = (response.Content.ReadAsStringAsync().Result)
                     Dim jsonObj = JsonConvert.DeserializeObject(Of Object)(jsonStr)
                     RaiseUpdateSyncStatus("Task Updating...")
-                    ParseTask(sTaskArg.OTDB, jsonObj, getAllRecords, sTaskArg.TaskLastModifiedDate, sTaskArg.RemoteServerID)
+                    ParseTask(sTaskArg.OTDB, jsonObj, getAllRecords, sTaskArg.TaskLastModifiedDate, If(remoteServerID <> 0, remoteServerID, sTaskArg.RemoteServerID))
                 End If
             End Using
         Catch ex As Exception
