@@ -45,6 +45,10 @@ Public Class DownloadHelper
     Private Sub OnAsyncCompleted(sender As Object, e As System.ComponentModel.AsyncCompletedEventArgs)
         Console.WriteLine("Completed")
         Dim finalPath = String.Empty
+        If e.Cancelled OrElse e.Error IsNot Nothing Then
+            RaiseEvent DownloadCompleted(Me, finalPath, _arg1, _arg2)
+            Return
+        End If
         If Path.GetExtension(_destPath) <> ".exe" AndAlso
             File.Exists(_destPath) Then
             finalPath = Path.Combine(_rootPath, _subFolder)
