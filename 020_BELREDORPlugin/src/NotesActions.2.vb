@@ -151,9 +151,10 @@ Public Class NotesActions
                 Next
             End If
         Catch ex As Exception
-            ' Exceptions are logged and swallowed. Adds, updates or deletes already done before
-            ' the failure are not undone here.
+            ' Exceptions are logged and passed on to the caller, so no new revision is stored.
+            ' Adds, updates or deletes already done before the failure are not undone here.
             DebugLog.Write(ex)
+            Throw
         End Try
     End Sub
 
@@ -334,7 +335,6 @@ Public Class NotesActions
             If syncNotes.revision = _localRevision Then
                 Console.WriteLine("You are using latest server version")
             Else
-                isNotesSynchronized = True
                 Synchronizedata(OMDB, syncNotes.notes, syncNotes.revision, 0, 0)
                 OMDB.UpdateLatestRevision(syncNotes.revision)
                 Dim sendUpdatedNotes As Boolean = False
@@ -358,6 +358,7 @@ Public Class NotesActions
                 ' Advanced before step 3, so step 3 reports the server's revision together with
                 ' the local changes.
                 _localRevision = syncNotes.revision
+                isNotesSynchronized = True
                 RequestNotesStep3(pluginID)
             End If
         Catch ex As Exception
@@ -609,7 +610,6 @@ Public Class NotesActions
                     snSyncDetails.ResultArg.Success = True
                 End If
             Else
-                isNotesSynchronized = True
                 snSyncDetails.ResultArg.ModifiedNotes = GetModifiedNotes(syncNotes.notes)
                 Synchronizedata(OMDB, syncNotes.notes, syncNotes.revision, prevRevision, remoteServerID)
                 OMDB.UpdateSharedNotesLatestRevision(remoteServerID, syncNotes.revision)
@@ -629,6 +629,7 @@ Public Class NotesActions
                     Synchronizedata(OMDB, snSyncDetails.DbSharedNotes, syncNotes.revision, prevRevision, remoteServerID)
                 End If
                 snSyncDetails.LocalSharedRevision = syncNotes.revision
+                isNotesSynchronized = True
                 RequestSharedNotesStep3(pluginID, snSyncDetails)
             End If
         Catch ex As Exception
