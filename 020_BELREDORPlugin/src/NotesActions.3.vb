@@ -52,7 +52,7 @@ Public Class NotesActions
 
 #Region "Notes Synchronize Common methods"
     ''' <summary>
-    ''' Any exception is logged and swallowed. Writes finished before the failure stay in the
+    ''' Any exception is logged and rethrown. Writes finished before the failure stay in the
     ''' database.
     ''' </summary>
     Public Shared Sub Synchronizedata(OMDB As OMRepository, notes As List(Of Notes), rev As Integer, Optional prevRevision As Integer = 0, Optional remoteServerID As Long = 0)
@@ -200,6 +200,7 @@ Public Class NotesActions
             OMDB.AddNotesUser(notes)
         Catch ex As Exception
             DebugLog.Write(ex)
+            Throw
         End Try
     End Sub
 
@@ -365,7 +366,6 @@ Public Class NotesActions
                 Console.WriteLine("You are using latest server version")
                 Return Nothing
             Else
-                hasPendingSyncStep = True
                 Synchronizedata(omdb, syncNotes.notes, syncNotes.revision)
                 omdb.UpdateLatestRevision(syncNotes.revision)
 
@@ -390,6 +390,7 @@ Public Class NotesActions
                 ' local notes id altered
 
                 _localRevision = syncNotes.revision
+                hasPendingSyncStep = True
                 RequestNotesStep3(pluginID)
             End If
 
@@ -680,8 +681,6 @@ Public Class NotesActions
 
                 Return Nothing
             Else
-                hasPendingSyncStep = True
-
                 snSyncDetails.ResultArg.ModifiedNotes = GetModifiedNotes(syncNotes.notes)
                 Synchronizedata(omdb, syncNotes.notes, syncNotes.revision, prevRevision, snRemoteServerID)
                 omdb.UpdateSharedNotesLatestRevision(snRemoteServerID, syncNotes.revision)
@@ -705,6 +704,7 @@ Public Class NotesActions
                 ' local notes id altered
 
                 snSyncDetails.LocalSharedRevision = syncNotes.revision
+                hasPendingSyncStep = True
                 RequestSharedNotesStep3(pluginID, snSyncDetails)
             End If
 
