@@ -261,6 +261,7 @@ Public Class OTTaskSync
             ' isSuccess is False and errorMessage stays empty. Users are notified in either case.
             TaskEventHandlers.RaiseAddResponse(isSuccess, pTaskArgReturn, errorMessage)
             SendSyncToUsers(pTaskArg.project_id, toUsers, "ot", "addtask")
+            Return isSuccess
         Catch ex As Exception
             DebugLog.Write(ex)
             TaskEventHandlers.RaiseAddResponse(False, Nothing, ex.Message)
@@ -332,9 +333,11 @@ Public Class OTTaskSync
             Dim uri As String = String.Format("{0}/api/v1/tasks/save", Me.OTUrl)
             Dim postArg As New OTDeletedTaskArg
             postArg.project_id = projectID
-            ' CLng requires deleteTasks to be a single numeric id here. A value that does not
+            ' CLng requires each comma-separated piece of deleteTasks to be a numeric id. A value that does not
             ' convert throws and is logged, and no request is sent.
-            postArg.deletedItems.Add(CLng(deleteTasks))
+            For Each t In deleteTasks.Split(","c)
+                postArg.deletedItems.Add(CLng(t))
+            Next
             Using client As New HttpClient
                 client.DefaultRequestHeaders.Add("Authorization-ot", OTToken)
                 Dim jObj As String = JsonConvert.SerializeObject(postArg)
@@ -354,7 +357,7 @@ Public Class OTTaskSync
                         ' Followers are read before DeleteProjectTask runs. Keep this order so the
                         ' notify list is collected from the rows as they stood before the local
                         ' delete.
-                        Dim followersList As List(Of OTProjectTaskUserArgs) = (New OTProjectTaskUsers).GetProjectTaskUsers(db, New Long() {CLng(deleteTasks)})
+                        Dim followersList As List(Of OTProjectTaskUserArgs) = (New OTProjectTaskUsers).GetProjectTaskUsers(db, deleteTasks.Split(","c).Select(Function(t) CLng(t)).ToArray())
                         Dim pTasks = deleteTasks.Split(","c)
                         Dim parsedTasks() As Long = pTasks.Select(Function(t)
                                                                       Return CLng(t)
