@@ -397,6 +397,7 @@ Public Class OutputServices
                     Throw New Exception(IIf(Not String.IsNullOrEmpty(output), output, errorOutput))
 
                 End If
+                Throw New Exception(String.Format("Dependency installation failed. See ""{0}"".", Path.Combine(_oboPath, "debug.log")))
             End If
         End Using
         Return True
@@ -452,11 +453,13 @@ Public Class OutputServices
         Try
             Dim keyName As String = "SYSTEM\CurrentControlSet\Control\Session Manager\Environment"
             Dim valueName As String = "PATH"
-            Dim curPath As String = RegistryHelper.GetValue(keyName, valueName)
-            If Not String.Format(";{0};", curPath).Contains(String.Format(";{0};", dirPath)) Then
-                curPath = String.Format("{0};{1}", curPath, dirPath)
-                RegistryHelper.SetValue(keyName, valueName, curPath)
-            End If
+            Using envKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(keyName, True)
+                Dim curPath As String = CStr(envKey.GetValue(valueName, "", Microsoft.Win32.RegistryValueOptions.DoNotExpandEnvironmentNames))
+                If Not String.Format(";{0};", curPath).Contains(String.Format(";{0};", dirPath)) Then
+                    curPath = String.Format("{0};{1}", curPath, dirPath)
+                    envKey.SetValue(valueName, curPath, Microsoft.Win32.RegistryValueKind.ExpandString)
+                End If
+            End Using
         Catch ex As Exception
             DebugLog.Write(ex)
         End Try
@@ -464,6 +467,9 @@ Public Class OutputServices
     Private Sub BackupDB()
         Try
             Dim dt As DateTime = Now
+            If String.IsNullOrEmpty(_pathBackup) Then
+                _pathBackup = Me.GetApacheSettings().PathBackup
+            End If
             Dim backupFile As String = _pathBackup & "outputtime-backup-" & Now.ToString("yyyy\-MM\-dd\-HH\-mm\-ss\-fff") & ".sql"
             Using proc = New Process()
                 Dim procStartInfo = New ProcessStartInfo()
@@ -472,6 +478,7 @@ Public Class OutputServices
                 procStartInfo.Arguments = String.Format("--port={0} --user={1} ""--password={2}"" {3} ""--result-file={4}""", _sqlPort, _localDBUsername, _localDBPassword, _localDBName, backupFile)
                 proc.StartInfo = procStartInfo
                 proc.Start()
+                proc.WaitForExit()
 
             End Using
         Catch ex As Exception
