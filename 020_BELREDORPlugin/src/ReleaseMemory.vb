@@ -7,8 +7,8 @@ Namespace BELREDOR.Plugin
 Public Class ReleaseMemory
     <DllImport("KERNEL32.DLL", EntryPoint:="SetProcessWorkingSetSize", SetLastError:=True, CallingConvention:=CallingConvention.StdCall)>
     Friend Shared Function SetProcessWorkingSetSize(ByVal pProcess As IntPtr, _
-            ByVal dwMinimumWorkingSetSize As Integer, _
-            ByVal dwMaximumWorkingSetSize As Integer) As Boolean
+            ByVal dwMinimumWorkingSetSize As IntPtr, _
+            ByVal dwMaximumWorkingSetSize As IntPtr) As Boolean
     End Function
 
     ''' <summary>
@@ -21,7 +21,7 @@ Public Class ReleaseMemory
     Sub New()
         ' Passing -1 for both sizes asks Windows to page out as much as it can. Pages return on
         ' next use, so memory is moved out of RAM, not freed.
-        SetProcessWorkingSetSize(GetCurrentProcess(), -1, -1)
+        SetProcessWorkingSetSize(GetCurrentProcess(), New IntPtr(-1), New IntPtr(-1))
     End Sub
 End Class
 End Namespace
