@@ -18,7 +18,7 @@ Public Class SelectUsersBox
 
             Dim allUsersOrderBy = (From u In allUsers Select u Order By u.DisplayName Ascending).ToList
             For Each aUser In allUsersOrderBy
-                Dim lstAdd As ListViewItem = Me.lstUsers.Items.Add(String.Format(aUser.DisplayName), GetRoleImage(aUser.Role))
+                Dim lstAdd As ListViewItem = Me.lstUsers.Items.Add(aUser.DisplayName, GetRoleImage(aUser.Role))
                 lstAdd.Tag = aUser.UserID
 
                 If selectedUsers.Contains(aUser.UserID) Then
@@ -72,7 +72,11 @@ Public Class SelectUsersBox
     End Sub
 
     Private Sub lstUsers_ItemChecked(sender As Object, e As ItemCheckedEventArgs) Handles lstUsers.ItemChecked
+        Dim oldFont As Font = e.Item.Font
         e.Item.Font = New Font(lstUsers.Font, CType(IIf(e.Item.Checked, FontStyle.Bold, FontStyle.Regular), FontStyle))
+        If oldFont IsNot Nothing AndAlso oldFont IsNot lstUsers.Font Then
+            oldFont.Dispose()
+        End If
     End Sub
 
     Private Function GetRoleImage(role As String) As IMAGE_TYPE
