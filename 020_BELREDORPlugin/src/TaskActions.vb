@@ -39,6 +39,7 @@ Public Class TaskActions
         Catch ex As Exception
             DebugLog.Write(ex)
         End Try
+        Return OTDB
     End Function
 
     Public Shared Function GetVal(s As Object, k As String)
@@ -770,7 +771,7 @@ Public Class TaskActions
                     pTaskIDs = (From t In pTasks
                              Select t.ServerTaskID).ToArray()
                     If pTaskIDs.Count > 0 Then
-                        TaskEventHandlers.RaiseBeforeDeletedTasks(pTaskIDs, src, 0)
+                        TaskEventHandlers.RaiseBeforeDeletedTasks(pTaskIDs, src, remoteServerID)
                     End If
 
                 Next
@@ -1329,6 +1330,7 @@ Public Class TaskActions
             ' date becomes today and its time is kept.
             If oProjectTaskArg.StartDate.Year <= 1900 Then
                 pDate = oProjectTaskArg.FinishDate
+                sDate = pDate
                 oProjectTaskArg.FinishDate = Now()
                 oProjectTaskArg.FinishDate = New DateTime(oProjectTaskArg.FinishDate.Year, oProjectTaskArg.FinishDate.Month, oProjectTaskArg.FinishDate.Day, pDate.Hour, pDate.Minute, 0)
                 'if repeat is never and past time then move for current hour+1 and current minutes
@@ -1394,13 +1396,13 @@ Public Class TaskActions
             End If
 
             ' For non-meeting events, the stored reminder keeps its day offset from the original
-            ' start and its time of day. For example, a reminder one day before the start at 08:00
-            ' becomes 08:00 one day before the new start.
+            ' start (the finish where there is no start) and its time of day. For example, a
+            ' reminder one day before the start at 08:00 becomes 08:00 one day before the new start.
             If (eventType <> 7) Then 'reminder logic for non-meeting events
                 Dim reminderDate As Date = GetReminderTime(OMDB, oProjectTaskArg.Source, serverMeetingID, remoteServerID)
                 If reminderDate.Year > 1900 Then
                     dayDiff = DateDiff(DateInterval.Day, sDate, reminderDate)
-                    pDate = DateAdd(DateInterval.Day, dayDiff, oProjectTaskArg.StartDate.Date)
+                    pDate = DateAdd(DateInterval.Day, dayDiff, If(oProjectTaskArg.StartDate.Year > 1900, oProjectTaskArg.StartDate, oProjectTaskArg.FinishDate).Date)
                     oProjectTaskArg.ReminderDate = New DateTime(pDate.Year, pDate.Month, pDate.Day, reminderDate.Hour, reminderDate.Minute, 0)
                 End If
             End If
