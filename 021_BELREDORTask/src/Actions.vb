@@ -25,6 +25,8 @@ Public Class Actions
     ''' that order. RevertTaskStatus and ResendPendingTaskStatus read them back by position.
     ''' </summary>
     Private Shared ReadOnly _pendingStatus As New Dictionary(Of String, String())
+    Private Shared ReadOnly _addResponseLock As New Object
+    Private Shared _pendingAddResponses As Integer
 
     ''' <summary>
     ''' Open groupchat window
@@ -925,6 +927,7 @@ Public Class Actions
                 For Each nUser In notificationArgs
                     userName = String.Empty
                     userAvatarPath = String.Empty
+                    otUser = Nothing
                     Dim msg As New client.Message
                     Dim rKey As String
 
@@ -1390,6 +1393,7 @@ Public Class Actions
 
             If msg.HasAttribute("rsid") Then
                 Long.TryParse(msg.GetAttribute("rsid"), remoteServerId)
+                If remoteServerId > 0 Then statusID = (New OTTaskStatus).GetTaskStatusID(OTDB, "O", String.Empty, remoteServerId)
             End If
 
             If projectName Is Nothing Then projectName = String.Empty
@@ -1426,8 +1430,11 @@ Public Class Actions
 
             ' Removing before adding keeps the handler from being attached twice when tasks are
             ' created quickly one after another.
-            RemoveHandler TaskEventHandlers.AddResponse, AddressOf OnAddResponse
-            AddHandler TaskEventHandlers.AddResponse, AddressOf OnAddResponse
+            SyncLock _addResponseLock
+                RemoveHandler TaskEventHandlers.AddResponse, AddressOf OnAddResponse
+                AddHandler TaskEventHandlers.AddResponse, AddressOf OnAddResponse
+                _pendingAddResponses += 1
+            End SyncLock
             Dim taskID As Long = 0
             SyncServer.AddTask(currentUserID, taskID, source, strName, "", "", statusID, assigneeID, assigneeKey,
                                0, projectName, 0,
@@ -1442,8 +1449,13 @@ Public Class Actions
 
     Private Shared Sub OnAddResponse(success As Boolean, pTaskArg As PostTaskArg, errorMessage As String)
         Try
-            ' The handler removes itself, so each registration handles one reply.
-            RemoveHandler TaskEventHandlers.AddResponse, AddressOf OnAddResponse
+            ' The handler removes itself once every pending request has had its reply.
+            SyncLock _addResponseLock
+                If _pendingAddResponses > 0 Then _pendingAddResponses -= 1
+                If _pendingAddResponses = 0 Then
+                    RemoveHandler TaskEventHandlers.AddResponse, AddressOf OnAddResponse
+                End If
+            End SyncLock
 
 
             ' An empty error message counts as success. No notice is sent on failure.
@@ -1833,6 +1845,7 @@ Public Class Actions
 
             PLUGIN_HOST.SendMessageToMyPlugin("Meeting", msg)
         Catch ex As Exception
+            LogData(ex)
         End Try
     End Sub
 
@@ -2342,6 +2355,7 @@ Public Class Actions
             taskArg.TaskStatusID = taskStatusID
             taskArg.IsClosed = sendToServer.isclosed
             taskArg.ModifiedDate = Now
+            taskArg.ModifiedBy = UserServices.GetCurrentUserID
             taskArg.IsStatusChagned = True
 
             tasks.Add(taskArg)
