@@ -254,6 +254,7 @@ Public Class BuiltInTaskSocketSync
             syncFinalTaskArg.source = sTaskArg.Source
             syncFinalTaskArg.userid = BELREDOR.User.UserServices.GetCurrentUser().UserId
             SendTaskMessage("PROJECT", JsonConvert.SerializeObject(syncFinalTaskArg))
+            Return True
 
         Catch ex As Exception
             DebugLog.Write(ex)
