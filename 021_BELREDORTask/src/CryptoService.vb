@@ -18,7 +18,7 @@ Friend Class CryptoService
 
             Return BitConverter.ToString(encodedBytes)
         Catch e As Exception
-
+            Throw
         End Try
     End Function
 
