@@ -18,6 +18,7 @@ Namespace DB.Crypto
                 Dim final As Byte() = hash.ComputeHash(original)
                 retVal = BitConverter.ToString(final)
             Catch
+                Throw
             End Try
             Return retVal
         End Function
