@@ -40,6 +40,7 @@ Namespace DB.SQLite
                     Dim sh As New SQLiteHelper(cmd)
                     sh.Execute(query)
                     conn.Close()
+                    Return True
                 End Using
             End Using
         End Function
