@@ -11,7 +11,7 @@ Public Class DbCommon
 
     Public Shared Function ConvertFullDateToSystemFormat(dt As DateTime) As String
         Dim dateTimeFormat As String = String.Format("{0} {1}", Globalization.CultureInfo.CurrentCulture.DateTimeFormat.ShortDatePattern, Globalization.CultureInfo.CurrentCulture.DateTimeFormat.ShortTimePattern)
-        Return dt.ToString(dateTimeFormat, System.Globalization.CultureInfo.InvariantCulture)
+        Return dt.ToString(dateTimeFormat, System.Globalization.CultureInfo.CurrentCulture)
     End Function
 
     Public Shared Function ConvertFullDateEmptyHours(dt As DateTime) As String
