@@ -551,7 +551,7 @@ function appendtask(taskid, taskname, source, isclosed, duedatehtml, rightsideht
   if ((contentHeight > containerHeight) && hd.style.display=='none' ) {
     hd.style.display= 'block';
   }
-  else{
+  else if (contentHeight <= containerHeight) {
     hd.style.display= 'none';
   }
 }
