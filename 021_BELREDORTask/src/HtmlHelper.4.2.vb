@@ -6,8 +6,8 @@ Imports Newtonsoft.Json
 
 Partial Public Class HtmlHelper
     Private Shared Function GetTaskDetailJS() As String
-        Dim img As String = EmbedImageToSourcePath(My.Resources.closes, "closes.png")
-        Dim imgred As String = EmbedImageToSourcePath(My.Resources.closes_red, "closered.png")
+        Dim img As String = EmbedImageToSourcePath(My.Resources.closes, "closes.png").Replace("'", "\'")
+        Dim imgred As String = EmbedImageToSourcePath(My.Resources.closes_red, "closered.png").Replace("'", "\'")
         Dim js As XElement = New XElement(XName.Get("js", ""))
         js.Add(New XCData("
 var PROJECT_NAME='';
@@ -338,7 +338,7 @@ function getassigneename() {
   var assignee = '';
   var span = getElementsByClassName(lielements[0], 'assignee-name')[0];
   if (span) {
-    assignee = span.innerHTML;
+    assignee = span.innerText;
   }
   return assignee;
 }
@@ -579,14 +579,14 @@ function addfollower() {
   search.focus();
   }
 function addassignee() {
-	removeoldassignee();
   clearassigneeuserlist();
   var search = document.getElementById('asearch');
   var suggestion = document.getElementById('asuggestion');
   var selectedvalue = suggestion.getAttribute('orgname');
   var photopath = suggestion.getAttribute('photopath');
   var searchtype = suggestion.getAttribute('searchtype');
-  if (selectedvalue != '') {
+  if (selectedvalue != null && selectedvalue != '') {
+	removeoldassignee();
     addassigneetolist(selectedvalue, suggestion.getAttribute('key'), photopath, searchtype);
   }
   suggestion.value = '';
@@ -780,7 +780,7 @@ function setprojectheader (projectname, projectvirtualname, imgpath) {
     par.style.display = 'block';
   }
   img.src = imgpath;
-  span.innerHTML = projectvirtualname;
+  span.innerHTML = escapehtml(projectvirtualname);
   PROJECT_NAME= projectname;
 }
 function ondblclickctrl(e) {
@@ -1154,14 +1154,16 @@ function resetbottomcontainer(){
 
 function oncotenteditabledivkeydown(that, eve) {
   var keypressed = eve.keyCode || eve.which;
-  switch (keypressed) {
+  switch (true) {
     case ((eve.ctrlKey || eve.metaKey) && eve.keyCode == 65):
       eve.preventDefault();
       document.execCommand('selectall');
+      break;
     case ((eve.ctrlKey || eve.metaKey) && eve.keyCode == 67):
       eve.preventDefault();
       document.execCommand('copy');
-    case 9:
+      break;
+    case keypressed == 9:
       eve.preventDefault();
       var ele;
       var el;
