@@ -458,8 +458,8 @@ display:none;
   Private Shared Function GetLoginJS()
     ' These are file URLs to temp copies of the back-arrow icons. If a save fails, the value is an
     ' empty string and the image gets no source.
-    Dim arrowbacksrc As String = EmbedImageToSourcePath(My.Resources.arrow_back3, "arrow_back.png")
-    Dim arrowbackbluesrc As String = EmbedImageToSourcePath(My.Resources.arrow_back3_blue, "arrow_back_blue.png")
+    Dim arrowbacksrc As String = EmbedImageToSourcePath(My.Resources.arrow_back3, "arrow_back.png").Replace("'", "\'")
+    Dim arrowbackbluesrc As String = EmbedImageToSourcePath(My.Resources.arrow_back3_blue, "arrow_back_blue.png").Replace("'", "\'")
 
     ' The embedded expressions are inserted as XML text, and .Value returns them unescaped, so the
     ' URLs reach the script as written. window.external is the host object exposed to the page, so
