@@ -277,4 +277,15 @@ Public Class DeskTests
         Assert.Equal("Please try the new version.", cell.TicketLastReply)
     End Sub
 
+    ''' <summary>A contact's recent tickets (GCONT) without a ticket id, for a contact no open ticket has, go to no ticket.</summary>
+    <Fact>
+    Public Sub RecentTicketsOfAContactWithNoOpenTicketGoToNoTicket()
+        SignIn()
+        Dim id = CStr(Ticket("Cannot sign in")("_id"))
+        DeskActions.OpenTicketDetailIfNotExists(id, True)
+        WaitFor(Function() CollectionHelper.CheckDeskExists(id), "the ticket tab")
+        Dim route = GetType(TicketRouter).GetMethod("GetTicketID", BindingFlags.NonPublic Or BindingFlags.Static)
+        Assert.True(String.IsNullOrEmpty(CStr(route.Invoke(Nothing, {JObject.Parse("{""type"":""GCONT"",""cid"":""another-contact""}")}))))
+    End Sub
+
 End Class
