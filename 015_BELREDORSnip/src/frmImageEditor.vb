@@ -497,7 +497,9 @@ Public Class GrabScreen
 
             ' The PNG is written to disk before the form hides and before the editor is asked
             ' to load it, so LoadImage always finds the file present.
-            _sc.CaptureDeskTopRectangle(boundsRect, Me.Left).Save(fileName, Imaging.ImageFormat.Png)
+            Using clip As Image = _sc.CaptureDeskTopRectangle(boundsRect, Me.Left)
+                clip.Save(fileName, Imaging.ImageFormat.Png)
+            End Using
             Hide()
             ' BeginInvoke defers loading until the current mouse message has been handled. The
             ' editor therefore loads only after this handler and the rest of MouseUp have
@@ -508,6 +510,8 @@ Public Class GrabScreen
 
         Catch ex As Exception
             DebugLog.Write(ex.StackTrace)
+            Hide()
+            MessageBox.Show(ex.Message)
         End Try
     End Sub
 
@@ -539,6 +543,7 @@ Public Class GrabScreen
     End Sub
 
     Private Sub GrabScreen_FormClosed(sender As Object, e As FormClosedEventArgs) Handles MyBase.FormClosed
+        If _img2 IsNot Nothing Then _img2.Dispose()
         Func.FlushMemory()
     End Sub
 
@@ -605,7 +610,7 @@ Public Class GrabScreen
             If (_startPos <> Nothing) Then
                 ' Each move starts from a clone of the frozen screenshot, so only the current
                 ' rectangle is shown and earlier ones do not pile up.
-                Using bmp As Bitmap = CType(_img2.Clone, Bitmap)
+                Dim bmp As Bitmap = CType(_img2.Clone, Bitmap)
                     ' Draw the image
                     Using g As Graphics = Graphics.FromImage(bmp)
                         g.CompositingQuality = Drawing2D.CompositingQuality.HighQuality
@@ -637,8 +642,9 @@ Public Class GrabScreen
                             boundsRect = New Rectangle(e.X, e.Y, _startPos.X - e.X, _startPos.Y - e.Y)
                         End If
 
-                        Me.BackgroundImage = Nothing
+                        Dim oldImg As Image = Me.BackgroundImage
                         Me.BackgroundImage = bmp
+                        If oldImg IsNot Nothing AndAlso oldImg IsNot _img2 Then oldImg.Dispose()
                         myPen.Dispose()
                         brush.Dispose()
                         g.Dispose()
@@ -649,7 +655,6 @@ Public Class GrabScreen
                         regionDrawn = True
 
                     End Using
-                End Using
             End If
         Catch ex As Exception
             DebugLog.Write(ex.StackTrace)
@@ -665,7 +670,9 @@ Public Class GrabScreen
             ' Cleared first so later mouse moves stop drawing the selection rectangle.
             _startPos = Nothing
             OpenImageEditor()
+            Dim lastImg As Image = Me.BackgroundImage
             Me.BackgroundImage = Nothing
+            If lastImg IsNot Nothing AndAlso lastImg IsNot _img2 Then lastImg.Dispose()
         Catch ex As Exception
             DebugLog.Write(ex.StackTrace)
         End Try
