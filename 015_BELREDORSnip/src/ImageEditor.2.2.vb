@@ -462,11 +462,13 @@ Partial Public Class ImageEditor
             End If
 
             ' X and Y are clamped after the width and height are trimmed. A rectangle at X = -20
-            ' with width 100 therefore moves to 0..100 rather than shrinking.
+            ' with width 100 loses those 20 pixels of width and becomes 0..80.
             If croprect.X < 0 Then
+                croprect.Width += croprect.X
                 croprect.X = 0
             End If
             If croprect.Y < 0 Then
+                croprect.Height += croprect.Y
                 croprect.Y = 0
             End If
 
