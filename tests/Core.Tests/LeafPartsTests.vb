@@ -32,6 +32,14 @@ Public Class LeafPartsTests
         Assert.Equal(text, Encoding.UTF8.GetString(BELREDOR.ValvaTec.Func.Decompress(packed)))
     End Sub
 
+    ''' <summary>A message that packs below the 23-byte mark, and one above 32767 bytes, come back whole.</summary>
+    <Fact>
+    Public Sub ValvaTec_CompressRoundTrip_ShortPackedAndLargeMessages()
+        For Each message In {New String("a"c, 40), String.Join(" ", Enumerable.Repeat("<message to='a@b'><body>hello</body></message>", 800))}
+            Assert.Equal(message, Encoding.UTF8.GetString(BELREDOR.ValvaTec.Func.Decompress(BELREDOR.ValvaTec.Func.Compress(message))))
+        Next
+    End Sub
+
     <Fact>
     Public Sub CustomParameters_FromInstallerArgumentsAndFileName()
         Dim p As New BELREDOR.CustomParams.CustomParameters(Installer("/tmp/setup.msi", "chat.local", "1"))
