@@ -249,6 +249,28 @@ Public Class SnipTests
         Assert.Equal(0, notWhiteOrRed)
     End Sub
 
+    ''' <summary>While a region is dragged over a red form, GrabScreen shows the frozen screen with the dashed frame on it.</summary>
+    <Fact>
+    Public Sub GrabScreen_ShowsTheFrameWhileTheRegionIsDragged()
+        Using marker As New Form With {.FormBorderStyle = FormBorderStyle.None, .StartPosition = FormStartPosition.Manual,
+                                       .Location = New Point(0, 0), .Size = New Size(200, 200), .BackColor = Color.Red, .ShowInTaskbar = False}
+            marker.Show()
+            Application.DoEvents()
+            Threading.Thread.Sleep(300)
+            Application.DoEvents()
+            Using grab As New GrabScreen(Path.GetTempPath(), "3", "#FF0000", "", "#000000", "Segoe UI", "10", False, False, False)
+                grab.Show()
+                Application.DoEvents()
+                Raise(grab, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 20, 30, 0))
+                Raise(grab, "OnMouseMove", New MouseEventArgs(MouseButtons.Left, 0, 70, 90, 0))
+                Using shown As New Bitmap(grab.BackgroundImage)
+                    Assert.True(IsRed(shown.GetPixel(45, 60)))
+                    Assert.Contains(Enumerable.Range(30, 60), Function(y) Not IsRed(shown.GetPixel(20, y)))
+                End Using
+            End Using
+        End Using
+    End Sub
+
     ''' <summary>A red form under the pointer; ScreenClipper.Snip and GrabScreen copy a dragged region of it.</summary>
     <Fact>
     Public Sub ScreenCapture_CopiesTheDraggedRegion()
