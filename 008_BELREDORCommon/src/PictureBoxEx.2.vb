@@ -9,6 +9,7 @@ Imports System.Windows.Forms
 Public Class PictureBoxEx
     Inherits PictureBox
     Private _orgImage As Image
+    Private _opacityImage As Image
 
     <System.ComponentModel.RefreshPropertiesAttribute(System.ComponentModel.RefreshProperties.All)>
     <System.ComponentModel.CategoryAttribute("Appearance")>
@@ -34,6 +35,11 @@ Public Class PictureBoxEx
     End Sub
 
     Private Sub SetOpacityImage()
-        Me.Image = Modcommon.ChangeOpacity(OrgImage, 0.7F)
+        Dim oldOpacityImage As Image = _opacityImage
+        _opacityImage = Modcommon.ChangeOpacity(OrgImage, 0.7F)
+        Me.Image = _opacityImage
+        If oldOpacityImage IsNot Nothing AndAlso oldOpacityImage IsNot _opacityImage AndAlso oldOpacityImage IsNot _orgImage Then
+            oldOpacityImage.Dispose()
+        End If
     End Sub
 End Class
