@@ -43,4 +43,20 @@ Public Class FormTests
         Assert.Empty(errors)
     End Sub
 
+    ''' <summary> Undo after an undo and new typing goes back to the text before the typing. </summary>
+    <Fact>
+    Public Sub UndoTextBox_UndoAfterRetypingRestoresTheStateBeforeIt()
+        Using tb As New UndoTextBox()
+            tb.CreateControl()
+            tb.Text = "a"
+            tb.Text = "ab"
+            tb.Text = "abc"
+            tb.Undo()
+            Assert.Equal("ab", tb.Text)
+            tb.Text = "abd"
+            tb.Undo()
+            Assert.Equal("ab", tb.Text)
+        End Using
+    End Sub
+
 End Class
