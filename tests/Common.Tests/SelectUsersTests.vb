@@ -27,6 +27,20 @@ Public Class SelectUsersTests
         Assert.Equal("ann@srv;bob@srv;carl@srv", keys)
     End Sub
 
+    ''' <summary> A given name ticks only the user of that very name, not one whose name ends in it. </summary>
+    <Fact>
+    Public Sub SelectUsers_TicksOnlyTheUserOfTheWholeName()
+        UserServices.Init(New TestUserHost())
+        Dim names As String = Nothing
+        Using f As New frmSelectUsers("JoAnn", 0, "", False)
+            AddHandler f.OnSelectedUsers, Sub(s, n, k) names = n
+            f.Show()
+            Application.DoEvents()
+            GetType(frmSelectUsers).GetMethod("OkClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(f, Nothing)
+        End Using
+        Assert.Equal("JoAnn", names)
+    End Sub
+
     Private Class TestUserHost
         Implements IUserHost
 
@@ -35,7 +49,8 @@ Public Class SelectUsersTests
             New UserInfo With {.UserId = 2, .Key = "ann@srv", .Name = "Ann", .Groupname = "Sales", .UserStatus = UserStatus.Online},
             New UserInfo With {.UserId = 3, .Key = "bob@srv", .Name = "Bob", .Groupname = "Support", .UserStatus = UserStatus.Offline},
             New UserInfo With {.UserId = 4, .Key = "carl@srv", .Name = "Carl", .Groupname = "Support", .UserStatus = UserStatus.Idle},
-            New UserInfo With {.UserId = 5, .Key = "dan@srv", .Name = "Dan", .Groupname = "Sales", .UserStatus = UserStatus.Offline}}
+            New UserInfo With {.UserId = 5, .Key = "dan@srv", .Name = "Dan", .Groupname = "Sales", .UserStatus = UserStatus.Offline},
+            New UserInfo With {.UserId = 6, .Key = "joann@srv", .Name = "JoAnn", .Groupname = "Sales", .UserStatus = UserStatus.Online}}
 
         Public Function GetUserList() As List(Of UserInfo) Implements IUserHost.GetUserList, IUserHost.GetAllUsers
             Return _users
