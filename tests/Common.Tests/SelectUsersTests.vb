@@ -41,6 +41,23 @@ Public Class SelectUsersTests
         Assert.Equal("JoAnn", names)
     End Sub
 
+    ''' <summary> In the search box, Down moves to the second match and Enter adds that one, not the first. </summary>
+    <Fact>
+    Public Sub UserSelectionTextBox_EnterAddsTheMatchMovedToWithDown()
+        UserServices.Init(New TestUserHost())
+        Using f As New Form With {.Size = New Size(400, 300)}
+            Dim box As New UserSelectionTextBox With {.Dock = DockStyle.Top}
+            f.Controls.Add(box)
+            f.Show()
+            Application.DoEvents()
+            box.txtUser.Text = "b"
+            Dim flags = BindingFlags.Instance Or BindingFlags.NonPublic
+            GetType(UserSelectionTextBox).GetMethod("txtUser_KeyDown", flags).Invoke(box, {box.txtUser, New KeyEventArgs(Keys.Down)})
+            GetType(UserSelectionTextBox).GetMethod("dgvUsers_KeyDown", flags).Invoke(box, {Nothing, New KeyEventArgs(Keys.Enter)})
+            Assert.Equal({"Bea"}, box.SelectedUsers.Select(Function(u) u.Name))
+        End Using
+    End Sub
+
     Private Class TestUserHost
         Implements IUserHost
 
@@ -50,7 +67,8 @@ Public Class SelectUsersTests
             New UserInfo With {.UserId = 3, .Key = "bob@srv", .Name = "Bob", .Groupname = "Support", .UserStatus = UserStatus.Offline},
             New UserInfo With {.UserId = 4, .Key = "carl@srv", .Name = "Carl", .Groupname = "Support", .UserStatus = UserStatus.Idle},
             New UserInfo With {.UserId = 5, .Key = "dan@srv", .Name = "Dan", .Groupname = "Sales", .UserStatus = UserStatus.Offline},
-            New UserInfo With {.UserId = 6, .Key = "joann@srv", .Name = "JoAnn", .Groupname = "Sales", .UserStatus = UserStatus.Online}}
+            New UserInfo With {.UserId = 6, .Key = "joann@srv", .Name = "JoAnn", .Groupname = "Sales", .UserStatus = UserStatus.Online},
+            New UserInfo With {.UserId = 7, .Key = "bea@srv", .Name = "Bea", .Groupname = "Sales", .UserStatus = UserStatus.Online}}
 
         Public Function GetUserList() As List(Of UserInfo) Implements IUserHost.GetUserList, IUserHost.GetAllUsers
             Return _users
