@@ -9,19 +9,18 @@ Public Class SafeList(Of T)
     Private _rwLock As New ReaderWriterLock()
 
     ''' <summary>
-    ''' The lock is released once the enumerator is returned, so iteration runs unlocked; a
-    ''' concurrent write makes List's enumerator throw on the next MoveNext. Copy with CopyTo before
-    ''' iterating when others write.
+    ''' Both enumerators walk a copy taken under the lock, so a concurrent write does not disturb
+    ''' the iteration.
     ''' </summary>
     Public Function GetEnumeratorGeneric() As IEnumerator(Of T) Implements IEnumerable(Of T).GetEnumerator
         Using Reader As AcquireReadLock = New AcquireReadLock(Me._rwLock)
-            Return Me._dict.GetEnumerator()
+            Return New List(Of T)(Me._dict).GetEnumerator()
         End Using
     End Function
 
     Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
         Using Reader As AcquireReadLock = New AcquireReadLock(Me._rwLock)
-            Return Me._dict.GetEnumerator()
+            Return New List(Of T)(Me._dict).GetEnumerator()
         End Using
     End Function
 
