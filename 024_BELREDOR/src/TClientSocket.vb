@@ -10,7 +10,7 @@ Public Class TClientSocket
     Private _useProxyServer As Boolean
     Private _socksProxy As OMLS.OMProxy.SocksProxy
     Private _sending As Boolean
-    Private _emptyQueue As Boolean
+    Private _sendLock As New Object
     Private _connectionReadError As String = "Unable to read data from the transport connection: An existing connection was forcibly closed by the remote host."
     Private _connectionWriteError As String = "Unable to write data to the transport connection: An existing connection was forcibly closed by the remote host."
     Public Event Connected(ByVal s As TClientSocket)
@@ -28,7 +28,7 @@ Public Class TClientSocket
 
         cEventArgs.RemoteEndPoint = New System.Net.IPEndPoint(TIPAddrHelper.GetIPAddress(server), port)
         AddHandler cEventArgs.Completed, AddressOf connectEventArgs_Completed
-        _cSocket.ConnectAsync(cEventArgs)
+        If Not _cSocket.ConnectAsync(cEventArgs) Then connectEventArgs_Completed(_cSocket, cEventArgs)
 
         Return True
     End Function
@@ -154,14 +154,13 @@ Public Class TClientSocket
     Public Overrides Sub Send(ByVal m As Message)
         Try
             If (_stream.CanWrite) Then
-                Dim writeQCount As Integer = WriteQueueCount()
                 WriteQueueAdd(m)
-                If writeQCount = 0 AndAlso _sending = False Then
-                    SendFromQueue()
-                ElseIf _emptyQueue AndAlso _sending = False Then
-                    ''weird state
-                    SendFromQueue()
-                End If
+                ' One write at a time: while one is under way the message only waits in the queue.
+                SyncLock _sendLock
+                    If _sending Then Return
+                    _sending = True
+                End SyncLock
+                SendFromQueue()
             End If
         Catch ex As Exception
         End Try
@@ -201,7 +200,6 @@ Public Class TClientSocket
         Catch ex As Exception
         Finally
             Try
-                _sending = False
                 ''start another message sending process
                 SendFromQueue()
                 If (m Is Nothing = False) Then
@@ -214,13 +212,12 @@ Public Class TClientSocket
 
     Private Sub SendFromQueue()
         Try
-            Dim m As Message = WriteQueuePull()
-            If Not m Is Nothing Then
-                _emptyQueue = False
-                SendBegin(m)
-            Else
-                _emptyQueue = True
-            End If
+            Dim m As Message
+            SyncLock _sendLock
+                m = WriteQueuePull()
+                If m Is Nothing Then _sending = False
+            End SyncLock
+            If Not m Is Nothing Then SendBegin(m)
         Catch ex As Exception
             AppendFile("*** Error in SendFromQueue: " + ex.Message)
         End Try
