@@ -31,6 +31,7 @@ Public Class NonSSLFileRouter
         AddHandler fs.Sent, AddressOf RaiseEvent_Sent
         AddHandler fs.Connected, AddressOf RaiseEvent_Connected
         AddHandler fs.Disconnected, AddressOf RaiseEvent_Disconnected
+        AddHandler fs.ErrorConnection, AddressOf RaiseEvent_ErrorConnection
         Dim svr As String = XMPPCON.StreamHost
         If String.IsNullOrEmpty(svr) Then svr = XMPPCON.ServerIP
         fs.Connect(svr, CInt(XMPPCON.StreamPort), hash, False)
