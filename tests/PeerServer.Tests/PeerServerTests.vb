@@ -207,6 +207,20 @@ Public Class PeerServerTests
     End Function
 
     <Fact>
+    Public Sub TheProxyClosesAGreetingWithoutItsNoAuthMethod()
+        Using tcp As New TcpClient("127.0.0.1", 15223)
+            tcp.ReceiveTimeout = 10000
+            Dim s = tcp.GetStream()
+            s.Write({5, 1, 2}, 0, 3)
+            Dim reply(1) As Byte
+            s.Read(reply, 0, 2)
+            Assert.Equal(CByte(&HFF), reply(1))
+            ' No method fits, so the proxy ends the connection instead of waiting for a request.
+            Assert.Equal(0, s.Read(reply, 0, 2))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ASignInWithAnotherSaslMechanismIsRefused()
         Using tcp As New TcpClient("127.0.0.1", 15222)
             tcp.ReceiveTimeout = 10000
