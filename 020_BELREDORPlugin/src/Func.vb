@@ -53,7 +53,7 @@ Public Module PluginFunc
 
     Public Function GetUniqueAlphaNumericID() As String
         Dim chars As String = "ABCDEFGHIJKLMNOPQRSTUVWXYZ0123456789"
-        Dim random As New Random()
+        Static random As New Random()
         Dim sb As New StringBuilder
         For i As Integer = 1 To 6
             sb.Append(chars(random.Next(0, chars.Length)))
