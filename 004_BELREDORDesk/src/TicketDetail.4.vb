@@ -265,7 +265,7 @@ Partial Public Class TicketDetail
 
                 Dim dif As TimeSpan = Now - _doubleClickTime
 
-                If dif.Seconds = 0 AndAlso dif.Milliseconds < 600 AndAlso _mousePosition.Equals(New Point(pEvtObj.clientX, pEvtObj.clientY)) Then
+                If dif.TotalMilliseconds < 600 AndAlso _mousePosition.Equals(New Point(pEvtObj.clientX, pEvtObj.clientY)) Then
                     SelectElemntText(pEvtObj.srcElement)
 
                 End If
