@@ -127,6 +127,16 @@ Public Class NotesTests
         list.Close()
     End Sub
 
+    ''' <summary>Told to sync the shared notes of partner servers 12 and 7 with an empty entry between (cmd 141), the client
+    ''' asks each of them.</summary>
+    <Fact>
+    Public Sub EachPartnerServerInTheListIsSyncedPastAnEmptyEntry()
+        _server.SignIn(_host)
+        _server.Send("<message type=""chat"" id=""q1"" cmd=""141""><body>12,,7</body></message>")
+        Assert.Equal("12", _server.NextMessage("110").GetAttribute("rsid"))
+        Assert.Equal("7", _server.NextMessage("110").GetAttribute("rsid"))
+    End Sub
+
     <Fact>
     Public Sub ASyncRoundWithTheServerStoresTheServersNotes()
         _server.SignIn(_host)
