@@ -86,9 +86,10 @@ Public Class OMEntities : Inherits DbContext : Implements INewSQL, IDisposable
     ''' </summary>
     Private Sub ConnectionStateChange(sender As Object, e As System.Data.StateChangeEventArgs)
         If e.CurrentState = Data.ConnectionState.Open Then
-            Dim command = Me.Database.Connection.CreateCommand
-            command.CommandText = "PRAGMA journal_mode = WAL"
-            command.ExecuteNonQuery()
+            Using command = Me.Database.Connection.CreateCommand
+                command.CommandText = "PRAGMA journal_mode = WAL"
+                command.ExecuteNonQuery()
+            End Using
         End If
     End Sub
 
@@ -600,9 +601,10 @@ Public Class OMEntities : Inherits DbContext : Implements INewSQL, IDisposable
     ' IDisposable
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not disposedValue Then
+            ' Detaches the handler attached in the constructors.
+            RemoveHandler Me.Database.Connection.StateChange, AddressOf ConnectionStateChange
+            MyBase.Dispose(disposing)
         End If
-        ' Detaches the handler attached in the constructors.
-        RemoveHandler Me.Database.Connection.StateChange, AddressOf ConnectionStateChange
         disposedValue = True
     End Sub
 
