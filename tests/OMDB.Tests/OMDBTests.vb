@@ -166,4 +166,13 @@ Public Class OMDBTests
         Assert.Equal({"Other"}, repo.GetCustomGroups().Select(Function(g) g.CustomGroupName))
     End Sub
 
+    <Fact>
+    Public Sub Setting_SavedAndUpdated()
+        Dim repo As New OMRepository(NewDbPath())
+        repo.SaveSettings(New Settings With {.Type = "theme", .Value = "dark", .BigValue = "dark"})
+        repo.SaveSettings(New Settings With {.Type = "theme", .Value = "light", .BigValue = "light"})
+        Assert.Equal("light", repo.GetSettingsBigValue("theme"))
+        Assert.Equal(1, repo.GetSettingsCount())
+    End Sub
+
 End Class
