@@ -175,4 +175,13 @@ Public Class OMDBTests
         Assert.Equal(1, repo.GetSettingsCount())
     End Sub
 
+    <Fact>
+    Public Sub ChatRooms_WithoutNewKey_StoredApart()
+        Dim repo As New OMRepository(NewDbPath())
+        Dim first = repo.AddChatRoom(New ChatRoom With {.ChatRoomKey = "r1@conference", .ChatRoomName = "One", .UpdatedDate = Now})
+        Dim second = repo.AddChatRoom(New ChatRoom With {.ChatRoomKey = "r2@conference", .ChatRoomName = "Two", .UpdatedDate = Now})
+        Assert.NotEqual(first, second)
+        Assert.Equal({"r1@conference", "r2@conference"}, repo.GetChatRooms().Select(Function(r) r.ChatRoomKey).OrderBy(Function(k) k))
+    End Sub
+
 End Class
