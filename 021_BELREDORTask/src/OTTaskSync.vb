@@ -291,9 +291,11 @@ Public Class OTTaskSync
                 Dim URL As String = String.Format("{0}/api/v1/tasks/save", OT_URL)
                 Dim deletedTaskArg As OTDeletedTaskArg = New OTDeletedTaskArg()
                 deletedTaskArg.project_id = projectID
-                ' deleteTasks must hold a single id here. CLng throws on a comma list, and the
-                ' exception is only logged.
-                deletedTaskArg.deletedItems.Add(CLng(deleteTasks))
+                ' Each comma-separated piece of deleteTasks must be a numeric id. CLng throws
+                ' otherwise, and the exception is only logged.
+                For Each t In deleteTasks.Split(","c)
+                    deletedTaskArg.deletedItems.Add(CLng(t))
+                Next
                 Using client As HttpClient = New HttpClient()
                     client.DefaultRequestHeaders.Add("Authorization-ot", OT_TOKEN)
                     Dim json = Newtonsoft.Json.JsonConvert.SerializeObject(deletedTaskArg)
@@ -314,7 +316,7 @@ Public Class OTTaskSync
 
                             ' Recipients are looked up before the local rows are deleted below.
                             Dim projectUsers As OTProjectTaskUsers = New OTProjectTaskUsers()
-                            Dim users As List(Of OTProjectTaskUserArgs) = projectUsers.GetProjectTaskUsers(New Long() {deleteTasks}, "ot")
+                            Dim users As List(Of OTProjectTaskUserArgs) = projectUsers.GetProjectTaskUsers(deleteTasks.Split(","c).Select(Function(t) CLng(t)).ToArray(), "ot")
 
                             Dim taskIDs = deleteTasks.Split(",").Select(Function(t) CLng(t)).ToArray()
                             Dim OT As OTProjectTask = New OTProjectTask()
