@@ -89,6 +89,7 @@ Public Class BuiltInTaskAPISync
     ''' value, which is False on every path.
     ''' </summary>
     Public Function AddTask(pTaskArg As PostTaskArg) As Boolean
+        Dim isRaised As Boolean = False
         Try
             Dim requestUri As String = String.Format("{0}/oapi/outputtask", PLUGIN_HOST.GetServerIpPort())
             Dim errorMessage As String = String.Empty
@@ -100,7 +101,7 @@ Public Class BuiltInTaskAPISync
                 If response.IsSuccessStatusCode Then
                     Dim dataObjects = JsonConvert.DeserializeObject(Of Object)(response.Content.ReadAsStringAsync().Result)
                     ' A null body returns before the event is raised, so listeners get no add
-                    ' response in this case. The same holds when an exception is logged.
+                    ' response in this case.
                     If dataObjects Is Nothing Then Return False
                     Dim result As String = GetVal(dataObjects, "task_id")
                     If Not String.IsNullOrEmpty(result) Then
@@ -116,9 +117,11 @@ Public Class BuiltInTaskAPISync
             End Using
             ' This is also reached on a non-success HTTP status, with isSuccess False and an
             ' empty errorMessage.
+            isRaised = True
             EventHandlers.RaiseAddResponse(isSuccess, pTaskArg, errorMessage)
         Catch ex As Exception
             LogData(ex)
+            If Not isRaised Then EventHandlers.RaiseAddResponse(False, pTaskArg, String.Empty)
         End Try
         Return False
     End Function
