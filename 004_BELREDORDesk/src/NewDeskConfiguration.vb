@@ -130,7 +130,9 @@ Public Class NewDeskConfiguration
 	End Sub
 
 	Private Sub lstUsers_ItemChecked(sender As Object, e As ItemCheckedEventArgs) Handles lstUsers.ItemChecked
+		Dim oldFont As Font = e.Item.Font
 		e.Item.Font = New Font(lstUsers.Font, IIf(e.Item.Checked, FontStyle.Bold, FontStyle.Regular))
+		If oldFont IsNot Nothing AndAlso oldFont IsNot lstUsers.Font Then oldFont.Dispose()
 	End Sub
 
 	Private Sub LoadGrid()
