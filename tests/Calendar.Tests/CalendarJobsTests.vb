@@ -241,6 +241,20 @@ Public Class CalendarJobsTests
     End Sub
 
     <Fact>
+    Public Sub DuplicatedTaskWithoutStartTakesItsReminderToTheNewDueDay()
+        ' A task due three days ago at 17:00, with no start date, and its reminder at 08:00 that day.
+        Dim due = Today.AddDays(-3).AddHours(17)
+        Call New OTProjectTask().AddProjectTask(ModRemind.OTDB, {New OTProjectTaskArgs With {.ServerTaskID = 81, .Source = "", .TaskName = "Report", .StartDate = New Date(1900, 1, 1),
+            .FinishDate = due, .AssigneeID = Me_, .CreatedBy = Me_, .ModifiedBy = Me_, .Repeat = "0", .CreatedDate = Now, .ModifiedDate = Now,
+            .Followers = New List(Of OTProjectTaskUserArgs)}}.ToList(), "", Nothing, Me_)
+        ReminderActions.AddReminder(TaskActions.GetReminderKey(81), 0, "Report", due.Date.AddHours(8).ToString(ModRemind.DATE_CONVERTOR.GetCultureInfo()), "", "", "8", "0", "")
+        ' The copy is due today at 17:00, so its reminder is today at 08:00.
+        ReminderActions.DuplicateMeeting(81, ModRemind.ReminderType.General)
+        Dim posted = Newtonsoft.Json.JsonConvert.DeserializeObject(Of PostTaskArg)(NextRequest("ADDTASK").Body)
+        Assert.Equal(Today.AddHours(8), TaskActions.UTCFormatDate(posted.reminderdate))
+    End Sub
+
+    <Fact>
     Public Sub DueReminderIsFoundAtItsTime()
         ' Not across a minute's turn: the check compares minutes.
         If Now.Second > 50 Then Threading.Thread.Sleep((61 - Now.Second) * 1000)
