@@ -58,6 +58,7 @@ function dragStartHandler(event) {
     DRAGGING = true;
     CONTINUEDRAG = true;
     SOURCEDATE = event.target.getAttribute('taskdate');
+    SOURCE_DRAG_ID = event.target.id;
   } else {
     event.preventDefault(); // don't allow selection to be dragged
   }
@@ -88,6 +89,7 @@ function dragOverHandler(event) {
     removeprevdraghighlighter();
     PREV_DRAG_ID = destli.id;
   }
+  CONTINUEDRAG = true;
   event.preventDefault();
   onMouseMove(event);
 }
@@ -207,7 +209,7 @@ function onMouseMove(e) {
 
     if (containerBottom - y < 120) {
       scrollDown(container, y);
-    } else if (containerTop + y < 120) {
+    } else if (y - containerTop < 120) {
       scrollUp(container, y);
     }
   }
