@@ -52,6 +52,7 @@ function dragStartHandler(event) {
     DRAGGING = true;
     CONTINUEDRAG = true;
     SOURCEDATE = event.target.getAttribute('taskdate');
+    SOURCE_DRAG_ID = event.target.id;
     togglehidescroll("h", document.getElementById("task-container"), 0);
   } else {
     event.preventDefault(); // don't allow selection to be dragged
@@ -83,6 +84,7 @@ function dragOverHandler(event) {
     removeprevdraghighlighter();
     PREV_DRAG_ID = destli.id;
   }
+  CONTINUEDRAG = true;
   event.preventDefault();
   onMouseMove(event);
 }
@@ -202,7 +204,7 @@ function onMouseMove(e) {
 
     if (containerBottom - y < 120) {
       scrollDown(container, y);
-    } else if (containerTop + y < 120) {
+    } else if (y - containerTop < 120) {
       scrollUp(container, y);
     }
   }
