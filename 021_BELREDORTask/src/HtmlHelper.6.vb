@@ -723,8 +723,8 @@ display:none;
   ''' and the blue image. If writing an image fails, its source is an empty string.
   ''' </summary>
   Private Shared Function GetLoginJS()
-    Dim backimg As String = EmbedImageToSourcePath(My.Resources.arrow_back3, "arrow_back.png")
-    Dim backbluebimg As String = EmbedImageToSourcePath(My.Resources.arrow_back3_blue, "arrow_back_blue.png")
+    Dim backimg As String = EmbedImageToSourcePath(My.Resources.arrow_back3, "arrow_back.png").Replace("'", "\'")
+    Dim backbluebimg As String = EmbedImageToSourcePath(My.Resources.arrow_back3_blue, "arrow_back_blue.png").Replace("'", "\'")
     ' Only the two variable lines carry embedded values; the CDATA part is inserted literally.
     ' validate reports "User Name, Password are required!" when both are empty and "Password is
     ' required!" when only that one is empty. signin leaves the button disabled until the host
