@@ -48,6 +48,7 @@ Partial Public Class OTDatabase
                 Dim helper = New SQLiteHelper(cmd)
                 helper.Execute(query)
                 connection.Close()
+                Return True
             End Using
         End Using
     End Function
