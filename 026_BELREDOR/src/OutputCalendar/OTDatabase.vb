@@ -52,6 +52,7 @@ Public Class OTDatabase
                 Dim hlp = New SQLiteHelper(cmd)
                 hlp.Execute(query)
                 conn.Close()
+                Return True
             End Using
         End Using
 
