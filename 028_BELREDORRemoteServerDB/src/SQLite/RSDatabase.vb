@@ -51,6 +51,7 @@ Public Class RSDatabase
                 Dim tool As New SQLiteHelper(cmd)
                 tool.Execute(query)
                 conn.Close()
+                Return True
             End Using
         End Using
     End Function
