@@ -30,6 +30,7 @@ Friend Class CryptoService
             Dim encodedBytes As Byte() = hmacmd5.ComputeHash(originalBytes)
             ret = BitConverter.ToString(encodedBytes)
         Catch ex As Exception
+            Throw
         End Try
 
         Return ret
