@@ -101,6 +101,19 @@ Public Class TaskDataTests
         Assert.Empty(List("A", "EXCEPT_CLOSED_TASKS"))
     End Sub
     <Fact>
+    Public Sub StatusSyncOfOutputTimeLeavesTheServersStatusesOfTheSameIds()
+        Dim statuses As New OTTaskStatus()
+        statuses.AddTaskStatus(_db, New List(Of OTTaskStatusArgs) From {
+            New OTTaskStatusArgs With {.TaskStatusId = 1, .TaskStatusName = "To do", .Source = "ot"},
+            New OTTaskStatusArgs With {.TaskStatusId = 3, .TaskStatusName = "Done", .Source = "ot"}}, "ot")
+        ' OutputTime renames its status 1 and drops its status 3.
+        statuses.AddTaskStatus(_db, New List(Of OTTaskStatusArgs) From {
+            New OTTaskStatusArgs With {.TaskStatusId = 1, .TaskStatusName = "Doing", .Source = "ot"}}, "ot")
+
+        Assert.Equal({"Open", "Pending approval", "Closed"}, statuses.GetTaskStatusList(_db, "").Select(Function(s) s.TaskStatusName))
+        Assert.Equal({"Doing"}, statuses.GetTaskStatusList(_db, "ot").Select(Function(s) s.TaskStatusName))
+    End Sub
+    <Fact>
     Public Sub TaskBoardColumnsByDueDate()
         Dim overdue = NewTask(1, "Late", Me_) : overdue.FinishDate = Now.AddHours(-2) : overdue.StartDate = Today.AddDays(-3)
         Dim tomorrow = NewTask(2, "Tomorrow", Me_) : tomorrow.FinishDate = Today.AddDays(1).AddHours(10)
