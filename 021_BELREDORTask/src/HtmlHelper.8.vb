@@ -316,7 +316,10 @@ font-size: 12px;
         Return css.Value
     End Function
     Public Shared Function GetJS() As String
-        Dim trash As String = EmbedImageToSourcePath(My.Resources.trash_14, "trash_14.png")
+        Dim trash As String
+        Using trashImg As Image = My.Resources.trash_14
+            trash = EmbedImageToSourcePath(trashImg, "trash_14.png")
+        End Using
         Dim js As New XElement(XName.Get("js", ""))
 
         js.Add(New XCData("
@@ -532,8 +535,14 @@ window.onclick = function (e) {
         Try
             Dim tStatuses As TaskStatusInfo() = PLUGIN_HOST.GetTaskStatusList()
             Dim html As New StringBuilder
-            Dim info As String = EmbedImageToSourcePath(My.Resources.info_14, "info_14.png")
-            Dim trash As String = EmbedImageToSourcePath(My.Resources.trash_14, "trash_14.png")
+            Dim info As String
+            Using infoImg As Image = My.Resources.info_14
+                info = EmbedImageToSourcePath(infoImg, "info_14.png")
+            End Using
+            Dim trash As String
+            Using trashImg As Image = My.Resources.trash_14
+                trash = EmbedImageToSourcePath(trashImg, "trash_14.png")
+            End Using
             For Each tStatus In tStatuses
                 html.AppendFormat("<tr statusid='{0}' textcolor='{1}'>", System.Net.WebUtility.HtmlEncode(Convert.ToString(tStatus.TaskStatusId)), System.Net.WebUtility.HtmlEncode(tStatus.TextColor))
                 html.Append("<td style='display:none;'><input type='radio' name='default' class='task-default'/></td>")
