@@ -68,6 +68,7 @@ Public Class SyncServer
       ' The empty strings and zeros fill parameters of the sync call that this wrapper does not
       ' expose.
       I_SYNC_TASK.AddTask(OTDB, userid, taskid, source, taskname, startdate, enddate, taskstatusid, assigneeid, followers, projectid, projectname, percentageCompleted, taskPriority, description, isClosed, errorMessage, assigneename, "", "", "", 0, reminderdate, "", remoteServerID, 0, "", "")
+      Return String.IsNullOrEmpty(errorMessage)
     Catch ex As Exception
       LogData(ex)
     End Try
