@@ -64,7 +64,7 @@ Partial Public Class OTDatabase
                 Try
                     table = helper.[Select](query)
                 Catch ex As Exception
-
+                    Throw
                 End Try
                 connection.Close()
             End Using
