@@ -106,8 +106,8 @@ Public Class OTTaskSync
 
                 Dim dtStartDate As Date = #1/1/1900#
                 Dim dtEndDate As Date = #1/1/1900#
-                ' CDate throws on an empty or unparseable string. The exception is caught and
-                ' logged below, and nothing is posted.
+                ' CDate throws on an empty or unparseable string. The exception is caught,
+                ' logged and reported below, and nothing is posted.
                 dtStartDate = CDate(startdate)
                 dtEndDate = CDate(enddate)
 
@@ -153,6 +153,10 @@ Public Class OTTaskSync
 
         Catch ex As Exception
             LogData(ex)
+            errorMessage = ex.Message
+            If Not String.IsNullOrEmpty(source) Then
+                RaiseAddResponse(False, Nothing, ex.Message)
+            End If
         End Try
     End Sub
 
