@@ -195,6 +195,7 @@ Public Class SQLiteManager
             Dim checkSql As String = String.Format("SELECT count(*) from sqlite_master where type = 'table' and tbl_name= '{0}'", DbCommon.ToSQL(tableName))
             Return db.ExecuteScalar(checkSql, DataType.integer) > 0
         Catch ex As Exception
+            Throw
 
         End Try
     End Function
