@@ -679,8 +679,7 @@ Public Class TaskBoard
 
     Private Sub Loadsettings()
         Try
-            mnuLoadStartup.Checked = _isLoadEnabled
-            Dim packets As List(Of Settings) = OMDB.GetSettingsValue(New String() {"TaskBoardWidth", "TaskBoardHeight", "TaskBoardTop", "TaskBoardLeft", "TaskBoardWindowState", "SeparateWindowTaskBoard"}, False)
+            Dim packets As List(Of Settings) = OMDB.GetSettingsValue(New String() {"TaskBoardWidth", "TaskBoardHeight", "TaskBoardTop", "TaskBoardLeft", "TaskBoardWindowState", "LoadStartupInTaskBoard", "SeparateWindowTaskBoard"}, False)
 
             If packets IsNot Nothing AndAlso packets.Count > 0 Then
                 For Each tmpPacket As Settings In packets
@@ -707,6 +706,9 @@ Public Class TaskBoard
                 Next
             End If
 
+            mnuLoadStartup.Checked = _isLoadEnabled
+            ShowTaskBoardTrayIcon(_isLoadEnabled)
+
             ' Runs after the loop so the page receives the stored separate-window flag.
             webTaskBoard.Document.InvokeScript("setsettings", New String() {CStr(BELREDOR.Common.Func.CBit(ModCommon.IS_SEPARATE_WINDOW_ENABLED))})
         Catch ex As Exception
@@ -727,6 +729,12 @@ Public Class TaskBoard
     Private Sub OnDeletedTasks(ByVal taskIDs() As Long, ByVal source As String, ByVal remoteServerID As Long)
         Try
             BeginInvoke(New MethodInvoker(Sub()
+                                              ' Each card still on the board lowers its column's
+                                              ' count before it goes.
+                                              For Each taskID As Long In taskIDs
+                                                  Dim prevStatus As String = CStr(webTaskBoard.Document.InvokeScript("getprevtaskstatusdue", New String() {CStr(taskID), CStr(remoteServerID)}))
+                                                  If Not String.IsNullOrEmpty(prevStatus) Then RemoveTaskCount(prevStatus)
+                                              Next
                                               ' Task IDs reach the page as one comma-separated
                                               ' string; {12, 15} becomes "12,15".
                                               webTaskBoard.Document.InvokeScript("deletetaskboard", New String() {String.Join(",", taskIDs), CStr(remoteServerID)})
@@ -764,6 +772,7 @@ Public Class TaskBoard
         Try
             If u.Key = tmpuserInfo.Key Then
                 TASK_BOARD_FORM = Nothing
+                _exit = True
                 Close()
                 [Dispose](True)
             End If
@@ -1082,6 +1091,8 @@ Public Class TaskBoard
 
             Dim oTasks = New OTProjectTask().GetProjectTaskList(OTDB, OT_USER_ID, TaskMode, TaskKey, UserServices.GetCurrentUserID(), 0, _pageCount, lastSearchVal, _assignee, includeClosed, _isShowingHoldTasks, ModCommon.UserID(TaskKey), UserServices.GetChatRoomKey(TaskKey), "", _includeholdClosedTasks, True, False)
 
+            Dim fetchedCount As Integer = If(oTasks Is Nothing, 0, oTasks.Count)
+
             ' Under the "A" key, closed tasks are dropped unless they were modified today. A task
             ' closed this morning stays listed until midnight.
             If isAllKey AndAlso Not isClosedFilter AndAlso oTasks IsNot Nothing Then
@@ -1094,7 +1105,7 @@ Public Class TaskBoard
 
             ' A short or empty page marks the list complete. A full page of _pageCount rows means
             ' more may follow.
-            If oTasks Is Nothing OrElse oTasks.Count < _pageCount Then
+            If oTasks Is Nothing OrElse fetchedCount < _pageCount Then
                 _listAllLoaded = True
             Else
                 _listOffset = 1
@@ -1126,6 +1137,7 @@ Public Class TaskBoard
             End If
 
             Dim oTasks = New OTProjectTask().GetProjectTaskList(OTDB, OT_USER_ID, TaskMode, TaskKey, UserServices.GetCurrentUserID(), _listOffset, _pageCount, lastSearchVal, _assignee, includeClosed, _isShowingHoldTasks, ModCommon.UserID(TaskKey), UserServices.GetChatRoomKey(TaskKey), "", _includeholdClosedTasks, True, False)
+            Dim fetchedCount As Integer = If(oTasks Is Nothing, 0, oTasks.Count)
 
             If isAllKey AndAlso Not isClosedFilter AndAlso oTasks IsNot Nothing Then
                 Dim todayDate = Now.Date
@@ -1135,7 +1147,7 @@ Public Class TaskBoard
 
             AppendTask(oTasks)
 
-            If oTasks Is Nothing OrElse oTasks.Count < _pageCount Then
+            If oTasks Is Nothing OrElse fetchedCount < _pageCount Then
                 _listAllLoaded = True
             Else
                 _listOffset += 1
@@ -2060,9 +2072,9 @@ Public Class TaskBoard
                 .AppendFormat("<span class='header-title'>{0}</span>", ModCommon.ChangeLanguageForText("Tasks"))
 
                 .Append("<div class='tabs'>")
-                .AppendFormat("<span id='duedate' class='tab active' onclick='duedatetask(""{1}"")'>{0}</span>", ModCommon.ChangeLanguageForText("Due Date"), _taskStatus)
-                .AppendFormat("<span id='statustask' class='tab' onclick='statustask(""{1}"")'>{0}</span>", ModCommon.ChangeLanguageForText("Status"), _taskStatus)
-                .AppendFormat("<span id='listtask' class='tab' onclick='listtask(""{1}"")'>{0}</span>", ModCommon.ChangeLanguageForText("List"), _taskStatus)
+                .AppendFormat("<span id='duedate' class='tab active' onclick='duedatetask(""{1}"")'>{0}</span>", ModCommon.ChangeLanguageForText("Due Date"), ToScriptAttributeArg(_taskStatus))
+                .AppendFormat("<span id='statustask' class='tab' onclick='statustask(""{1}"")'>{0}</span>", ModCommon.ChangeLanguageForText("Status"), ToScriptAttributeArg(_taskStatus))
+                .AppendFormat("<span id='listtask' class='tab' onclick='listtask(""{1}"")'>{0}</span>", ModCommon.ChangeLanguageForText("List"), ToScriptAttributeArg(_taskStatus))
                 .Append("</div>")
 
                 .Append("<div class='header-menu' style='display: inline-block; vertical-align: middle;'>")
@@ -2122,6 +2134,14 @@ Public Class TaskBoard
         Catch ex As Exception
             LogData(ex)
         End Try
+    End Function
+
+    ''' <summary>
+    ''' Escapes a value for a double-quoted script string inside a single-quoted HTML attribute.
+    ''' </summary>
+    Private Function ToScriptAttributeArg(ByVal value As String) As String
+        Dim escaped As String = If(value, "").Replace("\", "\\").Replace("""", "\""").Replace("'", "\x27").Replace("<", "\x3C").Replace(vbCr, "\r").Replace(vbLf, "\n")
+        Return CStr(BELREDOR.Common.Func.HttpHtmlEncode(escaped))
     End Function
 
     Public Sub ShowMoreSettings()
@@ -2449,8 +2469,13 @@ Public Class TaskBoard
 
             End If
 
-            ' The card and counts are updated before the server delete is sent.
+            ' The card and counts are updated before the server delete is sent; the card's column
+            ' count drops by one.
             If webTaskBoard.Document IsNot Nothing Then
+                Dim prevStatus As String = CStr(webTaskBoard.Document.InvokeScript("getprevtaskstatusdue", New String() {_taskId, _remoteServerID.ToString()}))
+                If Not String.IsNullOrEmpty(prevStatus) Then
+                    RemoveTaskCount(prevStatus)
+                End If
                 webTaskBoard.Document.InvokeScript("deletetaskboard", New String() {_taskId, _remoteServerID.ToString()})
                 ChangeTaskCount()
 
