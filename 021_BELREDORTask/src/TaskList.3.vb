@@ -60,9 +60,9 @@ Partial Public Class TaskList
             If TaskMode = "C" Then
                 isProjectAdmin = UserServices.IsCurrentUserChatroomAdmin(TaskKey)
             End If
-            ' The status list is loaded once, using the first task's source. Each task's lookup
+            ' The status list is loaded once, for all sources. Each task's lookup
             ' below still accepts a status whose source is "any" or equals the task's source.
-            taskStatusList = ot.GetTaskStatusList(OTDB, oTasks(0).Source, -1)
+            taskStatusList = ot.GetTaskStatusList(OTDB, -1, -1)
             ' _lastDate takes the first task's ModifiedDate. AppendTask instead leaves it at the
             ' last task it processed.
             _lastDate = oTasks(0).ModifiedDate
