@@ -161,10 +161,12 @@ Partial Public Class TaskList
                     Case Keys.N
                         OpenTask(0, "", 0)
                         pEvtObj.returnValue = False
+                        Return
 
                     Case Keys.E
                         Me.EditTask()
                         pEvtObj.returnValue = False
+                        Return
                 End Select
             End If
             Select Case pEvtObj.keyCode
