@@ -230,7 +230,7 @@ Public Class TaskModule : Implements IModule
                         TaskActions.MakeTaskKey(sSource, 0, "", 0)
                         Dim taskType As String = msg.GetAttribute("tasktype")
                         Dim fromId As String = String.Empty
-                        Dim fromUserId As Int16
+                        Dim fromUserId As Long
 
                         ' Without a task type, the message id is read as a user id. Otherwise it
                         ' is passed on as the sender id.
