@@ -46,8 +46,11 @@ Public Class TaskSubmitForApproval
 
         Try
             Me.SetValues(tID, src, rsID)
-            ' Only the stored IDs change and the comments box gets focus; LoadTask is not run
-            ' again.
+            ' The comments box is emptied, the task is loaded again and the comments box gets
+            ' focus.
+            Dim comments As HtmlElement = Me.webTask.Document.GetElementById("txtcomments")
+            If comments IsNot Nothing Then comments.InnerHtml = "<pre></pre>"
+            LoadTask()
             Me.webTask.Document.InvokeScript("commentsfocus")
         Catch ex As Exception
             Func.LogData(ex)
