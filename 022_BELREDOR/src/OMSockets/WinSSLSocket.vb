@@ -16,13 +16,13 @@ Namespace OMSockets
         Protected _connection As Socket
         Protected _stream As IO.Stream
         Dim _sending As Boolean
-        Dim _emptyQueue As Boolean
         Dim _remoteEndPoint As System.Net.EndPoint
         Dim _tls As System.Security.Authentication.SslProtocols
         Dim _processAnonymousData As ProcessAnonymousDataDeligate
         Dim _certificate As X509Certificate2
         Dim _receiveCnt As Short = 0
         Dim _isFullSSL As Boolean = False
+        Private ReadOnly _sendLock As New Object
 #End Region
 
 #Region " Constructor "
@@ -67,7 +67,6 @@ Namespace OMSockets
 
                     If TRACE_LOG Then AppendFile("*** Error on ReceiveBegin: " & SessionId)
                     CloseConnection()
-                    RaiseEvent_Disconnected(Nothing)
 
                 Catch ex_Inner As Exception
                 End Try
@@ -101,7 +100,6 @@ Namespace OMSockets
                 If n = 0 Then 'ask disconnect
                     If TRACE_LOG Then AppendFile("*** Error on ReceiveCallBack: " & SessionId)
                     CloseConnection()
-                    RaiseEvent_Disconnected(Nothing)
                 End If
             Catch ex As Exception
             End Try
@@ -123,8 +121,13 @@ Namespace OMSockets
                 Authenticated = True
                 _processAnonymousData.Invoke(Me, b)
                 Dim s As String = String.Format("Ouput Messenger Server - Switching Server V{0}", My.Application.Info.Version.ToString)
-                Send(StringToBytes(s))
-                If _isFullSSL = False Then StartTLS()
+                Dim gb As Byte() = StringToBytes(s)
+                If _isFullSSL Then
+                    Send(gb)
+                Else
+                    _stream.Write(gb, 0, gb.Length)
+                    StartTLS()
+                End If
             Catch exp As Exception
             End Try
         End Sub
@@ -182,17 +185,18 @@ Namespace OMSockets
         Public Overrides Sub Send(ByVal m As Message)
             Try
                 If _stream IsNot Nothing Then
-                    Dim i As Integer = WriteQueueCount()
                     WriteQueueAdd(m, 1024)
-                    If i = 0 AndAlso Not _sending Then 'if i'm the first...
-                        SendFromQueue()
-                    ElseIf _emptyQueue And Not _sending Then 'force empty queue send in case reaching capacity
-                        SendFromQueue()
-                    End If
+                    ' One write at a time: the caller that finds no write under way sends the queue;
+                    ' it keeps _sending until SendFromQueue finds the queue empty. The write itself
+                    ' runs outside the lock.
+                    SyncLock _sendLock
+                        If _sending Then Return
+                        _sending = True
+                    End SyncLock
+                    SendFromQueue()
                 Else
                     If TRACE_LOG Then AppendFile(String.Format("Send-Stream unable to write-{0}: ", SessionId))
                     CloseConnection()
-                    RaiseEvent_Disconnected(Nothing)
                 End If
             Catch ex As Exception
                 AppendFile(String.Format("*** Error on Send-{0}: ", SessionId), ex)
@@ -205,15 +209,18 @@ Namespace OMSockets
                 _stream.BeginWrite(m.Buffer, m.Offset, m.Length, New AsyncCallback(AddressOf SendCallBackProcessing), m)
             Catch exc As Exception
                 Try
-                    _sending = False
                     If Binded = False AndAlso exc.Message.Equals("This operation is only allowed using a successfully authenticated context.") OrElse exc.Message.Contains("An existing connection was forcibly closed by the remote host") Then
+                        _sending = False
                         If TRACE_LOG Then AppendFile(String.Format("WinSSLSocket-SendBegin Error2{0}: ", SessionId), exc)
                         CloseConnection()
-                        RaiseEvent_Disconnected(Nothing)
                     ElseIf exc.Message.Contains("The BeginWrite method cannot be called when another write operation is pending.") Then
+                        _sending = False
                         Send(m)
                     Else
+                        ' The message is dropped; while the stream is open the next one in the
+                        ' queue goes on.
                         If TRACE_LOG Then AppendFile(String.Format("XMPPSSLSocket-SendBegin Error-{0}: ", SessionId), exc)
+                        If _stream IsNot Nothing Then SendFromQueue() Else _sending = False
                     End If
                 Catch
                 End Try
@@ -239,7 +246,6 @@ Namespace OMSockets
             Catch ex As Exception
             Finally
                 Try
-                    _sending = False
                     SendFromQueue()
                 Catch ex As Exception
                 End Try
@@ -248,13 +254,12 @@ Namespace OMSockets
 
         Private Sub SendFromQueue()
             Try
-                Dim m As Message = WriteQueuePull()
-                If m IsNot Nothing Then 'new message to send
-                    _emptyQueue = False
-                    SendBegin(m)
-                Else
-                    _emptyQueue = True
-                End If
+                Dim m As Message
+                SyncLock _sendLock
+                    m = WriteQueuePull()
+                    If m Is Nothing Then _sending = False
+                End SyncLock
+                If m IsNot Nothing Then SendBegin(m) 'new message to send
             Catch ex As Exception
                 AppendFile(String.Format("*** Error in SendFromQueue-{0}: ", SessionId), ex)
             End Try
