@@ -35,6 +35,7 @@ Public Class FileRouter
     Dim _tempToUserKey As String
     Dim _fileLength As Long
     Dim _requestSent As Boolean
+    Private ReadOnly _sendLock As New Object
     Dim received As Byte()
     Dim _isValidFilePacket As Boolean = False
     Dim _fileStream As IO.FileStream
@@ -262,6 +263,7 @@ Public Class FileRouter
                 _toSingleUser = tUser
             End If
             InvokeCheck()
+            Return True
         Catch ex As Exception
         End Try
     End Function
@@ -285,6 +287,7 @@ Public Class FileRouter
                 If _recipientCount = 1 AndAlso Not IsGroupFile Then
                     InvokeRequestSender()
                 Else
+                    StopTimer()
                     _timer = New Timers.Timer()
                     _timer.Enabled = True
                     _timer.Interval = 500
@@ -307,6 +310,7 @@ Public Class FileRouter
             If _timer IsNot Nothing Then
                 _timer.Stop()
                 _timer.Enabled = False
+                _timer.Dispose()
                 _timer = Nothing
             End If
         Catch ex As Exception
@@ -315,11 +319,13 @@ Public Class FileRouter
 
     Private Sub InvokeRequestSender()
         Try
-            If _requestSent Then
-                StopTimer()
-                Exit Sub
-            End If
-            _requestSent = True
+            SyncLock _sendLock
+                If _requestSent Then
+                    StopTimer()
+                    Exit Sub
+                End If
+                _requestSent = True
+            End SyncLock
             StopTimer()
             If _requestSender IsNot Nothing Then _requestSender(_sender, _fromUser, _lsUserFrom, _fileKey, Transfer_Event.SEND_START, C_Id)
         Catch ex As Exception
@@ -330,16 +336,23 @@ Public Class FileRouter
     Public Sub RemoveToConnection(ByVal userKey As String)
         Try
             Dim remainingCount As Integer = -1
+            Dim wasLate As Boolean = False
             Try
                 If _toUsers IsNot Nothing AndAlso _toUsers.ContainsKey(userKey) Then
                     RemoveHandler _toUsers(userKey).Disconnected, AddressOf ReceiverOnDisconnected
                     RemoveHandler _toUsers(userKey).Received, AddressOf ReceiverOnReceived
                     _toUsers(userKey).CloseConnection()
                     _toUsers.Remove(userKey)
+                ElseIf _lateToUsers IsNot Nothing AndAlso _lateToUsers.ContainsKey(userKey) Then
+                    wasLate = True
+                    RemoveHandler _lateToUsers(userKey).Disconnected, AddressOf ReceiverOnDisconnected
+                    RemoveHandler _lateToUsers(userKey).Received, AddressOf ReceiverOnReceived
+                    _lateToUsers(userKey).CloseConnection()
+                    _lateToUsers.Remove(userKey)
                 End If
             Catch
             Finally
-                _recipientCount -= 1
+                If Not wasLate Then _recipientCount -= 1
                 If Not IsNothing(_toUsers) Then
                     remainingCount = _toUsers.Count()
                 End If
@@ -360,8 +373,9 @@ Public Class FileRouter
 
     Private Sub SenderOnReceived(ByVal s As User, ByVal b() As Byte)
         Try
+            Dim target As User = _toSingleUser
             If Func.validFilePacket(b) And IsNothing(s.ReceivedBuffer) Then
-                Threading.ThreadPool.QueueUserWorkItem(Sub(packet As Byte()) sendtoSingleUser(packet), b)
+                Threading.ThreadPool.QueueUserWorkItem(Sub(packet As Byte()) sendtoUser(target, packet), b)
                 Exit Sub
             End If
 
@@ -375,7 +389,7 @@ Public Class FileRouter
             End If
 
             If Func.validFilePacket(s.ReceivedBuffer) Then
-                Threading.ThreadPool.QueueUserWorkItem(Sub(packet As Byte()) sendtoSingleUser(packet), s.ReceivedBuffer)
+                Threading.ThreadPool.QueueUserWorkItem(Sub(packet As Byte()) sendtoUser(target, packet), s.ReceivedBuffer)
                 s.ReceivedBuffer = Nothing
             Else
                 If s.ReceivedBuffer.Length >= 1024 Then
@@ -388,7 +402,7 @@ Public Class FileRouter
                         ReDim packetLength(uBound - 1)
                         System.Buffer.BlockCopy(s.ReceivedBuffer, 0, packetLength, 0, uBound)
                         If Func.validFilePacket(packetLength) Then
-                            Threading.ThreadPool.QueueUserWorkItem(Sub(packet As Byte()) sendtoSingleUser(packet), packetLength)
+                            Threading.ThreadPool.QueueUserWorkItem(Sub(packet As Byte()) sendtoUser(target, packet), packetLength)
                         Else
                             Exit Sub
                         End If
@@ -399,7 +413,7 @@ Public Class FileRouter
                         If s.ReceivedBuffer.Length > 1024 Then Continue Do
                         If Func.validFilePacket(s.ReceivedBuffer) Then
                             s.ReceivedBuffer = Nothing
-                            Threading.ThreadPool.QueueUserWorkItem(Sub(packet As Byte()) sendtoSingleUser(packet), newPacket)
+                            Threading.ThreadPool.QueueUserWorkItem(Sub(packet As Byte()) sendtoUser(target, packet), newPacket)
                         End If
                         Exit Do
                     Loop
@@ -480,6 +494,8 @@ Public Class FileRouter
                 Dispose()
             End If
         Catch ex As Exception
+            CloseTransfer()
+            Dispose()
         End Try
     End Sub
     Private Sub SenderOnReceivedtoGroupOffline(ByVal s As User, ByVal b() As Byte)
@@ -552,6 +568,13 @@ Public Class FileRouter
         End Try
     End Sub
 
+    Private Sub sendtoUser(ByVal target As User, ByVal b() As Byte)
+        Try
+            target.Send(b)
+        Catch
+        End Try
+    End Sub
+
     Private Sub FUnPack(ByVal bData() As Byte)
         Try
             Dim iCount As Long
@@ -612,6 +635,7 @@ Public Class FileRouter
 
     Private Sub SenderOnDisconnected(ByVal s As User, ByVal e As EventArgs)
         Try
+            CloseFileStream()
             CloseSenderConnection()
         Catch ex As Exception
         End Try
