@@ -233,6 +233,7 @@ Namespace OMUser
                     _userConnection.Authenticated = False
                     RemoveHandler _userConnection.Received, AddressOf OnReceived
                     RemoveHandler _userConnection.Disconnected, AddressOf onDisconnected
+                    RemoveHandler _userConnection.ErrorConnection, AddressOf onDisconnected
                 End If
                 ClearFileSendQueue()
                 mFiles = Nothing
