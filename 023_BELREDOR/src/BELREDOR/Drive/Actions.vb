@@ -566,15 +566,16 @@ Public Class Actions
                 If fn.IndexOf("_") > -1 Then fn = fn.Substring(fn.IndexOf("_") + 1)
 
                 Dim ext As String = Path.GetExtension(filePath)
-                Dim sk As System.Windows.Forms.SaveFileDialog = New System.Windows.Forms.SaveFileDialog
-                sk.Filter = "All files (*.*) |*.*"
-                sk.FilterIndex = 2
-                sk.RestoreDirectory = True
-                sk.FileName = Uri.UnescapeDataString(fn.Replace("%20", " "))
+                Using sk As System.Windows.Forms.SaveFileDialog = New System.Windows.Forms.SaveFileDialog
+                    sk.Filter = "All files (*.*) |*.*"
+                    sk.FilterIndex = 2
+                    sk.RestoreDirectory = True
+                    sk.FileName = Uri.UnescapeDataString(fn.Replace("%20", " "))
 
-                If sk.ShowDialog = System.Windows.Forms.DialogResult.OK Then
-                    IO.File.Copy(afPath, sk.FileName, True)
-                End If
+                    If sk.ShowDialog = System.Windows.Forms.DialogResult.OK Then
+                        IO.File.Copy(afPath, sk.FileName, True)
+                    End If
+                End Using
             End If
 
         Catch ex As Exception
