@@ -56,7 +56,7 @@ Public Class DriveFileNotification
                 ' Both containers start hidden. Either part becomes empty if its builder returns
                 ' Nothing.
                 Dim html As String = String.Format("<html><body>{0}{1}</body></html>", GetFileNotificationHtml(), GetOverwriteFileNotificationHtml())
-                Me.webDrive.DocumentText = html
+                Me.webDrive.Navigate("about:blank")
                 Me.webDrive.Document.Write(html)
             End If
 
