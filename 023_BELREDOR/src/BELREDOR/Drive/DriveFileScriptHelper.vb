@@ -130,29 +130,30 @@ Public NotInheritable Class DriveFileScriptHelper
     Public Sub AddDirectory()
         Try
             Dim toJID As Packet.Jid
-            Dim openFileDialog As New FolderBrowserDialog
-            If Not String.IsNullOrEmpty(_fileList.RoomKey) Then
-                toJID = New Packet.Jid(_fileList.RoomKey)
-            Else
-                toJID = BELREDOR.User.UserServices.GetCurrentUser.JKey
-            End If
-
-            If openFileDialog.ShowDialog = Windows.Forms.DialogResult.OK Then
-                Dim path As String = openFileDialog.SelectedPath
-                ' GetFiles returns only the top-level files of the chosen folder; subfolders are
-                ' not uploaded.
-                Dim files As String() = IO.Directory.GetFiles(path)
-                Dim folder As String = IO.Path.GetFileName(path)
-                ' The target keeps the chosen folder's name under the current subfolder, e.g.
-                ' SubFolder "Docs" and "C:\Pics" give "Docs\Pics".
-                folder = IO.Path.Combine(_fileList.SubFolder, folder)
-                Dim worker As New FileWorker(_fileList)
-                Dim isFileDefault As Boolean = True
-                If _fileList.IsAllFiles Then
-                    isFileDefault = False
+            Using openFileDialog As New FolderBrowserDialog
+                If Not String.IsNullOrEmpty(_fileList.RoomKey) Then
+                    toJID = New Packet.Jid(_fileList.RoomKey)
+                Else
+                    toJID = BELREDOR.User.UserServices.GetCurrentUser.JKey
                 End If
-                worker.UploadAllFiles(toJID, files, folder, isFileDefault, _fileList.RemoteServerID)
-            End If
+
+                If openFileDialog.ShowDialog = Windows.Forms.DialogResult.OK Then
+                    Dim path As String = openFileDialog.SelectedPath
+                    ' GetFiles returns only the top-level files of the chosen folder; subfolders are
+                    ' not uploaded.
+                    Dim files As String() = IO.Directory.GetFiles(path)
+                    Dim folder As String = IO.Path.GetFileName(path)
+                    ' The target keeps the chosen folder's name under the current subfolder, e.g.
+                    ' SubFolder "Docs" and "C:\Pics" give "Docs\Pics".
+                    folder = IO.Path.Combine(_fileList.SubFolder, folder)
+                    Dim worker As New FileWorker(_fileList)
+                    Dim isFileDefault As Boolean = True
+                    If _fileList.IsAllFiles Then
+                        isFileDefault = False
+                    End If
+                    worker.UploadAllFiles(toJID, files, folder, isFileDefault, _fileList.RemoteServerID)
+                End If
+            End Using
         Catch ex As Exception
             BELREDOR.Common.Func.LogData(ex)
         End Try
