@@ -8,6 +8,7 @@ Public Class DriveFileWatcher
     Private Shared _notificationFrm As DriveFileNotification
     Private Shared _downloadFilesList As List(Of DownloadFileDetails)
     Private Shared _timer As System.Timers.Timer
+    Private Shared ReadOnly _filesListLock As New Object
 
     Public Shared Sub Init()
         Try
@@ -223,9 +224,11 @@ Public Class DriveFileWatcher
 
     Private Shared Sub AddFileToCollection(ByVal fileName As String)
         Try
-            RemoveFileToCollection(fileName)
-            _downloadFilesList.Add(New DownloadFileDetails With {.FileName = fileName, .CreatedTime = Now})
-            DailyTimerStart()
+            SyncLock _filesListLock
+                RemoveFileToCollection(fileName)
+                _downloadFilesList.Add(New DownloadFileDetails With {.FileName = fileName, .CreatedTime = Now})
+                DailyTimerStart()
+            End SyncLock
         Catch ex As Exception
             LogData(ex)
         End Try
@@ -242,10 +245,12 @@ Public Class DriveFileWatcher
     Private Shared Sub RemoveOldFiles()
         Try
             Dim time As Date = DateAdd(DateInterval.Minute, -5, Now)
-            _downloadFilesList.RemoveAll(Function(f) f.CreatedTime < time)
-            If _downloadFilesList.Count = 0 Then
-                DailyTimerStop()
-            End If
+            SyncLock _filesListLock
+                _downloadFilesList.RemoveAll(Function(f) f.CreatedTime < time)
+                If _downloadFilesList.Count = 0 Then
+                    DailyTimerStop()
+                End If
+            End SyncLock
         Catch ex As Exception
             LogData(ex)
         End Try
@@ -253,7 +258,9 @@ Public Class DriveFileWatcher
 
     Private Shared Function GetCreatedTimeFromCollection(ByVal fileName As String) As Date
         Try
-            Return (From f In _downloadFilesList Where f.FileName = fileName Select f.CreatedTime).FirstOrDefault
+            SyncLock _filesListLock
+                Return (From f In _downloadFilesList Where f.FileName = fileName Select f.CreatedTime).FirstOrDefault
+            End SyncLock
         Catch ex As Exception
             LogData(ex)
         End Try
@@ -261,11 +268,13 @@ Public Class DriveFileWatcher
 
     Private Shared Sub ClearFilesCollection()
         Try
-            If Not _downloadFilesList Is Nothing Then
-                _downloadFilesList.Clear()
-                _downloadFilesList = Nothing
-            End If
-            DailyTimerStop()
+            SyncLock _filesListLock
+                If Not _downloadFilesList Is Nothing Then
+                    _downloadFilesList.Clear()
+                    _downloadFilesList = Nothing
+                End If
+                DailyTimerStop()
+            End SyncLock
         Catch ex As Exception
             LogData(ex)
         End Try
