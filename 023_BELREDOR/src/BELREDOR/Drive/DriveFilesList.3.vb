@@ -155,7 +155,7 @@ Partial Public Class DriveFilesList
             ' sval holds the untranslated option name, which the script reads when the item is
             ' chosen. searchName is written without encoding, so it must come from the fixed
             ' option list.
-            sb.AppendFormat("<li class='search-item {1}' sval='{0}' onmousedown='javascript:searchfile(this);' onkeydown='javascript:searchkeypress(this,e);'>", searchName, className)
+            sb.AppendFormat("<li class='search-item {1}' sval='{0}' onmousedown='javascript:searchfile(this);' onkeydown='javascript:searchkeypress(this,event);'>", searchName, className)
             ' The user's search text is HTML-encoded because it is shown as element content.
             sb.AppendFormat("{0}: <span class='search-val'>{1}</span>", searchName, System.Net.WebUtility.HtmlEncode(searchValue))
             sb.Append("</li>")
