@@ -277,7 +277,7 @@ Partial Public Class DriveFilesList
             Dim fileRoomKey As String = String.Empty
             Dim userId As Short
 
-            Dim noOfVersion As Short = fileList.Count
+            Dim noOfVersion As Short = fileList.Count(Function(v) Not String.IsNullOrEmpty(v))
             ' A sender whose bare address contains "conference" is a room, so files go under the
             ' room key. Otherwise they go under the sender's user id.
             If msg.From.Bare.Contains("conference") Then
@@ -304,7 +304,7 @@ Partial Public Class DriveFilesList
                         file.RoomKey = fileRoomKey
                         file.FilePath = Path.Combine(IIf((userId > 0), userId, fileRoomKey), fileKey, vFileName)
                         file.ModifiedDate = ConvertDateString(vFileInfo(1))
-                        file.ModifiedBy = vFileInfo(2)
+                        file.ModifiedBy = If(vFileInfo.Length > 2, vFileInfo(2), String.Empty)
                         ' The size field is optional. When it is missing or not a number, FileSize
                         ' stays 0.
                         If vFileInfo.Length > 3 AndAlso Not String.IsNullOrEmpty(vFileInfo(3)) Then Long.TryParse(vFileInfo(3), file.FileSize)
