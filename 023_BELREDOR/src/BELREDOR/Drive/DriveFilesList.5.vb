@@ -221,7 +221,7 @@ Partial Public Class DriveFilesList
                             webDrive.Document.InvokeScript("insertFile", {row, _subFolder})
                         End If
                     Catch ex As Exception
-
+                        LogData(ex)
                     End Try
                 End Sub)
         Catch ex As Exception
@@ -385,7 +385,7 @@ Partial Public Class DriveFilesList
                 fileBuilder.Append(breadCrumbsParent)
             End If
             If Not isFolder AndAlso Not String.IsNullOrEmpty(photoPath) Then
-                fileBuilder.AppendFormat("<img title=""{0}"" class='circle-photo {2}' src='{1}'>", EscapeSingleQuotes(uName), photoPath, addClass)
+                fileBuilder.AppendFormat("<img title=""{0}"" class='circle-photo {2}' src='{1}'>", System.Net.WebUtility.HtmlEncode(uName), photoPath, addClass)
             End If
             fileBuilder.Append("</div>")
             fileBuilder.Append("</div>")
