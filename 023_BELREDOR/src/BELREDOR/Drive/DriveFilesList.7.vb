@@ -128,9 +128,8 @@ Partial Public Class DriveFilesList
             Dim yymm As String = GetTrashYearMonth(fileKey)
             Dim createdBy As Long = GetTrashCreatedByUser(fileKey)
 
-            ' Unlike delete, there is no room check here: any positive creator ID from the page
-            ' prefixes the name.
-            If createdBy > 0 Then
+            ' As in delete, only room trash files take the creator ID prefix.
+            If createdBy > 0 AndAlso _toJID.Bare.Contains("conference") Then
                 filePath = ConvertToRoomTrashFileByCreatedUser(filePath, createdBy)
             End If
 
@@ -235,8 +234,9 @@ Partial Public Class DriveFilesList
             Dim fileKey As String = _fileKey
             Me.GetUserAndRoomKey(fileKey, fromUserKey, fromRoomKey)
 
-            Dim sharedUsersForm As New DriveSharedUsers(_fileID, _fileKey, fromUserKey, fromRoomKey, _createdBy, _remoteServerID)
-            sharedUsersForm.ShowDialog()
+            Using sharedUsersForm As New DriveSharedUsers(_fileID, _fileKey, fromUserKey, fromRoomKey, _createdBy, _remoteServerID)
+                sharedUsersForm.ShowDialog()
+            End Using
         Catch ex As Exception
             LogData(ex)
         End Try
@@ -494,7 +494,6 @@ Partial Public Class DriveFilesList
 
     Public Sub AddFiles()
         Try
-            Dim fileDialog As New OpenFileDialog
             Dim targetJid As Jid
 
             ' Same target rule as drag and drop: room first, else the current user.
@@ -504,11 +503,13 @@ Partial Public Class DriveFilesList
                 targetJid = UserServices.GetCurrentUser().JKey
             End If
 
-            fileDialog.Multiselect = True
-            If fileDialog.ShowDialog() = Windows.Forms.DialogResult.OK Then
-                Dim worker As New FileWorker(Me)
-                worker.UploadAllFiles(targetJid, fileDialog.FileNames, Me.SubFolder, False, _remoteServerID)
-            End If
+            Using fileDialog As New OpenFileDialog
+                fileDialog.Multiselect = True
+                If fileDialog.ShowDialog() = Windows.Forms.DialogResult.OK Then
+                    Dim worker As New FileWorker(Me)
+                    worker.UploadAllFiles(targetJid, fileDialog.FileNames, Me.SubFolder, False, _remoteServerID)
+                End If
+            End Using
         Catch ex As Exception
             LogData(ex)
         End Try
