@@ -18,6 +18,9 @@ Public Class DriveSharedUsers
     Private _finalUsers As List(Of Long)
     Private _finalDepartments As List(Of String)
     Private _roomManagers As List(Of Long)
+    Private ReadOnly _suggestionFont As New Font("Segoe UI", 11, FontStyle.Regular)
+    ' The blank that replaces the Delete image on rows that cannot be removed, shared so painting makes none.
+    Private Shared ReadOnly _noDeleteImage As New Bitmap(1, 1)
     ''' <summary>
     ''' An empty roomKey means a plain share, not a chat-room share.
     ''' </summary>
@@ -93,7 +96,7 @@ Public Class DriveSharedUsers
                 Dim row = New String() {pc.Name}
                 dgvUsers.Rows.Add(row)
 
-                Dim linkFont = New Font("Segoe UI", 11, FontStyle.Regular)
+                Dim linkFont As Font = _suggestionFont
                 dgvUsers.Rows(intCount).Height = 20
                 dgvUsers(0, intCount).ReadOnly = True
                 dgvUsers(0, intCount).Style.ForeColor = System.Drawing.Color.FromArgb(64, 108, 191)
@@ -271,8 +274,13 @@ Public Class DriveSharedUsers
     Private Sub AddNewRow(ByVal dt As DataTable)
         Try
             Dim dr As DataRow = dt.NewRow
-            ' The ID comes from the Tag set when a suggestion was picked, not from the typed text.
-            dr("UserID") = txtUser.TBox.Tag
+            ' The ID comes from the Tag set when a suggestion was picked; a name typed in full is
+            ' looked up by its text.
+            Dim pickedID As Object = txtUser.TBox.Tag
+            If pickedID Is Nothing Then
+                pickedID = (From u In _allUsers Where u.Name = txtUser.TBox.Text Select u.UserId).FirstOrDefault
+            End If
+            dr("UserID") = pickedID
             dr("UserName") = txtUser.TBox.Text
             dr("Role") = CType(cboRole.CBox.SelectedItem, UserListItem).RoleValue
             ' ID 0 means a group. Its department is found by the display name, count suffix
@@ -404,8 +412,9 @@ Public Class DriveSharedUsers
     End Sub
     Private Sub AssignSelectedUser(dgvCell As DataGridViewCell)
         Try
-            txtUser.TBox.Tag = dgvCell.Tag
+            Dim pickedTag As Object = dgvCell.Tag
             txtUser.TBox.Text = CStr(dgvCell.Value)
+            txtUser.TBox.Tag = pickedTag
         Catch ex As Exception
             Func.LogData(ex)
         End Try
@@ -428,6 +437,8 @@ Public Class DriveSharedUsers
 
                     Dim ptCenter As Point
                     ptCenter = New Point(CInt(cellrect.Width / 2 + 25 - (TextRenderer.MeasureText(value, linkFont).Width / 2)), cellrect.Y + 13)
+                    linkFont.Dispose()
+                    stringFormat2.Dispose()
 
                     ' Values are matched both as localized role names and as the stored codes R, W
                     ' and O, since the combo column and the RoleLabel column deliver different
@@ -459,13 +470,13 @@ Public Class DriveSharedUsers
                             ' rows only lose the Delete image.
                             If lblSaveUsers.Visible AndAlso Not String.IsNullOrEmpty(_roomKey) Then
                                 If _createdBy = dgvSharedUsers.Rows(e.RowIndex).Cells("UserID").Value Then
-                                    dgvSharedUsers.Item(2, e.RowIndex).Value = New Bitmap(1, 1)
+                                    dgvSharedUsers.Item(2, e.RowIndex).Value = _noDeleteImage
                                     Dim roleCombo As DataGridViewComboBoxCell = CType(dgvSharedUsers.Rows(e.RowIndex).Cells("Role"), DataGridViewComboBoxCell)
                                     roleCombo.ReadOnly = True
                                     roleCombo.DisplayStyle = DataGridViewComboBoxDisplayStyle.Nothing
                                 Else
                                     If _roomManagers.Contains(CLng(dgvSharedUsers.Rows(e.RowIndex).Cells("UserID").Value)) Then
-                                        dgvSharedUsers.Item(2, e.RowIndex).Value = New Bitmap(1, 1)
+                                        dgvSharedUsers.Item(2, e.RowIndex).Value = _noDeleteImage
                                     End If
                                 End If
                             End If
@@ -497,10 +508,8 @@ Public Class DriveSharedUsers
                     End Select
 
                     mygradientb = New LinearGradientBrush(rect, myColor, myColor, LinearGradientMode.Vertical)
-                    Using myPen As New Pen(Color.LightYellow, 1)
-                        Dim linkFontBig = New Font("Segoe UI", 10, FontStyle.Regular)
+                    Using myPen As New Pen(Color.LightYellow, 1), linkFontBig As New Font("Segoe UI", 10, FontStyle.Regular), myTextBrush As New SolidBrush(Color.Black)
                         Dim linkFontCombo As Font = cboRole.Font
-                        Dim myTextBrush As New SolidBrush(Color.Black)
                         If e.ColumnIndex = 0 Then
                             TextRenderer.DrawText(e.Graphics, value, linkFontBig, ptCenter, Color.Black, TextFormatFlags.NoPrefix)
                         ElseIf e.ColumnIndex = 1 Then
@@ -509,6 +518,7 @@ Public Class DriveSharedUsers
 
                         End If
                     End Using
+                    mygradientb.Dispose()
                 End If
             End If
 
@@ -522,15 +532,16 @@ Public Class DriveSharedUsers
             Dim intCount As Integer = e.FormattedValue.ToString.Length
             Dim pointContentVar As Point = New Point(e.CellBounds.X + 23, e.CellBounds.Y + 3)
 
-            Dim linkFont = New Font("Segoe UI", 9, FontStyle.Regular)
-            ' The row image is drawn at 18x18 and the text starts 23 pixels in, beside it.
-            e.Graphics.DrawImage(CType(dgv(0, e.RowIndex), PlainTextAndImageCell).Image, e.CellBounds.X + 2, e.CellBounds.Y + 1, 18, 18)
+            Using linkFont As New Font("Segoe UI", 9, FontStyle.Regular)
+                ' The row image is drawn at 18x18 and the text starts 23 pixels in, beside it.
+                e.Graphics.DrawImage(CType(dgv(0, e.RowIndex), PlainTextAndImageCell).Image, e.CellBounds.X + 2, e.CellBounds.Y + 1, 18, 18)
 
-            If dgv(e.ColumnIndex, e.RowIndex).Selected Then
-                TextRenderer.DrawText(e.Graphics, dgv(e.ColumnIndex, e.RowIndex).Value.ToString(), linkFont, pointContentVar, Color.White)
-            Else
-                TextRenderer.DrawText(e.Graphics, dgv(e.ColumnIndex, e.RowIndex).Value.ToString(), linkFont, pointContentVar, Color.Black)
-            End If
+                If dgv(e.ColumnIndex, e.RowIndex).Selected Then
+                    TextRenderer.DrawText(e.Graphics, dgv(e.ColumnIndex, e.RowIndex).Value.ToString(), linkFont, pointContentVar, Color.White)
+                Else
+                    TextRenderer.DrawText(e.Graphics, dgv(e.ColumnIndex, e.RowIndex).Value.ToString(), linkFont, pointContentVar, Color.Black)
+                End If
+            End Using
         Catch ex As Exception
             Func.LogData(ex)
         End Try
@@ -718,6 +729,7 @@ Public Class DriveSharedUsers
 
     End Sub
     Private Sub TextBox_TextChanged(sender As Object, e As EventArgs)
+        txtUser.TBox.Tag = Nothing
         TtextChanged(txtUser.TBox.Text.Trim)
     End Sub
 
@@ -789,7 +801,7 @@ Public Class DriveSharedUsers
                 txtUser.TBox.Clear()
                 txtUser.TBox.Focus()
                 ' The role combo is reset to Read for the next entry.
-                cboRole.CBox.Text = "Read"
+                cboRole.CBox.SelectedValue = "R"
                 ShowClearUsersButton()
             End If
         Catch ex As Exception
