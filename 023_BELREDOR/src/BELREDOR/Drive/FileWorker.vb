@@ -59,7 +59,7 @@ Public Class FileWorker
             End If
 
             For Each path As String In files
-                If IO.File.Exists(path) Then _filesQueue.Enqueue(path)
+                If IO.File.Exists(DecodeEscapeSingleQuotes(path)) Then _filesQueue.Enqueue(path)
             Next
             SendFromQueue()
         Catch ex As Exception
