@@ -214,7 +214,7 @@ Friend NotInheritable Class APIActions
             Dim chatroomusers As New System.Text.StringBuilder
             Dim cru As BELREDOR.CALTANIA.DTO.ChatRoomUser
 
-            If ch.ChatRoomUserList IsNot Nothing Then
+            If ch IsNot Nothing AndAlso ch.ChatRoomUserList IsNot Nothing Then
 
                 For Each cru In ch.ChatRoomUserList
                     chatroomusers.AppendFormat("{0},", cru.UserKey)
@@ -425,6 +425,7 @@ Friend NotInheritable Class APIActions
             ''remove double quotes at the start n beginning
             If fileName.StartsWith("""") AndAlso fileName.EndsWith("""") Then
                 fileName = fileName.Trim(CChar(""""))
+                fileFullPath = fileName
             End If
 
             'remove paths
