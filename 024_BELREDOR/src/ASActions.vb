@@ -156,7 +156,7 @@ Public Class ASActions
                     SendToCS(e)
             End Select
         Catch ex As Exception
-
+            Func.AppendFile(ex)
         End Try
     End Function
 
@@ -626,7 +626,7 @@ Public Class ASActions
         Try
             gCSCon.SendToCS(e)
         Catch ex As Exception
-
+            Func.AppendFile(ex)
         End Try
     End Sub
 
@@ -634,7 +634,7 @@ Public Class ASActions
         Try
             gLSCon.SendToLS(mt, e)
         Catch ex As Exception
-
+            Func.AppendFile(ex)
         End Try
     End Sub
 
@@ -642,7 +642,7 @@ Public Class ASActions
         Try
             gLSCon.Send(e)
         Catch ex As Exception
-
+            Func.AppendFile(ex)
         End Try
     End Sub
 
@@ -650,7 +650,7 @@ Public Class ASActions
         Try
             gSSCon.SendToSS(e)
         Catch ex As Exception
-
+            Func.AppendFile(ex)
         End Try
     End Sub
 #End Region
