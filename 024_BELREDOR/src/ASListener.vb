@@ -81,6 +81,7 @@ Public Class ASListener
             gCSCon.Connect()
         Catch ex As Exception
             Func.AppendFile("ConnectToContactServer", ex)
+            CSTimerStart()
         End Try
     End Sub
 
@@ -134,6 +135,7 @@ Public Class ASListener
                     CSTimerStart()
                     RemoteASCollection.RemoveLinkservers()
                 Case ConnectionStatus.DISCONNECTED
+                    _CSStatus = "Disconnected"
                     Func.AppendFile("CS Connection Disconnected: " & details)
                     ' No CS retry timer is started here; the only reaction is the listener reset.
                     ResetAllListeners()
@@ -153,7 +155,7 @@ Public Class ASListener
     Private Sub CSTimerStart()
         Try
             ' Direct connections are never retried.
-            If gCSCon.IsDirectConnection Then Return
+            If gCSCon IsNot Nothing AndAlso gCSCon.IsDirectConnection Then Return
             CSTimerStop()
 
             _csTimer = New System.Timers.Timer
@@ -185,7 +187,7 @@ Public Class ASListener
             If Not gCSCon Is Nothing Then
                 gCSCon.Connect()
             Else
-                ' gCSCon is Nothing after StopListen, so a fresh connection and handler are built.
+                ' gCSCon is Nothing when building it failed, so a fresh connection and handler are built.
                 ConnectToContactServer()
             End If
         Catch ex As Exception
@@ -264,9 +266,12 @@ Public Class ASListener
         Catch ex As Exception
             LStatus = "Error:" & ex.Message
             Console.WriteLine("AS Error:" & ex.Message)
-            ' A failure here runs the full StopListen, which also stops the TLS listeners, marks
-            ' users offline and closes all three server connections.
-            StopListen()
+            ' A failure here stops only this plain listener.
+            Try
+                _listener.EndListen()
+            Catch
+            End Try
+            _listener = Nothing
         End Try
     End Sub
 
@@ -287,6 +292,9 @@ Public Class ASListener
 
             StopSSLListen()
             StopFullSSLListen()
+            CSTimerStop()
+            StopSSTimer()
+            StopLSTimer()
 
             ' Detach the handler before closing, so a status change raised by CloseConnection does
             ' not reach this class and schedule a reconnect or a listener reset.
@@ -417,6 +425,8 @@ Public Class ASListener
             AddHandler gSSCon.SwithcingServer_StatusChange, AddressOf SwitchingServer_StatusChange
             gSSCon.Connect()
         Catch ex As Exception
+            Func.AppendFile("ConnectToSwithcingServer", ex)
+            SSTimerStart()
         End Try
 
     End Sub
@@ -462,7 +472,7 @@ Public Class ASListener
 
     Private Sub SSTimerStart()
         Try
-            If gSSCon.IsDirectConnection Then Return
+            If gSSCon IsNot Nothing AndAlso gSSCon.IsDirectConnection Then Return
             StopSSTimer()
 
             Dim intTimeout As Long
@@ -598,7 +608,8 @@ Public Class ASListener
             AddHandler gLSCon.LogServer_StatusChange, AddressOf LogServer_StatusChange
             gLSCon.Connect()
         Catch ex As Exception
-
+            Func.AppendFile("ConnectToLogServer", ex)
+            LSTimerStart()
         End Try
 
     End Sub
@@ -640,7 +651,7 @@ Public Class ASListener
 
     Private Sub LSTimerStart()
         Try
-            If gLSCon.IsDirectConnection Then Return
+            If gLSCon IsNot Nothing AndAlso gLSCon.IsDirectConnection Then Return
             StopLSTimer()
             Dim intTimeout As Long
             ' This uses the same schedule as SSTimerStart: 1 s, 5 s, 15 s, then 60 s. The count is
