@@ -95,7 +95,7 @@ Namespace Controllers
                     End If
                     Dim leaveTypes As List(Of OutputCalendar.LeaveTypeArgs) = LeaveActions.GetLeaveTypes()
                     If Not String.IsNullOrEmpty(type) Then
-                        leaveTypeId = leaveTypes.Where(Function(lt) lt.Name.ToLower() = type).Select(Function(lt) lt.Id).FirstOrDefault()
+                        leaveTypeId = leaveTypes.Where(Function(lt) lt.Name.ToLower() = type.ToLower()).Select(Function(lt) lt.Id).FirstOrDefault()
                         If leaveTypeId = 0 Then
                             response.message = "Invalid type!"
                         End If
@@ -116,6 +116,9 @@ Namespace Controllers
                         lstNotifyUsers.Add(user)
                     End If
                     If Not String.IsNullOrEmpty(notifyusers) Then notifyusers = TaskController.ConvertFollowersToSystemFollowers(lstNotifyUsers.ToArray())
+                    If notifyusers Is Nothing Then
+                        Throw New Exception("Users could not be resolved!")
+                    End If
                     TaskActions.AddTask(userId, 0, String.Empty, leaveStartDate, leaveEndDate, leaveTypeId, approverId, notifyusers, 0, String.Empty, 0, 0, reason, 0, panel, "", "", "", "", leaveDurationType, "", "", 0, awaymessage, False, "")
                 End If
                 If String.IsNullOrEmpty(response.message) Then
