@@ -14,6 +14,7 @@ Namespace BELREDOR.VelneLix
                             xUser.Send(iq)
                         End If
                     Catch ex As Exception
+                        modCommon.AppendLog("*** Error in SendMessageToOccupants for " & item, ex)
                     End Try
                 Next
             Catch ex As Exception
