@@ -40,7 +40,7 @@ Namespace BELREDOR.VelneLix
             Try
                 _userConnection.Send(bSend)
             Catch ex As Exception
-
+                Console.WriteLine("{0} RemoteAS Send failed {1}-{2}: {3}", Now, Me.ServerIP, Me.ServerPort, ex.Message)
             End Try
         End Sub
 
@@ -48,7 +48,7 @@ Namespace BELREDOR.VelneLix
             Try
                 _userConnection.Send(s)
             Catch ex As Exception
-
+                Console.WriteLine("{0} RemoteAS Send failed {1}-{2}: {3}", Now, Me.ServerIP, Me.ServerPort, ex.Message)
             End Try
         End Sub
 
