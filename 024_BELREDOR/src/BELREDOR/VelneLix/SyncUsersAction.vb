@@ -95,8 +95,9 @@ Namespace BELREDOR.VelneLix
         Public Shared Sub SendUsersToContactServer(ByVal m As client.Message)
             Try
                 Dim dtLastUpdate As Date = New Date(1900, 1, 1)
-                If Not String.IsNullOrEmpty(m.Body) Then
-                    dtLastUpdate = dtLastUpdate.ToLocalTime()
+                Dim dtBody As Date
+                If Not String.IsNullOrEmpty(m.Body) AndAlso Date.TryParse(m.Body, dtBody) Then
+                    dtLastUpdate = dtBody.ToLocalTime()
                     dtLastUpdate = dtLastUpdate.Date
                 End If
                 Dim users As BELREDOR.CALTANIA.DTO.User() = modCommon.gLS.GetUserList(dtLastUpdate)
