@@ -17,6 +17,7 @@ Partial Public Class BuiltInTask
             Dim lstUserIDs = lstProjectTasks.Select(Function(t) t.AssigneeID).ToList
             lstUserIDs.AddRange(lstProjectTasks.Select(Function(t) t.CreatedBy).ToList)
             lstUserIDs.AddRange(lstProjectTasks.Select(Function(t) t.ModifiedBy).ToList)
+            lstUserIDs.AddRange(lstProjectTasks.Select(Function(t) t.OriginatedBy).ToList)
             lstUserIDs.AddRange(lstProjectTaskUsers.Where(Function(tu) tu.Type = "").Select(Function(tu) tu.UserID).ToList)
             ' One person can fill several roles, so each ID is looked up only once.
             lstUserIDs = lstUserIDs.Distinct.ToList
