@@ -24,7 +24,7 @@ Partial Public Class BuiltInTask
         Dim projectNameList() As String
         Dim dtoProjectRooms() As BELREDOR.CALTANIA.DTO.ChatRoom = {}
         If projectIDList IsNot Nothing AndAlso projectIDList.Count > 0 Then
-            oProjectArgList = oProject.GetProjects(projectIDList)
+            oProjectArgList = If(oProject.GetProjects(projectIDList), New List(Of OutputCalendar.OTProjectArgs))
             If oProjectArgList IsNot Nothing AndAlso oProjectArgList.Count > 0 Then
                 projectNameList = oProjectArgList.Select(Function(p) p.ProjectName).ToArray
 
