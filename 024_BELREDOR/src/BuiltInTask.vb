@@ -190,7 +190,7 @@ Partial Public Class BuiltInTask
     ''' </summary>
     Public Function ConvertToCalendarTasks(reminderList As List(Of BELREDOR.CALTANIA.DTO.Notes)) As List(Of CalendarTasks)
         Try
-            Dim taskList As List(Of CalendarTasks) = (From m In reminderList Select ConvertToCalendarTask(m)).ToList()
+            Dim taskList As List(Of CalendarTasks) = (From m In reminderList Let c = ConvertToCalendarTask(m) Where c IsNot Nothing Select c).ToList()
             Return taskList
         Catch ex As Exception
         End Try
