@@ -109,7 +109,7 @@ Partial Public Class CSActions
 
                 If aCount > 1 Then
                     loginName = aData(1)
-                    from = aData(2)
+                    from = If(aCount > 2, aData(2), String.Empty)
 
                     If aCount > 3 Then
                         splitData = aData(3)
@@ -127,7 +127,7 @@ Partial Public Class CSActions
                                     aServer.Send(XmppPack(MESSAGE_TYPE.IQ_RESULT, dest, CAD.IQ_ERROR, String.Format("CE||{0}", invalidError)))
                                 Else
                                     If cadType = "RS" Then
-                                        aServer.Send(XmppPack(MESSAGE_TYPE.IQ_RESULT, dest, CAD.REMOTE_SCREEN_RESPONSE, String.Format("{0}{1}{2}", aData(7), "^", aData(8))))
+                                        aServer.Send(XmppPack(MESSAGE_TYPE.IQ_RESULT, dest, CAD.REMOTE_SCREEN_RESPONSE, String.Format("{0}{1}{2}", If(aCount > 7, aData(7), String.Empty), "^", If(aCount > 8, aData(8), String.Empty))))
                                     ElseIf cadType = "RSC" Then
                                         'check plugin 
                                         If aCount > 7 Then
@@ -530,7 +530,7 @@ Partial Public Class CSActions
                     isValid = False
                 End If
 
-                If isValid AndAlso String.IsNullOrEmpty(accessKey) = False Then
+                If isValid AndAlso (String.IsNullOrEmpty(accessKey) = False OrElse String.IsNullOrEmpty(objRemoteServerDetails.AccessKey) = False) Then
                     If String.IsNullOrEmpty(objRemoteServerDetails.AccessKey) Then
                         errorMessage = "Remote AccessKey is required!"
                         isValid = False
