@@ -228,6 +228,7 @@ Partial Public Class CSActions
     End Sub
 
     Private Shared Sub UpdateUserProfile(aServer As ApplicationServer, vIQ As BELREDOR.Packet.protocol.iq.VcardIq)
+        Dim replied As Boolean = False
         Try
             Dim profileUserID As Integer = CInt(UserID(vIQ.From.Bare))
             Dim ms As New IO.MemoryStream
@@ -263,7 +264,9 @@ Partial Public Class CSActions
                     vIQ.Vcard.SelectSingleElement("EMAIL").Remove()
                 End If
             Catch ex As Exception
-
+                AppendFile("UpdateUserProfile", ex)
+                updateError = ex.Message
+                isUpdate = False
             End Try
             If vIQ.Vcard IsNot Nothing AndAlso vIQ.Vcard.Photo IsNot Nothing Then
                 Dim f = vIQ.Vcard.Photo.ImageFormat
@@ -312,6 +315,7 @@ Partial Public Class CSActions
             End If
             vIQ.To = vIQ.From
             aServer.Send(vIQ)
+            replied = True
             If deleteUser AndAlso String.IsNullOrEmpty(updateError) Then
                 Dim internalPr As BELREDOR.Packet.protocol.iq.VcardIq = CType(vIQ.Clone, BELREDOR.Packet.protocol.iq.VcardIq)
                 internalPr.Type = client.IqType.set
@@ -319,7 +323,18 @@ Partial Public Class CSActions
             End If
 
         Catch ex As Exception
-
+            AppendFile("UpdateUserProfile", ex)
+            If Not replied Then
+                Try
+                    vIQ.Type = client.IqType.error
+                    vIQ.Error = New client.Error
+                    vIQ.Error.Message = ex.Message
+                    vIQ.To = vIQ.From
+                    aServer.Send(vIQ)
+                Catch sendEx As Exception
+                    AppendFile("UpdateUserProfile", sendEx)
+                End Try
+            End If
         End Try
     End Sub
 
