@@ -16,13 +16,14 @@ Imports System.Net.Http
 Partial Public Class CSActions
 
     Private Shared Sub SendUserProfile(ByVal user As ApplicationServer, ByVal vIQ As BELREDOR.Packet.protocol.iq.VcardIq)
+        ' Made before anything can fail, so a failure below still answers the request.
+        Dim viq2 As New BELREDOR.Packet.protocol.iq.VcardIq
         Try
             ' A request without a target asks for the sender's own profile, so the target becomes
             ' the sender.
             If vIQ.To Is Nothing Then vIQ.To = vIQ.From
             Dim UserID As Integer = modCommon.UserID(vIQ.To)
 
-            Dim viq2 As New BELREDOR.Packet.protocol.iq.VcardIq
             Dim node As BELREDOR.Packet.protocol.Element
             Dim u As BELREDOR.CALTANIA.DTO.User
             Dim photoPath As String
@@ -108,6 +109,8 @@ Partial Public Class CSActions
                             hasHostName = True
                         Case "HOSTIP"
                             hasHostIP = True
+                        Case "USERSTATUS"
+                            hasUserStatus = True
                     End Select
                 Next
             End If
@@ -248,7 +251,16 @@ Partial Public Class CSActions
             End If
             user.Send(viq2)
         Catch ex As Exception
-
+            AppendFile("*** Error in SendUserProfile: " & ex.Message)
+            ' The request is still answered: what was read so far, with the error in "err" (as for a user not found).
+            If viq2.To IsNot Nothing Then
+                viq2.SetAttribute("err", ex.Message)
+                Try
+                    user.Send(viq2)
+                Catch sendEx As Exception
+                    AppendFile("*** Error in SendUserProfile: " & sendEx.Message)
+                End Try
+            End If
         End Try
     End Sub
 
