@@ -215,7 +215,8 @@ Partial Public Class CSActions
             If isUserProfile Then currentUserId = 0 : p.Swap()
             SendToOnlineUsers(user, currentUserId, p)
 
-            If Not apiStatus Then
+            ' A profile presence only reads another user's status, so it stores none.
+            If Not apiStatus AndAlso Not isUserProfile Then
                 SaveUserStatus(currentUserId, status, , networkID, deviceID, isMobile)
             End If
         Catch ex As Exception
