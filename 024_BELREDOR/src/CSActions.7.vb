@@ -304,7 +304,7 @@ Partial Public Class CSActions
         End Using
       End SyncLock
     Catch ex As Exception
-
+      Func.AppendFile(ex)
     End Try
   End Sub
 
@@ -363,7 +363,7 @@ Partial Public Class CSActions
             rStream.Read(buf, 0, lengthFile)
             xstr = Func.BytesToString(buf)
             ' Each match runs from "<message " to the nearest following "</message>".
-            Dim regC As New Regex("<message .*?></message>")
+            Dim regC As New Regex("<message .*?></message>", RegexOptions.Singleline)
             Dim ms As MatchCollection = regC.Matches(xstr)
             For Each rtr In ms
               esM = DeSerializeElement(rtr.Value)
@@ -375,7 +375,7 @@ Partial Public Class CSActions
                 Dim FromApp As ApplicationServer = ASCollection.GetApplicationServer(ServerKey(usID))
                 Dim mackMsg As New BELREDOR.Packet.protocol.client.Message With {.From = esM.To, .To = esM.From, .XEvent = New BELREDOR.Packet.protocol.x.Event With {.Delivered = True, .Id = esM.Id}}
                 mackMsg.SetAttribute("ut", CStr(Now.ToUniversalTime))
-                FromApp.Send(XmppPack(Commands.MESSAGE_TYPE.MESSAGE, usID, mackMsg))
+                If FromApp IsNot Nothing Then FromApp.Send(XmppPack(Commands.MESSAGE_TYPE.MESSAGE, usID, mackMsg))
               End If
             Next
           End If
