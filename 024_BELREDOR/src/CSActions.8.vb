@@ -129,8 +129,11 @@ Partial Public Class CSActions
                     toDate = toDate.ToUniversalTime
                 End If
 
-                userStatusList.AddRange(modCommon.gLS.GetUserStatus(_toUserId, fromDate, toDate) _
-                .OrderByDescending(Function(s) s.StatusDate).ThenByDescending(Function(s) s.UserStatusId).ToList())
+                Dim olderStatusList As List(Of UserStatus) = modCommon.gLS.GetUserStatus(_toUserId, fromDate, toDate) _
+                .Where(Function(data) Not modCommon.gIsEnabledIPRange OrElse _networkID <= -1 OrElse data.NetworkID = _networkID) _
+                .OrderByDescending(Function(s) s.StatusDate).ThenByDescending(Function(s) s.UserStatusId).ToList()
+                olderStatusList.ForEach(Sub(s) s.StatusDate = s.StatusDate.Value.ToLocalTime)
+                userStatusList.AddRange(olderStatusList)
 
                 userStatusList.AddRange(CSActions.GetStatusHistoryFromFiles(_toUserId, _sDate, _eDate, _networkID, fileExists))
 
@@ -248,6 +251,7 @@ Partial Public Class CSActions
             Return _userStatusList
         Catch ex As Exception
             BELREDOR.ValvaTec.Func.AppendFile(ex)
+            Return New List(Of UserStatus)
         End Try
     End Function
 
