@@ -70,10 +70,11 @@ Public Class ApplicationServer
     End Sub
     Private Sub ProcessData(ByVal e As BELREDOR.Packet.protocol.Node)
         Try
-            ' Exceptions are swallowed here because an unhandled exception on a thread-pool thread
+            ' Exceptions are caught and logged here because an unhandled exception on a thread-pool thread
             ' would end the whole process.
             CSActions.ProcessData(Me, e)
         Catch ex As Exception
+            BELREDOR.ValvaTec.Func.AppendFile(ex)
         End Try
     End Sub
 
