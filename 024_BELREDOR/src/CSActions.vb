@@ -447,7 +447,11 @@ Partial Public Class CSActions
             CompanyCollection.Dispose()
             If Not cAServer.IsTempServer Then
                 'update offline on db
-                gLS.UpdateOnline(cAServer.Key.ToString, False)
+                Try
+                    gLS.UpdateOnline(cAServer.Key.ToString, False)
+                Catch ex As Exception
+                    AppendFile("*** Error in AS_Offline_Process: " & ex.Message)
+                End Try
             End If
             ASCollection.Remove(cAServer.Key)
             cAServer.CloseConnection()
