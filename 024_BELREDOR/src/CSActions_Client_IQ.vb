@@ -133,7 +133,7 @@ Partial Public Class CSActions
                 If nextUserPosition > 0 AndAlso Not isFullRefresh Then
                     ' A count that differs from the server's favorite count means contacts were
                     ' added or removed, which the date checks alone do not detect.
-                    If nextUserPosition <> favoriteUsers.Count Then
+                    If favoriteUsers IsNot Nothing AndAlso nextUserPosition <> favoriteUsers.Count Then
                         isFullRefresh = True
                     End If
                 End If
