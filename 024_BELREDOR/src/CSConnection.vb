@@ -36,10 +36,12 @@ Public Class CSConnection
 
             If Not MyBase.Connect() Then
                 RaiseEvent ContactServer_StatusChange(ConnectionStatus.CONNECTION_FAILED, "")
+                Return False
             End If
-
+            Return True
         Catch ex As Exception
-
+            AppendFile("CSConnection-Connect", ex)
+            Return False
         End Try
     End Function
     Protected Sub RaiseContactServerStatusChange(s As ConnectionStatus, details As String)
@@ -898,12 +900,12 @@ Public Class CSConnection
 
                     userKey = FormatUserKey(destBare, CLng(d))
                     usr = DirectCast(LSUserCollection.GetUser(userKey), MultiUser)
-                    ' Online users get m with its current To. To is rewritten only for the offline
-                    ' path, and that change carries over to later recipients.
+                    ' To is rewritten for each recipient before it is sent or passed to the
+                    ' offline path.
+                    m.[To] = CreateJID(userKey)
                     If usr IsNot Nothing AndAlso usr.GetConnectionCount > 0 Then
                         usr.Send(m)
                     Else
-                        m.[To] = CreateJID(userKey)
                         ASActions.ProcessData(usr, 17, userKey, BELREDOR.ValvaTec.Commands.CAD.UserOnline, m)
                     End If
                 Catch ex As Exception
