@@ -4,9 +4,10 @@ Public Class CSSyncUsersAction
     Public Shared Sub RequestUsersFromApplicationServer(aServer As ApplicationServer, m As protocol.client.Message)
         Try
             Dim lastModified As Date = #1900-01-01#
+            Dim bodyDate As Date
 
-            If Not String.IsNullOrEmpty(m.Body) Then
-                lastModified = lastModified.ToLocalTime.Date
+            If Not String.IsNullOrEmpty(m.Body) AndAlso Date.TryParse(m.Body, bodyDate) Then
+                lastModified = bodyDate.ToLocalTime.Date
             End If
 
             Dim userList As BELREDOR.CALTANIA.DTO.User() = gLS.GetUserList(lastModified)
