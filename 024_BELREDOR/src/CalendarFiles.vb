@@ -93,6 +93,7 @@ Public Class CalendarFiles
                 Dim filePath As String
                 For Each temp In arrTemp
                     filePath = Path.Combine(pathCopy, temp)
+                    If Not IsUnderRoot(filePath) OrElse Not IsUnderRoot(Path.Combine(pathPaste, temp)) Then Continue For
                     If (File.Exists(filePath)) Then
                         File.Copy(filePath, Path.Combine(pathPaste, temp))
                     End If
@@ -116,13 +117,13 @@ Public Class CalendarFiles
                 Dim arrTemp As String() = tInfo.TempFile.Split(New String() {";"}, StringSplitOptions.RemoveEmptyEntries)
                 For Each item In arrTemp
                     filePath = Path.Combine(folderPath, item)
-                    If File.Exists(filePath) Then
+                    If File.Exists(filePath) AndAlso IsUnderRoot(filePath) Then
                         File.Delete(filePath)
                     End If
                 Next
             End If
             'DELETE THE FOLDER IF THERE IS NO ATTACHMENT IN THE EVENT
-            If String.IsNullOrEmpty(tInfo.AttachmentFiles) Then
+            If String.IsNullOrEmpty(tInfo.AttachmentFiles) AndAlso IsUnderRoot(folderPath) Then
                 modCommon.DeleteDir(folderPath)
             End If
         Catch ex As Exception
@@ -137,7 +138,8 @@ Public Class CalendarFiles
     Public Shared Sub DeleteAttchmentFolder(ByVal groupchatKey As String)
         Try
             If String.IsNullOrEmpty(groupchatKey) Then Exit Sub
-            modCommon.DeleteDir(Path.Combine(RootPath, groupchatKey))
+            Dim folderPath As String = Path.Combine(RootPath, groupchatKey)
+            If IsUnderRoot(folderPath) Then modCommon.DeleteDir(folderPath)
         Catch ex As Exception
             BELREDOR.ValvaTec.Func.AppendFile(ex)
         End Try
