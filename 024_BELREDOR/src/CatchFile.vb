@@ -201,9 +201,8 @@ Public Class CatchFile
         Catch ex As Exception
             Func.AppendFile("ReadClientSettings", ex)
         End Try
-        ' On any failure the cached string is returned as read, with all its fields and no
-        ' per-user limits.
-        Return defaultData
+        ' On any failure an empty string is returned, so no unchecked fields reach the caller.
+        Return String.Empty
     End Function
 
     ''' <summary>
@@ -382,7 +381,7 @@ Public Class CatchFile
 
     Private Shared Sub WriteFile(path As String, content As String)
         Try
-            ' Only writes are serialised; reads take no lock.
+            ' Writes and reads are serialised on the same lock.
             SyncLock _lock
                 IO.File.WriteAllText(path, content)
             End SyncLock
@@ -396,7 +395,9 @@ Public Class CatchFile
     ''' </summary>
     Private Shared Function ReadFile(path As String) As String
         Try
-            Return IO.File.ReadAllText(path)
+            SyncLock _lock
+                Return IO.File.ReadAllText(path)
+            End SyncLock
         Catch ex As Exception
             Func.AppendFile("CatchFile-ReadFile", ex)
         End Try
