@@ -143,7 +143,7 @@ Public Class CertificateHelper
             End If
 
             Dim temp_file = IO.Path.Combine(path, IO.Path.GetFileName("appleclient.p12"))
-            Dim bin_path = IO.Path.GetDirectoryName(System.Environment.CurrentDirectory)
+            Dim bin_path = System.Environment.CurrentDirectory
 
             SetSecurityProtocol()
 
@@ -153,8 +153,9 @@ Public Class CertificateHelper
                 IO.File.Delete(temp_file)
             End If
 
-            Dim client_server = New WebClient()
-            client_server.DownloadFile(BELREDOR.Plugin.ModCommon.APPLE_CERTIFICATE_URI, temp_file)
+            Using client_server = New WebClient()
+                client_server.DownloadFile(BELREDOR.Plugin.ModCommon.APPLE_CERTIFICATE_URI, temp_file)
+            End Using
 
             Dim client_path = IO.Path.Combine(bin_path, "appleclient.p12")
             ' File.Copy without overwrite fails if the target exists, so the old file is removed
@@ -171,8 +172,9 @@ Public Class CertificateHelper
                 IO.File.Delete(temp_file)
             End If
 
-            Dim client_server_voice = New WebClient()
-            client_server_voice.DownloadFile(BELREDOR.Plugin.ModCommon.APPLE_VOICE_CERTIFICATE_URI, temp_file)
+            Using client_server_voice = New WebClient()
+                client_server_voice.DownloadFile(BELREDOR.Plugin.ModCommon.APPLE_VOICE_CERTIFICATE_URI, temp_file)
+            End Using
 
             client_path = IO.Path.Combine(bin_path, "appleclient_v.p12")
             IO.File.Delete(client_path)
