@@ -87,7 +87,7 @@ Public Class ChatRoomProfileHelper
             End If
 
             Dim toJID As String = m.From.User
-            Dim companyID As Long
+            Dim companyID As Long = gCOMPANYID
             Dim rooms As String = String.Empty
             Dim sessionId As String = m.GetAttribute("sid")
 
@@ -138,7 +138,7 @@ Public Class ChatRoomProfileHelper
         Dim result As String = String.Empty
         Try
             Dim chatRoomPath As String = GetProfilePath(companyID)
-            Dim downloadFileName As String = "P" & fromUser & Now.ToString("HHmmss")
+            Dim downloadFileName As String = "P" & Path.GetFileName(fromUser) & Now.ToString("HHmmss")
             Dim tempPath As String = Path.Combine(gTempPath, downloadFileName)
             Dim availableRooms = Split(rooms, ",")
 
@@ -181,6 +181,7 @@ Public Class ChatRoomProfileHelper
 
         Catch ex As Exception
             AppendFile(ex)
+            result = String.Empty
         End Try
         Return result
     End Function
