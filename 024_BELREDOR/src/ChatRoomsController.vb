@@ -113,6 +113,13 @@ Public Class ChatRoomsController
         Dim result As New WebApiLogResponse
         Dim message As String = String.Empty
         Try
+            Dim companyID As Long = APIActions.GetCompanyIDFromHttpRequest(Me.Request)
+            Dim room = gLS.GetChatRoomByRoomKey(roomKey)
+            If room Is Nothing OrElse room.CompanyID.GetValueOrDefault <> companyID Then
+                result.success = False
+                result.logs = String.Format("{0} chatroom does not exists!", roomKey)
+                Return WebAPIHelper.ResponseResult(result)
+            End If
             Dim uri As Uri = Request.RequestUri
             Dim accessToken = APIActions.GetHeaderValueFromHttpRequest(Request, "API-Key")
             Dim fileUri As String = String.Format("{0}://{1}/ntapi/file?accesstoken={2}", uri.Scheme, uri.Authority, accessToken)
@@ -784,7 +791,7 @@ padding-top: 3px;
     End Function
 
     Private Function CreateRoomKey() As String
-        Return String.Format("{0}@conference.com", Now.ToString("yyyyMMddHHmmss", Globalization.CultureInfo.InvariantCulture))
+        Return String.Format("{0}{1}@conference.com", Now.ToString("yyyyMMddHHmmss", Globalization.CultureInfo.InvariantCulture), Guid.NewGuid().ToString("N"))
     End Function
 
 End Class
