@@ -193,6 +193,7 @@ Public Class ClusterLS
                         Case 53
                             SendUserKeyMessage(lsMessage, msg, 4)
                         Case Else
+                            If Not IsNothing(lsMessage.decryptData) Then lsMessage.data = lsMessage.decryptData
                             SendMessage(lsMessage)
                     End Select
             End Select
