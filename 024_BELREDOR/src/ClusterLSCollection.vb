@@ -80,5 +80,6 @@ Public Class ClusterLSCollection
             End Try
         Next
         _linkservers.Clear()
+        _hasLinkservers = False
     End Sub
 End Class
