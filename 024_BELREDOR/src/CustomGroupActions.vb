@@ -23,6 +23,7 @@ Public Class CustomGroupActions
             Dim length As Short
             Dim isDefault As Boolean
             Dim customGroupID As Long
+            Dim ownedGroups As List(Of BELREDOR.CALTANIA.DTO.CustomGroup) = gLS.GetAllCustomGroups(companyID, userID)
 
             ' Split returns one empty element for an empty body or after a trailing ";". Such a
             ' record still runs through the loop with ID 0.
@@ -37,6 +38,9 @@ Public Class CustomGroupActions
                 ' TryParse always overwrites customGroupID. A non-numeric ID therefore gives 0,
                 ' never the previous record's value.
                 Long.TryParse(strArray(0), customGroupID)
+                ' An ID that is not one of the user's own groups is saved as a new group, so
+                ' another user's group is never changed or emptied.
+                If ownedGroups Is Nothing OrElse Not ownedGroups.Any(Function(g) g.CustomGroupID = customGroupID) Then customGroupID = 0
                 If length > 1 Then
                     groupName = strArray(1)
                     If length > 2 Then
@@ -130,6 +134,7 @@ Public Class CustomGroupActions
             Dim customGroupUsers As List(Of BELREDOR.CALTANIA.DTO.CustomGroupUser)
             Dim length As Short
             Dim isActive As Boolean
+            Dim ownedGroups As List(Of BELREDOR.CALTANIA.DTO.CustomGroup) = gLS.GetAllCustomGroups(companyID, userID)
 
             For Each str As String In Split(msg.Body, ";")
                 isActive = True
@@ -180,6 +185,10 @@ Public Class CustomGroupActions
                 End If
                 If strArray4 IsNot Nothing Then
                     customGroupUsers.AddRange(strArray4.Select(Function(c) New BELREDOR.CALTANIA.DTO.CustomGroupUser() With {.CustomGroupID = customGroupID, .ChatroomKey = c, .IsActive = True}).ToList())
+                End If
+
+                If ownedGroups Is Nothing OrElse Not ownedGroups.Any(Function(g) g.CustomGroupID = customGroupID) Then
+                    Continue For
                 End If
 
                 ' The group's date is stamped before the change, even when the member list is
@@ -331,8 +340,9 @@ Public Class CustomGroupActions
                     End If
                 End If
             Catch ex As Exception
-                ' A failed lookup is logged and the reply is still sent, without a body.
+                ' A failed lookup is logged and no reply is sent.
                 BELREDOR.ValvaTec.Func.AppendFile(ex)
+                Return
             End Try
 
             responseMsg.SetAttribute("fullrefresh", BELREDOR.ValvaTec.Func.CBit(isFullRefresh))
