@@ -11,6 +11,7 @@ Public Class DepartmentController
     Public Function GetDepartments(companyId As Long) As PagingResult
         Dim total As Integer
         Dim result = gLS.GetGroupList(companyId)
+        total = result.Count
         Dim model As New PagingResult
         model.total = total
         model.rows = result
