@@ -17,6 +17,8 @@ Public Class EmailController
                 Return ValidateCode(arg1, arg2)
             Case "adenabled"
                 Return ADEnabled()
+            Case Else
+                Return WebAPIHelper.ResponseResult(New WebApiSuccessChangeResponse() With {.success = False, .message = "Unknown type: " & type})
         End Select
 
     End Function
