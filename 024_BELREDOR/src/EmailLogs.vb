@@ -38,7 +38,7 @@ Public Class EmailLogs
 
                 ' _prevDate starts in 1900, so the first shown message always gets a date header.
                 ' It only moves on shown messages, so skipped ones never add a header.
-                If DateDiff(DateInterval.Day, _prevDate.Date, logDate.Date) <> 0 Then
+                If Not CsvCommon.CBoolean(log.IsDelete) AndAlso DateDiff(DateInterval.Day, _prevDate.Date, logDate.Date) <> 0 Then
                     AppendChatLog(GetDateHeader(logDate))
                 End If
 
