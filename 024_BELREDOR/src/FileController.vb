@@ -19,11 +19,12 @@ Public Class FileController
     Public Function UploadFile() As HttpResponseMessage
         Dim uploadPath As String = "Temp"
         Dim erorr As String = String.Empty
+        Dim streamProvider As MultipartFormDataStreamProvider = Nothing
         Try
 
 
 
-            Dim streamProvider As New MultipartFormDataStreamProvider(uploadPath)
+            streamProvider = New MultipartFormDataStreamProvider(uploadPath)
             Request.Content.ReadAsMultipartAsync(streamProvider).Wait()
             Dim userID As Long
             Dim accessToken As String = String.Empty
@@ -57,14 +58,32 @@ Public Class FileController
                 End If
 
                 For Each file As MultipartFileData In streamProvider.FileData
-                    APIActions.SendFileToUserOrRoom(userID, file.Headers.ContentDisposition.FileName, roomID, toKey, messageType, True, "", erorr, "")
+                    ' The saved upload is sent under the name the client gave it, from a folder of its own.
+                    Dim sendPath As String = file.LocalFileName
+                    Dim givenName As String = Path.GetFileName(If(file.Headers.ContentDisposition.FileName, String.Empty).Trim(""""c).Replace("\"c, "/"c))
+                    If Not String.IsNullOrEmpty(givenName) Then
+                        sendPath = Path.Combine(file.LocalFileName & "_", givenName)
+                        CreateDir(Path.GetDirectoryName(sendPath))
+                        System.IO.File.Move(file.LocalFileName, sendPath)
+                    End If
+                    APIActions.SendFileToUserOrRoom(userID, sendPath, roomID, toKey, messageType, True, "", erorr, "")
                     'Delete File
-                    DeleteFile(file.LocalFileName)
+                    DeleteFile(sendPath)
                 Next
             End If
 
         Catch ex As Exception
             erorr = ex.Message
+        Finally
+            If streamProvider IsNot Nothing Then
+                For Each tempFile As MultipartFileData In streamProvider.FileData
+                    Try
+                        If File.Exists(tempFile.LocalFileName) Then File.Delete(tempFile.LocalFileName)
+                        DeleteDir(tempFile.LocalFileName & "_")
+                    Catch
+                    End Try
+                Next
+            End If
         End Try
 
         Dim webapiResponse As New WebApiResponse()
@@ -183,7 +202,7 @@ Public Class FileController
                             Dim message = Request.CreateResponse(HttpStatusCode.OK)
                             message.Content = New StreamContent(stream)
                             message.Content.Headers.ContentDisposition = New ContentDispositionHeaderValue("attachment")
-                            message.Content.Headers.ContentDisposition.FileName = fileNameDowl
+                            message.Content.Headers.ContentDisposition.FileName = Path.GetFileName(fileName)
                             message.Content.Headers.ContentType = New MediaTypeHeaderValue("application/octet-stream")
                             Return message
                         Else 'Exists
