@@ -307,6 +307,7 @@ Friend Class LSBrowserUser
         Dim addData As DataPacket = Nothing
         Dim tempData = String.Empty
         Dim err As Exception
+        Dim frameRead As Boolean = False
 
         Try
 
@@ -327,6 +328,7 @@ Friend Class LSBrowserUser
             While True
 
                 'Initial offset at the start of the buffer
+                frameRead = False
                 marker = LBound(_received)
 
                 'get length of the received buffer
@@ -341,6 +343,7 @@ Friend Class LSBrowserUser
                 tBuffer = New Byte(MLength - 1) {}
                 System.Buffer.BlockCopy(_received, marker, tBuffer, 0, MLength)
                 marker += MLength
+                frameRead = True
 
                 ' Types 4 to 6 carry plain text; other types pass through DecToByte first. The
                 ' first character then picks which DataN fields hold user names.
@@ -413,6 +416,17 @@ Friend Class LSBrowserUser
 
         Catch ex As Exception
             err = ex
+            ' A fully buffered frame whose handling failed is dropped so later frames still go out.
+            If frameRead Then
+                If marker >= _received.Length Then
+                    _received = Nothing
+                Else
+                    tb = New Byte(UBound(_received) - marker) {}
+                    System.Buffer.BlockCopy(_received, marker, tb, 0, _received.Length - marker)
+                    _received = tb
+                    SplitData(New Byte() {})
+                End If
+            End If
         End Try
 
     End Sub
