@@ -41,7 +41,7 @@ Public Class LApplicationServer
         Try
             LSActions.ProcessData(Me, e)
         Catch ex As Exception
-
+            Func.AppendFile("LApplicationServer-ProcessData", ex)
         End Try
     End Sub
 
