@@ -836,7 +836,7 @@ Public Class LSActions
                 isNotify = m.GetAttribute(WebAPIConstant.NOTIFY).Equals("1")
                 notifyColor = m.GetAttribute(WebAPIConstant.COLOR)
                 If notifyColor Is Nothing Then notifyColor = String.Empty
-                isAlert = m.GetAttribute(WebAPIConstant.ALERT).Equals("1")
+                isAlert = "1".Equals(m.GetAttribute(WebAPIConstant.ALERT))
                 notifyTitle = m.GetAttribute(WebAPIConstant.TITLE)
                 If notifyTitle Is Nothing Then notifyTitle = String.Empty
             End If
@@ -1027,7 +1027,7 @@ Public Class LSActions
             Next
             If fromID = 0 Then Exit Sub
 
-            SaveLog(companyID, fromID, fromID, sb.ToString, m.Body, messageID, isCustomMessage:=True, mailType:=isMail, mailSubject:=mailSubject, attachedFiles:=attachedFiles, pluginID:=pluginID, mailCCUsers:=cc, apiTitle:=alertTitle, atNotificationUser:=notifyLable, mailToNames:=toName, mailCCNames:=ccName, remoteServerID:=remoteServerID, isReactedMessage:=reactedMessage, isVotedMessage:=votedMessage)
+            SaveLog(companyID, fromID, fromID, sb.ToString, m.Body, messageID, isCustomMessage:=True, mailType:=isMail, mailSubject:=mailSubject, attachedFiles:=attachedFiles, pluginID:=pluginID, mailToUsers:=tou, mailCCUsers:=cc, apiTitle:=alertTitle, atNotificationUser:=notifyLable, mailToNames:=toName, mailCCNames:=ccName, remoteServerID:=remoteServerID, isReactedMessage:=reactedMessage, isVotedMessage:=votedMessage)
 
         Catch ex As Exception
             AppendFile("*** Error in LogCustomMessage: " & ex.Message)
@@ -1175,7 +1175,7 @@ Public Class LSActions
                 d.IsApiNotify = CBit(m.GetAttribute(WebAPIConstant.NOTIFY).Equals("1"))
                 d.ApiColor = m.GetAttribute(WebAPIConstant.COLOR)
                 If d.ApiColor Is Nothing Then d.ApiColor = String.Empty
-                d.IsApiAlert = CBit(m.GetAttribute(WebAPIConstant.ALERT).Equals("1"))
+                d.IsApiAlert = CBit("1".Equals(m.GetAttribute(WebAPIConstant.ALERT)))
                 d.ApiTitle = m.GetAttribute(WebAPIConstant.TITLE)
                 If d.ApiTitle Is Nothing Then d.ApiTitle = String.Empty
             End If
@@ -1755,7 +1755,7 @@ Public Class LSActions
                         toDate = #1/1/1900#
 
                         If info.Length > 2 Then
-                            If Not String.IsNullOrEmpty(info(2)) Then info(1) = info(2)
+                            If Not String.IsNullOrEmpty(info(2)) Then rid = info(2)
                             If info.Length > 3 AndAlso Not String.IsNullOrEmpty(info(3)) Then fromDate = UTCFormatDate(info(3))
                             If info.Length > 4 AndAlso Not String.IsNullOrEmpty(info(4)) Then toDate = UTCFormatDate(info(4))
 
@@ -2431,6 +2431,7 @@ Public Class LSActions
                     If String.IsNullOrEmpty(druid) AndAlso typeMsg = 0 Then typeMsg = 20
 
                     Dim msgParams As String() = msgDate.Split("|")
+                    If msgParams.Length < 2 Then msgParams = {msgDate, String.Empty}
 
                     If msgParams.Length > 2 Then
                         msg_level = msgParams(2)
@@ -2572,7 +2573,7 @@ Public Class LSActions
     Public Shared Function GetUniqueAlphaNumericID(randomNumber As Long, Optional includeDate As Boolean = True, Optional includeRandomNo As Boolean = True) As String
         Dim inputStr As String = "ABCDEFGHIJKLMNOPQRSTUVWXYZ0123456789"
         Dim strLen As Int16 = inputStr.Length
-        Dim rand As Random = New Random()
+        Dim rand As Random = RandomProvider.GetThreadRandom()
         Dim a As New Text.StringBuilder
 
         For i = 1 To 6
