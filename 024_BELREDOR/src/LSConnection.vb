@@ -84,7 +84,8 @@ Public Class LSConnection
     Public Overrides Function Connect() As Boolean
         Try
             RaiseEvent LogServer_StatusChange(ConnectionStatus.CONNECTING, "")
-            If (MyBase.Connect() = False) Then
+            Connect = MyBase.Connect()
+            If (Connect = False) Then
                 RaiseEvent LogServer_StatusChange(ConnectionStatus.CONNECTION_FAILED, "")
             End If
         Catch ex As Exception
