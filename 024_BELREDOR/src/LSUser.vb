@@ -239,24 +239,28 @@ Public Class LSUser
                 lm.lUser = Me
 
                 System.Threading.ThreadPool.QueueUserWorkItem(AddressOf ProcessData, lm)
-                Select Case lm.flag
-                    Case 2, 3, 12, 13 '2 = chat message, 3 = chat message to offline user
-                        lm.decryptData = LSActions.DecToByte(lm.data)
-                        If Left(lm.dest, 1) = "L" Then
-                            intU = 0
-                            t = lm.decryptData(intU) * 256 + lm.decryptData(intU + 1)
-                            intU = t + 2
-                            Select Case lm.decryptData(intU) ' chat type
-                                Case 1, 58, 52, 60, 53
-                                    System.Threading.ThreadPool.QueueUserWorkItem(AddressOf LogData, lm)
-                            End Select
-                        Else
-                            Select Case lm.decryptData(0) ' chat type
-                                Case 1, 58, 52, 60, 53
-                                    System.Threading.ThreadPool.QueueUserWorkItem(AddressOf LogData, lm)
-                            End Select
-                        End If
-                End Select
+                Try
+                    Select Case lm.flag
+                        Case 2, 3, 12, 13 '2 = chat message, 3 = chat message to offline user
+                            lm.decryptData = LSActions.DecToByte(lm.data)
+                            If Left(lm.dest, 1) = "L" Then
+                                intU = 0
+                                t = lm.decryptData(intU) * 256 + lm.decryptData(intU + 1)
+                                intU = t + 2
+                                Select Case lm.decryptData(intU) ' chat type
+                                    Case 1, 58, 52, 60, 53
+                                        System.Threading.ThreadPool.QueueUserWorkItem(AddressOf LogData, lm)
+                                End Select
+                            Else
+                                Select Case lm.decryptData(0) ' chat type
+                                    Case 1, 58, 52, 60, 53
+                                        System.Threading.ThreadPool.QueueUserWorkItem(AddressOf LogData, lm)
+                                End Select
+                            End If
+                    End Select
+                Catch ex As Exception
+                    AppendFile("LSUser.SplitData():" & ex.Message)
+                End Try
                 If intI = UBound(_received) + 1 Then
                     _received = Nothing
                     Exit While
@@ -274,6 +278,8 @@ Public Class LSUser
     Private Sub ValidData()
         Try
             If _received.Length >= 2048 Then
+                Dim intNeed As Integer = 2 + _received(0) * 256 + _received(1)
+                If _received.Length < intNeed + 2 OrElse _received.Length < intNeed + 2 + _received(intNeed) * 256 + _received(intNeed + 1) Then Exit Sub
                 AppendFile("LSUser.ValidData():" & _received.Length)
                 _received = Nothing
             End If
@@ -286,6 +292,7 @@ Public Class LSUser
             LSActions.ProcessData(m.lUser, m.flag, m.dest, m.data)
 
         Catch ex As Exception
+            AppendFile("LSUser.ProcessData():" & ex.Message)
         End Try
     End Sub
 
@@ -364,7 +371,7 @@ Public Class LSUser
                             Else
                                 For Each intA In t
                                     rU = DirectCast(LSUserCollection.GetRemoteUser(CStr(lId) & "_" & intA), RUser)
-                                    sb.Append(";" & rU.Display_Name)
+                                    If rU IsNot Nothing Then sb.Append(";" & rU.Display_Name)
                                 Next
                             End If
                         ElseIf strFrom <> "" Then
@@ -390,7 +397,7 @@ Public Class LSUser
                             Else
                                 For Each intA In t
                                     rU = DirectCast(LSUserCollection.GetRemoteUser("0_" & intA), RUser)
-                                    sb.Append(";" & rU.Display_Name)
+                                    If rU IsNot Nothing Then sb.Append(";" & rU.Display_Name)
                                 Next
                             End If
                         End If
@@ -408,14 +415,17 @@ Public Class LSUser
                         Else
                             For Each intO In t
                                 ogU = DirectCast(LSUserCollection.GetUser(Val(intO)), LSUser)
-                                sb.Append(";" & ogU.Display_Name)
-                                ChatLog(ogU.User_Name, Me.Display_Name, ogU.Display_Name, aData)
+                                If ogU IsNot Nothing Then
+                                    sb.Append(";" & ogU.Display_Name)
+                                    ChatLog(ogU.User_Name, Me.Display_Name, ogU.Display_Name, aData)
+                                End If
                             Next
                         End If
                     End If
-                    ChatLog(Me.User_Name, Me.Display_Name, sb.ToString.Substring(1), aData)
+                    ChatLog(Me.User_Name, Me.Display_Name, If(sb.Length > 0, sb.ToString.Substring(1), ""), aData)
             End Select
         Catch ex As Exception
+            AppendFile("LSUser.LogData():" & ex.Message)
         End Try
     End Sub
     Private Sub ChatToOfflineMessage(ByVal toU As String, ByVal m As String)
