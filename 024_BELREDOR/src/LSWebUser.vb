@@ -80,19 +80,21 @@ Friend Class LSWebUser
     End Sub
 
     Public Sub ResetIdleTimer()
-        If _timeoutTimer Is Nothing Then Exit Sub
+        Dim timer As Timer = _timeoutTimer
+        If timer Is Nothing Then Exit Sub
         ' Stopping and starting restarts the countdown from the full interval; a message at 4:59
         ' gives another five minutes.
-        _timeoutTimer.Stop()
-        _timeoutTimer.Enabled = False
-        _timeoutTimer.Enabled = True
-        _timeoutTimer.Start()
+        timer.Stop()
+        timer.Enabled = False
+        timer.Enabled = True
+        timer.Start()
     End Sub
 
     Public Sub StopIdleTimer()
-        If _timeoutTimer Is Nothing Then Exit Sub
-        _timeoutTimer.Stop()
-        _timeoutTimer.Enabled = False
+        Dim timer As Timer = _timeoutTimer
+        If timer Is Nothing Then Exit Sub
+        timer.Stop()
+        timer.Enabled = False
     End Sub
 
     Protected Overridable Sub ProcessWebData(ldata As String)
