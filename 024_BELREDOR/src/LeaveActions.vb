@@ -272,6 +272,7 @@ Public Class LeaveActions
             Dim _otSettings As New OTSettings()
             Dim _strSyncDatetime As String = modCommon.UTCFormatDate3(Now.ToUniversalTime)
             _otSettings.AddSetting("LeaveSyncDate", _strSyncDatetime)
+            Return _strSyncDatetime
         Catch ex As Exception
             Func.AppendFile(ex)
         End Try
@@ -582,14 +583,14 @@ Public Class LeaveActions
             startDate = startDate.ToLocalTime().Date
             finishDate = finishDate.ToLocalTime().Date
             Dim _currentDate As Date = Now.Date
-            Dim _nextWorkingDay As Date = _currentDate.AddDays(1).Date
+            Dim _nextWorkingDay As Date = GetNextWorkingDay(_currentDate.AddDays(1)).Date
             If startDate.Year = 1900 Then
                 startDate = finishDate
             End If
             Dim _sendTodayLeave As Boolean = startDate.Year > 1900 AndAlso startDate <= _currentDate AndAlso finishDate >= _currentDate
             Dim _sendTomoLeave As Boolean = finishDate.Year > 1900 AndAlso startDate <= _nextWorkingDay AndAlso finishDate >= _nextWorkingDay
             If _sendTodayLeave OrElse _sendTomoLeave Then
-                SendLeaveMsgToAll(userID, IIf(_sendTodayLeave, "D1", "D2"))
+                SendLeaveMsgToAll(userID, IIf(_sendTodayLeave AndAlso _sendTomoLeave, "D1,D2", IIf(_sendTodayLeave, "D1", "D2")))
             End If
         Catch ex As Exception
             Func.AppendFile(ex)
