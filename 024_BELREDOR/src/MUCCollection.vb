@@ -78,9 +78,10 @@ Public Class MUCCollection
 
             ' Runs for new and existing rooms, so a join also restarts the idle period.
             gChat.ResetMessageTimer()
+
+            _hasGroupChat = True
         End SyncLock
 
-        _hasGroupChat = True
         Return gChat
     End Function
 
@@ -103,8 +104,10 @@ Public Class MUCCollection
         Try
             Dim gChat As MUCGroupChat = GetGroupChat(key)
             If gChat IsNot Nothing Then gChat.StopMessageTimer()
-            _groupChat.Remove(key)
-            _hasGroupChat = _groupChat.Count > 0
+            SyncLock _lock
+                _groupChat.Remove(key)
+                _hasGroupChat = _groupChat.Count > 0
+            End SyncLock
         Catch ex As Exception
             AppendLog("*** Error in MUCCollection-Remove", ex)
         End Try
