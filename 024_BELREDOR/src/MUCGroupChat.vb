@@ -175,7 +175,9 @@ Public Class MUCGroupChat
         Try
             ' State is cleared before removal; the key is recorded as expired last, so a later Add
             ' under it clears the mark.
-            UserList.Clear()
+            SyncLock _lock
+                UserList.Clear()
+            End SyncLock
             MessageCount = 0
             MessageList.Clear()
             MUCCollection.Remove(Key)
