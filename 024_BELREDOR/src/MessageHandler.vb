@@ -76,7 +76,7 @@ Public Class MessageHandler
                             ElseIf ev.Voted Then
                                 isVoteMessage = True
                             End If
-                        Else
+                        ElseIf msg.Body Is Nothing Then
                             Exit Sub
                         End If
                     End If
