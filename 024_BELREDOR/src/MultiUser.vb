@@ -451,7 +451,7 @@ Public Class MultiUser
                 ASActions.SendToCS(p)
             End If
         Catch ex As Exception
-
+            Func.AppendFile("SetNetworkID", ex)
         End Try
 
 
