@@ -7,6 +7,7 @@ Public Class NSConnection
     Private _webSocket As WebSocket
     Private _userID As Long
     Private _groups As List(Of String)
+    Private ReadOnly _sendLock As New Threading.SemaphoreSlim(1, 1)
     Public Property SessionID() As String
         Get
             SessionID = _SessionID
@@ -57,11 +58,13 @@ Public Class NSConnection
                 Case "subscribe_all", "subscribe_wall"
                     If _groups Is Nothing Then
                         _groups = New List(Of String)
+                        AddHandler NSSubscriber.GroupSubscribe, AddressOf OnGroupSubscribe
                     End If
                     _groups.Add(s.[event])
-                    AddHandler NSSubscriber.GroupSubscribe, AddressOf OnGroupSubscribe
                 Case "subscribe_user"
                     _userID = CLng(s.user_id)
+                    ' One handler per connection, however often the client subscribes.
+                    RemoveHandler NSSubscriber.UserSubscribe, AddressOf OnUserSubscribe
                     AddHandler NSSubscriber.UserSubscribe, AddressOf OnUserSubscribe
             End Select
 
@@ -115,23 +118,33 @@ Public Class NSConnection
 
             ReceiveBegin()
         Catch
+            Me.CloseConnection()
         End Try
 
     End Sub
 
     Public Async Sub Send(b As Byte())
         Try
-            Await _webSocket.SendAsync(New ArraySegment(Of Byte)(b, 0, b.Count),
-                                       WebSocketMessageType.Text,
-                                       True, Threading.CancellationToken.None)
+            Await _sendLock.WaitAsync()
+            Try
+                Await _webSocket.SendAsync(New ArraySegment(Of Byte)(b, 0, b.Count),
+                                           WebSocketMessageType.Text,
+                                           True, Threading.CancellationToken.None)
+            Finally
+                _sendLock.Release()
+            End Try
         Catch
         End Try
     End Sub
 
     Public Async Sub CloseConnection()
         Try
-            Await _webSocket.CloseAsync(WebSocketCloseStatus.NormalClosure, "",
-                                        Threading.CancellationToken.None)
+            Try
+                Await _webSocket.CloseAsync(WebSocketCloseStatus.NormalClosure, "",
+                                            Threading.CancellationToken.None)
+            Catch ex As Exception
+                AppendLog(ex)
+            End Try
             _webSocket.Dispose()
 
             RaiseEvent Disconnected(Me)
