@@ -44,14 +44,14 @@ Class NSServer
         Try
             Dim httpListenerContext As Net.HttpListenerContext = Await httpListener.GetContextAsync()
 
+            Me.HttpClientConnect(httpListener)
+
             If httpListenerContext.Request.IsWebSocketRequest Then
                 ProcessRequest(httpListenerContext)
             Else
                 httpListenerContext.Response.StatusCode = 400
                 httpListenerContext.Response.Close()
             End If
-
-            Me.HttpClientConnect(httpListener)
         Catch ex As Exception
             AppendLog(ex)
         End Try
