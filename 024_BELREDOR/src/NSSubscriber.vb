@@ -15,8 +15,11 @@ Public Class NSSubscriber
                                                    msg As String)
         Try
             Dim buff As Byte() = StringToBytes(msg)
+            ' Each subscriber (NSConnection) catches and logs its own send errors, so one closed
+            ' socket stops no other subscriber.
             RaiseEvent UserSubscribe(aUserID, buff)
         Catch ex As Exception
+            AppendFile(ex)
         End Try
     End Sub
 
@@ -25,6 +28,7 @@ Public Class NSSubscriber
             Dim buff As Byte() = StringToBytes(msg)
             RaiseEvent GroupSubscribe(key, postedBy, buff)
         Catch ex As Exception
+            AppendFile(ex)
         End Try
     End Sub
 
