@@ -269,9 +269,9 @@ Public Class NotesActions
             If String.IsNullOrEmpty(sid) Then sid = username
 
             zipfile = MakeAsFile(username)
+            m.Body = String.Empty
             If Not String.IsNullOrEmpty(zipfile) Then m.Body = Path.GetFileName(zipfile)
             m.Swap()
-            m.Body = String.Empty
             cUser.Send(m)
             If Not File.Exists(zipfile) Then Return
             Using fstrm As FileStream = IO.File.OpenRead(zipfile)
