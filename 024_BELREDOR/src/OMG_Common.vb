@@ -39,6 +39,9 @@ Public Class CCMetaActions
                 End If
             End If
             Dim data As String = OnlineServerClientVersion.GetWebResponse(json.url)
+            If String.IsNullOrEmpty(data) Then
+                Exit Sub
+            End If
             Dim ls As New List(Of Settings)
             ' The raw meta response is stored with the data so the next run can compare versions.
             ls.Add(New Settings With {.CompanyID = gCOMPANYID, .BigType = "CCMeta", .BigValue = response})
@@ -115,14 +118,14 @@ Public Class CSVImportExport
             Using sr As New StreamReader(filename, System.Text.Encoding.UTF8)
                 ' An empty file gives Nothing here and the exception is caught, so the result is
                 ' Nothing.
-                Dim fields() As String = sr.ReadLine.Split(",") ' read header fields
+                Dim fields() As String = SplitCsvLine(sr.ReadLine) ' read header fields
                 For Each field As String In fields
                     dt.Columns.Add(ReplaceCsvValue(field))
                 Next
                 While Not sr.EndOfStream
-                    ' The split uses a bare comma regardless of TextDelimiter; qualifiers are only
-                    ' stripped afterwards.
-                    Dim dtRow() As String = sr.ReadLine().Split(",")
+                    ' The split uses a bare comma regardless of TextDelimiter, keeping commas inside
+                    ' quoted fields; qualifiers are only stripped afterwards.
+                    Dim dtRow() As String = SplitCsvLine(sr.ReadLine())
                     Dim row As DataRow = dt.NewRow()
                     ' A row with fewer fields than the header throws and ends the import; extra
                     ' fields are ignored.
@@ -139,7 +142,23 @@ Public Class CSVImportExport
         Return Nothing
     End Function
     Private Function ReplaceCsvValue(val As String) As String
-        Return val.Replace("""", "")
+        If val.Length >= 2 AndAlso val.StartsWith("""") AndAlso val.EndsWith("""") Then val = val.Substring(1, val.Length - 2)
+        Return val.Replace("""""", """")
+    End Function
+    Private Function SplitCsvLine(line As String) As String()
+        Dim parts As New List(Of String)
+        Dim start As Integer = 0
+        Dim inQuotes As Boolean = False
+        For i As Integer = 0 To line.Length - 1
+            If line(i) = """"c Then
+                inQuotes = Not inQuotes
+            ElseIf line(i) = ","c AndAlso Not inQuotes Then
+                parts.Add(line.Substring(start, i - start))
+                start = i + 1
+            End If
+        Next
+        parts.Add(line.Substring(start))
+        Return parts.ToArray()
     End Function
 End Class
 
