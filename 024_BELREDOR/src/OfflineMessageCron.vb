@@ -7,6 +7,7 @@ Public Class OfflineMessageCron
     Private Shared _smtp As SMTPSettings
 
     Private Shared ReadOnly _lock As New Object()
+    Private Shared ReadOnly _runLock As New Object()
 
     ''' <summary>
     ''' A timer is only created when none exists; a second call returns early.
@@ -64,12 +65,13 @@ Public Class OfflineMessageCron
 
             Dim iCronTime As Int16
             Int16.TryParse(cronTime, iCronTime)
-            _jobTimer = New System.Timers.Timer
-            _jobTimer.Enabled = True
-            _jobTimer.Interval = 60000 * iCronTime
-            ' Elapsed fires on a thread-pool thread, so a run that takes longer than the interval
-            ' can overlap the next one.
-            AddHandler _jobTimer.Elapsed, AddressOf TimerElapsed
+            Dim timer As New System.Timers.Timer
+            timer.Interval = 60000 * iCronTime
+            ' Elapsed fires on a thread-pool thread; TimerElapsed skips a tick while a run is
+            ' still in progress.
+            AddHandler timer.Elapsed, AddressOf TimerElapsed
+            timer.Enabled = True
+            _jobTimer = timer
             Return True
         Catch ex As Exception
             AppendLog("OfflineCron-StartTimer", ex)
@@ -89,7 +91,12 @@ Public Class OfflineMessageCron
 
     Private Shared Sub TimerElapsed()
         Try
-            DoProcess()
+            If Not System.Threading.Monitor.TryEnter(_runLock) Then Return
+            Try
+                DoProcess()
+            Finally
+                System.Threading.Monitor.Exit(_runLock)
+            End Try
         Catch ex As Exception
             AppendLog(ex)
         End Try
@@ -171,7 +178,7 @@ Public Class OfflineMessageCron
             ' Stored only after every user is processed; an exception skips this, so the next run
             ' starts again from the earlier time. Local time is stored here and converted back to
             ' UTC when read.
-            ConfigOpt.SetOption("LastOfflineMessageCronTime", CStr(Now))
+            ConfigOpt.SetOption("LastOfflineMessageCronTime", CStr(currentDateTime.ToLocalTime()))
             ConfigOpt.Store()
         Catch ex As Exception
             AppendLog("OfflineCron-TimerElapsed", ex)
