@@ -208,8 +208,8 @@ Public Class Plugin
 
             ' This runs tasks from 15 minutes ago up to, but not including, the current minute.
             ' For example, at 10:07 it runs tasks from 9:52 to 10:06. A window that crosses
-            ' midnight matches only the tasks after midnight.
-            Dim tasksToRun As Task() = Schedular.Where(Function(t) t.time >= preCurTime And t.time < curTime).ToArray()
+            ' midnight also matches the tasks before midnight.
+            Dim tasksToRun As Task() = Schedular.Where(Function(t) (t.time >= preCurTime And t.time < curTime) Or t.time >= DateAdd(DateInterval.Day, 1, preCurTime)).ToArray()
             For Each t As Task In tasksToRun
                 ExecutePage(t.pluginname, t.page)
             Next
@@ -233,12 +233,12 @@ Public Class Plugin
 
             Using client As New Net.WebClient
                 ' The response body is discarded; only the page's side effects matter. Any failure
-                ' is dropped silently.
+                ' is logged.
                 Dim responseIn As String = client.DownloadString(TargetUrl)
                 Console.WriteLine(Now & TargetUrl)
             End Using
         Catch ex As Exception
-
+            ValvaTec.Func.AppendFile(String.Format("*** Error in ExecutePage: {0}", ex.Message))
         End Try
     End Sub
 
@@ -335,34 +335,49 @@ Public Class PluginXMLReader
 
     '---------------------------------------------------------------
     Public Sub ReadXMLAttributesfromXMLFile(ByVal xmlFileLocation As String)
+        Dim xmlFile As XmlTextReader = Nothing
         Try
-            Dim xmlFile As New XmlTextReader(xmlFileLocation)
+            xmlFile = New XmlTextReader(xmlFileLocation)
             xmlFile.WhitespaceHandling = WhitespaceHandling.None
 
             Dim tmpTime As String
             Dim tmpPage As String
+            Dim moved As Boolean = False
 
-            While xmlFile.Read()
+            While moved OrElse xmlFile.Read()
+                moved = False
                 ' Element names are matched case-sensitively at any depth. A task takes the
                 ' current Name, so name must come before task in the file. ExecutePage uses that
                 ' name as the URL folder.
                 If xmlFile.Name.ToString() = "name" Then
                     Name = Trim(xmlFile.ReadElementString("name").ToString)
+                    moved = True
+                    Continue While
                 End If
                 If xmlFile.Name.ToString() = "description" Then
                     Description = Trim(xmlFile.ReadElementString("description").ToString)
+                    moved = True
+                    Continue While
                 End If
                 If xmlFile.Name.ToString() = "author" Then
                     Author = Trim(xmlFile.ReadElementString("author").ToString)
+                    moved = True
+                    Continue While
                 End If
                 If xmlFile.Name.ToString() = "version" Then
                     Version = Trim(xmlFile.ReadElementString("version").ToString)
+                    moved = True
+                    Continue While
                 End If
                 If xmlFile.Name.ToString() = "date" Then
                     [Date] = Trim(xmlFile.ReadElementString("date").ToString)
+                    moved = True
+                    Continue While
                 End If
                 If xmlFile.Name.ToString() = "default-url" Then
                     URL = Trim(xmlFile.ReadElementString("default-url").ToString)
+                    moved = True
+                    Continue While
                 End If
 
                 If xmlFile.Name.ToString() = "client" Then
@@ -377,15 +392,23 @@ Public Class PluginXMLReader
 
                 If xmlFile.Name.ToString() = "icon" Then
                     ClientIcon = Trim(xmlFile.ReadElementString("icon").ToString)
+                    moved = True
+                    Continue While
                 End If
                 If xmlFile.Name.ToString() = "alert-icon" Then
                     ClientAlertIcon = Trim(xmlFile.ReadElementString("alert-icon").ToString)
+                    moved = True
+                    Continue While
                 End If
                 If xmlFile.Name.ToString() = "alert-page" Then
                     ClientAlertPage = Trim(xmlFile.ReadElementString("alert-page").ToString)
+                    moved = True
+                    Continue While
                 End If
                 If xmlFile.Name.ToString() = "interval" Then
                     ClientInteval = Trim(xmlFile.ReadElementString("interval").ToString)
+                    moved = True
+                    Continue While
                 End If
 
                 If xmlFile.Name.ToString() = "task" Then
@@ -415,6 +438,10 @@ Public Class PluginXMLReader
             xmlFile.Close()
             xmlFile = Nothing
         Catch ex As Exception
+            ValvaTec.Func.AppendFile(String.Format("*** Error in ReadXMLAttributesfromXMLFile: {0}", ex.Message))
+            ClientIcon = String.Empty
+        Finally
+            If xmlFile IsNot Nothing Then xmlFile.Close()
         End Try
     End Sub
 End Class
