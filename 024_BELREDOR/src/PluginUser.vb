@@ -13,27 +13,20 @@ Imports OM.Packet
 ''' </summary>
 Public Class PluginUser
     Inherits MUser
-    Private Shared ReadOnly _lock As New Object
 
     Public Property PluginID As String
     Public Property ServerUserID As Long
     Public Property UserName As String
 
     ''' <summary>
-    ''' Builds the key "T{n}@" followed by gASKEY. The counter restarts at 1 when no temp users are
-    ''' counted; otherwise it increments, e.g. 4 becomes 5.
+    ''' Builds the key "T{n}@" followed by gASKEY, n counting up over the server's run, e.g. 4
+    ''' becomes 5. It does not restart at 1 once no temp user is counted: a user is counted only
+    ''' when added, so two users built together would both get T1.
     ''' </summary>
     Public Sub New()
         Init()
-        SyncLock _lock
-            If LSUserCollection.GetTempUsersCount = 0 Then
-                Interlocked.Exchange(gTEMPUSERCOUNT, 1)
-            Else
-                Interlocked.Increment(gTEMPUSERCOUNT)
-            End If
-        End SyncLock
+        Key = String.Format("T{0}@{1}", Interlocked.Increment(gTEMPUSERCOUNT), gASKEY)
 
-        Key = String.Format("T{0}@{1}", gTEMPUSERCOUNT, gASKEY)
         Jid = New BELREDOR.Packet.Jid(Key)
     End Sub
 
