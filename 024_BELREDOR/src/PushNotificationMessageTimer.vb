@@ -11,17 +11,20 @@ Public Class PushNotificationMessageTimer
     Public Shared Event MessageTimerElapsedEvent()
     Private Shared _users As BELREDOR.ValvaTec.SafeDictionary(Of String, Long) = New BELREDOR.ValvaTec.SafeDictionary(Of String, Long)
     Private Shared _messageTimer As Timer = Nothing
+    Private Shared ReadOnly _timerLock As New Object()
     ''' <summary>
     ''' Bat Timer
     ''' </summary>
     ''' <remarks></remarks>
     Public Shared Sub StartMessageTimer()
         Try
-            If _messageTimer IsNot Nothing Then Exit Sub
-            _messageTimer = New Timer()
-            _messageTimer.Enabled = True
-            _messageTimer.Interval = 1000
-            AddHandler _messageTimer.Elapsed, AddressOf MessageTimerElapsed
+            SyncLock _timerLock
+                If _messageTimer IsNot Nothing Then Exit Sub
+                _messageTimer = New Timer()
+                _messageTimer.Enabled = True
+                _messageTimer.Interval = 1000
+                AddHandler _messageTimer.Elapsed, AddressOf MessageTimerElapsed
+            End SyncLock
         Catch ex As Exception
             AppendLog("PushNotificationConnection-StartTimer", ex)
         End Try
@@ -32,10 +35,12 @@ Public Class PushNotificationMessageTimer
     ''' <remarks></remarks>
     Public Shared Sub StopMessageTimer()
         Try
-            If _messageTimer Is Nothing Then Exit Sub
-            _messageTimer.Stop()
-            _messageTimer.Enabled = False
-            _messageTimer = Nothing
+            SyncLock _timerLock
+                If _messageTimer Is Nothing Then Exit Sub
+                _messageTimer.Stop()
+                _messageTimer.Enabled = False
+                _messageTimer = Nothing
+            End SyncLock
         Catch ex As Exception
             modCommon.AppendLog("PushNotificationConnection-StopTimer", ex)
         End Try
@@ -59,11 +64,13 @@ Public Class PushNotificationMessageTimer
     ''' <remarks></remarks>
     Public Shared Sub AddUser(ByVal mobileKey As String, ByVal userID As Long)
         Try
-            If Not CheckUser(mobileKey) Then
-                _users.Add(mobileKey, userID)
-            End If
+            SyncLock _timerLock
+                If Not CheckUser(mobileKey) Then
+                    _users.Add(mobileKey, userID)
+                End If
 
-            StartMessageTimer()
+                StartMessageTimer()
+            End SyncLock
         Catch ex As Exception
             BELREDOR.ValvaTec.Func.AppendFile(ex)
         End Try
@@ -76,11 +83,13 @@ Public Class PushNotificationMessageTimer
     ''' <remarks></remarks>
     Public Shared Sub RemoveUser(ByVal mobileKey As String, ByVal userID As Long)
         Try
-            If CheckUser(mobileKey) Then _users.Remove(mobileKey)
+            SyncLock _timerLock
+                If CheckUser(mobileKey) Then _users.Remove(mobileKey)
 
-            If GetUsersCount() = 0 Then
-                StopMessageTimer()
-            End If
+                If GetUsersCount() = 0 Then
+                    StopMessageTimer()
+                End If
+            End SyncLock
         Catch ex As Exception
             BELREDOR.ValvaTec.Func.AppendFile(ex)
         End Try
@@ -112,8 +121,10 @@ Public Class PushNotificationMessageTimer
     ''' <remarks></remarks>
     Public Shared Sub ClearUsers()
         Try
-            _users.Clear()
-            StopMessageTimer()
+            SyncLock _timerLock
+                _users.Clear()
+                StopMessageTimer()
+            End SyncLock
         Catch ex As Exception
             BELREDOR.ValvaTec.Func.AppendFile(ex)
         End Try
