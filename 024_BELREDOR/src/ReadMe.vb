@@ -264,8 +264,6 @@ Public Class NetshServices
 
         AddHandler myProcess.ErrorDataReceived, AddressOf cmd_Error
         AddHandler myProcess.OutputDataReceived, AddressOf cmd_DataReceived
-        AddHandler myProcess.Exited, AddressOf myProcess_Exited
-        myProcess.EnableRaisingEvents = True
         myProcess.Start()
         myProcess.BeginOutputReadLine()
         myProcess.BeginErrorReadLine()
@@ -276,7 +274,10 @@ Public Class NetshServices
 
         Threading.Thread.Sleep(2000)
         myProcess.StandardInput.WriteLine("exit")
+        ' WaitForExit also waits for the redirected output to end, so the next step reads all of it.
         myProcess.WaitForExit()
+        myProcess.Dispose()
+        myProcess_Exited(myProcess, EventArgs.Empty)
     End Sub
 
     ''' <summary>
@@ -665,8 +666,12 @@ Public Class CheckUrlMiddleware
             ElseIf currentPage.Contains("/ombro") OrElse currentPage = "/" Then
                 url = String.Format("{0}://{1}/ombro/index.html", uriValue.Scheme, uriValue.Authority)
             End If
-            context.Response.StatusCode = 302
-            context.Response.Headers.Set("Location", url)
+            If url = uriValue.ToString Then
+                context.Response.StatusCode = 404
+            Else
+                context.Response.StatusCode = 302
+                context.Response.Headers.Set("Location", url)
+            End If
         End If
     End Function
 End Class
