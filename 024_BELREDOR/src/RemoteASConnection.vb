@@ -26,7 +26,9 @@ Friend Class RemoteASConnection
             ' raises no event at all.
             If Not MyBase.Connect() Then
                 RaiseEvent LinkServer_StatusChange(ConnectionStatus.Connection_Failed, "")
+                Return False
             End If
+            Return True
         Catch ex As Exception
 
         Finally
@@ -104,6 +106,7 @@ Friend Class RemoteASConnection
                             Dim fromMucUser As MUCUser = MUC.GetUserFromMUC(iqPacket.To, fromU.Bare, "")
                             Dim toMucUser As MUCUser = MUC.GetUserFromMUC(iqPacket.To)
                             Dim occupantDest As String = String.Empty
+                            If fromMucUser Is Nothing AndAlso (iqPacket.Type = client.IqType.set OrElse iqPacket.Type = client.IqType.result) Then Exit Sub
                             If iqPacket.Type = client.IqType.set Then
                                 ' The sender is rewritten to its occupant address in the room
                                 ' before the offer is forwarded, so occupants never see the real
@@ -113,7 +116,9 @@ Friend Class RemoteASConnection
                                 occupantDest = MUC.GetAllOccupants(fromU, iqPacket.From.Bare)
                             ElseIf iqPacket.Type = client.IqType.result Then
                                 iqPacket.From = fromMucUser.UserPresence.[To]
-                                iqPacket.To = toMucUser.UserJid
+                                If toMucUser IsNot Nothing Then
+                                    iqPacket.To = toMucUser.UserJid
+                                End If
                                 ASActions.SendToSS(CType(e, Element))
                             End If
                             ' A normal message with fi=1 and the file summary as body records the
@@ -165,8 +170,9 @@ Friend Class RemoteASConnection
                         Dim toMucUser As MUCUser = MUC.GetUserFromMUC(iqPacket.To)
                         If Not iqPacket.Query Is Nothing Then
                             If Not iqPacket.Query.SelectSingleElement(Of StreamHostUsed)() Is Nothing Then
+                                If fromMucUser Is Nothing Then Exit Sub
                                 iqPacket.From = fromMucUser.UserPresence.[To]
-                                iqPacket.[To] = toMucUser.UserJid
+                                If toMucUser IsNot Nothing Then iqPacket.[To] = toMucUser.UserJid
                                 iqPacket.SetAttribute("groupfile", "1")
                                 ASActions.SendToSS(iqPacket)
                             ElseIf (iqPacket.Query.GetType().Equals(GetType(ByteStream))) OrElse Not iqPacket.Query.SelectSingleElement(Of StreamHost)() Is Nothing Then
@@ -191,7 +197,7 @@ Friend Class RemoteASConnection
                         Dim fromJid As Jid = iqPacket.From
                         Dim fromMucUser As MUCUser = MUC.GetUserFromMUC(iqPacket.[To], fromJid.Bare, "")
                         Dim toMucUser As MUCUser = MUC.GetUserFromMUC(iqPacket.[To])
-                        iqPacket.From = fromMucUser.UserPresence.[To]
+                        If fromMucUser IsNot Nothing Then iqPacket.From = fromMucUser.UserPresence.[To]
                         ' If the target occupant is not found, To stays the room address.
                         If toMucUser IsNot Nothing Then
                             iqPacket.[To] = toMucUser.UserJid
@@ -254,6 +260,7 @@ Friend Class RemoteASConnection
 
             End If
         Catch ex As Exception
+            Func.AppendFile("*** Error in Process Data From LinkServer: " & ex.Message)
         End Try
     End Sub
 
