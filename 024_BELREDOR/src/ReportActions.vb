@@ -101,7 +101,7 @@ Public Class ReportActions
 
             Select Case summaryDetails.Type
                 Case "C", "MC"
-                    If cU.IsManagerForAll <> True OrElse summaryDetails.Type = "MC" Then 'both cases same implementation. 
+                    If Not SeesAllRooms(cU) OrElse summaryDetails.Type = "MC" Then 'both cases same implementation. 
                         CacheChatRooms =
                             (From c In gLS.GetChatRoomsByUserID(u.User_Id) Order By c.RoomName).ToArray()
                     Else
@@ -112,6 +112,9 @@ Public Class ReportActions
 
                 Case "D"
                     chatsKeys = DirectCast(GetDepartmentUsers(cU, CacheUsers, summaryDetails.Value), String())
+                    ' Only the users of the departments an admin or manager looks after (those GetGroupsAndRooms lists).
+                    Dim managed As String() = If(cU.Role = "A" OrElse cU.Role = "M", DirectCast(GetDepartmentUsers(cU, Nothing), String()), New String() {})
+                    chatsKeys = chatsKeys.Where(Function(k) managed.Contains(k)).ToArray()
 
                 Case "U"
 
@@ -189,7 +192,7 @@ Public Class ReportActions
 
             If Not String.IsNullOrEmpty(summaryDetails.LastKey) Then
                 Dim lastIndex As Integer = Array.IndexOf(chatKeys, summaryDetails.LastKey)
-                If lastIndex > 0 Then
+                If lastIndex >= 0 Then
                     chatKeys = GetValuesAfterIndex(chatKeys, lastIndex)
                 End If
 
@@ -290,6 +293,9 @@ Public Class ReportActions
 
             usersList = gLS.GetChatRoomUserWithDisplayname(summaryDetails.Value).OrderBy(Function(u2) u2.UserDisplayName).ToList()
 
+            ' Only a room the chat summary lists to this user.
+            If Not SeesAllRooms(gLS.GetUser(u.User_Id)) AndAlso Not usersList.Any(Function(ru) CStr(ru.UserID) = CStr(u.User_Id)) Then Exit Sub
+
             setting = gLS.GetSettings(gCOMPANYID, "LP")
             logPath = String.Empty
 
@@ -366,6 +372,7 @@ Public Class ReportActions
             Dim folderID As String = u.User_Id
             If (m.GetAttribute("mode") = "USERWISECHATSUMMARY") Then
                 folderID = summaryDetails.Value
+                If Not CanViewUserLogs(u, folderID) Then Exit Sub
             End If
             filePath = Path.Combine(logPath, gCOMPANYID, folderID, fileName)
 
@@ -453,12 +460,13 @@ Public Class ReportActions
                 selectedID = summaryDetails.Value
             Else
                 userID = summaryDetails.Value
+                If Not CanViewUserLogs(u, userID) Then Exit Sub
                 selectedID = summaryDetails.ChildValue
             End If
 
 
-            matchExp = "^(?<dt>\d{4}-\d{2}-\d{2}).*," & selectedID & ",[S|R],"
-            matchDKey = String.Format("{0},", selectedID)
+            matchExp = "^(?<dt>\d{4}-\d{2}-\d{2}).*," & Regex.Escape(If(selectedID, String.Empty)) & ",[S|R],"
+            matchDKey = String.Format("{0},", Regex.Escape(If(selectedID, String.Empty)))
 
             filePath = Path.Combine(logPath, gCOMPANYID, userID, fileName)
 
@@ -502,6 +510,9 @@ Public Class ReportActions
     Private Shared Sub GetSentReceivedCount(ByVal fileName As String, ByRef sentCount As Long, ByRef receivedCount As Long,
                                             ByRef filesCount As Long)
         Try
+            sentCount = 0
+            receivedCount = 0
+            filesCount = 0
             Dim fileData As String = File.ReadAllText(fileName)
             sentCount = Regex.Matches(fileData, ",S,").Count
             receivedCount = Regex.Matches(fileData, ",R,").Count
@@ -515,6 +526,22 @@ Public Class ReportActions
         Dim companyFullPath As String = Path.GetFullPath(companyPath).TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar)
         Dim folderPath As String = Path.GetDirectoryName(Path.GetDirectoryName(Path.GetFullPath(filePath)))
         Return String.Equals(folderPath, companyFullPath, StringComparison.OrdinalIgnoreCase)
+    End Function
+
+    ''' <summary>
+    ''' Whether the chat summary lists every room to this user, else only his own: an admin or manager
+    ''' whose flag for all users is not cleared (unset counts as set, as in GetDepartmentUsers).
+    ''' </summary>
+    Private Shared Function SeesAllRooms(ByVal cU As DTO.User) As Boolean
+        Return cU IsNot Nothing AndAlso (cU.Role = "A" OrElse cU.Role = "M") AndAlso Not cU.IsManagerForAll.Equals(False)
+    End Function
+
+    Private Shared Function CanViewUserLogs(ByVal u As MUser, ByVal targetID As String) As Boolean
+        If CStr(u.User_Id) = targetID Then Return True
+        Dim cU As DTO.User = gLS.GetUser(u.User_Id)
+        If cU Is Nothing OrElse (cU.Role <> "A" AndAlso cU.Role <> "M") Then Return False
+        Dim ids As String() = DirectCast(GetDepartmentUsers(cU, Nothing, String.Empty, False), String())
+        Return ids IsNot Nothing AndAlso ids.Contains(targetID)
     End Function
 
     Private Shared Function GetValuesAfterIndex(ByVal chatKeys As String(), ByVal index As Integer) As String()
@@ -580,7 +607,7 @@ Public Class ReportActions
             If dsd.IsScrollLoad Then
 
                 eDate = ToDateTime(dsd.LastEndDate)
-                LoadStatusHistoryFromFiles(m, dsd, StatusHistory, userIDs, sDate, eDate, String.Empty, False)
+                LoadStatusHistoryFromFiles(m, dsd, StatusHistory, userIDs, sDate, eDate, clientTimeZone, needLoginNameOnly)
 
             Else
                 StatusHistory =
@@ -603,7 +630,7 @@ Public Class ReportActions
                 dsd.LastEndDate = ToStringDateTime(eDate)
 
                 If (Not dsd.IsDone AndAlso Not IsReachedScrollLimit(dsd, StatusHistory)) Then
-                    LoadStatusHistoryFromFiles(m, dsd, StatusHistory, userIDs, sDate, eDate, String.Empty, False)
+                    LoadStatusHistoryFromFiles(m, dsd, StatusHistory, userIDs, sDate, eDate, clientTimeZone, needLoginNameOnly)
                 Else
                     MakeStatusHistoryReport(m, dsd, StatusHistory, clientTimeZone, needLoginNameOnly)
 
