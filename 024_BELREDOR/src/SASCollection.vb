@@ -72,5 +72,6 @@ Public Class SASCollection
             End Try
         Next
         _applicationServer.Clear()
+        _hasApplicationServer = False
     End Sub
 End Class
