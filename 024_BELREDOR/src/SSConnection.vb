@@ -13,8 +13,8 @@ Public Class SSConnection
     Inherits SSBaseConnection
 
     ''' <summary>
-    ''' Each connection attempt reports its progress only through this event, so callers watch it
-    ''' rather than a return value.
+    ''' Each connection attempt reports its progress through this event; the return value of
+    ''' Connect only tells whether the attempt was started.
     ''' </summary>
     Event SwithcingServer_StatusChange(ByVal s As ConnectionStatus, ByVal details As String)
     Private _IsDirectConnection As Boolean
@@ -34,7 +34,9 @@ Public Class SSConnection
             RaiseEvent SwithcingServer_StatusChange(ConnectionStatus.CONNECTING, "")
             If MyBase.Connect() = False Then
                 RaiseEvent SwithcingServer_StatusChange(ConnectionStatus.CONNECTION_FAILED, "")
+                Return False
             End If
+            Return True
         Catch ex As Exception
 
         End Try
