@@ -9,15 +9,17 @@ Public Class TPacketGrabber
     End Sub
 
     Public Sub Clear()
-        SyncLock Me
+        SyncLock m_grabbing
             m_grabbing.Clear()
         End SyncLock
     End Sub
 
     Public Sub Remove(ByVal id As String)
-        If m_grabbing.ContainsKey(id) Then
-            m_grabbing.Remove(id)
-        End If
+        SyncLock m_grabbing
+            If m_grabbing.ContainsKey(id) Then
+                m_grabbing.Remove(id)
+            End If
+        End SyncLock
     End Sub
 
 End Class
