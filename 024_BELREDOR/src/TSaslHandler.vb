@@ -27,8 +27,8 @@ Public Class TSaslHandler
     End Sub
 
     ''' <summary>
-    ''' Handles each top-level stream element. Exceptions are caught and dropped, so a failure here
-    ''' leaves the connection state where it stopped.
+    ''' Handles each top-level stream element. Exceptions are caught and reported through
+    ''' FireOnAuthError, and the connection state stays where it stopped.
     ''' </summary>
     Public Sub OnStreamElement(ByVal sender As Object, ByVal e As Node)
         Try
@@ -99,6 +99,7 @@ Public Class TSaslHandler
                 _xmppClient.FireOnAuthError(TryCast(e, Element))
             End If
         Catch ex As Exception
+            _xmppClient.FireOnAuthError(New Element("failure"))
         End Try
     End Sub
 
