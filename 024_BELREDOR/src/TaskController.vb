@@ -113,6 +113,9 @@ Public Class TaskController
 
                 If Not String.IsNullOrEmpty(followers) Then
                     followers = ConvertFollowersToSystemFollowers(followers.Split(","c))
+                    If followers Is Nothing Then
+                        Throw New Exception("Followers could not be resolved!")
+                    End If
                 End If
 
                 TaskActions.AddTask(0, taskid, taskname, UTCFormatDate(startdate).ToUniversalTime, UTCFormatDate(duedate).ToUniversalTime, 0, assigneeID, followers, 0, chatroomname, percentage, ConvertPriority(priority), description, 0, taskRef, "", "", "", "", 0, status, "", 0, "", False, "")
