@@ -32,16 +32,16 @@ Public Class ThirdUserServerCollection
 
     Public Shared Sub RemoveUser(ByVal serverID As Long, ByVal remoteUserID As Long)
         Try
-            Dim _thirdUserServer As ThirdUserServer = GetThirdUserServer(serverID)
-            If _thirdUserServer IsNot Nothing Then
-                SyncLock _lock
+            SyncLock _lock
+                Dim _thirdUserServer As ThirdUserServer = GetThirdUserServer(serverID)
+                If _thirdUserServer IsNot Nothing Then
                     Dim un_user = _thirdUserServer.GetUser(remoteUserID)
                     _thirdUserServer.RemoveUser(remoteUserID)
-                End SyncLock
-                If _thirdUserServer.UserList.Count = 0 Then
-                    Remove(serverID)
+                    If _thirdUserServer.UserList.Count = 0 Then
+                        Remove(serverID)
+                    End If
                 End If
-            End If
+            End SyncLock
 
         Catch ex As Exception
             DebugLog.Write(ex)
