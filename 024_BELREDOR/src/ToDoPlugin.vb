@@ -35,6 +35,7 @@ Partial Public Class ToDoPlugin
 
   Private Shared _reminderTimer As System.Timers.Timer
   Private Shared _lastExecutionTime As DateTime
+  Private Shared ReadOnly _timerLock As New Object
 
   Private Shared Sub StartTimer()
     Try
@@ -79,8 +80,10 @@ Partial Public Class ToDoPlugin
     Try
       ' Every tick processes and then rebuilds the timer, so the interval is recomputed from the
       ' next due item each time.
-      DoProcess()
-      StartTimer()
+      SyncLock _timerLock
+        DoProcess()
+        StartTimer()
+      End SyncLock
     Catch ex As Exception
       AppendLog("ToDoTimer-TimerElapsed", ex)
     End Try
@@ -108,20 +111,22 @@ Partial Public Class ToDoPlugin
 
   Public Shared Sub ReStart(ByVal dt As DateTime)
     Try
-      If _reminderTimer Is Nothing Then
-        StartTimer()
-        Exit Sub
-      End If
-      ' Example: a 60-minute timer and a change due 10 minutes from now give diffMinutes 11 < 60,
-      ' so it processes now and reschedules. A change due later than the current interval leaves
-      ' the timer alone. dt is compared with UTC now.
-      Dim intervalMinutes As Long = CLng(_reminderTimer.Interval / 60000)
-      Dim diffMinutes As Long = DateDiff(DateInterval.Minute, Now.ToUniversalTime, dt) + 1
-      If diffMinutes < intervalMinutes Then
-        'call process to check with new settings
-        DoProcess()
-        StartTimer()
-      End If
+      SyncLock _timerLock
+        If _reminderTimer Is Nothing Then
+          StartTimer()
+          Exit Sub
+        End If
+        ' Example: a 60-minute timer and a change due 10 minutes from now give diffMinutes 11 < 60,
+        ' so it processes now and reschedules. A change due later than the current interval leaves
+        ' the timer alone. dt is compared with UTC now.
+        Dim intervalMinutes As Long = CLng(_reminderTimer.Interval / 60000)
+        Dim diffMinutes As Long = DateDiff(DateInterval.Minute, Now.ToUniversalTime, dt) + 1
+        If diffMinutes < intervalMinutes Then
+          'call process to check with new settings
+          DoProcess()
+          StartTimer()
+        End If
+      End SyncLock
     Catch ex As Exception
       AppendLog(ex)
     End Try
@@ -686,11 +691,11 @@ Partial Public Class ToDoPlugin
           Case "HEAD"
             httpClient.DefaultRequestHeaders.Add(wwd.key, wwd.value)
           Case "GET"
-            qs &= String.Format("&{0}={1}", wwd.key, wwd.value)
+            qs &= String.Format("&{0}={1}", wwd.key, Uri.EscapeDataString(If(wwd.value, String.Empty)))
           Case "POST"
             ' Example: keys a=1 and b=x give "a":"1","b":"x", then the trailing comma is removed
             ' and braces added.
-            strJson.AppendFormat("""{0}"":""{1}"",", wwd.key, wwd.value)
+            strJson.AppendFormat("""{0}"":{1},", wwd.key, JsonConvert.ToString(If(wwd.value, String.Empty)))
         End Select
       Next
       Dim rm As Net.Http.HttpResponseMessage
@@ -1103,6 +1108,7 @@ Partial Public Class ToDoPlugin
       ' date.
       For Each w As Notes In lstWorkflows
         workflowTime = w.CreatedDate.Value
+        isMissedWorkflow = False
         If w.Arg1 = "1" Then
           isMissedWorkflow = Me_IsMissedWorkflow(calSettings, Val(w.Arg2), lastProcessDate, workflowTime)
         Else
@@ -1236,7 +1242,7 @@ Partial Public Class ToDoPlugin
             End If
           End If
         Case RepeatActionType.EveryYear
-          workflowTime = New DateTime(currentYear, startDate.Month, lastDay, startDate.Hour, startDate.Minute, 0)
+          workflowTime = New DateTime(currentYear, startDate.Month, TaskActions.CheckAndConvertToLastMonthDay(startDate, currentYear, startDate.Month), startDate.Hour, startDate.Minute, 0)
           If workflowTime.Date = curTime.Date AndAlso
              workflowTime > curTime Then
             'workflow date > now, no need to notify now
