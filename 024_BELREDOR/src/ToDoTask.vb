@@ -7,6 +7,7 @@ Imports System.Collections.Generic
 
 Friend NotInheritable Class ToDoTask
     Private Shared _taskList As SafeDictionary(Of String, TaskInfo)
+    Private Shared ReadOnly _syncRoot As New Object
 
     Public Shared Sub Init()
         If _taskList IsNot Nothing Then
@@ -23,22 +24,25 @@ Friend NotInheritable Class ToDoTask
             If ele.HasAttribute("stodotask") Then
                 Exit Sub
             End If
-            If CheckTaskExists(key) Then
-                t = GetTask(key)
-            End If
-            If t Is Nothing Then
-                t = New TaskInfo
-                newTask = True
-            End If
-            ele.SetAttribute("stodotask", "1")
-            t.ElementQueue.Enqueue(ele)
-            If newTask Then
-                _taskList.Add(key, t)
-                If needVcardInfo Then
-                    RequestFilterVCard(c, fromJID)
+            SyncLock _syncRoot
+                If CheckTaskExists(key) Then
+                    t = GetTask(key)
                 End If
+                If t Is Nothing Then
+                    t = New TaskInfo
+                    newTask = True
+                End If
+                ele.SetAttribute("stodotask", "1")
+                t.ElementQueue.Enqueue(ele)
+                If newTask Then
+                    _taskList.Add(key, t)
+                End If
+            End SyncLock
+            If newTask AndAlso needVcardInfo Then
+                RequestFilterVCard(c, fromJID)
             End If
         Catch ex As Exception
+            AppendLog("ToDoTask-Add", ex)
         End Try
     End Sub
 
@@ -84,14 +88,20 @@ Friend NotInheritable Class ToDoTask
             Dim t As TaskInfo = GetTask(key)
             If t IsNot Nothing Then
                 t.IsProcess = True
-                While t.ElementQueue.Count > 0
-                    Dim ele As Element = t.ElementQueue.Dequeue
+                While True
+                    Dim ele As Element
+                    SyncLock _syncRoot
+                        If t.ElementQueue.Count = 0 Then
+                            Remove(key)
+                            Exit While
+                        End If
+                        ele = t.ElementQueue.Dequeue
+                    End SyncLock
                     If BELREDOR.ValvaTec.Constants.gTrace Then
                         TraceLog.Write("ToDoTask-DoTask2: " & key & "," & t.ElementQueue.Count)
                     End If
                     DoTask(t, ele)
                 End While
-                Remove(key)
             End If
         Catch ex As Exception
             AppendLog("ToDoTask-DoTask", ex)
@@ -143,7 +153,10 @@ Friend NotInheritable Class ToDoTask
 
     Private Shared Sub DoTask(ByVal tInfo As TaskInfo)
         Try
-            Dim ele As Element = tInfo.ElementQueue.Dequeue
+            Dim ele As Element
+            SyncLock _syncRoot
+                ele = tInfo.ElementQueue.Dequeue
+            End SyncLock
             DoTask(tInfo, ele)
         Catch ex As Exception
             AppendLog("ToDoTask-DoTask2", ex)
@@ -157,9 +170,9 @@ Friend NotInheritable Class ToDoTask
             End If
             Dim tInfos() As TaskInfo = GetTasks()
             For Each t As TaskInfo In tInfos
-                If t.ElementQueue.Count > 0 Then
+                While t.ElementQueue.Count > 0
                     DoTask(t)
-                End If
+                End While
             Next
             _taskList.Clear()
         Catch ex As Exception
