@@ -46,7 +46,12 @@ Public Class UDPListener
             ProcessData(remoteIpEndpoint, receiveBytes)
             ThreadPoolReceiveBegin()
         Catch ex As Exception
-            StopListen()
+            AppendFile("UDPListener-ReceiveBegin: ", ex)
+            If TypeOf ex Is ObjectDisposedException OrElse _udplistener Is Nothing Then
+                StopListen()
+            Else
+                ThreadPoolReceiveBegin()
+            End If
         End Try
     End Sub
 
