@@ -168,7 +168,7 @@ Public Class UploadLogs
                 If startLogDate.Year > 1900 AndAlso endLogDate.Year > 1900 Then
                     Dim trimmedFiles = TrimFiles(logFiles, startLogDate, endLogDate, searchText)
                     reminaingFilesCount = GetRemainingFileCount(logFiles, startLogDate)
-                    toDate = startLogDate
+                    toDate = New Date(startLogDate.Year, startLogDate.Month, 1)
                     logFiles = trimmedFiles
                 End If
 
@@ -233,9 +233,11 @@ Public Class UploadLogs
             Else
                 result = String.Empty
             End If
+            DeleteDir(tempPath)
 
         Catch ex As Exception
             AppendFile(ex)
+            result = String.Empty
         End Try
 
         Return result
