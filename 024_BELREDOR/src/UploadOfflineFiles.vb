@@ -52,6 +52,7 @@ Public Class UploadOfflineFiles
             fz.CreateZip(result, sourcePath, True, String.Empty, String.Empty)
         Catch ex As Exception
             AppendFile(ex)
+            result = String.Empty
         End Try
         Return result
     End Function
