@@ -163,7 +163,7 @@ Public Class UserProfileHelper
 
     Public Shared Sub RequestDownloadUserProfile(ByVal cUser As BELREDOR.OMUser.User, ByVal m As BELREDOR.Packet.protocol.client.Message)
         Dim fromUser As String
-        Dim companyID As Long
+        Dim companyID As Long = gCOMPANYID
         Try
             fromUser = m.From.User
             Dim zipFile As String = String.Empty
@@ -211,7 +211,7 @@ Public Class UserProfileHelper
         Dim fileCount As Short
         Try
             photoFolder = Path.Combine(Path.Combine(gPROFILEPATH, "Photos"), CStr(companyID))
-            tempName = "P" & fromUser & Now.ToString("HHmmssfff")
+            tempName = "P" & Path.GetFileName(fromUser) & Now.ToString("HHmmssfff")
             tempPath = Path.Combine(gTEMPPATH, tempName)
             Dim userList As String() = Split(users, ",")
             Dim photos As BELREDOR.CALTANIA.DTO.Photo()
@@ -245,6 +245,7 @@ Public Class UserProfileHelper
             DeleteDir(tempPath)
         Catch ex As Exception
             BELREDOR.ValvaTec.Func.AppendFile(ex)
+            zipFile = String.Empty
         End Try
         Return zipFile
     End Function
