@@ -24,7 +24,7 @@ Public Class ViewLog
 
     Public Function GetLogList()
         Dim LogList As String = _logs.ToString
-        Dim catchClient As String = String.Format("{0}\\client", Environment.CurrentDirectory.Replace("\", "\\"))
+        Dim catchClient As String = String.Format("{0}\\client", Regex.Escape(Environment.CurrentDirectory))
         Dim reg2 As New Regex(catchClient, RegexOptions.IgnoreCase Or RegexOptions.Multiline Or RegexOptions.Compiled Or RegexOptions.IgnorePatternWhitespace)
         LogList = reg2.Replace(LogList, "")
         Dim reg As New Regex("\\""", RegexOptions.IgnoreCase Or RegexOptions.Multiline Or RegexOptions.Compiled Or RegexOptions.IgnorePatternWhitespace)
@@ -129,7 +129,7 @@ Public Class ViewLog
                         _prevName = String.Empty
                         _prevDate = #1/1/1900#
 
-                        Dim groupChatsOf1Date As List(Of CsvLogDetails) = groupChatLogs.Where(Function(m) ConvertDateString(m.CreatedTime).Date = CDate(log.CreatedTime).Date).ToList()
+                        Dim groupChatsOf1Date As List(Of CsvLogDetails) = groupChatLogs.Where(Function(m) CDate(ConvertDateString(m.CreatedTime)).ToLocalTime.Date = chattime.Date).ToList()
                         AppendGroupChatLog(fromName, groupChatsOf1Date)
                     End If
                     If CBoolean(log.IsGroupChat) Then Continue For
@@ -360,7 +360,7 @@ Public Class ViewLog
                 End If
                 If CBoolean(log.IsFile) Then
                     If hasFileDownloadUrl Then
-                        log.Message = $"<a href='{fileDownloadUrl}&roomKey={roomKey}&createdDate={chattime.ToString("yyyy/MM/dd", Globalization.CultureInfo.InvariantCulture)}&hash={log.MessageID}&fileName={ConvertFileName(log.Message)}' target='_blank'>{log.Message}</a>"
+                        log.Message = $"<a href='{fileDownloadUrl}&roomKey={Uri.EscapeDataString(roomKey)}&createdDate={chattime.ToString("yyyy/MM/dd", Globalization.CultureInfo.InvariantCulture)}&hash={Uri.EscapeDataString(log.MessageID)}&fileName={Uri.EscapeDataString(ConvertFileName(log.Message))}' target='_blank'>{log.Message}</a>"
                     End If
                 End If
 
@@ -441,6 +441,7 @@ Public Class ViewLog
 
             _prevName = FromName
             _prevDate = chatTime
+            _startChat = False
 
         Catch ex As Exception
             Func.AppendFile("AppendChatRoomLog2", ex)
@@ -458,6 +459,7 @@ Public Class ViewLog
             _startChat = True
             _prevName = String.Empty
             _prevDate = #1/1/1900#
+            _prevGroupchatKey = String.Empty
             For Each groupChatMsg As CsvLogDetails In gChatMessages
                 If CBoolean(groupChatMsg.IsReactedMessage) OrElse CBoolean(groupChatMsg.IsVotedMessage) Then Continue For
 
