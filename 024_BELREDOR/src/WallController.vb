@@ -22,6 +22,8 @@ Public Class WallController
                     Return GetUsers()
                 Case "VALIDATE_TOKEN"
                     Return IsValidUser()
+                Case Else
+                    Return WebAPIHelper.ResponseResult(New WebApiResponse With {.message = "Invalid Command!"})
             End Select
         Catch ex As Exception
             Return WebAPIHelper.ResponseResult(New WebApiResponse With {.message = ex.Message})
@@ -37,6 +39,8 @@ Public Class WallController
             Select Case id
                 Case "USER_DETAILS"
                     Return GetUsers(users)
+                Case Else
+                    Return WebAPIHelper.ResponseResult(New WebApiResponse With {.message = "Invalid Command!"})
             End Select
         Catch ex As Exception
             Return WebAPIHelper.ResponseResult(New WebApiResponse With {.message = ex.Message})
@@ -155,6 +159,8 @@ Public Class WallController
             Select Case id
                 Case "OAUTH"
                     response = ProcessOAuth(args.access_token)
+                Case Else
+                    response = WebAPIHelper.ResponseResult(New WebApiResponse With {.message = "Invalid Command!"})
             End Select
             Return response
         Catch ex As Exception
