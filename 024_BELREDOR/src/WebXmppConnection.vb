@@ -50,8 +50,8 @@ Public Class WebXmppConnection : Inherits XmppConnection
 
     ''' <summary>
     ''' Matching is on the exact runtime type, so a subclass of a listed type falls to Case Else and
-    ''' is only written to the console. An exception from any event handler stops here and never
-    ''' reaches the caller.
+    ''' is only written to the console. An exception from any event handler stops here, is written to
+    ''' the console and is reported through OnError.
     ''' </summary>
     Public Overrides Sub Send(e As Element)
         Try
@@ -106,7 +106,8 @@ Public Class WebXmppConnection : Inherits XmppConnection
                     Console.WriteLine(e.ToString)
             End Select
         Catch ex As Exception
-
+            Console.WriteLine(ex.ToString)
+            RaiseEvent OnError(Me, e)
         End Try
     End Sub
 
