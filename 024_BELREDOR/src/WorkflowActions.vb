@@ -94,7 +94,7 @@ Public Class WorkflowActions
                 Select Case type.ToUpper()
                     Case "WORKFLOW", "DELETEWORKFLOW", "ALLWORKFLOWS"
                     Case Else
-                        If Result IsNot Nothing AndAlso Result.ToLower() = "True" Then
+                        If Result IsNot Nothing AndAlso Result.ToLower() = "true" Then
                             Result = JsonConvert.SerializeObject(New WebApiResponse)
                         End If
                 End Select
@@ -205,6 +205,7 @@ Public Class WorkflowActions
             Result = JsonConvert.SerializeObject(args)
         Catch ex As Exception
             AppendFile(ex)
+            Throw
         End Try
         Return Result
     End Function
@@ -222,6 +223,7 @@ Public Class WorkflowActions
 
         Catch ex As Exception
             AppendFile(ex)
+            Throw
         End Try
         Return Result
     End Function
