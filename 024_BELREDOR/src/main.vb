@@ -9,6 +9,7 @@ Public Class main
         Try
             ' Each Start begins a full retry sequence.
             _retryDBConnectionCnt = 0
+            _timerInterval = 1000
             MainTimerStart()
         Catch ex As Exception
             AppendFile(ex)
