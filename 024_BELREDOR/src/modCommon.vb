@@ -429,7 +429,7 @@ Module modCommon
 
 
     Public Function IsJson(ByVal jsonData As String) As Boolean
-        If jsonData.Trim.Substring(0, 1).IndexOfAny(New Char() {"["c, "{"c}) = 0 Then
+        If jsonData.Trim.IndexOfAny(New Char() {"["c, "{"c}) = 0 Then
             Return True
         End If
         Return False
