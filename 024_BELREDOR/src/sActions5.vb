@@ -100,6 +100,7 @@ Public Class ExFileRouter : Implements IDisposable
     Private _activeTimer As Timers.Timer
     Private _waitInterval As Short = 12000
     Private _requestSent As Boolean
+    Private ReadOnly _sendLock As New Object
     Private _toRequestCount As Short
 
     Public Property ToRequestCount As Short
@@ -145,15 +146,17 @@ Public Class ExFileRouter : Implements IDisposable
 
     Private Sub InvokeRequestSender()
         Try
-            If Me._requestSent Then
-                Me.StopTimer()
+            SyncLock Me._sendLock
+                If Me._requestSent Then
+                    Me.StopTimer()
 
-                Return
-            Else
-                Me._requestSent = True
+                    Return
+                Else
+                    Me._requestSent = True
 
-                Me.StopTimer()
-            End If
+                    Me.StopTimer()
+                End If
+            End SyncLock
 
             If Me.ResponseMessage IsNot Nothing Then
                 Dim msg As BELREDOR.Packet.protocol.Element = Me.ResponseMessage.Clone
