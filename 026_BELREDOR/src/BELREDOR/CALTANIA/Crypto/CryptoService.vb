@@ -27,6 +27,7 @@ Class CryptoService
             Dim encryptedBytesResult As Byte() = hMACMD5.ComputeHash(valueToEncrypt)
             Return BitConverter.ToString(encryptedBytesResult)
         Catch ex As Exception
+            Throw
         End Try
     End Function
 
