@@ -221,10 +221,11 @@ Public Class JalriVia : Inherits DbContext : Implements IDisposable
     ''' </summary>
     Private disposedValue As Boolean
 
-    Protected Overridable Overloads Sub Dispose(disposing As Boolean)
+    Protected Overrides Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
             End If
+            MyBase.Dispose(disposing)
         End If
         Me.disposedValue = True
     End Sub
