@@ -39,6 +39,8 @@ Partial Public Class LSDb
                 Return results
             End Using
         Catch ex As Exception
+            DebugLog.Write("GetUserList", ex)
+            Return Nothing
         End Try
 
     End Function
