@@ -14,7 +14,7 @@ Namespace BELREDOR.CALTANIA
 #Region "Drive"
     ''' <summary>
     ''' Replaces a file's sharing list: listed entries are kept or added as active, and all other
-    ''' rows are deleted. Any exception is swallowed and the result is False.
+    ''' rows are deleted. Any exception is logged and the result is False.
     ''' </summary>
     Public Function AddDriveSharedUsers(fileKey As String, driveFileUserList() As DriveSharedUsers, Optional userID As Long = 0, Optional roomKey As String = "") As Boolean
         Try
@@ -22,8 +22,9 @@ Namespace BELREDOR.CALTANIA
 
             Using db As New JalriVia(_connectionString)
                 ' Owner match needs user_id above 0 and room match a non-empty room_key, so the
-                ' defaults 0 and "" never match alone. With no match, fileID stays 0.
+                ' defaults 0 and "" never match alone. With no match, nothing is changed and False is returned.
                 Dim fileID As Long = (From f In db.om_drive_files Where f.file_key = fileKey AndAlso ((f.user_id > 0 AndAlso f.user_id = userID) OrElse (Not String.IsNullOrEmpty(f.room_key) AndAlso f.room_key = roomKey))).Select(Function(f) f.file_id).FirstOrDefault
+                If fileID = 0 Then Return False
                 Dim lst As List(Of om_drive_shared_users) = (From u In db.om_drive_shared_users Where u.file_id = fileID).ToList
                 ' Everything is marked inactive first. Rows touched by the new list are
                 ' reactivated below, and the rest are deleted at the end.
@@ -65,6 +66,7 @@ Namespace BELREDOR.CALTANIA
             End Using
             Return retVal
         Catch ex As Exception
+            DebugLog.Write(ex)
         End Try
     End Function
     ''' <summary>
