@@ -18,6 +18,7 @@ Partial Public Class LSDb
                 .group_id = group.GroupID,
                 .name = group.GroupName,
                 .filter_type = group.FilterType,
+                .hideoffline = group.HideOffline,
                 .block_file = group.BlockFile,
                 .company_id = group.CompanyID,
                 .remote_desktop = group.RemoteDesktop,
