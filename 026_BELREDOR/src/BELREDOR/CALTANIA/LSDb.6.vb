@@ -64,6 +64,7 @@ Partial Public Class LSDb
                            }).ToArray()
             End Using
         Catch ex As Exception
+            DebugLog.Write("GetADUserList", ex)
         End Try
         Return Nothing
     End Function
