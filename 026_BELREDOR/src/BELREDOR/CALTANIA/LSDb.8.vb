@@ -65,6 +65,7 @@ Partial Public Class LSDb
             End Using
 
         Catch ex As Exception
+            Throw
         End Try
     End Function
 
