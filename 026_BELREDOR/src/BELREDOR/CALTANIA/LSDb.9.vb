@@ -31,7 +31,7 @@ Partial Public Class LSDb
 
         Dim response As User()
 
-        ' Any exception is swallowed, and the function then returns Nothing.
+        ' Any exception is logged, and the function then returns Nothing.
         Try
             Using db As New JalriVia(_connectionString)
 
@@ -77,6 +77,7 @@ Partial Public Class LSDb
             End Using
 
         Catch ex As Exception
+            DebugLog.Write("GetAdminUserList", ex)
         End Try
 
     End Function
