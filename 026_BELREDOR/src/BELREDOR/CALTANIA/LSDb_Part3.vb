@@ -107,7 +107,9 @@ Partial Public Class LSDb
                         If foundPrincipal IsNot Nothing Then
                             Dim isActiveUser = foundPrincipal.Enabled
                             If Not isActiveUser Then
+                                isADUserDisabled = True
                                 DebugLog.Write("ValidateActiveDirectory4-" + username + "- Not active user")
+                                Return False
                             End If
                             If isNewUser Then
                                 Dim entry As DirectoryEntry = DirectCast(foundPrincipal.GetUnderlyingObject(), DirectoryEntry)
@@ -157,11 +159,11 @@ Partial Public Class LSDb
                     End If
                 Catch ex As Exception
                     DebugLog.Write("ValidateActiveDirectory2-" + username, ex)
+                Finally
+                    If adContext IsNot Nothing Then
+                        adContext.Dispose()
+                    End If
                 End Try
-
-                If adContext IsNot Nothing Then
-                    adContext.Dispose()
-                End If
             Next
 
             Return False
