@@ -70,7 +70,7 @@ Partial Friend Class SyncNotes
                              ToList()
             End Using
         Catch ex As Exception
-
+            DebugLog.Write(ex)
         End Try
     End Function
     ''' <summary>
