@@ -16,6 +16,7 @@ Partial Friend Class SyncNotes
                 Return objList
             End Using
         Catch ex As Exception
+            DebugLog.Write("GetNotesGreaterThanRevision", ex)
             ' Any failure returns Nothing, not an empty list, so callers must tell the two apart.
             Return Nothing
         End Try
@@ -36,6 +37,7 @@ Partial Friend Class SyncNotes
                 Return objList
             End Using
         Catch ex As Exception
+            DebugLog.Write(ex)
             Return Nothing
         End Try
     End Function
@@ -73,6 +75,7 @@ Partial Friend Class SyncNotes
             End Using
 
         Catch ex As Exception
+            DebugLog.Write(ex)
             Return Nothing
         End Try
     End Function
@@ -93,6 +96,7 @@ Partial Friend Class SyncNotes
             End Using
 
         Catch ex As Exception
+            DebugLog.Write(ex)
             Return Nothing
         End Try
 
