@@ -113,8 +113,8 @@ Partial Class SyncNotes
     Public Function UpdateTrashNotes(ByVal companyID As Long, ByVal userID As Long, ByVal notesIDs() As Long) As Boolean
         Using dbEntities As New JalriVia(_connectionString)
             ' Computed once, so every trashed note gets the same revision: one past the company's
-            ' highest shared revision. That lookup uses its own context and returns -1 on any
-            ' error, making the revision 0.
+            ' highest shared revision. That lookup uses its own context and returns -1 when the
+            ' company has no shared notes, making the revision 0.
             Dim maxRev As Long = GetMaxRevisionOfSharedNotes(companyID) + 1
             ' An empty ID array matches nothing, and True is still returned after a save that
             ' writes nothing.
@@ -141,11 +141,11 @@ Partial Class SyncNotes
         Dim max As Integer = -1
         Try
             Using dbEntities As New JalriVia(_connectionString)
-                ' Returns -1 when the user has no notes or the query fails.
+                ' Returns -1 when the user has no notes; database errors propagate to the caller.
                 max = dbEntities.om_notes.Where(Function(n) n.user_id = userid).Select(Function(n) n.revision()).Max
                 Return max
             End Using
-        Catch ex As Exception
+        Catch ex As InvalidOperationException
             Return max
         End Try
     End Function
@@ -155,11 +155,12 @@ Partial Class SyncNotes
         Try
             Using dbEntities As New JalriVia(_connectionString)
                 Dim users = GetNotesUserList(dbEntities, userid)
-                ' Shared notes are those stored with user_id 0.
+                ' Shared notes are those stored with user_id 0. Returns -1 when the user has none;
+                ' database errors propagate to the caller.
                 max = dbEntities.om_notes.Where(Function(n) users.Contains(n.note_id) AndAlso n.user_id = 0).Select(Function(n) n.revision()).Max
                 Return max
             End Using
-        Catch ex As Exception
+        Catch ex As InvalidOperationException
             Return max
         End Try
     End Function
@@ -169,11 +170,11 @@ Partial Class SyncNotes
         Try
             Using dbEntities As New JalriVia(_connectionString)
                 ' Shared notes are those stored with user_id 0. Returns -1 when the company has
-                ' none or the query fails.
+                ' none; database errors propagate to the caller.
                 max = dbEntities.om_notes.Where(Function(n) n.company_id = companydID AndAlso n.user_id = 0).Select(Function(n) n.revision()).Max
                 Return max
             End Using
-        Catch ex As Exception
+        Catch ex As InvalidOperationException
             Return max
         End Try
     End Function
