@@ -11,8 +11,8 @@ Partial Friend Class SyncNotes
 #Region "Notes"
 
     ''' <summary>
-    ''' Soft-deletes the user's live notes for a module. Returns True only when at least one note
-    ''' was marked.
+    ''' Soft-deletes the user's live start and due notes ("TS", "TD") of a task. Returns True only
+    ''' when at least one note was marked.
     ''' </summary>
     Public Function DeleteNoteByModule(ByVal userId As Int64, ByVal moduleID As Int64) As Boolean
 
@@ -20,10 +20,10 @@ Partial Friend Class SyncNotes
 
         Using _context As JalriVia = New JalriVia(_connectionString)
 
-            ' Besides this module's notes, this also takes every undeleted note of the user whose
-            ' module type is "TS" or "TD", whatever its module.
+            ' Takes the undeleted "TS" and "TD" notes of the user for this module only; other
+            ' notes of the module, such as the user's own reminder ("TR"), stay.
             Dim notes As List(Of om_notes) = (From n In _context.om_notes
-                                             Where n.user_id = userId AndAlso (n.module_id = moduleID OrElse (n.module_type = "TS" OrElse n.module_type = "TD")) AndAlso n.is_deleted = False).ToList()
+                                             Where n.user_id = userId AndAlso n.module_id = moduleID AndAlso (n.module_type = "TS" OrElse n.module_type = "TD") AndAlso n.is_deleted = False).ToList()
 
             If Not notes Is Nothing AndAlso notes.Count > 0 Then
 
@@ -52,7 +52,7 @@ Partial Friend Class SyncNotes
     End Function
 
     ''' <summary>
-    ''' Matches the module type exactly and adds no "TS" or "TD" notes from other modules.
+    ''' Matches the module type exactly.
     ''' </summary>
     Public Function DeleteNoteByModule(ByVal userId As Int64, ByVal moduleID As Int64, ByVal moduleType As String) As Boolean
 
