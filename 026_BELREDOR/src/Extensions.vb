@@ -36,6 +36,7 @@ Public Class Extensions
         Catch ex As Exception
             DebugLog.Write(ex)
         End Try
+        Return String.Empty
     End Function
 
     Public Shared Sub DeleteFile(ByVal fileFullPath As String)
