@@ -80,20 +80,22 @@ Public Class MailHelper
     End Function
 
     Public Shared Function SendMail(server As String, userName As String, password As String, fromName As String, fromEmail As String, port As Integer, isSSL As Boolean, toAddress As String, subject As String, body As String, Optional ByVal isHtmlBody As Boolean = False) As Boolean
-        Dim mail As New MailMessage
-        Dim smtp As New SmtpClient(server)
-        If String.IsNullOrEmpty(fromName) Then
-            fromName = "Output Messenger Server"
-        End If
-        mail.From = New MailAddress(fromEmail, fromName)
-        mail.To.Add(toAddress)
-        mail.Subject = subject
-        mail.Body = body
-        mail.IsBodyHtml = isHtmlBody
-        smtp.Port = port
-        smtp.Credentials = New System.Net.NetworkCredential(userName, password)
-        smtp.EnableSsl = isSSL
-        smtp.Send(mail)
+        Using mail As New MailMessage, smtp As New SmtpClient(server)
+            If String.IsNullOrEmpty(fromName) Then
+                fromName = "Output Messenger Server"
+            End If
+            mail.From = New MailAddress(fromEmail, fromName)
+            mail.To.Add(toAddress)
+            mail.Subject = subject
+            mail.Body = body
+            mail.IsBodyHtml = isHtmlBody
+            If port > 0 Then
+                smtp.Port = port
+            End If
+            smtp.Credentials = New System.Net.NetworkCredential(userName, password)
+            smtp.EnableSsl = isSSL
+            smtp.Send(mail)
+        End Using
         Return True
     End Function
 
