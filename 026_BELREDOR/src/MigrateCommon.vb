@@ -192,12 +192,12 @@ Public Class MigrateCommon
                             Case "om_user_master"
                                 Select Case dc(i).ColumnName
                                     Case "host_ip"
-                                        ' Truncation happens after quote doubling, so the
-                                        ' 20-character limit counts each doubled quote as two
-                                        ' characters.
-                                        val = Left(val, 20)
+                                        ' Truncation happens before quote doubling, so the
+                                        ' 20-character limit counts each quote as one
+                                        ' character.
+                                        val = ToSQL(Left(dr(i).ToString(), 20))
                                     Case "mobile_phone"
-                                        val = Left(val, 20)
+                                        val = ToSQL(Left(dr(i).ToString(), 20))
                                     Case "client_key"
                                         ' A client_key longer than 50 characters is replaced with
                                         ' an empty string instead of being cut.
@@ -216,7 +216,7 @@ Public Class MigrateCommon
                         val = CBit(dr(i))
 
                     Case tInt64, tInt32, tInt16, tDecimal
-                        sb.AppendFormat("{0},", CInteger(dr(i)))
+                        sb.AppendFormat(System.Globalization.CultureInfo.InvariantCulture, "{0},", CInteger(dr(i)))
                         Continue For
 
                     Case Else
