@@ -51,9 +51,9 @@ Public Class MigrateMySQLData
 
         Dim ts As String()
 
-        ' Filters on table_schema, so dbname must be the schema name. information_schema.tables
-        ' also lists views.
-        Dim q As String = "SELECT * FROM information_schema.tables where table_schema=@schema"
+        ' Filters on table_schema, so dbname must be the schema name. Views, which
+        ' information_schema.tables also lists, are left out.
+        Dim q As String = "SELECT * FROM information_schema.tables where table_schema=@schema and table_type='BASE TABLE'"
 
         Using conn As New MySqlConnection(_connectionString)
 
@@ -91,7 +91,7 @@ Public Class MigrateMySQLData
 
             ' Table names cannot be passed as parameters, so the name is placed directly in the
             ' query text.
-            Using cmd As MySqlCommand = New MySqlCommand(String.Format("select * from {0}", tablename), conn)
+            Using cmd As MySqlCommand = New MySqlCommand(String.Format("select * from `{0}`", tablename), conn)
 
                 Dim da As MySqlDataAdapter = Nothing
 
@@ -148,7 +148,7 @@ Public Class MigrateMySQLData
 
                     End If
 
-                    sb.AppendFormat("INSERT INTO {0}", tablename)
+                    sb.AppendFormat("INSERT INTO `{0}`", tablename)
                     sb.AppendFormat("({0}) values ", MigrateCommon.CollectColumns(tablename, dt))
                 Else
                     sb.Append(vbCrLf)
