@@ -82,7 +82,7 @@ Public Class MigrateSQLServerData
 
             ' Table names cannot be passed as parameters, so the name is placed directly in the
             ' query text.
-            Using cmd As SqlCommand = New SqlCommand(String.Format("select * from {0}", tablename), conn)
+            Using cmd As SqlCommand = New SqlCommand(String.Format("select * from [{0}]", tablename), conn)
 
                 Dim da As SqlDataAdapter = Nothing
 
@@ -132,7 +132,7 @@ Public Class MigrateSQLServerData
 
                         ' SQL Server allows IDENTITY_INSERT ON for only one table per session, so
                         ' it is switched off before the next batch or table.
-                        sb.AppendFormat("SET IDENTITY_INSERT [{0}] OFF;", tablename).Append(vbCrLf)
+                        sb.AppendFormat("IF OBJECTPROPERTY(OBJECT_ID('[{0}]'), 'TableHasIdentity') = 1 SET IDENTITY_INSERT [{0}] OFF;", tablename).Append(vbCrLf)
                         sb.AppendFormat("ALTER TABLE [{0}] CHECK CONSTRAINT ALL;", tablename).Append(vbCrLf)
 
                         ExecuteNonQuery(conn, sb.ToString)
@@ -142,10 +142,10 @@ Public Class MigrateSQLServerData
                     End If
 
                     ' Constraints are disabled so tables load in any order. Identity insert keeps
-                    ' source key values, and it requires each migrated table to have an identity
+                    ' source key values, and it is switched on only for tables that have an identity
                     ' column.
                     sb.AppendFormat("ALTER TABLE [{0}] NOCHECK CONSTRAINT ALL;", tablename).Append(vbCrLf)
-                    sb.AppendFormat("SET IDENTITY_INSERT [{0}] ON;", tablename).Append(vbCrLf)
+                    sb.AppendFormat("IF OBJECTPROPERTY(OBJECT_ID('[{0}]'), 'TableHasIdentity') = 1 SET IDENTITY_INSERT [{0}] ON;", tablename).Append(vbCrLf)
 
                     sb.AppendFormat("INSERT INTO [{0}]", tablename)
 
@@ -165,7 +165,7 @@ Public Class MigrateSQLServerData
             If sb.Length > 0 Then
                 sb.Append(";").Append(vbCrLf)
 
-                sb.AppendFormat("SET IDENTITY_INSERT [{0}] OFF;", tablename).Append(vbCrLf)
+                sb.AppendFormat("IF OBJECTPROPERTY(OBJECT_ID('[{0}]'), 'TableHasIdentity') = 1 SET IDENTITY_INSERT [{0}] OFF;", tablename).Append(vbCrLf)
                 sb.AppendFormat("ALTER TABLE [{0}] CHECK CONSTRAINT ALL;", tablename).Append(vbCrLf)
 
                 ExecuteNonQuery(conn, sb.ToString)
