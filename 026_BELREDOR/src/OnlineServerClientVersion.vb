@@ -11,13 +11,15 @@ Public Class OnlineServerClientVersion
         Dim ver As String = My.Application.Info.Version.ToString
         Dim vCountVal As String = String.Empty
         If vCount > 0 Then
-            vCountVal = "&vcount="
+            vCountVal = "&vcount=" & vCount
         End If
         Dim q As String = String.Format("oum=update&company={0}&licensekey={1}&license={2}&expiryDate={3}&version={4}&ucount={5}&lcount={6}&free={7}{8}", companyName, lsKey, license, expireDate.ToString("yyyy/MM/dd"), ver, usersCount, licenseCount, IIf(isFreePlan, 1, 0), vCountVal)
         Dim data As String = ToBase64String(q)
         Dim Url As String = System.Configuration.ConfigurationManager.AppSettings("ServerClientUpdateUri")
         If String.IsNullOrEmpty(Url) Then
-            Url = String.Format("http://www.updates.example?q={0}", data)
+            Url = String.Format("https://www.updates.example?q={0}", data)
+        Else
+            Url = String.Format("{0}?q={1}", Url, data)
         End If
         Dim res As String = GetWebResponse(Url)
         Return ToClassObject(Of ClientServerVersionResponse)(res)
