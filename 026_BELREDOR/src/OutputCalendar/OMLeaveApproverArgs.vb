@@ -203,7 +203,7 @@ Public Class OTProjectTaskUsers
     End Sub
     Public Sub UpdateProjectTaskUserIsNew(ByVal taskID As Long, ByVal userID As Long, Optional ByVal isNew As Boolean = False)
         ' Bumping modified_date makes the change visible to GetProjectTaskUserNotificationList.
-        Dim sql As String = String.Format("update om_project_task_users set is_new={0},modified_date='{3}' where task_id ={1} and project_task_user_id={2} ",
+        Dim sql As String = String.Format("update om_project_task_users set is_new={0},modified_date='{3}' where task_id ={1} and user_id={2} ",
                                           DbCommon.CBit(isNew),
                                           taskID,
                                           userID,
