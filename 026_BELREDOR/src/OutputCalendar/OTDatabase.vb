@@ -93,7 +93,7 @@ Public Class OTDatabase
     End Function
 
     ''' <summary>
-    ''' Errors from the query are swallowed, so the result is Nothing when the query fails.
+    ''' Errors from the query are passed on to the caller.
     ''' </summary>
     Public Function [Select](query As String) As DataTable
         Dim dt As DataTable = Nothing
@@ -106,7 +106,7 @@ Public Class OTDatabase
                 Try
                     dt = hlp.Select(query)
                 Catch ex As Exception
-
+                    Throw
                 End Try
                 conn.Close()
             End Using
