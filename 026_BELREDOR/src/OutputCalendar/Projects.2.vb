@@ -15,7 +15,7 @@ Public Class OTProject
     End Function
 
     ''' <summary>
-    ''' Returns 0 when no match exists or the query throws. AddProject treats 0 as "not present".
+    ''' Returns 0 when no match exists or the query throws. A 0 does not prove the project is absent.
     ''' </summary>
     Public Function GetProjectID(ByVal projectName As String, ByVal source As String) As Long
         Try
@@ -65,8 +65,8 @@ Public Class OTProject
     ''' Otherwise it inserts the project and returns its new ID.
     ''' </summary>
     Public Function AddProject(args As OTProjectArgs) As Long
-        Dim sql = String.Format("select count(*) from om_project where project_name='{0}' and source='{1}'", ToSQL(args.ProjectName), ToSQL(args.Source))
-        args.ProjectID = GetProjectID(args.ProjectName, args.Source)
+        Dim sql = String.Format("select project_id from om_project where project_name='{0}' and source='{1}'", ToSQL(args.ProjectName), ToSQL(args.Source))
+        args.ProjectID = (From row In OTDB.Select(sql).AsEnumerable() Select row.Field(Of Long)("project_id")).FirstOrDefault
         ' The caller's args object keeps these ToSQL results in ProjectName and BgColor after
         ' return.
         args.ProjectName = ToSQL(args.ProjectName)
