@@ -11,6 +11,8 @@ Public Class AddRemoteServer
     ''' to reconnect, send and refresh.
     ''' </summary>
     Dim _isOwner As Boolean
+    Private ReadOnly _searchRowFont As New Font("Segoe UI", 11, FontStyle.Regular)
+    Private ReadOnly _searchPaintFont As New Font("Segoe UI", 9, FontStyle.Regular)
 
     Sub New(ByVal serverID As Long)
         InitializeComponent()
@@ -376,14 +378,18 @@ Public Class AddRemoteServer
     End Sub
 
     ''' <summary>
-    ''' om_user_id comes from TBox.Tag, which only AssignSelectedUser sets. The Tag must belong to
-    ''' the name shown in the box.
+    ''' om_user_id comes from TBox.Tag, which AssignSelectedUser sets for the picked name and any
+    ''' change of the text clears; a name typed in full is looked up by its text.
     ''' </summary>
     Private Sub AddNewRow(dt As DataTable)
         Try
             Dim dr As DataRow = dt.NewRow
             ' Add New User
-            dr("om_user_id") = txtUser.TBox.Tag
+            Dim pickedID As Object = txtUser.TBox.Tag
+            If pickedID Is Nothing Then
+                pickedID = _usersInfo.Where(Function(u) u.DisplayName.Equals(txtUser.TBox.Text)).Select(Function(u) u.UserID).FirstOrDefault
+            End If
+            dr("om_user_id") = pickedID
             dr("om_user_name") = txtUser.TBox.Text
             dr("error_message") = String.Empty
             dr("status_description") = "Pending"
@@ -502,6 +508,7 @@ Public Class AddRemoteServer
     End Sub
 
     Private Sub TextBox_TextChanged(sender As Object, e As EventArgs)
+        txtUser.TBox.Tag = Nothing
         TtextChanged(txtUser.TBox.Text.Trim)
     End Sub
 
@@ -549,7 +556,7 @@ Public Class AddRemoteServer
             For Each u As Plugin.UserInfo In omUsers
                 Dim row As String() = New String() {u.DisplayName}
                 dgvSearchUsers.Rows.Add(row)
-                Dim prefFont As New Font("Segoe UI", 11, FontStyle.Regular)
+                Dim prefFont As Font = _searchRowFont
 
                 dgvSearchUsers.Rows.Item(numRows).Height = 20
                 dgvSearchUsers.Item(0, numRows).ReadOnly = True
@@ -668,9 +675,10 @@ Public Class AddRemoteServer
     Private Sub AssignSelectedUser(dgvCell As DataGridViewCell)
 
         Try
-            ' The Tag carries the UserID that AddNewRow later stores as om_user_id.
-            txtUser.TBox.Tag = dgvCell.Tag
+            ' The Tag carries the UserID that AddNewRow later stores as om_user_id. It is set after
+            ' the text, whose change clears it.
             txtUser.TBox.Text = dgvCell.Value
+            txtUser.TBox.Tag = dgvCell.Tag
             txtUser.TBox.SelectionStart = txtUser.TBox.Text.Length
         Catch ex As Exception
             DebugLog.Write(ex)
@@ -699,7 +707,7 @@ Public Class AddRemoteServer
 
 
             Dim pt As New Point(e.CellBounds.X + 4, e.CellBounds.Y + 3)
-            Dim prefFont As New Font("Segoe UI", 9, FontStyle.Regular)
+            Dim prefFont As Font = _searchPaintFont
             Dim IsSelected As Boolean
 
             IsSelected = dgv(e.ColumnIndex, e.RowIndex).Selected
@@ -889,6 +897,7 @@ Public Class AddRemoteServer
         btnRSSave.Enabled = False
 
         Dim duplicateRec As Boolean
+        Dim saveFailed As Boolean
 
         Try
             Dim objRS As New DB.SQLite.RSServer
@@ -981,13 +990,15 @@ Public Class AddRemoteServer
             End If
         Catch ex As Exception
             DebugLog.Write(ex)
+            saveFailed = True
+            MessageBox.Show("Unable to save remote server settings.", "Remote Output Messenger")
         Finally
             Me.Cursor = Cursors.Default
             btnRSSave.Enabled = True
 
-            ' The form closes on every outcome except duplicates, including after an exception has
-            ' been logged.
-            If Not duplicateRec Then
+            ' The form closes on every outcome except duplicates or an exception, which keep it
+            ' open.
+            If Not duplicateRec AndAlso Not saveFailed Then
                 CloseMe()
             End If
         End Try
@@ -1027,6 +1038,7 @@ Public Class AddRemoteServer
             xmppClient.Connect()
         Catch ex As Exception
             DebugLog.Write(ex)
+            btnTestConnection.Enabled = True
         End Try
     End Sub
 
