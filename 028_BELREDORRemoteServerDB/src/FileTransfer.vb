@@ -1193,7 +1193,7 @@ Public Class FileTransfer
             _bytesTransmitted += bytesRead
             ' Counts bytes read from the file, not bytes acknowledged. For example, 5120 of 10240
             ' bytes gives 50.
-            progress = (_bytesTransmitted / _fileLength) * 100
+            progress = If(_fileLength > 0, (_bytesTransmitted / _fileLength) * 100, 100)
             PProgress = Math.Truncate(progress)
 
             If bytesRead > 0 Then
@@ -1553,10 +1553,15 @@ Public Class FileTransfer
             End If
 
             ' A disconnect before OnConnect means this host failed, so the next queued host is
-            ' tried. With an empty queue, NextSocksConnection returns without doing anything.
+            ' tried. With an empty queue, the transfer is marked failed and closed.
             If Not _isConnected Then ' Retry
                 If Not Cancelled Then
-                    NextSocksConnection()
+                    If _streamHostQueue.Count > 0 Then
+                        NextSocksConnection()
+                    Else
+                        Failed = True
+                        CloseFile()
+                    End If
                 End If
             ElseIf _bytesTransmitted < _fileLength Then
                 If _bytesTransmitted < _fileLength Then
@@ -1593,8 +1598,8 @@ Public Class FileTransfer
             ' failure, cancel and timeout alike; listeners tell these apart by Cancelled, Failed
             ' and TimeOut.
             If ((_hash IsNot Nothing) AndAlso Util.FileForms.Contains(_hash)) OrElse ((_newHash IsNot Nothing) AndAlso Util.FileForms.Contains(_newHash)) Then
-                Util.FileForms.Remove(_hash)
-                Util.FileForms.Remove(_newHash)
+                If _hash IsNot Nothing Then Util.FileForms.Remove(_hash)
+                If _newHash IsNot Nothing Then Util.FileForms.Remove(_newHash)
 
                 RaiseEvent FileCompleted(Me)
             End If
@@ -1650,7 +1655,6 @@ Public Class FileTransfer
         Try
             sfdMoveFile = New SaveFileDialog
             Dim path As String = GetPath()
-            System.Diagnostics.Process.Start(IO.Path.Combine(path, FileName))
             Dim extName As String = IO.Path.GetExtension(IO.Path.Combine(path, FileName))
             sfdMoveFile.Filter = "All files (*.*) |*.*"
             sfdMoveFile.FilterIndex = 2
