@@ -10,8 +10,8 @@ Public Class Func
     End Function
 
     Public Shared Function BytesToString(bytes() As Byte, index As Integer, count As Integer) As String
-        If bytes.Length < count Then
-            count = bytes.Length
+        If bytes.Length - index < count Then
+            count = bytes.Length - index
         End If
 
         Return Encoding.UTF8.GetString(bytes, index, count)
@@ -51,7 +51,7 @@ Public Class Func
 
         Dim chars As String = "ABCDEFGHIJKLMNOPQRSTUVWXYZ0123456789"
         Dim charLen As Short = chars.Length
-        Dim random As New Random()
+        Dim random As Random = RandomProvider.GetThreadRandom()
         Dim sb As New System.Text.StringBuilder
         For i As Integer = 1 To 6
             Dim rnIndex As Integer = random.Next(0, charLen)
@@ -124,14 +124,18 @@ Public Class Func
         Try
             'Create new bitmap image
             Dim bmp As New Bitmap(img.Width, img.Height)
-            Dim graphics__1 As Graphics = Graphics.FromImage(bmp)
-            Dim colormatrix As New ColorMatrix()
-            colormatrix.Matrix33 = opacityvalue
-            Dim imgAttribute As New ImageAttributes()
-            imgAttribute.SetColorMatrix(colormatrix, ColorMatrixFlag.[Default], ColorAdjustType.Bitmap)
-            graphics__1.DrawImage(img, New Rectangle(0, 0, bmp.Width, bmp.Height), 0, 0, img.Width, img.Height,
-                                  GraphicsUnit.Pixel, imgAttribute)
-            graphics__1.Dispose()
+            Try
+                Using graphics__1 As Graphics = Graphics.FromImage(bmp), imgAttribute As New ImageAttributes()
+                    Dim colormatrix As New ColorMatrix()
+                    colormatrix.Matrix33 = opacityvalue
+                    imgAttribute.SetColorMatrix(colormatrix, ColorMatrixFlag.[Default], ColorAdjustType.Bitmap)
+                    graphics__1.DrawImage(img, New Rectangle(0, 0, bmp.Width, bmp.Height), 0, 0, img.Width, img.Height,
+                                          GraphicsUnit.Pixel, imgAttribute)
+                End Using
+            Catch
+                bmp.Dispose()
+                Throw
+            End Try
             Return bmp
         Catch ex As Exception
 
