@@ -412,7 +412,7 @@ Public Class RSChatModule
             Dim arr() As RemoteServerConnection = RemoteServerConnectionCollection.GetRemoteServerConnections
             For Each c As RemoteServerConnection In arr
                 Dim U As LocalUser = RemoteServerConnectionCollection.GetUser(c.ServerID, serverUserID)
-                If IsNothing(U) Then Return
+                If IsNothing(U) Then Continue For
                 e.From = U.MyJid
                 U.Send(e)
             Next
@@ -568,7 +568,7 @@ Public Class RSChatModule
             Dim user_id As Long = msg.From.User
             For Each id As Long In rsids
                 Dim u As LocalUser = RemoteServerConnectionCollection.GetUser(id, user_id)
-                If IsNothing(u) Then Return
+                If IsNothing(u) Then Continue For
                 SendToRemoteServerForSelf(u, msg)
             Next
         Catch ex As Exception
