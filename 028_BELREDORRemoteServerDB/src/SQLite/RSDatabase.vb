@@ -67,7 +67,7 @@ Public Class RSDatabase
                 Try
                     dt = tool.Select(query)
                 Catch ex As Exception
-
+                    Throw
                 End Try
                 conn.Close()
             End Using
