@@ -9,7 +9,7 @@ Public Class frmClientSettings
 
     ''' <summary>
     ''' Fills both lists before reading the settings, because SelectedValue can only pick an entry
-    ''' once the DataSource is set. Errors are logged rather than shown to the user.
+    ''' once the DataSource is set. A failure here is logged, shown to the user, and disables OK.
     ''' </summary>
     Public Sub LoadData()
         Try
@@ -21,10 +21,10 @@ Public Class frmClientSettings
             chkIdle.Checked = mClientSettings.Idle
             ' The list's values are text (untyped DataTable columns), so the stored number is given as text.
             cboIdle.SelectedValue = CStr(mClientSettings.IdleMinutes)
-            ' A stored IdleMinutes that matches no list entry leaves no selection, so 0 is set as
-            ' the fallback.
+            ' A stored IdleMinutes that matches no list entry leaves no selection, so the list's
+            ' first entry, 5, is set as the fallback (as text, like the list's values).
             If cboIdle.SelectedValue Is Nothing Then
-                cboIdle.SelectedValue = 0
+                cboIdle.SelectedValue = "5"
             End If
             chkChangePassword.Checked = mClientSettings.ChangePassword
             chkChangePhone.Checked = mClientSettings.ChangePhone
@@ -94,6 +94,8 @@ Public Class frmClientSettings
             End If
         Catch ex As Exception
             Func.AppendFile(ex)
+            btnOK.Enabled = False
+            MsgBox(ex.Message)
         End Try
 
     End Sub
@@ -212,6 +214,8 @@ Public Class frmClientSettings
             Me.Close()
         Catch ex As Exception
             Func.AppendFile(ex)
+            Cursor = Cursors.Default
+            MsgBox(ex.Message)
         End Try
 
     End Sub
@@ -234,6 +238,7 @@ Public Class frmClientSettings
             MsgBox(ex.Message)
         End Try
         Cursor = Cursors.Default
+        mfrmSoundSettings.Dispose()
         mfrmSoundSettings = Nothing
     End Sub
 
