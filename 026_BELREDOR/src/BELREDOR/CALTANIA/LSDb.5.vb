@@ -8,7 +8,7 @@ Namespace BELREDOR.CALTANIA
 Partial Public Class LSDb
 
     ''' <summary>
-    ''' A companyID of zero or less returns every user. Any exception is swallowed, so the caller
+    ''' A companyID of zero or less returns every user. Any exception is logged, and the caller
     ''' gets Nothing rather than a partial list.
     ''' </summary>
     Public Function GetUserList(companyID As Long) As User()
@@ -55,7 +55,7 @@ Partial Public Class LSDb
                 Return result.ToArray()
             End Using
         Catch ex As Exception
-
+            DebugLog.Write("GetUserList", ex)
         End Try
     End Function
 
