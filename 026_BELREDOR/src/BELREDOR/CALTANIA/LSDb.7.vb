@@ -11,7 +11,7 @@ Namespace BELREDOR.CALTANIA
 Partial Public Class LSDb
 
     ''' <summary>
-    ''' Any exception is caught and the function ends without a Return, so callers get Nothing
+    ''' Any exception is logged and the function ends without a Return, so callers get Nothing
     ''' rather than an error.
     ''' </summary>
     Public Function GetSelectedUserList(companyID As Long, aUserIDs As Long(), onlineUserIDs As Long()) As DTO.User()
@@ -77,7 +77,7 @@ Partial Public Class LSDb
 
             End Using
         Catch ex As Exception
-
+            DebugLog.Write("GetSelectedUserList", ex)
         End Try
     End Function
 
