@@ -24,6 +24,7 @@ Partial Friend Class SyncNotes
             End Using
 
         Catch ex As Exception
+            DebugLog.Write(ex)
             Return Nothing
         End Try
 
@@ -45,6 +46,7 @@ Partial Friend Class SyncNotes
                 Return AssingNotes(query, False, Nothing)
             End Using
         Catch ex As Exception
+            DebugLog.Write(ex)
             Return Nothing
         End Try
 
@@ -59,6 +61,7 @@ Partial Friend Class SyncNotes
             End Using
 
         Catch ex As Exception
+            DebugLog.Write(ex)
             Return Nothing
         End Try
     End Function
@@ -84,6 +87,7 @@ Partial Friend Class SyncNotes
             End Using
 
         Catch ex As Exception
+            DebugLog.Write(ex)
             Return Nothing
         End Try
     End Function
