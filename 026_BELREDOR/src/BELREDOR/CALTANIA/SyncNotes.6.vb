@@ -22,6 +22,7 @@ Partial Friend Class SyncNotes
                 Return response
             End Using
         Catch ex As Exception
+            DebugLog.Write(ex)
             ' Any failure returns Nothing rather than an empty list, so callers must check for
             ' Nothing.
             Return Nothing
