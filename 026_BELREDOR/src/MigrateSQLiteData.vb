@@ -38,7 +38,7 @@ Public Class MigrateSQLiteData
 
     Public Function GetAllRecords(ByVal tablename As String) As DataTable Implements IMigrateData.GetAllRecords
         ' Table names cannot be passed as parameters.
-        Return GetTable(String.Format("select * from {0}", tablename))
+        Return GetTable(String.Format("select * from [{0}]", tablename))
     End Function
 
     ''' <summary>
@@ -51,7 +51,7 @@ Public Class MigrateSQLiteData
             Using tr = conn.BeginTransaction()
                 Dim sb As New StringBuilder()
                 For r As Integer = 0 To dt.Rows.Count - 1
-                    sb.AppendFormat("INSERT INTO {0} ({1}) values ({2});", tablename, columns, MigrateCommon.CollectFields(tablename, dt.Columns, dt.Rows(r), CShort(dt.Columns.Count)))
+                    sb.AppendFormat("INSERT INTO [{0}] ({1}) values ({2});", tablename, columns, MigrateCommon.CollectFields(tablename, dt.Columns, dt.Rows(r), CShort(dt.Columns.Count)))
                     If r Mod 50 = 49 Then
                         ExecuteNonQuery(conn, sb.ToString)
                         sb.Clear()
