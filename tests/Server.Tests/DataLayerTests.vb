@@ -79,6 +79,14 @@ Public Class DataLayerTests
     End Sub
 
     <Fact>
+    Public Sub AddGroup_KeepsHideOffline()
+        Dim db = NewDatabase()
+        Dim companyID = db.GetFirstCompanyID()
+        db.AddGroup(New DTO.Group With {.CompanyID = companyID, .GroupName = "Night shift", .HideOffline = True})
+        Assert.True(db.GetGroups(CInt(companyID)).Single(Function(g) g.GroupName = "Night shift").HideOffline)
+    End Sub
+
+    <Fact>
     Public Sub CalendarDatabase_RecordsDeletedTasksOncePerUser()
         modCommon.OpenCalendarDBConnection(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".db3"))
         Dim deleted As New OutputCalendar.OTDeletedTask()
