@@ -86,6 +86,31 @@ Public Class DataLayerTests
         Assert.True(db.GetGroups(CInt(companyID)).Single(Function(g) g.GroupName = "Night shift").HideOffline)
     End Sub
 
+    ''' <summary>A copy made where the decimal separator is a comma keeps a user's fractional time zone.</summary>
+    <Fact>
+    Public Sub MigrateData_KeepsDecimalsUnderACommaCulture()
+        Database.SetInitializer(Of Entity.JalriVia)(New Provider.SQLiteCreateTablesIfNotExist(Of Entity.JalriVia))
+        Dim fromCs = LSDb.SQLiteConnectionString(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".db3"))
+        Assert.True(LSDb.TestConnection(ServerDatabaseType.SQLITE, fromCs))
+        Assert.True(New LSDb(fromCs).GetUserID("admin") > 0)
+        Using con As New SQLiteConnection(fromCs)
+            con.Open()
+            Call New SQLiteCommand("UPDATE om_user_master SET time_zone_value = 5.5 WHERE login_name = 'admin'", con).ExecuteNonQuery()
+        End Using
+        Dim toCs = LSDb.SQLiteConnectionString(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".db3"))
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            MigrateCommon.MigrateData(ServerDatabaseType.SQLITE, ServerDatabaseType.SQLITE, "", fromCs, toCs, True)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+        Using con As New SQLiteConnection(toCs)
+            con.Open()
+            Assert.Equal(5.5D, CDec(New SQLiteCommand("SELECT time_zone_value FROM om_user_master WHERE login_name = 'admin'", con).ExecuteScalar()))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub CalendarDatabase_RecordsDeletedTasksOncePerUser()
         modCommon.OpenCalendarDBConnection(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".db3"))
