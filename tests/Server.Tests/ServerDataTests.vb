@@ -51,4 +51,22 @@ Public Class ServerDataTests
         Assert.Equal({"1:O", "3:A"}, users.Select(Function(u) $"{u.UserID}:{u.Role}").OrderBy(Function(s) s).ToArray())
         Assert.Equal({"team@conference"}, db.GetChatRoomsByUserID(3).Select(Function(r) r.RoomKey).ToArray())
     End Sub
+
+    ''' <summary>A task's start and due reminders (TS, TD) go when the task drops them; the user's reminders of his
+    ''' other tasks, and his own reminder (TR) of this one, stay.</summary>
+    <Fact>
+    Public Sub DeleteNoteByModule_TakesOnlyTheTasksStartAndDueNotes()
+        Dim db = NewDatabase()
+        Dim userID = db.GetUserID("admin")
+        Assert.Equal(-1, db.GetMaxRevision(userID))
+        For Each n In {("TS", 7L), ("TD", 7L), ("TR", 7L), ("TD", 8L)}
+            db.AddNote(New DTO.Notes With {.UserID = userID, .CompanyID = db.GetFirstCompanyID(), .MessageID = Guid.NewGuid().ToString(), .Title = "Plan",
+                                           .Type = "R", .CreatedDate = Now.AddDays(1), .ModuleType = n.Item1, .ModuleID = n.Item2, .Revision = 1})
+        Next
+        Assert.True(db.DeleteNoteByModule(userID, 7))
+        Assert.True(db.GetNoteByModule(userID, "TS", 7).IsDeleted)
+        Assert.True(db.GetNoteByModule(userID, "TD", 7).IsDeleted)
+        Assert.False(db.GetNoteByModule(userID, "TR", 7).IsDeleted)
+        Assert.False(db.GetNoteByModule(userID, "TD", 8).IsDeleted)
+    End Sub
 End Class
