@@ -599,7 +599,7 @@ Friend Class LSActions
             isUnread:=False, groupChatKey:="", isFile:=False, isCustomMessage:=True, mailType:=mailType, _
             mailSubject:=mailSubject, attachedFiles:=attachedFiles, pluginID:=pluginID, _
             isEdit:=False, isDelete:=False, isSecure:=False, autoClose:=String.Empty, isApiNotify:=False, apiColor:=String.Empty, _
-            apiAlert:=False, fromName:=[String].Empty, isDelivered:=False, isGroupChatSubject:=False, mailToUsers:=[String].Empty, _
+            apiAlert:=False, fromName:=[String].Empty, isDelivered:=False, isGroupChatSubject:=False, mailToUsers:=mailToUsers, _
             mailCCUsers:=mailCCUsers, isRightsideNotify:=False, isVoiceCall:=False, isPluginFile:=False, replyMessageID:=[String].Empty, _
             isAcknowledgementMessage:=False, apiTitle:=[String].Empty, atNotificationUser:=[String].Empty, isAtNotification:=False, fileDescription:=String.Empty, _
             isHtml:=False, mailToNames:=toName, mailCCNames:=ccName, remoteServerID:=returedSid, _
@@ -1251,7 +1251,7 @@ Friend Class LSActions
     Public Shared Function GetUniqueAlphaNumericID(randomNumber As Long) As [String]
         Dim validLetters As String = "ABCDEFGHIJKLMNOPQRSTUVWXYZ0123456789"
         Dim maxLength As Int16 = CShort(validLetters.Length)
-        Dim uniqueId As New Random()
+        Dim uniqueId As Random = RandomProvider.GetThreadRandom()
         Dim stringBuilder As New StringBuilder()
 
         ' Create Unique ID 
