@@ -95,4 +95,26 @@ Public Class ServerHelpersTests
             Environment.CurrentDirectory = cwd
         End Try
     End Sub
+
+    <Fact>
+    Public Sub SavingATaskWithoutAGroupChatLeavesTheOtherEventsFiles()
+        Dim dir As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+        Dim eventFolder As String = Path.Combine(dir, "CalendarFiles", "room7")
+        Directory.CreateDirectory(eventFolder)
+        File.WriteAllText(Path.Combine(eventFolder, "plan.txt"), "x")
+        File.WriteAllText(Path.Combine(eventFolder, "draft.txt"), "x")
+        Dim cwd As String = Environment.CurrentDirectory
+        Environment.CurrentDirectory = dir
+        Try
+            ' A task saved with no group chat and no attachments (TaskActions takes a missing key as "").
+            CalendarFiles.DeleteAttchments(New BELREDOR.Plugin.TaskInfo With {.GroupChatKey = String.Empty})
+            Assert.True(File.Exists(Path.Combine(eventFolder, "plan.txt")))
+            ' An event's own temp file still goes, and its attachment stays.
+            CalendarFiles.DeleteAttchments(New BELREDOR.Plugin.TaskInfo With {.GroupChatKey = "room7", .TempFile = "draft.txt", .AttachmentFiles = "plan.txt"})
+            Assert.Equal({"plan.txt"}, Directory.GetFiles(eventFolder).Select(Function(f) Path.GetFileName(f)).ToArray())
+        Finally
+            Environment.CurrentDirectory = cwd
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
 End Class
