@@ -117,4 +117,23 @@ Public Class ServerHelpersTests
             Directory.Delete(dir, True)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub TheDepartmentListCountsItsDepartments()
+        Dim dir As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        Dim cwd As String = Environment.CurrentDirectory
+        Environment.CurrentDirectory = dir
+        Try
+            Database.SetInitializer(Of Entity.JalriVia)(New Provider.SQLiteCreateTablesIfNotExist(Of Entity.JalriVia))
+            gLS = New LSDb(MainListener.ConnectionString(ServerDatabaseType.SQLITE))
+            gLS.AddGroup(New DTO.Group With {.CompanyID = 4, .GroupName = "Sales"})
+            gLS.AddGroup(New DTO.Group With {.CompanyID = 4, .GroupName = "Support"})
+
+            Dim page = New DepartmentController().GetDepartments(4)
+            Assert.Equal(2L, page.total)
+        Finally
+            Environment.CurrentDirectory = cwd
+        End Try
+    End Sub
 End Class
