@@ -48,7 +48,9 @@ Public Class IqGrabber
                 Dim t As New TrackerData()
                 t.cb = cb
                 t.data = cbArg
-                m_grabbing(iq.Id) = t
+                SyncLock m_grabbing
+                    m_grabbing(iq.Id) = t
+                End SyncLock
             End If
             m_connection.Send(iq)
         Catch ex As Exception
