@@ -136,4 +136,25 @@ Public Class ServerHelpersTests
             Environment.CurrentDirectory = cwd
         End Try
     End Sub
+
+    <Fact>
+    Public Sub PluginXmlIsReadWhateverTheOrderOfItsElements()
+        Dim f As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".xml")
+        File.WriteAllText(f, "<plugin>" & vbLf &
+                             "  <version>1.2</version>" & vbLf &
+                             "  <name>Polls</name>" & vbLf &
+                             "  <client access=""M,U"">" & vbLf &
+                             "    <alert-icon>alert.png</alert-icon>" & vbLf &
+                             "    <icon>polls.png</icon>" & vbLf &
+                             "  </client>" & vbLf &
+                             "</plugin>")
+        Try
+            Dim pr As New PluginXMLReader()
+            pr.ReadXMLAttributesfromXMLFile(f)
+            ' A plug-in is listed only with its icon.
+            Assert.Equal({"Polls", "1.2", "polls.png", "alert.png", "M,U"}, {pr.Name, pr.Version, pr.ClientIcon, pr.ClientAlertIcon, pr.ClientAccess})
+        Finally
+            File.Delete(f)
+        End Try
+    End Sub
 End Class
