@@ -157,4 +157,39 @@ Public Class ServerHelpersTests
             File.Delete(f)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub DepartmentChatSummaryNextPageGoesOnAfterTheFirstUser()
+        Dim dir As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        Database.SetInitializer(Of Entity.JalriVia)(New Provider.SQLiteCreateTablesIfNotExist(Of Entity.JalriVia))
+        Dim cs As String = LSDb.SQLiteConnectionString(Path.Combine(dir, "ls.db3"))
+        Assert.True(LSDb.TestConnection(ServerDatabaseType.SQLITE, cs))
+        gLS = New LSDb(cs)
+        gCOMPANYID = gLS.GetFirstCompanyID()
+        Dim sales As Long = gLS.AddGroup(New DTO.Group With {.CompanyID = gCOMPANYID, .GroupName = "Sales"})
+        Dim addUser = Function(name As String, role As String) gLS.AddUser(New DTO.User With {.LoginName = name.ToLower(), .DisplayName = name, .Role = role, .GroupId = sales, .CompanyID = gCOMPANYID})
+        Dim boss As Long = addUser("Boss", "M"), ann As Long = addUser("Ann", "U"), ben As Long = addUser("Ben", "U")
+        ' The company's chat log folder (LP) holds a month's file for each user who chatted.
+        gLS.SaveSettings(gCOMPANYID, "LP", Path.Combine(dir, "logs"), String.Empty, String.Empty)
+        For Each id As Long In {ann, ben}
+            Dim userDir As String = Path.Combine(dir, "logs", CStr(gCOMPANYID), CStr(id))
+            Directory.CreateDirectory(userDir)
+            File.WriteAllText(Path.Combine(userDir, "202601.csv"), "2026-01-05 10:00:00," & boss & ",S,hello" & vbLf)
+        Next
+
+        ' The manager's report of the department, one user a page as the report scrolls.
+        Dim page = Function(lastKey As String) As ChatSummaryDetails
+                       Dim m As New BELREDOR.Packet.protocol.client.Message With {
+                           .Body = WebAPIHelper.SerializeObjectToString(New ChatSummaryDetails With {.Type = "D", .Value = "Sales", .Month = "202601", .TotalVisible = 0, .LastKey = lastKey})}
+                       m.SetAttribute("mode", "CHATSUMMARY")
+                       ReportActions.Process(New MultiUser With {.User_Id = boss}, New PluginXmppConnection(), m)
+                       Return m.Body.ToClassObject(Of ChatSummaryDetails)()
+                   End Function
+        Dim first As ChatSummaryDetails = page(Nothing)
+        Assert.Equal({"Ann"}, first.ChatLogReports.Select(Function(r) r.N).ToArray())
+        Assert.False(first.IsDone)
+        Dim second As ChatSummaryDetails = page(first.LastKey)
+        Assert.Equal({"Ben"}, second.ChatLogReports.Select(Function(r) r.N).ToArray())
+    End Sub
 End Class
