@@ -47,6 +47,9 @@ Namespace Controllers
 
                 If response.success Then
                     Dim usersOfTaskCaseSensitive = TaskController.ConvertFollowersToSystemFollowers(user.Split(","c))
+                    If usersOfTaskCaseSensitive Is Nothing Then
+                        Throw New Exception("Users could not be resolved!")
+                    End If
                     Dim recipients = TaskActions.ConvertFollowersToUsers(String.Empty, 0, usersOfTaskCaseSensitive)
                     AddReminder(title, recipients, [date], repeat, details)
                 End If
