@@ -50,6 +50,7 @@ Class FileRouter
     Private _tempToUserKey As String
     Private _fileLength As Long
     Private _requestSent As Boolean
+    Private ReadOnly _sendLock As New Object
     Private received As Byte()
 
     Private _isValidFilePacket As Boolean = False
@@ -252,6 +253,7 @@ Class FileRouter
                 _toSingleUser = tUser
             End If
             InvokeCheck()
+            Return True
         Catch ex As Exception
             Func.LogData(ex)
         End Try
@@ -302,8 +304,10 @@ Class FileRouter
         Try
             ' Whichever of the timer and InvokeCheck gets here first sends SEND_START. Later calls
             ' return here.
-            If _requestSent Then Return
-            _requestSent = True
+            SyncLock _sendLock
+                If _requestSent Then Return
+                _requestSent = True
+            End SyncLock
             If Not _timer Is Nothing Then
                 _timer.Stop()
                 _timer.Enabled = False
@@ -377,7 +381,10 @@ Class FileRouter
                 RaiseEvent OnlineFileWritten(Me, Me.C_Id, Me.OnlineUserKey, Me.ToUserKey, _fileName, _orgFileName)
                 RaiseEvent OfflineFileWritten(Me, Me.C_Id, Me._lsUserFrom, Me.ToUserKey, _fileName, _orgFileName)
             End If
-        Catch
+        Catch ex As Exception
+            ' A failed write ends the transfer, which also closes the file.
+            Func.LogData(ex)
+            Me.CloseTransfer()
         End Try
     End Sub
 
