@@ -192,4 +192,36 @@ Public Class ServerHelpersTests
         Dim second As ChatSummaryDetails = page(first.LastKey)
         Assert.Equal({"Ben"}, second.ChatLogReports.Select(Function(r) r.N).ToArray())
     End Sub
+
+    <Fact>
+    Public Sub AProfilePhotoRequestWithoutACompanyIdKeepsThePhotoRecords()
+        Dim dir As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        Dim cwd As String = Environment.CurrentDirectory
+        Environment.CurrentDirectory = dir
+        Try
+            Database.SetInitializer(Of Entity.JalriVia)(New Provider.SQLiteCreateTablesIfNotExist(Of Entity.JalriVia))
+            Dim cs As String = MainListener.ConnectionString(ServerDatabaseType.SQLITE)
+            Assert.True(LSDb.TestConnection(ServerDatabaseType.SQLITE, cs))
+            gLS = New LSDb(cs)
+            gCOMPANYID = gLS.GetFirstCompanyID()
+            gPROFILEPATH = dir
+            gTEMPPATH = Path.Combine(dir, "Temp")
+            Dim admin = gLS.GetUserList(0).Single(Function(u) u.LoginName = "admin")
+            Dim photos As String = Path.Combine(dir, "Photos", CStr(gCOMPANYID))
+            Directory.CreateDirectory(photos)
+            File.WriteAllBytes(Path.Combine(photos, "k1.jpg"), {1, 2, 3})
+            gLS.AddPhoto(New DTO.Photo With {.UserID = admin.UserID, .PhotoKey = "k1", .PhotoFormat = "Jpeg"})
+
+            ' A client asks for its users' photos without naming a company (no "cid"). No
+            ' connection stands behind the request here, so only the answer is not sent.
+            Dim m As New BELREDOR.Packet.protocol.client.Message With {
+                .From = New BELREDOR.Packet.Jid(admin.UserID & "@server/om"), .Body = CStr(admin.UserID)}
+            UserProfileHelper.RequestDownloadUserProfile(Nothing, m)
+
+            Assert.Equal({"k1"}, gLS.GetPhotos({CStr(admin.UserID)}).Select(Function(p) p.PhotoKey).ToArray())
+        Finally
+            Environment.CurrentDirectory = cwd
+        End Try
+    End Sub
 End Class
