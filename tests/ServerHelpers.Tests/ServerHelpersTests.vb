@@ -224,4 +224,34 @@ Public Class ServerHelpersTests
             Environment.CurrentDirectory = cwd
         End Try
     End Sub
+
+    <Fact>
+    Public Sub ALogDownloadForDatesHoldsTheStartMonthsFileAndLeavesNoCopies()
+        Dim dir As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        Dim cwd As String = Environment.CurrentDirectory
+        Environment.CurrentDirectory = dir
+        Try
+            Database.SetInitializer(Of Entity.JalriVia)(New Provider.SQLiteCreateTablesIfNotExist(Of Entity.JalriVia))
+            Dim cs As String = MainListener.ConnectionString(ServerDatabaseType.SQLITE)
+            Assert.True(LSDb.TestConnection(ServerDatabaseType.SQLITE, cs))
+            gLS = New LSDb(cs)
+            CompanyLogCollection.Init()
+            gIStoreLog = New MonthlyStoreLog()
+            gTEMPPATH = Path.Combine(dir, "Temp")
+            ' User 5's monthly log of March 2024 (no "LP" setting: logs lie in the offline folder).
+            gOFFLINEPATH = dir
+            Directory.CreateDirectory(Path.Combine(dir, "1", "5"))
+            File.WriteAllText(Path.Combine(dir, "1", "5", "202403.csv"), "x")
+
+            Dim zip As String = UploadLogs.MakeZipFile(1, "5", 1, startLogDate:=#3/15/2024#, endLogDate:=#3/20/2024#)
+
+            Using z As New ICSharpCode.SharpZipLib.Zip.ZipFile(zip)
+                Assert.NotNull(z.GetEntry("202403.csv"))
+            End Using
+            Assert.Equal({zip}, Directory.GetFileSystemEntries(gTEMPPATH))
+        Finally
+            Environment.CurrentDirectory = cwd
+        End Try
+    End Sub
 End Class
