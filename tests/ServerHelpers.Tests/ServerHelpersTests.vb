@@ -254,4 +254,31 @@ Public Class ServerHelpersTests
             Environment.CurrentDirectory = cwd
         End Try
     End Sub
+
+    ''' <summary>Takes what the contact role sends to an application server.</summary>
+    Private Class SentToServer
+        Inherits ApplicationServer
+        Public ReadOnly Sent As New List(Of String)
+        Public Overrides Sub Send(b() As Byte)
+            Sent.Add(BELREDOR.ValvaTec.Func.BytesToString(b))
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub AnOfflineMessageOfSeveralLinesReachesItsUser()
+        Dim root As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(root)
+        gOFFLINEPATH = root
+        Try
+            Dim server As New SentToServer With {.Key = "as1"}
+            Dim m As New BELREDOR.Packet.protocol.client.Message With {.From = New BELREDOR.Packet.Jid("8@as1/om"), .To = New BELREDOR.Packet.Jid("7@as1/om"), .Body = "first line" & vbLf & "second line"}
+            ' Kept for user 7 (flag 17), then handed to his server when it asks for his offline messages (cmd 10).
+            CSActions.ProcessData(server, 17, "7", 0, m)
+            CSActions.ProcessData(server, 0, "7", 10, New BELREDOR.Packet.protocol.client.Message)
+            Assert.Contains(server.Sent, Function(s) s.Contains("first line") AndAlso s.Contains("second line"))
+            Assert.False(Directory.Exists(Path.Combine(root, "7")))
+        Finally
+            Directory.Delete(root, True)
+        End Try
+    End Sub
 End Class
