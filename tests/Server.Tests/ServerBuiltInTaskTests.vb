@@ -25,24 +25,46 @@ Public Class ServerBuiltInTaskTests
             ctx.AddToom_api(New Model.om_api With {.company_id = assignee.CompanyID, .name = "tasks", .api_key = "key-tad"})
             ctx.SaveChanges()
         End Using
-        Dim answer As String = Nothing
-        Dim until = Date.Now.AddSeconds(60)
-        Do
-            Try
-                Using web As New WebClient()
-                    web.Headers("API-Key") = "key-tad"
-                    web.Headers("Content-Type") = "application/json"
-                    answer = web.UploadString("http://localhost:14126/api/task", "{""taskname"":""Write the report"",""assignee"":""tad"",""duedate"":""2030-01-31""}")
-                End Using
-            Catch ex As WebException When Date.Now < until AndAlso ex.Response Is Nothing
-                Threading.Thread.Sleep(1000)
-            End Try
-        Loop While answer Is Nothing
-        Assert.Contains("""success"":true", answer)
+        Assert.Contains("""success"":true", PostToWebApi("key-tad", "task", "{""taskname"":""Write the report"",""assignee"":""tad"",""duedate"":""2030-01-31""}"))
 
         modCommon.OpenCalendarDBConnection(Path.Combine(_server.Folder, "OutputTask.db3"))
         Dim task = New OutputCalendar.OTProjectTask().GetProjectTaskList(assignee.UserID).Single()
         Assert.Equal("Write the report", task.TaskName)
         Assert.Equal(assignee.UserID, task.AssigneeID)
     End Sub
+
+    ''' <summary>A leave posted to the Web API (api/leave, LeaveController) names its type in other letters than the
+    ''' stored one: it is stored with that type.</summary>
+    <Fact>
+    Public Sub ALeavePostedToTheWebApiFindsItsTypeWhateverItsLetters()
+        Dim db As New LSDb(LSDb.SQLiteConnectionString(Path.Combine(_server.Folder, "DraleZa.db3")))
+        Dim lou = db.GetUser(_run.CompanyUser("lou", "Leaves"))
+        Using ctx As New Entity.JalriVia(LSDb.SQLiteConnectionString(Path.Combine(_server.Folder, "DraleZa.db3")))
+            ctx.AddToom_api(New Model.om_api With {.company_id = lou.CompanyID, .name = "leaves", .api_key = "key-lou"})
+            ctx.SaveChanges()
+        End Using
+        modCommon.OpenCalendarDBConnection(Path.Combine(_server.Folder, "OutputTask.db3"))
+        Dim status As New OutputCalendar.OTTaskStatus()
+        status.AddTaskStatus(New List(Of OutputCalendar.OTTaskStatusArgs) From {New OutputCalendar.OTTaskStatusArgs With {.TaskStatusName = "Sick", .Source = "le"}})
+        Dim sick = status.GetTaskStatusList("le").Single()
+        Assert.Contains("""success"":true", PostToWebApi("key-lou", "leave", "{""user"":""lou"",""startdate"":""2030-02-04T00:00:00Z"",""type"":""SICK""}"))
+        Dim leave = New OutputCalendar.OTProjectTask().GetProjectTaskList(lou.UserID).Single(Function(t) t.Source = "le")
+        Assert.Equal(sick.TaskStatusId, leave.TaskStatusID)
+    End Sub
+
+    ''' <summary>Posts JSON to the running server's Web API with the company's API key, once its port answers.</summary>
+    Private Shared Function PostToWebApi(apiKey As String, route As String, json As String) As String
+        Dim until = Date.Now.AddSeconds(60)
+        Do
+            Try
+                Using web As New WebClient()
+                    web.Headers("API-Key") = apiKey
+                    web.Headers("Content-Type") = "application/json"
+                    Return web.UploadString("http://localhost:14126/api/" & route, json)
+                End Using
+            Catch ex As WebException When Date.Now < until AndAlso ex.Response Is Nothing
+                Threading.Thread.Sleep(1000)
+            End Try
+        Loop
+    End Function
 End Class
