@@ -139,7 +139,7 @@ Partial Public Class DriveFilesList
         Try
             If CType(webDrive, WebBrowser).Document Is Nothing Then
                 Dim htmlText As String = String.Format("<html><body><div id='file-main' class='file-main'>{0}</div>{1}{2}{3}{4}</body></html>", GetHeaderHtml(), GetFileContainerHtml(), GetFileAlreadyExistsHtml(), GetCreateFolderHtml(), GetRenameHtml())
-                CType(webDrive, WebBrowser).DocumentText = htmlText
+                CType(webDrive, WebBrowser).Navigate("about:blank")
                 CType(webDrive, WebBrowser).Document.Write(htmlText)
             End If
             ' The script bridge is set only once. Page script reaches _fileScript through
