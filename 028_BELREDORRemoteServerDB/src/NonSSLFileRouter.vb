@@ -166,10 +166,10 @@ Public Class NonSSLFileRouter
 	End Function
 
 	''' <summary>
-	''' Only detaches handlers. The socket stays open and the field stays set.
+	''' As CloseConnection: the socket is closed, its handlers detached and the field cleared.
 	''' </summary>
 	Public Sub Dispose() Implements IFileRouter.Dispose
-		RemoveHandlers()
+		CloseConnection()
 	End Sub
 
 	''' <summary>
