@@ -150,7 +150,7 @@ Public Class SSLFileRouter
     End Function
 
     Public Sub Dispose() Implements IFileRouter.Dispose
-
+        Me.CloseConnection()
     End Sub
 
     Private Sub RemoveHandlers()
