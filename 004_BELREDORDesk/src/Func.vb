@@ -8,12 +8,11 @@ Public Class Func
     End Function
 
     ''' <summary>
-    ''' Only count is clamped; index + count must still fit in the array, e.g. 10 bytes, index 4,
-    ''' count 20 clamps to 10 and GetString throws.
+    ''' count is clamped to the bytes after index, e.g. 10 bytes, index 4, count 20 clamps to 6.
     ''' </summary>
     Public Shared Function BytesToString(ByVal bytes() As Byte, ByVal index As Integer, ByVal count As Integer) As String
-        If bytes.Length < count Then
-            count = bytes.Length
+        If bytes.Length - index < count Then
+            count = bytes.Length - index
         End If
         Return UTF8Encoding.UTF8.GetString(bytes, index, count)
     End Function
@@ -56,8 +55,8 @@ Public Class Func
     End Function
 
     ''' <summary>
-    ''' Six symbols from 36 give 36^6 = 2,176,782,336 values, with no check against earlier IDs. A
-    ''' new clock-seeded Random each call means calls close together can repeat.
+    ''' Six symbols from 36 give 36^6 = 2,176,782,336 values, with no check against earlier IDs. One
+    ''' Random serves every call, so calls close together do not repeat its clock seed.
     ''' </summary>
     Public Shared Function GetUniqueAlphaNumericID() As String
         Dim alphaNumericId As String = Nothing
@@ -66,7 +65,7 @@ Public Class Func
 
             Dim strBase As String = "ABCDEFGHIJKLMNOPQRSTUVWXYZ0123456789"
             Dim baseLength As Short = CShort(strBase.Length)
-            Dim rnd As New Random()
+            Static rnd As New Random()
             Dim sb As New StringBuilder()
             Dim i As Integer
 
