@@ -37,8 +37,8 @@ Public Class Func
 
     Public Shared Function BytesToString(ByVal bytes() As Byte, ByVal index As Integer, ByVal count As Integer) As String
         Try
-            If bytes.Length < count Then
-                count = bytes.Length
+            If bytes.Length - index < count Then
+                count = bytes.Length - index
             End If
 
             Return Encoding.UTF8.GetString(bytes, index, count)
