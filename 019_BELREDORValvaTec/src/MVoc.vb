@@ -13,7 +13,7 @@ Public Class Func
     End Function
 
     Public Shared Function BytesToString(ByVal bytes() As Byte, index As Integer, count As Integer) As String
-        If bytes.Length < count Then count = bytes.Length
+        If bytes.Length - index < count Then count = bytes.Length - index
         Return Encoding.UTF8.GetString(bytes, index, count)
     End Function
 
