@@ -85,6 +85,24 @@ Public Class RemoteServerTests
         Assert.Equal($"ReConnectRemoteServer {s.RemoteServerID} key-b  True", _host.Calls.Single())
     End Sub
 
+    ''' <summary>A user picked from the search list is added, then another is typed in full and added: each row shares
+    ''' its own user.</summary>
+    <Fact>
+    Public Sub AddRemoteServer_AUserTypedAfterAPickedOne_IsSharedAsHimself()
+        Dim f = OpenForm(0)
+        Fill(f, "127.0.0.1:14221", "Branch B", "key-b")
+        Dim box = Ctl(Of BELREDOR.Common.FlatTextBox)(f, "txtUser").TBox
+        box.Text = "Ann"
+        Run(f, "AssignSelectedUser", Ctl(Of DataGridView)(f, "dgvSearchUsers").Item(0, 0))
+        Run(f, "btnAdd_Click", Nothing, EventArgs.Empty)
+        box.Text = "Bob"
+        Run(f, "btnAdd_Click", Nothing, EventArgs.Empty)
+        Run(f, "btnRSSave_Click", Nothing, EventArgs.Empty)
+
+        Dim s = New RSServer().GetServers().Single()
+        Assert.Equal({7L, 8L}, New RSUser().GetUsers(s.RemoteServerID).Select(Function(u) u.OMUserID).OrderBy(Function(id) id))
+    End Sub
+
     <Fact>
     Public Sub AddRemoteServer_Edit_UpdatesTheStoredServer_AndReconnectsWithTheOldKey()
         Dim id = New RSServer().AddServer(0, "127.0.0.1:14221", "Branch B", "key-b", True, False)
