@@ -54,7 +54,7 @@ Namespace DB.SQLite
                     Try
                         dt = sh.Select(query)
                     Catch ex As Exception
-
+                        Throw
                     End Try
                     conn.Close()
                 End Using
