@@ -240,12 +240,11 @@ Public Class SQLiteManager
         Dim exists As Boolean
         Try
             ' A null name is treated as empty and single quotes are doubled, so a name such as o'x
-            ' still matches as a literal. Any error leaves exists False, so a failed query reads
-            ' as "table missing".
+            ' still matches as a literal. An error is passed on to the caller.
             Dim sqlQuery As String = String.Format("SELECT count(*) from sqlite_master where type = 'table' and tbl_name= '{0}'", If(tableName, "").Replace("'", "''"))
             exists = db.ExecuteScalar(sqlQuery, DataType.integer) > 0
         Catch ex As Exception
-
+            Throw
         End Try
         Return exists
     End Function
