@@ -203,6 +203,8 @@ Public Class OTTaskSync
             AddTask(db, post)
         Catch ex As Exception
             DebugLog.Write(ex)
+            errorMessage = ex.Message
+            If Not IsOUMTask(source) Then TaskEventHandlers.RaiseAddResponse(False, Nothing, ex.Message)
         End Try
     End Sub
 
