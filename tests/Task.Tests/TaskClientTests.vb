@@ -160,4 +160,55 @@ Public Class TaskClientTests
             board.Dispose()
         End Try
     End Sub
+
+    ''' <summary>
+    ''' The client program with the task plug-in in a domain of its own: the board keeps its choices in the client's
+    ''' database (012, EF6), whose configuration a domain takes once, and the server tests' helpers take EF6's default
+    ''' in the test's domain.
+    ''' </summary>
+    Public Class BoardProgram
+        Inherits MarshalByRefObject
+
+        ''' <summary>Turns the board's "Display in systray" on, then the board is gone (as after a restart); opens it
+        ''' again and closes it. Returns whether it was hidden instead of closed.</summary>
+        Public Function ReopenedBoardHidesOnClose(folder As String) As Boolean
+            Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", folder)
+            Dim host As New PluginHost
+            host.CurrentUser = New User.UserInfo With {.UserId = Me_, .Key = "7", .JKey = New Jid("7@srv"), .Name = "ann", .DisplayName = "Ann"}
+            Dim taskModule As New TaskModule
+            host.AddPlugin(New PluginHost.LoadedPlugin With {.Names = {"Task"}, .Module = taskModule, .Assembly = GetType(TaskModule).Assembly,
+                           .ListClassName = PluginListClassNames.OUTPUT_TASK, .DetailClassName = PluginDetailClassNames.TASK})
+            taskModule.Enabled(Path.Combine(folder, Client.Constants.PRODUCT_FOLDER_NAME))
+            Dim open As New Message
+            open.SetAttribute("openseparatewindow", "1")
+            host.HandToPlugins(open)
+            Dim first = Application.OpenForms.OfType(Of TaskBoard)().Single()
+            first.SetLoadChange(True)
+            first.Dispose()
+
+            host.HandToPlugins(open)
+            Dim board = Application.OpenForms.OfType(Of TaskBoard)().Single()
+            Try
+                board.Close()
+                Return board IsNot first AndAlso Not board.IsDisposed AndAlso Not board.Visible
+            Finally
+                board.Dispose()
+                taskModule.SignOff()
+            End Try
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub BoardOpenedAgainKeepsDisplayInSystraySoClosingHidesIt()
+        ' The test's domain builds its EF model first (as ServerProcess.CompanyUsersApart does).
+        Dim first As New System.Data.Entity.DbModelBuilder()
+        Dim domain = AppDomain.CreateDomain("board", Nothing, AppDomain.CurrentDomain.SetupInformation)
+        Try
+            Dim program = CType(domain.CreateInstanceAndUnwrap(GetType(BoardProgram).Assembly.FullName, GetType(BoardProgram).FullName), BoardProgram)
+            ' With the stored choice the board hides to the tray instead of closing.
+            Assert.True(program.ReopenedBoardHidesOnClose(_config))
+        Finally
+            AppDomain.Unload(domain)
+        End Try
+    End Sub
 End Class
