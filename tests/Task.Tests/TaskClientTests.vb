@@ -211,4 +211,39 @@ Public Class TaskClientTests
             AppDomain.Unload(domain)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub NewTaskAskedFromAChatAsksTheCalendarForATaskWithThatUser()
+        Join()
+        Dim calendar As New CalendarInbox
+        _host.AddPlugin(New PluginHost.LoadedPlugin With {.Names = {PluginNames.MEETING}, .Module = calendar.GetTransparentProxy()})
+        ' A user's chat asks the task plug-in for a new task with that user (user ids run past 32767).
+        Dim ask As New Message With {.Id = "40000@srv"}
+        ask.SetAttribute("newtask", "1")
+        _module.OnReceived(ask)
+
+        ' The calendar is asked to open its event window for a new task assigned to him.
+        Dim e As Message = Nothing
+        Assert.True(calendar.Received.TryTake(e, 5000), "the calendar was not asked")
+        Assert.Equal({"1", "40000"}, {e.GetAttribute("newtask"), e.GetAttribute("assignee")})
+    End Sub
+
+    ''' <summary>
+    ''' The calendar plug-in as far as the task plug-in reaches it: a client module (020's IModule, whose name the
+    ''' server contract shares here) that keeps the messages it is handed.
+    ''' </summary>
+    Private Class CalendarInbox
+        Inherits Runtime.Remoting.Proxies.RealProxy
+        Public ReadOnly Received As New BlockingCollection(Of Message)
+
+        Public Sub New()
+            MyBase.New(GetType(TaskModule).GetInterface("IModule"))
+        End Sub
+
+        Public Overrides Function Invoke(msg As Runtime.Remoting.Messaging.IMessage) As Runtime.Remoting.Messaging.IMessage
+            Dim c = CType(msg, Runtime.Remoting.Messaging.IMethodCallMessage)
+            If c.MethodName = "OnReceived" Then Received.Add(CType(c.Args(0), Message))
+            Return New Runtime.Remoting.Messaging.ReturnMessage(Nothing, Nothing, 0, c.LogicalCallContext, c)
+        End Function
+    End Class
 End Class
