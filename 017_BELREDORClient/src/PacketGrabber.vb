@@ -12,8 +12,10 @@ Public Class PacketGrabber
     End Sub
 
     Public Sub Remove(ByVal id As String)
-        If m_grabbing.ContainsKey(id) Then
-            m_grabbing.Remove(id)
-        End If
+        SyncLock m_grabbing
+            If m_grabbing.ContainsKey(id) Then
+                m_grabbing.Remove(id)
+            End If
+        End SyncLock
     End Sub
 End Class
