@@ -160,4 +160,90 @@ Public Class TaskClientTests
             board.Dispose()
         End Try
     End Sub
+
+    ''' <summary>
+    ''' The client program with the task plug-in in a domain of its own: the board keeps its choices in the client's
+    ''' database (012, EF6), whose configuration a domain takes once, and the server tests' helpers take EF6's default
+    ''' in the test's domain.
+    ''' </summary>
+    Public Class BoardProgram
+        Inherits MarshalByRefObject
+
+        ''' <summary>Turns the board's "Display in systray" on, then the board is gone (as after a restart); opens it
+        ''' again and closes it. Returns whether it was hidden instead of closed.</summary>
+        Public Function ReopenedBoardHidesOnClose(folder As String) As Boolean
+            Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", folder)
+            Dim host As New PluginHost
+            host.CurrentUser = New User.UserInfo With {.UserId = Me_, .Key = "7", .JKey = New Jid("7@srv"), .Name = "ann", .DisplayName = "Ann"}
+            Dim taskModule As New TaskModule
+            host.AddPlugin(New PluginHost.LoadedPlugin With {.Names = {"Task"}, .Module = taskModule, .Assembly = GetType(TaskModule).Assembly,
+                           .ListClassName = PluginListClassNames.OUTPUT_TASK, .DetailClassName = PluginDetailClassNames.TASK})
+            taskModule.Enabled(Path.Combine(folder, Client.Constants.PRODUCT_FOLDER_NAME))
+            Dim open As New Message
+            open.SetAttribute("openseparatewindow", "1")
+            host.HandToPlugins(open)
+            Dim first = Application.OpenForms.OfType(Of TaskBoard)().Single()
+            first.SetLoadChange(True)
+            first.Dispose()
+
+            host.HandToPlugins(open)
+            Dim board = Application.OpenForms.OfType(Of TaskBoard)().Single()
+            Try
+                board.Close()
+                Return board IsNot first AndAlso Not board.IsDisposed AndAlso Not board.Visible
+            Finally
+                board.Dispose()
+                taskModule.SignOff()
+            End Try
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub BoardOpenedAgainKeepsDisplayInSystraySoClosingHidesIt()
+        ' The test's domain builds its EF model first (as ServerProcess.CompanyUsersApart does).
+        Dim first As New System.Data.Entity.DbModelBuilder()
+        Dim domain = AppDomain.CreateDomain("board", Nothing, AppDomain.CurrentDomain.SetupInformation)
+        Try
+            Dim program = CType(domain.CreateInstanceAndUnwrap(GetType(BoardProgram).Assembly.FullName, GetType(BoardProgram).FullName), BoardProgram)
+            ' With the stored choice the board hides to the tray instead of closing.
+            Assert.True(program.ReopenedBoardHidesOnClose(_config))
+        Finally
+            AppDomain.Unload(domain)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub NewTaskAskedFromAChatAsksTheCalendarForATaskWithThatUser()
+        Join()
+        Dim calendar As New CalendarInbox
+        _host.AddPlugin(New PluginHost.LoadedPlugin With {.Names = {PluginNames.MEETING}, .Module = calendar.GetTransparentProxy()})
+        ' A user's chat asks the task plug-in for a new task with that user (user ids run past 32767).
+        Dim ask As New Message With {.Id = "40000@srv"}
+        ask.SetAttribute("newtask", "1")
+        _module.OnReceived(ask)
+
+        ' The calendar is asked to open its event window for a new task assigned to him.
+        Dim e As Message = Nothing
+        Assert.True(calendar.Received.TryTake(e, 5000), "the calendar was not asked")
+        Assert.Equal({"1", "40000"}, {e.GetAttribute("newtask"), e.GetAttribute("assignee")})
+    End Sub
+
+    ''' <summary>
+    ''' The calendar plug-in as far as the task plug-in reaches it: a client module (020's IModule, whose name the
+    ''' server contract shares here) that keeps the messages it is handed.
+    ''' </summary>
+    Private Class CalendarInbox
+        Inherits Runtime.Remoting.Proxies.RealProxy
+        Public ReadOnly Received As New BlockingCollection(Of Message)
+
+        Public Sub New()
+            MyBase.New(GetType(TaskModule).GetInterface("IModule"))
+        End Sub
+
+        Public Overrides Function Invoke(msg As Runtime.Remoting.Messaging.IMessage) As Runtime.Remoting.Messaging.IMessage
+            Dim c = CType(msg, Runtime.Remoting.Messaging.IMethodCallMessage)
+            If c.MethodName = "OnReceived" Then Received.Add(CType(c.Args(0), Message))
+            Return New Runtime.Remoting.Messaging.ReturnMessage(Nothing, Nothing, 0, c.LogicalCallContext, c)
+        End Function
+    End Class
 End Class
