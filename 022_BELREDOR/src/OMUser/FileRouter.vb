@@ -562,10 +562,7 @@ Public Class FileRouter
         End Try
     End Sub
     Public Sub sendtoSingleUser(ByVal b() As Byte)
-        Try
-            _toSingleUser.Send(b)
-        Catch
-        End Try
+        sendtoUser(_toSingleUser, b)
     End Sub
 
     Private Sub sendtoUser(ByVal target As User, ByVal b() As Byte)
