@@ -991,7 +991,7 @@ Public Class AddRemoteServer
         Catch ex As Exception
             DebugLog.Write(ex)
             saveFailed = True
-            MessageBox.Show("Unable to save remote server settings.", "Remote Output Messenger")
+            MsgBox("Unable to save remote server settings.")
         Finally
             Me.Cursor = Cursors.Default
             btnRSSave.Enabled = True
