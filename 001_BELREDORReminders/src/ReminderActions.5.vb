@@ -103,14 +103,14 @@ Partial Class ReminderActions
                         ' weekday 1 (dayWeekDiff 3) with today weekday 0 ends today + 1 and
                         ' starts 3 days before that.
                         If startDateDayWeek > currentDateDayWeek Then 'acrosss the days
-                            finalEndDate = DateAdd(DateInterval.Day, CType(endDateDayWeek - currentDateDayWeek, Short), currentDate.Date)
+                            finalEndDate = DateAdd(DateInterval.Day, endDateDayWeek - currentDateDayWeek, currentDate.Date)
                             finalStartDate = DateAdd(DateInterval.Day, CType((dayWeekDiff * -1), Short), finalEndDate)
                         Else
                             ' The occurrence starts this week. Example: a span from weekday 1
                             ' to weekday 3 (dayWeekDiff 2) with today weekday 2 starts today -
                             ' 1 and ends 2 days later.
                             finalStartDate = DateAdd(DateInterval.Day, startDateDayWeek - currentDateDayWeek, currentDate.Date)
-                            finalEndDate = DateAdd(DateInterval.Day, CType(dayWeekDiff, Short), finalStartDate)
+                            finalEndDate = DateAdd(DateInterval.Day, dayWeekDiff, finalStartDate)
                         End If
                     End If
 
@@ -138,11 +138,11 @@ Partial Class ReminderActions
                         ' (dayWeekDiff 5) with today the 1st ends today + 1 and starts 5 days
                         ' before that.
                         If startDateDay > endDateDay AndAlso (endDateDay >= currentDateDay) Then
-                            finalEndDate = DateAdd(DateInterval.Day, CType(endDateDay - currentDateDay, Short), currentDate.Date)
+                            finalEndDate = DateAdd(DateInterval.Day, endDateDay - currentDateDay, currentDate.Date)
                             finalStartDate = DateAdd(DateInterval.Day, CType((dayWeekDiff * -1), Short), finalEndDate)
                         Else
-                            finalStartDate = DateAdd(DateInterval.Day, CType(startDateDay - currentDateDay, Short), currentDate.Date)
-                            finalEndDate = DateAdd(DateInterval.Day, CType(dayWeekDiff, Short), finalStartDate)
+                            finalStartDate = DateAdd(DateInterval.Day, startDateDay - currentDateDay, currentDate.Date)
+                            finalEndDate = DateAdd(DateInterval.Day, dayWeekDiff, finalStartDate)
                         End If
                     End If
 
@@ -152,7 +152,7 @@ Partial Class ReminderActions
                     endDateMonth = CType(endDate.Month, Short)
                     currentDateMonth = CType(currentDate.Month, Short)
 
-                    Dim yearDiff As Short = CType((endDateYear - startDateYear), Short)
+                    Dim yearDiff As Short = endDateYear - startDateYear
 
                     finalStartDate = startDate
                     finalEndDate = endDate
