@@ -709,7 +709,7 @@ Public Class ReminderModule
             ' msg.Id has two meanings. Without a tasktype it names a user, whose id becomes the
             ' assignee. With a tasktype it is a project name.
             If String.IsNullOrEmpty(tasktype) Then
-                assignee = CLng(UserID(msg.Id))
+                assignee = UserID(msg.Id)
             Else
                 projTskId = msg.Id
             End If
