@@ -1530,7 +1530,7 @@ Public Class frmAddReminder
             For i As Integer = 0 To _fReminder.dgvReminder.RowCount - 1
                 If _fReminder.dgvReminder(0, i).Tag = MRmdRowData Then
 
-                    _fReminder.DisplayIconAndText(i, CInt(cboAction.SelectedIndex), GetDisplay, pDate, False, Nothing, chkRepeat.Checked, _reminderID, GetSendUsers, False, 0)
+                    _fReminder.DisplayIconAndText(i, cboAction.SelectedIndex, GetDisplay, pDate, False, Nothing, chkRepeat.Checked, _reminderID, GetSendUsers, False, 0)
 
                     Exit For
                 End If
