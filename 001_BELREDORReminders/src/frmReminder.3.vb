@@ -399,7 +399,7 @@ Partial Public Class frmReminder
 
     Private Sub dgvReminder_Scroll(sender As Object, e As ScrollEventArgs) Handles dgvReminder.Scroll
         Try
-            If CBool(DirectCast(dgvReminder(2, CInt(Me.Tag)), ReminderTextAndImageCell).IsMeeting) = 7 Then Exit Sub
+            If DirectCast(dgvReminder(2, CInt(Me.Tag)), ReminderTextAndImageCell).IsMeeting = 7 Then Exit Sub
             If DirectCast(dgvReminder(2, CInt(Me.Tag)), ReminderTextAndImageCell).priority = "00" Then Exit Sub
             If dgvReminder(0, dgvReminder.FirstDisplayedScrollingRowIndex).Value = Nothing Then
                 Me.pnlTopReminder.Tag = dgvReminder(1, dgvReminder.FirstDisplayedScrollingRowIndex).Value
