@@ -200,8 +200,7 @@ Partial Public Class frmReminder
             ' The group join with DefaultIfEmpty keeps every chat room, including those with no
             ' count row. For those rooms, ar is Nothing. The final order is by room name, not by
             ' task count.
-            Dim chatroomMenus As List(Of ProjectMenuArgs) = (From c In UserServices.GetChatRooms Group Join ac In chatroomList On c.ChatRoomKey Equals ac.ProjectName Into activeRooms = Group From ar In activeRooms.DefaultIfEmpty Order By c.ChatRoomName Select CombineChatroomNameWithCount(c, ar)).ToList
-            Return chatroomMenus
+            Return (From c In UserServices.GetChatRooms Group Join ac In chatroomList On c.ChatRoomKey Equals ac.ProjectName Into activeRooms = Group From ar In activeRooms.DefaultIfEmpty Order By c.ChatRoomName Select CombineChatroomNameWithCount(c, ar)).ToList
         Catch ex As Exception
             LogData(ex)
             Return New List(Of ProjectMenuArgs)

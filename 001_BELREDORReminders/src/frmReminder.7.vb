@@ -161,8 +161,7 @@ Partial Public Class frmReminder
       Dim bluepaper As String = HtmlHelper.EmbedImageToSourcePath(My.Resources.Resources.add2_blue, "add2_blue.png", True)
       Dim yellowpaper As String = HtmlHelper.EmbedImageToSourcePath(My.Resources.Resources.add2, "add2.png", True)
       ' {0} is the normal image and {1} the hover image. The mouseout handler restores {0}.
-      Dim html = String.Format("<div title='{2} Ctrl+R+N' class='add-task-icon' onclick='javascript: window.external.OpenNewMeeting();'><img  onmouseout ='javascript:mouseoveroutimage(this,""{0}"");'  onmouseover='javascript:mouseoveroutimage(this,""{1}"");' src=""{0}""/></div>", yellowpaper, bluepaper, ChangeLanguageForText("New Event"))
-      Return html
+      Return String.Format("<div title='{2} Ctrl+R+N' class='add-task-icon' onclick='javascript: window.external.OpenNewMeeting();'><img  onmouseout ='javascript:mouseoveroutimage(this,""{0}"");'  onmouseover='javascript:mouseoveroutimage(this,""{1}"");' src=""{0}""/></div>", yellowpaper, bluepaper, ChangeLanguageForText("New Event"))
     Catch ex As Exception
       LogData(ex)
     End Try
@@ -206,8 +205,7 @@ Partial Public Class frmReminder
           Case 0
             dayname = " (Tomorrow)"
         End Select
-        Dim text = dt.ToString("dd MMM yyyy, ddd") & dayname
-        Return text
+        Return dt.ToString("dd MMM yyyy, ddd") & dayname
       Else
         Return dt.ToString("dd MMM yyyy")
 

@@ -228,14 +228,13 @@ Partial Public Class frmReminder
             ' The placeholders are positional and run to {19}. Keep the argument order below in
             ' step with them. Index 11 is the finished mark and index 19 adds the 12-hour time
             ' class.
-            Dim sevent As String = String.Format("<div id='{6}' onclick='selecteventandassign(this.id)' ondblclick='openevent(this, event)' wid='{7}' eid='{2}' rsid='{16}' etype='{3}' mtype='{9}' edate='{4}' sorder='{8}' permission='{10}' selfapproval='{15}' class='event {11}'><div class='time{19}'>{0}</div><div class='iccell'><span class='ictile' style='background:{18}'><img src='{5}'/></span></div><div class='event-title e{3}'><span id='et{6}' class='event-name'><pre>{1}</pre></span>{12}{17}{13}{14}</div></div>",
+            Return String.Format("<div id='{6}' onclick='selecteventandassign(this.id)' ondblclick='openevent(this, event)' wid='{7}' eid='{2}' rsid='{16}' etype='{3}' mtype='{9}' edate='{4}' sorder='{8}' permission='{10}' selfapproval='{15}' class='event {11}'><div class='time{19}'>{0}</div><div class='iccell'><span class='ictile' style='background:{18}'><img src='{5}'/></span></div><div class='event-title e{3}'><span id='et{6}' class='event-name'><pre>{1}</pre></span>{12}{17}{13}{14}</div></div>",
                                              GetEventTimeCellHtml(GetEventTimeHtml(eventType, currentDate, startTime, endTime, isAllDay, duration)),
                                              eventName, eventID, eventType, eventDate, imgSource, dvID, weekID, sortOrder, moduleType,
                                              CBit(hasEditPermission), eMark, GetRoomNameHtml(eventType, projectName, ""), GetEventMouseOverHtml(dvID),
                                              GetDescriptionHtml(eventType, eventDescription, currentDate, startTime, endTime),
                                              CBit(isAssignerAndOrganizerSame), remoteServerID, GetRSHtml(remoteServerID), GetEventTypeTint(eventType), GetEventTimeCellClass())
 
-            Return sevent
         Catch ex As Exception
             LogData(ex)
         End Try
