@@ -117,8 +117,7 @@ function hidepopovermenu() {
     ' The parts are joined with CRLF so the last line of one script cannot run into the first line
     ' of the next. If the slim scroll part fails it adds an empty string, and the page still gets
     ' the week and Rome scripts.
-    Dim js As String = GetWeekCalendarJS() + vbCrLf + GetRomeJS() + vbCrLf + GetWeekSlimScrollBarJS()
-    Return js
+    Return GetWeekCalendarJS() + vbCrLf + GetRomeJS() + vbCrLf + GetWeekSlimScrollBarJS()
   End Function
 
   ''' <summary>
