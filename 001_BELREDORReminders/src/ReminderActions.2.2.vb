@@ -233,8 +233,7 @@ Partial Friend Class ReminderActions
             End If
         End If
 
-        Dim roomName As String = String.Format("{0}_{1}@conference.com", domain, messageID)
-        Return roomName
+        Return String.Format("{0}_{1}@conference.com", domain, messageID)
     End Function
 
     Public Shared Function ReplaceParagraphTag(content As String) As String
