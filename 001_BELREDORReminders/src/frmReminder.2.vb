@@ -71,7 +71,7 @@ Partial Public Class frmReminder
 
                     ' With a 12-hour short time pattern the counter restarts after noon, so row 26
                     ' shows 1. With "HH:mm" or "H:mm" it shows 13.
-                    If (timeFormat.Equals("HH:mm") OrElse timeFormat.Equals("H:mm")) = False AndAlso RC = 24 Then 'Added H:mm To Fix 24-Hour Time Format Bugzilla:3192
+                    If (timeFormat.Equals("HH:mm") OrElse timeFormat.Equals("H:mm")) = False AndAlso RC = 24 Then 'Added H:mm To Fix 24-Hour Time Format
                         cL = 1
                     End If
                     dgvReminder.Item(0, RC).Tag = RC * 30
