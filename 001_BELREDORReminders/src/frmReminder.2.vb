@@ -252,14 +252,14 @@ Partial Public Class frmReminder
             LogData(ex)
         End Try
     End Sub
-    Private Function GetUsers(ByVal hip As String) As String
+    Private Function GetUsers(ByVal userIDs As String) As String
         Try
             Dim Names As New List(Of String)
             Dim userNames As String = ""
             ' Ids are separated by semicolons and empty entries are skipped. Ids with no user are
             ' left out, and each name found is followed by a semicolon. A non-numeric id throws,
             ' is logged, and the function returns Nothing.
-            Names = hip.Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries).ToList()
+            Names = userIDs.Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries).ToList()
             Dim foundUser As BELREDOR.User.UserInfo
             For Each s As String In Names
                 foundUser = BELREDOR.User.UserServices.GetUser(CLng(s))
