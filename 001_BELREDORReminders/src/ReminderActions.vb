@@ -223,14 +223,14 @@ Partial Friend Class ReminderActions
                     End If
                 Case ReminderType.Message
                     If Not itmx.Users.Contains(";") Then itmx.Users += ";"
-                    Dim razer As String() = Split(itmx.Users, ";")
-                    For j As Integer = 0 To UBound(razer)
-                        If Not String.IsNullOrEmpty(razer(j)) Then
+                    Dim recipients As String() = Split(itmx.Users, ";")
+                    For j As Integer = 0 To UBound(recipients)
+                        If Not String.IsNullOrEmpty(recipients(j)) Then
                             Dim tmpu As String
-                            If (razer(j).Contains("@")) Then
-                                tmpu = UserID(razer(j))
+                            If (recipients(j).Contains("@")) Then
+                                tmpu = UserID(recipients(j))
                             Else
-                                tmpu = razer(j)
+                                tmpu = recipients(j)
                             End If
 
                             rcvduser = UserServices.GetUser(tmpu)
@@ -253,8 +253,8 @@ Partial Friend Class ReminderActions
                                     newr.Users = currnetUserID
                                     EventHandlers.RaiseNewReminder(newr)
                                 Else
-                                    If razer(j) <> Nothing Then
-                                        SendReminderMessage(itmx.Details, razer(j), dd, itmx.Title)
+                                    If recipients(j) <> Nothing Then
+                                        SendReminderMessage(itmx.Details, recipients(j), dd, itmx.Title)
                                     End If
                                 End If
 
