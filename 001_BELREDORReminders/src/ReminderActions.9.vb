@@ -26,14 +26,14 @@ Partial Class ReminderActions
             Dim fDate As DateTime = startDate
             Dim __noOfDays As Int16 = 0
             Dim holiday As Boolean = False
-            Dim weekend As Boolean = False
+            Dim isEndDateHoliday As Boolean = False
             Dim loop_count As Integer = 0
 
             While __noOfDays < noOfDays
-                holiday = False 'Reset holiday & weekend
-                weekend = False
+                holiday = False 'Reset holiday & isEndDateHoliday
+                isEndDateHoliday = False
 
-                LeaveActions.Weekdays(uLeaveSettings.Calendar, fDate, fDate, holiday, weekend, #1/1/1900#, #1/1/1900#)
+                LeaveActions.Weekdays(uLeaveSettings.Calendar, fDate, fDate, holiday, isEndDateHoliday, #1/1/1900#, #1/1/1900#)
 
                 If Not holiday Then
                     __noOfDays = (__noOfDays + 1)
