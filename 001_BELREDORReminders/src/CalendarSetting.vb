@@ -404,7 +404,7 @@ Public Class CalendarSetting
             ' Each request carries a fresh ID.
             msg.Id = Func.GetUniqueAlphaNumericID
             msg.From = BELREDOR.User.UserServices.GetCurrentUser.JKey
-            msg.SetAttribute("mt", 5)
+            msg.SetAttribute("mt", ModPacket.MessageType.OutMessage)
             msg.SetAttribute("cmd", 134)
             msg.SetAttribute("pluginid", ModRemind.PLUGIN_ID)
             msg.SetAttribute("leavemode", "SETTINGS")

@@ -138,7 +138,7 @@ Public NotInheritable Class CalendarSettingsScriptHelper
             Iq.Type = protocol.client.MessageType.set
             Iq.Id = Common.Func.GetUniqueAlphaNumericID()
             Iq.From = BELREDOR.User.UserServices.GetCurrentUser.JKey
-            Iq.SetAttribute("mt", 5)
+            Iq.SetAttribute("mt", ModPacket.MessageType.OutMessage)
             Iq.SetAttribute("cmd", 134)
             Iq.SetAttribute("pluginid", PLUGIN_ID)
             Iq.SetAttribute("leavemode", "ADDCALENDARSETTINGS")

@@ -420,7 +420,7 @@ Public Class EventFileWorker
             ' The request is addressed to the current user's own key.
             m.To = userservices.GetCurrentUser.JKey
             m.Type = packet.protocol.client.MessageType.chat
-            m.SetAttribute("mt", 5)
+            m.SetAttribute("mt", ModPacket.MessageType.OutMessage)
             m.SetAttribute("cmd", 123)
             m.SetAttribute("gkey", groupChatKey)
             m.SetAttribute("pluginid", PLUGIN_ID)

@@ -291,7 +291,7 @@ Partial Class ReminderActions
             Dim msg As Packet.protocol.client.Message = New client.Message With {.Type = MessageType.normal_message}
             msg.Id = GetUniqueAlphaNumericID()
             msg.From = UserServices.GetCurrentUser.JKey
-            msg.SetAttribute("mt", 5)
+            msg.SetAttribute("mt", ModPacket.MessageType.OutMessage)
             msg.SetAttribute("cmd", 134)
             msg.SetAttribute("pluginid", PLUGIN_ID)
             msg.SetAttribute("leavemode", "USERSETTINGS")
@@ -315,7 +315,7 @@ Partial Class ReminderActions
             Dim msg As Packet.protocol.client.Message = New client.Message With {.Type = MessageType.normal_message}
             msg.Id = GetUniqueAlphaNumericID()
             msg.From = UserServices.GetCurrentUser.JKey
-            msg.SetAttribute("mt", 5)
+            msg.SetAttribute("mt", ModPacket.MessageType.OutMessage)
             If serverCheck Then
                 msg.SetAttribute("cmd", 153)
             Else
@@ -337,7 +337,7 @@ Partial Class ReminderActions
             ' The event ID travels in the message Id rather than in the body.
             msg.Id = eventID
             msg.From = UserServices.GetCurrentUser.JKey
-            msg.SetAttribute("mt", 5)
+            msg.SetAttribute("mt", ModPacket.MessageType.OutMessage)
             msg.SetAttribute("cmd", 134)
             msg.SetAttribute("pluginid", PLUGIN_ID)
             msg.SetAttribute("leavemode", "USERLEAVE")
@@ -355,7 +355,7 @@ Partial Class ReminderActions
             Dim msg As Packet.protocol.client.Message = New client.Message With {.Type = MessageType.normal_message}
             msg.Id = eventID
             msg.From = UserServices.GetCurrentUser.JKey
-            msg.SetAttribute("mt", 5)
+            msg.SetAttribute("mt", ModPacket.MessageType.OutMessage)
             msg.SetAttribute("cmd", 134)
             msg.SetAttribute("pluginid", PLUGIN_ID)
             msg.SetAttribute("leavemode", "UPDATESTATUS")
