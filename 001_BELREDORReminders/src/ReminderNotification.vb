@@ -297,15 +297,15 @@ Public Class ReminderNotification
                     ReminderActions.SendReminderSeenMessage(reminderItem.ReminderKey)
 
                     Select Case reminderItem.ReminderType
-                        Case 7
+                        Case ModRemind.ReminderType.Meeting
                             ' Repeating type-7 meetings are left out of the dismiss update, though
                             ' SnoozeAll includes them.
                             If reminderItem.IsRepeat = False Then
                                 meetingList.Add(String.Format("{0}||{1}", ToMeetingID(reminderItem.ReminderKey, rem_Id), rem_Id))
                             End If
-                        Case 8
+                        Case ModRemind.ReminderType.Task
                             attendee_meetingList.Add(String.Format("{0}||{1}", ToMeetingID(reminderItem.ReminderKey, rem_Id), rem_Id))
-                        Case 9
+                        Case ModRemind.ReminderType.OwnTask
                             meetingStatusList.Add(ToMeetingID(reminderItem.ReminderKey, rem_Id))
                     End Select
 
@@ -412,11 +412,11 @@ Public Class ReminderNotification
                     Dim rem_Id As Long = 0
                     Dim item = DirectCast(DirectCast(c, Object), ReminderItem)
                     Select Case item.ReminderType
-                        Case 7
+                        Case ModRemind.ReminderType.Meeting
                             meetingList.Add(String.Format("{0}||{1}", ToMeetingID(item.ReminderKey, rem_Id), rem_Id))
-                        Case 8
+                        Case ModRemind.ReminderType.Task
                             attendee_meetingList.Add(String.Format("{0}||{1}", ToMeetingID(item.ReminderKey, rem_Id), rem_Id))
-                        Case 9
+                        Case ModRemind.ReminderType.OwnTask
                             meetingStatusList.Add(ToMeetingID(item.ReminderKey, rem_Id))
                         Case Else
                             keyList.Add(item.ReminderKey)
