@@ -1674,13 +1674,13 @@ Partial Public Class CalendarMonthView
         Try
             Dim meetingID As Long : Int64.TryParse(_currentEventID, meetingID)
             Select Case _currentEventType
-                Case 7 'For Meeting Event
+                Case ModRemind.ReminderType.Meeting 'For Meeting Event
                     DeleteEventMeeting(meetingID, "mt")
-                Case 10
+                Case ModRemind.ReminderType.Leave
                     DeleteEventMeeting(meetingID, "le")
-                Case 9
+                Case ModRemind.ReminderType.OwnTask
                     DeleteEventMeeting(meetingID, "ot")
-                Case 8
+                Case ModRemind.ReminderType.Task
                     DeleteEventMeeting(meetingID, "")
                 Case Else
                     DeleteReminder()
