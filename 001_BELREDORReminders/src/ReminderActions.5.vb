@@ -219,18 +219,18 @@ Partial Class ReminderActions
     End Sub
 
     Public Shared Function ConvertSourceToType(source As String) As Short
-        Dim type As Short = 7
+        Dim type As Short = ModRemind.ReminderType.Meeting
         Try
             ' Unknown sources map to 8.
             Select Case source
                 Case "mt"
-                    type = 7
+                    type = ModRemind.ReminderType.Meeting
                 Case "le"
-                    type = 10
+                    type = ModRemind.ReminderType.Leave
                 Case "ot"
-                    type = 9
+                    type = ModRemind.ReminderType.OwnTask
                 Case Else
-                    type = 8
+                    type = ModRemind.ReminderType.Task
             End Select
         Catch ex As Exception
             LogData(ex)
