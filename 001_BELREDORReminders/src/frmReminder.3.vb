@@ -183,15 +183,15 @@ Partial Public Class frmReminder
         Catch
         End Try
         Select Case evType
-            Case 7
+            Case ReminderType.Meeting
                 Return Template.HEADER_COLOR
             Case ReminderType.Leave
                 Return Color.FromArgb(155, 111, 208)
-            Case 8, 9
+            Case ReminderType.Task, ReminderType.OwnTask
                 Return Color.FromArgb(217, 155, 48)
             Case ReminderType.Reminder, ReminderType.Meeting
                 Return Color.FromArgb(58, 169, 129)
-            Case 11
+            Case ReminderType.OtherCalendar
                 Return Color.FromArgb(138, 166, 196)
             Case Else
                 Return DvMix(Template.PLUGIN_FORE_COLOR, Template.BACKGROUND_COLOR, 0.55)
