@@ -40,27 +40,27 @@ Partial Public Class frmReminder
             Select Case eventType
                 Case -1
                     sImage = My.Resources.remindme_n_18
-                Case 0
+                Case ReminderType.Reminder
                     sImage = My.Resources.remindme_n_18
-                Case 1
+                Case ReminderType.Message
                     sImage = My.Resources.reminduser_n_18
-                Case 2
+                Case ReminderType.RunApp
                     sImage = My.Resources.run_n_18
-                Case 3
+                Case ReminderType.RunWebsite
                     sImage = My.Resources.web_n_18
-                Case 4
+                Case ReminderType.LogOffComputer
                     sImage = My.Resources.logoff_n_18
-                Case 5
+                Case ReminderType.ShutdownComputer
                     sImage = My.Resources.shutdown_n_18
-                Case 6
+                Case ReminderType.RebootComputer
                     sImage = My.Resources.reboot_n_18
-                Case 7
+                Case ReminderType.Meeting
                     sImage = My.Resources.meeting_n2_18
-                Case 8
+                Case ReminderType.Task
                     sImage = My.Resources.task_n_18
-                Case 9
+                Case ReminderType.OwnTask
                     sImage = My.Resources.task_n_18
-                Case 10
+                Case ReminderType.Leave
                     sImage = My.Resources.leave_18
                     Select Case leType
                         Case 1
@@ -451,7 +451,7 @@ Partial Public Class frmReminder
                 If IsDateLessThanToday Then
                     Me.dgvReminder.Item(2, counter).Style.BackColor = _disabledColor
                     With Me.dgvReminder.Item(2, counter)
-                        If CType(Me.dgvReminder.Item(2, counter), BELREDOR.Common.ReminderTextAndImageCell).ReminderType = 10 Then
+                        If CType(Me.dgvReminder.Item(2, counter), BELREDOR.Common.ReminderTextAndImageCell).ReminderType = ReminderType.Leave Then
                             If CType(Me.dgvReminder.Item(2, counter), BELREDOR.Common.ReminderTextAndImageCell).IsLeaveApproved Then
                                 .Style.Font = New Font(.InheritedStyle.Font, FontStyle.Strikeout)
                             End If
@@ -473,7 +473,7 @@ Partial Public Class frmReminder
                             ' Untimed rows (tag -1) always count as past, so they are greyed but
                             ' never struck through.
                             If CInt(Me.dgvReminder.Item(0, counter).Tag) <> -1 Then
-                                If CType(Me.dgvReminder.Item(2, counter), BELREDOR.Common.ReminderTextAndImageCell).ReminderType = 10 Then
+                                If CType(Me.dgvReminder.Item(2, counter), BELREDOR.Common.ReminderTextAndImageCell).ReminderType = ReminderType.Leave Then
                                     If CType(Me.dgvReminder.Item(2, counter), BELREDOR.Common.ReminderTextAndImageCell).IsLeaveApproved Then
                                         .Style.Font = New Font(.InheritedStyle.Font, FontStyle.Strikeout)
                                     End If
@@ -524,16 +524,16 @@ Partial Public Class frmReminder
             ' The type codes pair with the meeting categories: 7 "mt", 9 "ot", 8 the empty task
             ' code and 10 "le". Any other type is a personal reminder.
             Select Case _iCalendar.GetEventType()
-                Case 7
+                Case ReminderType.Meeting
                     DeleteEventMeeting(eventId, "mt", remoteServerId)
 
-                Case 9
+                Case ReminderType.OwnTask
                     DeleteEventMeeting(eventId, "ot", remoteServerId)
 
-                Case 8
+                Case ReminderType.Task
                     DeleteEventMeeting(eventId, String.Empty, remoteServerId)
 
-                Case 10
+                Case ReminderType.Leave
                     DeleteEventMeeting(eventId, "le", remoteServerId)
                 Case Else
 
@@ -603,9 +603,9 @@ Partial Public Class frmReminder
                     Me.mnuDeleteEvent.Visible = True
 
                     Select Case eventType
-                        Case 7
+                        Case ReminderType.Meeting
                             mnuDeleteEvent.Visible = CType(Me.dgvReminder.Item(2, hitTestInfo.RowIndex), ReminderTextAndImageCell).HavePermission
-                        Case 10
+                        Case ReminderType.Leave
                             'No delete for owner initiated event (on start / end)
                             If Not CType(Me.dgvReminder.Item(2, hitTestInfo.RowIndex), ReminderTextAndImageCell).IsSelfApproval Then
                                 mnuDeleteEvent.Visible = CType(Me.dgvReminder.Item(2, hitTestInfo.RowIndex), ReminderTextAndImageCell).HavePermission
