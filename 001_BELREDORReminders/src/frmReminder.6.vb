@@ -226,7 +226,7 @@ Nextj:
                 If Not dataGridCell Is Nothing Then
                     ' Rows of type 10 are struck out only when IsLeaveApproved is set; every other
                     ' type is struck out unconditionally.
-                    If CType(dgvReminder(2, rowIndex), ReminderTextAndImageCell).ReminderType = 10 Then
+                    If CType(dgvReminder(2, rowIndex), ReminderTextAndImageCell).ReminderType = ReminderType.Leave Then
                         If CType(dgvReminder(2, rowIndex), ReminderTextAndImageCell).IsLeaveApproved Then
                             ' The strikeout font is built from the inherited font, so size and
                             ' family follow the grid style.
