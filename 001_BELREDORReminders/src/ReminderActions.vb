@@ -277,7 +277,7 @@ Partial Friend Class ReminderActions
             OMDB.UpdateIsSentInReminder(itmx.Key)
             Dim rtyp As String = itmx.Type
             Select Case rtype
-                Case ReminderType.Reminder, 4, 5, 6, _
+                Case ReminderType.Reminder, ReminderType.LogOffComputer, ReminderType.ShutdownComputer, ReminderType.RebootComputer, _
                     ReminderType.OwnTask, _
                     ReminderType.Task, ReminderType.Meeting
                     OpenReminderNotificationPopup()
