@@ -62,13 +62,13 @@ Public Class frmReminderDisplay
 
         lblRmdMeTime.Text = ToSystemDateTimeFormat(ToDateTime(ltime))
         Select Case pType
-            Case 0
+            Case ModRemind.ReminderType.Reminder
                 pnlRmdMe.Visible = True
                 lblRmdTime.Visible = True
                 lblRmdMeTime.Visible = True
                 lblRmdMe.Text = pItmx.Title
                 txtmeDetails.Text = pItmx.Details
-            Case 4, 5, 6
+            Case ModRemind.ReminderType.LogOffComputer, ModRemind.ReminderType.ShutdownComputer, ModRemind.ReminderType.RebootComputer
                 pnlShutdown.Visible = True
                 lblRes.Visible = True
                 lblTime.Visible = True
@@ -77,11 +77,11 @@ Public Class frmReminderDisplay
                 btnYes.Tag = pType
                 btnYes.Visible = True
                 btnNo.Visible = True
-                If pType = 4 Then 'LOgoff
+                If pType = ModRemind.ReminderType.LogOffComputer Then 'LOgoff
                     lblimgReboot.Image = My.Resources.LogOff
                     lblRes.Text = ChangeLanguageForText("Do you want to Log off?")
                     lblShutDown.Text = ChangeLanguageForText("Log off Computer")
-                ElseIf pType = 5 Then 'shut down
+                ElseIf pType = ModRemind.ReminderType.ShutdownComputer Then 'shut down
                     lblimgReboot.Image = My.Resources.Shut1
                     lblRes.Text = ChangeLanguageForText("Do you want to shut down?")
                     lblShutDown.Text = ChangeLanguageForText("Shut down Computer")
