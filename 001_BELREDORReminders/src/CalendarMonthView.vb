@@ -655,7 +655,7 @@ Partial Public Class CalendarMonthView
             If Not open Then
                 mnuOpenEvent.Visible = True
                 ' Type 11 never shows Delete or Duplicate.
-                If cEventType = 11 Then
+                If cEventType = ModRemind.ReminderType.OtherCalendar Then
                     mnuDeleteEvent.Visible = False
                     mnuDuplicateEvent.Visible = False
                 Else
@@ -664,11 +664,11 @@ Partial Public Class CalendarMonthView
                 End If
                 Select Case cEventType
                     ' Meetings show Delete and Duplicate only with permission.
-                    Case 7
+                    Case ModRemind.ReminderType.Meeting
                         mnuDeleteEvent.Visible = isPermission
                         mnuDuplicateEvent.Visible = isPermission
                     ' Self-approved leave keeps them visible; otherwise permission decides.
-                    Case 10
+                    Case ModRemind.ReminderType.Leave
                         If Not isSelfApproval Then
                             mnuDeleteEvent.Visible = isPermission
                             mnuDuplicateEvent.Visible = isPermission
@@ -923,7 +923,7 @@ Partial Public Class CalendarMonthView
                 isSelfApproval = False
                 ' Type 11 never gets edit permission, and its permission bit is forced to 0 again
                 ' further down.
-                If (ntype <> 11) Then
+                If (ntype <> ModRemind.ReminderType.OtherCalendar) Then
                     isLeavePermission = ReminderActions.HavePermissionToEdit(cEvent.Organizer, cEvent.CreatedBy, ModRemind.ConvertTypeToSource(ntype), cEvent.ModuleID, cEvent.UserRole, cEvent.OriginatedBy, "", cEvent.LastModifiedBy, 0, cEvent.IsApprovalRequested)
                     ' Self approval means the creator is also the organizer. For type 10 this
                     ' keeps Delete and Duplicate visible in SetCurrentEvent.
@@ -949,7 +949,7 @@ Partial Public Class CalendarMonthView
                     Dim isSameDay As Boolean = mStartDate.Date = mEndDate.Date
 
                     Select Case ntype
-                        Case 8
+                        Case ModRemind.ReminderType.Task
                             bulletclass += " taskcolor"
                             If Not cEvent.IsAllDay Then
                                 ' A timed task on one day stays as it is. A task starting at
@@ -961,14 +961,14 @@ Partial Public Class CalendarMonthView
                                 If cEvent.StartTime.Hour = 0 AndAlso cEvent.StartTime.Minute = 0 Then cEvent.IsAllDay = True
                                 bgclass = String.Empty
                             End If
-                        Case 7
+                        Case ModRemind.ReminderType.Meeting
                             bulletclass += " meetingcolor"
                             If Not cEvent.IsAllDay Then
                                 If Not (cEvent.StartTime.Hour = 0 AndAlso cEvent.StartTime.Minute = 0) AndAlso isSameDay Then Exit Select
                                 If cEvent.StartTime.Hour = 0 AndAlso cEvent.StartTime.Minute = 0 Then cEvent.IsAllDay = True
                                 bgclass = String.Empty
                             End If
-                        Case 10
+                        Case ModRemind.ReminderType.Leave
 
                             ' Leave starts out as not all-day. Duration 2 (leave) makes it
                             ' all-day, and Duration 1 (time off) keeps its exact times. These are
@@ -1047,7 +1047,7 @@ Partial Public Class CalendarMonthView
                     ' Type 11 uses its Key both as the page id and as eid. Every other type uses
                     ' ToMeetingKey(id, source, remote server). UpdateReminder and
                     ' RemoveCalendarEvent build the same key, so all three must stay in step.
-                    If ntype = 11 Then
+                    If ntype = ModRemind.ReminderType.OtherCalendar Then
                         reminderID = cEvent.Key : meetingKey = reminderID
                         ' For an all-day type 11 entry, the Application name becomes a background
                         ' class. Otherwise it becomes an "<Application>color" bullet class.
@@ -1175,7 +1175,7 @@ Partial Public Class CalendarMonthView
         Try
             If _taskStatusList Is Nothing Then Return False
             Select Case eType
-                Case 8, 9
+                Case ModRemind.ReminderType.Task, ModRemind.ReminderType.OwnTask
                     Return _taskStatusList.Where(Function(s) s.Source = ModRemind.ConvertTypeToSource(eType) AndAlso s.TaskStatusId = taskStatusID AndAlso s.IsClosed = True).Count > 0
                 Case Else
                     Return False
@@ -1192,7 +1192,7 @@ Partial Public Class CalendarMonthView
     Private Function IsFinishedEvent(ByVal eventid As Long, ByVal eventType As Short, ByVal currentDate As DateTime, ByVal startTime As DateTime, ByVal endTime As DateTime, ByVal isRepeat As Boolean, Optional ByVal percentageCompleted As Long? = 0, Optional ByVal duration As Long? = 0) As Boolean
         Dim isFinished As Boolean
         Try
-            If eventType = 8 OrElse eventType = 9 Then
+            If eventType = ModRemind.ReminderType.Task OrElse eventType = ModRemind.ReminderType.OwnTask Then
                 Return False
             End If
             ' An end at year 1900 or earlier counts as unset, and the check falls back to the
@@ -1209,7 +1209,7 @@ Partial Public Class CalendarMonthView
             ' For leave, approved (1) or declined (2) time off (Duration 1) finishes once its end
             ' time passes. Leave (Duration 2) finishes once its end date is before today.
             ' Cancelled (3) is always finished, and any other status never is.
-            If eventType = 10 Then
+            If eventType = ModRemind.ReminderType.Leave Then
                 isFinished = False
                 Select Case percentageCompleted
                     Case 1, 2
@@ -1238,7 +1238,7 @@ Partial Public Class CalendarMonthView
     Private Function GetLeaveExtraBgClass(ByVal eventType As Short, ByVal percentageCompleted As Long?) As String
         Try
             Dim bgclass As String = String.Empty
-            If (eventType = 10) Then
+            If (eventType = ModRemind.ReminderType.Leave) Then
                 Select Case percentageCompleted
                     Case 1 : bgclass = " approved"
                     Case 2 : bgclass = " declined"
@@ -1654,7 +1654,7 @@ Partial Public Class CalendarMonthView
             Dim meetingID As Long
             Dim nType As Short = _currentEventType, notesKey As String = String.Empty
             Select Case nType
-                Case 11
+                Case ModRemind.ReminderType.OtherCalendar
                     meetingID = -1 : notesKey = _currentEventID
                 Case Else
                     Int64.TryParse(_currentEventID, meetingID)
@@ -2181,7 +2181,7 @@ Partial Public Class CalendarMonthView
             'Validate Project Key, Projects.Key=remoteserver-key for Shared Project
             If ReminderActions.IsValidProject(TaskMode, TaskKey, eType, cEvent.ProjectName, cEvent.Organizer, cEvent.CreatedBy, Nothing) = False Then Return False
             Select Case eType
-                Case 7, 8, 9, 10
+                Case ModRemind.ReminderType.Meeting, ModRemind.ReminderType.Task, ModRemind.ReminderType.OwnTask, ModRemind.ReminderType.Leave
                     ' Types 7 to 10 use StartTime and EndTime. Other types use ReminderTime for
                     ' both ends.
                     stDate = cEvent.StartTime : enDate = cEvent.EndTime
