@@ -382,7 +382,7 @@ Partial Public Class frmReminder
             ' are checked against it.
             If _taskStatusList Is Nothing Then Return False
             Select Case eType
-                Case 8, 9
+                Case ReminderType.Task, ReminderType.OwnTask
                     Dim taskStatusCount = (From ts In _taskStatusList Where ts.IsClosed AndAlso ts.Source = ModRemind.ConvertTypeToSource(eType) AndAlso ts.TaskStatusId = taskStatusID).Count
                     Return taskStatusCount > 0
             End Select

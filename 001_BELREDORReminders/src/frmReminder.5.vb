@@ -19,7 +19,7 @@ Partial Public Class frmReminder
             Select Case eventType
                 ' Only types 7, 8 and 9 show Discuss. This never hides the item, so call
                 ' ResetContextMenus first.
-                Case 7, 8, 9
+                Case ReminderType.Meeting, ReminderType.Task, ReminderType.OwnTask
                     mnuDiscussEvent.Visible = True
             End Select
         Catch ex As Exception
@@ -594,7 +594,7 @@ Partial Public Class frmReminder
                 ' row update.
                 If eve.ModuleID Is Nothing Then eve.ModuleID = 0
 
-                If eve_type = 7 OrElse eve_type = 10 Then _
+                If eve_type = ReminderType.Meeting OrElse eve_type = ReminderType.Leave Then _
                         _canEditEvent = ReminderActions.HavePermissionToEdit(eve.Organizer, eve.CreatedBy, ConvertTypeToSource(eve_type),
                                                                              eve.ModuleID, eve.UserRole, eve.OriginatedBy, "", 0, 0, False)
 

@@ -103,7 +103,7 @@ Partial Public Class frmReminder
                     If CInt(value) = Minute(reminderdatetime) Then
                         If String.IsNullOrEmpty(CType(dgvReminder(2, rowIndex + 1).Value, String)) Then
                             DisplayIconAndText(rowIndex + 1, eventType, eventTitleDisplay, reminderdatetime, False, Nothing, isRepeat, eventID, reminderUsers, havePermissionToEdit, moduleID, remoteServerID)
-                        ElseIf (isNewUI AndAlso n = 0 AndAlso Minute(reminderdatetime) = 0) AndAlso eventType = 7 Then
+                        ElseIf (isNewUI AndAlso n = 0 AndAlso Minute(reminderdatetime) = 0) AndAlso eventType = ReminderType.Meeting Then
                             AddNewRow(CShort(rowIndex), reminderdatetime, False)
                             DisplayIconAndText(rowIndex, eventType, eventTitleDisplay, reminderdatetime, False, Nothing, isRepeat, eventID, reminderUsers, havePermissionToEdit, moduleID, remoteServerID)
                         ElseIf (isNewUI AndAlso Not String.IsNullOrEmpty(CType(dgvReminder(2, rowIndex + 1).Value, String))) Then
@@ -150,7 +150,7 @@ Nextj:
                     End If
                 Else
                     If Format(Minute(reminderdatetime), "00") = "00" Then
-                        If (isNewUI AndAlso n = 0 AndAlso Minute(reminderdatetime) = 0) AndAlso eventType = 7 Then
+                        If (isNewUI AndAlso n = 0 AndAlso Minute(reminderdatetime) = 0) AndAlso eventType = ReminderType.Meeting Then
                             AddNewRow(CShort(currentVal), reminderdatetime, False)
                         ElseIf (eventID = 0 AndAlso Not String.IsNullOrEmpty(CType(dgvReminder(2, currentVal).Value, String))) Then
                             currentVal += 1

@@ -344,7 +344,7 @@ Partial Public Class frmReminder
       Select Case type
         ' A year of 1900 or earlier means a date is unset. A task then matches only on the day of
         ' whichever end is set.
-        Case 7, 8, 9, 10
+        Case ReminderType.Meeting, ReminderType.Task, ReminderType.OwnTask, ReminderType.Leave
           If ReminderActions.IsTaskHoldStatus(_taskStatusList, type, cEvent.TaskStatusID, cEvent.RemoteServerID) Then
             Return False
           End If

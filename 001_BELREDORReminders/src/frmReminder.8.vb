@@ -123,9 +123,9 @@ Partial Public Class frmReminder
                 ' Every type except 10 loses its moduleID here. Type 10 keeps it and is never
                 ' treated as all-day, because its time text comes from the leave rules in
                 ' GetEventTimeHtml.
-                Case 7, 8, 9
+                Case ReminderType.Meeting, ReminderType.Task, ReminderType.OwnTask
                     moduleID = 0
-                Case 10
+                Case ReminderType.Leave
                     isAllDay = False
                 Case Else
                     moduleID = 0
@@ -177,7 +177,7 @@ Partial Public Class frmReminder
                                                  endTime, isRepeat, duration, moduleID),
                                                  " finished", ""))
 
-            If isRepeat AndAlso eventType <> 9 AndAlso eventType <> 10 Then
+            If isRepeat AndAlso eventType <> ReminderType.OwnTask AndAlso eventType <> ReminderType.Leave Then
                 Dim repeatType As Short
                 ' An empty or non-numeric repeatOption leaves repeatType at 0.
                 Short.TryParse(repeatOption, repeatType)
@@ -196,7 +196,7 @@ Partial Public Class frmReminder
             End If
 
             Select Case eventType
-                Case 8, 9
+                Case ReminderType.Task, ReminderType.OwnTask
                     ' A non-repeating entry never sets convertedStartTime or convertedEndTime, so
                     ' both keep year 1. The second check then falls back to currentDate. A
                     ' repeating entry with no end takes its converted start instead.
@@ -209,7 +209,7 @@ Partial Public Class frmReminder
                     ' The closed-status check runs for every task except a repeating type 8 whose
                     ' occurrence ends after today. For example, a daily task shown on a future day
                     ' keeps its normal mark even if its status is closed.
-                    If Not isRepeat OrElse eventType <> 8 OrElse convertedEndTime.Date <= Now.Date Then
+                    If Not isRepeat OrElse eventType <> ReminderType.Task OrElse convertedEndTime.Date <= Now.Date Then
                         If IsTaskClosedStatus(eventType, taskStatusID) Then
                             eMark = "finished"
                         End If
@@ -355,7 +355,7 @@ Partial Public Class frmReminder
             If Not String.IsNullOrEmpty(description) Then
 
                 Select Case eventType
-                    Case 10
+                    Case ReminderType.Leave
                         sdesc = String.Format("<span class='description'>{0}</span>", description)
                 End Select
             End If
@@ -390,9 +390,9 @@ Partial Public Class frmReminder
             Dim img As String = String.Empty
             Dim cls As String = String.Empty
             Select Case eventType
-                Case 7, 8
+                Case ReminderType.Meeting, ReminderType.Task
                     projName = BELREDOR.User.UserServices.GetChatRoomName(projectName)
-                Case 9 'OT   
+                Case ReminderType.OwnTask 'OT   
                     projName = projectName
                     img = String.Format("<img src=""{0}"">", EmbedImageToSourcePath(My.Resources.ot_16_w, "ot_16_w.png", True))
                     cls = "ot-project-name"
@@ -424,7 +424,7 @@ Partial Public Class frmReminder
     Public Function GetEventDivID(ByVal eventID As Long, ByVal eventType As Short, Optional ByVal remoteServerID As Long = Nothing) As String
         Try
             Select Case eventType
-                Case 7
+                Case ReminderType.Meeting
                     Return String.Format("m_{0}_{1}", eventID, remoteServerID)
                 Case Else
                     Return String.Format("r_{0}_{1}", eventID, remoteServerID)
@@ -441,7 +441,7 @@ Partial Public Class frmReminder
     Private Function GetEventDivID(ByVal weekID As Short, ByVal eventID As Long, ByVal eventType As Short, Optional ByVal remoteServerID As Long = Nothing) As String
         Try
             Select Case eventType
-                Case 7
+                Case ReminderType.Meeting
                     Return String.Format("m_{0}_{1}_{2}", eventID, remoteServerID, weekID)
                 Case Else
                     Return String.Format("r_{0}_{1}_{2}", eventID, remoteServerID, weekID)
@@ -484,7 +484,7 @@ Partial Public Class frmReminder
                 timeHtml = String.Format("{0} <br/> {1}", sStartTime, sEndTime)
             End If
 
-            If eventType = 10 Then
+            If eventType = ReminderType.Leave Then
                 ' A leave missing one end borrows the other, so a one-sided leave counts as a
                 ' single day.
                 If startTime.Year = 1900 Then
@@ -527,7 +527,7 @@ Partial Public Class frmReminder
                         timeHtml = "All"
                     End If
                     'split leave 2nd oof tid in half day #3
-                    If eventType = 10 Then
+                    If eventType = ReminderType.Leave Then
                         If isDayLeave Then
                             Dim halfDayType As String = String.Empty
                             ' On the first day of a multi-day leave, only a start at hour 15 gives
@@ -550,7 +550,7 @@ Partial Public Class frmReminder
                     Else
                         timeHtml = "All"
                     End If
-                    If eventType = 10 Then
+                    If eventType = ReminderType.Leave Then
                         If isDayLeave Then
                             Dim halfDayType As String = String.Empty
                             ' On the last day of a multi-day leave, only an end at hour 9 gives
@@ -624,9 +624,9 @@ Partial Public Class frmReminder
             Dim isFinished As Boolean
 
             Select Case eventType
-                Case 8, 9
+                Case ReminderType.Task, ReminderType.OwnTask
                     Return isFinished
-                Case 10
+                Case ReminderType.Leave
                     Return IsLeaveFinished(startTime, endTime, duration, percentageCompleted)
                 Case Else
                     ' An end time that is set wins. Otherwise a start time that has already passed
@@ -664,14 +664,14 @@ Partial Public Class frmReminder
                 Return False
             End If
             Select Case eventType
-                Case 10
+                Case ReminderType.Leave
                     Return IsLeaveFinished(startTime, endTime, duration, percentageCompleted)
                 Case Else
 
                     ' After this projection endTime always carries the current year, so the
                     ' start-time branch below is never reached for repeats. A repeating entry
                     ' whose end is midnight is therefore never marked finished here.
-                    If isRepeat AndAlso eventType <> 7 Then
+                    If isRepeat AndAlso eventType <> ReminderType.Meeting Then
                         startTime = New Date(currentDate.Year, currentDate.Month, currentDate.Day, startTime.Hour, startTime.Minute, 0)
                         endTime = New Date(currentDate.Year, currentDate.Month, currentDate.Day, endTime.Hour, endTime.Minute, 0)
                     End If
