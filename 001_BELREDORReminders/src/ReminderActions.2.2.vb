@@ -127,7 +127,7 @@ Partial Friend Class ReminderActions
 
     Public Shared Function IsMeeting(eventType As Short) As Boolean
         Try
-            Return eventType = 7
+            Return eventType = ReminderType.Meeting
         Catch ex As Exception
             LogData(ex)
         End Try
@@ -410,7 +410,7 @@ Partial Friend Class ReminderActions
 
                 ' Meetings, tasks and leave are duplicated on the task side, and all other types
                 ' are local reminders.
-                Case 7, 8, 9, 10
+                Case ReminderType.Meeting, ReminderType.Task, ReminderType.OwnTask, ReminderType.Leave
                     TaskActions.DuplicateMeeting(I_SYNC_TASK, OTDB, OMDB, source, serverMeetingID, eventType, remoteServerID)
 
                 Case Else

@@ -118,7 +118,7 @@ Partial Friend Class ReminderActions
     Public Shared Sub UpdateSnoozeTime(ByVal reminderKey As String, ByVal soonzeTime As Date, ByVal reminderType As Int16)
         Try
             Select Case reminderType
-                Case 7, 8, 9
+                Case ModRemind.ReminderType.Meeting, ModRemind.ReminderType.Task, ModRemind.ReminderType.OwnTask
                     Dim oTProjectTask As New OTProjectTask
                     Dim meetingDate As Long
                     Dim eventSource As String = ToEventSource(reminderKey)
