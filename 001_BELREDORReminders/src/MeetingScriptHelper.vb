@@ -137,7 +137,7 @@ Public NotInheritable Class MeetingScriptHelper
             ' A task saved at 100 percent whose status type is "O" or "R" is switched to the "C"
             ' status and marked closed. Other status types keep the status the page chose.
             If Conversion.Val(percentageCompleted) = 100 AndAlso
-                (tReminderType = 8 OrElse tReminderType = ModRemind.ReminderType.OwnTask) Then
+                (tReminderType = ModRemind.ReminderType.Task OrElse tReminderType = ModRemind.ReminderType.OwnTask) Then
                 Dim taskStatus As New OTTaskStatus
                 Select Case taskStatusType
                     Case "O", "R"
@@ -179,7 +179,7 @@ Public NotInheritable Class MeetingScriptHelper
                         projectName = String.Empty
                     End If
 
-                Case 8
+                Case ModRemind.ReminderType.Task
                     ' A new type 8 task gets an empty source, which the key check below pairs with
                     ' the "OT" prefix.
                     If _meetingDetail.ServerMeetingID = 0 Then _meetingDetail.Source = String.Empty
@@ -326,7 +326,7 @@ Public NotInheritable Class MeetingScriptHelper
             tProjectTaskArgs.NotifyMessage = notifyMsg
 
             Select Case tReminderType
-                Case 8, ModRemind.ReminderType.OwnTask
+                Case ModRemind.ReminderType.Task, ModRemind.ReminderType.OwnTask
                     reminderTime = reminderTime.Trim
                     If Not String.IsNullOrEmpty(reminderTime) Then _
                                     tProjectTaskArgs.ReminderDate = Modcommon.ConvertDateString(ModRemind.DATE_CONVERTOR.GetCultureInfo, reminderTime)
@@ -577,10 +577,10 @@ Public NotInheritable Class MeetingScriptHelper
             ' keep the project, and every other type drops it.
             Dim isNotLeave As Boolean = True
             Select Case eType
-                Case 0, 1
+                Case ModRemind.ReminderType.Reminder, ModRemind.ReminderType.Message
                     projectname = String.Empty
                     isNotLeave = False
-                Case 7, 8
+                Case ModRemind.ReminderType.Meeting, ModRemind.ReminderType.Task
                 Case Else
                     projectname = String.Empty
             End Select
@@ -1141,7 +1141,7 @@ Public NotInheritable Class MeetingScriptHelper
             ' TryParse overwrites the Val result, so text that is not a plain integer, such as
             ' "10.0", ends as 0.
             Int16.TryParse(eType, lType)
-            If lType = 10 Then
+            If lType = ModRemind.ReminderType.Leave Then
                 If Not String.IsNullOrEmpty(sDate) Then
                     Dim tDate As DateTime = Modcommon.ConvertDateString(ModRemind.DATE_CONVERTOR.GetCultureInfo, sDate).Date
                     If tDate < Now.Date Then _
