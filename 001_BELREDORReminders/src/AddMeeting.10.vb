@@ -28,7 +28,7 @@ Partial Public Class AddMeeting
             ' AddDeniedUserForLeave is then skipped.
             Short.TryParse(CStr(webMeeting.Document.InvokeScript("getremindertype")), RemindType)
 
-            If RemindType = 10 Then
+            If RemindType = ModRemind.ReminderType.Leave Then
                 AddDeniedUserForLeave(requestedUser)
             End If
 

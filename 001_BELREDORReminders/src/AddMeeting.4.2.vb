@@ -23,7 +23,7 @@ Partial Public Class AddMeeting
                     ' Task appears only when tasks are enabled, with value 9 when the current type
                     ' is 9 and value 8 for any other type.
                     If PHost.IsTaskEnabled Then
-                        If eventType = 9 Then
+                        If eventType = ModRemind.ReminderType.OwnTask Then
                             .AppendFormat("{0}^{1}", 9, ChangeLanguageForText("Task") & ";")
                         Else
                             .AppendFormat("{0}^{1}", 8, ChangeLanguageForText("Task") & ";")
@@ -40,7 +40,7 @@ Partial Public Class AddMeeting
                 Else
                     .AppendFormat("<option value='{0}'>{1}</option>", 7, ChangeLanguageForText("Meeting"))
                     If PHost.IsTaskEnabled Then
-                        If eventType = 9 Then
+                        If eventType = ModRemind.ReminderType.OwnTask Then
                             .AppendFormat("<option value='{0}'>{1}</option>", 9, ChangeLanguageForText("Task"))
                         Else
                             .AppendFormat("<option value='{0}'>{1}</option>", 8, ChangeLanguageForText("Task"))
@@ -185,7 +185,7 @@ Partial Public Class AddMeeting
             If _serverMeetingID = 0 Then
                 name = "New Event"
                 Select Case _reminderType
-                    Case 8, 9
+                    Case ModRemind.ReminderType.Task, ModRemind.ReminderType.OwnTask
                         name = "New Task"
                 End Select
                 Me.Text = String.Format("{0} - {1}", ChangeLanguageForText(name), ChangeLanguageForText("Calendar"))
@@ -195,7 +195,7 @@ Partial Public Class AddMeeting
                 ' another plugin; otherwise it is "Calendar".
                 If IsFromOtherPlugin Then
                     Select Case _reminderType
-                        Case 8, 9
+                        Case ModRemind.ReminderType.Task, ModRemind.ReminderType.OwnTask
                             name = "Task"
                     End Select
                 End If
@@ -277,7 +277,7 @@ Partial Public Class AddMeeting
             Select Case _reminderType
                 ' Tasks get no default start or end values here; only the type and duration are
                 ' sent.
-                Case 8, 9
+                Case ModRemind.ReminderType.Task, ModRemind.ReminderType.OwnTask
 
                 Case Else
                     sDate = DATE_CONVERTOR.DisplayRomeDateOnlyFormatFromGregorian(tempDate)
@@ -301,7 +301,7 @@ Partial Public Class AddMeeting
                         webMeeting.Document.InvokeScript("addfollowertolist", New String() {ci.ChatRoomName, ci.ChatRoomKey, ci.PhotoPath, "C", 0})
                     End If
                     ' Leave entries (type 10) get no assignee.
-                    If _reminderType <> 10 Then SetAssignee(UserServices.GetCurrentUserID, , _source)
+                    If _reminderType <> ModRemind.ReminderType.Leave Then SetAssignee(UserServices.GetCurrentUserID, , _source)
                 End If
 
             Else
@@ -313,7 +313,7 @@ Partial Public Class AddMeeting
                     _defaultAssignee = currentUser
                 End If
 
-                If _reminderType <> 10 Then SetAssignee(_defaultAssignee, , String.Empty)
+                If _reminderType <> ModRemind.ReminderType.Leave Then SetAssignee(_defaultAssignee, , String.Empty)
 
                 ' A follower is added when a distinct default follower exists, or when there is no
                 ' source and the entry is assigned to someone else. In that second case the
@@ -379,7 +379,7 @@ Partial Public Class AddMeeting
             _eventArg = Nothing
 
             Select Case _reminderType
-                Case 11
+                Case ModRemind.ReminderType.OtherCalendar
                     If OTHER_CALENDAR_EVENTS Is Nothing Then
                         GoTo GET_EVENT
                     Else
@@ -397,7 +397,7 @@ Partial Public Class AddMeeting
                     GoTo GET_EVENT
                 ' Types 7 to 10 continue to the fetch below; every other type is a plain reminder
                 ' and is handled by LoadReminder alone.
-                Case 7, 8, 9, 10
+                Case ModRemind.ReminderType.Meeting, ModRemind.ReminderType.Task, ModRemind.ReminderType.OwnTask, ModRemind.ReminderType.Leave
 
                 Case Else
                     LoadReminder()
@@ -411,7 +411,7 @@ GET_EVENT:
                 Select Case _reminderType
                     ' Type 11 is never fetched from the server; taskArg keeps the converted
                     ' calendar event, and _eventArg stays Nothing.
-                    Case 11
+                    Case ModRemind.ReminderType.OtherCalendar
 
                     Case Else
                         taskArg = opTask.GetProjectTask(OTDB, _serverMeetingID, _source, _remoteServerID)
@@ -437,7 +437,7 @@ GET_EVENT:
 
                     LoadLeaveDetails()
 
-                    If _reminderType = 10 Then
+                    If _reminderType = ModRemind.ReminderType.Leave Then
                         ' leave events
                         Dim tmpApprover As Long
 

@@ -50,7 +50,7 @@ Partial Public Class AddMeeting
             Dim createdBy As String
             ' Reminder type 10 is treated as a workflow. Only then are the bcc flags computed and
             ' the current user dropped from the participants.
-            Dim isWorkFlow As Boolean = (_reminderType = 10)
+            Dim isWorkFlow As Boolean = (_reminderType = ModRemind.ReminderType.Leave)
             Dim repeatDay As Short
             Dim repeatMinutes As Short
             Dim repeatType As Short
@@ -320,7 +320,7 @@ Partial Public Class AddMeeting
 
                 If Not isShowUpdateButton Then
                     Select Case _reminderType
-                        Case 10
+                        Case ModRemind.ReminderType.Leave
                             Return
                     End Select
                 End If

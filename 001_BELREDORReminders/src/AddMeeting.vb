@@ -146,7 +146,7 @@ Partial Public Class AddMeeting
             ' For reminder type 11 the tab key always replaces the computed key, even when it is
             ' empty, because this runs after the meetingID check.
             Select Case reminderType
-                Case 11
+                Case ModRemind.ReminderType.OtherCalendar
                     Key = tabKey
             End Select
             _serverMeetingID = meetingID
