@@ -405,7 +405,7 @@ Public Class CalendarSetting
             msg.Id = Func.GetUniqueAlphaNumericID
             msg.From = BELREDOR.User.UserServices.GetCurrentUser.JKey
             msg.SetAttribute("mt", ModPacket.MessageType.OutMessage)
-            msg.SetAttribute("cmd", 134)
+            msg.SetAttribute("cmd", Commands.CAD.LEAVE)
             msg.SetAttribute("pluginid", ModRemind.PLUGIN_ID)
             msg.SetAttribute("leavemode", "SETTINGS")
             msg.SetAttribute("syncdate", syncLeaveDate)

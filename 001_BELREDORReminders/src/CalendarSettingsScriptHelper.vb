@@ -139,7 +139,7 @@ Public NotInheritable Class CalendarSettingsScriptHelper
             Iq.Id = Common.Func.GetUniqueAlphaNumericID()
             Iq.From = BELREDOR.User.UserServices.GetCurrentUser.JKey
             Iq.SetAttribute("mt", ModPacket.MessageType.OutMessage)
-            Iq.SetAttribute("cmd", 134)
+            Iq.SetAttribute("cmd", Commands.CAD.LEAVE)
             Iq.SetAttribute("pluginid", PLUGIN_ID)
             Iq.SetAttribute("leavemode", "ADDCALENDARSETTINGS")
             Iq.Body = calendarSettings

@@ -1551,7 +1551,7 @@ Public NotInheritable Class MeetingScriptHelper
     Public Sub UpdateLeaveStatusAndComments(statusID As String, comments As String)
         Try
             Dim sID As Long = Conversion.Val(statusID)
-            Plugin.LeaveActions.UpdateLeaveStatusAndComments(ModRemind.OTDB, ModRemind.PLUGIN_ID, 5, 134, _meetingDetail.ServerMeetingID, sID, comments, _meetingDetail.RemoteServerID)
+            Plugin.LeaveActions.UpdateLeaveStatusAndComments(ModRemind.OTDB, ModRemind.PLUGIN_ID, ModPacket.MessageType.OutMessage, Commands.CAD.LEAVE, _meetingDetail.ServerMeetingID, sID, comments, _meetingDetail.RemoteServerID)
         Catch ex As Exception
             Func.LogData(ex)
         End Try

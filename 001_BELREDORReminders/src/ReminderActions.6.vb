@@ -292,7 +292,7 @@ Partial Class ReminderActions
             msg.Id = GetUniqueAlphaNumericID()
             msg.From = UserServices.GetCurrentUser.JKey
             msg.SetAttribute("mt", ModPacket.MessageType.OutMessage)
-            msg.SetAttribute("cmd", 134)
+            msg.SetAttribute("cmd", Commands.CAD.LEAVE)
             msg.SetAttribute("pluginid", PLUGIN_ID)
             msg.SetAttribute("leavemode", "USERSETTINGS")
             msg.SetAttribute("syncdate", syncdate)
@@ -319,7 +319,7 @@ Partial Class ReminderActions
             If serverCheck Then
                 msg.SetAttribute("cmd", 153)
             Else
-                msg.SetAttribute("cmd", 134)
+                msg.SetAttribute("cmd", Commands.CAD.LEAVE)
                 msg.SetAttribute("leavemode", "USERLEAVES")
             End If
             msg.SetAttribute("pluginid", PLUGIN_ID)
@@ -338,7 +338,7 @@ Partial Class ReminderActions
             msg.Id = eventID
             msg.From = UserServices.GetCurrentUser.JKey
             msg.SetAttribute("mt", ModPacket.MessageType.OutMessage)
-            msg.SetAttribute("cmd", 134)
+            msg.SetAttribute("cmd", Commands.CAD.LEAVE)
             msg.SetAttribute("pluginid", PLUGIN_ID)
             msg.SetAttribute("leavemode", "USERLEAVE")
             If remoteServerID > 0 Then msg.SetAttribute("rsid", remoteServerID)
@@ -356,7 +356,7 @@ Partial Class ReminderActions
             msg.Id = eventID
             msg.From = UserServices.GetCurrentUser.JKey
             msg.SetAttribute("mt", ModPacket.MessageType.OutMessage)
-            msg.SetAttribute("cmd", 134)
+            msg.SetAttribute("cmd", Commands.CAD.LEAVE)
             msg.SetAttribute("pluginid", PLUGIN_ID)
             msg.SetAttribute("leavemode", "UPDATESTATUS")
             msg.Body = statusID
