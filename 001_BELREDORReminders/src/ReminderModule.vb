@@ -188,7 +188,7 @@ Public Class ReminderModule
                     ReminderActions.ClearReminderDisplay(msg.Id)
                 Case 123
                     EventFileWorker.DownloadFileResponse(msg)
-                Case 118
+                Case Common.Commands.CAD.OTTASK_SYNC
                     MeetingSyncActions.ProcessMessage(msg)
                 Case 116
                     Dim source As String = msg.GetAttribute("source") : If source Is Nothing Then source = String.Empty
@@ -227,14 +227,14 @@ Public Class ReminderModule
                         End If
                     End If
 
-                Case 134
+                Case Common.Commands.CAD.LEAVE
                     CalendarSettingsEventHandlers.RaiseMessageReceived(msg)
                     ReminderActions.ProcessLeaveSettings(msg)
                 Case 153
                     If msg.Body = String.Empty Then     '' leave_settings_console
                         EventHandlers.RaiseUserLeaves(Nothing, True)
                     End If
-                Case 138
+                Case Common.Commands.CAD.GetUserCalendars
                     CalendarSettingsEventHandlers.RaiseMessageReceived(msg)
                     ReminderActions.ProcessUserCalendar(msg)
                 Case 141
