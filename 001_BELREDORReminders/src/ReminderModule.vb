@@ -180,9 +180,9 @@ Public Class ReminderModule
                     ReminderActions.ReminderUser(msg)
                 Case 75
                     ISYNC_SERVER.ThreadSynchronizeNotesWithServer(PHost, PLUGIN_ID, OM_DB_PATH, -1)
-                Case 109
+                Case NotesActions.CAD.SyncNormalNotes
                     NotesActions.ProcessNotesSteps(PLUGIN_ID, OM_DB_PATH, msg)
-                Case 110
+                Case NotesActions.CAD.SyncSharedNotes
                     NotesActions.ProcessSharedNotesSteps(PLUGIN_ID, OM_DB_PATH, msg)
                 Case 117
                     ReminderActions.ClearReminderDisplay(msg.Id)
