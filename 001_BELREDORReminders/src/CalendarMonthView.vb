@@ -989,7 +989,7 @@ Partial Public Class CalendarMonthView
                                 ' classes.
                                 If cEvent.StartTime.Hour > 0 OrElse cEvent.EndTime.Hour > 0 Then
                                     If cEvent.StartTime.Hour > 0 Then
-                                        If cEvent.StartTime.Hour = 9 Then
+                                        If cEvent.StartTime.Hour = LeaveDayTime.Morning Then
                                             cEvent.Title = String.Format("{0}, 1st Half", cEvent.Title)
                                             dtext += " fc-firsthalf"
                                         Else
@@ -998,7 +998,7 @@ Partial Public Class CalendarMonthView
                                         End If
                                     End If
                                     If Not cEvent.StartTime.Date = cEvent.EndTime.Date Then
-                                        If cEvent.EndTime.Hour = 9 Then
+                                        If cEvent.EndTime.Hour = LeaveDayTime.Morning Then
                                             cEvent.Title = String.Format("{0}, End 1st Half", cEvent.Title)
                                             dtext += " fc-firsthalf"
                                         End If

@@ -504,7 +504,7 @@ Partial Public Class frmReminder
                         If Not isDayLeave Then
                             timeHtml = "All"
                             If startTime.Hour > 0 Then
-                                If startTime.Hour = 9 Then
+                                If startTime.Hour = LeaveDayTime.Morning Then
                                     timeHtml = "1st Half"
                                 Else
                                     timeHtml = "2nd Half"
@@ -533,7 +533,7 @@ Partial Public Class frmReminder
                             ' On the first day of a multi-day leave, only a start at hour 15 gives
                             ' "2nd Half". Any other start hour shows "All".
                             If startTime.Hour > 0 Then
-                                If startTime.Hour = 15 Then
+                                If startTime.Hour = LeaveDayTime.Afternoon Then
                                     halfDayType = "2nd Half"
                                 End If
                             End If
@@ -556,7 +556,7 @@ Partial Public Class frmReminder
                             ' On the last day of a multi-day leave, only an end at hour 9 gives
                             ' "1st Half".
                             If endTime.Hour > 0 Then
-                                If endTime.Hour = 9 Then
+                                If endTime.Hour = LeaveDayTime.Morning Then
                                     halfDayType = "1st Half"
                                 End If
                             End If
