@@ -1098,16 +1098,16 @@ Partial Public Class CalendarMonthView
                         ' daily. repeatdate is stepped after the current occurrence's dates are
                         ' already computed.
                         Select Case reptype
-                            Case 0
+                            Case RepeatOptions.Daily
                                 repeatdate = repeatdate.AddDays(1)
-                            Case 4
+                            Case RepeatOptions.WorkingDays
                                 repeatdate = repeatdate.AddDays(1)
                                 ' Weekdays returns 0 for a day the leave calendar treats as
                                 ' non-working. Without leave settings no day is skipped.
                                 If _uLeaveSettings IsNot Nothing AndAlso Plugin.LeaveActions.Weekdays(_uLeaveSettings.Calendar, mStartDate, mStartDate, False, False, #1/1/1900#, #1/1/1900#) = 0 Then isdaterepeat = False
-                            Case 1 : repeatdate = repeatdate.AddDays(7)
-                            Case 2 : repeatdate = repeatdate.AddMonths(1)
-                            Case 3 : repeatdate = repeatdate.AddYears(1)
+                            Case RepeatOptions.Weekly : repeatdate = repeatdate.AddDays(7)
+                            Case RepeatOptions.Monthly : repeatdate = repeatdate.AddMonths(1)
+                            Case RepeatOptions.Yearly : repeatdate = repeatdate.AddYears(1)
                             Case Else : repeatdate = repeatdate.AddDays(1)
                         End Select
                         If isdaterepeat Then

@@ -184,7 +184,7 @@ Partial Public Class frmReminder
                 GetConvertedDates(repeatType, currentDate, startTime, endTime, convertedStartTime, convertedEndTime, True)
                 ' For repeat option 4, the times move only when LeaveActions.Weekdays returns a
                 ' non-zero count for the converted range. Otherwise the stored times are kept.
-                If repeatType = 4 Then
+                If repeatType = RepeatOptions.WorkingDays Then
                     If LeaveActions.Weekdays(CalendarSettings, convertedStartTime, convertedEndTime, False, False, #1/1/1900#, #1/1/1900#) > 0 Then
                         startTime = convertedStartTime
                         endTime = convertedEndTime
