@@ -127,18 +127,18 @@ Partial Class ReminderActions
                     Select Case repeatOption
                         ' A repeated daily reminder always matches today; a one-off one matches
                         ' only when its reminder date is today.
-                        Case 0 'Daily
+                        Case RepeatOptions.Daily 'Daily
                             leaveEnd = ConvertDateWithoutSeparator(dateNowWithoutSecs)
                             If isEventRepeated Then leaveStart = leaveEnd Else leaveStart = ConvertDateWithoutSeparator([rem].ReminderTime)
-                        Case 1 'Weekly
+                        Case RepeatOptions.Weekly 'Weekly
                             ' Both day names come from the same UI culture, so the comparison
                             ' holds whatever the display language.
                             leaveStart = Thread.CurrentThread.CurrentUICulture.DateTimeFormat.GetDayName([rem].ReminderTime.DayOfWeek)
                             leaveEnd = Thread.CurrentThread.CurrentUICulture.DateTimeFormat.GetDayName(dateNowWithoutSecs.DayOfWeek)
-                        Case 2 'Monthly
+                        Case RepeatOptions.Monthly 'Monthly
                             leaveStart = isLaseMonthDay
                             leaveEnd = dateNowWithoutSecs.Day
-                        Case 3 'Yearly
+                        Case RepeatOptions.Yearly 'Yearly
                             ' Invariant culture keeps the digits fixed. For example, a reminder on
                             ' 9 March gives "03" & "09" = "0309", which matches only when today's
                             ' "MMdd" is also "0309".
@@ -146,7 +146,7 @@ Partial Class ReminderActions
                             leaveEnd = dateNowWithoutSecs.ToString("MMdd", CultureInfo.InvariantCulture)
                         ' Both sides are set to today, so the match depends only on whether today
                         ' counts as a weekday; a day where Weekdays returns 0 is skipped.
-                        Case 4 'Working Days
+                        Case RepeatOptions.WorkingDays 'Working Days
                             leaveEnd = ConvertDateWithoutSeparator(dateNowWithoutSecs)
                             leaveStart = leaveEnd
                             If LeaveActions.Weekdays(CalendarSettings, dateNowWithoutSecs, dateNowWithoutSecs, False, False, #1/1/1900#, #1/1/1900#) = 0 Then
