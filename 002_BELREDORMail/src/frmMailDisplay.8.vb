@@ -316,10 +316,8 @@ Partial Public Class frmMailDisplay
 
             tsMailDisplay.BackColor = Template.CHAT_BG_COLOR
 
-            'bug issue 455
             lsvFiles.BackColor = Template.CHAT_BG_COLOR
             lsvFiles.ForeColor = Template.HEADER_FORE_COLOR2
-            'end of bug
 
             FLPanelUsers.BackColor = Template.CHAT_BG_COLOR
             FLPanelCCUsers.BackColor = Template.CHAT_BG_COLOR
@@ -450,7 +448,6 @@ Partial Public Class frmMailDisplay
             ' The height starts at 4 for the menu border and adds only Available items, so hidden
             ' entries take no space.
             Dim h1 As Int32 = 4
-            'bug issue number 472
             For Each iter As ToolStripItem In mnuToolBar.Items
 
                 If iter.Available Then
