@@ -128,7 +128,7 @@ Partial Public Class frmAddMail
     ''' returns Nothing.
     ''' </summary>
     Private Function BuildFunctionKey(pkeycode As Integer) As String
-        Select Case CInt(pkeycode)
+        Select Case pkeycode
             Case 113
                 Return "F2"
             Case 114

@@ -298,7 +298,7 @@ Partial Public Class frmMailCompose
         Dim ilieu As Integer
         ilieu = 32
         For Each Item As Label In flp.Controls
-            If CInt(Item.Top) > 0 Then
+            If Item.Top > 0 Then
                 ilieu = ilieu + (ilieu + 10)
                 Exit For
             End If
@@ -313,7 +313,7 @@ Partial Public Class frmMailCompose
         Dim ilieu As Integer
         ilieu = 30
         For Each Item As Label In flp.Controls
-            If CInt(Item.Top) > 0 Then
+            If Item.Top > 0 Then
                 ilieu = ilieu + (ilieu + 10)
                 Exit For
             End If
