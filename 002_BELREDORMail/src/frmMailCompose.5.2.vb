@@ -278,7 +278,7 @@ Partial Public Class frmAddMail : Inherits BELREDOR.Plugin.Details
             If ((_tablename) Is Nothing) Then
               ' The invariant culture keeps the digits and calendar fixed whatever the user's
               ' locale. The result is "M" followed by the four-digit year and two-digit month.
-              _tablename = "M" + CDate(Now).ToString("yyyyMM", CultureInfo.InvariantCulture)
+              _tablename = "M" + Now.ToString("yyyyMM", CultureInfo.InvariantCulture)
             End If
           End If
         End If
