@@ -88,7 +88,7 @@ Partial Public Class frmMailCompose
                 ' image. Zero marks a group, tagged with userskey and flagged IsGroup, which
                 ' RenderCellText draws with a larger icon.
                 If email.userid <> 0 Then
-                    CType(dgvUsers(0, cnt), DataGridViewCell).Tag = email.userid
+                    dgvUsers(0, cnt).Tag = email.userid
                     Dim userDet As BELREDOR.User.UserInfo = BELREDOR.User.UserServices.GetUser(email.userid)
                     ' Status "F" gets the offline image, an empty status the online image and
                     ' "mobile" the host's image. Any other value falls through to the idle image.
@@ -103,7 +103,7 @@ Partial Public Class frmMailCompose
                     End If
                     CType(dgvUsers(0, cnt), BELREDOR.Common.PlainTextAndImageCell).IsGroup = False
                 Else
-                    CType(dgvUsers(0, cnt), DataGridViewCell).Tag = email.userskey
+                    dgvUsers(0, cnt).Tag = email.userskey
                     CType(dgvUsers(0, cnt), BELREDOR.Common.PlainTextAndImageCell).Image = My.Resources.Resources.gcc
                     CType(dgvUsers(0, cnt), BELREDOR.Common.PlainTextAndImageCell).IsGroup = True
                 End If
