@@ -243,8 +243,7 @@ Partial Public Class frmAddMail
     Protected Shared Function IsValidFormatHtmlColor(ByVal inputColor As String) As Boolean
         ' This needs exactly six hex digits with nothing around them. A three-digit form or a
         ' leading "#" gives False.
-        Dim result As Boolean = System.Text.RegularExpressions.Regex.Match(inputColor, "^[A-Fa-f0-9]{6}$").Success
-        Return result
+        Return System.Text.RegularExpressions.Regex.Match(inputColor, "^[A-Fa-f0-9]{6}$").Success
     End Function
     Private Sub ChangeBGColor(ByVal clr As Drawing.Color)
         Try

@@ -142,8 +142,7 @@ Partial Public Class frmMail
         Try
             ' Sent is checked before filter, and inbox is the fallback. The menu handlers below
             ' follow the same order.
-            Dim dgv As DataGridView = If(dgvMailSent.Visible, dgvMailSent, If(dgvFilterMail.Visible, dgvFilterMail, dgvMailInbox))
-            Return dgv
+            Return If(dgvMailSent.Visible, dgvMailSent, If(dgvFilterMail.Visible, dgvFilterMail, dgvMailInbox))
         Catch ex As Exception
             Common.Func.LogData(ex)
         End Try

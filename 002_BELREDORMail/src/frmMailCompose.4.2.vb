@@ -295,8 +295,7 @@ Partial Public Class frmMailCompose
 
     Protected Shared Function IsValidFormatHtmlColor(inputColor As String) As Boolean
         ' Accepts exactly six hex digits, with no "#" and no three-digit shorthand.
-        Dim isValid As Boolean = Regex.Match(inputColor, "^[A-Fa-f0-9]{6}$").Success
-        Return isValid
+        Return Regex.Match(inputColor, "^[A-Fa-f0-9]{6}$").Success
     End Function
     Private Sub ChangeBGColor(ByVal clr As Color)
         Try
