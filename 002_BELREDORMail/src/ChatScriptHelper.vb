@@ -42,8 +42,7 @@ Public NotInheritable Class ChatScriptHelper
         Try
             If IO.File.Exists(decoded_filename) Then
                 If showFolder = True Then
-                    Dim arg As String = "/select, " + decoded_filename
-                    Process.Start("explorer.exe", arg)
+                    Process.Start("explorer.exe", "/select, " + decoded_filename)
                 Else
                     Process.Start(decoded_filename)
                 End If

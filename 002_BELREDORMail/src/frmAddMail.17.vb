@@ -347,8 +347,7 @@ Partial Public Class frmAddMail
             Dim fileName As String = IO.Path.GetFileName(filePath)
             If IO.File.Exists(filePath) Then
                 ' "/select," makes Explorer open the containing folder with the file highlighted.
-                Dim arg As String = "/select, " + filePath
-                System.Diagnostics.Process.Start("explorer.exe", arg)
+                System.Diagnostics.Process.Start("explorer.exe", "/select, " + filePath)
             End If
 
         Catch ex As Exception

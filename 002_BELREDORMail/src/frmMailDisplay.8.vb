@@ -510,8 +510,7 @@ Partial Public Class frmMailDisplay
             If IO.File.Exists(fullPath) Then
                 ' Explorer's /select opens the folder with the file highlighted. The path is
                 ' quoted so spaces survive.
-                Dim argument As String = "/select, """ & fullPath & """"
-                System.Diagnostics.Process.Start("explorer.exe", argument)
+                System.Diagnostics.Process.Start("explorer.exe", "/select, """ & fullPath & """")
             End If
 
         Catch ex As Exception
