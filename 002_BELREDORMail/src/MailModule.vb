@@ -85,12 +85,10 @@ Public Class MailModule
 
             ' The match is on the exact runtime type, so subclasses of Message or IQ are ignored.
             If packetType Is GetType(Packet.protocol.client.Message) Then
-                Dim msg = TryCast(e, Packet.protocol.client.Message)
-                ProcessMessage(msg)
+                ProcessMessage(TryCast(e, Packet.protocol.client.Message))
 
             ElseIf packetType Is GetType(Packet.protocol.client.IQ) Then
-                Dim iq = TryCast(e, Packet.protocol.client.IQ)
-                ProcessIQ(iq)
+                ProcessIQ(TryCast(e, Packet.protocol.client.IQ))
             End If
         Catch ex As Exception
             Common.Func.LogData(ex)
