@@ -38,8 +38,7 @@ Partial Public Class frmEmotion
     End Sub
 
     Private Sub MouseLeaveLabel(ByVal sender As Object, ByVal e As System.EventArgs)
-        Dim lbl As Label = CType(sender, Label)
-        lbl.Refresh()
+        CType(sender, Label).Refresh()
     End Sub
 
     Private Sub frmEmotion_LostFocus(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.LostFocus

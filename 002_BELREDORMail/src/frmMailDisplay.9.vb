@@ -423,8 +423,7 @@ Partial Public Class frmMailDisplay
         Try
             If _audioQueue Is Nothing OrElse _audioQueue.Count = 0 Then Return
             ' Resumes the current track, or the first one when the index is past the end.
-            Dim idx As Integer = If(_audioCurrentIndex >= 0 AndAlso _audioCurrentIndex < _audioQueue.Count, _audioCurrentIndex, 0)
-            PlayAudioAtIndex(idx)
+            PlayAudioAtIndex(If(_audioCurrentIndex >= 0 AndAlso _audioCurrentIndex < _audioQueue.Count, _audioCurrentIndex, 0))
         Catch ex As Exception
             LogData(ex)
         End Try
