@@ -713,7 +713,7 @@ Partial Class frmMailCompose
                     ' two rows.
                     If dgvUsers.Rows.Count < 2 OrElse dgvUsers.CurrentCell.RowIndex >= dgvUsers.Rows.Count - 1 Then Exit Select
 
-                    CType(dgvUsers(0, dgvUsers.CurrentCell.RowIndex + 1), BELREDOR.Common.PlainTextAndImageCell).Selected = True
+                    CType(dgvUsers(Col.TextBefore, dgvUsers.CurrentCell.RowIndex + 1), BELREDOR.Common.PlainTextAndImageCell).Selected = True
 
                     dgvUsers.Focus()
                     e.SuppressKeyPress = True
@@ -777,7 +777,7 @@ Partial Class frmMailCompose
                 If Not dgvUsers.Visible Then Return
                 If dgvUsers.Rows.Count < 2 OrElse dgvUsers.CurrentCell.RowIndex >= dgvUsers.Rows.Count - 1 Then Return
 
-                CType(dgvUsers(0, dgvUsers.CurrentCell.RowIndex + 1), BELREDOR.Common.PlainTextAndImageCell).Selected = True
+                CType(dgvUsers(Col.TextBefore, dgvUsers.CurrentCell.RowIndex + 1), BELREDOR.Common.PlainTextAndImageCell).Selected = True
 
                 dgvUsers.Focus()
                 e.SuppressKeyPress = True

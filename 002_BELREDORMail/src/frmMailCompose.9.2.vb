@@ -81,31 +81,31 @@ Partial Public Class frmMailCompose
                 dgvUsers.Rows.Add(mmValue)
                 Dim fnt As New Font("Segoe UI", 11, FontStyle.Regular)
                 dgvUsers.Rows(cnt).Height = 20
-                dgvUsers(0, cnt).ReadOnly = True
-                dgvUsers(0, cnt).Style.ForeColor = Color.FromArgb(64, 108, 191)
-                dgvUsers(0, cnt).Style.Font = fnt
+                dgvUsers(Col.TextBefore, cnt).ReadOnly = True
+                dgvUsers(Col.TextBefore, cnt).Style.ForeColor = Color.FromArgb(64, 108, 191)
+                dgvUsers(Col.TextBefore, cnt).Style.Font = fnt
                 ' A non-zero userid marks a person, tagged with that id and drawn with a status
                 ' image. Zero marks a group, tagged with userskey and flagged IsGroup, which
                 ' RenderCellText draws with a larger icon.
                 If email.userid <> 0 Then
-                    dgvUsers(0, cnt).Tag = email.userid
+                    dgvUsers(Col.TextBefore, cnt).Tag = email.userid
                     Dim userDet As BELREDOR.User.UserInfo = BELREDOR.User.UserServices.GetUser(email.userid)
                     ' Status "F" gets the offline image, an empty status the online image and
                     ' "mobile" the host's image. Any other value falls through to the idle image.
                     If userDet.Status.Equals("F") Then
-                        CType(dgvUsers(0, cnt), BELREDOR.Common.PlainTextAndImageCell).Image = My.Resources.Resources.useroffline1
+                        CType(dgvUsers(Col.TextBefore, cnt), BELREDOR.Common.PlainTextAndImageCell).Image = My.Resources.Resources.useroffline1
                     ElseIf userDet.Status.Equals("") Then
-                        CType(dgvUsers(0, cnt), BELREDOR.Common.PlainTextAndImageCell).Image = My.Resources.Resources.useronline1
+                        CType(dgvUsers(Col.TextBefore, cnt), BELREDOR.Common.PlainTextAndImageCell).Image = My.Resources.Resources.useronline1
                     ElseIf userDet.Status.Equals("mobile") Then
-                        CType(dgvUsers(0, cnt), BELREDOR.Common.PlainTextAndImageCell).Image = _host.GetMobileStatusImagePlugin
+                        CType(dgvUsers(Col.TextBefore, cnt), BELREDOR.Common.PlainTextAndImageCell).Image = _host.GetMobileStatusImagePlugin
                     Else
-                        CType(dgvUsers(0, cnt), BELREDOR.Common.PlainTextAndImageCell).Image = My.Resources.Resources.useridle3
+                        CType(dgvUsers(Col.TextBefore, cnt), BELREDOR.Common.PlainTextAndImageCell).Image = My.Resources.Resources.useridle3
                     End If
-                    CType(dgvUsers(0, cnt), BELREDOR.Common.PlainTextAndImageCell).IsGroup = False
+                    CType(dgvUsers(Col.TextBefore, cnt), BELREDOR.Common.PlainTextAndImageCell).IsGroup = False
                 Else
-                    dgvUsers(0, cnt).Tag = email.userskey
-                    CType(dgvUsers(0, cnt), BELREDOR.Common.PlainTextAndImageCell).Image = My.Resources.Resources.gcc
-                    CType(dgvUsers(0, cnt), BELREDOR.Common.PlainTextAndImageCell).IsGroup = True
+                    dgvUsers(Col.TextBefore, cnt).Tag = email.userskey
+                    CType(dgvUsers(Col.TextBefore, cnt), BELREDOR.Common.PlainTextAndImageCell).Image = My.Resources.Resources.gcc
+                    CType(dgvUsers(Col.TextBefore, cnt), BELREDOR.Common.PlainTextAndImageCell).IsGroup = True
                 End If
                 cnt += 1
             Next
@@ -141,7 +141,7 @@ Partial Public Class frmMailCompose
                 ' This records which box the open popup belongs to.
                 _ctxt = txtb
                 ' RowCount > 0 was checked, so row 0 exists to be preselected.
-                dgvUsers(0, 0).Selected = True
+                dgvUsers(Col.TextBefore, 0).Selected = True
                 dgvUsers.BringToFront()
 
             End If
