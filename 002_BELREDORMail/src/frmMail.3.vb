@@ -19,7 +19,7 @@ Partial Public Class frmMail
         Dim rcnt = 0
         Try
 
-            Dim ts As New bc
+            Dim ts As New RecipientsTextBuilder
             If inserttop = False Then
                 ' RowCount before the add is the index the appended row will get. With inserttop,
                 ' rcnt stays 0, which is the inserted row.
@@ -39,7 +39,7 @@ Partial Public Class frmMail
                 dgvMailSent.Sort(dgvMailSent.Columns.Item(0), System.ComponentModel.ListSortDirection.Ascending)
             End If
             ts.strto = ""
-            users.Split(";"c).ToList().ForEach(AddressOf ts.togori)
+            users.Split(";"c).ToList().ForEach(AddressOf ts.AddEntry)
             ' Drops the last character of the built list, then folds ";;" into ";".
             ts.strto = Mid(ts.strto, 1, ts.strto.Length - 1).Replace(";;", ";")
             ' If a ';' is still trailing, only that last one is removed.
