@@ -41,16 +41,16 @@ Partial Public Class frmAddMail
             Dim FlpanelToWidth, FlpanelCCWidth As Integer
             FlpanelToWidth = 0
             FlpanelCCWidth = 0
-            Dim asd As Control
-            Dim asd1 As Control
+            Dim ccControl As Control
+            Dim toControl As Control
             If Not Me.Visible Then Exit Sub
 
-            For Each asd In FLPanelCC.Controls
-                FlpanelCCWidth = FlpanelCCWidth + asd.Size.Width
+            For Each ccControl In FLPanelCC.Controls
+                FlpanelCCWidth = FlpanelCCWidth + ccControl.Size.Width
             Next
 
-            For Each asd1 In FLPanelTo.Controls
-                FlpanelToWidth = FlpanelToWidth + asd1.Size.Width
+            For Each toControl In FLPanelTo.Controls
+                FlpanelToWidth = FlpanelToWidth + toControl.Size.Width
             Next
 
             ' Heights 31 and 28 are the one-row sizes and 55 the two-row size. Panels shrink when
