@@ -122,15 +122,15 @@ Partial Public Class frmAddMail
             ' Focus() moves focus back to the text box and returns whether that worked. The list
             ' is placed only when it did.
             If dgvUsers.RowCount > 0 AndAlso txtb.TBox.Focus Then
-                Dim ady As Integer
+                Dim listTop As Integer
                 ' For the CC box the list goes below both the To and CC panels, otherwise below To
                 ' alone.
                 If txtb.Name.Equals("txtMailUserCC2") Then
-                    ady = pnlCC.Size.Height + pnlto.Size.Height
+                    listTop = pnlCC.Size.Height + pnlto.Size.Height
                 Else
-                    ady = pnlto.Size.Height
+                    listTop = pnlto.Size.Height
                 End If
-                dgvUsers.Location = New Point(txtb.Parent.Parent.Location.X + txtb.Location.X, ady)
+                dgvUsers.Location = New Point(txtb.Parent.Parent.Location.X + txtb.Location.X, listTop)
                 ' Moves the list left so its right edge stays inside pnlCC. For example, X=300,
                 ' width 200 and panel width 450 gives X=250.
                 If dgvUsers.Location.X + dgvUsers.Size.Width > pnlCC.Size.Width Then
