@@ -575,11 +575,11 @@ Partial Public Class frmMailDisplay
             ' Without server-side storage, the download is refused while the sender is offline. A
             ' user not found (Nothing) skips this check.
             If Not PLUGIN_HOST.IsSaveFileOnServer Then
-                Dim wayfmUser As UserInfo = UserServices.GetUser(_uid)
-                If wayfmUser IsNot Nothing Then
-                    Dim status As UserStatus = wayfmUser.UserStatus
+                Dim senderUser As UserInfo = UserServices.GetUser(_uid)
+                If senderUser IsNot Nothing Then
+                    Dim status As UserStatus = senderUser.UserStatus
                     If status = UserStatus.Offline OrElse status = UserStatus.Inactive Then
-                        MessageBox.Show(String.Format("{0} " & ModCommon.ChangeLanguageForText("is not online! Try again later"), wayfmUser.Name), BELREDOR.Common.Modcommon.PRODUCT_NAME)
+                        MessageBox.Show(String.Format("{0} " & ModCommon.ChangeLanguageForText("is not online! Try again later"), senderUser.Name), BELREDOR.Common.Modcommon.PRODUCT_NAME)
                         Exit Sub
                     End If
                 End If
