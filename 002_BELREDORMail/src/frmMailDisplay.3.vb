@@ -125,14 +125,14 @@ Partial Public Class frmMailDisplay
                 Else
                     userName = tstr(0)
                 End If
-                Dim Rb As Boolean = False
+                Dim isReplyTo As Boolean = False
                 If tstr.Length > 1 AndAlso tstr(1) = "R" Then
                     'ReplyTo User
-                    Rb = True
+                    isReplyTo = True
                 End If
                 'To User
                 If Not IsContiainAllUsers(ToUsers) AndAlso Not ToUsers.Contains("(") AndAlso Not (";" & ToUsers).Contains(";" & userName & ";") Then
-                    If Rb Then
+                    If isReplyTo Then
                         If (";" & _tusers & ";").Contains(";" & tstr(0) & ";") AndAlso Not userName.Equals("") Then
                             RToUsers.Add(userName)
                         Else
@@ -146,7 +146,7 @@ Partial Public Class frmMailDisplay
                         End If
                     End If
                 Else
-                    If Rb Then
+                    If isReplyTo Then
                         If Me.TogUsers.Contains(";" & userName & ";") AndAlso Not userName.Equals("") Then
                             ToGroupUsers.Add(userName)
                         Else
@@ -164,19 +164,19 @@ Partial Public Class frmMailDisplay
             Next
 
             If flgTo = True OrElse Not _tusers.Equals("") Then
-                Dim As0 As String() = _tusers.Split(New [Char]() {";"c})
+                Dim toTokens As String() = _tusers.Split(New [Char]() {";"c})
                 ' Only name tokens are kept. Numeric ids and empty pieces are dropped, e.g.
                 ' ";5;Ann;" gives "", "5", "Ann", "" and leaves just "Ann".
-                Dim letToList As List(Of String) = (From str As String In As0 Where Not IsNumeric(str) AndAlso Not str.Equals("")).ToList()
+                Dim letToList As List(Of String) = (From str As String In toTokens Where Not IsNumeric(str) AndAlso Not str.Equals("")).ToList()
                 letToList.ForEach(AddressOf AddUserNameToRtoUserName)
             End If
 
             ' After the wrapping above, TogUsers is never "", so this block always runs.
             If flgCC = True OrElse Not Me.TogUsers.Equals("") Then
-                Dim As1 As String() = Me.TogUsers.Split(New [Char]() {";"c})
+                Dim ccTokens As String() = Me.TogUsers.Split(New [Char]() {";"c})
                 ' Only tokens without "|" are passed on. Empty tokens from the wrapping ";"
                 ' are not filtered here, unlike the To list.
-                Dim letCC As List(Of String) = (From str As String In As1 Where Not str.Contains("|")).ToList()
+                Dim letCC As List(Of String) = (From str As String In ccTokens Where Not str.Contains("|")).ToList()
                 letCC.ForEach(AddressOf AddUserNameToCCUserName)
             End If
 
