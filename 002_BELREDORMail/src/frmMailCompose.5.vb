@@ -295,30 +295,30 @@ Partial Public Class frmMailCompose
     ''' = 74. Every child must be a Label, or the For Each cast throws.
     ''' </summary>
     Private Function GetFlowLayoutPanelHeightTo(ByVal flp As FlowLayoutPanel) As Integer
-        Dim ilieu As Integer
-        ilieu = 32
+        Dim panelHeight As Integer
+        panelHeight = 32
         For Each Item As Label In flp.Controls
             If Item.Top > 0 Then
-                ilieu = ilieu + (ilieu + 10)
+                panelHeight = panelHeight + (panelHeight + 10)
                 Exit For
             End If
         Next
-        Return ilieu
+        Return panelHeight
     End Function
 
     ''' <summary>
     ''' Same rule with a base of 30, giving 30 or 70.
     ''' </summary>
     Private Function GetFlowLayoutPanelHeightCC(ByVal flp As FlowLayoutPanel) As Integer
-        Dim ilieu As Integer
-        ilieu = 30
+        Dim panelHeight As Integer
+        panelHeight = 30
         For Each Item As Label In flp.Controls
             If Item.Top > 0 Then
-                ilieu = ilieu + (ilieu + 10)
+                panelHeight = panelHeight + (panelHeight + 10)
                 Exit For
             End If
         Next
-        Return ilieu
+        Return panelHeight
     End Function
 
     Private Function GetToMailUsersHide() As Integer
