@@ -205,13 +205,13 @@ Partial Public Class frmMailCompose
     Private Sub tKeyDown(ByVal txt As FlatTextBox)
         Try
             Dim txtMail As TextBox
-            Dim txtb As Boolean
+            Dim isCC As Boolean
             If txt.Name.Equals("txtMailUser2") Then
                 txtMail = txtMailUsers
-                txtb = False
+                isCC = False
             Else
                 txtMail = txtCCusers
-                txtb = True
+                isCC = True
             End If
             ' Ensures the list ends in ";" so the containment check below also finds the last
             ' name.
@@ -228,7 +228,7 @@ Partial Public Class frmMailCompose
                 txt.Focus()
             Else
                 txtMail.Text = txtMail.Text & dgvUsers.Item(0, dgvUsers.CurrentRow.Index).Value & ";"
-                AddMailUserBox(dgvUsers.Item(0, dgvUsers.CurrentRow.Index).Value, txtb)
+                AddMailUserBox(dgvUsers.Item(0, dgvUsers.CurrentRow.Index).Value, isCC)
                 txt.TBox.Clear()
                 txt.TBox.Focus()
                 dgvUsers.Visible = False
