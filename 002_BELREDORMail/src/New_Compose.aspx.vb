@@ -222,13 +222,13 @@ Partial Public Class frmMailCompose
             End If
 
             ' Wrapping the list in ";" matches whole names only, so "Ann" does not match "Anne;".
-            If (";" + txtMail.Text).Contains(";" & dgvUsers.Item(0, dgvUsers.CurrentRow.Index).Value & ";") Then
+            If (";" + txtMail.Text).Contains(";" & dgvUsers.Item(Col.TextBefore, dgvUsers.CurrentRow.Index).Value & ";") Then
                 txt.TBox.Clear()
                 dgvUsers.Visible = False
                 txt.Focus()
             Else
-                txtMail.Text = txtMail.Text & dgvUsers.Item(0, dgvUsers.CurrentRow.Index).Value & ";"
-                AddMailUserBox(dgvUsers.Item(0, dgvUsers.CurrentRow.Index).Value, isCC)
+                txtMail.Text = txtMail.Text & dgvUsers.Item(Col.TextBefore, dgvUsers.CurrentRow.Index).Value & ";"
+                AddMailUserBox(dgvUsers.Item(Col.TextBefore, dgvUsers.CurrentRow.Index).Value, isCC)
                 txt.TBox.Clear()
                 txt.TBox.Focus()
                 dgvUsers.Visible = False
@@ -496,7 +496,7 @@ Partial Public Class frmMailCompose
             End If
             If Not Strings.Right(txtMail.Text, 1).Equals(";") Then txtMail.Text += ";"
 
-            If (";" + txtMail.Text).Contains(";" & dgvUsers.Item(0, dgvUsers.CurrentRow.Index).Value & ";") Then
+            If (";" + txtMail.Text).Contains(";" & dgvUsers.Item(Col.TextBefore, dgvUsers.CurrentRow.Index).Value & ";") Then
                 txtb.TBox.Clear()
                 dgvUsers.Visible = False
                 txtb.Focus()
@@ -504,9 +504,9 @@ Partial Public Class frmMailCompose
                 Dim txtMailUser As String = txtb.TBox.Text
                 ' Here the entry box is added before the text list. tKeyDown updates the text
                 ' first.
-                AddMailUserBox(dgvUsers.Item(0, dgvUsers.CurrentRow.Index).Value, cc)
+                AddMailUserBox(dgvUsers.Item(Col.TextBefore, dgvUsers.CurrentRow.Index).Value, cc)
 
-                txtMail.Text = txtMail.Text & dgvUsers.Item(0, dgvUsers.CurrentRow.Index).Value & ";"
+                txtMail.Text = txtMail.Text & dgvUsers.Item(Col.TextBefore, dgvUsers.CurrentRow.Index).Value & ";"
                 txtb.TBox.Clear()
                 txtb.TBox.Focus()
                 dgvUsers.Visible = False

@@ -565,7 +565,7 @@ Partial Public Class frmMailCompose
                         Exit Sub
                     End If
                     If dgvUsers.CurrentCell.RowIndex + 1 < dgvUsers.RowCount Then
-                        CType(Me.dgvUsers.Item(0, dgvUsers.CurrentCell.RowIndex + 1), PlainTextAndImageCell).Selected = True
+                        CType(Me.dgvUsers.Item(Col.TextBefore, dgvUsers.CurrentCell.RowIndex + 1), PlainTextAndImageCell).Selected = True
                     End If
                     dgvUsers.Focus()
                     e.SuppressKeyPress = True
