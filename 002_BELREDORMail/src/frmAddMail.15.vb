@@ -263,14 +263,14 @@ Partial Public Class frmAddMail
     End Sub
     ''' <summary>
     ''' Re-entrancy guard: changing ScrollBars can raise Resize, which queues this method again, so
-    ''' a nested call returns at once while ar is True.
+    ''' a nested call returns at once while _inCheckLength is True.
     ''' </summary>
     Private Sub CheckLength()
         Try
-            If ar Then
+            If _inCheckLength Then
                 Return
             End If
-            ar = True
+            _inCheckLength = True
 
             With txtMail
                 Dim szText As Size = TextRenderer.MeasureText(.Text, .Font)
@@ -303,7 +303,7 @@ Partial Public Class frmAddMail
                     End If
                 End If
             End With
-            ar = False
+            _inCheckLength = False
         Catch ex As Exception
             LogData(ex)
         End Try

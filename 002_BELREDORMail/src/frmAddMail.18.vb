@@ -5,7 +5,7 @@
 Partial Public Class frmAddMail
 
     ''' <summary> True while CheckLength runs, so a nested call returns at once. </summary>
-    Private ar As Boolean
+    Private _inCheckLength As Boolean
 
     Private Function GetOrgFileName(ByVal name As String) As String
         Return MailModule.GetOrgFileName(name)

@@ -248,16 +248,16 @@ Partial Class frmMailCompose
         Catch ex As System.Exception
         End Try
     End Sub
-    Private strTooLong As Boolean
+    Private _inCheckLength As Boolean
 
     Private Sub CheckLength()
         Try
             ' Re-entry guard: a nested call returns at once. The flag is cleared only when the
             ' body below completes.
-            If strTooLong = True Then
+            If _inCheckLength = True Then
                 Exit Sub
             Else
-                strTooLong = True
+                _inCheckLength = True
             End If
             With txtMail
 
@@ -296,7 +296,7 @@ Partial Class frmMailCompose
                 End If
 
             End With
-            strTooLong = False
+            _inCheckLength = False
         Catch ex As System.Exception
             LogData(ex)
         End Try
