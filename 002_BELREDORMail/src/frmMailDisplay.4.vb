@@ -58,7 +58,7 @@ Partial Public Class frmMailDisplay
             _ccchatgroupusers = ""
             _ccchatgroup = ""
 
-            Dim iccm As Boolean
+            Dim isCC As Boolean
 
             ' Guarantees a separator, so a single name still splits into that name plus an empty
             ' entry, which is skipped below.
@@ -94,15 +94,15 @@ Partial Public Class frmMailDisplay
                         End Try
 
                         If ccgroups.Contains(Gupname) AndAlso Not ccnames.Contains(Gupname) Then
-                            iccm = True
+                            isCC = True
                         Else
-                            iccm = False
+                            isCC = False
                         End If
 
                         If Not mnuitem Is Nothing AndAlso mnuitem.Count > 0 Then
                             Dim dgs As String = mnuitem.First.Tag
 
-                            If iccm = True Then
+                            If isCC = True Then
                                 _ccchatgroup &= Gupname & ";"
                             Else
                                 _chatgroup &= Gupname & ";"
@@ -123,7 +123,7 @@ Partial Public Class frmMailDisplay
                                         _mailreadusers &= info.UserId & "|U;"
                                         names &= info.Name & ";"
                                         selectedusers &= info.Key & ";"
-                                        If iccm = True Then
+                                        If isCC = True Then
                                             _ccchatgroupusers &= info.Name & ";"
                                             selccname &= ModCommon.UserID(info.Key) & ";"
                                             If Not (";" & selctname).Contains(";" & Gupname & ";") Then
@@ -149,7 +149,7 @@ Partial Public Class frmMailDisplay
                                         _mailreadusers &= info.UserId & "|U;"
                                         names &= info.Name & ";"
                                         selectedusers &= info.Key & ";"
-                                        If iccm = True Then
+                                        If isCC = True Then
                                             selccname &= ModCommon.UserID(info.Key) & ";"
                                             selctname &= ModCommon.UserID(info.Key) & ";"
                                         Else
@@ -165,7 +165,7 @@ Partial Public Class frmMailDisplay
                                             _mailreadusers &= info.UserId & "|U;"
                                             names &= info.Name & ";"
                                             selectedusers &= info.Key & ";"
-                                            If iccm = True Then
+                                            If isCC = True Then
                                                 selccname &= ModCommon.UserID(info.Key) & ";"
                                                 If Not (";" & selctname).Contains(";" & Gupname & ";") Then
                                                     selctname &= Gupname & ";"
@@ -183,9 +183,9 @@ Partial Public Class frmMailDisplay
                     End If
 
                     If (";" & ccgroups).Contains(";" & selUserInfoArray(kk) & ";") AndAlso Not (";" & ccnames).Contains(";" & selUserInfoArray(kk) & ";") Then
-                        iccm = True
+                        isCC = True
                     Else
-                        iccm = False
+                        isCC = False
                     End If
 
                     Dim key As String
@@ -202,7 +202,7 @@ Partial Public Class frmMailDisplay
                                 _mailreadusers &= uinfo.UserId & "|U;"
                                 names &= selUserInfoArray(kk) & ";"
                                 selectedusers &= key & ";"
-                                If iccm = True Then
+                                If isCC = True Then
                                     selccname &= ModCommon.UserID(key) & ";"
                                     selctname &= ModCommon.UserID(key) & ";"
                                 Else
