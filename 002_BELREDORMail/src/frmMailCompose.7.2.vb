@@ -201,12 +201,12 @@ Partial Public Class frmMailCompose
                 pnlTop.ResumeLayout()
             Else
                 _receiveddate = BELREDOR.Common.Modcommon.ConvertDateString(log.CreatedTime)
-                Dim vt2 As Jid
-                Dim pfromuserkey As UserInfo = BELREDOR.User.UserServices.GetUserByName(log.FromName)
+                Dim senderJid As Jid
+                Dim senderUser As UserInfo = BELREDOR.User.UserServices.GetUserByName(log.FromName)
                 _fromJid = Nothing
-                If pfromuserkey IsNot Nothing Then
-                    vt2 = New Jid(pfromuserkey.Key)
-                    _fromJid = vt2
+                If senderUser IsNot Nothing Then
+                    senderJid = New Jid(senderUser.Key)
+                    _fromJid = senderJid
                 End If
                 txtformat = log.MsgFormat
                 _messageId = log.MessageID
