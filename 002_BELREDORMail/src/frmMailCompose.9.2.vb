@@ -355,16 +355,16 @@ Partial Public Class frmMailCompose
     End Sub
     Private Function TrimFile(ByVal fName As String) As String
         Try
-            Dim slnt As Integer = 25
+            Dim nameLimit As Integer = 25
             If IsWindowsXPos Then
-                slnt = 12
+                nameLimit = 12
             End If
             Dim Tstr As String = fName
             ' Names over the limit keep the first 25 characters (12 when IsWindowsXPos) plus
             ' "...". A 30-character name becomes 28 characters. On error the name is returned
             ' unchanged.
-            If fName.Length > slnt Then
-                Tstr = Mid(fName.ToString, 1, slnt)
+            If fName.Length > nameLimit Then
+                Tstr = Mid(fName.ToString, 1, nameLimit)
                 If Tstr <> fName Then
                     Tstr = String.Format("{0}...", Tstr)
                     fName = Tstr
