@@ -443,7 +443,7 @@ Partial Public Class frmMailDisplay
         Dim name As String
         Dim text As String()
         Try
-            Dim tres As GroupInfo = Nothing
+            Dim foundGroup As GroupInfo = Nothing
             Dim tarr As System.Collections.Generic.List(Of GroupInfo) = UserServices.GetGroupList
             Dim resultItems As ToolStripItem() = Nothing
 
@@ -458,9 +458,9 @@ Partial Public Class frmMailDisplay
                         If resultItems Is Nothing OrElse resultItems.Count = 0 Then
                             If Not (text(i).Equals("Online Users")) Then
                                 If text(i).Contains("(") Then
-                                    tres = UserServices.GetGroup(text(i).ConvertToGroupName)
+                                    foundGroup = UserServices.GetGroup(text(i).ConvertToGroupName)
                                 End If
-                                If tres Is Nothing AndAlso Not (IsEqualToAllUsers(text(i))) Then
+                                If foundGroup Is Nothing AndAlso Not (IsEqualToAllUsers(text(i))) Then
                                     name = name.Replace(text(i) & ";", "")
                                 End If
                             End If
@@ -479,7 +479,7 @@ Partial Public Class frmMailDisplay
         Dim name As String
         Dim text As String()
         Try
-            Dim tres As GroupInfo = Nothing
+            Dim foundGroup As GroupInfo = Nothing
             Dim tarr As System.Collections.Generic.List(Of GroupInfo) = UserServices.GetGroupList
             Dim resultItems As ToolStripItem() = Nothing
 
@@ -494,9 +494,9 @@ Partial Public Class frmMailDisplay
                         If resultItems Is Nothing OrElse resultItems.Count = 0 Then
                             If Not (text(i).Equals("Online Users")) Then
                                 If text(i).Contains("(") Then
-                                    tres = UserServices.GetGroup(text(i).ConvertToGroupName)
+                                    foundGroup = UserServices.GetGroup(text(i).ConvertToGroupName)
                                 End If
-                                If tres Is Nothing AndAlso Not (IsEqualToAllUsers(text(i))) Then
+                                If foundGroup Is Nothing AndAlso Not (IsEqualToAllUsers(text(i))) Then
                                     name = name.Replace(text(i) & ";", "")
                                 End If
                             End If
