@@ -13,7 +13,7 @@ Public Class frmFont
     End Sub
 
     Private _fmail As Object
-    Private _def As Boolean
+    Private _isLoading As Boolean
     Private _closeform As Boolean = True
 
     Private Sub frmFont_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
@@ -52,7 +52,7 @@ Public Class frmFont
 
         ' Set before any Text is assigned below, since the SelectedValueChanged handlers are
         ' already attached.
-        _def = True
+        _isLoading = True
 
         _txtbox = _fmail.txtMail
 
@@ -77,7 +77,7 @@ Public Class frmFont
             tsbUnderline.CheckState = CheckState.Checked
         End If
 
-        _def = False
+        _isLoading = False
 
     End Sub
 
@@ -89,9 +89,9 @@ Public Class frmFont
 
     Private Sub cboFontSize_SelectedValueChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
         Try
-            ' _def is True only while Load fills the boxes, so setting their Text there does not
+            ' _isLoading is True only while Load fills the boxes, so setting their Text there does not
             ' rebuild the editor font.
-            If _def = True Then Exit Sub
+            If _isLoading = True Then Exit Sub
             ' The size text is implicitly converted to Single, and the current style is kept so
             ' bold, italic and underline survive a font change; a bad name or size is only logged.
             _txtbox.Font = New Font(cboFont.CBox.Text, CSng(cboFontSize.CBox.Text), _txtbox.Font.Style)
@@ -102,7 +102,7 @@ Public Class frmFont
 
     Private Sub cboFont_SelectedValueChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
         Try
-            If _def = True Then Exit Sub
+            If _isLoading = True Then Exit Sub
             _txtbox.Font = New Font(cboFont.CBox.Text, CSng(cboFontSize.CBox.Text), _txtbox.Font.Style)
         Catch ex As Exception
             Func.LogData(ex)
