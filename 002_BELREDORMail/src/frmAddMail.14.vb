@@ -129,27 +129,27 @@ Partial Public Class frmAddMail
     ''' </summary>
     Private Function BuildFunctionKey(pkeycode As Integer) As String
         Select Case pkeycode
-            Case 113
+            Case Keys.F2
                 Return "F2"
-            Case 114
+            Case Keys.F3
                 Return "F3"
-            Case 115
+            Case Keys.F4
                 Return "F4"
-            Case 116
+            Case Keys.F5
                 Return "F5"
-            Case 117
+            Case Keys.F6
                 Return "F6"
-            Case 118
+            Case Keys.F7
                 Return "F7"
-            Case 119
+            Case Keys.F8
                 Return "F8"
-            Case 120
+            Case Keys.F9
                 Return "F9"
-            Case 121
+            Case Keys.F10
                 Return "F10"
-            Case 122
+            Case Keys.F11
                 Return "F11"
-            Case 123
+            Case Keys.F12
                 Return "F12"
         End Select
     End Function

@@ -114,27 +114,27 @@ Partial Public Class frmMailDisplay
     Private Function BuildFunctionKey(pkeycode As Integer) As String
         Dim shortcutkey As String
         Select Case pkeycode
-            Case 113
+            Case Keys.F2
                 shortcutkey = "F2"
-            Case 114
+            Case Keys.F3
                 shortcutkey = "F3"
-            Case 115
+            Case Keys.F4
                 shortcutkey = "F4"
-            Case 116
+            Case Keys.F5
                 shortcutkey = "F5"
-            Case 117
+            Case Keys.F6
                 shortcutkey = "F6"
-            Case 118
+            Case Keys.F7
                 shortcutkey = "F7"
-            Case 119
+            Case Keys.F8
                 shortcutkey = "F8"
-            Case 120
+            Case Keys.F9
                 shortcutkey = "F9"
-            Case 121
+            Case Keys.F10
                 shortcutkey = "F10"
-            Case 122
+            Case Keys.F11
                 shortcutkey = "F11"
-            Case 123
+            Case Keys.F12
                 shortcutkey = "F12"
         End Select
 
