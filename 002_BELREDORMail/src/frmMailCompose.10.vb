@@ -28,7 +28,7 @@ Partial Public Class frmMailCompose
                 e.SuppressKeyPress = True
                 Me.Close()
             End If
-            If e.KeyCode = 13 Then
+            If e.KeyCode = Keys.Enter Then
                 e.SuppressKeyPress = True
             End If
 
@@ -197,27 +197,27 @@ Partial Public Class frmMailCompose
     ''' </summary>
     Private Function BuildFunctionKey(pkeycode As Integer) As String
         Select Case pkeycode
-            Case 113
+            Case Keys.F2
                 BuildFunctionKey = "F2"
-            Case 114
+            Case Keys.F3
                 BuildFunctionKey = "F3"
-            Case 115
+            Case Keys.F4
                 BuildFunctionKey = "F4"
-            Case 116
+            Case Keys.F5
                 BuildFunctionKey = "F5"
-            Case 117
+            Case Keys.F6
                 BuildFunctionKey = "F6"
-            Case 118
+            Case Keys.F7
                 BuildFunctionKey = "F7"
-            Case 119
+            Case Keys.F8
                 BuildFunctionKey = "F8"
-            Case 120
+            Case Keys.F9
                 BuildFunctionKey = "F9"
-            Case 121
+            Case Keys.F10
                 BuildFunctionKey = "F10"
-            Case 122
+            Case Keys.F11
                 BuildFunctionKey = "F11"
-            Case 123
+            Case Keys.F12
                 BuildFunctionKey = "F12"
         End Select
     End Function
