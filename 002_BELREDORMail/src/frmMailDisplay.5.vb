@@ -521,7 +521,7 @@ Partial Public Class frmMailDisplay
     Private Sub OnSelectedUsers(ByVal fUsers As SelectedUsersMaster, ByVal displayNames As String, ByVal userKeys As String)
         Try
             Dim strusers() As String
-            Dim isadded As Boolean = False
+            Dim isCC As Boolean = False
             Dim flp As FlowLayoutPanel
 
             Me.EditMail = True
@@ -537,8 +537,8 @@ Partial Public Class frmMailDisplay
             End If
             ' A non-zero _clickcc sends the selection to the CC panel. Otherwise it goes to the To
             ' panel.
-            If _clickcc <> 0 Then isadded = True
-            If isadded Then flp = Me.FLPanelCCUsers Else flp = Me.FLPanelUsers
+            If _clickcc <> 0 Then isCC = True
+            If isCC Then flp = Me.FLPanelCCUsers Else flp = Me.FLPanelUsers
             ' A trailing ";" yields an empty last name. AddMailUserBox adds no chip for it and
             ' only puts the text box back.
             strusers = Split(displayNames, ";")
@@ -557,7 +557,7 @@ Partial Public Class frmMailDisplay
             ' Mailusers is emptied after the chips are removed, so the new selection is not
             ' dropped as duplicates. Names still shown in the other panel are registered again.
             Mailusers.Clear()
-            Dim otherFlp As FlowLayoutPanel = If(isadded, Me.FLPanelUsers, Me.FLPanelCCUsers)
+            Dim otherFlp As FlowLayoutPanel = If(isCC, Me.FLPanelUsers, Me.FLPanelCCUsers)
             For Each ctl As Control In otherFlp.Controls
                 If TypeOf ctl Is MailUsers Then
                     Dim otherName As String = DirectCast(ctl, MailUsers).lblUserName.Text
@@ -569,7 +569,7 @@ Partial Public Class frmMailDisplay
 
             For i As Integer = 0 To UBound(strusers)
 
-                AddMailUserBox(strusers(i), isadded)
+                AddMailUserBox(strusers(i), isCC)
 
             Next
 
@@ -606,14 +606,14 @@ Partial Public Class frmMailDisplay
     Private Sub MyMenuItems_Click(ByVal sender As Object, ByVal e As System.EventArgs)
         Try
             Dim mnuitem As ToolStripMenuItem = DirectCast(sender, ToolStripMenuItem)
-            Dim isadded As Boolean = False
+            Dim isCC As Boolean = False
             ' _clickcc picks the panel as in OnSelectedUsers: 0 means To and any other value means
             ' CC.
             If _clickcc = 0 Then
-                AddMailUserBox(mnuitem.Text, isadded)
+                AddMailUserBox(mnuitem.Text, isCC)
             Else
-                isadded = True
-                AddMailUserBox(mnuitem.Text, isadded)
+                isCC = True
+                AddMailUserBox(mnuitem.Text, isCC)
             End If
             mnuitem.Checked = True
 
@@ -643,16 +643,16 @@ Partial Public Class frmMailDisplay
     End Sub
     Private Sub AddAllUsers(ByVal allUser As String)
         Try
-            Dim isadded As Boolean = False
-            If _clickcc <> 0 Then isadded = True
+            Dim isCC As Boolean = False
+            If _clickcc <> 0 Then isCC = True
             Dim flp As FlowLayoutPanel
-            If isadded Then flp = Me.FLPanelCCUsers Else flp = Me.FLPanelUsers
+            If isCC Then flp = Me.FLPanelCCUsers Else flp = Me.FLPanelUsers
             ' Clearing Mailusers lets allUser be added even if it was registered before. Chips
             ' already in the panel are not removed.
             Mailusers.Clear()
             EditMail = True
 
-            AddMailUserBox(allUser, isadded)
+            AddMailUserBox(allUser, isCC)
 
 
             If IsVScrollVisible(flp.Handle) = False Then
