@@ -41,16 +41,16 @@ Partial Public Class frmAddMail
             Dim FlpanelToWidth, FlpanelCCWidth As Integer
             FlpanelToWidth = 0
             FlpanelCCWidth = 0
-            Dim asd As Control
-            Dim asd1 As Control
+            Dim ccControl As Control
+            Dim toControl As Control
             If Not Me.Visible Then Exit Sub
 
-            For Each asd In FLPanelCC.Controls
-                FlpanelCCWidth = FlpanelCCWidth + asd.Size.Width
+            For Each ccControl In FLPanelCC.Controls
+                FlpanelCCWidth = FlpanelCCWidth + ccControl.Size.Width
             Next
 
-            For Each asd1 In FLPanelTo.Controls
-                FlpanelToWidth = FlpanelToWidth + asd1.Size.Width
+            For Each toControl In FLPanelTo.Controls
+                FlpanelToWidth = FlpanelToWidth + toControl.Size.Width
             Next
 
             ' Heights 31 and 28 are the one-row sizes and 55 the two-row size. Panels shrink when
@@ -263,14 +263,14 @@ Partial Public Class frmAddMail
     End Sub
     ''' <summary>
     ''' Re-entrancy guard: changing ScrollBars can raise Resize, which queues this method again, so
-    ''' a nested call returns at once while ar is True.
+    ''' a nested call returns at once while _inCheckLength is True.
     ''' </summary>
     Private Sub CheckLength()
         Try
-            If ar Then
+            If _inCheckLength Then
                 Return
             End If
-            ar = True
+            _inCheckLength = True
 
             With txtMail
                 Dim szText As Size = TextRenderer.MeasureText(.Text, .Font)
@@ -303,7 +303,7 @@ Partial Public Class frmAddMail
                     End If
                 End If
             End With
-            ar = False
+            _inCheckLength = False
         Catch ex As Exception
             LogData(ex)
         End Try

@@ -81,31 +81,31 @@ Partial Public Class frmMailCompose
                 dgvUsers.Rows.Add(mmValue)
                 Dim fnt As New Font("Segoe UI", 11, FontStyle.Regular)
                 dgvUsers.Rows(cnt).Height = 20
-                dgvUsers(0, cnt).ReadOnly = True
-                dgvUsers(0, cnt).Style.ForeColor = Color.FromArgb(64, 108, 191)
-                dgvUsers(0, cnt).Style.Font = fnt
+                dgvUsers(Col.TextBefore, cnt).ReadOnly = True
+                dgvUsers(Col.TextBefore, cnt).Style.ForeColor = Color.FromArgb(64, 108, 191)
+                dgvUsers(Col.TextBefore, cnt).Style.Font = fnt
                 ' A non-zero userid marks a person, tagged with that id and drawn with a status
                 ' image. Zero marks a group, tagged with userskey and flagged IsGroup, which
                 ' RenderCellText draws with a larger icon.
                 If email.userid <> 0 Then
-                    CType(dgvUsers(0, cnt), DataGridViewCell).Tag = email.userid
+                    dgvUsers(Col.TextBefore, cnt).Tag = email.userid
                     Dim userDet As BELREDOR.User.UserInfo = BELREDOR.User.UserServices.GetUser(email.userid)
                     ' Status "F" gets the offline image, an empty status the online image and
                     ' "mobile" the host's image. Any other value falls through to the idle image.
                     If userDet.Status.Equals("F") Then
-                        CType(dgvUsers(0, cnt), BELREDOR.Common.PlainTextAndImageCell).Image = My.Resources.Resources.useroffline1
+                        CType(dgvUsers(Col.TextBefore, cnt), BELREDOR.Common.PlainTextAndImageCell).Image = My.Resources.Resources.useroffline1
                     ElseIf userDet.Status.Equals("") Then
-                        CType(dgvUsers(0, cnt), BELREDOR.Common.PlainTextAndImageCell).Image = My.Resources.Resources.useronline1
+                        CType(dgvUsers(Col.TextBefore, cnt), BELREDOR.Common.PlainTextAndImageCell).Image = My.Resources.Resources.useronline1
                     ElseIf userDet.Status.Equals("mobile") Then
-                        CType(dgvUsers(0, cnt), BELREDOR.Common.PlainTextAndImageCell).Image = _host.GetMobileStatusImagePlugin
+                        CType(dgvUsers(Col.TextBefore, cnt), BELREDOR.Common.PlainTextAndImageCell).Image = _host.GetMobileStatusImagePlugin
                     Else
-                        CType(dgvUsers(0, cnt), BELREDOR.Common.PlainTextAndImageCell).Image = My.Resources.Resources.useridle3
+                        CType(dgvUsers(Col.TextBefore, cnt), BELREDOR.Common.PlainTextAndImageCell).Image = My.Resources.Resources.useridle3
                     End If
-                    CType(dgvUsers(0, cnt), BELREDOR.Common.PlainTextAndImageCell).IsGroup = False
+                    CType(dgvUsers(Col.TextBefore, cnt), BELREDOR.Common.PlainTextAndImageCell).IsGroup = False
                 Else
-                    CType(dgvUsers(0, cnt), DataGridViewCell).Tag = email.userskey
-                    CType(dgvUsers(0, cnt), BELREDOR.Common.PlainTextAndImageCell).Image = My.Resources.Resources.gcc
-                    CType(dgvUsers(0, cnt), BELREDOR.Common.PlainTextAndImageCell).IsGroup = True
+                    dgvUsers(Col.TextBefore, cnt).Tag = email.userskey
+                    CType(dgvUsers(Col.TextBefore, cnt), BELREDOR.Common.PlainTextAndImageCell).Image = My.Resources.Resources.gcc
+                    CType(dgvUsers(Col.TextBefore, cnt), BELREDOR.Common.PlainTextAndImageCell).IsGroup = True
                 End If
                 cnt += 1
             Next
@@ -141,7 +141,7 @@ Partial Public Class frmMailCompose
                 ' This records which box the open popup belongs to.
                 _ctxt = txtb
                 ' RowCount > 0 was checked, so row 0 exists to be preselected.
-                dgvUsers(0, 0).Selected = True
+                dgvUsers(Col.TextBefore, 0).Selected = True
                 dgvUsers.BringToFront()
 
             End If
@@ -355,16 +355,16 @@ Partial Public Class frmMailCompose
     End Sub
     Private Function TrimFile(ByVal fName As String) As String
         Try
-            Dim slnt As Integer = 25
+            Dim nameLimit As Integer = 25
             If IsWindowsXPos Then
-                slnt = 12
+                nameLimit = 12
             End If
             Dim Tstr As String = fName
             ' Names over the limit keep the first 25 characters (12 when IsWindowsXPos) plus
             ' "...". A 30-character name becomes 28 characters. On error the name is returned
             ' unchanged.
-            If fName.Length > slnt Then
-                Tstr = Mid(fName.ToString, 1, slnt)
+            If fName.Length > nameLimit Then
+                Tstr = Mid(fName.ToString, 1, nameLimit)
                 If Tstr <> fName Then
                     Tstr = String.Format("{0}...", Tstr)
                     fName = Tstr
