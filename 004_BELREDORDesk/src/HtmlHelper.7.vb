@@ -54,7 +54,7 @@ Partial Public Class HtmlHelper
     Public Shared Function GetDateString(ByVal dt As Date)
         ' Counts calendar days, not elapsed hours, so 23:50 yesterday against 00:10 today is 1. A
         ' future date gives a negative count and takes the Case Else branch.
-        Select Case DateDiff(DateInterval.Day, CDate(dt.Date), CDate(Now.Date))
+        Select Case DateDiff(DateInterval.Day, dt.Date, Now.Date)
             Case 0
                 Return dt.ToShortTimeString
             Case 1
