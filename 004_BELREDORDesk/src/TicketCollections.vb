@@ -89,7 +89,7 @@ Public Class TicketCollections
 
     Public Shared Sub SetIsNewTicket(ByVal ticketID As String, ByVal val As Boolean)
         Try
-            Dim t As ServerTicket = CType(GetTicket(ticketID), ServerTicket)
+            Dim t As ServerTicket = GetTicket(ticketID)
             If t Is Nothing Then Exit Sub
             t.IsNewTicket = val
             ' Clearing the new flag always clears IsMyNewTicket. Setting it sets IsMyNewTicket
