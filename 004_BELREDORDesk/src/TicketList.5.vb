@@ -280,7 +280,7 @@ Partial Public Class TicketList
 
 			' Column 5 holds the ticket id and cell 0 carries the assignee. If no row matches,
 			' nothing changes.
-			Dim row = TryCast(dgvTicket.Rows.Cast(Of DataGridViewRow).Where(Function(dr_) CStr(dr_.Cells(5).Value) = ticketid).FirstOrDefault(), DataGridViewRow)
+			Dim row = dgvTicket.Rows.Cast(Of DataGridViewRow).Where(Function(dr_) CStr(dr_.Cells(5).Value) = ticketid).FirstOrDefault()
 			If row IsNot Nothing Then
 				CType(row.Cells(0), DeskTextAndImageCell).TicketAssigneeID = dOperator.ID
 				CType(row.Cells(0), DeskTextAndImageCell).TicketAssignee = dOperator.UserName
