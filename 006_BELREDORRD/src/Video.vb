@@ -127,10 +127,10 @@ Public Class Video : Inherits PanelEx
             ' Unsubscribes from whichever video capture subscription is active, checking the plain
             ' one first. If neither is active, SUBSCRIBE_NONE is sent.
             If ttclient.GetUser(Me.userid, user) Then
-                If (user.uLocalSubscriptions And BearWare.Subscription.SUBSCRIBE_VIDEOCAPTURE) = CType(BearWare.Subscription.SUBSCRIBE_VIDEOCAPTURE, BearWare.Subscription) Then
-                    eSubs = CType(BearWare.Subscription.SUBSCRIBE_VIDEOCAPTURE, BearWare.Subscription)
-                ElseIf (user.uLocalSubscriptions And BearWare.Subscription.SUBSCRIBE_INTERCEPT_VIDEOCAPTURE) = CType(BearWare.Subscription.SUBSCRIBE_INTERCEPT_VIDEOCAPTURE, BearWare.Subscription) Then
-                    eSubs = CType(BearWare.Subscription.SUBSCRIBE_INTERCEPT_VIDEOCAPTURE, BearWare.Subscription)
+                If (user.uLocalSubscriptions And BearWare.Subscription.SUBSCRIBE_VIDEOCAPTURE) = BearWare.Subscription.SUBSCRIBE_VIDEOCAPTURE Then
+                    eSubs = BearWare.Subscription.SUBSCRIBE_VIDEOCAPTURE
+                ElseIf (user.uLocalSubscriptions And BearWare.Subscription.SUBSCRIBE_INTERCEPT_VIDEOCAPTURE) = BearWare.Subscription.SUBSCRIBE_INTERCEPT_VIDEOCAPTURE Then
+                    eSubs = BearWare.Subscription.SUBSCRIBE_INTERCEPT_VIDEOCAPTURE
                 End If
 
             End If
