@@ -57,10 +57,9 @@ Public Class OperatorCollections
 
     Public Shared Function GetOperator(ByVal key As String) As DeskOperator
         Try
-            Dim qOperator = (From o In _operators
-                             Where o.ID = key
-                             Select o).FirstOrDefault
-            Return qOperator
+            Return (From o In _operators
+                    Where o.ID = key
+                    Select o).FirstOrDefault
         Catch ex As Exception
             LogData(ex)
             Return Nothing
@@ -69,10 +68,9 @@ Public Class OperatorCollections
 
     Public Shared Function GetOperatorName(ByVal key As String) As String
         Try
-            Dim qOperatorName = (From o In _operators
-                                 Where o.ID = key
-                                 Select o.UserName).FirstOrDefault
-            Return qOperatorName
+            Return (From o In _operators
+                    Where o.ID = key
+                    Select o.UserName).FirstOrDefault
         Catch ex As Exception
             LogData(ex)
             Return Nothing
@@ -95,10 +93,9 @@ Public Class OperatorCollections
     ''' </summary>
     Public Shared Function GetOperatorNameOnly(ByVal name As String) As String
 
-        Dim qOperatorName = (From o In _operators
-                             Where o.UserName.StartsWith(name, StringComparison.OrdinalIgnoreCase)
-                             Select o.UserName).FirstOrDefault
-        Return qOperatorName
+        Return (From o In _operators
+                Where o.UserName.StartsWith(name, StringComparison.OrdinalIgnoreCase)
+                Select o.UserName).FirstOrDefault
     End Function
 
     Public Shared Sub ClearOperators()

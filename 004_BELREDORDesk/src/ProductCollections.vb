@@ -58,10 +58,9 @@ Public Class ProductCollections
 
     Public Shared Function GetProduct(ByVal key As String) As DeskProduct
         Try
-            Dim qProduct = (From p In _products
-                            Where p.ID = key
-                            Select p).FirstOrDefault
-            Return qProduct
+            Return (From p In _products
+                    Where p.ID = key
+                    Select p).FirstOrDefault
         Catch ex As Exception
             LogData(ex)
         End Try
@@ -71,10 +70,9 @@ Public Class ProductCollections
 
     Public Shared Function GetProductName(ByVal key As String) As String
         Try
-            Dim qProductName = (From p In _products
-                                Where p.ID = key
-                                Select p.Name).FirstOrDefault
-            Return qProductName
+            Return (From p In _products
+                    Where p.ID = key
+                    Select p.Name).FirstOrDefault
         Catch ex As Exception
             LogData(ex)
             Return Nothing
