@@ -95,8 +95,7 @@ Partial Public Class HtmlHelper
     End Function
     Public Shared Function GetResourceImage(imgName As String) As Image
         ' ResourceManager returns Nothing when no resource has this name.
-        Dim obj As Object = My.Resources.ResourceManager.GetObject(imgName)
-        Return obj
+        Return My.Resources.ResourceManager.GetObject(imgName)
     End Function
     Public Shared Function GetTemplateValue(val1 As String, val2 As String) As String
         If Template.IS_DARK_THEME Then

@@ -437,8 +437,7 @@ Module ModCommon
         If root.EndsWith(IO.Path.DirectorySeparatorChar.ToString()) = False Then
             root &= IO.Path.DirectorySeparatorChar
         End If
-        Dim full As String = IO.Path.GetFullPath(path)
-        Return full.StartsWith(root, StringComparison.OrdinalIgnoreCase)
+        Return IO.Path.GetFullPath(path).StartsWith(root, StringComparison.OrdinalIgnoreCase)
     End Function
 
     Public Function GetUserPhotoImageTag(dOperator As DeskOperator) As String
