@@ -49,7 +49,7 @@ Public Class DeskModule
             Dim valuesCount As Int16 = values.Length
 
             Dim serverIP As String = ModCommon.ServerIP(HOST_IP)
-            IS_APPEAR_OFFLINE = values(0).Equals("1")
+            IS_APPEAR_OFFLINE = values(ServerDeskMoreDetatils.IsAppearOffline).Equals("1")
             ' This is the default built from the host address. A non-empty field 2 replaces it.
             WEB_SERVER_URL = String.Format("http://{0}:{1}", serverIP, SERVER_HTTP_PORT)
 
@@ -59,23 +59,23 @@ Public Class DeskModule
             IS_ENABLED_INTERNAL_TICKETING_SYSTEM = False
 
             If valuesCount > 4 Then
-                If Not String.IsNullOrEmpty(values(2)) Then
-                    WEB_SERVER_URL = values(2)
+                If Not String.IsNullOrEmpty(values(ServerDeskMoreDetatils.WebServerURL)) Then
+                    WEB_SERVER_URL = values(ServerDeskMoreDetatils.WebServerURL)
                 End If
-                If Not String.IsNullOrEmpty(values(3)) Then
-                    EMAIL_FILE_UPLOAD_URL = values(3)
+                If Not String.IsNullOrEmpty(values(ServerDeskMoreDetatils.EmailFileUploadURL)) Then
+                    EMAIL_FILE_UPLOAD_URL = values(ServerDeskMoreDetatils.EmailFileUploadURL)
                 End If
-                If Not String.IsNullOrEmpty(values(4)) Then
-                    CHAT_FILE_UPLOAD_URL = values(4)
+                If Not String.IsNullOrEmpty(values(ServerDeskMoreDetatils.ChatFileUploadURL)) Then
+                    CHAT_FILE_UPLOAD_URL = values(ServerDeskMoreDetatils.ChatFileUploadURL)
                 End If
                 If valuesCount > 5 Then
-                    If Not String.IsNullOrEmpty(values(5)) Then
-                        CANNED_RESPONSE_FILE_URL = values(5)
+                    If Not String.IsNullOrEmpty(values(ServerDeskMoreDetatils.CannedResponseFileUrl)) Then
+                        CANNED_RESPONSE_FILE_URL = values(ServerDeskMoreDetatils.CannedResponseFileUrl)
                     End If
                     If valuesCount > 6 Then
-                        APP_TOKEN = values(6)
+                        APP_TOKEN = values(ServerDeskMoreDetatils.AppToken)
                         If valuesCount > 7 Then
-                            IS_ENABLED_INTERNAL_TICKETING_SYSTEM = CBool(values(7))
+                            IS_ENABLED_INTERNAL_TICKETING_SYSTEM = CBool(values(ServerDeskMoreDetatils.InternalTicketingSystem))
                         End If
                     End If
                 End If
