@@ -336,7 +336,7 @@ Public Class CannedResponsePopup
 
     Try
       Select Case pEvtObj.keyCode
-        Case 27
+        Case Keys.Escape
           CloseForm()
 
       End Select

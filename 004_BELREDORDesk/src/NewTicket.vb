@@ -304,7 +304,7 @@ Public Class NewTicket
     Private Function WebBrowser_keypress(ByVal pEvtObj As IHTMLEventObj) As Boolean
       Try
         Select Case (pEvtObj.keyCode)
-          Case 27
+          Case Keys.Escape
             ' Escape is handled both here for the browser and in NewTicket_KeyDown for the form.
             ' Both paths go through CanCloseMe, so the discard prompt appears before any close.
             If (CanCloseMe() = False) Then Exit Function
