@@ -30,11 +30,11 @@ Partial Public Class TicketDetail
 
             Dim imgSrcPath As String = Plugin.Func.ConvertApostrophe(New Uri(imgfolderPath, True).AbsoluteUri)
 
-            Dim isPictureExists As String = String.Format("{0}/{1}.png", imgSrcPath, from)
-            Dim ispictureexistsOs As String = String.Format("{0}/{1}.png", imgSrcPath, os)
+            Dim browserImg As String = String.Format("{0}/{1}.png", imgSrcPath, from)
+            Dim osImg As String = String.Format("{0}/{1}.png", imgSrcPath, os)
 
             If IO.Directory.Exists(imgfolderPath) Then
-                Me.webTicket.Document.InvokeScript("addsystemdetails", New String() {isPictureExists, ispictureexistsOs})
+                Me.webTicket.Document.InvokeScript("addsystemdetails", New String() {browserImg, osImg})
             End If
 
             Me.webTicket.Document.InvokeScript("hiderecentpages")
