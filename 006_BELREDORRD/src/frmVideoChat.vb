@@ -109,7 +109,7 @@ Public Class frmVideoChat
 
     Private Sub frmVideoChat_Activated(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Activated
         Try
-            Dim frm As Boolean = Me.TopLevel
+            Dim isTopLevel As Boolean = Me.TopLevel
         Catch ex As Exception
             DebugLog.Write(ex)
         End Try
@@ -157,8 +157,8 @@ Public Class frmVideoChat
 
     Private Sub frmVideoChat_Deactivate(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Deactivate
         Try
-            Dim frm As Boolean = Me.TopLevel
-            If Not frm Then
+            Dim isTopLevel As Boolean = Me.TopLevel
+            If Not isTopLevel Then
                 Exit Sub
             End If
             If picMute.Tag = "S" Then
@@ -390,9 +390,9 @@ Public Class frmVideoChat
     Private Sub Me_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
 
         Try
-            Dim frm As Boolean = Me.TopLevel
+            Dim isTopLevel As Boolean = Me.TopLevel
             ' The detach menu is offered only while the form is embedded, that is, not top level.
-            If frm Then
+            If isTopLevel Then
                 Exit Sub
             End If
             mnuDetach.Show(sender, e.X, e.Y)
@@ -496,8 +496,8 @@ Public Class frmVideoChat
     End Sub
 
     Private Sub frmVideoChat_MouseEnter(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.MouseEnter
-        Dim frm As Boolean = Me.TopLevel
-        If Not frm Then
+        Dim isTopLevel As Boolean = Me.TopLevel
+        If Not isTopLevel Then
             If _left = 0 Then
                 _left = Me.Left
                 _top = Me.Top
