@@ -18,8 +18,8 @@ Public Class frmVideoChat
     Public Event OpenVideoPopup(ByVal mute As String)
     Public Event CloseVideoPopup(ByVal str As Boolean)
     Public Event ChangeMuteMicvideo(ByVal mute As String)
-    Public Event MuteMic(ByVal str As Boolean)
-    Public Event MuteMicIcon(ByVal str As Boolean, ByVal chat As Boolean)
+    Public Event MuteMic(ByVal muted As Boolean)
+    Public Event MuteMicIcon(ByVal muted As Boolean, ByVal chat As Boolean)
     Public frm As frmVideoIcon
     Dim _close As Boolean = False
     Protected Const HWND_TOPMOST = -1

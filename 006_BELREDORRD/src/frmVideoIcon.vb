@@ -51,7 +51,7 @@ Public Class frmVideoIcon
     Protected Const SW_SHOWNOACTIVATE As Integer = 4
 
     Public Event VoiceChatCall()
-    Public Event MuteMicIcon(ByVal str As Boolean)
+    Public Event MuteMicIcon(ByVal muted As Boolean)
     Public Event EndRDCall()
     Public Event EndVoiceCall()
     Public Event EndVideoCall()
