@@ -86,7 +86,7 @@ Public Class WinClientSocket
             End If
             ' Each read gets its own 1024-byte Message, so an array passed to handlers is not
             ' overwritten by the next read.
-            Dim m As New Message(1024)
+            Dim m As New Message(SERVER_BUFFER_REC_SIZE)
             _cSocket.BeginReceive(m.Buffer, 0, m.Buffer.Length, SocketFlags.None, _
                                          New AsyncCallback(AddressOf ReceiveCallBack), m)
         Catch ex As Exception
