@@ -108,8 +108,7 @@ Public Class frmRDResize
                                     tmpPtr = CType(HTTOPLEFT, IntPtr)
                                     curCursor = Cursors.SizeNWSE
                                 Case Me.Height - 4 To Me.Height - 1
-                                    ' 16 is the value of HTBOTTOMLEFT.
-                                    tmpPtr = 16
+                                    tmpPtr = HTBOTTOMLEFT
                                     curCursor = Cursors.SizeNESW
                                 Case Else
                                     tmpPtr = CType(HTLEFT, IntPtr)
