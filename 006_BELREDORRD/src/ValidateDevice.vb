@@ -205,7 +205,7 @@ Public Class ValidateDevice
     ''' <summary>
     ''' Returns the ID of the first device with this name that has output channels, or 0.
     ''' </summary>
-    Private Shared Function GetOutputDeviceName(devices As SoundDevice(), devicename As String) As Integer
+    Private Shared Function GetOutputDeviceID(devices As SoundDevice(), devicename As String) As Integer
         For Each device As SoundDevice In devices
             If device.szDeviceName = devicename AndAlso device.nMaxOutputChannels > 0 Then
                 Return device.nDeviceID
@@ -217,7 +217,7 @@ Public Class ValidateDevice
     ''' <summary>
     ''' Returns the ID of the first device with this name that has input channels, or 0.
     ''' </summary>
-    Private Shared Function GetInputDeviceName(devices As SoundDevice(), devicename As String) As Integer
+    Private Shared Function GetInputDeviceID(devices As SoundDevice(), devicename As String) As Integer
         For Each device As SoundDevice In devices
             If device.szDeviceName = devicename AndAlso device.nMaxInputChannels > 0 Then
                 Return device.nDeviceID
