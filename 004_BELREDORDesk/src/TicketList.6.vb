@@ -564,8 +564,8 @@ Partial Public Class TicketList
             _slimScrollTicket.AutoHide = True
             _slimScrollTicket.ShowTrackRail = True
             _slimScrollTicket.OverlayContent = True
-            _slimScrollTicket.ThumbWidth = 4
-            _slimScrollTicket.BarWidth = 8
+            _slimScrollTicket.ThumbWidth = SLIM_BAR_THUMB_WIDTH
+            _slimScrollTicket.BarWidth = SLIM_BAR_STRIP_WIDTH
             _slimScrollTicket.Attach(dgvTicket)
 
             _slimScrollFilterTicket = New SlimGridScrollBar
@@ -573,8 +573,8 @@ Partial Public Class TicketList
             _slimScrollFilterTicket.AutoHide = True
             _slimScrollFilterTicket.ShowTrackRail = True
             _slimScrollFilterTicket.OverlayContent = True
-            _slimScrollFilterTicket.ThumbWidth = 4
-            _slimScrollFilterTicket.BarWidth = 8
+            _slimScrollFilterTicket.ThumbWidth = SLIM_BAR_THUMB_WIDTH
+            _slimScrollFilterTicket.BarWidth = SLIM_BAR_STRIP_WIDTH
             _slimScrollFilterTicket.Attach(dgvFilterTicket)
 
             ' The slim bars replace the overlay label, so it starts hidden. The 4-pixel thumb sits
