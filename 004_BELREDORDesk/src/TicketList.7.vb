@@ -271,9 +271,9 @@ Partial Public Class TicketList
             Try
                 Dim cell As DeskTextAndImageCell = DirectCast(row1.Cells(0), DeskTextAndImageCell)
 
-                Dim strDate1 = DirectCast(row1.Cells(0), DeskTextAndImageCell).TicketUpdatedDate
-                Dim strDate2 = DirectCast(row2.Cells(0), DeskTextAndImageCell).TicketUpdatedDate
-                Dim result = DateTime.Compare(strDate1, strDate2)
+                Dim updatedDate1 = DirectCast(row1.Cells(0), DeskTextAndImageCell).TicketUpdatedDate
+                Dim updatedDate2 = DirectCast(row2.Cells(0), DeskTextAndImageCell).TicketUpdatedDate
+                Dim result = DateTime.Compare(updatedDate1, updatedDate2)
                 If result < 0 Then
                     Return 1
                 ElseIf result = 0 Then
