@@ -14,33 +14,33 @@ Public Class SafeList(Of T)
     ''' </summary>
     Public Function GetEnumeratorGeneric() As IEnumerator(Of T) Implements IEnumerable(Of T).GetEnumerator
         Using Reader As AcquireReadLock = New AcquireReadLock(Me._rwLock)
-            Return New List(Of T)(Me._dict).GetEnumerator()
+            Return New List(Of T)(Me._list).GetEnumerator()
         End Using
     End Function
 
     Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
         Using Reader As AcquireReadLock = New AcquireReadLock(Me._rwLock)
-            Return New List(Of T)(Me._dict).GetEnumerator()
+            Return New List(Of T)(Me._list).GetEnumerator()
         End Using
     End Function
 
-    Private _dict As New List(Of T)()
+    Private _list As New List(Of T)()
 
     Public Sub Add(ByVal item As T) Implements ICollection(Of T).Add
         Using Writer As AcquireWriteLock = New AcquireWriteLock(Me._rwLock)
-            Me._dict.Add(item)
+            Me._list.Add(item)
         End Using
     End Sub
 
     Public Sub Clear() Implements ICollection(Of T).Clear
         Using Writer As AcquireWriteLock = New AcquireWriteLock(Me._rwLock)
-            Me._dict.Clear()
+            Me._list.Clear()
         End Using
     End Sub
 
     Public Function Contains(ByVal item As T) As Boolean Implements ICollection(Of T).Contains
         Using Reader As AcquireReadLock = New AcquireReadLock(Me._rwLock)
-            Return Me._dict.Contains(item)
+            Return Me._list.Contains(item)
         End Using
     End Function
 
@@ -50,14 +50,14 @@ Public Class SafeList(Of T)
     ''' </summary>
     Public Sub CopyTo(array() As T, arrayIndex As Integer) Implements ICollection(Of T).CopyTo
         Using Reader As AcquireReadLock = New AcquireReadLock(Me._rwLock)
-            Me._dict.ToArray().CopyTo(array, arrayIndex)
+            Me._list.ToArray().CopyTo(array, arrayIndex)
         End Using
     End Sub
 
     Public ReadOnly Property Count As Integer Implements ICollection(Of T).Count
         Get
             Using Reader As AcquireReadLock = New AcquireReadLock(Me._rwLock)
-                Return Me._dict.Count
+                Return Me._list.Count
             End Using
         End Get
     End Property
@@ -70,13 +70,13 @@ Public Class SafeList(Of T)
 
     Public Sub RemoveAt(index As Integer) Implements IList(Of T).RemoveAt
         Using Writer As AcquireWriteLock = New AcquireWriteLock(Me._rwLock)
-            Me._dict.RemoveAt(index)
+            Me._list.RemoveAt(index)
         End Using
     End Sub
 
     Public Sub Insert(index As Integer, item As T) Implements IList(Of T).Insert
         Using Writer As AcquireWriteLock = New AcquireWriteLock(Me._rwLock)
-            Me._dict.Insert(index, item)
+            Me._list.Insert(index, item)
         End Using
     End Sub
 
@@ -85,7 +85,7 @@ Public Class SafeList(Of T)
     ''' </summary>
     Public Function IndexOf(item As T) As Integer Implements IList(Of T).IndexOf
         Using Writer As AcquireWriteLock = New AcquireWriteLock(Me._rwLock)
-            Return Me._dict.IndexOf(item)
+            Return Me._list.IndexOf(item)
         End Using
     End Function
 
@@ -95,19 +95,19 @@ Public Class SafeList(Of T)
     Default Public Property Item(ByVal index As Integer) As T Implements IList(Of T).Item
         Get
             Using Reader As AcquireReadLock = New AcquireReadLock(Me._rwLock)
-                Return Me._dict(index)
+                Return Me._list(index)
             End Using
         End Get
         Set(value As T)
             Using Writer As AcquireWriteLock = New AcquireWriteLock(Me._rwLock)
-                Me._dict(index) = value
+                Me._list(index) = value
             End Using
         End Set
     End Property
 
     Public Function Remove(ByVal item As T) As Boolean Implements ICollection(Of T).Remove
         Using Writer As AcquireWriteLock = New AcquireWriteLock(Me._rwLock)
-            Return Me._dict.Remove(item)
+            Return Me._list.Remove(item)
         End Using
     End Function
 
