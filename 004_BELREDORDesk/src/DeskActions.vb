@@ -1148,8 +1148,7 @@ Public Class DeskActions
                 tList.Content = tList.LastReplied.Content
             End If
 
-            Dim diffTime As String = GetDiffTime(tList.UpdatedOn)
-            tList.DiffTime = diffTime
+            tList.DiffTime = GetDiffTime(tList.UpdatedOn)
 
             Dim isNewTicket = False
             ' A ticket is flagged as new only when all of these hold. It is open, or the user is a
