@@ -876,7 +876,7 @@ Public Class Actions
 
                     ' A new task sends a "new" notice only on the day it was created. Later
                     ' new-task events are sent according to who the assignee is.
-                    If CDate(taskArg.CreatedDate.Date) = Now.Date Then
+                    If taskArg.CreatedDate.Date = Now.Date Then
 
                         If assigneeId > 0 Then
                             BELREDOR.Plugin.TaskActions.AddNotificationUser(notificationArgs, modifiedBy, projectName, html,
