@@ -173,7 +173,7 @@ Partial Public Class TaskList
             Dim name As String = wBrowser.Name
             ' Inserted at index 0 so any sheet added later, such as the theme sheet from
             ' AppendStyleSheet, overrides these base styles.
-            Dim mainsheet As IHTMLStyleSheet = DirectCast(DirectCast(wBrowser.Document.DomDocument, IHTMLDocument).createStyleSheet("", 0), IHTMLStyleSheet)
+            Dim mainsheet As IHTMLStyleSheet = DirectCast(wBrowser.Document.DomDocument, IHTMLDocument).createStyleSheet("", 0)
             mainsheet.cssText = HtmlHelper.GetStyles() & vbCrLf & GetCustomScrollbarMinCSS()
 
             Dim head As HtmlElement = wBrowser.Document.GetElementsByTagName("head")(0)
@@ -202,7 +202,7 @@ Partial Public Class TaskList
             Dim document As IHTMLDocument = CType(wBrowser.Document.DomDocument, IHTMLDocument)
             ' Added after every existing sheet so the theme rules win over the base styles. In
             ' light theme this sheet stays empty, and only the body class change above applies.
-            Dim mainsheet As IHTMLStyleSheet = DirectCast(document.createStyleSheet("", document.styleSheets.length), IHTMLStyleSheet)
+            Dim mainsheet As IHTMLStyleSheet = document.createStyleSheet("", document.styleSheets.length)
             If IS_DARK_THEME Then
                 mainsheet.cssText = HtmlHelper.GetThemeCss()
             End If

@@ -144,7 +144,7 @@ Public Class TaskSubmitForApproval
         Try
 
             ' Base styles take index 0, so sheets added later override them.
-            CType(DirectCast(Me.webTask.Document.DomDocument, mshtml.IHTMLDocument).createStyleSheet("", 0), mshtml.IHTMLStyleSheet).cssText = HtmlHelper.GetTaskSubmitApproalStyles()
+            DirectCast(Me.webTask.Document.DomDocument, mshtml.IHTMLDocument).createStyleSheet("", 0).cssText = HtmlHelper.GetTaskSubmitApproalStyles()
 
             '// Create a script object and Add script into it.
             Dim oHead As HtmlElement = Me.webTask.Document.GetElementsByTagName("head")(0)
