@@ -330,7 +330,7 @@ Partial Public Class DriveFilesList
                 If enableMultiFolder Then rowID = $"{CStr(rowIndx)}_{rowID}"
             End If
             If _isTrashFiles Then
-                sbAttributes &= $" yearmonth='{CStr(sFile.ModifiedDate.ToString("yyyy-MM"))}'"
+                sbAttributes &= $" yearmonth='{sFile.ModifiedDate.ToString("yyyy-MM")}'"
             End If
             fileBuilder.AppendFormat("<div class='file-row {1}' id='{0}' draggable='true' {2} {3}>", rowID, classText, tText, sbAttributes)
             fileBuilder.Append("<div class='photo-container'>")

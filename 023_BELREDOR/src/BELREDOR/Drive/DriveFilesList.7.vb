@@ -290,7 +290,7 @@ Partial Public Class DriveFilesList
                     If (fileElement IsNot Nothing) Then
                         ' The row holds a bare uid, so the current user's server is appended to
                         ' form a JID.
-                        uKey = CStr(String.Format("{0}@{1}", fileElement.GetAttribute("uid").ToString(), UserServices.GetCurrentUser().JKey.Server))
+                        uKey = String.Format("{0}@{1}", fileElement.GetAttribute("uid").ToString(), UserServices.GetCurrentUser().JKey.Server)
                         rKey = fileElement.GetAttribute("rkey").ToString()
                         ' A room key wins: the user key is cleared so callers address the room
                         ' only.
