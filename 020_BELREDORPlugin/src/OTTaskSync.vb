@@ -544,8 +544,7 @@ Public Class OTTaskSync
                 If response.IsSuccessStatusCode Then
                     Dim result = response.Content.ReadAsStringAsync().Result
                     Dim jsonResult = JsonConvert.DeserializeObject(Of Object)(result)
-                    Dim projectUsers As List(Of ProjectUserArg) = TaskActions.ParseProjectUsers(jsonResult)
-                    Return projectUsers
+                    Return TaskActions.ParseProjectUsers(jsonResult)
                 End If
             End Using
         Catch ex As Exception
