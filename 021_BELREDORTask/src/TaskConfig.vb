@@ -23,8 +23,7 @@ Public Class TaskConfigHelper
         If File.Exists(FileName) = False Then Return Nothing
         Using fileStream = File.OpenRead(FileName)
             Dim x As XmlSerializer = New XmlSerializer(GetType(TaskConfig))
-            Dim mdConfig As TaskConfig = TryCast(x.Deserialize(fileStream), TaskConfig)
-            Return mdConfig
+            Return TryCast(x.Deserialize(fileStream), TaskConfig)
         End Using
     End Function
     Public Shared Sub SaveDeleteClosedTaskDay(day As Short)
