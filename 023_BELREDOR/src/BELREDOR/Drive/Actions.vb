@@ -455,8 +455,7 @@ Public Class Actions
     End Function
 
     Public Shared Function UTCFormatDate(ByVal dt As String) As Date
-        Dim a As DateTime = BELREDOR.Packet.util.Time.ISO_8601Date(dt)
-        Return a
+        Return BELREDOR.Packet.util.Time.ISO_8601Date(dt)
     End Function
 
     Public Shared Function ToFullDateTimeFormat(ByVal dt As Date) As String

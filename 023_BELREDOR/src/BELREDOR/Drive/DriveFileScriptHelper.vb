@@ -291,8 +291,7 @@ Public NotInheritable Class DriveFileScriptHelper
         Try
             Dim arr() As String = Split(filePath, "\")
             arr(1) = orgHash
-            Dim newPath As String = String.Join("\", arr)
-            Return newPath
+            Return String.Join("\", arr)
         Catch ex As Exception
             BELREDOR.Common.Func.LogData(ex)
         End Try
@@ -312,8 +311,7 @@ Public NotInheritable Class DriveFileScriptHelper
         Try
             Dim arr() As String = Split(filePath, "\")
             arr(2) = newFileName
-            Dim newPath As String = String.Join("\", arr)
-            Return newPath
+            Return String.Join("\", arr)
         Catch ex As Exception
             BELREDOR.Common.Func.LogData(ex)
         End Try
