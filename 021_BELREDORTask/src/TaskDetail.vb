@@ -392,17 +392,17 @@ Public Class TaskDetail
 
     Private Function GetPrioritySelectBoxOptionHtml(ByVal source As String) As String
         Try
-            Dim lowValue As Short
-            Dim normalValue As Short
             Dim highValue As Short
+            Dim normalValue As Short
+            Dim lowValue As Short
             If (ModCommon.IsOTTask(source)) Then
-                lowValue = 1
+                highValue = 1
                 normalValue = 2
-                highValue = 3
+                lowValue = 3
             Else
-                lowValue = 0
+                highValue = 0
                 normalValue = 1
-                highValue = 2
+                lowValue = 2
             End If
 
             ' The first option always carries the smallest number with the "High" label, and the
@@ -410,7 +410,7 @@ Public Class TaskDetail
             ' Normal=1, Low=2. Normal is preselected.
             Return String.Format("<option value='{0}'>{3}</option>" & _
                                  "<option value='{1}' selected>{4}</option>" & _
-                                 "<option value='{2}'>{5}</option>", lowValue, normalValue, highValue, ChangeLanguageForText("High"), ChangeLanguageForText("Normal"), ChangeLanguageForText("Low"))
+                                 "<option value='{2}'>{5}</option>", highValue, normalValue, lowValue, ChangeLanguageForText("High"), ChangeLanguageForText("Normal"), ChangeLanguageForText("Low"))
         Catch ex As Exception
             LogData(ex)
         End Try
