@@ -15,7 +15,7 @@ Namespace BELREDOR.Plugin
                 Dim img As String = String.Empty
                 Dim fHI As String = HtmlHelper.EmbedImageToSourcePath(appTempPath, My.Resources.first_half, "first_half.png")
                 Dim sHI As String = HtmlHelper.EmbedImageToSourcePath(appTempPath, My.Resources.second_half, "second_half.png")
-                Dim noOfDays As Long = eventArg.Duration
+                Dim duration As Long = eventArg.Duration
                 Dim st As DateTime = eventArg.StartDate
                 Dim ft As DateTime = eventArg.FinishDate
                 Dim fhLbl As String = "1st Half"
@@ -32,7 +32,7 @@ Namespace BELREDOR.Plugin
 
                 ' Duration 1 is hourly leave within one day and 2 is leave counted in days. Any
                 ' other value returns an empty title and leaves totalWorkingDays unchanged.
-                Select Case noOfDays
+                Select Case duration
                     Case 1
                         If isLightDisplay Then
                             taskTitle = String.Format("{0} - {1}", Func.ConvertSystemTime(st), Func.ConvertSystemTime(ft))
@@ -185,7 +185,7 @@ Namespace BELREDOR.Plugin
         Public Shared Function GetLeaveOnHtmlForReport(ByVal appTempPath As String, ByVal eventArg As OTProjectTaskArgs, ByVal calSettings As CalendarSettings, ByRef totalWorkingDays As String, Optional ByVal reportStartDate As DateTime = #1/1/1900#, Optional ByVal reportEndDate As DateTime = #1/1/1900#) As String
             Try
                 Dim taskTitle As String = String.Empty
-                Dim noOfDays As Long = eventArg.Duration
+                Dim duration As Long = eventArg.Duration
                 Dim st As DateTime = eventArg.StartDate
                 Dim ft As DateTime = eventArg.FinishDate
                 Dim fhLbl As String = "1st Half"
@@ -198,7 +198,7 @@ Namespace BELREDOR.Plugin
                     ft = st
                 End If
 
-                Select Case noOfDays
+                Select Case duration
                     Case 1
                         taskTitle = String.Format("{0}, {1} - {2}", st.ToShortDateString(), st.ToShortTimeString(), ft.ToShortTimeString())
                         Dim time As TimeSpan = ft.Subtract(st)
