@@ -1156,7 +1156,7 @@ Public Class Actions
 
             ' The priority icon appears for priority 0 on local tasks and for priority 1 on OT
             ' tasks.
-            If (Not isOt AndAlso tPriority = 0) OrElse (isOt AndAlso tPriority = 1) Then
+            If (Not isOt AndAlso tPriority = TaskPriority.High) OrElse (isOt AndAlso tPriority = OTTaskPriority.High) Then
                 priorityString = String.Format("<img src=""{0}"" />", HtmlHelper.EmbedImageToSourcePath(My.Resources.priority, "priority.png"))
             End If
 

@@ -1328,11 +1328,11 @@ Public Class TaskBoard
                     ' other sources use 0 for High and 2 for Low. Every other value shows as
                     ' Normal.
                     If ModCommon.IsOTTask(oTask.Source) Then
-                        If oTask.TaskPriority = 1 Then priorityValue = "High"
-                        If oTask.TaskPriority = 3 Then priorityValue = "Low"
+                        If oTask.TaskPriority = OTTaskPriority.High Then priorityValue = "High"
+                        If oTask.TaskPriority = OTTaskPriority.Low Then priorityValue = "Low"
                     Else
-                        If oTask.TaskPriority = 0 Then priorityValue = "High"
-                        If oTask.TaskPriority = 2 Then priorityValue = "Low"
+                        If oTask.TaskPriority = TaskPriority.High Then priorityValue = "High"
+                        If oTask.TaskPriority = TaskPriority.Low Then priorityValue = "Low"
                     End If
 
                     ' Dates in 1900 or earlier, MinValue or Nothing show as "-". Real dates use

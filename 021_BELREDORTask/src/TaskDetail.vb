@@ -396,13 +396,13 @@ Public Class TaskDetail
             Dim normalValue As Short
             Dim lowValue As Short
             If (ModCommon.IsOTTask(source)) Then
-                highValue = 1
-                normalValue = 2
-                lowValue = 3
+                highValue = OTTaskPriority.High
+                normalValue = OTTaskPriority.Normal
+                lowValue = OTTaskPriority.Low
             Else
-                highValue = 0
-                normalValue = 1
-                lowValue = 2
+                highValue = TaskPriority.High
+                normalValue = TaskPriority.Normal
+                lowValue = TaskPriority.Low
             End If
 
             ' The first option always carries the smallest number with the "High" label, and the

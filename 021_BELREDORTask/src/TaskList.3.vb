@@ -140,17 +140,17 @@ Partial Public Class TaskList
                     ' priority icon.
                     If IsOTTask(t.Source) = True Then
                         Select Case t.TaskPriority
-                            Case 1
+                            Case OTTaskPriority.High
                                 priority = priorityPath
-                            Case 3
+                            Case OTTaskPriority.Low
                                 priority = lowerPriorityPath
                         End Select
                     Else
                         Select Case t.TaskPriority
-                            Case 0
+                            Case TaskPriority.High
                                 priority = priorityPath
 
-                            Case 2
+                            Case TaskPriority.Low
                                 priority = lowerPriorityPath
                         End Select
                     End If
@@ -320,17 +320,17 @@ Partial Public Class TaskList
 
                 If IsOTTask(t.Source) Then
                     Select Case t.TaskPriority
-                        Case 1
+                        Case OTTaskPriority.High
                             priority = priorityPath
-                        Case 3
+                        Case OTTaskPriority.Low
                             priority = lowerPriorityPath
                     End Select
                 Else
                     Select Case t.TaskPriority
-                        Case 0
+                        Case TaskPriority.High
                             priority = priorityPath
 
-                        Case 2
+                        Case TaskPriority.Low
                             priority = lowerPriorityPath
                     End Select
                 End If
