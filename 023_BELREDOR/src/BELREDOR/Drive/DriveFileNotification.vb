@@ -190,7 +190,7 @@ Public Class DriveFileNotification
             If msg.HasAttribute("cmd") Then scmd = CInt(msg.GetAttribute("cmd"))
 
             Select Case scmd
-                Case 124 : ProcessOverwriteFileAlreadyExists(msg, scmd)
+                Case CAD.filealreadyexists : ProcessOverwriteFileAlreadyExists(msg, scmd)
             End Select
         Catch ex As Exception
             Call LogData(ex)

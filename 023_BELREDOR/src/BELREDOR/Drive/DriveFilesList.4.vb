@@ -95,20 +95,20 @@ Partial Public Class DriveFilesList
             End If
 
             Select Case cmd
-                Case 125, 130
+                Case CAD.drive_files_list, CAD.drive_file_folder_list
                     ProcessDriveFiles(msg)
-                Case 127
+                Case CAD.drive_file_delete
                     ProcessDeleteDriveFile(msg, cmd)
-                Case 124
+                Case CAD.filealreadyexists
                     ProcessFileAlreadyExists(msg, cmd)
                 Case 67
                     ' Code 67 is handled here only when it carries drivefile.
                     If msg.HasAttribute("drivefile") Then ProcessFileAlreadyExists(msg, cmd)
-                Case 128
+                Case CAD.drive_file_versions_list
                     ProcessDriveFileVersions(msg)
-                Case 131
+                Case CAD.drive_file_latest_version_key
                     ProcessDriveFileVersionKey(msg)
-                Case 132
+                Case CAD.drive_trash_files
                     ProcessDriveTrashFiles(msg)
                 Case Else
                     If msg.HasAttribute("selectmenu") Then ProcessSelectMenuAutomatically(msg)
