@@ -179,7 +179,7 @@ Public Class FileWorker
             OnFileProgress(100)
             RemoveFileHandlers(fTransfer)
             _filesCount += 1
-            If _fTransfer.FType = 1 Then
+            If _fTransfer.FType = BELREDOR.File.FileType.Receive Then
                 Dim filePath As String = Actions.MoveDriveFile(fTransfer.GetFullPath, fTransfer.IsDriveTrashFile, fTransfer.IsDriveVersionFile)
                 OpenFile(filePath, fTransfer.IsDriveTrashFile, fTransfer.IsDriveVersionFile)
             Else
