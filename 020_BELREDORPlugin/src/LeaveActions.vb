@@ -33,7 +33,7 @@ Namespace BELREDOR.Plugin
                 ' Duration 1 is hourly leave within one day and 2 is leave counted in days. Any
                 ' other value returns an empty title and leaves totalWorkingDays unchanged.
                 Select Case duration
-                    Case 1
+                    Case DTO.LeaveDuration.PERMISSION
                         If isLightDisplay Then
                             taskTitle = String.Format("{0} - {1}", Func.ConvertSystemTime(st), Func.ConvertSystemTime(ft))
                         Else
@@ -61,7 +61,7 @@ Namespace BELREDOR.Plugin
                             ' minutes.
                             totalWorkingDays = String.Format("{2}{0} {1}", numOfMins, IIf(numOfMins > 1, "mins", "min"), totalWorkingDays)
                         End If
-                    Case 2
+                    Case DTO.LeaveDuration.Leave
                         Dim leaveDuration As String = String.Empty
 
                         If st.Date = ft.Date Then
@@ -199,7 +199,7 @@ Namespace BELREDOR.Plugin
                 End If
 
                 Select Case duration
-                    Case 1
+                    Case DTO.LeaveDuration.PERMISSION
                         taskTitle = String.Format("{0}, {1} - {2}", st.ToShortDateString(), st.ToShortTimeString(), ft.ToShortTimeString())
                         Dim time As TimeSpan = ft.Subtract(st)
                         Dim numOfHrs As Integer = time.Hours
@@ -211,7 +211,7 @@ Namespace BELREDOR.Plugin
                             ' "2:05". Whole hours are shown as "2".
                             totalWorkingDays = String.Format("{1}:{0}", time.ToString("mm"), totalWorkingDays)
                         End If
-                    Case 2
+                    Case DTO.LeaveDuration.Leave
                         Dim leaveOn As String = String.Empty
 
                         If st.Date = ft.Date Then
