@@ -42,7 +42,7 @@ Partial Public Class TaskList
             Dim candrag As String
             Dim curUserID As Long
             Dim recentUserKeys As String()
-            Dim issammeDay As Boolean
+            Dim haveNewMessage As Boolean
             Dim meetingIcon As String
             Dim remoteServer As String
             Dim isAllTab As Boolean
@@ -128,12 +128,12 @@ Partial Public Class TaskList
                     show = False
                 End If
 
-                ' The task counts as same-day when its GroupChatKey is one of the host's new
+                ' The task has a new message when its GroupChatKey is one of the host's new
                 ' recent user keys.
-                issammeDay = recentUserKeys.Where(Function(k) k = t.GroupChatKey).Count > 0
+                haveNewMessage = recentUserKeys.Where(Function(k) k = t.GroupChatKey).Count > 0
 
                 If show Then
-                    recurring = GetRightSideTaskHtml(t, t.ServerTaskID, t.AssigneeID, t.PercentageComplete, dueStatus, t.AssigneeName, t.Source, t.GroupChatKey, issammeDay, t.IsClosed, remoteServerID)
+                    recurring = GetRightSideTaskHtml(t, t.ServerTaskID, t.AssigneeID, t.PercentageComplete, dueStatus, t.AssigneeName, t.Source, t.GroupChatKey, haveNewMessage, t.IsClosed, remoteServerID)
 
                     ' The two sources number priority differently. OT tasks use 1 for high and 3
                     ' for low; other tasks use 0 for high and 2 for low. Any other value shows no
@@ -269,7 +269,7 @@ Partial Public Class TaskList
             Dim candrag As String
             Dim curUserID As Long
             Dim recentUserKeys As String()
-            Dim issammeDay As Boolean
+            Dim haveNewMessage As Boolean
             Dim meetingIcon As String
             Dim remoteServer As String
             Dim isAllTab As Boolean
@@ -312,11 +312,11 @@ Partial Public Class TaskList
                     taskStatusHtml = GetTaskStatusHtml(ChangeLanguageForText(taskStatus.TaskStatusName), taskStatus.SystemDefined, taskStatus.BgColor)
                 End If
 
-                issammeDay = recentUserKeys.Where(Function(k) k = t.GroupChatKey).Count > 0
+                haveNewMessage = recentUserKeys.Where(Function(k) k = t.GroupChatKey).Count > 0
 
                 dueStatusHtml = Actions.GetTaskDueStatusHtml(system_defined, t.CreatedDate, t.StartDate, t.FinishDate, dueStatus, t.Source)
 
-                rightHtml = GetRightSideTaskHtml(t, t.ServerTaskID, t.AssigneeID, t.PercentageComplete, dueStatus, t.AssigneeName, t.Source, t.GroupChatKey, issammeDay, t.IsClosed, t.RemoteServerID)
+                rightHtml = GetRightSideTaskHtml(t, t.ServerTaskID, t.AssigneeID, t.PercentageComplete, dueStatus, t.AssigneeName, t.Source, t.GroupChatKey, haveNewMessage, t.IsClosed, t.RemoteServerID)
 
                 If IsOTTask(t.Source) Then
                     Select Case t.TaskPriority
