@@ -184,7 +184,7 @@ Partial Public Class DriveFilesList
             Dim htmlFolder As String = String.Empty
             ' In the shared-with-me view this starts True, which hides owner actions such as
             ' delete, rename, move and versions for every file.
-            Dim isNotSharedFile As Boolean = _isSharedMeFiles
+            Dim isNotOwnFile As Boolean = _isSharedMeFiles
             Dim currentUserID As Long = GetCurrentUserID()
 
             Dim elem As IHTMLElement = pEvtObj.srcElement
@@ -234,7 +234,7 @@ Partial Public Class DriveFilesList
                     Dim uid As Int64
                     Int64.TryParse(uKey, uid)
                     If uid > 0 AndAlso uid <> currentUserID Then
-                        isNotSharedFile = True
+                        isNotOwnFile = True
                     End If
                 End If
             Else
@@ -276,7 +276,7 @@ Partial Public Class DriveFilesList
                 If Not String.IsNullOrEmpty(htmlPath) Then
                     mnuOpen.Visible = True
                     mnuDownload.Visible = True
-                    If Not isNotSharedFile Then
+                    If Not isNotOwnFile Then
                         mnuDeleteFile.Visible = True
                         mnuVersions.Visible = True
                         mnuRenameFile.Visible = True
