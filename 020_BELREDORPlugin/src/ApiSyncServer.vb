@@ -68,8 +68,8 @@ Public Class ApiSyncServer
             If Not sArg.PluginHost.IsAuthenticated OrElse sArg.PluginHost.IsPeerClient() Then Exit Try
             Dim repo As OMRepository = New OMRepository(sArg.DBPath)
             Dim revision As Integer = repo.GetMaxRevision()
-            Dim url_renamed As String = String.Format("{0}/ntapi/notes", sArg.PluginHost.GetServerIpPort())
-            Dim posturl As String = url_renamed
+            Dim url As String = String.Format("{0}/ntapi/notes", sArg.PluginHost.GetServerIpPort())
+            Dim posturl As String = url
             Dim result As New SynchronizeNotes()
             Dim resultFromServer As New SynchronizeNotes()
             Dim localChangeNotes As List(Of Notes) = repo.GetNotesChangesFromLocalDB()
@@ -91,7 +91,7 @@ Public Class ApiSyncServer
                     If resultFromServer.revision = revision Then
                         'no changes in server
                         'get latest server changes 
-                        posturl = url_renamed & "?revision=" & revision & "&userid=" & GetCurrentUser().UserId
+                        posturl = url & "?revision=" & revision & "&userid=" & GetCurrentUser().UserId
                         Dim response As HttpResponseMessage = client.GetAsync(posturl).Result
                         If response.IsSuccessStatusCode Then
                             resultFromServer = JsonConvert.DeserializeObject(Of SynchronizeNotes)(response.Content.ReadAsStringAsync().Result)
@@ -128,7 +128,7 @@ Public Class ApiSyncServer
                             result.notes = localChangeNotes
                             resultJson = JsonConvert.SerializeObject(result)
                             dataTosend = New StringContent(resultJson, Encoding.UTF8, "application/json")
-                            res = client.PostAsync(url_renamed, dataTosend).Result
+                            res = client.PostAsync(url, dataTosend).Result
                             If res.IsSuccessStatusCode Then
                                 resultFromServer = JsonConvert.DeserializeObject(Of SynchronizeNotes)(res.Content.ReadAsStringAsync().Result)
                                 ' If this push fails, the revision stored above remains.
@@ -161,8 +161,8 @@ Public Class ApiSyncServer
             If Not sArg.PluginHost.IsAuthenticated OrElse sArg.PluginHost.IsPeerClient() Then Return Nothing
             Dim repo As OMRepository = New OMRepository(sArg.DBPath)
             Dim revision As Integer = repo.GetMaxRevisionOfSharedNotes()
-            Dim url_renamed As String = String.Format("{0}/ntapi/sharednotes", sArg.PluginHost.GetServerIpPort())
-            Dim posturl As String = url_renamed
+            Dim url As String = String.Format("{0}/ntapi/sharednotes", sArg.PluginHost.GetServerIpPort())
+            Dim posturl As String = url
             Dim sendSharedNotes As New SynchronizeNotes()
             Dim downloadSharedNotes As New SynchronizeNotes()
             Dim localChangeNotes As List(Of Notes) = repo.GetSharedNotesChangesFromLocalDB()
@@ -189,7 +189,7 @@ Public Class ApiSyncServer
                     If downloadSharedNotes.revision = revision Then
                         'no changes in server
                         'get latest server changes 
-                        posturl = url_renamed & "?revision=" & revision & "&userid=" & GetCurrentUser().UserId
+                        posturl = url & "?revision=" & revision & "&userid=" & GetCurrentUser().UserId
                         Dim response As HttpResponseMessage = client.GetAsync(posturl).Result
                         If response.IsSuccessStatusCode Then
                             downloadSharedNotes = JsonConvert.DeserializeObject(Of SynchronizeNotes)(response.Content.ReadAsStringAsync().Result)
@@ -229,7 +229,7 @@ Public Class ApiSyncServer
                             sendSharedNotes.notes = localChangeNotes
                             resultJson = JsonConvert.SerializeObject(sendSharedNotes)
                             dataTosend = New StringContent(resultJson, Encoding.UTF8, "application/json")
-                            responseMNote = client.PostAsync(url_renamed, dataTosend).Result
+                            responseMNote = client.PostAsync(url, dataTosend).Result
                             If responseMNote.IsSuccessStatusCode Then
                                 downloadSharedNotes = JsonConvert.DeserializeObject(Of SynchronizeNotes)(responseMNote.Content.ReadAsStringAsync().Result)
                                 repo.UpdateSharedNotesLatestRevision(downloadSharedNotes.revision)
@@ -258,10 +258,10 @@ Public Class ApiSyncServer
     ''' </summary>
     Public Function GetNotesHistory(pluginHost As IPluginHost, pluginID As String, dbPath As String, messageID As String) As NotesHistoryResponse Implements ISyncServer.GetNotesHistory
         Try
-            Dim url_renamed As String = String.Format("{0}/ntapi/noteshistory", pluginHost.GetServerIpPort())
-            Dim posturl As String = url_renamed
+            Dim url As String = String.Format("{0}/ntapi/noteshistory", pluginHost.GetServerIpPort())
+            Dim posturl As String = url
             Using client As New HttpClient()
-                posturl = url_renamed & "?userid=" & GetCurrentUser().UserId & "&messageid=" & Uri.EscapeDataString(messageID)
+                posturl = url & "?userid=" & GetCurrentUser().UserId & "&messageid=" & Uri.EscapeDataString(messageID)
                 Dim response As HttpResponseMessage = client.GetAsync(posturl).Result
                 If response.IsSuccessStatusCode Then
                     Dim result As NotesHistoryResponse = JsonConvert.DeserializeObject(Of NotesHistoryResponse)(response.Content.ReadAsStringAsync().Result)
