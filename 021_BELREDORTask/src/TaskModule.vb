@@ -116,7 +116,7 @@ Public Class TaskModule : Implements IModule
             TaskEventHandlers.RaiseEnabledPlugin()
             ThreadPool.QueueUserWorkItem(AddressOf Actions.SaveOTUrl, arg1)
             ' Scheduled under the same key that Disabled removes.
-            ToDoIntervalTask.Add("DELETECLOSEDTASKS", AddressOf TaskDeleteTimer.StartTimer, 10)
+            ToDoIntervalTask.Add("DELETECLOSEDTASKS", AddressOf TaskDeleteTimer.StartTimer, EnumToDoIntervalTaskSeconds.Ten)
         Catch ex As Exception
             LogData(ex)
         End Try
@@ -186,13 +186,13 @@ Public Class TaskModule : Implements IModule
                             If fromUserId = GetCurrentUserID() Then
                                 SyncServer.ThreadSyncTasksBySource(sSource, nResponseServerId)
                             Else
-                                ToDoIntervalTask.Add(key, AddressOf SyncServer.ThreadSyncTasksBySource, 30, {sSource, nResponseServerId})
+                                ToDoIntervalTask.Add(key, AddressOf SyncServer.ThreadSyncTasksBySource, EnumToDoIntervalTaskSeconds.Thirty, {sSource, nResponseServerId})
                             End If
                         Else
                             If fromUserId = GetCurrentUserID() OrElse addTaskRequest Then
                                 SyncServer.ThreadSyncTasksExceptProjects(sSource, nResponseServerId)
                             Else
-                                ToDoIntervalTask.Add(key, AddressOf SyncServer.ThreadSyncTasksExceptProjects, 30, {sSource, nResponseServerId})
+                                ToDoIntervalTask.Add(key, AddressOf SyncServer.ThreadSyncTasksExceptProjects, EnumToDoIntervalTaskSeconds.Thirty, {sSource, nResponseServerId})
                             End If
                         End If
                     End If
