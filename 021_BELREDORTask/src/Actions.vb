@@ -876,7 +876,7 @@ Public Class Actions
 
                     ' A new task sends a "new" notice only on the day it was created. Later
                     ' new-task events are sent according to who the assignee is.
-                    If CDate(taskArg.CreatedDate.Date) = Now.Date Then
+                    If taskArg.CreatedDate.Date = Now.Date Then
 
                         If assigneeId > 0 Then
                             BELREDOR.Plugin.TaskActions.AddNotificationUser(notificationArgs, modifiedBy, projectName, html,
@@ -1156,7 +1156,7 @@ Public Class Actions
 
             ' The priority icon appears for priority 0 on local tasks and for priority 1 on OT
             ' tasks.
-            If (Not isOt AndAlso tPriority = 0) OrElse (isOt AndAlso tPriority = 1) Then
+            If (Not isOt AndAlso tPriority = TaskPriority.High) OrElse (isOt AndAlso tPriority = OTTaskPriority.High) Then
                 priorityString = String.Format("<img src=""{0}"" />", HtmlHelper.EmbedImageToSourcePath(My.Resources.priority, "priority.png"))
             End If
 
@@ -1623,7 +1623,7 @@ Public Class Actions
 
             msg.Id = messageID
             msg.SetAttribute("mt", 5)
-            msg.SetAttribute("cmd", 118)
+            msg.SetAttribute("cmd", CInt(Commands.CAD.OTTASK_SYNC))
             msg.SetAttribute("pluginid", PLUGIN_ID)
             msg.SetAttribute("tasktype", type)
 
