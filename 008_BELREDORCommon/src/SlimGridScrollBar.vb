@@ -896,7 +896,7 @@ Public Class SlimGridScrollBar
         If Not GetMetrics(totalH, viewH, posY) Then Return
         ' The target is clamped to 0..(totalH - viewH). An unchanged position sends nothing but
         ' still resyncs.
-        Dim target As Integer = CInt(Math.Max(0, Math.Min(offsetPx, totalH - viewH)))
+        Dim target As Integer = Math.Max(0, Math.Min(offsetPx, totalH - viewH))
         If target <> posY Then
           Dim lst As ListBox = TryCast(Me._native, ListBox)
           If lst IsNot Nothing Then
@@ -924,7 +924,7 @@ Public Class SlimGridScrollBar
       If Me._panel IsNot Nothing Then
         Dim totalH, viewH, posY As Integer
         If Not GetMetrics(totalH, viewH, posY) Then Return
-        Dim target As Integer = CInt(Math.Max(0, Math.Min(offsetPx, totalH - viewH)))
+        Dim target As Integer = Math.Max(0, Math.Min(offsetPx, totalH - viewH))
         If Me._host IsNot Nothing Then
           Me._host.ScrollOffset = target
         Else
