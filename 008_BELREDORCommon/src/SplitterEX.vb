@@ -55,7 +55,7 @@ Public Class SplitterEX
         ' gives a centre 6 tall starting 2 pixels down.
         If String.IsNullOrEmpty(Template.TEMPLATE_FILE_NAME) OrElse NoTemplateFile = True Then
             mainRect = New Rectangle(rClip.X, 0, rClip.Width, Me.Height)
-            oneRect = New Rectangle(rClip.X, CInt(2), rClip.Width, Me.Height - CInt(4))
+            oneRect = New Rectangle(rClip.X, 2, rClip.Width, Me.Height - 4)
 
             Dim col As Color = Template.CHAT_TOOLBAR_COLOR
             ' NoTemplateFile uses the chat background colour instead of the toolbar colour.
