@@ -733,7 +733,7 @@ Public Class ShareNotes
             ' reverts to that user's stored name. Rows without a UserID keep the typed text.
             If e.ColumnIndex = 0 AndAlso Not dgvUsers.Visible Then
 
-                Dim dr As DataRow = CType(CType(dgvShareNotes.CurrentRow.DataBoundItem, DataRowView).Row, DataRow)
+                Dim dr As DataRow = CType(dgvShareNotes.CurrentRow.DataBoundItem, DataRowView).Row
                 If _Emails.Where(Function(c) c.Name.Equals(dgvShareNotes.CurrentRow.Cells(0).Value.ToString())).[Select](Function(c) c).Count = 0 Then
                     If Not IsDBNull(dr("UserID")) Then
                         dgvShareNotes.CurrentRow.Cells(0).Value = (BELREDOR.User.UserServices.GetUser(dr("UserID"))).Name
@@ -754,7 +754,7 @@ Public Class ShareNotes
             If dgvUsers.Visible Then
                 dgvUsers.Visible = False
                 If _editindex >= 0 Then
-                    Dim dr As DataRow = CType(CType(dgvShareNotes.Rows(_editindex).DataBoundItem, DataRowView).Row, DataRow)
+                    Dim dr As DataRow = CType(dgvShareNotes.Rows(_editindex).DataBoundItem, DataRowView).Row
                     If _Emails.Where(Function(c) c.Name.Equals(dgvShareNotes.Item(0, _editindex).Value.ToString())).[Select](Function(c) c).Count = 0 Then
                         If IsDBNull(dr("UserID")) Then
                             dgvShareNotes.Rows(dgvShareNotes.CurrentRow.Index).Cells("UserName").Value = ""
