@@ -345,8 +345,7 @@ Public Class CustomArrowComboBox
 
     Private Function ButtonStripRect() As Rectangle
         Dim btnW As Integer = SystemInformation.VerticalScrollBarWidth + 3
-        Dim r As Rectangle = New Rectangle(Me.Width - btnW, 0, btnW, Me.Height)
-        Return r
+        Return New Rectangle(Me.Width - btnW, 0, btnW, Me.Height)
     End Function
 
     Protected Overrides Sub OnMouseMove(e As System.Windows.Forms.MouseEventArgs)

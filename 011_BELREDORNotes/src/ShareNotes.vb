@@ -37,8 +37,7 @@ Public Class ShareNotes
         ' The RoleValue codes R, W and O are what the Role column stores. GetRoleName, the
         ' painting code and the owner check in lblSaveNotes_Click compare against these exact
         ' strings. The list order is also the row order of dgvRole.
-        Dim dt = New List(Of UserListItem) From {New UserListItem() With {.RoleName = ChangeLanguageForText("Read"), .RoleValue = "R"}, New UserListItem() With {.RoleName = ChangeLanguageForText("Read & Write"), .RoleValue = "W"}, New UserListItem() With {.RoleName = ChangeLanguageForText("Owner"), .RoleValue = "O"}}
-        Return dt
+        Return New List(Of UserListItem) From {New UserListItem() With {.RoleName = ChangeLanguageForText("Read"), .RoleValue = "R"}, New UserListItem() With {.RoleName = ChangeLanguageForText("Read & Write"), .RoleValue = "W"}, New UserListItem() With {.RoleName = ChangeLanguageForText("Owner"), .RoleValue = "O"}}
     End Function
     Private Sub TtextChanged(searchVal As String)
         Try
