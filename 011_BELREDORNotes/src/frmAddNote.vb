@@ -267,7 +267,7 @@ Partial Public Class frmAddNote
             End If
             ' A text selection is required. Any other selection type fails the cast, the error
             ' is logged, and the function returns False.
-            Dim selectobj As mshtml.IHTMLSelectionObject = TryCast(TryCast(webNote.Document.DomDocument, mshtml.IHTMLDocument2).selection, mshtml.IHTMLSelectionObject)
+            Dim selectobj As mshtml.IHTMLSelectionObject = TryCast(webNote.Document.DomDocument, mshtml.IHTMLDocument2).selection
             If selectobj IsNot Nothing Then
                 Dim range As mshtml.IHTMLTxtRange = CType(selectobj.createRange(), mshtml.IHTMLTxtRange)
                 If range IsNot Nothing AndAlso Not String.IsNullOrEmpty(range.text) Then
@@ -285,7 +285,7 @@ Partial Public Class frmAddNote
             If webNote.Document Is Nothing Then
                 Return
             End If
-            Dim selectobj As mshtml.IHTMLSelectionObject = TryCast(TryCast(webNote.Document.DomDocument, mshtml.IHTMLDocument2).selection, mshtml.IHTMLSelectionObject)
+            Dim selectobj As mshtml.IHTMLSelectionObject = TryCast(webNote.Document.DomDocument, mshtml.IHTMLDocument2).selection
             If selectobj Is Nothing Then
                 Return
             End If
