@@ -219,7 +219,7 @@ Partial Public Class frmAddNote
         Try
             Dim ans As MsgBoxResult
 
-            ans = MsgBox(ModCommon.ChangeLanguageForText("Are you sure to delete  this note?"), CType(MsgBoxStyle.YesNo, MsgBoxStyle), PRODUCT_NAME)
+            ans = MsgBox(ModCommon.ChangeLanguageForText("Are you sure to delete  this note?"), MsgBoxStyle.YesNo, PRODUCT_NAME)
             If (ans = MsgBoxResult.Yes) Then
                 ' The database and the list use the trimmed id, while the tab and NotesCollection
                 ' use the full Key.
