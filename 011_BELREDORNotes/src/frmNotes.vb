@@ -661,12 +661,12 @@ Public Class frmNotes
                     CType(dgvFilterNotes(0, idx), NotesTextAndImageCell).NotesTitle = CType(dgvNotes(0, drow.Index), NotesTextAndImageCell).NotesTitle
                     CType(dgvFilterNotes(0, idx), NotesTextAndImageCell).LastModifiedDate = CType(dgvNotes(0, drow.Index), NotesTextAndImageCell).LastModifiedDate
                     CType(dgvFilterNotes(0, idx), NotesTextAndImageCell).IsSticky = CType(dgvNotes(0, drow.Index), NotesTextAndImageCell).IsSticky
-                    CType(dgvFilterNotes(0, idx), DataGridViewCell).Tag = "Notes"
+                    dgvFilterNotes(0, idx).Tag = "Notes"
                     CType(dgvFilterNotes(0, idx), NotesTextAndImageCell).Stickynotes = CType(dgvNotes(0, drow.Index), NotesTextAndImageCell).Stickynotes
                     CType(dgvFilterNotes(0, idx), NotesTextAndImageCell).RemoteServerID = CType(dgvNotes(0, drow.Index), NotesTextAndImageCell).RemoteServerID
                     ' The Tag must end up as the message ID. GetRowIndex, deletenote, the menus
                     ' and displaynote all read it.
-                    CType(dgvFilterNotes(0, idx), DataGridViewCell).Tag = dgvNotes(0, drow.Index).Tag
+                    dgvFilterNotes(0, idx).Tag = dgvNotes(0, drow.Index).Tag
                     idx = dgvFilterNotes.RowCount
                 End If
             Next
@@ -1302,7 +1302,7 @@ Public Class frmNotes
                 Else
                     mnuStickyNote.Checked = False
                 End If
-                _messageid = CType(dgvFilterNotes(0, dgvFilterNotes.CurrentRow.Index), DataGridViewCell).Tag
+                _messageid = dgvFilterNotes(0, dgvFilterNotes.CurrentRow.Index).Tag
                 mnuNotes.Show(dgvFilterNotes, New Point(e.X, e.Y))
             End If
 
@@ -1403,7 +1403,7 @@ Public Class frmNotes
                         If CType(dgvNotes(0, dgvNotes.CurrentRow.Index), NotesTextAndImageCell).IsSticky Then
                             mnuStickyNote.Checked = True
                         End If
-                        _messageid = CType(dgvNotes(0, dgvNotes.CurrentRow.Index), DataGridViewCell).Tag
+                        _messageid = dgvNotes(0, dgvNotes.CurrentRow.Index).Tag
                     End If
                 End If
                 mnuNotes.Show(dgvNotes, New Point(e.X, e.Y))
@@ -1640,8 +1640,8 @@ Public Class frmNotes
                 If dgvFilterNotes.CurrentRow.Index + 1 < dgvFilterNotes.Rows.Count Then
                     dgvFilterNotes.Focus()
                     Dim rindex = dgvFilterNotes.CurrentRow.Index
-                    CType(dgvFilterNotes(0, dgvFilterNotes.CurrentRow.Index + 1), DataGridViewCell).Selected = True
-                    CType(dgvFilterNotes(0, rindex), DataGridViewCell).Selected = False
+                    dgvFilterNotes(0, dgvFilterNotes.CurrentRow.Index + 1).Selected = True
+                    dgvFilterNotes(0, rindex).Selected = False
                     dgvFilterNotes.Refresh()
                     e.Handled = True
                 End If
