@@ -5,7 +5,7 @@
 Public Class Actions
     Public Shared Sub RequestNotesAsFile()
         Try
-            Plugin.NotesActions.RequestNotesAsFile(5, 133, ModCommon.PLUGIN_ID)
+            Plugin.NotesActions.RequestNotesAsFile(Common.Commands.MESSAGE_TYPE.Others, 133, ModCommon.PLUGIN_ID)
         Catch ex As Exception
             Common.Func.LogData(ex)
         End Try
@@ -38,8 +38,8 @@ Public Class Actions
             m.Id = messageID
             m.Type = Packet.protocol.client.MessageType.S
             m.From = User.UserServices.GetCurrentUser().JKey
-            m.SetAttribute("mt", 5)
-            m.SetAttribute("cmd", 145)
+            m.SetAttribute("mt", Common.Commands.MESSAGE_TYPE.Others)
+            m.SetAttribute("cmd", ValvaTec.Commands.CAD.SetStarNotes)
             m.SetAttribute("pluginid", PLUGIN_ID)
             ' The sharenote attribute is only present for shared notes. It is never sent as "0".
             If isSharedNotes Then m.SetAttribute("sharenote", "1")

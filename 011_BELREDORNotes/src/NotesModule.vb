@@ -123,11 +123,11 @@ Public Class NotesModule
                     IsSyncNotes = True
                     'Start notes module sync in background thread
                     ISYNC_SERVER.ThreadSynchronizeNotesWithServer(PLUGIN_HOST, PLUGIN_ID, OM_DB_PATH, RSID)
-                Case 109 'notes step
+                Case NotesActions.CAD.SyncNormalNotes 'notes step
                     NotesActions.ProcessNotesSteps(PLUGIN_ID, OM_DB_PATH, msg)
-                Case 110 'shared notes step
+                Case NotesActions.CAD.SyncSharedNotes 'shared notes step
                     NotesActions.ProcessSharedNotesSteps(PLUGIN_ID, OM_DB_PATH, msg)
-                Case 111 'notes server history steps
+                Case NotesActions.CAD.NotesHitory 'notes server history steps
                     NotesActions.ResponseNotesHistory(msg)
                 Case 141 'sync remote shared notes
                     Dim nSharedID As Long
@@ -142,7 +142,7 @@ Public Class NotesModule
                         End If
                         NotesActions.SyncRemoteServerSharedNotes(PLUGIN_ID, OM_DB_PATH, nSharedID)
                     Next
-                Case 145
+                Case ValvaTec.Commands.CAD.SetStarNotes
                     Actions.ProcessStarNotes(msg)
                 Case Else
                     ' Any other cmd, including a missing one, opens the note named by the message
