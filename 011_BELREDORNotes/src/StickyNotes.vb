@@ -806,21 +806,21 @@ Partial Public Class StickyNotes
             Dim d As Integer = -1
             Select Case direction
                 Case ResizeDirection.Left
-                    d = 10
+                    d = HTLEFT
                 Case ResizeDirection.TopLeft
-                    d = 13
+                    d = HTTOPLEFT
                 Case ResizeDirection.Top
-                    d = 12
+                    d = HTTOP
                 Case ResizeDirection.TopRight
-                    d = 14
+                    d = HTTOPRIGHT
                 Case ResizeDirection.Right
-                    d = 11
+                    d = HTRIGHT
                 Case ResizeDirection.BottomRight
-                    d = 17
+                    d = HTBOTTOMRIGHT
                 Case ResizeDirection.Bottom
-                    d = 15
+                    d = HTBOTTOM
                 Case ResizeDirection.BottomLeft
-                    d = 16
+                    d = HTBOTTOMLEFT
             End Select
             If d <> -1 Then
                 ReleaseCapture()
