@@ -1600,15 +1600,15 @@ Public Class frmNotes
     Private Sub mnuShareNote_Click(sender As Object, e As EventArgs) Handles mnuShareNote.Click
         Try
             Dim msgId As String
-            Dim stickyFlag As Boolean = False
+            Dim isStar As Boolean = False
             If dgvFilterNotes.Visible Then
                 msgId = dgvFilterNotes(0, dgvFilterNotes.CurrentRow.Index).Tag
-                stickyFlag = CType(dgvFilterNotes(0, dgvFilterNotes.CurrentRow.Index), NotesTextAndImageCell).IsStar
+                isStar = CType(dgvFilterNotes(0, dgvFilterNotes.CurrentRow.Index), NotesTextAndImageCell).IsStar
             Else
                 msgId = dgvNotes(0, dgvNotes.CurrentRow.Index).Tag
-                stickyFlag = CType(dgvNotes(0, dgvNotes.CurrentRow.Index), NotesTextAndImageCell).IsStar
+                isStar = CType(dgvNotes(0, dgvNotes.CurrentRow.Index), NotesTextAndImageCell).IsStar
             End If
-            OpenSharedNotesPopup(msgId, stickyFlag, Nothing, Nothing)
+            OpenSharedNotesPopup(msgId, isStar, Nothing, Nothing)
         Catch ex As Exception
             LogData(ex)
         End Try
@@ -2538,16 +2538,16 @@ Public Class frmNotes
     ''' </summary>
     Private Sub mnuStickyNote_Click(sender As Object, e As EventArgs) Handles mnuStickyNote.Click
         Try
-            Dim messageID As String, isStickyLock As Boolean = False
+            Dim messageID As String, isSticky As Boolean = False
             If dgvFilterNotes.Visible Then
                 messageID = GetNotesKey(dgvFilterNotes(0, dgvFilterNotes.CurrentRow.Index).Tag)
-                isStickyLock = CType(dgvFilterNotes(0, dgvFilterNotes.CurrentRow.Index), NotesTextAndImageCell).IsSticky
-                CType(dgvFilterNotes(0, dgvFilterNotes.CurrentRow.Index), NotesTextAndImageCell).IsSticky = Not isStickyLock
+                isSticky = CType(dgvFilterNotes(0, dgvFilterNotes.CurrentRow.Index), NotesTextAndImageCell).IsSticky
+                CType(dgvFilterNotes(0, dgvFilterNotes.CurrentRow.Index), NotesTextAndImageCell).IsSticky = Not isSticky
                 'Update the common var(messageid, isstick)
             Else
                 messageID = GetNotesKey(dgvNotes(0, dgvNotes.CurrentRow.Index).Tag)
-                isStickyLock = CType(dgvNotes(0, dgvNotes.CurrentRow.Index), NotesTextAndImageCell).IsSticky
-                CType(dgvNotes(0, dgvNotes.CurrentRow.Index), NotesTextAndImageCell).IsSticky = Not isStickyLock
+                isSticky = CType(dgvNotes(0, dgvNotes.CurrentRow.Index), NotesTextAndImageCell).IsSticky
+                CType(dgvNotes(0, dgvNotes.CurrentRow.Index), NotesTextAndImageCell).IsSticky = Not isSticky
             End If
             Dim objStickynotes As StickyNotes = CType(Util.StickyNotesForms(messageID), StickyNotes)
             If objStickynotes Is Nothing Then
@@ -2560,7 +2560,7 @@ Public Class frmNotes
                 objStickynotes.CloseStickyNotes(False, True)
             End If
 
-            mnuStickyNote.Checked = Not isStickyLock
+            mnuStickyNote.Checked = Not isSticky
             EventHandlers.RaiseCheckedStickyNote(TrimNotesKey(messageID), mnuStickyNote.Checked)
             RefreshTileView()
         Catch ex As Exception
