@@ -86,7 +86,7 @@ Partial Public Class FlatRoundedTextBox
         ' True only when the watermark is on display in an unfocused box. It is computed before
         ' the fields change, so that state keeps the new watermark color and every other state
         ' gets the new text color.
-        Dim hasFocus As Boolean = (Not String.IsNullOrEmpty(_waterMarkText)) AndAlso TBox.Text.Equals(_waterMarkText) AndAlso TBox.Focused = False
+        Dim isWaterMarkShown As Boolean = (Not String.IsNullOrEmpty(_waterMarkText)) AndAlso TBox.Text.Equals(_waterMarkText) AndAlso TBox.Focused = False
 
         _fillColor = fillColor
         _borderColor = borderColor
@@ -98,7 +98,7 @@ Partial Public Class FlatRoundedTextBox
         TPanel.BackColor = outerColor
         TBox.BackColor = fillColor
         lblClose.BackColor = fillColor
-        TBox.ForeColor = If((hasFocus), waterMarkColor, textColor)
+        TBox.ForeColor = If((isWaterMarkShown), waterMarkColor, textColor)
         TPanel.Invalidate()
     End Sub
 
