@@ -142,10 +142,10 @@ Public Class frmFont
                 style = FontStyle.Bold
             End If
             If tsbUnderline.CheckState = CheckState.Checked Then
-                style = style + 4
+                style = style + FontStyle.Underline
             End If
             If tsbItalic.CheckState = CheckState.Checked Then
-                style = style + 2
+                style = style + FontStyle.Italic
             End If
             _sel = _htmlDocument.selection
             _rng = DirectCast(_sel.createRange(), IHTMLTxtRange)
@@ -166,10 +166,10 @@ Public Class frmFont
                 style = FontStyle.Italic
             End If
             If tsbBold.CheckState = CheckState.Checked Then
-                style = style + 1
+                style = style + FontStyle.Bold
             End If
             If tsbUnderline.CheckState = CheckState.Checked Then
-                style = style + 4
+                style = style + FontStyle.Underline
             End If
             _sel = _htmlDocument.selection
             _rng = DirectCast(_sel.createRange(), IHTMLTxtRange)
@@ -188,10 +188,10 @@ Public Class frmFont
                 style = FontStyle.Underline
             End If
             If tsbBold.CheckState = CheckState.Checked Then
-                style = style + 1
+                style = style + FontStyle.Bold
             End If
             If tsbItalic.CheckState = CheckState.Checked Then
-                style = style + 2
+                style = style + FontStyle.Italic
             End If
             _sel = _htmlDocument.selection
             _rng = DirectCast(_sel.createRange(), IHTMLTxtRange)
