@@ -148,8 +148,7 @@ Public Class NotesModule
                     ' Any other cmd, including a missing one, opens the note named by the message
                     ' id when opennotes is present.
                     If (msg.HasAttribute("opennotes")) Then
-                        Dim fromID As String = msg.Id
-                        Actions.OpenNote(fromID, False)
+                        Actions.OpenNote(msg.Id, False)
                     End If
             End Select
         Catch ex As Exception
