@@ -338,7 +338,7 @@ Public Class ShareNotes
     Private Sub LoadSharedUsers()
         Try
             AddColumns()
-            Dim dtBilling As DataTable
+            Dim dtSharedUsers As DataTable
             Dim repo = New OMRepository(OM_DB_PATH)
             Dim sharedUsers As List(Of NotesUser)
             ' The list passed to the constructor is used only for an existing note (NoteID > 0).
@@ -361,11 +361,11 @@ Public Class ShareNotes
             End If
             ' The rest of the form reads the columns UserDisplayName, Role and UserID from this
             ' table by name.
-            dtBilling = ListDatatable.ToDataTable(sharedUsers)
+            dtSharedUsers = ListDatatable.ToDataTable(sharedUsers)
             dgvShareNotes.AutoGenerateColumns = False
             dgvShareNotes.AllowUserToAddRows = False
             dgvShareNotes.DefaultCellStyle.SelectionBackColor = Color.White
-            dgvShareNotes.DataSource = dtBilling
+            dgvShareNotes.DataSource = dtSharedUsers
         Catch ex As Exception
             LogData(ex)
         End Try

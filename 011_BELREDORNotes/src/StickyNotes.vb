@@ -1767,9 +1767,9 @@ Partial Public Class StickyNotes
             If PLUGIN_HOST.IsDisallowPaste() Then Exit Sub
             If ContainsClipboardText() Then
                 ' code to paste text
-                Dim textIsPresent As String = Clipboard.GetText(TextDataFormat.UnicodeText)
-                If String.IsNullOrEmpty(textIsPresent) Then Return
-                Me.webNote.Document.InvokeScript("pasteHtmlAtCaret", New String() {textIsPresent})
+                Dim clipboardText As String = Clipboard.GetText(TextDataFormat.UnicodeText)
+                If String.IsNullOrEmpty(clipboardText) Then Return
+                Me.webNote.Document.InvokeScript("pasteHtmlAtCaret", New String() {clipboardText})
                 CheckNotesRTL()
             End If
         Catch ex As Exception
