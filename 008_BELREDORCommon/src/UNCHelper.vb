@@ -10,8 +10,8 @@ Public Class UNCHelper
             Dim c As Char = originalPath(0)
             If (c >= "a"c AndAlso c <= "z"c OrElse c >= "A"c AndAlso c <= "Z"c) Then
                 ' A return of 0 means success, with sb holding the share, e.g. "\\server\share".
-                Dim error_Keyword1 = WNetGetConnection(originalPath.Substring(0, 2), sb, size)
-                If (error_Keyword1 = 0) Then
+                Dim errorCode = WNetGetConnection(originalPath.Substring(0, 2), sb, size)
+                If (errorCode = 0) Then
                     Dim drive As New IO.DirectoryInfo(originalPath)
                     ' Keeps the part after the root: "X:\a\b" gives "a\b".
                     Dim path As String = IO.Path.GetFullPath(originalPath).Substring(IO.Path.GetPathRoot(originalPath).Length)
