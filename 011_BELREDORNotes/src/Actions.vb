@@ -219,8 +219,7 @@ Public Class Actions
                         oldKey = fNote.Key
                         fNote.EditValues(key, ModCommon.GetNotesSubject(note.Title), note.Title, messageID, note.Description, note.NoteID, note.IsStickyNotes, note.IsStar, note.MsgFormat, note.RemoteServerID)
                         If isOpenShare Then fNote.ShareNotes(PLUGIN_HOST)
-                        Dim oldColl = oldKey
-                        EditDetailScreen(oldColl, fNote)
+                        EditDetailScreen(oldKey, fNote)
                         SetDetailActiveWindow(key)
                         Exit Sub
                     End If
