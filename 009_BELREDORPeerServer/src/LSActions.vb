@@ -237,7 +237,7 @@ Friend Class LSActions
             Dim messageId As String = DirectCast(m, Packet.protocol.Packet).Id
             If DirectCast(m, Element).HasAttribute("se") Then
                 If DirectCast(m, Element).HasAttribute("cid") Then
-                    cid = CLng(DirectCast(DirectCast(m, Element), Element).GetAttribute("cid"))
+                    cid = CLng(DirectCast(m, Element).GetAttribute("cid"))
                 End If
                 If DirectCast(m, Element).GetAttribute("se").Equals("1") Then
                     body = "Sealed Chat Initiated"
@@ -271,7 +271,7 @@ Friend Class LSActions
 
             Dim cid As Long = 0
             If DirectCast(m, Element).HasAttribute("cid") Then
-                cid = CLng(DirectCast(DirectCast(m, Element), Element).GetAttribute("cid"))
+                cid = CLng(DirectCast(m, Element).GetAttribute("cid"))
             End If
             readLog.MessageID = evt.Id
             readLog.CreatedTime = ToStandardDateString(Now.ToUniversalTime())
@@ -373,7 +373,7 @@ Friend Class LSActions
             End If
 
             If DirectCast(m, Element).HasAttribute("cid") Then
-                cid = CLng(DirectCast(DirectCast(m, Element), Element).GetAttribute("cid"))
+                cid = CLng(DirectCast(m, Element).GetAttribute("cid"))
             End If
 
 
@@ -436,7 +436,7 @@ Friend Class LSActions
             End If
 
             If DirectCast(m, Element).HasAttribute("cid") Then
-                cid = CLng(DirectCast(DirectCast(m, Element), Element).GetAttribute("cid"))
+                cid = CLng(DirectCast(m, Element).GetAttribute("cid"))
             End If
 
             If DirectCast(m, Element).HasAttribute("messageid") Then
@@ -511,7 +511,7 @@ Friend Class LSActions
             End If
 
             If DirectCast(m, Element).HasAttribute("cid") Then
-                cid = CLng(DirectCast(DirectCast(m, Element), Element).GetAttribute("cid"))
+                cid = CLng(DirectCast(m, Element).GetAttribute("cid"))
             End If
 
             If DirectCast(m, Element).HasAttribute("messageid") Then
@@ -774,7 +774,7 @@ Friend Class LSActions
             End If
 
             If DirectCast(m, Element).HasAttribute("cid") Then
-                cid = CLng(DirectCast(DirectCast(m, Element), Element).GetAttribute("cid"))
+                cid = CLng(DirectCast(m, Element).GetAttribute("cid"))
             End If
 
             Dim ResourceDetails As String() = Nothing
