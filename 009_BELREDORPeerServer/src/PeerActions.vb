@@ -921,7 +921,7 @@ Friend Class PeerActions
                 Case protocol.client.MessageType.normal
 
                     If e.SelectSingleElement("x") IsNot Nothing Then
-                        If (CType(e.SelectSingleElement("x"), protocol.Element)).SelectSingleElement(GetType(packet.protocol.iq.Invite)) IsNot Nothing Then
+                        If e.SelectSingleElement("x").SelectSingleElement(GetType(packet.protocol.iq.Invite)) IsNot Nothing Then
                             MUC.SendInvitation(u.JID, e, c)
                         End If
                     End If
