@@ -288,7 +288,7 @@ Public Class DrawableBubble
                                    rect.Top)
             ' The tail tip sits 20 beyond the body's corner distance, so it clears the body at any
             ' rotation.
-            r = CInt(r) + 20
+            r = r + 20
 
             'build tail outline so it's pointing to 0 degrees [right, at 3 oclock] relative to centre, we'll rotate it later
             Dim TailBaseWidth As Integer = Math.Min(Math.Abs(rect.Width) / 2,
