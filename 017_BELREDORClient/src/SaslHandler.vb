@@ -383,8 +383,8 @@ Public Class SaslHandler
                 If (di IsNot Nothing) Then
                     discoItems = di.GetDiscoItems()
                     For ndx = 0 To discoItems.Length - 1
-                        If (CType(discoItems(ndx), Packet.protocol.iq.DiscoItem)).Jid.ToString().StartsWith("streamer.") Then
-                            _xmppClient.StreamerJID = (CType(discoItems(ndx), Packet.protocol.iq.DiscoItem)).Jid
+                        If discoItems(ndx).Jid.ToString().StartsWith("streamer.") Then
+                            _xmppClient.StreamerJID = discoItems(ndx).Jid
                             Exit For
                         End If
                     Next
