@@ -15,9 +15,7 @@ Namespace OMDB.Provider
 
                 ' A Nothing name becomes an empty string, which is bound as @p0 and matches no
                 ' table.
-                Dim tableExists As Boolean = context.Database.SqlQuery(Of Long)(_sql, If(tableName, String.Empty)).FirstOrDefault <> 0
-
-                Return tableExists
+                Return context.Database.SqlQuery(Of Long)(_sql, If(tableName, String.Empty)).FirstOrDefault <> 0
             Catch ex As Exception
                 DebugLog.LogData(ex)
             End Try
@@ -27,9 +25,7 @@ Namespace OMDB.Provider
 
             Dim _sql As String = "SELECT count(*) from sqlite_master where type = 'index' and tbl_name= @p0 and name =@p1"
 
-            Dim tableExists As Boolean = context.Database.SqlQuery(Of Long)(_sql, If(tableName, String.Empty), If(indexName, String.Empty)).FirstOrDefault <> 0
-
-            Return tableExists
+            Return context.Database.SqlQuery(Of Long)(_sql, If(tableName, String.Empty), If(indexName, String.Empty)).FirstOrDefault <> 0
 
         End Function
         ''' <summary>
