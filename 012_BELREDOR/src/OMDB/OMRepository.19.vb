@@ -74,10 +74,7 @@ Partial Public Class OMRepository
                 f.remote_server_id = 0
             End If
 
-            Dim _file As New BELREDOR.OMDB.DTO.DriveFiles With {.FileID = f.file_id, .UserID = f.user_id, .RoomKey = f.room_key, .FileKey = f.file_key, .FileName = f.file_name, .FilePath = f.file_path, .ModifiedDate = f.modified_date, .FileSize = f.file_size, .VersionKey = f.version_key, .CreatedBy = f.created_by, .CreatedByName = f.created_by_name, .LastAccessDate = f.last_access_date, .Role = f.role, .RemoteServerID = f.remote_server_id}
-
-
-            Return _file
+            Return New BELREDOR.OMDB.DTO.DriveFiles With {.FileID = f.file_id, .UserID = f.user_id, .RoomKey = f.room_key, .FileKey = f.file_key, .FileName = f.file_name, .FilePath = f.file_path, .ModifiedDate = f.modified_date, .FileSize = f.file_size, .VersionKey = f.version_key, .CreatedBy = f.created_by, .CreatedByName = f.created_by_name, .LastAccessDate = f.last_access_date, .Role = f.role, .RemoteServerID = f.remote_server_id}
 
         End If
     End Function

@@ -137,12 +137,11 @@ Partial Public Class OMRepository
         ' Builds a note of type "R" with Revision -1. UserID is the caller only when the reminder
         ' has no user list, otherwise 0, and ownership then sits in NotesUserList. IIf evaluates
         ' both branches, so keep both cheap and free of side effects.
-        Dim ret As New BELREDOR.OMDB.DTO.Notes With {.NoteID = r.ReminderID, .CreatedDate = r.ReminderTime, .Description = r.Details,
+        Return New BELREDOR.OMDB.DTO.Notes With {.NoteID = r.ReminderID, .CreatedDate = r.ReminderTime, .Description = r.Details,
                                                                                  .MessageID = r.Key, .Title = r.Title, .MsgFormat = r.Type, .Type = "R", .IsStickyNotes = r.IsSent,
                                                                                  .Revision = -1, .Arg1 = r.Repeat, .Arg2 = r.Repeat_option,
                                                                                  .UserID = CLng(IIf(String.IsNullOrEmpty(r.Users), userID, 0)),
                                                                                  .NotesUserList = Me.ConvertStringToArray(userID, r.Users), .IsDeleted = False}
-        Return ret
     End Function
 
     Private Function ConvertArrayToString(ByVal notesUserList As List(Of BELREDOR.OMDB.DTO.NotesUser)) As String
