@@ -198,8 +198,7 @@ Friend Class LSActions
 
     Private Shared Function ToCSV(data As String) As String
         data = Replace(data, ",", " ")
-        Dim csvLine As String = """" & Replace(data, """", """""") & """"
-        Return csvLine
+        Return """" & Replace(data, """", """""") & """"
     End Function
 
     Private Shared Sub LogMessage(m As client.Message)

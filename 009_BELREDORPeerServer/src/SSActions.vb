@@ -676,18 +676,15 @@ Friend Class SSActions
     End Sub
 
     Private Shared Function GetFileInfoPath(companyID As Long, toKey As String) As String
-        Dim userDir As String = Path.Combine(OFFLINE_PATH, toKey, "File\Info")
-        Return userDir
+        Return Path.Combine(OFFLINE_PATH, toKey, "File\Info")
     End Function
 
     Private Shared Function GetTempFileInfoPath(toKey As String) As String
-        Dim userDir As String = Path.Combine(OFFLINE_PATH, "Temp", toKey, "File\Info")
-        Return userDir
+        Return Path.Combine(OFFLINE_PATH, "Temp", toKey, "File\Info")
     End Function
 
     Private Shared Function GetFileInfoPath(filePath As String) As String
-        Dim userDir As String = Path.Combine(Path.GetDirectoryName(filePath), "Info", String.Format("{0}.txt", Path.GetFileNameWithoutExtension(filePath)))
-        Return userDir
+        Return Path.Combine(Path.GetDirectoryName(filePath), "Info", String.Format("{0}.txt", Path.GetFileNameWithoutExtension(filePath)))
     End Function
 
     Public Shared Sub DeleteFileInfo(fPath As String)
