@@ -196,8 +196,7 @@ Public Class RSServer
 
     Public Function GetServerList() As DataTable
         Dim sql As String = "select * from om_remoteserver"
-        Dim dt As DataTable = DDB.Select(sql)
-        Return dt
+        Return DDB.Select(sql)
     End Function
 
     Private Function AssignArg(dt As DataTable) As RSServerArgs
