@@ -17,8 +17,8 @@ Inherits OMConnection
 #End Region
 
     Private Function IsIPAddress(ByVal addrString As String) As Boolean
-        Dim hbnAddrStringressFamily As System.Net.IPAddress = Nothing
-        Dim tryIPAddress As Boolean = System.Net.IPAddress.TryParse(addrString, hbnAddrStringressFamily)
+        Dim parsedAddress As System.Net.IPAddress = Nothing
+        Dim tryIPAddress As Boolean = System.Net.IPAddress.TryParse(addrString, parsedAddress)
         Return tryIPAddress
     End Function
 
