@@ -37,20 +37,20 @@ Public MustInherit Class XMPPConnection
                 _userConnection.CloseConnection()
             End If
 
-            Dim manago As ClientSocket
-            manago = New ClientSocket
-            _userConnection = manago
+            Dim newSocket As ClientSocket
+            newSocket = New ClientSocket
+            _userConnection = newSocket
             AddHandler _userConnection.Received, AddressOf OnReceived
             AddHandler _userConnection.Disconnected, AddressOf onDisconnected
-            AddHandler manago.Connected, AddressOf ServerConnected
-            AddHandler manago.Received_Anonymous, AddressOf OnReceived_Anonymous
-            AddHandler manago.ErrorConnection, AddressOf OnServerErrorConnecttion
+            AddHandler newSocket.Connected, AddressOf ServerConnected
+            AddHandler newSocket.Received_Anonymous, AddressOf OnReceived_Anonymous
+            AddHandler newSocket.ErrorConnection, AddressOf OnServerErrorConnecttion
 
             Console.WriteLine("Connecting Server: {0}:{1}", ip, port)
 
             ' CInt throws for a port outside the Integer range, and in that case the method
             ' returns False.
-            result = manago.Connect(ip, CInt(port), Nothing, False, False)
+            result = newSocket.Connect(ip, CInt(port), Nothing, False, False)
         Catch ex As Exception
             Func.AppendFile(ex)
             result = False
