@@ -18,8 +18,7 @@ Inherits OMConnection
 
     Private Function IsIPAddress(ByVal addrString As String) As Boolean
         Dim parsedAddress As System.Net.IPAddress = Nothing
-        Dim tryIPAddress As Boolean = System.Net.IPAddress.TryParse(addrString, parsedAddress)
-        Return tryIPAddress
+        Return System.Net.IPAddress.TryParse(addrString, parsedAddress)
     End Function
 
 
