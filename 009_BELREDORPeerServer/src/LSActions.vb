@@ -76,7 +76,7 @@ Friend Class LSActions
     Private Shared Sub OtherProcess(CUser As User, [cmd] As Commands.CAD, dest As String, m As client.Message)
         Try
             Select Case [cmd]
-                Case 27
+                Case Commands.CAD.NoOperation
                     Console.WriteLine(String.Format("LS NOOperation - {0}", Now()))
                     Exit Select
                 Case 45
