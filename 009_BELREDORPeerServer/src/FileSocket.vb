@@ -124,7 +124,7 @@ Friend Class FileSocket : Inherits XmppConnection
     Private Sub ReceiveBegin()
         Try
             Dim m As Message = New Message(SERVER_BUFFER_REC_SIZE)
-            _cSocket.BeginReceive(m.Buffer, 0, m.Buffer.Length, 0, AddressOf ReceiveCallBack, m)
+            _cSocket.BeginReceive(m.Buffer, 0, m.Buffer.Length, SocketFlags.None, AddressOf ReceiveCallBack, m)
         Catch ex As Exception
             LogData(ex)
         End Try
@@ -208,7 +208,7 @@ Friend Class FileSocket : Inherits XmppConnection
 
     Public Overrides Sub Send(ByVal s() As Byte)
         Try
-            _cSocket.BeginSend(s, 0, s.Length, 0, Nothing, Nothing)
+            _cSocket.BeginSend(s, 0, s.Length, SocketFlags.None, Nothing, Nothing)
         Catch
 
         End Try
@@ -216,7 +216,7 @@ Friend Class FileSocket : Inherits XmppConnection
 
     Private Sub ThreadSend(ByVal s() As Byte)
         Try
-            _cSocket.BeginSend(s, 0, s.Length, 0, Nothing, Nothing)
+            _cSocket.BeginSend(s, 0, s.Length, SocketFlags.None, Nothing, Nothing)
         Catch ex As Exception
 
         End Try
@@ -250,7 +250,7 @@ Friend Class FileSocket : Inherits XmppConnection
 
     Public Sub SendBegin(ByVal m As Message)
         Try
-            _cSocket.BeginSend(m.Buffer, m.Offset, CInt(IIf(m.Remaining <= SERVER_BUFFER_SEND_SIZE, m.Remaining, SERVER_BUFFER_SEND_SIZE)), 0, New AsyncCallback(AddressOf SendCallBack), m)
+            _cSocket.BeginSend(m.Buffer, m.Offset, CInt(IIf(m.Remaining <= SERVER_BUFFER_SEND_SIZE, m.Remaining, SERVER_BUFFER_SEND_SIZE)), SocketFlags.None, New AsyncCallback(AddressOf SendCallBack), m)
         Catch ex As Exception
             Console.WriteLine(AnonymousConnectionId & "  --- SendError: " & BytesToString(m.Buffer) & " --- " & ex.Message)
             CloseConnection()
