@@ -29,7 +29,7 @@ Class XmppSSLSocket : Inherits XmppConnection
     Private Sub ReceiveBegin()
         Try
             If _stream Is Nothing Then Return
-            Dim m As New Message(1024)
+            Dim m As New Message(SERVER_BUFFER_REC_SIZE)
             _stream.BeginRead(m.Buffer, 0, m.Buffer.Length, New AsyncCallback(AddressOf ReceiveCallBack), m)
         Catch ex As Exception
             CloseConnection()
@@ -151,7 +151,7 @@ Class XmppSSLSocket : Inherits XmppConnection
     Public Overrides Sub Send(ByVal m As Message)
         Try
             If _stream IsNot Nothing AndAlso _stream.CanWrite Then
-                WriteQueueAdd(m, 1024)
+                WriteQueueAdd(m, SERVER_BUFFER_SEND_SIZE)
                 ' One send at a time: while one is under way the message only waits in the queue.
                 SyncLock _sendLock
                     If _sending Then Return

@@ -22,7 +22,7 @@ Class XmppSocket : Inherits XmppConnection
     Private Sub ReceiveBegin()
         Try
             If _connection Is Nothing Then Return
-            Dim m As New Message(1024)
+            Dim m As New Message(SERVER_BUFFER_REC_SIZE)
             _connection.BeginReceive(m.Buffer, 0, m.Buffer.Length, Net.Sockets.SocketFlags.None, New AsyncCallback(AddressOf ReceiveCallBack), m)
         Catch ex As Exception
             CloseConnection()
@@ -133,7 +133,7 @@ Class XmppSocket : Inherits XmppConnection
     Public Overrides Sub Send(ByVal m As Message)
         Try
             If _connection IsNot Nothing AndAlso _connection.Connected Then
-                WriteQueueAdd(m, 1024)
+                WriteQueueAdd(m, SERVER_BUFFER_SEND_SIZE)
                 ' One send at a time: while one is under way the message only waits in the queue.
                 SyncLock _sendLock
                     If _sending Then Return
