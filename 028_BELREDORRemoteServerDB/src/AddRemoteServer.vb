@@ -613,7 +613,7 @@ Public Class AddRemoteServer
                     dgvSearchUsers.Focus()
                 End If
 
-            ElseIf e.KeyCode = 13 Then
+            ElseIf e.KeyCode = Keys.Enter Then
                 If dgvSearchUsers.Visible Then
                     AssignSelectedUser(dgvSearchUsers.Item(0, dgvSearchUsers.CurrentRow.Index))
                     dgvSearchUsers.Visible = False
@@ -1022,7 +1022,7 @@ Public Class AddRemoteServer
             btnTestConnection.Enabled = False
             Dim ser = txtRSServerIP.Text.Split(":")
             Dim serverHost = ser(0)
-            Dim serverPort As Integer = 14121 ' default server port
+            Dim serverPort As Integer = SERVER_PORT ' default server port
             If ser.Length > 1 Then serverPort = CInt(ser(1))
             Dim xmppClient As New XMPPClient
             xmppClient.ServerIP = serverHost
@@ -1054,7 +1054,7 @@ Public Class AddRemoteServer
                 Dim xmppClient As New XMPPClient
                 xmppClient.ServerIP = dr("server_ip").ToString
                 xmppClient.RemoteIdentificationName = dr("identification_name").ToString
-                xmppClient.ServerPort = 14121
+                xmppClient.ServerPort = SERVER_PORT
                 xmppClient.Username = dr("username").ToString
                 xmppClient.Password = dr("password").ToString
                 ' Args carries the row index for this account.
