@@ -84,10 +84,9 @@ Partial Public Class OMRepository
         Try
             Using context As New OMEntities(_connectionString)
                 ' Zero and negative IDs are left out; the result is sorted ascending.
-                Dim result = (From cgu In context.om_custom_group_user_new
-                              Where cgu.server_user_id > 0
-                              Select cgu.server_user_id).Distinct.OrderBy(Function(x) x).ToList
-                Return result
+                Return (From cgu In context.om_custom_group_user_new
+                        Where cgu.server_user_id > 0
+                        Select cgu.server_user_id).Distinct.OrderBy(Function(x) x).ToList
             End Using
         Catch ex As Exception
             Return Nothing
@@ -102,16 +101,15 @@ Partial Public Class OMRepository
                 Dim query = From cgu In context.om_custom_group_user_new
                             Join cg In context.om_custom_group_new On cgu.custom_group_id Equals cg.custom_group_id
                             Where cg.is_default = True
-                Dim result = (From x In query
-                              Select New DTO.CustomGroupUser With {
-                                     .CustomGroupID = x.cgu.custom_group_id,
-                                     .CustomGroupUserID = x.cgu.custom_group_user_id,
-                                     .GroupName = x.cgu.group_name,
-                                     .ServerUserID = x.cgu.server_user_id,
-                                     .ChatroomKey = x.cgu.chatroom_key,
-                                     .IsActive = x.cgu.is_active
-                                 }).ToList()
-                Return result
+                Return (From x In query
+                        Select New DTO.CustomGroupUser With {
+                               .CustomGroupID = x.cgu.custom_group_id,
+                               .CustomGroupUserID = x.cgu.custom_group_user_id,
+                               .GroupName = x.cgu.group_name,
+                               .ServerUserID = x.cgu.server_user_id,
+                               .ChatroomKey = x.cgu.chatroom_key,
+                               .IsActive = x.cgu.is_active
+                           }).ToList()
             End Using
         Catch ex As Exception
             Return Nothing

@@ -11,10 +11,9 @@ Partial Public Class OMRepository
             Using ctx As OMEntities = New OMEntities(_connectionString)
                 ' Either the old or the new key matches, and with no ordering the row picked among
                 ' several matches is not defined.
-                Dim chatrromId = (From c In ctx.om_chatroom
-                                    Where c.chatroom_key = chatRoomkey OrElse c.chatroom_new_key = chatRoomkey
-                                 Select c.chatroom_id).FirstOrDefault()
-                Return chatrromId
+                Return (From c In ctx.om_chatroom
+                          Where c.chatroom_key = chatRoomkey OrElse c.chatroom_new_key = chatRoomkey
+                       Select c.chatroom_id).FirstOrDefault()
             End Using
         Catch e As Exception
             DebugLog.LogData(e)
@@ -27,10 +26,9 @@ Partial Public Class OMRepository
 
     Public Function GetChatRoomPhoto(ByVal chatRoomkey As String) As String
         Using ctx As OMEntities = New OMEntities(_connectionString)
-            Dim Photo = (From p In ctx.om_chatroom
-                              Where p.chatroom_new_key = chatRoomkey OrElse p.chatroom_key = chatRoomkey
-                            Select p.photo_key).FirstOrDefault()
-            Return Photo
+            Return (From p In ctx.om_chatroom
+                         Where p.chatroom_new_key = chatRoomkey OrElse p.chatroom_key = chatRoomkey
+                       Select p.photo_key).FirstOrDefault()
         End Using
     End Function
 

@@ -146,10 +146,9 @@ Partial Public Class OMRepository
                 Using db As New Entity.OMEntities(_connectionString)
                     ' Contains on the array becomes an SQL IN filter. SettingsID is not filled in
                     ' these results.
-                    Dim result = (From s In db.om_settings
-                                  Where type.Contains(s.type)
-                                  Select New DTO.Settings With {.Type = s.type, .Value = s.value, .BigValue = s.big_value}).ToList
-                    Return result
+                    Return (From s In db.om_settings
+                            Where type.Contains(s.type)
+                            Select New DTO.Settings With {.Type = s.type, .Value = s.value, .BigValue = s.big_value}).ToList
                 End Using
             End If
 
@@ -195,13 +194,12 @@ Partial Public Class OMRepository
     Public Function GetHideUserGroup() As List(Of DTO.HideUserGroup)
         Try
             Using db As New Entity.OMEntities(_connectionString)
-                Dim results = (From s In db.om_hide_usergroup
-                               Select New DTO.HideUserGroup With {
-                                   .FilterId = s.filter_id,
-                                   .UserId = s.user_id,
-                                   .GroupName = s.groupname
-                                   }).ToList
-                Return results
+                Return (From s In db.om_hide_usergroup
+                        Select New DTO.HideUserGroup With {
+                            .FilterId = s.filter_id,
+                            .UserId = s.user_id,
+                            .GroupName = s.groupname
+                            }).ToList
             End Using
         Catch ex As Exception
             DebugLog.LogData(ex)
@@ -275,13 +273,12 @@ Partial Public Class OMRepository
     Public Function GetCustomStatus() As List(Of DTO.CustomStatus)
         Try
             Using db As New Entity.OMEntities(_connectionString)
-                Dim models = (From s In db.om_custom_status
-                              Select New DTO.CustomStatus With {
-                           .CusStatusId = s.cusstatus_id,
-                           .ReplyMessage = s.replymsg,
-                           .ChatWindow = s.chatwindow,
-                           .Status = s.status}).ToList
-                Return models
+                Return (From s In db.om_custom_status
+                        Select New DTO.CustomStatus With {
+                     .CusStatusId = s.cusstatus_id,
+                     .ReplyMessage = s.replymsg,
+                     .ChatWindow = s.chatwindow,
+                     .Status = s.status}).ToList
             End Using
         Catch ex As Exception
             DebugLog.LogData(ex)
