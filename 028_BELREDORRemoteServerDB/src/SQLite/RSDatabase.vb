@@ -150,9 +150,7 @@ Public Class RSSettings
     End Function
 
     Public Function GetServerSettings() As DeskServerSettings
-        Dim serverSettings As New DeskServerSettings
-
-        Return serverSettings
+        Return New DeskServerSettings
     End Function
 
 End Class
@@ -172,26 +170,22 @@ End Class
 Public Class RSServer
     Public Function GetServer(serverID As Long) As RSServerArgs
         Dim sql As String = String.Format("select * from om_remoteserver where remoteserver_id={0}", serverID)
-        Dim dt As DataTable = DDB.Select(sql)
-        Return AssignArg(dt)
+        Return AssignArg(DDB.Select(sql))
     End Function
 
     Public Function GetServer(serverIP As String, accessKey As String) As RSServerArgs
         Dim sql As String = String.Format("select * from om_remoteserver where server_ip='{0}' or access_key='{1}'", DDB.ToSQL(serverIP), DDB.ToSQL(accessKey))
-        Dim dt As DataTable = DDB.Select(sql)
-        Return AssignArg(dt)
+        Return AssignArg(DDB.Select(sql))
     End Function
 
     Public Function GetServerByAccessKey(accessKey As String) As RSServerArgs
         Dim sql As String = String.Format("select * from om_remoteserver where access_key='{0}'", DDB.ToSQL(accessKey))
-        Dim dt As DataTable = DDB.Select(sql)
-        Return AssignArg(dt)
+        Return AssignArg(DDB.Select(sql))
     End Function
 
     Public Function GetServers() As List(Of RSServerArgs)
         Dim sql As String = "select * from om_remoteserver"
-        Dim dt As DataTable = DDB.Select(sql)
-        Return AssignArgList(dt)
+        Return AssignArgList(DDB.Select(sql))
     End Function
 
     Public Function GetServerList() As DataTable
