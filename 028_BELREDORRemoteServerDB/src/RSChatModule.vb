@@ -492,8 +492,7 @@ Public Class RSChatModule
     ''' </summary>
     Public Function IsUserConnected(ByVal serverID As Long, ByVal userID As Long) As Boolean Implements IChatModule.IsUserConnected
         Try
-            Dim u As LocalUser = RemoteServerConnectionCollection.GetUser(serverID, userID)
-            Return Not IsNothing(u)
+            Return Not IsNothing(RemoteServerConnectionCollection.GetUser(serverID, userID))
         Catch ex As Exception
             DebugLog.Write(ex)
         End Try

@@ -42,9 +42,7 @@ Friend Class CryptoService
     ''' <param name="password"></param>
     ''' <returns></returns>
     Public Shared Function CheckHashPassword(password As String) As Boolean
-        Dim length As Integer = Split(password, "-").Length
-
-        Return length = 16
+        Return Split(password, "-").Length = 16
     End Function
 End Class
 End Namespace
