@@ -62,8 +62,7 @@ Friend Class PeerUserCollection
     End Function
 
     Public Shared Function GetUsers() As User()
-        Dim l As User() = _users.Copy
-        Return l.Where(Function(u) Not u.IsTempUser).ToArray
+        Return _users.Copy.Where(Function(u) Not u.IsTempUser).ToArray
     End Function
 
     Public Shared Function GetUsers(ByVal userID As Long) As User()
@@ -92,19 +91,16 @@ Friend Class PeerUserCollection
     End Function
 
     Public Shared Function GetTempUsers() As User()
-        Dim l As User() = _users.Copy
-        Return l.Where(Function(u) u.IsTempUser).ToArray
+        Return _users.Copy.Where(Function(u) u.IsTempUser).ToArray
     End Function
 
     Public Shared Function GetTempUsers(Of T)() As User()
-        Dim l As User() = _users.Copy
         ' Exact type match, so subclasses of T are not returned.
-        Return l.Where(Function(u) u.GetType.Equals(GetType(T)) AndAlso u.IsTempUser).ToArray
+        Return _users.Copy.Where(Function(u) u.GetType.Equals(GetType(T)) AndAlso u.IsTempUser).ToArray
     End Function
 
     Public Shared Function GetTempUsersCount() As Integer
-        Dim l As User() = _users.Copy
-        Return l.Where(Function(u) u.IsTempUser).Count
+        Return _users.Copy.Where(Function(u) u.IsTempUser).Count
     End Function
 
     Public Shared Sub ClearAll()
