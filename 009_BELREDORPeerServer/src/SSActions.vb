@@ -1086,7 +1086,7 @@ Friend Class SSActions
     End Function
 
     Public Shared Sub CheckOfflineMsgForLU(u As User, uJid As String, Optional sessionID As String = "")
-        Dim fileCount As Boolean
+        Dim fileOffered As Boolean
         Try
             Dim uDir As String = ""
 
@@ -1107,13 +1107,13 @@ Friend Class SSActions
                         Try
                             Using fs = fi.OpenRead()
                                 If fi.Name.Split(New String() {"@D@"}, StringSplitOptions.None).Length > 1 Then
-                                    fileCount = SendSiIq(u, uJid, uDir, fi.Name, fi.Length, sessionID)
+                                    fileOffered = SendSiIq(u, uJid, uDir, fi.Name, fi.Length, sessionID)
                                 End If
                             End Using
                             ' Stops after the first file that was actually offered. The rest are
                             ' sent one at a time through the CLOSED callback of
                             ' SendOfflineFileToLU.
-                            If fileCount Then
+                            If fileOffered Then
                                 Exit Sub
                             End If
                         Catch ex As Exception
@@ -1124,7 +1124,7 @@ Friend Class SSActions
             End If
             ' Nothing was offered, either because no files exist or because none had a matching
             ' info file. The client is told so, with its session id echoed back.
-            If Not fileCount Then
+            If Not fileOffered Then
                 'Finally send noMsg Available 
                 Dim finalMsg As New Message() With {.Type = MessageType.OpenMobile}
                 finalMsg.[To] = ModCommon.CreateJID(uJid)
