@@ -182,8 +182,8 @@ Partial Class BuiltInTask
                 Else
                     Dim isSecondHalfstartDate As Boolean
                     Dim isFirstHalfFinishDate As Boolean
-                    Dim isStartDateWorking As Boolean
-                    Dim isFinishDateWorking As Boolean
+                    Dim isStartDateHoliday As Boolean
+                    Dim isFinishDateHoliday As Boolean
 
                     ' A start at hour 15 marks a second-half start, and a finish at hour 9 below
                     ' marks a first-half end.
@@ -215,20 +215,21 @@ Partial Class BuiltInTask
                         End If
                     End If
 
-                    ' Half a day comes off for a half-day start or end only when the matching
-                    ' isStartDateWorking or isFinishDateWorking flag is False after this call.
-                    Dim dayCopiedMulti As Decimal = CDec(LeaveActions.Weekdays(calSettings, sdate, fdate, isStartDateWorking, isFinishDateWorking, reportStartDate, reportEndDate))
+                    ' Half a day comes off for a half-day start or end only when that day is no
+                    ' holiday, i.e. the matching isStartDateHoliday or isFinishDateHoliday flag is
+                    ' False after this call.
+                    Dim dayCopiedMulti As Decimal = CDec(LeaveActions.Weekdays(calSettings, sdate, fdate, isStartDateHoliday, isFinishDateHoliday, reportStartDate, reportEndDate))
                     Dim daysDiff As Int16 = CShort(DateDiff(DateInterval.Day, sdate, fdate) + 1)
                     Dim totalDays As Int16 = daysDiff - dayCopiedMulti
 
-                    If Not isStartDateWorking Then
+                    If Not isStartDateHoliday Then
                         If isSecondHalfstartDate Then
                             dayCopiedMulti -= 0.5
                         End If
 
                     End If
 
-                    If Not isFinishDateWorking Then
+                    If Not isFinishDateHoliday Then
                         If isFirstHalfFinishDate Then
                             dayCopiedMulti -= 0.5
                         End If
