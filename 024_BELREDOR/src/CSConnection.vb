@@ -353,7 +353,7 @@ Public Class CSConnection
                     SendtoMultiUsersWithLog(MESSAGE_TYPE.ChatWithInternalUsers, dest, m)
                 Case MESSAGE_TYPE.ChatWithMultiInternalUsersWithDestAttribute
 
-                    SendtoMultiUsers(DirectCast(m, BELREDOR.Packet.protocol.client.Message).[To].ToString(), m.GetAttribute("dest"), m)
+                    SendtoMultiUsers(m.[To].ToString(), m.GetAttribute("dest"), m)
                 Case MESSAGE_TYPE.ChatWithMultiInternalUsersWithActivityLog
 
                     ' Despite its name, this flag delivers only to the single dest user.
@@ -385,7 +385,7 @@ Public Class CSConnection
                 ' These commands are forwarded unchanged to the bare To user (46: the statuses of the roster's users,
                 ' 87: the plug-ins granted to the user).
                 Case CAD.IQVcard, CAD.IQGroups, CAD.IQCreateGroup, CAD.IQPrivacy, CAD.IQBlock, CAD.IQSignup, CAD.IQPresence, CAD.JoinGroup, CAD.IQRoster, 46, 87
-                    SendtoSingleUser(CType(m, Message).[To], m)
+                    SendtoSingleUser(m.[To], m)
                 Case CAD.RequestChatRoom
                     RequestChatRoom(m)
                 Case CAD.UpdateConfig
@@ -477,7 +477,7 @@ Public Class CSConnection
             Dim xUser As XmppConnection = usr.GetConnection
             Try
                 If mulUser Is Nothing Then
-                    mulUser = LSUserCollection.Add(CLng(Val(splData(0))), isSync, CLng(Val(splData(1))), RegisterKey, splData(4), splData(14), CBool(splData(22).Equals("1")))
+                    mulUser = LSUserCollection.Add(CLng(Val(splData(0))), isSync, CLng(Val(splData(1))), RegisterKey, splData(4), splData(14), splData(22).Equals("1"))
                 Else
                     mulUser.C_Id = CInt(Val(splData(0)))
                     mulUser.User_Id = CLng(Val(splData(1)))
@@ -540,7 +540,7 @@ Public Class CSConnection
 
                 mulUser.SetNetworkID(NetworkID, xUser.SessionId, , , xUser.DeviceID, xUser.IsMobileClient, xUser.IsTerminalClient)
 
-                If TRACE_LOG Then AppendFile("LoginSuccessUser-Connection Key: " & mulUser.User_Id & "," & CType(mulUser, MultiUser).Display_Name & ", Count: " & mulUser.GetConnectionCount & ", SID: " & xUser.SessionId)
+                If TRACE_LOG Then AppendFile("LoginSuccessUser-Connection Key: " & mulUser.User_Id & "," & mulUser.Display_Name & ", Count: " & mulUser.GetConnectionCount & ", SID: " & xUser.SessionId)
                 UnauthUserCollection.Remove(dest)
                 usr = Nothing
                 ' Field 14 has already been passed to Add above. It is blanked so it is not
@@ -848,7 +848,7 @@ Public Class CSConnection
             ' "srv".
             If m.HasAttribute("dest") Then
                 dest = m.GetAttribute("dest").Split(";")
-                destBare = CType(m, Message).[To].Bare
+                destBare = m.[To].Bare
                 m.RemoveAttribute("dest")
                 m.RemoveAttribute("to")
             Else
