@@ -514,7 +514,7 @@ Partial Public Class CSActions
             ElseIf String.IsNullOrEmpty(identification) Then
                 errorMessage = "Identification Name is required!"
                 Return False
-            ElseIf Not CBool(PluginAction.IsChatPluginEnabled(pluginID)) Then
+            ElseIf Not PluginAction.IsChatPluginEnabled(pluginID) Then
                 errorMessage = "Remote Server plugin is not enabled!"
                 Return False
             Else

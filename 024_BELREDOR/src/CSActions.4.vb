@@ -306,7 +306,7 @@ Partial Public Class CSActions
 
             If isUpdate Then
                 vIQ.Type = client.IqType.result
-                SendToAllUsers(aServer, profileUserID, CType(vIQ.Clone, Element))
+                SendToAllUsers(aServer, profileUserID, vIQ.Clone)
             End If
             If Not String.IsNullOrEmpty(updateError) Then
                 vIQ.Type = client.IqType.error

@@ -513,7 +513,7 @@ Partial Public Class CSActions
                 End If
             End If
 
-            SendToAllUsers(user, userId, DirectCast(iqRosterUpdated.Clone(), Element))
+            SendToAllUsers(user, userId, iqRosterUpdated.Clone())
 
             'Send to denied users, so already logged in users not see removed or deivced users
             iqRosterUpdated = New RosterIq
@@ -522,7 +522,7 @@ Partial Public Class CSActions
             iRosterUpdated.Subscription = SubscriptionType.remove
             iRosterUpdated.Jid = CreateJID(d(1))
             iqRosterUpdated.Query.AddChild(iRosterUpdated)
-            SendToDeniedUsers(user, userId, DirectCast(iqRosterUpdated.Clone(), Element))
+            SendToDeniedUsers(user, userId, iqRosterUpdated.Clone())
 
             'if there is a profile data send to remote server
             If sendToRemoteServer Then

@@ -185,7 +185,7 @@ Public Class MessageHandler
                         If Not msg.HasAttribute("retry") Then
                             If msg.HasAttribute("remoteserver") Then
                                 msg.From = mu.Jid
-                                ASActions.SendToPluginUser(msg.To, CType(msg.Clone(), BELREDOR.Packet.protocol.Element))
+                                ASActions.SendToPluginUser(msg.To, msg.Clone())
                                 Exit Sub
 #If LOGSERVER = 0 Then
                             Else
