@@ -233,11 +233,11 @@ Public Class CustomGroupActions
             Dim customGroups As List(Of BELREDOR.CALTANIA.DTO.CustomGroup)
 
             If Not String.IsNullOrEmpty(updatedDate) Then
-                cliUpDate = CType(FromStandardDateString(updatedDate), DateTime)
+                cliUpDate = FromStandardDateString(updatedDate)
             End If
 
             If Not String.IsNullOrEmpty(refreshDate) Then
-                cliRefreshDate = CType(FromStandardDateString(refreshDate), DateTime)
+                cliRefreshDate = FromStandardDateString(refreshDate)
             End If
 
             If compUser IsNot Nothing Then

@@ -1410,7 +1410,7 @@ Public Class LSActions
 
             Dim messageID As String = m.Id
 
-            Dim messageType As String = CStr(m.GetAttribute("mtype"))
+            Dim messageType As String = m.GetAttribute("mtype")
 
             Dim messageDate As String = m.GetAttribute("dt")
             Dim dt As DateTime = #1/1/1900#
@@ -2390,7 +2390,7 @@ Public Class LSActions
                         End If
 
                         If (msgParams.Length > 4 AndAlso Not String.IsNullOrEmpty(msgParams(4))) Then
-                            fromDate = CDate(UTCFormatDate(msgParams(4))).Date
+                            fromDate = UTCFormatDate(msgParams(4)).Date
                         End If
 
                         ' uid|msgid|groupname|groupid|fromdate
@@ -2436,11 +2436,11 @@ Public Class LSActions
                     If msgParams.Length > 2 Then
                         msg_level = msgParams(2)
                         If msgParams.Length > 4 Then
-                            fromDate = CDate(UTCFormatDate(msgParams(4))).Date
+                            fromDate = UTCFormatDate(msgParams(4)).Date
                         End If
 
                         If msgParams.Length > 5 Then
-                            msg_chatthreadkey = CDate(UTCFormatDate(msgParams(5))).ToUniversalTime
+                            msg_chatthreadkey = UTCFormatDate(msgParams(5)).ToUniversalTime
                         End If
                     End If
 

@@ -121,7 +121,7 @@ Public Class ViewLog
 
 
                     Dim da = ConvertDateString(log.CreatedTime)
-                    Dim chattime As Date = CDate(da).ToLocalTime
+                    Dim chattime As Date = da.ToLocalTime
 
                     If _prevDate.Year = 1900 OrElse DateDiff(DateInterval.Day, _prevDate.Date, chattime.Date) <> 0 Then
                         _startChat = True
@@ -129,7 +129,7 @@ Public Class ViewLog
                         _prevName = String.Empty
                         _prevDate = #1/1/1900#
 
-                        Dim groupChatsOf1Date As List(Of CsvLogDetails) = groupChatLogs.Where(Function(m) CDate(ConvertDateString(m.CreatedTime)).ToLocalTime.Date = chattime.Date).ToList()
+                        Dim groupChatsOf1Date As List(Of CsvLogDetails) = groupChatLogs.Where(Function(m) ConvertDateString(m.CreatedTime).ToLocalTime.Date = chattime.Date).ToList()
                         AppendGroupChatLog(fromName, groupChatsOf1Date)
                     End If
                     If CBoolean(log.IsGroupChat) Then Continue For
@@ -341,7 +341,7 @@ Public Class ViewLog
                 If CBoolean(log.IsReactedMessage) OrElse CBoolean(log.IsVotedMessage) Then Continue For
 
                 Dim da = ConvertDateString(log.CreatedTime)
-                Dim chattime = CDate(da.ToLocalTime)
+                Dim chattime = da.ToLocalTime
 
                 If _prevDate.Year = 1900 OrElse DateDiff(DateInterval.Day, _prevDate.Date, chattime.Date) <> 0 Then
                     _startChat = True
@@ -466,7 +466,7 @@ Public Class ViewLog
                 If groupChatMsg.IsGroupChatSubject Is Nothing Then groupChatMsg.IsGroupChatSubject = CStr(False)
                 If groupChatMsg.IsRightsideNotify Is Nothing Then groupChatMsg.IsRightsideNotify = CStr(False)
                 Dim da = ConvertDateString(groupChatMsg.CreatedTime)
-                Dim chattime As Date = CDate(da).ToLocalTime
+                Dim chattime As Date = da.ToLocalTime
                 If Not _prevGroupchatKey.Equals(groupChatMsg.GroupChatKey) Then
                     _startChat = True
                     gUsers = String.Empty
