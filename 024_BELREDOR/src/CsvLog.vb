@@ -34,11 +34,11 @@ Friend Class CsvLog
     End Function
 
     Private Shared Function LogFolder(companyID As Long, folderName As String) As String
-        Return Path.Combine(GetCompanyLogPath(companyID), CStr(companyID), CStr(folderName))
+        Return Path.Combine(GetCompanyLogPath(companyID), CStr(companyID), folderName)
     End Function
 
     Private Shared Function OfflineFolder(companyID As Long, folderName As String) As String
-        Return Path.Combine(gOFFLINEPATH, CStr(companyID), CStr(folderName))
+        Return Path.Combine(gOFFLINEPATH, CStr(companyID), folderName)
     End Function
 
     Private Shared Function CurrentFile(folder As String, Optional type As String = "") As String

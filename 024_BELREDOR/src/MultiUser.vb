@@ -304,8 +304,8 @@ Public Class MultiUser
 
     Protected Overrides Sub OnStreamElement(ByVal sender As OMSockets.OMConnection, ByVal e As BELREDOR.Packet.protocol.Node)
         Try
-            If gTrace Then TraceLog.Write("Recv << " + CStr(e.ToString))
-            If TRACE_LOG Then Func.AppendFile("Recv << " + CStr(e.ToString))
+            If gTrace Then TraceLog.Write("Recv << " + e.ToString)
+            If TRACE_LOG Then Func.AppendFile("Recv << " + e.ToString)
             ' The type is corrected first, so the handler lookup in ProcessStreamElement sees the
             ' corrected type. A connection's elements are handled one after another, in the order they came.
             e = MyBase.CorrectType(sender, e)

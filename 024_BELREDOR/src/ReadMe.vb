@@ -116,11 +116,11 @@ Public Class NetshServices
                     Case Else
                         stg.Type = "ST"
                 End Select
-                stg.Value = CStr(cert.Thumbprint)
+                stg.Value = cert.Thumbprint
 
                 gLS.SaveSettings(stg)
 
-                lookupCert = FindCertificate(System.Security.Cryptography.X509Certificates.StoreLocation.LocalMachine, System.Security.Cryptography.X509Certificates.StoreName.My, System.Security.Cryptography.X509Certificates.X509FindType.FindByThumbprint, CStr(cert.Thumbprint))
+                lookupCert = FindCertificate(System.Security.Cryptography.X509Certificates.StoreLocation.LocalMachine, System.Security.Cryptography.X509Certificates.StoreName.My, System.Security.Cryptography.X509Certificates.X509FindType.FindByThumbprint, cert.Thumbprint)
             End If
 
             ' The array order (query, delete, add) must match the step numbers used by

@@ -133,7 +133,7 @@ Friend Class RemoteASConnection
                             If Not String.IsNullOrEmpty(occupantDest) Then
                                 msg.SetAttribute("dest", occupantDest)
                             End If
-                            msg.SetAttribute("cid", CStr(iqPacket.GetAttribute("cid")))
+                            msg.SetAttribute("cid", iqPacket.GetAttribute("cid"))
                             gLSCon.Send(msg)
                         Else
                             ' dest is still empty here, so the bare To address is always used.
