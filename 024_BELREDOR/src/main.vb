@@ -61,7 +61,7 @@ Public Class main
                     Dim DbPsw As String = modSettingEnc.DecryptStr(ConfigOpt.GetOption("Passw", ""), "BELREDOR")
                     cs = LSDb.SqlServerConnectionString(SQLConnection, Db, DbUsr, DbPsw)
             End Select
-            Return CBool(LSDb.TestConnection(dbType, cs))
+            Return LSDb.TestConnection(dbType, cs)
         Catch ex As Exception
             AppendFile(ex)
         End Try

@@ -44,7 +44,7 @@ Namespace Controllers
             Try
                 Dim response As New WebApiResponse
                 Dim chatRoom = New WebApiChatRoom
-                Dim userId As Long = CLng(modCommon.gLS.GetUserID(user))
+                Dim userId As Long = modCommon.gLS.GetUserID(user)
                 Dim panel As String = "le"
                 Dim approverId As Long
                 If userId = 0 Then response.message = String.Format("{0} user does not exists!", user)
@@ -52,7 +52,7 @@ Namespace Controllers
                 If response.success Then
                     Dim leaveApproversList = LeaveActions.GetLeaveApprovers(userId)
                     If Not String.IsNullOrEmpty(approver) Then
-                        approverId = CLng(modCommon.gLS.GetUserID(approver))
+                        approverId = modCommon.gLS.GetUserID(approver)
                         If approverId = 0 Then
                             response.message = String.Format("{0} approver does not exists!", approver)
                         ElseIf leaveApproversList IsNot Nothing AndAlso leaveApproversList.Count > 0 AndAlso leaveApproversList.Where(Function(x) x = approverId).Count() = 0 Then
