@@ -43,8 +43,7 @@ Partial Public Class BuiltInTask
     End Function
     Public Function GetLeaveListByTodayTomorrow(Optional grantUsers() As Long = Nothing, Optional nextWorkingDay As Date = #1/1/1900#, Optional clientTimeZone As String = "") As List(Of OutputCalendar.UserLeaveArgs) Implements ITask.GetLeaveListByTodayTomorrow
         Dim oTProjectTask As New OutputCalendar.OTProjectTask
-        Dim res = oTProjectTask.GetLeaveListByTodayTomorrow(grantUsers, nextWorkingDay, clientTimeZone)
-        Return res
+        Return oTProjectTask.GetLeaveListByTodayTomorrow(grantUsers, nextWorkingDay, clientTimeZone)
     End Function
 
 #Region "Private"
@@ -181,13 +180,11 @@ Partial Public Class BuiltInTask
     End Function
     Public Function GetTaskAssigneeAndFollowers(userID As Long, taskids As String, source As String, projectid As Long) As List(Of String) Implements ITask.GetTaskAssigneeAndFollowers
         Dim otProjectTask As New OutputCalendar.OTProjectTask()
-        Dim lst = otProjectTask.GetTaskAssigneeAndFollowers(taskids)
-        Return lst
+        Return otProjectTask.GetTaskAssigneeAndFollowers(taskids)
     End Function
     Public Function GetTaskAssigneeAndFollowersWithTaskID(userID As Long, taskids As String, source As String, projectid As Long) As List(Of String) Implements ITask.GetTaskAssigneeAndFollowersWithTaskID
         Dim otProjectTask As New OutputCalendar.OTProjectTask()
-        Dim lst = otProjectTask.GetTaskAssigneeAndFollowersWithTaskID(taskids)
-        Return lst
+        Return otProjectTask.GetTaskAssigneeAndFollowersWithTaskID(taskids)
     End Function
     Public Function GetDeletedTaskUsers(taskID As Long, source As String, whichDate As Date) As List(Of Long) Implements ITask.GetDeletedTaskUsers
         Dim otDeletedTask As New OutputCalendar.OTDeletedTask()
@@ -236,8 +233,7 @@ Partial Public Class BuiltInTask
 
     Public Function CheckTaskExists(taskID As Long) As Boolean Implements ITask.CheckTaskExists
         Dim otProjectTask As New OutputCalendar.OTProjectTask()
-        Dim dtoPT = otProjectTask.CheckTaskExists(taskID)
-        Return dtoPT
+        Return otProjectTask.CheckTaskExists(taskID)
     End Function
 
 End Class

@@ -190,8 +190,7 @@ Partial Public Class BuiltInTask
     ''' </summary>
     Public Function ConvertToCalendarTasks(reminderList As List(Of BELREDOR.CALTANIA.DTO.Notes)) As List(Of CalendarTasks)
         Try
-            Dim taskList As List(Of CalendarTasks) = (From m In reminderList Let c = ConvertToCalendarTask(m) Where c IsNot Nothing Select c).ToList()
-            Return taskList
+            Return (From m In reminderList Let c = ConvertToCalendarTask(m) Where c IsNot Nothing Select c).ToList()
         Catch ex As Exception
         End Try
     End Function
@@ -364,8 +363,7 @@ Partial Public Class BuiltInTask
         If lr IsNot Nothing Then
             result.Calendartasks.AddRange(ConvertToCalendarTasks(lr))
         End If
-        Dim json As String = WebAPIHelper.SerializeObjectToString(result)
-        Return json
+        Return WebAPIHelper.SerializeObjectToString(result)
     End Function
 
     Public Function GetTasks(userID As Long, source As String, Optional syncDate As Date = #1/1/1900#,
