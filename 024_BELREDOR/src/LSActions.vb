@@ -405,9 +405,7 @@ Public Class LSActions
 
         data = Replace(data, ",", " ")
 
-        Dim r As String = """" + Replace(data, """", """""") + """"
-
-        Return r
+        Return """" + Replace(data, """", """""") + """"
 
     End Function
 

@@ -143,8 +143,7 @@ Module modCommon
 
     Private Function ToCSV(ByVal data As String) As String
         data = Replace(data, ",", " ")
-        Dim s As String = """" & Replace(data, """", """""") & """"
-        Return s
+        Return """" & Replace(data, """", """""") & """"
     End Function
 
 
