@@ -249,8 +249,8 @@ Public Class ICalController
     ''' <param name="calSettings"></param>
     Private Sub RepeatEvents(ByVal sDate As Date, ByVal eDate As Date, ByVal oTask As OutputCalendar.OTProjectTaskArgs, ByVal ical As iCalendar, ByVal calSettings As OutputCalendar.CalendarSettings)
         Dim taskDateTime As Date
-        Dim startHalf As Boolean
-        Dim endHalf As Boolean
+        Dim isStartDateHoliday As Boolean
+        Dim isEndDateHoliday As Boolean
 
         Try
             Dim id As Short = 1
@@ -290,7 +290,7 @@ Public Class ICalController
                     Case 4
                         sDate = sDate.AddDays(1)
 
-                        If calSettings IsNot Nothing AndAlso LeaveActions.Weekdays(calSettings, convertedFirstTaskStartDate, convertedFirstTaskStartDate, startHalf, endHalf) = 0 Then
+                        If calSettings IsNot Nothing AndAlso LeaveActions.Weekdays(calSettings, convertedFirstTaskStartDate, convertedFirstTaskStartDate, isStartDateHoliday, isEndDateHoliday) = 0 Then
                             IsCorrectDate = False
                         End If
                     Case 1
@@ -335,8 +335,8 @@ Public Class ICalController
     ''' <param name="calSettings"></param>
     ''' <param name="ical"></param>
     Private Sub RepeatReminder(ByVal sDate As Date, ByVal eDate As Date, ByVal reminder As Notes, ByVal ical As iCalendar, ByVal calSettings As OutputCalendar.CalendarSettings)
-        Dim startHalf As Boolean
-        Dim endHalf As Boolean
+        Dim isStartDateHoliday As Boolean
+        Dim isEndDateHoliday As Boolean
 
         Try
             Dim id As Short = 1
@@ -359,7 +359,7 @@ Public Class ICalController
                     Case 0
                         sDate = sDate.AddDays(1)
                     Case 4
-                        If calSettings IsNot Nothing AndAlso LeaveActions.Weekdays(calSettings, sDate, sDate, startHalf, endHalf) = 0 Then isCorrectDate = False
+                        If calSettings IsNot Nothing AndAlso LeaveActions.Weekdays(calSettings, sDate, sDate, isStartDateHoliday, isEndDateHoliday) = 0 Then isCorrectDate = False
                         If isCorrectDate Then sDate = sDate.AddDays(1)
                     Case 1
                         Dim sdDay As String

@@ -307,9 +307,9 @@ Partial Public Class ToDoPlugin
             ' Without calendar settings every day counts as a working day. With them, a day on
             ' which Weekdays counts no working days is skipped.
             If calSettings IsNot Nothing Then
-              Dim hasWeekend As Boolean
-              Dim hasPublicHoliday As Boolean
-              Dim workingDays As Short = LeaveActions.Weekdays(calSettings, curTime, curTime, hasWeekend, hasPublicHoliday)
+              Dim isStartDateHoliday As Boolean
+              Dim isEndDateHoliday As Boolean
+              Dim workingDays As Short = LeaveActions.Weekdays(calSettings, curTime, curTime, isStartDateHoliday, isEndDateHoliday)
               If workingDays = 0 Then
                 Continue For
               End If
