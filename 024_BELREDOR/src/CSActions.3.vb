@@ -70,9 +70,9 @@ Partial Public Class CSActions
                 email = e.GetAttribute("email")
             End If
 
-            Dim notWoawAuth As Boolean
+            Dim notTwoWayAuth As Boolean
             If e.HasAttribute("notwowayauth") Then
-                notWoawAuth = BELREDOR.ValvaTec.Func.CBitToBoolean(e.GetAttribute("notwowayauth"))
+                notTwoWayAuth = BELREDOR.ValvaTec.Func.CBitToBoolean(e.GetAttribute("notwowayauth"))
             End If
 
             Dim isTwoWayAuthCode As Boolean
@@ -217,7 +217,7 @@ Partial Public Class CSActions
             End If
 
             'twoWayAuth
-            If isTwoWayAuthCode = False AndAlso notWoawAuth = False Then
+            If isTwoWayAuthCode = False AndAlso notTwoWayAuth = False Then
                 If Not String.IsNullOrEmpty(gTwoWayAuthentication) Then
                     Dim isAuth As Boolean
                     Dim randomCode As String = String.Empty
