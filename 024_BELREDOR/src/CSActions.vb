@@ -243,7 +243,7 @@ Partial Public Class CSActions
                             ChangeUserPassword(user, sData)
                         Case 38
                             RequestApplicationServer(user, sData)
-                        Case 34
+                        Case CAD.SEARCH_USER
                             SearchUser(user, sData)
                         Case 32
                             AddUserFavorite(user, sData)
@@ -253,7 +253,7 @@ Partial Public Class CSActions
                             UserProfile(user, sData)
                         Case 39
                             CustomGroupProfile(user, sData)
-                        Case 10
+                        Case CAD.OfflineMessage
                             Dim flg As New OfflineMessage(user, dest)
                             CheckOfflineMsgForLU(flg)
 
@@ -297,7 +297,7 @@ Partial Public Class CSActions
                             ProcessPushNotificationState(m)
                         Case 86
                             ChatRoom.UpateChatroomNotification(m)
-                        Case 44
+                        Case CAD.RequestChatRoom
                             SendChatroomRequest(user, m)
                         Case 87
                             SendPluginDetails(user, m)
