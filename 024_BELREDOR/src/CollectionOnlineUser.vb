@@ -47,7 +47,7 @@ Public Class CollectionOnlineUser
                            .UserID = u.User_Id,
                            .UserKey = u.Key,
                            .DisplayName = CType(u, MultiUser).Display_Name,
-                           .Status = IIf(CType(u, MultiUser).UserStatus = -1, "", CType(u, MultiUser).UserStatus.ToString),
+                           .Status = IIf(CType(u, MultiUser).UserStatus = protocol.client.ShowType.NONE, "", CType(u, MultiUser).UserStatus.ToString),
                            .RemoteServerID = CType(u, MultiUser).RemoteServerID
                            }).ToArray
         Catch ex As Exception
@@ -63,7 +63,7 @@ Public Class CollectionOnlineUser
         Dim showType As String = String.Empty
         Try
             If Not Equals(onlineU, Nothing) Then
-                If Not onlineU.UserStatus = -1 Then
+                If Not onlineU.UserStatus = protocol.client.ShowType.NONE Then
                     showType = onlineU.UserStatus.ToString
                 End If
             Else
