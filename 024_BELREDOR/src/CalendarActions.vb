@@ -226,7 +226,6 @@ Public Class CalendarActions
 
   Public Shared Function AddWorkflow(pluginID As String, userID As Long, workflowID As Long, workflowName As String, description As String, conditionType As String, conditionMessage As String, whenType As String, actionType As String, startDate As Date, repeat As String, actionMessage As String) As String
     Dim oCalendar As New OutputCalendar.OTWorkflow
-    Dim oResult As String
 
     ' The returned ID replaces the one passed in, so a newly created workflow reports the ID it
     ' was given on save.
@@ -239,8 +238,7 @@ Public Class CalendarActions
                                        .ModifiedBy = userID, .ModifiedDate = Now, .ErrorMessage = String.Empty, .MessageID = String.Empty})
     ' The ID is sent as a JSON string, e.g. 42 becomes {"workflow_id":"42"}, so clients must not
     ' expect a number.
-    oResult = "{""workflow_id"":""" & CStr(workflowID) & """}"
-    Return oResult
+    Return "{""workflow_id"":""" & CStr(workflowID) & """}"
   End Function
 
   ''' <summary>
