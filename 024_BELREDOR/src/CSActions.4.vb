@@ -78,13 +78,13 @@ Partial Public Class CSActions
                 update.Photo = u.UserPhoto.PhotoKey
                 p.AddChild(update)
             End If
-            Dim userAllowsMultiDevices As Boolean
+            Dim isTerminalClient As Boolean
             'Here is the ip-restriction check
             If gIsEnabledIPRange Then
                 If (Not needConnectionCountChecking) OrElse (user IsNot Nothing AndAlso user.GetConnectionCount("") = 1) Then
-                    Dim nid As Short = gOnlineUser.GetNetworkId(user, u, userAllowsMultiDevices)
+                    Dim nid As Short = gOnlineUser.GetNetworkId(user, u, isTerminalClient)
                     p.SetAttribute("nid", CInt(nid))
-                    p.SetAttribute("tclient", CBit(userAllowsMultiDevices))
+                    p.SetAttribute("tclient", CBit(isTerminalClient))
                 End If
                 If Not String.IsNullOrEmpty(networkSessionID) Then
                     p.SetAttribute("nsid", networkSessionID)

@@ -222,13 +222,13 @@ Partial Public Class CSActions
 
                     If _user.UserPhoto IsNot Nothing Then data.Append(_user.UserPhoto.PhotoKey)
 
-                    ' The network ID and same-subnet flag are appended only when IP ranges are
+                    ' The network ID and terminal-client flag are appended only when IP ranges are
                     ' enabled, so an entry has four fields or six depending on this setting.
                     If gIsEnabledIPRange Then 'add IP range
-                        Dim isSameSubnet = False
-                        Dim networkId = gOnlineUser.GetNetworkId(olUser, _user, isSameSubnet)
+                        Dim isTerminalClient = False
+                        Dim networkId = gOnlineUser.GetNetworkId(olUser, _user, isTerminalClient)
                         data.Append("^").Append(networkId)
-                        data.Append("^").Append(Func.CBit(isSameSubnet))
+                        data.Append("^").Append(Func.CBit(isTerminalClient))
                     End If
 
                     data.Append("|")
@@ -269,10 +269,10 @@ Partial Public Class CSActions
             If curUser.UserPhoto IsNot Nothing Then data.Append(curUser.UserPhoto.PhotoKey)
 
             If gIsEnabledIPRange Then 'add IP range
-                Dim isSameSubnet = False
-                Dim networkId = gOnlineUser.GetNetworkId(cUser, curUser, isSameSubnet)
+                Dim isTerminalClient = False
+                Dim networkId = gOnlineUser.GetNetworkId(cUser, curUser, isTerminalClient)
                 data.Append("^").Append(networkId)
-                data.Append("^").Append(Func.CBit(isSameSubnet))
+                data.Append("^").Append(Func.CBit(isTerminalClient))
             End If
 
             _msg.Body = data.ToString()
