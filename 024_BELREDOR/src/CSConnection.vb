@@ -239,7 +239,7 @@ Public Class CSConnection
 
                                     If CType(e, Message).SelectSingleElement(GetType(BELREDOR.Packet.protocol.x.Event)) IsNot Nothing Then
 
-                                        ASActions.ProcessData(Nothing, 17, CType(e, Message).To.Bare.ToString(), 0, CType(e, Message))
+                                        ASActions.ProcessData(Nothing, CTF.Process_OfflineMessage, CType(e, Message).To.Bare.ToString(), 0, CType(e, Message))
 
                                     End If
 
@@ -906,7 +906,7 @@ Public Class CSConnection
                     If usr IsNot Nothing AndAlso usr.GetConnectionCount > 0 Then
                         usr.Send(m)
                     Else
-                        ASActions.ProcessData(usr, 17, userKey, BELREDOR.ValvaTec.Commands.CAD.UserOnline, m)
+                        ASActions.ProcessData(usr, CTF.Process_OfflineMessage, userKey, BELREDOR.ValvaTec.Commands.CAD.UserOnline, m)
                     End If
                 Catch ex As Exception
                 End Try

@@ -346,7 +346,7 @@ Public Class LSConnection
                 Select Case m.Type
                     Case -1, 4
                         If (m.Body Is Nothing) Then
-                            ASActions.ProcessData(Nothing, 17, m.To.Bare.ToString, BELREDOR.ValvaTec.Commands.CAD.AS_UNKNOW_SFUSER, m)
+                            ASActions.ProcessData(Nothing, CTF.Process_OfflineMessage, m.To.Bare.ToString, BELREDOR.ValvaTec.Commands.CAD.AS_UNKNOW_SFUSER, m)
                         End If
                 End Select
             End If

@@ -191,7 +191,7 @@ Public Class SSConnection
                         ' fails.
                         If CSConnection.SendtoSingleUser(cm.To, cm) = False Then
                             If isEvent Then
-                                ASActions.ProcessData(Nothing, 17, cm.To.Bare.ToString, Commands.CAD.REGISTER_EVENT_USER, cm)
+                                ASActions.ProcessData(Nothing, CTF.Process_OfflineMessage, cm.To.Bare.ToString, Commands.CAD.REGISTER_EVENT_USER, cm)
                             End If
                         End If
                 End Select
