@@ -14,7 +14,7 @@ Public NotInheritable Class DeleteStatusHelper
         SyncLock _lock
             Try
                 Dim before As Date = Now.Date.ToUniversalTime()
-                Using db As New Entity.JalriVia(MainListener.ConnectionString(ConfigOpt.GetOption("DatabaseType", ServerDatabaseType.SQLITE)))
+                Using db As New Entity.ServerDbContext(MainListener.ConnectionString(ConfigOpt.GetOption("DatabaseType", ServerDatabaseType.SQLITE)))
                     Dim rows = db.om_user_status.Where(Function(s) s.status_date < before).OrderBy(Function(s) s.status_date).ThenBy(Function(s) s.user_status_id).ToList()
                     If rows.Count = 0 Then Return
                     Dim ranges As DTO.IPRange() = gLS.GetIPRangeList(gCOMPANYID)

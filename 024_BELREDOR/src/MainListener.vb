@@ -20,7 +20,7 @@ Public Class MainListener
             gLOCALIPADDRESS = ConfigOpt.GetOption("LocalIPAddress", "127.0.0.1")
             _connectionString = ConnectionString(ConfigOpt.GetOption("DatabaseType", ServerDatabaseType.SQLITE))
             If ConfigOpt.GetOption("DatabaseType", ServerDatabaseType.SQLITE) = ServerDatabaseType.SQLITE Then
-                Database.SetInitializer(Of Entity.JalriVia)(New Provider.SQLiteCreateTablesIfNotExist(Of Entity.JalriVia))
+                Database.SetInitializer(Of Entity.ServerDbContext)(New Provider.SQLiteCreateTablesIfNotExist(Of Entity.ServerDbContext))
             End If
             gLS = New LSDb(_connectionString)
             ' The task, leave and workflow database (026 OutputCalendar) beside the Plugins folder, whose task plug-in copy it starts from.

@@ -11,7 +11,7 @@ Public Module Program
     ''' with "plugins", the server's plug-ins (RunPlugins).</summary>
     Public Sub Main(args As String())
         ConfigOpt.Initialize(IO.Path.Combine(Environment.CurrentDirectory, "ls.cfg"))
-        Data.Entity.Database.SetInitializer(Of Entity.JalriVia)(New Provider.SQLiteCreateTablesIfNotExist(Of Entity.JalriVia))
+        Data.Entity.Database.SetInitializer(Of Entity.ServerDbContext)(New Provider.SQLiteCreateTablesIfNotExist(Of Entity.ServerDbContext))
         gLS = New LSDb(LSDb.SQLiteConnectionString(Config.GetSQLitePath()))
         COMPANY_ID = gLS.GetFirstCompanyID()
         If args.Length > 0 AndAlso args(0) = "plugins" Then

@@ -11,7 +11,7 @@ Imports Xunit
 Public Class DataLayerTests
 
     Private Shared Function NewDatabase(Optional olderTable As String = Nothing) As LSDb
-        Database.SetInitializer(Of Entity.JalriVia)(New Provider.SQLiteCreateTablesIfNotExist(Of Entity.JalriVia))
+        Database.SetInitializer(Of Entity.ServerDbContext)(New Provider.SQLiteCreateTablesIfNotExist(Of Entity.ServerDbContext))
         Dim cs = LSDb.SQLiteConnectionString(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".db3"))
         ' Opening the connection makes the file, which the initializer expects.
         Assert.True(LSDb.TestConnection(ServerDatabaseType.SQLITE, cs))
@@ -89,7 +89,7 @@ Public Class DataLayerTests
     ''' <summary>A copy made where the decimal separator is a comma keeps a user's fractional time zone.</summary>
     <Fact>
     Public Sub MigrateData_KeepsDecimalsUnderACommaCulture()
-        Database.SetInitializer(Of Entity.JalriVia)(New Provider.SQLiteCreateTablesIfNotExist(Of Entity.JalriVia))
+        Database.SetInitializer(Of Entity.ServerDbContext)(New Provider.SQLiteCreateTablesIfNotExist(Of Entity.ServerDbContext))
         Dim fromCs = LSDb.SQLiteConnectionString(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".db3"))
         Assert.True(LSDb.TestConnection(ServerDatabaseType.SQLITE, fromCs))
         Assert.True(New LSDb(fromCs).GetUserID("admin") > 0)

@@ -7,7 +7,7 @@ Public Class DriveDataTests
 
     <Fact>
     Public Sub DriveFiles_ListTheNewestVersionPerFileOfAFolder()
-        Database.SetInitializer(Of Entity.JalriVia)(New Provider.SQLiteCreateTablesIfNotExist(Of Entity.JalriVia))
+        Database.SetInitializer(Of Entity.ServerDbContext)(New Provider.SQLiteCreateTablesIfNotExist(Of Entity.ServerDbContext))
         Dim db As New LSDb(LSDb.SQLiteConnectionString(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".db3")))
         For Each v In {("k1", "v1", #1/1/2026#, ""), ("k1", "v2", #2/1/2026#, ""), ("k2", "v1", #1/1/2026#, "Docs")}
             db.AddDriveFile(New DTO.DriveFiles With {.UserID = 5, .RoomKey = "", .FileKey = v.Item1, .VersionKey = v.Item2, .ModifiedDate = v.Item3, .SubFolder = v.Item4, .FileName = v.Item1 & ".txt", .FilePath = v.Item1})

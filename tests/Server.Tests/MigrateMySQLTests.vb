@@ -45,7 +45,7 @@ Public Class MigrateMySQLTests
             Dim sqliteCs = LSDb.SQLiteConnectionString(Path.Combine(dir, "copy.db3"))
             MigrateCommon.MigrateData(ServerDatabaseType.MYSQL, ServerDatabaseType.SQLITE, "srv", mysqlCs, sqliteCs, True)
 
-            Database.SetInitializer(Of Entity.JalriVia)(New Provider.SQLiteCreateTablesIfNotExist(Of Entity.JalriVia))
+            Database.SetInitializer(Of Entity.ServerDbContext)(New Provider.SQLiteCreateTablesIfNotExist(Of Entity.ServerDbContext))
             Dim copy As New LSDb(sqliteCs)
             Assert.Equal("Acme", copy.GetCompany(1).CompanyName)
             Dim alice = copy.GetUserList(1).Single()

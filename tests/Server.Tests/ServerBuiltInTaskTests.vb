@@ -21,7 +21,7 @@ Public Class ServerBuiltInTaskTests
     Public Sub ATaskPostedToTheWebApiIsStoredInTheServersTaskDatabase()
         Dim db As New LSDb(LSDb.SQLiteConnectionString(Path.Combine(_server.Folder, "DraleZa.db3")))
         Dim assignee = db.GetUser(_run.CompanyUser("tad", "Tasks"))
-        Using ctx As New Entity.JalriVia(LSDb.SQLiteConnectionString(Path.Combine(_server.Folder, "DraleZa.db3")))
+        Using ctx As New Entity.ServerDbContext(LSDb.SQLiteConnectionString(Path.Combine(_server.Folder, "DraleZa.db3")))
             ctx.AddToom_api(New Model.om_api With {.company_id = assignee.CompanyID, .name = "tasks", .api_key = "key-tad"})
             ctx.SaveChanges()
         End Using
@@ -39,7 +39,7 @@ Public Class ServerBuiltInTaskTests
     Public Sub ALeavePostedToTheWebApiFindsItsTypeWhateverItsLetters()
         Dim db As New LSDb(LSDb.SQLiteConnectionString(Path.Combine(_server.Folder, "DraleZa.db3")))
         Dim lou = db.GetUser(_run.CompanyUser("lou", "Leaves"))
-        Using ctx As New Entity.JalriVia(LSDb.SQLiteConnectionString(Path.Combine(_server.Folder, "DraleZa.db3")))
+        Using ctx As New Entity.ServerDbContext(LSDb.SQLiteConnectionString(Path.Combine(_server.Folder, "DraleZa.db3")))
             ctx.AddToom_api(New Model.om_api With {.company_id = lou.CompanyID, .name = "leaves", .api_key = "key-lou"})
             ctx.SaveChanges()
         End Using

@@ -8,7 +8,7 @@ Imports Xunit
 Public Class ServerDataTests
 
     Private Shared Function NewDatabase() As LSDb
-        Database.SetInitializer(Of Entity.JalriVia)(New Provider.SQLiteCreateTablesIfNotExist(Of Entity.JalriVia))
+        Database.SetInitializer(Of Entity.ServerDbContext)(New Provider.SQLiteCreateTablesIfNotExist(Of Entity.ServerDbContext))
         Dim cs = LSDb.SQLiteConnectionString(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".db3"))
         Assert.True(LSDb.TestConnection(ServerDatabaseType.SQLITE, cs))
         Return New LSDb(cs)

@@ -51,7 +51,7 @@ Public Class ServerJobsTests
         Dim m As New Message With {.Type = MessageType.data, .From = New Jid(lea.UserKey), .To = New Jid(maxKey), .Body = "while you were out"}
         m.SetAttribute("mt", CInt(BELREDOR.ValvaTec.Commands.CTF.Process_OfflineMessage))
         lea.Send(m)
-        Using db As New BELREDOR.CALTANIA.Entity.JalriVia(BELREDOR.CALTANIA.LSDb.SQLiteConnectionString(Path.Combine(_server.Folder, "DraleZa.db3")))
+        Using db As New BELREDOR.CALTANIA.Entity.ServerDbContext(BELREDOR.CALTANIA.LSDb.SQLiteConnectionString(Path.Combine(_server.Folder, "DraleZa.db3")))
             Dim until = Date.Now.AddSeconds(30)
             While Not db.om_offline_message.Any(Function(r) r.to_id = maxID) AndAlso Date.Now < until
                 Threading.Thread.Sleep(500)

@@ -40,8 +40,8 @@ Public Class ServerRestTests
     <Fact>
     Public Sub TheDepartmentsControllerAnswersARegisteredApiKey()
         Dim user = _run.CompanyUser("dee")
-        ' An API of dee's company, registered the way the data layer adds rows (JalriVia.AddToom_api).
-        Using ctx As New Entity.JalriVia(LSDb.SQLiteConnectionString(Path.Combine(_server.Folder, "DraleZa.db3")))
+        ' An API of dee's company, registered the way the data layer adds rows (ServerDbContext.AddToom_api).
+        Using ctx As New Entity.ServerDbContext(LSDb.SQLiteConnectionString(Path.Combine(_server.Folder, "DraleZa.db3")))
             ctx.AddToom_api(New Model.om_api With {.company_id = Db().GetUser(user).CompanyID, .name = "crm", .api_key = "key-dee"})
             ctx.SaveChanges()
         End Using
@@ -66,7 +66,7 @@ Public Class ServerRestTests
     ''' <summary>api/users (UsersController) adds a user to the key's company, who signs in; then changes and deletes him.</summary>
     <Fact>
     Public Sub TheUsersControllerAddsChangesAndDeletesAUser()
-        Using ctx As New Entity.JalriVia(LSDb.SQLiteConnectionString(Path.Combine(_server.Folder, "DraleZa.db3")))
+        Using ctx As New Entity.ServerDbContext(LSDb.SQLiteConnectionString(Path.Combine(_server.Folder, "DraleZa.db3")))
             ctx.AddToom_api(New Model.om_api With {.company_id = Db().GetUser(_run.CompanyUser("gil", "Delta")).CompanyID, .name = "hr", .api_key = "key-gil"})
             ctx.SaveChanges()
         End Using

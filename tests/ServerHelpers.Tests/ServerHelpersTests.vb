@@ -73,7 +73,7 @@ Public Class ServerHelpersTests
         Dim cwd As String = Environment.CurrentDirectory
         Environment.CurrentDirectory = dir
         Try
-            Database.SetInitializer(Of Entity.JalriVia)(New Provider.SQLiteCreateTablesIfNotExist(Of Entity.JalriVia))
+            Database.SetInitializer(Of Entity.ServerDbContext)(New Provider.SQLiteCreateTablesIfNotExist(Of Entity.ServerDbContext))
             Dim cs As String = MainListener.ConnectionString(ServerDatabaseType.SQLITE)
             Assert.True(LSDb.TestConnection(ServerDatabaseType.SQLITE, cs))
             gLS = New LSDb(cs)
@@ -125,7 +125,7 @@ Public Class ServerHelpersTests
         Dim cwd As String = Environment.CurrentDirectory
         Environment.CurrentDirectory = dir
         Try
-            Database.SetInitializer(Of Entity.JalriVia)(New Provider.SQLiteCreateTablesIfNotExist(Of Entity.JalriVia))
+            Database.SetInitializer(Of Entity.ServerDbContext)(New Provider.SQLiteCreateTablesIfNotExist(Of Entity.ServerDbContext))
             gLS = New LSDb(MainListener.ConnectionString(ServerDatabaseType.SQLITE))
             gLS.AddGroup(New DTO.Group With {.CompanyID = 4, .GroupName = "Sales"})
             gLS.AddGroup(New DTO.Group With {.CompanyID = 4, .GroupName = "Support"})
@@ -162,7 +162,7 @@ Public Class ServerHelpersTests
     Public Sub DepartmentChatSummaryNextPageGoesOnAfterTheFirstUser()
         Dim dir As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(dir)
-        Database.SetInitializer(Of Entity.JalriVia)(New Provider.SQLiteCreateTablesIfNotExist(Of Entity.JalriVia))
+        Database.SetInitializer(Of Entity.ServerDbContext)(New Provider.SQLiteCreateTablesIfNotExist(Of Entity.ServerDbContext))
         Dim cs As String = LSDb.SQLiteConnectionString(Path.Combine(dir, "ls.db3"))
         Assert.True(LSDb.TestConnection(ServerDatabaseType.SQLITE, cs))
         gLS = New LSDb(cs)
@@ -200,7 +200,7 @@ Public Class ServerHelpersTests
         Dim cwd As String = Environment.CurrentDirectory
         Environment.CurrentDirectory = dir
         Try
-            Database.SetInitializer(Of Entity.JalriVia)(New Provider.SQLiteCreateTablesIfNotExist(Of Entity.JalriVia))
+            Database.SetInitializer(Of Entity.ServerDbContext)(New Provider.SQLiteCreateTablesIfNotExist(Of Entity.ServerDbContext))
             Dim cs As String = MainListener.ConnectionString(ServerDatabaseType.SQLITE)
             Assert.True(LSDb.TestConnection(ServerDatabaseType.SQLITE, cs))
             gLS = New LSDb(cs)
@@ -232,7 +232,7 @@ Public Class ServerHelpersTests
         Dim cwd As String = Environment.CurrentDirectory
         Environment.CurrentDirectory = dir
         Try
-            Database.SetInitializer(Of Entity.JalriVia)(New Provider.SQLiteCreateTablesIfNotExist(Of Entity.JalriVia))
+            Database.SetInitializer(Of Entity.ServerDbContext)(New Provider.SQLiteCreateTablesIfNotExist(Of Entity.ServerDbContext))
             Dim cs As String = MainListener.ConnectionString(ServerDatabaseType.SQLITE)
             Assert.True(LSDb.TestConnection(ServerDatabaseType.SQLITE, cs))
             gLS = New LSDb(cs)

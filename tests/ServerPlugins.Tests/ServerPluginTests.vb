@@ -194,7 +194,7 @@ Public Class ServerPluginTests
 
     <Fact>
     Public Sub ClientSettingsDialog_LoadsCompanyFlagsAndSavesAChange()
-        Database.SetInitializer(Of Entity.JalriVia)(New Provider.SQLiteCreateTablesIfNotExist(Of Entity.JalriVia))
+        Database.SetInitializer(Of Entity.ServerDbContext)(New Provider.SQLiteCreateTablesIfNotExist(Of Entity.ServerDbContext))
         Dim cs = LSDb.SQLiteConnectionString(Path.Combine(NewFolder(), "server.db3"))
         Assert.True(LSDb.TestConnection(ServerDatabaseType.SQLITE, cs))
         Dim db As New LSDb(cs)

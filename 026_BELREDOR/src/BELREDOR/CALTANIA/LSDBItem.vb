@@ -15,7 +15,7 @@ Partial Public Class LSDb
     ''' </summary>
     Public Function GetUserList(ByVal updatedDate As Date) As User()
         Try
-            Using lx As New JalriVia(_connectionString)
+            Using lx As New ServerDbContext(_connectionString)
                 Dim d As Date = updatedDate
                 Dim queryLogs As DbQuery(Of om_user_master)
                 ' A year of 1900 or earlier, such as the default Date 0001-01-01, turns off the

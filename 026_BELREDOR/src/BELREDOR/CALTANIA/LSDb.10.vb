@@ -12,7 +12,7 @@ Partial Public Class LSDb
 
     Public Function GetUserList(aUserIds As String()) As User()
         Try
-            Using context As New JalriVia(_connectionString)
+            Using context As New ServerDbContext(_connectionString)
                 ' The inner join drops any user whose group_id has no matching group row. Ids are
                 ' compared as strings, so unknown ids are simply missing and a repeated id still
                 ' gives one row.

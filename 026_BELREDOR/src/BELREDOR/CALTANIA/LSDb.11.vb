@@ -27,7 +27,7 @@ Partial Public Class LSDb
     ''' </summary>
     Public Function GetUsers(ByVal companyID As Long, usernames As String, Optional departments As String = "") As User()
         Try
-            Using _db As New JalriVia(_connectionString)
+            Using _db As New ServerDbContext(_connectionString)
                 Dim selectedUsernames() As String = {}
                 Dim selectedDepartments() As String = {}
                 If Not String.IsNullOrEmpty(usernames) Then

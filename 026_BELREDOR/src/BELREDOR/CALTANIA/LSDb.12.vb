@@ -20,7 +20,7 @@ Namespace BELREDOR.CALTANIA
         Try
             Dim retVal As Boolean = False
 
-            Using db As New JalriVia(_connectionString)
+            Using db As New ServerDbContext(_connectionString)
                 ' Owner match needs user_id above 0 and room match a non-empty room_key, so the
                 ' defaults 0 and "" never match alone. With no match, nothing is changed and False is returned.
                 Dim fileID As Long = (From f In db.om_drive_files Where f.file_key = fileKey AndAlso ((f.user_id > 0 AndAlso f.user_id = userID) OrElse (Not String.IsNullOrEmpty(f.room_key) AndAlso f.room_key = roomKey))).Select(Function(f) f.file_id).FirstOrDefault
@@ -76,7 +76,7 @@ Namespace BELREDOR.CALTANIA
         Try
             Dim retVal As Boolean = False
 
-            Using db As New JalriVia(_connectionString)
+            Using db As New ServerDbContext(_connectionString)
                 Dim lst As List(Of om_drive_shared_users) = (From u In db.om_drive_shared_users Where u.file_id = fileID).ToList
                 If lst IsNot Nothing Then
                     For Each l In lst

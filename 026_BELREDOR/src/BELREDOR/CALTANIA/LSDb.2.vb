@@ -4,7 +4,7 @@ Namespace BELREDOR.CALTANIA
 Partial Public Class LSDb
 
     Public Function AddGroup(ByVal group As DTO.Group) As Integer
-        Using db = New Entity.JalriVia(_connectionString)
+        Using db = New Entity.ServerDbContext(_connectionString)
             ' Names are trimmed to 100 characters before the duplicate check, so the check
             ' compares the exact value that will be stored.
             If String.IsNullOrEmpty(group.GroupName) Then Throw New Exception("Department name is required")
@@ -39,7 +39,7 @@ Partial Public Class LSDb
     End Function
 
     Public Function UpdateGroup(ByVal group As DTO.Group) As Boolean
-        Using db = New Entity.JalriVia(_connectionString)
+        Using db = New Entity.ServerDbContext(_connectionString)
             If String.IsNullOrEmpty(group.GroupName) Then Throw New Exception("Department name is required")
             group.GroupName = Left(group.GroupName, 100)
             Dim record = (From g In db.om_group_master
@@ -69,7 +69,7 @@ Partial Public Class LSDb
     End Function
 
     Public Function DeleteGroup(ByVal companyId As Integer, ByVal groupId As Integer) As Boolean
-        Using db = New Entity.JalriVia(_connectionString)
+        Using db = New Entity.ServerDbContext(_connectionString)
             Dim cntU = (From u In db.om_user_master Where u.group_id = groupId).Count()
 
             ' A department is deleted only when no user references it.
@@ -95,7 +95,7 @@ Partial Public Class LSDb
 
     Public Function GetGroupsCount() As Long
         Try
-            Using db = New Entity.JalriVia(_connectionString)
+            Using db = New Entity.ServerDbContext(_connectionString)
                 Return (From g In db.om_group_master).Count
             End Using
         Catch ex As Exception

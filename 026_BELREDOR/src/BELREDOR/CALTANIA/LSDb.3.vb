@@ -26,7 +26,7 @@ Partial Public Class LSDb
 
             ' These queries are deferred and need the context open, so paging must run before End
             ' Using.
-            Using dataContext = New JalriVia(_connectionString)
+            Using dataContext = New ServerDbContext(_connectionString)
                 ' A companyId of zero or less skips the company filter and lists users of all
                 ' companies.
                 If companyId > 0 Then

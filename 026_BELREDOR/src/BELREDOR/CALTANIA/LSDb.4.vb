@@ -16,7 +16,7 @@ Partial Public Class LSDb
         Dim result As List(Of AutocompleList) = Nothing
 
         Try
-            Using db As New JalriVia(_connectionString)
+            Using db As New ServerDbContext(_connectionString)
                 Dim users As DbQuery(Of om_user_master)
                 ' A zero or negative companyId means no company filter.
                 If companyId > 0 Then

@@ -13,7 +13,7 @@ Partial Public Class LSDb
     ''' </summary>
     Public Function GetUserList(companyID As Long) As User()
         Try
-            Using _dbContext As JalriVia = New JalriVia(_connectionString)
+            Using _dbContext As ServerDbContext = New ServerDbContext(_connectionString)
                 Dim userList As DbQuery(Of om_user_master)
                 ' A user linked to the same company by more than one row appears once per row.
                 If companyID > 0 Then

@@ -26,7 +26,7 @@ Partial Public Class LSDb
     ''' </summary>
     Public Function GetADUserList(companyID As Long) As User()
         Try
-            Using context As New JalriVia(_connectionString)
+            Using context As New ServerDbContext(_connectionString)
                 Dim lst As DbQuery(Of om_user_master)
                 ' Zero or a negative companyID means no company filter.
                 If companyID > 0 Then

@@ -16,7 +16,7 @@ Partial Public Class LSDb
     ''' </summary>
     Public Function GetSelectedUserList(companyID As Long, aUserIDs As Long(), onlineUserIDs As Long()) As DTO.User()
         Try
-            Using oEntity As New JalriVia(_connectionString)
+            Using oEntity As New ServerDbContext(_connectionString)
                 'GENERATE QUERYABLE COMPANY USERS
                 Dim oCompanyUsersQueryable As DbQuery(Of om_user_master)
 

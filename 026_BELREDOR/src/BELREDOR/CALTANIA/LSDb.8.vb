@@ -14,7 +14,7 @@ Partial Public Class LSDb
     ''' </summary>
     Public Function GetOnlineUserList(ByVal companyID As Long, ByVal userID As Long, ByVal onlineUserIDs As Long()) As User()
         Try
-            Using dbContext As New JalriVia(_connectionString)
+            Using dbContext As New ServerDbContext(_connectionString)
                 Dim objQuery As DbQuery(Of om_user_master)
 
                 If userID > 0 Then

@@ -33,7 +33,7 @@ Partial Public Class LSDb
 
         ' Any exception is logged, and the function then returns Nothing.
         Try
-            Using db As New JalriVia(_connectionString)
+            Using db As New ServerDbContext(_connectionString)
 
                 Dim userList As DbQuery(Of om_user_master)
 

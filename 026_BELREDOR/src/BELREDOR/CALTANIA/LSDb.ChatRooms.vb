@@ -14,7 +14,7 @@ Partial Public Class LSDb
     ''' <summary>
     ''' The active users of the rooms, with the room's key and name and the user's names and status.
     ''' </summary>
-    Private Shared Function ReadChatRoomUsers(db As Entity.JalriVia, roomIDs As Long()) As List(Of ChatRoomUser)
+    Private Shared Function ReadChatRoomUsers(db As Entity.ServerDbContext, roomIDs As Long()) As List(Of ChatRoomUser)
         Return (From ru In db.om_chat_room_user Join r In db.om_chat_room On ru.chat_room_id Equals r.chat_room_id
                 Group Join u In db.om_user_master On ru.user_id Equals u.user_id Into us = Group
                 From u In us.DefaultIfEmpty()
@@ -28,7 +28,7 @@ Partial Public Class LSDb
     ''' The rooms that match, each with its active users.
     ''' </summary>
     Private Function GetChatRooms(match As Linq.Expressions.Expression(Of Func(Of Model.om_chat_room, Boolean))) As ChatRoom()
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Dim rooms = db.om_chat_room.Where(match).ToList().Select(AddressOf ToChatRoom).ToArray()
             Dim users = ReadChatRoomUsers(db, rooms.Select(Function(r) r.ChatRoomID).ToArray())
             For Each room In rooms
@@ -86,7 +86,7 @@ Partial Public Class LSDb
     ''' The rooms the user is an active member of, with the user's last-seen date.
     ''' </summary>
     Public Function GetChatRoomsByUserID(userID As Long) As List(Of ChatRoom)
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Return (From ru In db.om_chat_room_user Join r In db.om_chat_room On ru.chat_room_id Equals r.chat_room_id
                     Where ru.user_id = userID AndAlso If(ru.is_active, True) Select r, ru.last_seen_date).ToList().
                     Select(Function(x)
@@ -99,13 +99,13 @@ Partial Public Class LSDb
 
     Public Function GetChatRoomKeysByName(roomNames As String()) As String()
         Dim names = roomNames.Select(Function(n) n.ToLower()).ToArray()
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Return (From r In db.om_chat_room Where names.Contains(r.room_name.ToLower()) Select r.room_key).ToArray()
         End Using
     End Function
 
     Public Function GetChatRoomsLastUpdateDate() As Date
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Return If(db.om_chat_room.Max(Function(r) r.updated_date), New Date(1900, 1, 1))
         End Using
     End Function
@@ -115,7 +115,7 @@ Partial Public Class LSDb
     ''' </summary>
     Public Function CheckChatRoom(roomKey As String, roomName As String) As Boolean
         Dim name = roomName.ToLower()
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Return db.om_chat_room.Any(Function(r) r.room_key <> roomKey AndAlso r.room_name.ToLower() = name)
         End Using
     End Function
@@ -124,7 +124,7 @@ Partial Public Class LSDb
     ''' Saves the room under its id, else its key, else as a new room; returns it as stored.
     ''' </summary>
     Public Function AddChatRoom(room As ChatRoom) As ChatRoom
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Dim id = room.ChatRoomID, key = room.RoomKey
             Dim row = If(db.om_chat_room.FirstOrDefault(Function(r) r.chat_room_id = id AndAlso id > 0), db.om_chat_room.FirstOrDefault(Function(r) r.room_key = key))
             If row Is Nothing Then
@@ -147,7 +147,7 @@ Partial Public Class LSDb
     ''' others are removed, the listed ones added or updated.
     ''' </summary>
     Public Sub AddChatRoomUser(chatRoomID As Long, users As String)
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Dim rows = db.om_chat_room_user.Where(Function(ru) ru.chat_room_id = chatRoomID).ToList()
             Dim listed As New List(Of Long)
             For Each entry In users.Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries)
@@ -172,7 +172,7 @@ Partial Public Class LSDb
     End Sub
 
     Public Function GetChatRoomUser(roomKey As String) As List(Of ChatRoomUser)
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Return ReadChatRoomUsers(db, db.om_chat_room.Where(Function(r) r.room_key = roomKey).Select(Function(r) r.chat_room_id).ToArray())
         End Using
     End Function
@@ -189,7 +189,7 @@ Partial Public Class LSDb
     ''' The ids of the active users of these rooms.
     ''' </summary>
     Public Function GetChatRoomUsers(roomKeys As String()) As Long()
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Return (From ru In db.om_chat_room_user Join r In db.om_chat_room On ru.chat_room_id Equals r.chat_room_id
                     Where roomKeys.Contains(r.room_key) AndAlso If(ru.is_active, True) Select ru.user_id.Value).Distinct().ToArray()
         End Using
@@ -199,7 +199,7 @@ Partial Public Class LSDb
     ''' The user's room memberships with notification turned off.
     ''' </summary>
     Public Function GetChatRoomUserByNotification(userID As Long) As List(Of ChatRoomUser)
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Dim roomIDs = db.om_chat_room_user.Where(Function(ru) ru.user_id = userID AndAlso Not If(ru.is_notify, True)).Select(Function(ru) ru.chat_room_id.Value).ToArray()
             Return ReadChatRoomUsers(db, roomIDs).Where(Function(ru) ru.UserID.GetValueOrDefault() = userID).ToList()
         End Using
@@ -210,7 +210,7 @@ Partial Public Class LSDb
     ''' up to then.
     ''' </summary>
     Public Function GetChatRoomLastSeenUsers(roomKey As String, lastSeen As Date, userID As Long) As List(Of Long?)
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Dim rows = (From ru In db.om_chat_room_user Join r In db.om_chat_room On ru.chat_room_id Equals r.chat_room_id
                         Where r.room_key = roomKey AndAlso If(ru.is_active, True) Select ru).ToList()
             For Each row In rows.Where(Function(ru) ru.user_id.GetValueOrDefault() = userID AndAlso If(ru.last_seen_date, Date.MinValue) < lastSeen)
@@ -222,7 +222,7 @@ Partial Public Class LSDb
     End Function
 
     Public Sub UpdateLastSeenDateInRoom(roomKey As String, userID As Long, lastSeen As Date)
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             For Each ru In (From x In db.om_chat_room_user Join r In db.om_chat_room On x.chat_room_id Equals r.chat_room_id
                             Where r.room_key = roomKey AndAlso x.user_id = userID Select x).ToList()
                 ru.last_seen_date = lastSeen
@@ -232,7 +232,7 @@ Partial Public Class LSDb
     End Sub
 
     Public Function DeleteChatRoomUser(roomKey As String, userID As Long) As Boolean
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Dim rows = (From ru In db.om_chat_room_user Join r In db.om_chat_room On ru.chat_room_id Equals r.chat_room_id
                         Where r.room_key = roomKey AndAlso ru.user_id = userID Select ru).ToList()
             db.om_chat_room_user.RemoveRange(rows)
@@ -241,7 +241,7 @@ Partial Public Class LSDb
     End Function
 
     Public Sub DeleteChatRoomByChatRoomID(chatRoomID As Long, companyID As Long)
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Dim room = db.om_chat_room.FirstOrDefault(Function(r) r.chat_room_id = chatRoomID AndAlso r.company_id = companyID)
             If room Is Nothing Then Return
             db.om_chat_room_user.RemoveRange(db.om_chat_room_user.Where(Function(ru) ru.chat_room_id = chatRoomID))
@@ -251,7 +251,7 @@ Partial Public Class LSDb
     End Sub
 
     Private Sub UpdateChatRooms(roomKeys As String(), change As Action(Of Model.om_chat_room))
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             For Each r In db.om_chat_room.Where(Function(x) roomKeys.Contains(x.room_key)).ToList()
                 change(r)
             Next
@@ -260,7 +260,7 @@ Partial Public Class LSDb
     End Sub
 
     Public Function GetChatRoomPhotoKey(roomKey As String) As String
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Return db.om_chat_room.Where(Function(r) r.room_key = roomKey).Select(Function(r) r.photo_key).FirstOrDefault()
         End Using
     End Function
@@ -278,7 +278,7 @@ Partial Public Class LSDb
     End Sub
 
     Public Sub UpdateChatRoomUserNotify(roomKey As String, userID As Long, notify As Boolean)
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             For Each ru In (From x In db.om_chat_room_user Join r In db.om_chat_room On x.chat_room_id Equals r.chat_room_id
                             Where r.room_key = roomKey AndAlso x.user_id = userID Select x).ToList()
                 ru.is_notify = notify

@@ -42,7 +42,7 @@ Partial Public Class LSDb
     ''' <summary>The note's users as sent: each listed user's row is written, a row of a user no longer listed goes inactive.</summary>
     Private Sub SaveNotesUsers(note As DTO.Notes)
         If note.NotesUserList Is Nothing OrElse note.NoteID = 0 Then Return
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Dim rows = db.om_notes_user.Where(Function(x) x.note_id = note.NoteID).ToList()
             For Each r In rows
                 r.is_active = note.NotesUserList.Any(Function(u) u.UserID = r.user_id AndAlso u.IsActive)
@@ -94,7 +94,7 @@ Partial Public Class LSDb
     ''' The saved versions of the note of this message, newest first.
     ''' </summary>
     Public Function GetNotesBackup(userID As Long, messageID As String) As List(Of NotesBackup)
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Return (From b In db.om_notes_backup Join n In db.om_notes On b.note_id Equals n.note_id
                     Where n.message_id = messageID AndAlso (n.user_id = userID OrElse n.NotesUser.Any(Function(nu) nu.user_id = userID AndAlso nu.is_active))
                     Order By b.created_date Descending
@@ -107,7 +107,7 @@ Partial Public Class LSDb
     ''' Stars or unstars the note of this message: the user's own note, or the user's share of it.
     ''' </summary>
     Public Sub UpdateStarNote(userID As Long, messageID As String, isStar As Boolean, isShared As Boolean)
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             If isShared Then
                 For Each nu In (From x In db.om_notes_user Join n In db.om_notes On x.note_id Equals n.note_id Where n.message_id = messageID AndAlso x.user_id = userID Select x).ToList()
                     nu.is_star = isStar
@@ -129,7 +129,7 @@ Partial Public Class LSDb
     ''' Saves the user's group under its id, or as a new group; returns its id.
     ''' </summary>
     Public Function AddCustomGroup(group As CustomGroup) As Long
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Dim id = group.CustomGroupID
             Dim row = db.om_custom_group.FirstOrDefault(Function(g) g.custom_group_id = id)
             If row Is Nothing Then
@@ -150,7 +150,7 @@ Partial Public Class LSDb
     ''' <summary>
     ''' Records on the user's company link when the user's groups last changed.
     ''' </summary>
-    Private Shared Sub StampCustomGroups(db As Entity.JalriVia, companyID As Long, userID As Long, updatedDate As Date)
+    Private Shared Sub StampCustomGroups(db As Entity.ServerDbContext, companyID As Long, userID As Long, updatedDate As Date)
         For Each cu In db.om_company_user.Where(Function(c) c.company_id = companyID AndAlso c.user_id = userID).ToList()
             cu.custom_group_updated_date = updatedDate
         Next
@@ -158,7 +158,7 @@ Partial Public Class LSDb
     End Sub
 
     Public Sub UpdateCustomGroupUpdatedDate(companyID As Long, userID As Long, customGroupID As Long, updatedDate As Date)
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             For Each g In db.om_custom_group.Where(Function(x) x.custom_group_id = customGroupID).ToList()
                 g.updated_date = updatedDate
             Next
@@ -168,7 +168,7 @@ Partial Public Class LSDb
     End Sub
 
     Public Sub DeleteCustomGroup(companyID As Long, customGroupID As Long, userID As Long)
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             db.om_custom_group_user.RemoveRange(db.om_custom_group_user.Where(Function(u) u.custom_group_id = customGroupID))
             db.om_custom_group.RemoveRange(db.om_custom_group.Where(Function(g) g.custom_group_id = customGroupID AndAlso g.user_id = userID))
             db.SaveChanges()
@@ -184,7 +184,7 @@ Partial Public Class LSDb
     ''' Makes the group's members these (users, departments, chat rooms).
     ''' </summary>
     Public Sub AddCustomGroupUsers(customGroupID As Long, members As List(Of CustomGroupUser))
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             db.om_custom_group_user.RemoveRange(db.om_custom_group_user.Where(Function(u) u.custom_group_id = customGroupID))
             db.SaveChanges()
         End Using
@@ -195,7 +195,7 @@ Partial Public Class LSDb
     ''' Adds the members the group lacks.
     ''' </summary>
     Public Sub UpdateCustomGroupUsers(customGroupID As Long, members As List(Of CustomGroupUser))
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Dim rows = db.om_custom_group_user.Where(Function(u) u.custom_group_id = customGroupID).ToList()
             For Each m In members.Where(Function(x) Not rows.Any(Function(r) SameMember(r, x)))
                 db.AddToom_custom_group_user(New Model.om_custom_group_user With {.custom_group_id = customGroupID, .user_id = m.UserID, .group_name = m.GroupName,
@@ -206,7 +206,7 @@ Partial Public Class LSDb
     End Sub
 
     Public Sub DeleteCustomGroupUsers(customGroupID As Long, members As List(Of CustomGroupUser))
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Dim rows = db.om_custom_group_user.Where(Function(u) u.custom_group_id = customGroupID).ToList()
             db.om_custom_group_user.RemoveRange(rows.Where(Function(r) members.Any(Function(m) SameMember(r, m))))
             db.SaveChanges()
@@ -221,7 +221,7 @@ Partial Public Class LSDb
     ''' The user's groups changed after the date, with their members.
     ''' </summary>
     Public Function GetCustomGroups(companyID As Long, userID As Long, updatedAfter As Date) As List(Of CustomGroup)
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Return db.om_custom_group.Where(Function(g) g.company_id = companyID AndAlso g.user_id = userID AndAlso g.updated_date > updatedAfter).ToList().
                 Select(Function(g) New CustomGroup With {.CustomGroupID = g.custom_group_id, .CustomGroupName = g.custom_group_name, .CompanyID = g.company_id, .UserID = g.user_id,
                     .UpdatedDate = g.updated_date, .IsDefault = g.is_default,
@@ -248,13 +248,13 @@ Partial Public Class LSDb
     ''' </summary>
     Public Function GetPhotos(userIDs As String()) As Photo()
         Dim ids = userIDs.Where(Function(i) IsNumeric(i)).Select(Function(i) CLng(i)).ToArray()
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Return db.om_user_photo.Where(Function(p) ids.Contains(p.user_id)).ToList().Select(AddressOf ToPhoto).ToArray()
         End Using
     End Function
 
     Public Function GetAllPhotos() As Photo()
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Return db.om_user_photo.ToList().Select(AddressOf ToPhoto).ToArray()
         End Using
     End Function
@@ -270,7 +270,7 @@ Partial Public Class LSDb
     End Sub
 
     Public Sub DeleteUsersPhoto(userIDs As Long())
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             db.om_user_photo.RemoveRange(db.om_user_photo.Where(Function(p) userIDs.Contains(p.user_id)))
             db.SaveChanges()
         End Using
@@ -293,7 +293,7 @@ Partial Public Class LSDb
     End Function
 
     Private Function GetGroups(match As System.Linq.Expressions.Expression(Of Func(Of Model.om_group_master, Boolean))) As Group
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Return db.om_group_master.Where(match).ToList().Select(Function(g) New Group With {.GroupID = g.group_id, .GroupName = g.name, .FilterType = g.filter_type,
                 .CompanyID = g.company_id, .UpdatedDate = g.updated_date}).FirstOrDefault()
         End Using
@@ -307,7 +307,7 @@ Partial Public Class LSDb
     ''' The ids of the company's departments of these names (lower case).
     ''' </summary>
     Public Function GetGroupIDs(companyID As Long, names As String()) As Long()
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Return db.om_group_master.Where(Function(g) g.company_id = companyID AndAlso names.Contains(g.name.ToLower())).Select(Function(g) g.group_id).ToArray()
         End Using
     End Function
@@ -315,21 +315,21 @@ Partial Public Class LSDb
     ''' <summary>
     ''' A department as the REST API lists it: id, name and the login names of its users.
     ''' </summary>
-    Private Function ToExportGroup(db As Entity.JalriVia, g As Model.om_group_master) As Object
+    Private Function ToExportGroup(db As Entity.ServerDbContext, g As Model.om_group_master) As Object
         Return New With {.id = g.group_id, .name = g.name,
             .users = db.om_user_master.Where(Function(u) u.group_id = g.group_id).Select(Function(u) u.login_name).ToArray()}
     End Function
 
     Public Function GetExportGroup(companyID As Long, name As String) As Object
         Dim lower = name.ToLower()
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Dim g = db.om_group_master.FirstOrDefault(Function(x) x.company_id = companyID AndAlso x.name.ToLower() = lower)
             Return If(g Is Nothing, Nothing, ToExportGroup(db, g))
         End Using
     End Function
 
     Public Function GetExportGroupList(companyID As Long) As Object()
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Return db.om_group_master.Where(Function(x) x.company_id = companyID).ToList().Select(Function(g) ToExportGroup(db, g)).ToArray()
         End Using
     End Function
@@ -380,7 +380,7 @@ Partial Public Class LSDb
     End Function
 
     Public Function GetAPIByKey(apiKey As String) As API
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Return (From a In db.om_api Where a.api_key = apiKey
                     Select New API With {.APIKeyID = a.api_key_id, .CompanyID = a.company_id, .Name = a.name, .APIKey = a.api_key, .Permissions = a.permissions,
                         .Comments = a.comments, .IsDefault = a.is_default, .Template = a.template}).FirstOrDefault()
@@ -391,14 +391,14 @@ Partial Public Class LSDb
     ''' The log-path settings (LP, SP) of all companies.
     ''' </summary>
     Public Function GetAllCompanyLogPath() As List(Of Settings)
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Return (From s In db.om_settings Where s.type = "LP" OrElse s.type = "SP"
                     Select New Settings With {.SettingId = s.setting_id, .CompanyID = s.company_id, .Type = s.type, .Value = s.value, .BigType = s.big_type, .BigValue = s.big_value}).ToList()
         End Using
     End Function
 
     Public Function GetClientSettings(companyID As Long) As ClientSettings
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Dim c = db.om_client_settings.FirstOrDefault(Function(x) x.company_id = companyID)
             If c Is Nothing Then Return New ClientSettings With {.CompanyID = companyID}
             Return New ClientSettings With {.CilentSettingId = c.client_setting_id, .VoiceServerIp = c.voice_server_ip, .Idle = c.idle.GetValueOrDefault(), .IdleMinutes = c.idle_minutes.GetValueOrDefault(),
@@ -417,7 +417,7 @@ Partial Public Class LSDb
     ''' Saves the company's client settings.
     ''' </summary>
     Public Sub SaveClientSettings(cs As ClientSettings)
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Dim c = db.om_client_settings.FirstOrDefault(Function(x) x.company_id = cs.CompanyID)
             If c Is Nothing Then
                 c = New Model.om_client_settings With {.company_id = cs.CompanyID}
@@ -438,7 +438,7 @@ Partial Public Class LSDb
     End Sub
 
     Public Sub ClearAllUsersPersonalMessage()
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             For Each u In db.om_user_master.Where(Function(x) x.personal_message <> "").ToList()
                 u.personal_message = String.Empty
             Next
@@ -447,7 +447,7 @@ Partial Public Class LSDb
     End Sub
 
     Public Function GetIPRangeList(companyID As Long) As IPRange()
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Return (From r In db.om_ip_range Where r.company_id = companyID
                     Select New IPRange With {.IPRangeID = r.ip_range_id, .CompanyID = r.company_id, .Name = r.name, .Value = r.value, .Type = r.type, .UserType = r.user_type,
                         .NetworkID = r.network_id, .UpdatedDate = r.updated_date}).ToArray()
@@ -455,7 +455,7 @@ Partial Public Class LSDb
     End Function
 
     Public Sub AddDriveFile(file As DriveFiles)
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Dim row As New Model.om_drive_files With {.user_id = file.UserID, .room_key = file.RoomKey, .file_key = file.FileKey, .file_name = file.FileName, .file_path = file.FilePath,
                 .sub_folder = file.SubFolder, .folder_level = file.FolderLevel, .modified_by = file.ModifiedBy, .modified_date = file.ModifiedDate, .versions = file.Versions,
                 .created_by = file.CreatedBy, .is_shared_all = file.IsSharedAll, .file_size = file.FileSize, .version_key = file.VersionKey}

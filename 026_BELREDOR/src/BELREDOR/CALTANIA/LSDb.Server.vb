@@ -72,13 +72,13 @@ Partial Public Class LSDb
     ''' The lowest company id, or 0 when there is no company.
     ''' </summary>
     Public Function GetFirstCompanyID() As Long
-        Using db As New JalriVia(_connectionString)
+        Using db As New ServerDbContext(_connectionString)
             Return (From c In db.om_company_master Order By c.company_id Select c.company_id).FirstOrDefault()
         End Using
     End Function
 
     Public Function GetCompany(companyID As Long) As Company
-        Using db As New JalriVia(_connectionString)
+        Using db As New ServerDbContext(_connectionString)
             Return (From c In db.om_company_master Where c.company_id = companyID
                     Select New Company With {.CompanyID = c.company_id, .CompanyName = c.company_name, .CompanyCode = c.company_code, .CreatedDate = c.created_date, .LinkserverRegistrationID = c.linkserver_registration_id, .NoOfLicense = c.no_of_license}).FirstOrDefault()
         End Using
@@ -89,14 +89,14 @@ Partial Public Class LSDb
     End Function
 
     Public Function GetSettings(companyID As Long, types As String()) As List(Of Settings)
-        Using db As New JalriVia(_connectionString)
+        Using db As New ServerDbContext(_connectionString)
             Return (From s In db.om_settings Where s.company_id = companyID AndAlso types.Contains(s.type)
                     Select New Settings With {.SettingId = s.setting_id, .CompanyID = s.company_id, .Type = s.type, .Value = s.value, .BigType = s.big_type, .BigValue = s.big_value}).ToList()
         End Using
     End Function
 
     Public Function GetSettingsByBigType(companyID As Long, bigType As String) As Settings
-        Using db As New JalriVia(_connectionString)
+        Using db As New ServerDbContext(_connectionString)
             Return (From s In db.om_settings Where s.company_id = companyID AndAlso s.big_type = bigType
                     Select New Settings With {.SettingId = s.setting_id, .CompanyID = s.company_id, .Type = s.type, .Value = s.value, .BigType = s.big_type, .BigValue = s.big_value}).FirstOrDefault()
         End Using
@@ -115,7 +115,7 @@ Partial Public Class LSDb
     End Sub
 
     Public Sub SaveSettings(settings As List(Of Settings))
-        Using db As New JalriVia(_connectionString)
+        Using db As New ServerDbContext(_connectionString)
             For Each setting In settings
                 Dim companyID = setting.CompanyID, type = setting.Type, bigType = setting.BigType
                 Dim row = If(String.IsNullOrEmpty(bigType),
@@ -135,13 +135,13 @@ Partial Public Class LSDb
     End Sub
 
     Public Function GetAPICount() As Long
-        Using db As New JalriVia(_connectionString)
+        Using db As New ServerDbContext(_connectionString)
             Return db.om_api.Count()
         End Using
     End Function
 
     Public Function CheckPluginExists(titles As String()) As Boolean
-        Using db As New JalriVia(_connectionString)
+        Using db As New ServerDbContext(_connectionString)
             Return db.om_plugins.Any(Function(p) titles.Contains(p.title))
         End Using
     End Function
@@ -151,20 +151,20 @@ Partial Public Class LSDb
 #Region "Groups"
 
     Public Function GetGroup(companyID As Integer, groupName As String) As Group
-        Using db As New JalriVia(_connectionString)
+        Using db As New ServerDbContext(_connectionString)
             Return (From g In db.om_group_master Where g.company_id = companyID AndAlso g.name.ToLower() = groupName.ToLower()
                     Select New Group With {.GroupID = g.group_id, .GroupName = g.name, .FilterType = g.filter_type, .CompanyID = g.company_id}).FirstOrDefault()
         End Using
     End Function
 
     Public Function GetGroupName(groupID As Long) As String
-        Using db As New JalriVia(_connectionString)
+        Using db As New ServerDbContext(_connectionString)
             Return (From g In db.om_group_master Where g.group_id = groupID Select g.name).FirstOrDefault()
         End Using
     End Function
 
     Public Function GetGroupNameByUserID(userID As Long) As String
-        Using db As New JalriVia(_connectionString)
+        Using db As New ServerDbContext(_connectionString)
             Return (From u In db.om_user_master Join g In db.om_group_master On u.group_id Equals g.group_id
                     Where u.user_id = userID Select g.name).FirstOrDefault()
         End Using
@@ -179,14 +179,14 @@ Partial Public Class LSDb
     ''' </summary>
     Public Function GetUsersID(companyID As Long, departments As String()) As Long()
         Dim names = departments.Select(Function(d) d.ToLower()).ToArray()
-        Using db As New JalriVia(_connectionString)
+        Using db As New ServerDbContext(_connectionString)
             Return (From u In db.om_user_master Join g In db.om_group_master On u.group_id Equals g.group_id
                     Where g.company_id = companyID AndAlso names.Contains(g.name.ToLower()) Select u.user_id).ToArray()
         End Using
     End Function
 
     Private Sub DeleteGroupRestriction(groupID As Long)
-        Using db As New JalriVia(_connectionString)
+        Using db As New ServerDbContext(_connectionString)
             For Each r In (From x In db.om_group_restriction Where x.group_id = groupID).ToList()
                 db.om_group_restriction.Remove(r)
             Next
@@ -196,7 +196,7 @@ Partial Public Class LSDb
 
     Private Sub CreateGroupRestriction(groupID As Long, restrictions As List(Of GroupRestriction))
         If restrictions Is Nothing Then Return
-        Using db As New JalriVia(_connectionString)
+        Using db As New ServerDbContext(_connectionString)
             For Each r In restrictions
                 db.AddToom_group_restriction(New Model.om_group_restriction With {.group_id = groupID, .restriction_group_id = r.RestrictionGroupID, .temp_id = r.TempID, .type = r.Type})
             Next
@@ -208,7 +208,7 @@ Partial Public Class LSDb
     ''' Marks the groups of the company as changed, so clients reload them.
     ''' </summary>
     Private Sub SaveGroupUpdatedDate(companyID As Long)
-        Using db As New JalriVia(_connectionString)
+        Using db As New ServerDbContext(_connectionString)
             For Each g In (From x In db.om_group_master Where x.company_id = companyID).ToList()
                 g.updated_date = Now
             Next
@@ -237,7 +237,7 @@ Partial Public Class LSDb
     ''' The users that match, with group, company and photo.
     ''' </summary>
     Private Function GetUsers(match As Linq.Expressions.Expression(Of Func(Of Model.om_user_master, Boolean))) As User()
-        Using db As New JalriVia(_connectionString)
+        Using db As New ServerDbContext(_connectionString)
             Dim users = (From u In db.om_user_master.Where(match)
                         Group Join g In db.om_group_master On u.group_id Equals g.group_id Into gs = Group
                         From g In gs.DefaultIfEmpty()
@@ -262,31 +262,31 @@ Partial Public Class LSDb
 
     Public Function GetUserID(loginName As String) As Long
         Dim name = loginName.ToLower()
-        Using db As New JalriVia(_connectionString)
+        Using db As New ServerDbContext(_connectionString)
             Return (From u In db.om_user_master Where u.login_name.ToLower() = name Select u.user_id).FirstOrDefault()
         End Using
     End Function
 
     Public Function GetUserName(userID As Long) As String
-        Using db As New JalriVia(_connectionString)
+        Using db As New ServerDbContext(_connectionString)
             Return (From u In db.om_user_master Where u.user_id = userID Select u.login_name).FirstOrDefault()
         End Using
     End Function
 
     Public Function GetUserDisplayName(userID As Long) As String
-        Using db As New JalriVia(_connectionString)
+        Using db As New ServerDbContext(_connectionString)
             Return (From u In db.om_user_master Where u.user_id = userID Select u.display_name).FirstOrDefault()
         End Using
     End Function
 
     Public Function GetUserKey(userID As Long) As String
-        Using db As New JalriVia(_connectionString)
+        Using db As New ServerDbContext(_connectionString)
             Return (From u In db.om_user_master Where u.user_id = userID Select u.user_key).FirstOrDefault()
         End Using
     End Function
 
     Public Function GetUserNameList(userIDs As Long()) As User()
-        Using db As New JalriVia(_connectionString)
+        Using db As New ServerDbContext(_connectionString)
             Return (From u In db.om_user_master Where userIDs.Contains(u.user_id)
                     Select New User With {.UserID = u.user_id, .LoginName = u.login_name, .DisplayName = u.display_name, .Email = u.email}).ToArray()
         End Using
@@ -296,7 +296,7 @@ Partial Public Class LSDb
     ''' The display names of these users of the company.
     ''' </summary>
     Public Function GetUsersName(companyID As Long, userIDs As Long()) As String()
-        Using db As New JalriVia(_connectionString)
+        Using db As New ServerDbContext(_connectionString)
             Return (From u In db.om_user_master Join cu In db.om_company_user On u.user_id Equals cu.user_id
                     Where cu.company_id = companyID AndAlso userIDs.Contains(u.user_id) Select u.display_name).ToArray()
         End Using
@@ -304,14 +304,14 @@ Partial Public Class LSDb
 
     Public Function GetUserIDsByName(loginNames As IEnumerable(Of String)) As Long()
         Dim names = loginNames.Select(Function(n) n.ToLower()).ToArray()
-        Using db As New JalriVia(_connectionString)
+        Using db As New ServerDbContext(_connectionString)
             Return (From u In db.om_user_master Where names.Contains(u.login_name.ToLower()) Select u.user_id).ToArray()
         End Using
     End Function
 
     Public Function CheckEmailExists(email As String) As Boolean
         If String.IsNullOrEmpty(email) Then Return False
-        Using db As New JalriVia(_connectionString)
+        Using db As New ServerDbContext(_connectionString)
             Return db.om_user_master.Any(Function(u) u.email.ToLower() = email.ToLower())
         End Using
     End Function
@@ -319,7 +319,7 @@ Partial Public Class LSDb
     ''' <summary>True when another user than loginName has this email.</summary>
     Public Function CheckEmailExists(loginName As String, email As String) As Boolean
         If String.IsNullOrEmpty(email) Then Return False
-        Using db As New JalriVia(_connectionString)
+        Using db As New ServerDbContext(_connectionString)
             Return db.om_user_master.Any(Function(u) u.email.ToLower() = email.ToLower() AndAlso u.login_name.ToLower() <> loginName.ToLower())
         End Using
     End Function
@@ -328,7 +328,7 @@ Partial Public Class LSDb
     ''' Saves the user and links it to its company; returns and sets the new UserID.
     ''' </summary>
     Public Function AddUser(user As User) As Long
-        Using db As New JalriVia(_connectionString)
+        Using db As New ServerDbContext(_connectionString)
             Dim u As New Model.om_user_master With {
                 .login_name = user.LoginName, .display_name = user.DisplayName, .password = user.Password,
                 .email = user.Email, .gender = user.Gender, .role = user.Role, .group_id = user.GroupId,
@@ -376,7 +376,7 @@ Partial Public Class LSDb
 #Region "Photo"
 
     Public Function GetPhotoKey(userID As Long) As String
-        Using db As New JalriVia(_connectionString)
+        Using db As New ServerDbContext(_connectionString)
             Return (From p In db.om_user_photo Where p.user_id = userID Select p.photo_key).FirstOrDefault()
         End Using
     End Function
@@ -389,7 +389,7 @@ Partial Public Class LSDb
     ''' Replaces the user's photo row.
     ''' </summary>
     Public Function AddPhoto(photo As Photo) As Boolean
-        Using db As New JalriVia(_connectionString)
+        Using db As New ServerDbContext(_connectionString)
             For Each p In (From x In db.om_user_photo Where x.user_id = photo.UserID).ToList()
                 db.om_user_photo.Remove(p)
             Next

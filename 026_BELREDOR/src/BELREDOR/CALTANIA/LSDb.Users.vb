@@ -30,7 +30,7 @@ Partial Public Class LSDb
                                     isTwoWayAuthCode As Boolean, userID As Long, deviceID As String, ByRef isOldAccessKeyValidation As Boolean, isSSO As Boolean) As User
         Dim row As Model.om_user_master
         If isTwoWayAuthCode AndAlso userID > 0 Then
-            Using db As New Entity.JalriVia(_connectionString)
+            Using db As New Entity.ServerDbContext(_connectionString)
                 row = db.om_user_master.FirstOrDefault(Function(u) u.user_id = userID)
             End Using
         Else
@@ -56,7 +56,7 @@ Partial Public Class LSDb
             Dim valid = PasswordMatches(row.password, password)
             If Not valid AndAlso Not String.IsNullOrEmpty(deviceID) AndAlso Not String.IsNullOrEmpty(password) Then
                 Dim id = row.user_id
-                Using db As New Entity.JalriVia(_connectionString)
+                Using db As New Entity.ServerDbContext(_connectionString)
                     Dim device = db.om_device_info.FirstOrDefault(Function(d) d.user_id = id AndAlso d.device_id = deviceID)
                     If device IsNot Nothing Then
                         valid = (device.access_key = password)
@@ -73,7 +73,7 @@ Partial Public Class LSDb
         If row Is Nothing OrElse row.active = False Then Return Nothing
         If isUpdate AndAlso isSaveToDB Then
             Dim id = row.user_id
-            Using db As New Entity.JalriVia(_connectionString)
+            Using db As New Entity.ServerDbContext(_connectionString)
                 Dim u = db.om_user_master.First(Function(x) x.user_id = id)
                 u.user_key = String.Format("{0}@{1}", id, serverKey)
                 u.host_ip = hostIP4
@@ -98,7 +98,7 @@ Partial Public Class LSDb
     End Function
 
     Public Function IsUserPasswordMatched(userID As Long, password As String) As Boolean
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Dim stored = db.om_user_master.Where(Function(u) u.user_id = userID).Select(Function(u) u.password).FirstOrDefault()
             Return PasswordMatches(stored, password)
         End Using
@@ -109,7 +109,7 @@ Partial Public Class LSDb
     End Sub
 
     Public Function IsValidUserByUserID(userID As Long) As Boolean
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Return db.om_user_master.Any(Function(u) u.user_id = userID AndAlso If(u.active, True))
         End Using
     End Function
@@ -118,7 +118,7 @@ Partial Public Class LSDb
     ''' True for an administrator or manager.
     ''' </summary>
     Public Function IsValidManagerUser(userID As Long) As Boolean
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Return db.om_user_master.Any(Function(u) u.user_id = userID AndAlso (u.role = "A" OrElse u.role = "M"))
         End Using
     End Function
@@ -157,7 +157,7 @@ Partial Public Class LSDb
     End Class
 
     Public Sub UpdateLastLoggedInFromFile()
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             For Each line In DelayFile.Take("LastLoggedIn")
                 Dim f = line.Split("|"c)
                 Dim id = CLng(f(0))
@@ -176,7 +176,7 @@ Partial Public Class LSDb
     End Sub
 
     Public Sub AddUserStatusFromFile()
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             For Each line In DelayFile.Take("UserStatus")
                 Dim s = JsonConvert.DeserializeObject(Of UserStatus)(line)
                 db.AddToom_user_status(New Model.om_user_status With {.user_id = s.UserID, .status = s.Status, .status_date = s.StatusDate,
@@ -190,7 +190,7 @@ Partial Public Class LSDb
     ''' Empties the status history table (daily), so its ids start again.
     ''' </summary>
     Public Sub ResetAutoIncrmentUserStatusTable()
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             If db.om_user_status.Any() Then Return
             Try
                 db.ExecuteSqlCommand("DELETE FROM sqlite_sequence WHERE name = 'om_user_status'")
@@ -222,14 +222,14 @@ Partial Public Class LSDb
             startDate = TimeZoneInfo.ConvertTimeToUtc(DateTime.SpecifyKind(startDate, DateTimeKind.Unspecified), zone)
             endDate = TimeZoneInfo.ConvertTimeToUtc(DateTime.SpecifyKind(endDate, DateTimeKind.Unspecified), zone)
         End If
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Return db.om_user_status.Where(Function(s) userIDs.Contains(s.user_id) AndAlso s.status_date >= startDate AndAlso s.status_date <= endDate).
                 ToList().Select(AddressOf ToUserStatus).ToList()
         End Using
     End Function
 
     Public Function GetUserLastStatus(userID As Long) As UserStatus
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Return db.om_user_status.Where(Function(s) s.user_id = userID).OrderByDescending(Function(s) s.status_date).ThenByDescending(Function(s) s.user_status_id).
                 Take(1).ToList().Select(AddressOf ToUserStatus).FirstOrDefault()
         End Using
@@ -240,7 +240,7 @@ Partial Public Class LSDb
     ''' </summary>
     Public Function GetUserStatusList(userIDs As String()) As User()
         Dim ids = userIDs.Where(Function(i) IsNumeric(i)).Select(Function(i) CLng(i)).ToArray()
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Return (From u In db.om_user_master Where ids.Contains(u.user_id)
                     Select New User With {.UserID = u.user_id, .UserKey = u.user_key, .Status = u.status, .PersonalMessage = u.personal_message, .IsOnline = If(u.is_online, False)}).ToArray()
         End Using
@@ -270,7 +270,7 @@ Partial Public Class LSDb
     ''' </summary>
     Public Sub UpdateOnline(serverKey As String, isOnline As Boolean)
         Dim suffix = "@" & serverKey
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             For Each u In db.om_user_master.Where(Function(x) x.user_key.EndsWith(suffix)).ToList()
                 u.is_online = isOnline
             Next
@@ -286,7 +286,7 @@ Partial Public Class LSDb
     ''' Changes one user row; False when there is no such user.
     ''' </summary>
     Private Function UpdateUserRow(userID As Long, change As Action(Of Model.om_user_master)) As Boolean
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Dim u = db.om_user_master.FirstOrDefault(Function(x) x.user_id = userID)
             If u Is Nothing Then Return False
             change(u)
@@ -312,7 +312,7 @@ Partial Public Class LSDb
 
     Public Function GetUserIDByDisplayName(displayName As String) As Long
         Dim name = displayName.ToLower()
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Return db.om_user_master.Where(Function(u) u.display_name.ToLower() = name).Select(Function(u) u.user_id).FirstOrDefault()
         End Using
     End Function
@@ -326,7 +326,7 @@ Partial Public Class LSDb
     ''' </summary>
     Public Function GetUserListByGroup(departments As String) As User()
         Dim names = departments.ToLower().Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries)
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Dim ids = db.om_group_master.Where(Function(g) names.Contains(g.name.ToLower())).Select(Function(g) g.group_id).ToArray()
             Return GetUsers(Function(u) ids.Contains(u.group_id.Value) AndAlso If(u.active, True))
         End Using
@@ -342,7 +342,7 @@ Partial Public Class LSDb
     ''' </summary>
     Public Sub SaveRemoteServerUsers(companyID As Long, remoteServerID As Long, remoteUserIDs As Long(), loginNames As String(), displayNames As String(), passwords As String())
         Dim gone As Long()
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Dim own = db.om_user_master.Where(Function(u) u.remote_server_id = remoteServerID).ToList()
             For i = 0 To remoteUserIDs.Length - 1
                 Dim remoteUserID = remoteUserIDs(i)
@@ -382,7 +382,7 @@ Partial Public Class LSDb
     ''' </summary>
     Public Function GetMobileUserList(companyID As Long) As User()
         Dim users = GetUsers(Function(u) If(u.active, True) AndAlso u.CompanyUser.Any(Function(c) c.company_id = companyID) AndAlso u.PushNotifications.Any())
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             For Each user In users
                 Dim id = user.UserID
                 user.PushNotifications = db.om_push_notification.Where(Function(p) p.user_id = id).ToList().Select(AddressOf ToPushNotification).ToList()
@@ -404,7 +404,7 @@ Partial Public Class LSDb
     ''' </summary>
     Public Function GetUserIdsByDepartment(groupIDs As String()) As Long()
         Dim ids = groupIDs.Where(Function(i) IsNumeric(i)).Select(Function(i) CLng(i)).ToArray()
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Return db.om_user_master.Where(Function(u) ids.Contains(u.group_id.Value) AndAlso If(u.active, True)).Select(Function(u) u.user_id).ToArray()
         End Using
     End Function
@@ -416,7 +416,7 @@ Partial Public Class LSDb
     Public Function GetGrantUsers(userID As Long) As Long()
         Dim user = GetUser(userID)
         If user Is Nothing Then Return New Long() {}
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             If user.IsManagerForAll.GetValueOrDefault() Then Return db.om_user_master.Select(Function(u) u.user_id).ToArray()
             Dim groups = (If(user.CustomDepartments, String.Empty)).Split(","c).Where(Function(g) IsNumeric(g)).Select(Function(g) CLng(g)).ToList()
             If user.GroupId.HasValue Then groups.Add(user.GroupId.Value)
@@ -449,7 +449,7 @@ Partial Public Class LSDb
     ''' </summary>
     Public Sub UpdateUserDetails(details As UserDetails, ByRef updateError As String)
         Dim email = If(details.Email, String.Empty).ToLower()
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             If details.AvailableEmail AndAlso email <> "" AndAlso db.om_user_master.Any(Function(u) u.user_id <> details.UserID AndAlso u.email.ToLower() = email) Then
                 updateError = "Email already exists"
                 details.AvailableEmail = False
@@ -470,7 +470,7 @@ Partial Public Class LSDb
     ''' Removes the user with its company link, photo, favourites, devices and push keys.
     ''' </summary>
     Public Sub DeleteUser(userID As Long)
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             db.om_company_user.RemoveRange(db.om_company_user.Where(Function(x) x.user_id = userID))
             db.om_user_photo.RemoveRange(db.om_user_photo.Where(Function(x) x.user_id = userID))
             db.om_user_favorite.RemoveRange(db.om_user_favorite.Where(Function(x) x.user_id = userID OrElse x.favorite_user_id = userID))
@@ -483,7 +483,7 @@ Partial Public Class LSDb
     End Sub
 
     Public Function GetCompanyUser(companyID As Long, userID As Long) As CompanyUser
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Return (From c In db.om_company_user Where c.company_id = companyID AndAlso c.user_id = userID
                     Select New CompanyUser With {.CompanyUserID = c.company_user_id, .CompanyID = c.company_id, .UserID = c.user_id, .CustomGroupUpdatedDate = c.custom_group_updated_date,
                         .CustomGroupRefreshDate = c.custom_group_refresh_date, .ClientSetttings = c.client_setttings}).FirstOrDefault()
@@ -495,7 +495,7 @@ Partial Public Class LSDb
 #Region "Favourites"
 
     Public Sub AddUserFavorite(userID As Long, favoriteUserID As Long)
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             If db.om_user_favorite.Any(Function(f) f.user_id = userID AndAlso f.favorite_user_id = favoriteUserID) Then Return
             db.AddToom_user_favorite(New Model.om_user_favorite With {.user_id = userID, .favorite_user_id = favoriteUserID})
             db.SaveChanges()
@@ -503,7 +503,7 @@ Partial Public Class LSDb
     End Sub
 
     Public Sub RemoveUserFavorite(userID As Long, favoriteUserID As Long)
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             db.om_user_favorite.RemoveRange(db.om_user_favorite.Where(Function(f) f.user_id = userID AndAlso f.favorite_user_id = favoriteUserID))
             db.SaveChanges()
         End Using
@@ -515,7 +515,7 @@ Partial Public Class LSDb
     End Function
 
     Private Function FavoriteIDs(userID As Long) As Long()
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Return db.om_user_favorite.Where(Function(f) f.user_id = userID).Select(Function(f) f.favorite_user_id).ToArray()
         End Using
     End Function
@@ -555,7 +555,7 @@ Partial Public Class LSDb
     ''' (failed attempts add up, a success resets it); the device object gets the stored values.
     ''' </summary>
     Public Sub AddDeviceInfo(device As DeviceInfo, isOldAccessKeyValidation As Boolean, ByRef isNewDevice As Boolean)
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Dim userID = device.UserID, deviceID = device.DeviceID
             Dim row = db.om_device_info.FirstOrDefault(Function(d) d.user_id = userID AndAlso d.device_id = deviceID)
             isNewDevice = (row Is Nothing)
@@ -590,7 +590,7 @@ Partial Public Class LSDb
     End Sub
 
     Public Function GetDeviceInfos(userID As Long) As List(Of DeviceInfo)
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Return (From d In db.om_device_info Where d.user_id = userID
                     Select New DeviceInfo With {.DeviceInfoID = d.device_info_id, .UserID = d.user_id, .DeviceID = d.device_id, .AccessKey = d.access_key, .DeviceInfo = d.device_info,
                         .CreatedDate = d.created_date, .LastLoginDate = d.last_login_date, .LoginAttemptCount = d.login_attempt_count, .IsMobile = d.is_mobile}).ToList()
@@ -619,14 +619,14 @@ Partial Public Class LSDb
     ''' </summary>
     Public Sub DeleteOldDevicesInfo()
         Dim before = Now.AddDays(-90)
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             db.om_device_info.RemoveRange(db.om_device_info.Where(Function(d) d.last_login_date < before))
             db.SaveChanges()
         End Using
     End Sub
 
     Private Sub UpdateDevices(match As System.Linq.Expressions.Expression(Of Func(Of Model.om_device_info, Boolean)), change As Action(Of Model.om_device_info))
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             For Each d In db.om_device_info.Where(match).ToList()
                 change(d)
             Next
@@ -647,7 +647,7 @@ Partial Public Class LSDb
     ''' Stores the device's push key for the user (one row per key).
     ''' </summary>
     Public Sub AddPushNotification(push As PushNotification)
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Dim userID = push.UserID, key = push.RegisterKey
             Dim row = db.om_push_notification.FirstOrDefault(Function(p) p.register_key = key)
             If row Is Nothing Then
@@ -678,7 +678,7 @@ Partial Public Class LSDb
     End Sub
 
     Private Sub UpdatePushNotifications(match As System.Linq.Expressions.Expression(Of Func(Of Model.om_push_notification, Boolean)), isOnline As Boolean)
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             For Each p In db.om_push_notification.Where(match).ToList()
                 p.is_online = isOnline
                 p.updated_date = Now
@@ -688,7 +688,7 @@ Partial Public Class LSDb
     End Sub
 
     Public Sub DeletePushNotification(userID As Long)
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             db.om_push_notification.RemoveRange(db.om_push_notification.Where(Function(p) p.user_id = userID))
             db.SaveChanges()
         End Using
@@ -699,7 +699,7 @@ Partial Public Class LSDb
 #Region "Offline messages"
 
     Public Sub AddOfflineMessage(message As OfflineMessage)
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             db.AddToom_offline_message(New Model.om_offline_message With {.from_id = message.FromID, .to_id = message.ToID, .message = message.Message,
                 .message_date = If(String.IsNullOrEmpty(message.MessageDate), Now.ToUniversalTime(), CDate(message.MessageDate)), .is_update_client = message.IsUpdateClient, .client_key = message.ClientKey})
             db.SaveChanges()
@@ -711,7 +711,7 @@ Partial Public Class LSDb
     ''' removed as they are handed out.
     ''' </summary>
     Public Function GetOfflineMessage(toID As Long, isUpdateClient As Boolean) As List(Of OfflineMessage)
-        Using db As New Entity.JalriVia(_connectionString)
+        Using db As New Entity.ServerDbContext(_connectionString)
             Dim rows = db.om_offline_message.Where(Function(m) m.to_id = toID AndAlso If(m.is_update_client, False) = isUpdateClient).
                 OrderBy(Function(m) m.message_date).ThenBy(Function(m) m.offline_message_id).ToList()
             db.om_offline_message.RemoveRange(rows)

@@ -16,7 +16,7 @@ Partial Public Class LSDb
     Public Function GetGroups(ByVal companyID As Integer) As List(Of Group)
         Try
 
-            Using context = New JalriVia(_connectionString)
+            Using context = New ServerDbContext(_connectionString)
 
 
                 ' The group join keeps groups that have no matching restriction rows; their

@@ -321,7 +321,7 @@ Partial Public Class LSDb
 
     Private Function Get_OM_USER_MASTER(loginName As String) As Model.om_user_master
         Try
-            Using context = New Entity.JalriVia(_connectionString)
+            Using context = New Entity.ServerDbContext(_connectionString)
                 Dim userMaster = (From u In context.om_user_master
                 Where u.login_name.ToLower() = loginName.ToLower()
                 ).FirstOrDefault
@@ -339,7 +339,7 @@ Partial Public Class LSDb
         Try
             Dim _CompanyId As Long
             Dim _GroupId As Long
-            Using context = New Entity.JalriVia(_connectionString)
+            Using context = New Entity.ServerDbContext(_connectionString)
                 Dim existingCompany = (From c In context.om_company_master
                 Where c.company_name.ToLower() = company.ToLower()
                     ).FirstOrDefault

@@ -13,7 +13,7 @@ Partial Class SyncNotes
 #Region "Notes"
 
     Public Function GetNote(userid As Long, msgID As String) As DTO.Notes
-        Using db = New Entity.JalriVia(_connectionString)
+        Using db = New Entity.ServerDbContext(_connectionString)
             ' Holds note IDs shared with this user; Contains below filters the notes to those IDs.
             Dim notesUserList = Me.GetNotesUserList(db, userid)
             ' Union merges owned and shared notes, so a note that is both appears once. An empty

@@ -9,7 +9,7 @@ Partial Friend Class SyncNotes
     ''' matches.
     ''' </summary>
     Public Function GetNoteByModule(userID As Long, moduleType As String, moduleID As Long) As Notes
-        Using db As New JalriVia(_connectionString)
+        Using db As New ServerDbContext(_connectionString)
             Dim user_list = GetNotesUserList(db, userID)
             ' Only active recipients are attached to the note; inactive ones are filtered out
             ' inside the query.
@@ -39,7 +39,7 @@ Partial Friend Class SyncNotes
     Public Function GetNextNotesCreatedTime(type As String, dt As Date) As List(Of Notes)
         Try
             Dim MaxDate = DateAdd(DateInterval.Minute, -1, DateAdd(DateInterval.Day, 1, dt.Date))
-            Using db As New JalriVia(_connectionString)
+            Using db As New ServerDbContext(_connectionString)
                 ' The database filters on type, deletion flag and either created on or after dt or
                 ' Arg1 = "1". ToArray runs that query, so the later ConvertToTempDate filter runs
                 ' in memory, since Entity Framework cannot translate that method to SQL.
@@ -92,7 +92,7 @@ Partial Friend Class SyncNotes
         Return temp
     End Function
     Public Function GetNotesCount(type As String) As Long
-        Using db As New JalriVia(_connectionString)
+        Using db As New ServerDbContext(_connectionString)
             ' The count runs in the database and covers only notes that are not deleted.
             Return db.om_notes.Where(Function(n) n.type = type AndAlso n.is_deleted = False).Count()
         End Using
@@ -100,7 +100,7 @@ Partial Friend Class SyncNotes
     ''' <summary>
     ''' Lists the IDs of every note where the user is a recipient, whether active or not.
     ''' </summary>
-    Private Function GetNotesUserList(db As JalriVia, userID As Long) As Long()
+    Private Function GetNotesUserList(db As ServerDbContext, userID As Long) As Long()
         Return db.om_notes_user.Where(Function(u) u.user_id = userID).Select(Function(u) u.note_id).ToArray()
     End Function
 End Class

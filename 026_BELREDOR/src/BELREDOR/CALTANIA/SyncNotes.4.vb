@@ -5,7 +5,7 @@ Partial Friend Class SyncNotes
 
     Public Function GetNotesGreaterThanRevision(userID As Long, revision As Integer) As List(Of DTO.Notes)
         Try
-            Using db As New JalriVia(_connectionString)
+            Using db As New ServerDbContext(_connectionString)
                 ' Strictly greater, so passing the last synced revision returns only newer notes.
                 Dim result As IEnumerable(Of om_notes) = From n In db.om_notes
                                                          Where n.user_id = userID AndAlso n.revision > revision
@@ -23,7 +23,7 @@ Partial Friend Class SyncNotes
     End Function
     Public Function GetSharedNotesGreaterThanRevision(userID As Long, revision As Integer, Optional isRemoteServer As Boolean = False) As List(Of DTO.Notes)
         Try
-            Using db As New JalriVia(_connectionString)
+            Using db As New ServerDbContext(_connectionString)
                 Dim ListNotesUserID As IEnumerable(Of Long) = GetNotesUserList(db, userID)
                 ' Shared notes are stored with user_id 0. Untyped notes always match, but type "R"
                 ' notes match only when this user last modified them or msg_format is "7".
@@ -47,7 +47,7 @@ Partial Friend Class SyncNotes
     ''' </summary>
     Public Function GetDeletedShareNotes(userID As Long) As List(Of String)
         Try
-            Using db As New JalriVia(_connectionString)
+            Using db As New ServerDbContext(_connectionString)
                 Dim ListNotesUserInactive As Long() = (From u In db.om_notes_user
                                                        Where u.user_id = userID AndAlso u.is_active = False
                                                        Select u.note_id).ToArray()
@@ -82,7 +82,7 @@ Partial Friend Class SyncNotes
     Public Function GetNotesList(userID As Long) As List(Of DTO.Notes)
 
         Try
-            Using db As New JalriVia(_connectionString)
+            Using db As New ServerDbContext(_connectionString)
 
                 ' Deleted notes are excluded; revision is not checked, so this returns the full
                 ' current list.

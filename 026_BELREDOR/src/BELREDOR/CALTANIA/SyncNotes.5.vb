@@ -13,7 +13,7 @@ Partial Friend Class SyncNotes
             ' lower bound keeps dt's own time of day.
             Dim deletedDate As Date = DateAdd(DateInterval.Minute, -1, DateAdd(DateInterval.Day, 1, dt.Date))
 
-            Using objEntity As New Entity.JalriVia(_connectionString)
+            Using objEntity As New Entity.ServerDbContext(_connectionString)
 
                 Dim notesList = (From n In objEntity.om_notes
                                  Where n.type = type And n.is_deleted = False And
@@ -34,7 +34,7 @@ Partial Friend Class SyncNotes
             ' Widens endDate to 23:59 on its own day, so notes from most of the last day are
             ' included.
             endDate = DateAdd(DateInterval.Minute, -1, DateAdd(DateInterval.Day, 1, endDate.Date))
-            Using objEntity As New Entity.JalriVia(_connectionString)
+            Using objEntity As New Entity.ServerDbContext(_connectionString)
 
                 Dim list = GetNotesUserList(objEntity, userID)
 
@@ -53,7 +53,7 @@ Partial Friend Class SyncNotes
     End Function
     Public Function GetNotesList(noteIds As Long()) As List(Of Notes)
         Try
-            Using objEntity As New Entity.JalriVia(_connectionString)
+            Using objEntity As New Entity.ServerDbContext(_connectionString)
 
                 Dim notesList = objEntity.om_notes.Where(Function(n) noteIds.Contains(n.note_id))
 
@@ -68,7 +68,7 @@ Partial Friend Class SyncNotes
     Public Function GetSharedNotesListByUserID(userID As Long,
                                                Optional isRemoteServer As Boolean = False) As List(Of Notes)
         Try
-            Using objEntity As New Entity.JalriVia(_connectionString)
+            Using objEntity As New Entity.ServerDbContext(_connectionString)
                 Dim list = GetNotesUserList(objEntity, userID)
 
                 ' The shared notes (user_id 0) the user has a row in: the untyped ones not deleted,

@@ -14,7 +14,7 @@ Partial Friend Class SyncNotes
 
     Public Function GetSharedNotesList(companyID As Long) As List(Of Notes)
         Try
-            Using db As New JalriVia(_connectionString)
+            Using db As New ServerDbContext(_connectionString)
 
                 ' Shared notes are those with user_id 0. Deleted notes are excluded, so callers
                 ' only see live shared notes.
@@ -34,7 +34,7 @@ Partial Friend Class SyncNotes
     ''' isDeleted picks either the deleted or the live shared notes.
     ''' </summary>
     Public Function GetSharedNotesListWithUserCount(companyID As Integer, isDeleted As Boolean) As NotesList()
-        Using db As New JalriVia(_connectionString)
+        Using db As New ServerDbContext(_connectionString)
             Dim notesUser = db.om_notes_user.Where(Function(ru) ru.role = "O")
 
             ' Notes with an empty title are left out. UserCount counts only active access entries,
@@ -73,7 +73,7 @@ Partial Friend Class SyncNotes
     ''' db is read only when isRemoteServer is True. Otherwise the display and login names of the
     ''' users stay unset.
     ''' </summary>
-    Public Function AssingNotes(om_notes As IEnumerable(Of om_notes), Optional isRemoteServer As Boolean = False, Optional db As JalriVia = Nothing) As List(Of Notes)
+    Public Function AssingNotes(om_notes As IEnumerable(Of om_notes), Optional isRemoteServer As Boolean = False, Optional db As ServerDbContext = Nothing) As List(Of Notes)
 
         Dim response As List(Of Notes) = (From n In om_notes
                                           Select New Notes() With {
@@ -102,14 +102,14 @@ Partial Friend Class SyncNotes
         Return response
 
     End Function
-    Private Sub AssignNotesUser(ByVal userNotes As List(Of Notes), Optional isRemoteServer As Boolean = False, Optional db As JalriVia = Nothing)
+    Private Sub AssignNotesUser(ByVal userNotes As List(Of Notes), Optional isRemoteServer As Boolean = False, Optional db As ServerDbContext = Nothing)
         If userNotes IsNot Nothing Then
             For Each item In userNotes
                 AssignNotesUser(item, isRemoteServer, db)
             Next
         End If
     End Sub
-    Private Sub AssignNotesUser(note As Notes, Optional isRemoteServer As Boolean = False, Optional db As JalriVia = Nothing)
+    Private Sub AssignNotesUser(note As Notes, Optional isRemoteServer As Boolean = False, Optional db As ServerDbContext = Nothing)
 
         ' Notes without access entries leave NotesUserList as it was.
         If note IsNot Nothing AndAlso note.INotesUser IsNot Nothing AndAlso note.INotesUser.Count > 0 Then

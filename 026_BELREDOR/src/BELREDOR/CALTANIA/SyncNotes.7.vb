@@ -7,7 +7,7 @@ Namespace BELREDOR.CALTANIA
 Partial Class SyncNotes
 
     Public Function AddNote(ByVal note As Notes) As Integer
-        Using dbEntities As New JalriVia(_connectionString)
+        Using dbEntities As New ServerDbContext(_connectionString)
             ' A missing creation date is stored as 1 January 1900.
             If Not note.CreatedDate.HasValue Then
                 note.CreatedDate = #01/01/1900#
@@ -29,7 +29,7 @@ Partial Class SyncNotes
 
     Public Function UpdateNote(ByVal userId As Long, ByVal note As Notes) As Boolean
         Try
-            Using dbEntities As New JalriVia(_connectionString)
+            Using dbEntities As New ServerDbContext(_connectionString)
                 ' Matches on type and message ID rather than note ID. A null or empty Type matches
                 ' rows whose type is null. Only the first match is updated.
                 Dim dbNote = dbEntities.om_notes.Where(Function(n) ((n.type = note.Type) OrElse (n.type Is Nothing AndAlso String.IsNullOrEmpty(note.Type))) AndAlso (n.message_id = note.MessageID)).FirstOrDefault
@@ -69,7 +69,7 @@ Partial Class SyncNotes
     End Function
 
     Public Function UpdateNote(ByVal note As Notes) As Boolean
-        Using dbEntities As New JalriVia(_connectionString)
+        Using dbEntities As New ServerDbContext(_connectionString)
             ' Unlike the overload above, exceptions propagate here, and type, message ID and
             ' company are not changed.
             Dim dbNote = dbEntities.om_notes.Where(Function(n) n.note_id = note.NoteID).FirstOrDefault
@@ -104,14 +104,14 @@ Partial Class SyncNotes
     End Function
 
     ''' <summary>The note as it stands goes to its history (om_notes_backup) before its title or text is overwritten.</summary>
-    Private Shared Sub KeepBackup(dbEntities As JalriVia, dbNote As om_notes, note As Notes)
+    Private Shared Sub KeepBackup(dbEntities As ServerDbContext, dbNote As om_notes, note As Notes)
         If dbNote.title = note.Title AndAlso dbNote.description = note.Description Then Return
         dbEntities.AddToom_notes_backup(New om_notes_backup With {.note_id = dbNote.note_id, .title = If(dbNote.title, ""), .description = dbNote.description,
             .msg_format = dbNote.msg_format, .created_date = If(dbNote.lastmodifieddate, Now), .last_modified_by = dbNote.last_modifiedby})
     End Sub
 
     Public Function UpdateTrashNotes(ByVal companyID As Long, ByVal userID As Long, ByVal notesIDs() As Long) As Boolean
-        Using dbEntities As New JalriVia(_connectionString)
+        Using dbEntities As New ServerDbContext(_connectionString)
             ' Computed once, so every trashed note gets the same revision: one past the company's
             ' highest shared revision. That lookup uses its own context and returns -1 when the
             ' company has no shared notes, making the revision 0.
@@ -140,7 +140,7 @@ Partial Class SyncNotes
     Public Function GetMaxRevision(ByVal userid As Long) As Integer
         Dim max As Integer = -1
         Try
-            Using dbEntities As New JalriVia(_connectionString)
+            Using dbEntities As New ServerDbContext(_connectionString)
                 ' Returns -1 when the user has no notes; database errors propagate to the caller.
                 max = dbEntities.om_notes.Where(Function(n) n.user_id = userid).Select(Function(n) n.revision()).Max
                 Return max
@@ -153,7 +153,7 @@ Partial Class SyncNotes
     Public Function GetMaxRevisionOfSharedNotesByUserID(ByVal userid As Long) As Integer
         Dim max As Integer = -1
         Try
-            Using dbEntities As New JalriVia(_connectionString)
+            Using dbEntities As New ServerDbContext(_connectionString)
                 Dim users = GetNotesUserList(dbEntities, userid)
                 ' Shared notes are those stored with user_id 0. Returns -1 when the user has none;
                 ' database errors propagate to the caller.
@@ -168,7 +168,7 @@ Partial Class SyncNotes
     Public Function GetMaxRevisionOfSharedNotes(ByVal companydID As Long) As Integer
         Dim max As Integer = -1
         Try
-            Using dbEntities As New JalriVia(_connectionString)
+            Using dbEntities As New ServerDbContext(_connectionString)
                 ' Shared notes are those stored with user_id 0. Returns -1 when the company has
                 ' none; database errors propagate to the caller.
                 max = dbEntities.om_notes.Where(Function(n) n.company_id = companydID AndAlso n.user_id = 0).Select(Function(n) n.revision()).Max
@@ -180,7 +180,7 @@ Partial Class SyncNotes
     End Function
 
     Public Function DeleteNoteByNoteID(ByVal companyID As Long, ByVal noteID As Long, ByVal userId As Long, ByVal isDeleted As Boolean) As Boolean
-        Using dbEntities As New JalriVia(_connectionString)
+        Using dbEntities As New ServerDbContext(_connectionString)
             Dim note = dbEntities.om_notes.Where(Function(n) n.note_id = noteID).FirstOrDefault
             If Not note Is Nothing Then
                 note.last_modifiedby = userId

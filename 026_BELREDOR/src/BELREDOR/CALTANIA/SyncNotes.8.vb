@@ -18,7 +18,7 @@ Partial Friend Class SyncNotes
 
         Dim deleted As Boolean = False
 
-        Using _context As JalriVia = New JalriVia(_connectionString)
+        Using _context As ServerDbContext = New ServerDbContext(_connectionString)
 
             ' Takes the undeleted "TS" and "TD" notes of the user for this module only; other
             ' notes of the module, such as the user's own reminder ("TR"), stay.
@@ -58,7 +58,7 @@ Partial Friend Class SyncNotes
 
         Dim deleted As Boolean = False
 
-        Using _context As JalriVia = New JalriVia(_connectionString)
+        Using _context As ServerDbContext = New ServerDbContext(_connectionString)
 
             Dim notes As List(Of om_notes) = (From n In _context.om_notes
                                              Where n.user_id = userId AndAlso n.module_id = moduleID AndAlso n.module_type = moduleType AndAlso n.is_deleted = False).ToList()
@@ -97,7 +97,7 @@ Partial Friend Class SyncNotes
         Try
 
 
-            Using _context As JalriVia = New JalriVia(_connectionString)
+            Using _context As ServerDbContext = New ServerDbContext(_connectionString)
 
                 Dim users() As Integer = (From n In _context.om_notes
                                           Where n.user_id > Constant.DEFAULT_VALUE_INT_ZERO Select n.user_id).Distinct().ToArray()

@@ -20,7 +20,7 @@ Namespace BELREDOR.CALTANIA
         ''' GetNotesUserList.
         ''' </summary>
         Public Function CheckNotesExist(ByVal userid As Long, ByVal messageid As String) As Boolean
-            Using model As New JalriVia(_connectionString)
+            Using model As New ServerDbContext(_connectionString)
                 Dim notesIDs = GetNotesUserList(model, userid)
                 ' Owned notes and notes reached through GetNotesUserList are merged with Union, so
                 ' a note that is both owned and shared counts once. Only a count above zero
@@ -34,7 +34,7 @@ Namespace BELREDOR.CALTANIA
         ''' Loads one note by id, with its fields and active sharing users.
         ''' </summary>
         Public Function GetNote(ByVal noteID As Long) As Notes
-            Using model As New JalriVia(_connectionString)
+            Using model As New ServerDbContext(_connectionString)
                 ' The result is Nothing when no note has this id, and AssignNotesUser is still
                 ' called with it. INotesUser keeps only sharing rows whose is_active is True.
                 Dim objNotes As Notes = model.om_notes.Where(Function(n) n.note_id = noteID).Select(Function(n) New Notes With {

@@ -25,7 +25,7 @@ Public Class InstallService
     ''' Called from Seed on a newly created database. Each insert is skipped when a row with that
     ''' name or login already exists.
     ''' </summary>
-    Public Sub InstallDefaultData(context As JalriVia)
+    Public Sub InstallDefaultData(context As ServerDbContext)
         ' Must run before any rows are inserted. A second run finds the constraints made, and SQLite
         ' has no ADD CONSTRAINT; the default rows below still go in then.
         Try

@@ -10,14 +10,14 @@ Public Class SqlCeDataProvider
         ' If there is no file yet, EF creates the database and Seed adds the default data.
         ' Returning keeps that choice from being replaced.
         If Not System.IO.File.Exists(SqlCePath) Then
-            Dim initialize = New AfterCreateDatabaseIfNotExists(Of JalriVia)()
-            System.Data.Entity.Database.SetInitializer(Of JalriVia)(initialize)
+            Dim initialize = New AfterCreateDatabaseIfNotExists(Of ServerDbContext)()
+            System.Data.Entity.Database.SetInitializer(Of ServerDbContext)(initialize)
             Return
         End If
         ' If the file exists, only the listed schema changes are applied and no default data is
         ' seeded.
-        Dim initializer = New SQLServerCeCreateTablesIfNotExist(Of JalriVia)()
-        System.Data.Entity.Database.SetInitializer(Of JalriVia)(initializer)
+        Dim initializer = New SQLServerCeCreateTablesIfNotExist(Of ServerDbContext)()
+        System.Data.Entity.Database.SetInitializer(Of ServerDbContext)(initializer)
     End Sub
 End Class
 Public Class SQLServerCeCreateTablesIfNotExist(Of TContext As DbContext)

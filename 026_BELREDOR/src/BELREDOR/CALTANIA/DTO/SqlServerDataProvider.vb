@@ -10,8 +10,8 @@ Public Class SqlServerDataProvider
         Database.DefaultConnectionFactory = New System.Data.Entity.Infrastructure.SqlConnectionFactory()
         Dim tableNames = {"om_client_settings", "om_group_master", "om_user_master",
                                        "om_user_status", "om_group_restriction", "om_cluster_linkserver", "om_share_user"}
-        Dim initializer = New CreateTablesIfNotExist(Of JalriVia)(tableNames)
-        System.Data.Entity.Database.SetInitializer(Of JalriVia)(initializer)
+        Dim initializer = New CreateTablesIfNotExist(Of ServerDbContext)(tableNames)
+        System.Data.Entity.Database.SetInitializer(Of ServerDbContext)(initializer)
 
     End Sub
 End Class

@@ -5,7 +5,7 @@ Namespace BELREDOR.CALTANIA.Entity
 ''' Maps the messaging tables through one Map configuration per entity. Each configuration added in
 ''' OnModelCreating has a matching DbSet property below.
 ''' </summary>
-Public Class JalriVia : Inherits DbContext : Implements IDisposable
+Public Class ServerDbContext : Inherits DbContext : Implements IDisposable
 
     ''' <summary>
     ''' With no argument, DbContext resolves its connection by convention from the context class
@@ -25,7 +25,7 @@ Public Class JalriVia : Inherits DbContext : Implements IDisposable
 
     ''' <summary>
     ''' EF builds the model once per context type and caches it, so this runs on first use only, not
-    ''' for every new JalriVia.
+    ''' for every new ServerDbContext.
     ''' </summary>
     Protected Overrides Sub OnModelCreating(modelBuilder As DbModelBuilder)
         ' Table and key mappings come from these configuration classes, not from attributes or

@@ -1,7 +1,7 @@
 Imports System.Data.Entity.ModelConfiguration
 Imports BELREDOR.CALTANIA.Model
 
-' Maps JalriVia names but Map/ lacked (written from the Model classes and JalriVia.OnModelCreating).
+' Maps ServerDbContext names but Map/ lacked (written from the Model classes and ServerDbContext.OnModelCreating).
 Namespace BELREDOR.CALTANIA.Map
     Public Class om_company_master_map
         Inherits EntityTypeConfiguration(Of om_company_master)

@@ -48,8 +48,8 @@ Namespace BELREDOR.CALTANIA.Provider
                     obj.ExecuteSqlChanges(context)
 
                     Dim srvc As New InstallService
-                    ' TryCast passes Nothing when the context is not JalriVia.
-                    srvc.InstallDefaultData(TryCast(context, BELREDOR.CALTANIA.Entity.JalriVia))
+                    ' TryCast passes Nothing when the context is not ServerDbContext.
+                    srvc.InstallDefaultData(TryCast(context, BELREDOR.CALTANIA.Entity.ServerDbContext))
                 Catch ex As Exception
                     DebugLog.Write(ex)
                 End Try

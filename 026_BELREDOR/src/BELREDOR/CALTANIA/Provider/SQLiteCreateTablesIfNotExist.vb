@@ -22,7 +22,7 @@ Namespace BELREDOR.CALTANIA.Provider
                 SqliteManager.ExecuteSqlChanges(context)
 
                 Dim InstallService As New InstallService
-                InstallService.InstallDefaultData(TryCast(context, Entity.JalriVia))
+                InstallService.InstallDefaultData(TryCast(context, Entity.ServerDbContext))
 
             End If
         End Sub

@@ -4,7 +4,7 @@ Imports System.Data.Entity.Infrastructure
 
 Namespace BELREDOR.CALTANIA.Provider
     ''' <summary>
-    ''' Creates the tables of JalriVia's model (its Map classes) that a database lacks, and adds the
+    ''' Creates the tables of ServerDbContext's model (its Map classes) that a database lacks, and adds the
     ''' columns an older table lacks; the subclasses give each engine its names and types.
     ''' </summary>
     Public MustInherit Class ModelSchemaManager
@@ -58,7 +58,7 @@ Namespace BELREDOR.CALTANIA.Provider
         Public Function GetCreateQueries() As String
             Dim scratch = IO.Path.GetTempFileName()
             Try
-                Using context As New Entity.JalriVia(LSDb.SQLiteConnectionString(scratch))
+                Using context As New Entity.ServerDbContext(LSDb.SQLiteConnectionString(scratch))
                     Return String.Join(";" & vbCrLf, StoreSets(context).Select(Function(es) CreateTableSql(es))) & ";"
                 End Using
             Finally
