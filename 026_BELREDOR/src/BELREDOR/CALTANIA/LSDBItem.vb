@@ -30,13 +30,12 @@ Partial Public Class LSDb
                 ' Inner join, so users whose group_id matches no group are left out.
                 Dim query = queryLogs.Join(queryGroup, Function(u) u.group_id, Function(g) g.group_id, Function(u, g) New With {.u = u, .g = g}).Where(Function(x) x.u.active = True)
                 ' ToArray runs the query here, while the context is still open.
-                Dim results = query.Select(Function(x) New User With {.UserID = x.u.user_id, .DisplayName = x.u.display_name,
+                Return query.Select(Function(x) New User With {.UserID = x.u.user_id, .DisplayName = x.u.display_name,
                                                .GroupName = x.g.name,
                                                .Email = x.u.email,
                                                .MobilePhone = x.u.mobile_phone,
                                                .LoginName = x.u.login_name,
                                                .Password = x.u.password}).ToArray
-                Return results
             End Using
         Catch ex As Exception
             DebugLog.Write("GetUserList", ex)

@@ -322,10 +322,9 @@ Partial Public Class LSDb
     Private Function Get_OM_USER_MASTER(loginName As String) As Model.om_user_master
         Try
             Using context = New Entity.ServerDbContext(_connectionString)
-                Dim userMaster = (From u In context.om_user_master
+                Return (From u In context.om_user_master
                 Where u.login_name.ToLower() = loginName.ToLower()
                 ).FirstOrDefault
-                Return userMaster
             End Using
 
         Catch ex As Exception

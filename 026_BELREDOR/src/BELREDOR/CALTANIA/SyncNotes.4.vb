@@ -11,9 +11,7 @@ Partial Friend Class SyncNotes
                                                          Where n.user_id = userID AndAlso n.revision > revision
                                                          Select n
 
-                Dim objList As List(Of DTO.Notes) = AssingNotes(result, False, Nothing)
-
-                Return objList
+                Return AssingNotes(result, False, Nothing)
             End Using
         Catch ex As Exception
             DebugLog.Write("GetNotesGreaterThanRevision", ex)
@@ -33,8 +31,7 @@ Partial Friend Class SyncNotes
                                                          Select n
 
 
-                Dim objList As List(Of DTO.Notes) = AssingNotes(result, isRemoteServer, db)
-                Return objList
+                Return AssingNotes(result, isRemoteServer, db)
             End Using
         Catch ex As Exception
             DebugLog.Write(ex)
@@ -90,9 +87,7 @@ Partial Friend Class SyncNotes
                                                          Where n.user_id = userID AndAlso n.is_deleted = False
                                                          Select n
 
-                Dim objList As List(Of DTO.Notes) = AssingNotes(result, False, Nothing)
-
-                Return objList
+                Return AssingNotes(result, False, Nothing)
             End Using
 
         Catch ex As Exception

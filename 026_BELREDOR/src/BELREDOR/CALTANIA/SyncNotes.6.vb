@@ -18,8 +18,7 @@ Partial Friend Class SyncNotes
 
                 ' Shared notes are those with user_id 0. Deleted notes are excluded, so callers
                 ' only see live shared notes.
-                Dim response As List(Of Notes) = AssingNotes(db.om_notes.Where(Function(n) n.company_id = companyID AndAlso n.user_id = 0 AndAlso n.is_deleted = False))
-                Return response
+                Return AssingNotes(db.om_notes.Where(Function(n) n.company_id = companyID AndAlso n.user_id = 0 AndAlso n.is_deleted = False))
             End Using
         Catch ex As Exception
             DebugLog.Write(ex)

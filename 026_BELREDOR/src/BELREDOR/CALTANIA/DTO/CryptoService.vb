@@ -12,9 +12,7 @@ Namespace BELREDOR.CALTANIA.DTO
             Dim secretData As Byte() = Encoding.Default.GetBytes(originalPassword)
             Dim result As Byte() = MD5.ComputeHash(secretData)
 
-            Dim cryptType As String = BitConverter.ToString(result)
-
-            Return cryptType
+            Return BitConverter.ToString(result)
         End Function
     End Class
 End Namespace
