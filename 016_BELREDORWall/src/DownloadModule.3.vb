@@ -28,9 +28,7 @@ Partial Public Class DownloadModule
 
     Private Function GetWindowsInstallerProducts() As Object
         Dim productInstaller As Object = CreateObject("WindowsInstaller.Installer")
-        Dim products As Object = productInstaller.Products
-
-        Return products
+        Return productInstaller.Products
     End Function
 
     Private Function CheckProductInstalledOrNot(ByVal productCode As String) As Boolean
