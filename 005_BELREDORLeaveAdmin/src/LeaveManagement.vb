@@ -1387,7 +1387,7 @@ Public Class LeaveManagement
                     ' user, matched by id or by display name, and its PercentageComplete is 0.
                     ' Anything else is removed from the page. PercentageComplete carries the leave
                     ' status here; see GetLeaveStatusDesc.
-                    If (leaveArg.AssigneeID <> currentUserID AndAlso leaveArg.AssigneeName <> currentUserDisplayName) OrElse leaveArg.PercentageComplete <> 0 Then
+                    If (leaveArg.AssigneeID <> currentUserID AndAlso leaveArg.AssigneeName <> currentUserDisplayName) OrElse leaveArg.PercentageComplete <> LeaveStatus.Pending Then
                         'delete this leave
                         deleteLeaves.Add(leaveArg.ServerTaskID)
                         Continue For
