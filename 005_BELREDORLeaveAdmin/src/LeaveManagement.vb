@@ -1798,11 +1798,11 @@ Public Class LeaveManagement
         End Try
     End Sub
 
-    Private Function GetLeaveStatusDesc(percentageComplete As Long) As String
+    Private Function GetLeaveStatusDesc(statusID As Long) As String
         Try
             ' Every value other than Approved, Declined and Cancelled, Pending included, shows as
             ' Pending.
-            Select Case percentageComplete
+            Select Case statusID
                 Case LeaveStatus.Approved
                     Return ChangeLanguageForText("Approved")
                 Case LeaveStatus.DENIED
