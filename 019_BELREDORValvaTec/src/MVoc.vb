@@ -30,9 +30,9 @@ Public Class Func
         End Try
     End Function
 
-    Public Shared Function ToBase64String(ByVal base64String As String) As String
+    Public Shared Function ToBase64String(ByVal plainText As String) As String
         Try
-            Dim byt = Encoding.UTF8.GetBytes(base64String)
+            Dim byt = Encoding.UTF8.GetBytes(plainText)
             Return Convert.ToBase64String(byt, 0, byt.Length)
         Catch ex As Exception
             Func.AppendFile(ex)
