@@ -405,7 +405,7 @@ Public NotInheritable Class LeaveScriptHelper
             Long.TryParse(duration, durationL)
             Short.TryParse(leStatus, statusID)
             ' "-1" as the whole value means every user. Otherwise the listed user ids are
-            ' included, plus every user whose group is listed, despite the exclude names. A user
+            ' included, plus every user whose group is listed. A user
             ' listed both ways appears twice.
             If followers = "-1" Then
                 aryLong.AddRange(GetUserList.Select(Function(u As UserInfo) u.UserId).ToArray)
@@ -413,12 +413,12 @@ Public NotInheritable Class LeaveScriptHelper
             Else
                 Dim ids() As String = followers.Split(","c)
                 Dim idsAfterFilter() As String = (From id As String In ids).ToArray
-                Dim excludeIDs() As Long = (From Id As String In idsAfterFilter Where Id.EndsWith("||") Select CLng(Id.Split("|"c)(0))).ToArray()
-                Dim excludeGroups() As String = (From Id As String In idsAfterFilter Where Id.EndsWith("||D") Select Id.Split("|"c)(0)).ToArray()
+                Dim followerIDs() As Long = (From Id As String In idsAfterFilter Where Id.EndsWith("||") Select CLng(Id.Split("|"c)(0))).ToArray()
+                Dim followerGroups() As String = (From Id As String In idsAfterFilter Where Id.EndsWith("||D") Select Id.Split("|"c)(0)).ToArray()
 
 
-                aryLong.AddRange((From Id As Long In excludeIDs).ToArray)
-                aryLong.AddRange((From u As UserInfo In GetUserList() Where excludeGroups.Contains(u.Groupname) Select u.UserId).ToArray())
+                aryLong.AddRange((From Id As Long In followerIDs).ToArray)
+                aryLong.AddRange((From u As UserInfo In GetUserList() Where followerGroups.Contains(u.Groupname) Select u.UserId).ToArray())
             End If
             _LeaveManagement.AdvancedSearch(sDt, eDt, leType, durationL, statusID, aryLong)
         Catch ex As Exception
