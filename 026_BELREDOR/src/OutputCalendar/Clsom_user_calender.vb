@@ -22,8 +22,7 @@ Public Class OMUserCalendar
         Dim strSQL As String
         strSQL = "select * from om_user_calendar"
 
-        Dim l = AssignArgList(OTDB.Select(strSQL))
-        Return l
+        Return AssignArgList(OTDB.Select(strSQL))
     End Function
     Public Function GetUserCalendarID(userID As Long) As Long
         Dim strSQL As String
@@ -35,14 +34,12 @@ Public Class OMUserCalendar
                 Select row.Field(Of Int64)("calendar_id")).FirstOrDefault
     End Function
     Private Function AssignArg(dt As DataTable) As OMUserCalendarArgs
-        Dim r As OMUserCalendarArgs = (From row In dt
+        Return (From row In dt
                                        Select AssignArg(row)).FirstOrDefault()
-        Return r
     End Function
     Private Function AssignArgList(dt As DataTable) As List(Of OMUserCalendarArgs)
-        Dim r As List(Of OMUserCalendarArgs) = (From row In dt
+        Return (From row In dt
                                                 Select AssignArg(row)).ToList()
-        Return r
     End Function
     ''' <summary>
     ''' The column names here must match the om_user_calendar CREATE TABLE in SQLiteManager. Values

@@ -115,14 +115,12 @@ Public Class OTProjectTaskUsers
     ''' Uses the first row only and returns Nothing when the table is empty.
     ''' </summary>
     Private Function AssignArg(ByVal dt As DataTable) As OTProjectTaskUserArgs
-        Dim r = (From row In dt.AsEnumerable
+        Return (From row In dt.AsEnumerable
                      Select AssignArg(row)).FirstOrDefault
-        Return r
     End Function
     Private Function AssignArgList(ByVal dt As DataTable) As List(Of OTProjectTaskUserArgs)
-        Dim r = (From row In dt.AsEnumerable
+        Return (From row In dt.AsEnumerable
                      Select AssignArg(row)).ToList
-        Return r
     End Function
     ''' <summary>
     ''' Each column is converted implicitly, so a null in any of these columns fails the conversion.
@@ -346,8 +344,7 @@ Public Class OMLeaveApprover
     End Function
     Public Function GetLeaveApproverList() As List(Of OMLeaveApproverArgs)
         Dim sql As String = "select * from om_leave_approver"
-        Dim lst As List(Of OMLeaveApproverArgs) = AssignArgList(OTDB.Select(sql))
-        Return lst
+        Return AssignArgList(OTDB.Select(sql))
     End Function
     Public Function GetLeaveApproverID(userID As Long) As Long
         Dim sql As String = $"select approver_id from om_leave_approver where user_id={userID}"
@@ -360,14 +357,12 @@ Public Class OMLeaveApprover
     ''' Uses the first row only and returns Nothing when the table is empty.
     ''' </summary>
     Private Function AssignArg(ByVal dt As DataTable) As OMLeaveApproverArgs
-        Dim r = (From row In dt.AsEnumerable
+        Return (From row In dt.AsEnumerable
                      Select AssignArg(row)).FirstOrDefault
-        Return r
     End Function
     Private Function AssignArgList(ByVal dt As DataTable) As List(Of OMLeaveApproverArgs)
-        Dim r = (From row In dt.AsEnumerable
+        Return (From row In dt.AsEnumerable
                      Select AssignArg(row)).ToList
-        Return r
     End Function
     Private Function AssignArg(ByVal r As DataRow) As OMLeaveApproverArgs
         Dim arg As New OMLeaveApproverArgs

@@ -28,13 +28,11 @@ Public Class OTProject
     End Function
 
     Private Function AssignArg(ByVal dt As DataTable) As OTProjectArgs
-        Dim r = (From row In dt.AsEnumerable() Select AssignArg(row)).FirstOrDefault
-        Return r
+        Return (From row In dt.AsEnumerable() Select AssignArg(row)).FirstOrDefault
     End Function
 
     Private Function AssignArgList(ByVal dt As DataTable) As List(Of OTProjectArgs)
-        Dim r = (From row In dt.AsEnumerable() Select AssignArg(row)).ToList
-        Return r
+        Return (From row In dt.AsEnumerable() Select AssignArg(row)).ToList
     End Function
 
     Private Function AssignArg(ByVal r As DataRow) As OTProjectArgs
