@@ -4,11 +4,11 @@ Namespace OutputCalendar
 ''' layout is defined in SQLiteManager.GetSqlChanges.
 ''' </summary>
 Public Class OMUserCalendar
-    Public Function GetUserCalendar(approverID As Long) As OMUserCalendarArgs
+    Public Function GetUserCalendar(calendarID As Long) As OMUserCalendarArgs
         Dim strSQL As String
         ' Matches on calendar_id. When no row matches, FirstOrDefault in AssignArg returns
         ' Nothing.
-        strSQL = String.Format("select * from om_user_calendar where calendar_id={0}", approverID)
+        strSQL = String.Format("select * from om_user_calendar where calendar_id={0}", calendarID)
 
         Return AssignArg(OTDB.Select(strSQL))
     End Function
@@ -80,9 +80,9 @@ Public Class OMUserCalendar
     ''' <summary>
     ''' Deletes by calendar_id, not by user_id.
     ''' </summary>
-    Public Sub DeleteUserCalendar(approverID As Long)
+    Public Sub DeleteUserCalendar(calendarID As Long)
         Dim strSql As String
-        strSql = String.Format("DELETE FROM om_user_calendar where calendar_id={0}", approverID)
+        strSql = String.Format("DELETE FROM om_user_calendar where calendar_id={0}", calendarID)
 
         OTDB.Execute(strSql)
     End Sub
