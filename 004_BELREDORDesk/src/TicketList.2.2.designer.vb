@@ -1,4 +1,0 @@
-Partial Class TicketList
-    Inherits System.Windows.Forms.Form
-
-End Class
