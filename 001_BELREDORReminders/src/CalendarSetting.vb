@@ -404,8 +404,8 @@ Public Class CalendarSetting
             ' Each request carries a fresh ID.
             msg.Id = Func.GetUniqueAlphaNumericID
             msg.From = BELREDOR.User.UserServices.GetCurrentUser.JKey
-            msg.SetAttribute("mt", 5)
-            msg.SetAttribute("cmd", 134)
+            msg.SetAttribute("mt", ModPacket.MessageType.OutMessage)
+            msg.SetAttribute("cmd", Commands.CAD.LEAVE)
             msg.SetAttribute("pluginid", ModRemind.PLUGIN_ID)
             msg.SetAttribute("leavemode", "SETTINGS")
             msg.SetAttribute("syncdate", syncLeaveDate)

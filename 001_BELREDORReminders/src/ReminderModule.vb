@@ -180,15 +180,15 @@ Public Class ReminderModule
                     ReminderActions.ReminderUser(msg)
                 Case 75
                     ISYNC_SERVER.ThreadSynchronizeNotesWithServer(PHost, PLUGIN_ID, OM_DB_PATH, -1)
-                Case 109
+                Case NotesActions.CAD.SyncNormalNotes
                     NotesActions.ProcessNotesSteps(PLUGIN_ID, OM_DB_PATH, msg)
-                Case 110
+                Case NotesActions.CAD.SyncSharedNotes
                     NotesActions.ProcessSharedNotesSteps(PLUGIN_ID, OM_DB_PATH, msg)
                 Case 117
                     ReminderActions.ClearReminderDisplay(msg.Id)
                 Case 123
                     EventFileWorker.DownloadFileResponse(msg)
-                Case 118
+                Case Common.Commands.CAD.OTTASK_SYNC
                     MeetingSyncActions.ProcessMessage(msg)
                 Case 116
                     Dim source As String = msg.GetAttribute("source") : If source Is Nothing Then source = String.Empty
@@ -227,14 +227,14 @@ Public Class ReminderModule
                         End If
                     End If
 
-                Case 134
+                Case Common.Commands.CAD.LEAVE
                     CalendarSettingsEventHandlers.RaiseMessageReceived(msg)
                     ReminderActions.ProcessLeaveSettings(msg)
                 Case 153
                     If msg.Body = String.Empty Then     '' leave_settings_console
                         EventHandlers.RaiseUserLeaves(Nothing, True)
                     End If
-                Case 138
+                Case Common.Commands.CAD.GetUserCalendars
                     CalendarSettingsEventHandlers.RaiseMessageReceived(msg)
                     ReminderActions.ProcessUserCalendar(msg)
                 Case 141
@@ -709,7 +709,7 @@ Public Class ReminderModule
             ' msg.Id has two meanings. Without a tasktype it names a user, whose id becomes the
             ' assignee. With a tasktype it is a project name.
             If String.IsNullOrEmpty(tasktype) Then
-                assignee = CLng(UserID(msg.Id))
+                assignee = UserID(msg.Id)
             Else
                 projTskId = msg.Id
             End If

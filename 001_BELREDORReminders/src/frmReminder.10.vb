@@ -200,8 +200,7 @@ Partial Public Class frmReminder
             ' The group join with DefaultIfEmpty keeps every chat room, including those with no
             ' count row. For those rooms, ar is Nothing. The final order is by room name, not by
             ' task count.
-            Dim chatroomMenus As List(Of ProjectMenuArgs) = (From c In UserServices.GetChatRooms Group Join ac In chatroomList On c.ChatRoomKey Equals ac.ProjectName Into activeRooms = Group From ar In activeRooms.DefaultIfEmpty Order By c.ChatRoomName Select CombineChatroomNameWithCount(c, ar)).ToList
-            Return chatroomMenus
+            Return (From c In UserServices.GetChatRooms Group Join ac In chatroomList On c.ChatRoomKey Equals ac.ProjectName Into activeRooms = Group From ar In activeRooms.DefaultIfEmpty Order By c.ChatRoomName Select CombineChatroomNameWithCount(c, ar)).ToList
         Catch ex As Exception
             LogData(ex)
             Return New List(Of ProjectMenuArgs)
@@ -383,7 +382,7 @@ Partial Public Class frmReminder
             ' are checked against it.
             If _taskStatusList Is Nothing Then Return False
             Select Case eType
-                Case 8, 9
+                Case ReminderType.Task, ReminderType.OwnTask
                     Dim taskStatusCount = (From ts In _taskStatusList Where ts.IsClosed AndAlso ts.Source = ModRemind.ConvertTypeToSource(eType) AndAlso ts.TaskStatusId = taskStatusID).Count
                     Return taskStatusCount > 0
             End Select

@@ -123,9 +123,9 @@ Partial Public Class frmReminder
                 ' Every type except 10 loses its moduleID here. Type 10 keeps it and is never
                 ' treated as all-day, because its time text comes from the leave rules in
                 ' GetEventTimeHtml.
-                Case 7, 8, 9
+                Case ReminderType.Meeting, ReminderType.Task, ReminderType.OwnTask
                     moduleID = 0
-                Case 10
+                Case ReminderType.Leave
                     isAllDay = False
                 Case Else
                     moduleID = 0
@@ -177,14 +177,14 @@ Partial Public Class frmReminder
                                                  endTime, isRepeat, duration, moduleID),
                                                  " finished", ""))
 
-            If isRepeat AndAlso eventType <> 9 AndAlso eventType <> 10 Then
+            If isRepeat AndAlso eventType <> ReminderType.OwnTask AndAlso eventType <> ReminderType.Leave Then
                 Dim repeatType As Short
                 ' An empty or non-numeric repeatOption leaves repeatType at 0.
                 Short.TryParse(repeatOption, repeatType)
                 GetConvertedDates(repeatType, currentDate, startTime, endTime, convertedStartTime, convertedEndTime, True)
                 ' For repeat option 4, the times move only when LeaveActions.Weekdays returns a
                 ' non-zero count for the converted range. Otherwise the stored times are kept.
-                If repeatType = 4 Then
+                If repeatType = RepeatOptions.WorkingDays Then
                     If LeaveActions.Weekdays(CalendarSettings, convertedStartTime, convertedEndTime, False, False, #1/1/1900#, #1/1/1900#) > 0 Then
                         startTime = convertedStartTime
                         endTime = convertedEndTime
@@ -196,7 +196,7 @@ Partial Public Class frmReminder
             End If
 
             Select Case eventType
-                Case 8, 9
+                Case ReminderType.Task, ReminderType.OwnTask
                     ' A non-repeating entry never sets convertedStartTime or convertedEndTime, so
                     ' both keep year 1. The second check then falls back to currentDate. A
                     ' repeating entry with no end takes its converted start instead.
@@ -209,7 +209,7 @@ Partial Public Class frmReminder
                     ' The closed-status check runs for every task except a repeating type 8 whose
                     ' occurrence ends after today. For example, a daily task shown on a future day
                     ' keeps its normal mark even if its status is closed.
-                    If Not isRepeat OrElse eventType <> 8 OrElse convertedEndTime.Date <= Now.Date Then
+                    If Not isRepeat OrElse eventType <> ReminderType.Task OrElse convertedEndTime.Date <= Now.Date Then
                         If IsTaskClosedStatus(eventType, taskStatusID) Then
                             eMark = "finished"
                         End If
@@ -228,14 +228,13 @@ Partial Public Class frmReminder
             ' The placeholders are positional and run to {19}. Keep the argument order below in
             ' step with them. Index 11 is the finished mark and index 19 adds the 12-hour time
             ' class.
-            Dim sevent As String = String.Format("<div id='{6}' onclick='selecteventandassign(this.id)' ondblclick='openevent(this, event)' wid='{7}' eid='{2}' rsid='{16}' etype='{3}' mtype='{9}' edate='{4}' sorder='{8}' permission='{10}' selfapproval='{15}' class='event {11}'><div class='time{19}'>{0}</div><div class='iccell'><span class='ictile' style='background:{18}'><img src='{5}'/></span></div><div class='event-title e{3}'><span id='et{6}' class='event-name'><pre>{1}</pre></span>{12}{17}{13}{14}</div></div>",
+            Return String.Format("<div id='{6}' onclick='selecteventandassign(this.id)' ondblclick='openevent(this, event)' wid='{7}' eid='{2}' rsid='{16}' etype='{3}' mtype='{9}' edate='{4}' sorder='{8}' permission='{10}' selfapproval='{15}' class='event {11}'><div class='time{19}'>{0}</div><div class='iccell'><span class='ictile' style='background:{18}'><img src='{5}'/></span></div><div class='event-title e{3}'><span id='et{6}' class='event-name'><pre>{1}</pre></span>{12}{17}{13}{14}</div></div>",
                                              GetEventTimeCellHtml(GetEventTimeHtml(eventType, currentDate, startTime, endTime, isAllDay, duration)),
                                              eventName, eventID, eventType, eventDate, imgSource, dvID, weekID, sortOrder, moduleType,
                                              CBit(hasEditPermission), eMark, GetRoomNameHtml(eventType, projectName, ""), GetEventMouseOverHtml(dvID),
                                              GetDescriptionHtml(eventType, eventDescription, currentDate, startTime, endTime),
                                              CBit(isAssignerAndOrganizerSame), remoteServerID, GetRSHtml(remoteServerID), GetEventTypeTint(eventType), GetEventTimeCellClass())
 
-            Return sevent
         Catch ex As Exception
             LogData(ex)
         End Try
@@ -356,7 +355,7 @@ Partial Public Class frmReminder
             If Not String.IsNullOrEmpty(description) Then
 
                 Select Case eventType
-                    Case 10
+                    Case ReminderType.Leave
                         sdesc = String.Format("<span class='description'>{0}</span>", description)
                 End Select
             End If
@@ -391,9 +390,9 @@ Partial Public Class frmReminder
             Dim img As String = String.Empty
             Dim cls As String = String.Empty
             Select Case eventType
-                Case 7, 8
+                Case ReminderType.Meeting, ReminderType.Task
                     projName = BELREDOR.User.UserServices.GetChatRoomName(projectName)
-                Case 9 'OT   
+                Case ReminderType.OwnTask 'OT   
                     projName = projectName
                     img = String.Format("<img src=""{0}"">", EmbedImageToSourcePath(My.Resources.ot_16_w, "ot_16_w.png", True))
                     cls = "ot-project-name"
@@ -425,7 +424,7 @@ Partial Public Class frmReminder
     Public Function GetEventDivID(ByVal eventID As Long, ByVal eventType As Short, Optional ByVal remoteServerID As Long = Nothing) As String
         Try
             Select Case eventType
-                Case 7
+                Case ReminderType.Meeting
                     Return String.Format("m_{0}_{1}", eventID, remoteServerID)
                 Case Else
                     Return String.Format("r_{0}_{1}", eventID, remoteServerID)
@@ -442,7 +441,7 @@ Partial Public Class frmReminder
     Private Function GetEventDivID(ByVal weekID As Short, ByVal eventID As Long, ByVal eventType As Short, Optional ByVal remoteServerID As Long = Nothing) As String
         Try
             Select Case eventType
-                Case 7
+                Case ReminderType.Meeting
                     Return String.Format("m_{0}_{1}_{2}", eventID, remoteServerID, weekID)
                 Case Else
                     Return String.Format("r_{0}_{1}_{2}", eventID, remoteServerID, weekID)
@@ -485,7 +484,7 @@ Partial Public Class frmReminder
                 timeHtml = String.Format("{0} <br/> {1}", sStartTime, sEndTime)
             End If
 
-            If eventType = 10 Then
+            If eventType = ReminderType.Leave Then
                 ' A leave missing one end borrows the other, so a one-sided leave counts as a
                 ' single day.
                 If startTime.Year = 1900 Then
@@ -505,7 +504,7 @@ Partial Public Class frmReminder
                         If Not isDayLeave Then
                             timeHtml = "All"
                             If startTime.Hour > 0 Then
-                                If startTime.Hour = 9 Then
+                                If startTime.Hour = LeaveDayTime.Morning Then
                                     timeHtml = "1st Half"
                                 Else
                                     timeHtml = "2nd Half"
@@ -528,13 +527,13 @@ Partial Public Class frmReminder
                         timeHtml = "All"
                     End If
                     'split leave 2nd oof tid in half day #3
-                    If eventType = 10 Then
+                    If eventType = ReminderType.Leave Then
                         If isDayLeave Then
                             Dim halfDayType As String = String.Empty
                             ' On the first day of a multi-day leave, only a start at hour 15 gives
                             ' "2nd Half". Any other start hour shows "All".
                             If startTime.Hour > 0 Then
-                                If startTime.Hour = 15 Then
+                                If startTime.Hour = LeaveDayTime.Afternoon Then
                                     halfDayType = "2nd Half"
                                 End If
                             End If
@@ -551,13 +550,13 @@ Partial Public Class frmReminder
                     Else
                         timeHtml = "All"
                     End If
-                    If eventType = 10 Then
+                    If eventType = ReminderType.Leave Then
                         If isDayLeave Then
                             Dim halfDayType As String = String.Empty
                             ' On the last day of a multi-day leave, only an end at hour 9 gives
                             ' "1st Half".
                             If endTime.Hour > 0 Then
-                                If endTime.Hour = 9 Then
+                                If endTime.Hour = LeaveDayTime.Morning Then
                                     halfDayType = "1st Half"
                                 End If
                             End If
@@ -625,9 +624,9 @@ Partial Public Class frmReminder
             Dim isFinished As Boolean
 
             Select Case eventType
-                Case 8, 9
+                Case ReminderType.Task, ReminderType.OwnTask
                     Return isFinished
-                Case 10
+                Case ReminderType.Leave
                     Return IsLeaveFinished(startTime, endTime, duration, percentageCompleted)
                 Case Else
                     ' An end time that is set wins. Otherwise a start time that has already passed
@@ -665,14 +664,14 @@ Partial Public Class frmReminder
                 Return False
             End If
             Select Case eventType
-                Case 10
+                Case ReminderType.Leave
                     Return IsLeaveFinished(startTime, endTime, duration, percentageCompleted)
                 Case Else
 
                     ' After this projection endTime always carries the current year, so the
                     ' start-time branch below is never reached for repeats. A repeating entry
                     ' whose end is midnight is therefore never marked finished here.
-                    If isRepeat AndAlso eventType <> 7 Then
+                    If isRepeat AndAlso eventType <> ReminderType.Meeting Then
                         startTime = New Date(currentDate.Year, currentDate.Month, currentDate.Day, startTime.Hour, startTime.Minute, 0)
                         endTime = New Date(currentDate.Year, currentDate.Month, currentDate.Day, endTime.Hour, endTime.Minute, 0)
                     End If

@@ -248,16 +248,16 @@ Partial Class frmMailCompose
         Catch ex As System.Exception
         End Try
     End Sub
-    Private strTooLong As Boolean
+    Private _inCheckLength As Boolean
 
     Private Sub CheckLength()
         Try
             ' Re-entry guard: a nested call returns at once. The flag is cleared only when the
             ' body below completes.
-            If strTooLong = True Then
+            If _inCheckLength = True Then
                 Exit Sub
             Else
-                strTooLong = True
+                _inCheckLength = True
             End If
             With txtMail
 
@@ -296,7 +296,7 @@ Partial Class frmMailCompose
                 End If
 
             End With
-            strTooLong = False
+            _inCheckLength = False
         Catch ex As System.Exception
             LogData(ex)
         End Try
@@ -713,7 +713,7 @@ Partial Class frmMailCompose
                     ' two rows.
                     If dgvUsers.Rows.Count < 2 OrElse dgvUsers.CurrentCell.RowIndex >= dgvUsers.Rows.Count - 1 Then Exit Select
 
-                    CType(dgvUsers(0, dgvUsers.CurrentCell.RowIndex + 1), BELREDOR.Common.PlainTextAndImageCell).Selected = True
+                    CType(dgvUsers(Col.TextBefore, dgvUsers.CurrentCell.RowIndex + 1), BELREDOR.Common.PlainTextAndImageCell).Selected = True
 
                     dgvUsers.Focus()
                     e.SuppressKeyPress = True
@@ -777,7 +777,7 @@ Partial Class frmMailCompose
                 If Not dgvUsers.Visible Then Return
                 If dgvUsers.Rows.Count < 2 OrElse dgvUsers.CurrentCell.RowIndex >= dgvUsers.Rows.Count - 1 Then Return
 
-                CType(dgvUsers(0, dgvUsers.CurrentCell.RowIndex + 1), BELREDOR.Common.PlainTextAndImageCell).Selected = True
+                CType(dgvUsers(Col.TextBefore, dgvUsers.CurrentCell.RowIndex + 1), BELREDOR.Common.PlainTextAndImageCell).Selected = True
 
                 dgvUsers.Focus()
                 e.SuppressKeyPress = True

@@ -114,27 +114,27 @@ Partial Public Class frmMailDisplay
     Private Function BuildFunctionKey(pkeycode As Integer) As String
         Dim shortcutkey As String
         Select Case pkeycode
-            Case 113
+            Case Keys.F2
                 shortcutkey = "F2"
-            Case 114
+            Case Keys.F3
                 shortcutkey = "F3"
-            Case 115
+            Case Keys.F4
                 shortcutkey = "F4"
-            Case 116
+            Case Keys.F5
                 shortcutkey = "F5"
-            Case 117
+            Case Keys.F6
                 shortcutkey = "F6"
-            Case 118
+            Case Keys.F7
                 shortcutkey = "F7"
-            Case 119
+            Case Keys.F8
                 shortcutkey = "F8"
-            Case 120
+            Case Keys.F9
                 shortcutkey = "F9"
-            Case 121
+            Case Keys.F10
                 shortcutkey = "F10"
-            Case 122
+            Case Keys.F11
                 shortcutkey = "F11"
-            Case 123
+            Case Keys.F12
                 shortcutkey = "F12"
         End Select
 
@@ -575,11 +575,11 @@ Partial Public Class frmMailDisplay
             ' Without server-side storage, the download is refused while the sender is offline. A
             ' user not found (Nothing) skips this check.
             If Not PLUGIN_HOST.IsSaveFileOnServer Then
-                Dim wayfmUser As UserInfo = UserServices.GetUser(_uid)
-                If wayfmUser IsNot Nothing Then
-                    Dim status As UserStatus = wayfmUser.UserStatus
+                Dim senderUser As UserInfo = UserServices.GetUser(_uid)
+                If senderUser IsNot Nothing Then
+                    Dim status As UserStatus = senderUser.UserStatus
                     If status = UserStatus.Offline OrElse status = UserStatus.Inactive Then
-                        MessageBox.Show(String.Format("{0} " & ModCommon.ChangeLanguageForText("is not online! Try again later"), wayfmUser.Name), BELREDOR.Common.Modcommon.PRODUCT_NAME)
+                        MessageBox.Show(String.Format("{0} " & ModCommon.ChangeLanguageForText("is not online! Try again later"), senderUser.Name), BELREDOR.Common.Modcommon.PRODUCT_NAME)
                         Exit Sub
                     End If
                 End If

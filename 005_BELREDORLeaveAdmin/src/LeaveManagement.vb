@@ -1387,7 +1387,7 @@ Public Class LeaveManagement
                     ' user, matched by id or by display name, and its PercentageComplete is 0.
                     ' Anything else is removed from the page. PercentageComplete carries the leave
                     ' status here; see GetLeaveStatusDesc.
-                    If (leaveArg.AssigneeID <> currentUserID AndAlso leaveArg.AssigneeName <> currentUserDisplayName) OrElse leaveArg.PercentageComplete <> 0 Then
+                    If (leaveArg.AssigneeID <> currentUserID AndAlso leaveArg.AssigneeName <> currentUserDisplayName) OrElse leaveArg.PercentageComplete <> LeaveStatus.Pending Then
                         'delete this leave
                         deleteLeaves.Add(leaveArg.ServerTaskID)
                         Continue For
@@ -1798,11 +1798,11 @@ Public Class LeaveManagement
         End Try
     End Sub
 
-    Private Function GetLeaveStatusDesc(percentageComplete As Long) As String
+    Private Function GetLeaveStatusDesc(statusID As Long) As String
         Try
             ' Every value other than Approved, Declined and Cancelled, Pending included, shows as
             ' Pending.
-            Select Case percentageComplete
+            Select Case statusID
                 Case LeaveStatus.Approved
                     Return ChangeLanguageForText("Approved")
                 Case LeaveStatus.DENIED

@@ -76,7 +76,7 @@ Friend Class LSActions
     Private Shared Sub OtherProcess(CUser As User, [cmd] As Commands.CAD, dest As String, m As client.Message)
         Try
             Select Case [cmd]
-                Case 27
+                Case Commands.CAD.NoOperation
                     Console.WriteLine(String.Format("LS NOOperation - {0}", Now()))
                     Exit Select
                 Case 45
@@ -198,8 +198,7 @@ Friend Class LSActions
 
     Private Shared Function ToCSV(data As String) As String
         data = Replace(data, ",", " ")
-        Dim csvLine As String = """" & Replace(data, """", """""") & """"
-        Return csvLine
+        Return """" & Replace(data, """", """""") & """"
     End Function
 
     Private Shared Sub LogMessage(m As client.Message)
@@ -237,7 +236,7 @@ Friend Class LSActions
             Dim messageId As String = DirectCast(m, Packet.protocol.Packet).Id
             If DirectCast(m, Element).HasAttribute("se") Then
                 If DirectCast(m, Element).HasAttribute("cid") Then
-                    cid = CLng(DirectCast(DirectCast(m, Element), Element).GetAttribute("cid"))
+                    cid = CLng(DirectCast(m, Element).GetAttribute("cid"))
                 End If
                 If DirectCast(m, Element).GetAttribute("se").Equals("1") Then
                     body = "Sealed Chat Initiated"
@@ -271,7 +270,7 @@ Friend Class LSActions
 
             Dim cid As Long = 0
             If DirectCast(m, Element).HasAttribute("cid") Then
-                cid = CLng(DirectCast(DirectCast(m, Element), Element).GetAttribute("cid"))
+                cid = CLng(DirectCast(m, Element).GetAttribute("cid"))
             End If
             readLog.MessageID = evt.Id
             readLog.CreatedTime = ToStandardDateString(Now.ToUniversalTime())
@@ -373,7 +372,7 @@ Friend Class LSActions
             End If
 
             If DirectCast(m, Element).HasAttribute("cid") Then
-                cid = CLng(DirectCast(DirectCast(m, Element), Element).GetAttribute("cid"))
+                cid = CLng(DirectCast(m, Element).GetAttribute("cid"))
             End If
 
 
@@ -436,7 +435,7 @@ Friend Class LSActions
             End If
 
             If DirectCast(m, Element).HasAttribute("cid") Then
-                cid = CLng(DirectCast(DirectCast(m, Element), Element).GetAttribute("cid"))
+                cid = CLng(DirectCast(m, Element).GetAttribute("cid"))
             End If
 
             If DirectCast(m, Element).HasAttribute("messageid") Then
@@ -511,7 +510,7 @@ Friend Class LSActions
             End If
 
             If DirectCast(m, Element).HasAttribute("cid") Then
-                cid = CLng(DirectCast(DirectCast(m, Element), Element).GetAttribute("cid"))
+                cid = CLng(DirectCast(m, Element).GetAttribute("cid"))
             End If
 
             If DirectCast(m, Element).HasAttribute("messageid") Then
@@ -774,7 +773,7 @@ Friend Class LSActions
             End If
 
             If DirectCast(m, Element).HasAttribute("cid") Then
-                cid = CLng(DirectCast(DirectCast(m, Element), Element).GetAttribute("cid"))
+                cid = CLng(DirectCast(m, Element).GetAttribute("cid"))
             End If
 
             Dim ResourceDetails As String() = Nothing

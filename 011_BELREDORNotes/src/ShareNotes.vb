@@ -37,8 +37,7 @@ Public Class ShareNotes
         ' The RoleValue codes R, W and O are what the Role column stores. GetRoleName, the
         ' painting code and the owner check in lblSaveNotes_Click compare against these exact
         ' strings. The list order is also the row order of dgvRole.
-        Dim dt = New List(Of UserListItem) From {New UserListItem() With {.RoleName = ChangeLanguageForText("Read"), .RoleValue = "R"}, New UserListItem() With {.RoleName = ChangeLanguageForText("Read & Write"), .RoleValue = "W"}, New UserListItem() With {.RoleName = ChangeLanguageForText("Owner"), .RoleValue = "O"}}
-        Return dt
+        Return New List(Of UserListItem) From {New UserListItem() With {.RoleName = ChangeLanguageForText("Read"), .RoleValue = "R"}, New UserListItem() With {.RoleName = ChangeLanguageForText("Read & Write"), .RoleValue = "W"}, New UserListItem() With {.RoleName = ChangeLanguageForText("Owner"), .RoleValue = "O"}}
     End Function
     Private Sub TtextChanged(searchVal As String)
         Try
@@ -339,7 +338,7 @@ Public Class ShareNotes
     Private Sub LoadSharedUsers()
         Try
             AddColumns()
-            Dim dtBilling As DataTable
+            Dim dtSharedUsers As DataTable
             Dim repo = New OMRepository(OM_DB_PATH)
             Dim sharedUsers As List(Of NotesUser)
             ' The list passed to the constructor is used only for an existing note (NoteID > 0).
@@ -362,11 +361,11 @@ Public Class ShareNotes
             End If
             ' The rest of the form reads the columns UserDisplayName, Role and UserID from this
             ' table by name.
-            dtBilling = ListDatatable.ToDataTable(sharedUsers)
+            dtSharedUsers = ListDatatable.ToDataTable(sharedUsers)
             dgvShareNotes.AutoGenerateColumns = False
             dgvShareNotes.AllowUserToAddRows = False
             dgvShareNotes.DefaultCellStyle.SelectionBackColor = Color.White
-            dgvShareNotes.DataSource = dtBilling
+            dgvShareNotes.DataSource = dtSharedUsers
         Catch ex As Exception
             LogData(ex)
         End Try
@@ -733,7 +732,7 @@ Public Class ShareNotes
             ' reverts to that user's stored name. Rows without a UserID keep the typed text.
             If e.ColumnIndex = 0 AndAlso Not dgvUsers.Visible Then
 
-                Dim dr As DataRow = CType(CType(dgvShareNotes.CurrentRow.DataBoundItem, DataRowView).Row, DataRow)
+                Dim dr As DataRow = CType(dgvShareNotes.CurrentRow.DataBoundItem, DataRowView).Row
                 If _Emails.Where(Function(c) c.Name.Equals(dgvShareNotes.CurrentRow.Cells(0).Value.ToString())).[Select](Function(c) c).Count = 0 Then
                     If Not IsDBNull(dr("UserID")) Then
                         dgvShareNotes.CurrentRow.Cells(0).Value = (BELREDOR.User.UserServices.GetUser(dr("UserID"))).Name
@@ -754,7 +753,7 @@ Public Class ShareNotes
             If dgvUsers.Visible Then
                 dgvUsers.Visible = False
                 If _editindex >= 0 Then
-                    Dim dr As DataRow = CType(CType(dgvShareNotes.Rows(_editindex).DataBoundItem, DataRowView).Row, DataRow)
+                    Dim dr As DataRow = CType(dgvShareNotes.Rows(_editindex).DataBoundItem, DataRowView).Row
                     If _Emails.Where(Function(c) c.Name.Equals(dgvShareNotes.Item(0, _editindex).Value.ToString())).[Select](Function(c) c).Count = 0 Then
                         If IsDBNull(dr("UserID")) Then
                             dgvShareNotes.Rows(dgvShareNotes.CurrentRow.Index).Cells("UserName").Value = ""

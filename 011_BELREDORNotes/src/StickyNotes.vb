@@ -806,21 +806,21 @@ Partial Public Class StickyNotes
             Dim d As Integer = -1
             Select Case direction
                 Case ResizeDirection.Left
-                    d = 10
+                    d = HTLEFT
                 Case ResizeDirection.TopLeft
-                    d = 13
+                    d = HTTOPLEFT
                 Case ResizeDirection.Top
-                    d = 12
+                    d = HTTOP
                 Case ResizeDirection.TopRight
-                    d = 14
+                    d = HTTOPRIGHT
                 Case ResizeDirection.Right
-                    d = 11
+                    d = HTRIGHT
                 Case ResizeDirection.BottomRight
-                    d = 17
+                    d = HTBOTTOMRIGHT
                 Case ResizeDirection.Bottom
-                    d = 15
+                    d = HTBOTTOM
                 Case ResizeDirection.BottomLeft
-                    d = 16
+                    d = HTBOTTOMLEFT
             End Select
             If d <> -1 Then
                 ReleaseCapture()
@@ -1767,9 +1767,9 @@ Partial Public Class StickyNotes
             If PLUGIN_HOST.IsDisallowPaste() Then Exit Sub
             If ContainsClipboardText() Then
                 ' code to paste text
-                Dim textIsPresent As String = Clipboard.GetText(TextDataFormat.UnicodeText)
-                If String.IsNullOrEmpty(textIsPresent) Then Return
-                Me.webNote.Document.InvokeScript("pasteHtmlAtCaret", New String() {textIsPresent})
+                Dim clipboardText As String = Clipboard.GetText(TextDataFormat.UnicodeText)
+                If String.IsNullOrEmpty(clipboardText) Then Return
+                Me.webNote.Document.InvokeScript("pasteHtmlAtCaret", New String() {clipboardText})
                 CheckNotesRTL()
             End If
         Catch ex As Exception

@@ -661,12 +661,12 @@ Public Class frmNotes
                     CType(dgvFilterNotes(0, idx), NotesTextAndImageCell).NotesTitle = CType(dgvNotes(0, drow.Index), NotesTextAndImageCell).NotesTitle
                     CType(dgvFilterNotes(0, idx), NotesTextAndImageCell).LastModifiedDate = CType(dgvNotes(0, drow.Index), NotesTextAndImageCell).LastModifiedDate
                     CType(dgvFilterNotes(0, idx), NotesTextAndImageCell).IsSticky = CType(dgvNotes(0, drow.Index), NotesTextAndImageCell).IsSticky
-                    CType(dgvFilterNotes(0, idx), DataGridViewCell).Tag = "Notes"
+                    dgvFilterNotes(0, idx).Tag = "Notes"
                     CType(dgvFilterNotes(0, idx), NotesTextAndImageCell).Stickynotes = CType(dgvNotes(0, drow.Index), NotesTextAndImageCell).Stickynotes
                     CType(dgvFilterNotes(0, idx), NotesTextAndImageCell).RemoteServerID = CType(dgvNotes(0, drow.Index), NotesTextAndImageCell).RemoteServerID
                     ' The Tag must end up as the message ID. GetRowIndex, deletenote, the menus
                     ' and displaynote all read it.
-                    CType(dgvFilterNotes(0, idx), DataGridViewCell).Tag = dgvNotes(0, drow.Index).Tag
+                    dgvFilterNotes(0, idx).Tag = dgvNotes(0, drow.Index).Tag
                     idx = dgvFilterNotes.RowCount
                 End If
             Next
@@ -1302,7 +1302,7 @@ Public Class frmNotes
                 Else
                     mnuStickyNote.Checked = False
                 End If
-                _messageid = CType(dgvFilterNotes(0, dgvFilterNotes.CurrentRow.Index), DataGridViewCell).Tag
+                _messageid = dgvFilterNotes(0, dgvFilterNotes.CurrentRow.Index).Tag
                 mnuNotes.Show(dgvFilterNotes, New Point(e.X, e.Y))
             End If
 
@@ -1403,7 +1403,7 @@ Public Class frmNotes
                         If CType(dgvNotes(0, dgvNotes.CurrentRow.Index), NotesTextAndImageCell).IsSticky Then
                             mnuStickyNote.Checked = True
                         End If
-                        _messageid = CType(dgvNotes(0, dgvNotes.CurrentRow.Index), DataGridViewCell).Tag
+                        _messageid = dgvNotes(0, dgvNotes.CurrentRow.Index).Tag
                     End If
                 End If
                 mnuNotes.Show(dgvNotes, New Point(e.X, e.Y))
@@ -1600,15 +1600,15 @@ Public Class frmNotes
     Private Sub mnuShareNote_Click(sender As Object, e As EventArgs) Handles mnuShareNote.Click
         Try
             Dim msgId As String
-            Dim stickyFlag As Boolean = False
+            Dim isStar As Boolean = False
             If dgvFilterNotes.Visible Then
                 msgId = dgvFilterNotes(0, dgvFilterNotes.CurrentRow.Index).Tag
-                stickyFlag = CType(dgvFilterNotes(0, dgvFilterNotes.CurrentRow.Index), NotesTextAndImageCell).IsStar
+                isStar = CType(dgvFilterNotes(0, dgvFilterNotes.CurrentRow.Index), NotesTextAndImageCell).IsStar
             Else
                 msgId = dgvNotes(0, dgvNotes.CurrentRow.Index).Tag
-                stickyFlag = CType(dgvNotes(0, dgvNotes.CurrentRow.Index), NotesTextAndImageCell).IsStar
+                isStar = CType(dgvNotes(0, dgvNotes.CurrentRow.Index), NotesTextAndImageCell).IsStar
             End If
-            OpenSharedNotesPopup(msgId, stickyFlag, Nothing, Nothing)
+            OpenSharedNotesPopup(msgId, isStar, Nothing, Nothing)
         Catch ex As Exception
             LogData(ex)
         End Try
@@ -1640,8 +1640,8 @@ Public Class frmNotes
                 If dgvFilterNotes.CurrentRow.Index + 1 < dgvFilterNotes.Rows.Count Then
                     dgvFilterNotes.Focus()
                     Dim rindex = dgvFilterNotes.CurrentRow.Index
-                    CType(dgvFilterNotes(0, dgvFilterNotes.CurrentRow.Index + 1), DataGridViewCell).Selected = True
-                    CType(dgvFilterNotes(0, rindex), DataGridViewCell).Selected = False
+                    dgvFilterNotes(0, dgvFilterNotes.CurrentRow.Index + 1).Selected = True
+                    dgvFilterNotes(0, rindex).Selected = False
                     dgvFilterNotes.Refresh()
                     e.Handled = True
                 End If
@@ -2538,16 +2538,16 @@ Public Class frmNotes
     ''' </summary>
     Private Sub mnuStickyNote_Click(sender As Object, e As EventArgs) Handles mnuStickyNote.Click
         Try
-            Dim messageID As String, isStickyLock As Boolean = False
+            Dim messageID As String, isSticky As Boolean = False
             If dgvFilterNotes.Visible Then
                 messageID = GetNotesKey(dgvFilterNotes(0, dgvFilterNotes.CurrentRow.Index).Tag)
-                isStickyLock = CType(dgvFilterNotes(0, dgvFilterNotes.CurrentRow.Index), NotesTextAndImageCell).IsSticky
-                CType(dgvFilterNotes(0, dgvFilterNotes.CurrentRow.Index), NotesTextAndImageCell).IsSticky = Not isStickyLock
+                isSticky = CType(dgvFilterNotes(0, dgvFilterNotes.CurrentRow.Index), NotesTextAndImageCell).IsSticky
+                CType(dgvFilterNotes(0, dgvFilterNotes.CurrentRow.Index), NotesTextAndImageCell).IsSticky = Not isSticky
                 'Update the common var(messageid, isstick)
             Else
                 messageID = GetNotesKey(dgvNotes(0, dgvNotes.CurrentRow.Index).Tag)
-                isStickyLock = CType(dgvNotes(0, dgvNotes.CurrentRow.Index), NotesTextAndImageCell).IsSticky
-                CType(dgvNotes(0, dgvNotes.CurrentRow.Index), NotesTextAndImageCell).IsSticky = Not isStickyLock
+                isSticky = CType(dgvNotes(0, dgvNotes.CurrentRow.Index), NotesTextAndImageCell).IsSticky
+                CType(dgvNotes(0, dgvNotes.CurrentRow.Index), NotesTextAndImageCell).IsSticky = Not isSticky
             End If
             Dim objStickynotes As StickyNotes = CType(Util.StickyNotesForms(messageID), StickyNotes)
             If objStickynotes Is Nothing Then
@@ -2560,7 +2560,7 @@ Public Class frmNotes
                 objStickynotes.CloseStickyNotes(False, True)
             End If
 
-            mnuStickyNote.Checked = Not isStickyLock
+            mnuStickyNote.Checked = Not isSticky
             EventHandlers.RaiseCheckedStickyNote(TrimNotesKey(messageID), mnuStickyNote.Checked)
             RefreshTileView()
         Catch ex As Exception

@@ -15,7 +15,7 @@ Namespace BELREDOR.Plugin
                 Dim img As String = String.Empty
                 Dim fHI As String = HtmlHelper.EmbedImageToSourcePath(appTempPath, My.Resources.first_half, "first_half.png")
                 Dim sHI As String = HtmlHelper.EmbedImageToSourcePath(appTempPath, My.Resources.second_half, "second_half.png")
-                Dim noOfDays As Long = eventArg.Duration
+                Dim duration As Long = eventArg.Duration
                 Dim st As DateTime = eventArg.StartDate
                 Dim ft As DateTime = eventArg.FinishDate
                 Dim fhLbl As String = "1st Half"
@@ -32,8 +32,8 @@ Namespace BELREDOR.Plugin
 
                 ' Duration 1 is hourly leave within one day and 2 is leave counted in days. Any
                 ' other value returns an empty title and leaves totalWorkingDays unchanged.
-                Select Case noOfDays
-                    Case 1
+                Select Case duration
+                    Case DTO.LeaveDuration.PERMISSION
                         If isLightDisplay Then
                             taskTitle = String.Format("{0} - {1}", Func.ConvertSystemTime(st), Func.ConvertSystemTime(ft))
                         Else
@@ -61,7 +61,7 @@ Namespace BELREDOR.Plugin
                             ' minutes.
                             totalWorkingDays = String.Format("{2}{0} {1}", numOfMins, IIf(numOfMins > 1, "mins", "min"), totalWorkingDays)
                         End If
-                    Case 2
+                    Case DTO.LeaveDuration.Leave
                         Dim leaveDuration As String = String.Empty
 
                         If st.Date = ft.Date Then
@@ -185,7 +185,7 @@ Namespace BELREDOR.Plugin
         Public Shared Function GetLeaveOnHtmlForReport(ByVal appTempPath As String, ByVal eventArg As OTProjectTaskArgs, ByVal calSettings As CalendarSettings, ByRef totalWorkingDays As String, Optional ByVal reportStartDate As DateTime = #1/1/1900#, Optional ByVal reportEndDate As DateTime = #1/1/1900#) As String
             Try
                 Dim taskTitle As String = String.Empty
-                Dim noOfDays As Long = eventArg.Duration
+                Dim duration As Long = eventArg.Duration
                 Dim st As DateTime = eventArg.StartDate
                 Dim ft As DateTime = eventArg.FinishDate
                 Dim fhLbl As String = "1st Half"
@@ -198,8 +198,8 @@ Namespace BELREDOR.Plugin
                     ft = st
                 End If
 
-                Select Case noOfDays
-                    Case 1
+                Select Case duration
+                    Case DTO.LeaveDuration.PERMISSION
                         taskTitle = String.Format("{0}, {1} - {2}", st.ToShortDateString(), st.ToShortTimeString(), ft.ToShortTimeString())
                         Dim time As TimeSpan = ft.Subtract(st)
                         Dim numOfHrs As Integer = time.Hours
@@ -211,7 +211,7 @@ Namespace BELREDOR.Plugin
                             ' "2:05". Whole hours are shown as "2".
                             totalWorkingDays = String.Format("{1}:{0}", time.ToString("mm"), totalWorkingDays)
                         End If
-                    Case 2
+                    Case DTO.LeaveDuration.Leave
                         Dim leaveOn As String = String.Empty
 
                         If st.Date = ft.Date Then

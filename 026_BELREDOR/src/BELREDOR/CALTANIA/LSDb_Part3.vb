@@ -321,11 +321,10 @@ Partial Public Class LSDb
 
     Private Function Get_OM_USER_MASTER(loginName As String) As Model.om_user_master
         Try
-            Using context = New Entity.JalriVia(_connectionString)
-                Dim userMaster = (From u In context.om_user_master
+            Using context = New Entity.ServerDbContext(_connectionString)
+                Return (From u In context.om_user_master
                 Where u.login_name.ToLower() = loginName.ToLower()
                 ).FirstOrDefault
-                Return userMaster
             End Using
 
         Catch ex As Exception
@@ -339,7 +338,7 @@ Partial Public Class LSDb
         Try
             Dim _CompanyId As Long
             Dim _GroupId As Long
-            Using context = New Entity.JalriVia(_connectionString)
+            Using context = New Entity.ServerDbContext(_connectionString)
                 Dim existingCompany = (From c In context.om_company_master
                 Where c.company_name.ToLower() = company.ToLower()
                     ).FirstOrDefault
