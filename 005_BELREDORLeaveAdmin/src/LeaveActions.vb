@@ -32,7 +32,7 @@ Public Class LeaveActions
             Dim msg As New client.Message() With {.Type = client.MessageType.Event}
             msg.Id = BELREDOR.Common.Func.GetUniqueAlphaNumericID()
             msg.From = BELREDOR.User.UserServices.GetCurrentUser().JKey
-            msg.SetAttribute("mt", CInt(Common.eWindowComponent.Plugin))
+            msg.SetAttribute("mt", Common.eWindowComponent.Plugin)
             msg.SetAttribute("cmd", client.CommandType.Plugin)
             msg.SetAttribute("pluginid", PLUGIN_ID)
             msg.SetAttribute("leavemode", "SETTINGS")
@@ -55,7 +55,7 @@ Public Class LeaveActions
             Dim msg As New client.Message() With {.Type = client.MessageType.Event}
             msg.Id = BELREDOR.Common.Func.GetUniqueAlphaNumericID()
             msg.From = BELREDOR.User.UserServices.GetCurrentUser().JKey
-            msg.SetAttribute("mt", CInt(Common.eWindowComponent.Plugin))
+            msg.SetAttribute("mt", Common.eWindowComponent.Plugin)
             msg.SetAttribute("cmd", client.CommandType.Plugin)
             msg.SetAttribute("pluginid", PLUGIN_ID)
             msg.SetAttribute("leavemode", "ADDLEAVETYPES")
@@ -78,7 +78,7 @@ Public Class LeaveActions
             Dim msg As New client.Message() With {.Type = client.MessageType.Event}
             msg.Id = BELREDOR.Common.Func.GetUniqueAlphaNumericID()
             msg.From = BELREDOR.User.UserServices.GetCurrentUser().JKey
-            msg.SetAttribute("mt", CInt(Common.eWindowComponent.Plugin))
+            msg.SetAttribute("mt", Common.eWindowComponent.Plugin)
             msg.SetAttribute("cmd", client.CommandType.Plugin)
             msg.SetAttribute("pluginid", PLUGIN_ID)
             msg.SetAttribute("leavemode", "ADDCALENDARSETTINGS")
@@ -98,7 +98,7 @@ Public Class LeaveActions
             Dim msg As New client.Message() With {.Type = client.MessageType.Event}
             msg.Id = BELREDOR.Common.Func.GetUniqueAlphaNumericID()
             msg.From = BELREDOR.User.UserServices.GetCurrentUser().JKey
-            msg.SetAttribute("mt", CInt(Common.eWindowComponent.Plugin))
+            msg.SetAttribute("mt", Common.eWindowComponent.Plugin)
             msg.SetAttribute("cmd", client.CommandType.Plugin)
             msg.SetAttribute("pluginid", PLUGIN_ID)
             msg.SetAttribute("leavemode", "ADDAPPROVER")
@@ -117,7 +117,7 @@ Public Class LeaveActions
             Dim msg As New client.Message() With {.Type = client.MessageType.Event}
             msg.Id = BELREDOR.Common.Func.GetUniqueAlphaNumericID()
             msg.From = BELREDOR.User.UserServices.GetCurrentUser().JKey
-            msg.SetAttribute("mt", CInt(Common.eWindowComponent.Plugin))
+            msg.SetAttribute("mt", Common.eWindowComponent.Plugin)
             msg.SetAttribute("cmd", client.CommandType.Plugin)
             msg.SetAttribute("pluginid", PLUGIN_ID)
             msg.SetAttribute("leavemode", "UPDATESELFAPPROVAL")
@@ -188,7 +188,7 @@ Public Class LeaveActions
             Dim msg As New client.Message() With {.Type = client.MessageType.Event}
             msg.Id = CStr(eventID)
             msg.From = BELREDOR.User.UserServices.GetCurrentUser().JKey
-            msg.SetAttribute("mt", CInt(Common.eWindowComponent.Plugin))
+            msg.SetAttribute("mt", Common.eWindowComponent.Plugin)
             msg.SetAttribute("cmd", client.CommandType.Plugin)
             msg.SetAttribute("pluginid", PLUGIN_ID)
             msg.SetAttribute("leavemode", "UPDATESTATUS")
@@ -224,7 +224,7 @@ Public Class LeaveActions
             Dim msg As New client.Message() With {.Type = client.MessageType.Event}
             msg.Id = BELREDOR.Common.Func.GetUniqueAlphaNumericID()
             msg.From = BELREDOR.User.UserServices.GetCurrentUser().JKey
-            msg.SetAttribute("mt", CInt(Common.eWindowComponent.Plugin))
+            msg.SetAttribute("mt", Common.eWindowComponent.Plugin)
             msg.SetAttribute("cmd", client.CommandType.Plugin)
             msg.SetAttribute("pluginid", PLUGIN_ID)
             msg.SetAttribute("leavemode", leaveMode)

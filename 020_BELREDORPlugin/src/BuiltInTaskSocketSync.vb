@@ -368,7 +368,7 @@ Public Class BuiltInTaskSocketSync
             End If
             message.Id = messageID
             message.SetAttribute("mt", 5I)
-            message.SetAttribute("cmd", CInt(CAD.SyncTask))
+            message.SetAttribute("cmd", CAD.SyncTask)
             message.SetAttribute("pluginid", PluginID)
             message.SetAttribute("tasktype", type)
             If Not String.IsNullOrEmpty(gKey) Then

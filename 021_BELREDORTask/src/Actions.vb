@@ -1623,7 +1623,7 @@ Public Class Actions
 
             msg.Id = messageID
             msg.SetAttribute("mt", 5)
-            msg.SetAttribute("cmd", CInt(Commands.CAD.OTTASK_SYNC))
+            msg.SetAttribute("cmd", Commands.CAD.OTTASK_SYNC)
             msg.SetAttribute("pluginid", PLUGIN_ID)
             msg.SetAttribute("tasktype", type)
 
