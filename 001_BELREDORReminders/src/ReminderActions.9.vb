@@ -30,7 +30,7 @@ Partial Class ReminderActions
             Dim loop_count As Integer = 0
 
             While __noOfDays < noOfDays
-                holiday = False 'Reset holiday & isEndDateHoliday
+                holiday = False 'Reset both flags
                 isEndDateHoliday = False
 
                 LeaveActions.Weekdays(uLeaveSettings.Calendar, fDate, fDate, holiday, isEndDateHoliday, #1/1/1900#, #1/1/1900#)
