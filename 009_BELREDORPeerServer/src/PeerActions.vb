@@ -1147,7 +1147,7 @@ Friend Class PeerActions
                 Return
             End If
 
-            If ele.From Is Nothing AndAlso fromJId IsNot Nothing Then
+            If fromJId IsNot Nothing Then
                 ele.From = fromJId
             End If
 

@@ -108,6 +108,18 @@ Public Class PeerServerTests
     End Sub
 
     <Fact>
+    Public Sub AMessagePassedOnAsItCameIsFromThePeerWhoPassedItOn()
+        Using ann As New Peer(116, "Ann"), bob As New Peer(117, "Bob"), cat As New Peer(118, "Cat")
+            ann.Say("117@peer", "hello bob")
+            Dim m = bob.WaitFor(Of Message)(Function(x) x.Body IsNot Nothing)
+            m.To = New Jid("118@peer")
+            bob.Client.Send(m)
+            Dim passed = cat.WaitFor(Of Message)(Function(x) x.Body IsNot Nothing)
+            Assert.Equal("117", passed.From.User)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TheChatIsWrittenToTheCsvLogOfBothPeers()
         Using ann As New Peer(121, "Ann"), bob As New Peer(122, "Bob")
             ann.Say("122@peer", "logged line")
