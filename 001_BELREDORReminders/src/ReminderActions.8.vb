@@ -512,10 +512,9 @@ Partial Class ReminderActions
     End Function
     Private Shared Function IsMonthFirstInSystemDate() As String
         Try
-            ' Reads the invariant culture's short date pattern, not the current culture's. The
-            ' first field decides, and the second is checked only when the first has neither d nor
-            ' M.
-            Dim format As String() = Split(CultureInfo.InvariantCulture.DateTimeFormat.ShortDatePattern, CultureInfo.InvariantCulture.DateTimeFormat.DateSeparator)
+            ' Reads the current culture's short date pattern. The first field decides, and the
+            ' second is checked only when the first has neither d nor M.
+            Dim format As String() = Split(CultureInfo.CurrentCulture.DateTimeFormat.ShortDatePattern, CultureInfo.CurrentCulture.DateTimeFormat.DateSeparator)
             Dim isMonthFirst, isDayFirst As Boolean
             If format(0).Contains("d") Then
                 isDayFirst = True

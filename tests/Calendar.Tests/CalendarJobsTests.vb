@@ -195,6 +195,20 @@ Public Class CalendarJobsTests
     End Sub
 
     <Fact>
+    Public Sub LeaveDateTypedDayFirstIsReadAsDayAndMonthOnADayFirstSystem()
+        ' The quick leave's date step reads "28/01" (its own example) on a system whose dates are day-first.
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Try
+            Dim args As Object() = {"28/01", "", "", "", "", False, False}
+            GetType(ReminderActions).GetMethod("GetStartEndTime", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, args)
+            Assert.Equal(TaskActions.DisplayRomeDateOnlyFormat(New Date(Today.Year, 1, 28)), CStr(args(1)))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub EventKeysGiveBackTheirIdAndSource()
         ' An event's key (ToMeetingKey) is read back for its id, server and source, "ot" too.
         For Each source In {"mt", "le", "ot"}
