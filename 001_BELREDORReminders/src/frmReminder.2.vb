@@ -311,7 +311,7 @@ Partial Public Class frmReminder
     Public Sub DisplayReminder(ByVal eventDate As String, ByVal eventID As Long, ByVal eventType As Short, Optional ByVal isAddNew As Boolean = False, Optional ByVal isEditMeeting As Boolean = False, Optional ByVal remoteServerID As Long = 0, Optional ByVal MsgReminder As String = "")
         Try
             PHost.SetCalendarMonthView(False)
-            ReminderActions.OpenMeeting(eventID, eventType, TaskMode, TaskKey, isEditMeeting, "", Nothing, False, 0, 0, "", remoteServerID, MsgReminder, False, Nothing, 0)
+            ReminderActions.OpenMeeting(If(isAddNew, 0, eventID), eventType, TaskMode, TaskKey, isEditMeeting, eventDate, Nothing, False, 0, 0, "", remoteServerID, MsgReminder, False, Nothing, 0)
         Catch ex As Exception
             LogData(ex)
         End Try

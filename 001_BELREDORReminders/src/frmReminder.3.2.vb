@@ -363,7 +363,7 @@ Partial Public Class frmReminder
             PHost.SetCalendarMonthView(False)
 
 
-            ReminderActions.OpenMeeting(eventID, eventType, Me.TaskMode, Me.TaskKey, isEditMeeting, "", Nothing, False, 0, 0, "", remoteServerID, MsgReminder, False, Nothing, 0)
+            ReminderActions.OpenMeeting(If(isAddNew, 0, eventID), eventType, Me.TaskMode, Me.TaskKey, isEditMeeting, eventDate, Nothing, False, 0, 0, "", remoteServerID, MsgReminder, False, Nothing, 0)
         Catch ex As Exception
             LogData(ex)
         End Try

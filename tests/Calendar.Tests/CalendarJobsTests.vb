@@ -162,6 +162,29 @@ Public Class CalendarJobsTests
     End Sub
 
     <Fact>
+    Public Sub AltNOnTheDayListOpensANewEventAtTheSelectedSlot()
+        ReminderActions.AddReminder("r4", 0, "Dentist", Today.AddHours(20).ToString(ModRemind.DATE_CONVERTOR.GetCultureInfo()), "", "", "0", "0", "")
+        _host.OpenListForm(PluginListClassNames.REMINDER)
+        Dim list = CType(_host.ActiveList.ListForm, frmReminder)
+        list.Show()
+        Try
+            list.DayViewClick()
+            ' The reminder's slot is selected and Alt+N pressed: a new event for that slot, not the reminder.
+            list.dgvReminder.CurrentCell = list.dgvReminder.Rows.Cast(Of Windows.Forms.DataGridViewRow)().First(Function(row) CStr(row.Cells(2).Value) = "Dentist").Cells(2)
+            Dim slot = list.GetDayViewReminderDate()
+            GetType(Windows.Forms.Control).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).
+                Invoke(list.dgvReminder, {New Windows.Forms.KeyEventArgs(Windows.Forms.Keys.Alt Or Windows.Forms.Keys.N)})
+            Dim opened = Windows.Forms.Application.OpenForms.OfType(Of AddMeeting)().Single()
+            Assert.Equal({"Reminder_0_0", slot}, {opened.Key, opened.DefaultDate})
+        Finally
+            For Each f In Windows.Forms.Application.OpenForms.OfType(Of AddMeeting)().ToList()
+                f.Dispose()
+            Next
+            list.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ReminderSavedIsListedForItsDay()
         Dim day = Today.AddDays(3)
         ' What the reminder dialog saves (a new reminder: id 0).
