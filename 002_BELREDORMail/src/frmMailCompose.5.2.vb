@@ -461,6 +461,7 @@ Partial Public Class frmAddMail : Inherits BELREDOR.Plugin.Details
     Dim doc As IHTMLDocument2
     Dim sel As IHTMLTxtRange
     Try
+      doc = CType(webrMail.Document.DomDocument, IHTMLDocument2)
       ' Retrieve current selection in the control's document and typecast to TextRange
       sel = CType(doc.selection.createRange, IHTMLTxtRange)
       ' Check if text from the document is being sel, return if not
