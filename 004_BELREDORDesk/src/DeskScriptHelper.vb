@@ -181,6 +181,8 @@ Partial Public NotInheritable Class DeskScriptHelper
             If Not TryGetWebUri(url, target) Then Exit Sub
 
             Dim filePath As String = GetAttachmentCachePath(target)
+            ' A file that runs a program when opened is not fetched and started here: its link goes to the browser.
+            If filePath IsNot Nothing AndAlso RunnableExtensions.Contains(IO.Path.GetExtension(filePath).ToLowerInvariant()) Then filePath = Nothing
 
             If filePath IsNot Nothing AndAlso Not IO.File.Exists(filePath) Then
                 IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(filePath))
@@ -482,6 +484,8 @@ Partial Public NotInheritable Class DeskScriptHelper
     Private Sub TestHTML()
         Console.WriteLine(_tDetail.webTicket.Document.Body.InnerHtml)
     End Sub
+
+    Private Shared ReadOnly RunnableExtensions As String() = {".exe", ".com", ".scr", ".pif", ".bat", ".cmd", ".msi", ".msp", ".vbs", ".vbe", ".js", ".jse", ".wsf", ".wsh", ".ps1", ".hta", ".cpl", ".msc", ".jar", ".lnk", ".reg"}
 
     Private Shared Function GetAttachmentCachePath(ByVal target As Uri) As String
         Dim fileName As String = Uri.UnescapeDataString(target.Segments(target.Segments.Length - 1)).TrimEnd("/"c)

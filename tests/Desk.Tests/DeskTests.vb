@@ -141,6 +141,24 @@ Public Class DeskTests
         Assert.Equal("op2", CStr(t("assignee")))
     End Sub
 
+    ''' <summary>A ticket's attachment that runs a program when opened (setup.exe) is not fetched to be started: its link
+    ''' goes to the browser; a text file is fetched and opened as before.</summary>
+    <Fact>
+    Public Sub AnAttachmentThatRunsAProgramIsNotFetchedToBeStarted()
+        SignIn()
+        Dim id = CStr(Ticket("Cannot sign in")("_id"))
+        DeskActions.OpenTicketDetailIfNotExists(id, True)
+        WaitFor(Function() CollectionHelper.CheckDeskExists(id), "the ticket tab")
+        Dim page = Script(CollectionHelper.GetDesk(id))
+        Dim folder = IO.Path.Combine(_dir, "files", DeskStore.EntityName, Date.Now.ToString("MM-yyyy", Globalization.CultureInfo.InvariantCulture))
+        IO.Directory.CreateDirectory(folder)
+        IO.File.WriteAllText(IO.Path.Combine(folder, "notes.txt"), "trace 42")
+        IO.File.WriteAllText(IO.Path.Combine(folder, "setup.exe"), "not a program")
+        page.DownloadAndOpenURL(DeskActions.GetFileUrl(DeskStore.EntityName, Date.Now, "notes.txt", ""))
+        page.DownloadAndOpenURL(DeskActions.GetFileUrl(DeskStore.EntityName, Date.Now, "setup.exe", ""))
+        Assert.Equal({"notes.txt"}, IO.Directory.GetFiles(IO.Path.Combine(_dir, "Temp", "Desk", "Files"), "*", IO.SearchOption.AllDirectories).Select(Function(f) IO.Path.GetFileName(f)))
+    End Sub
+
     Private Function ListForm() As TicketList
         Return CType(Find(Of Control)("TicketList"), TicketList)
     End Function
