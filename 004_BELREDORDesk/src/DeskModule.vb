@@ -308,14 +308,14 @@ Public Class DeskModule
                 Exit Sub
             End If
             Dim appearOffline As String = String.Empty
-            ' Offline (010's UserStatus has no NotAvailable) sends "1". Every other status sends "A".
+            ' Offline (010's UserStatus has no NotAvailable) sends "A" (not available). Every other status sends "1".
             Select Case u.UserStatus
                 Case BELREDOR.User.UserStatus.Offline
-                    appearOffline = "1"
-                    DCLIENT.IsNotAvailable = False
-                Case Else
                     appearOffline = "A"
                     DCLIENT.IsNotAvailable = True
+                Case Else
+                    appearOffline = "1"
+                    DCLIENT.IsNotAvailable = False
             End Select
             SendAppearOffline(appearOffline)
         Catch ex As Exception

@@ -216,6 +216,25 @@ Public Class DeskTests
         settings.Close()
     End Sub
 
+    ''' <summary>With the messenger's status mirrored (appear offline), the agent's own Online sets the desk available ("1"
+    ''' on the server) and Offline sets it not available ("A"), as the settings' menu does.</summary>
+    <Fact>
+    Public Sub TheMirroredMessengerStatusSetsTheAgentAvailableOrNot()
+        SignIn()
+        DeskModule.IS_APPEAR_OFFLINE = True
+        Dim u As New BELREDOR.User.UserInfo With {.UserId = BELREDOR.User.UserServices.GetCurrentUserID(), .UserStatus = BELREDOR.User.UserStatus.Online}
+        BELREDOR.User.UserServices.RaiseEvent_OnStatusChange(u)
+        WaitFor(Function() CStr(_server.Store.FindOperator("op1")("status")) = "1", "available on the server")
+        u.UserStatus = BELREDOR.User.UserStatus.Offline
+        BELREDOR.User.UserServices.RaiseEvent_OnStatusChange(u)
+        WaitFor(Function() CStr(_server.Store.FindOperator("op1")("status")) = "A", "not available on the server")
+        Click(Find(Of Label)("lblSettings"))
+        WaitFor(Function() Application.OpenForms.OfType(Of TicketSettings).Any(), "the settings")
+        Dim settings = Application.OpenForms.OfType(Of TicketSettings).First()
+        Assert.Equal("Not Available", CType(GetType(TicketSettings).GetProperty("lnkStatus", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(settings), LinkLabel).Text)
+        settings.Close()
+    End Sub
+
     ''' <summary>The assistant's improved email reply, shown in the dialog and sent from it, keeps its line breaks.</summary>
     <Fact>
     Public Sub TheImprovedReplyKeepsItsLineBreaks()
