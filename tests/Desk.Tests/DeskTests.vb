@@ -141,6 +141,24 @@ Public Class DeskTests
         Assert.Equal("op2", CStr(t("assignee")))
     End Sub
 
+    ''' <summary>A ticket's attachment that runs a program when opened (setup.exe) is not fetched to be started: its link
+    ''' goes to the browser; a text file is fetched and opened as before.</summary>
+    <Fact>
+    Public Sub AnAttachmentThatRunsAProgramIsNotFetchedToBeStarted()
+        SignIn()
+        Dim id = CStr(Ticket("Cannot sign in")("_id"))
+        DeskActions.OpenTicketDetailIfNotExists(id, True)
+        WaitFor(Function() CollectionHelper.CheckDeskExists(id), "the ticket tab")
+        Dim page = Script(CollectionHelper.GetDesk(id))
+        Dim folder = IO.Path.Combine(_dir, "files", DeskStore.EntityName, Date.Now.ToString("MM-yyyy", Globalization.CultureInfo.InvariantCulture))
+        IO.Directory.CreateDirectory(folder)
+        IO.File.WriteAllText(IO.Path.Combine(folder, "notes.txt"), "trace 42")
+        IO.File.WriteAllText(IO.Path.Combine(folder, "setup.exe"), "not a program")
+        page.DownloadAndOpenURL(DeskActions.GetFileUrl(DeskStore.EntityName, Date.Now, "notes.txt", ""))
+        page.DownloadAndOpenURL(DeskActions.GetFileUrl(DeskStore.EntityName, Date.Now, "setup.exe", ""))
+        Assert.Equal({"notes.txt"}, IO.Directory.GetFiles(IO.Path.Combine(_dir, "Temp", "Desk", "Files"), "*", IO.SearchOption.AllDirectories).Select(Function(f) IO.Path.GetFileName(f)))
+    End Sub
+
     Private Function ListForm() As TicketList
         Return CType(Find(Of Control)("TicketList"), TicketList)
     End Function
@@ -195,6 +213,25 @@ Public Class DeskTests
         Dim item = CType(GetType(TicketSettings).GetProperty("tsmNotAvailable", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(settings), ToolStripMenuItem)
         item.PerformClick()
         WaitFor(Function() CStr(_server.Store.FindOperator("op1")("status")) = "A", "the status on the server")
+        settings.Close()
+    End Sub
+
+    ''' <summary>With the messenger's status mirrored (appear offline), the agent's own Online sets the desk available ("1"
+    ''' on the server) and Offline sets it not available ("A"), as the settings' menu does.</summary>
+    <Fact>
+    Public Sub TheMirroredMessengerStatusSetsTheAgentAvailableOrNot()
+        SignIn()
+        DeskModule.IS_APPEAR_OFFLINE = True
+        Dim u As New BELREDOR.User.UserInfo With {.UserId = BELREDOR.User.UserServices.GetCurrentUserID(), .UserStatus = BELREDOR.User.UserStatus.Online}
+        BELREDOR.User.UserServices.RaiseEvent_OnStatusChange(u)
+        WaitFor(Function() CStr(_server.Store.FindOperator("op1")("status")) = "1", "available on the server")
+        u.UserStatus = BELREDOR.User.UserStatus.Offline
+        BELREDOR.User.UserServices.RaiseEvent_OnStatusChange(u)
+        WaitFor(Function() CStr(_server.Store.FindOperator("op1")("status")) = "A", "not available on the server")
+        Click(Find(Of Label)("lblSettings"))
+        WaitFor(Function() Application.OpenForms.OfType(Of TicketSettings).Any(), "the settings")
+        Dim settings = Application.OpenForms.OfType(Of TicketSettings).First()
+        Assert.Equal("Not Available", CType(GetType(TicketSettings).GetProperty("lnkStatus", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(settings), LinkLabel).Text)
         settings.Close()
     End Sub
 
