@@ -677,18 +677,22 @@ Partial Public Class DownloadModule
     Private Sub ExecuteSQL(server As String, port As String, database As String, username As String, passw As String, filename As String)
         Try
             Dim mySqlBin As String = Path.Combine(_rootPath, "mysql\bin\mysql.exe")
-            Dim redirectingString As String = String.Format("""{6}"" -h {0} --port={1} -u {2}  --password=""{3}"" {4} < ""{5}""", server, port, username, passw, database, filename, mySqlBin)
+            Dim optionsName As String = Path.Combine(_rootPath, "mysqldb.cnf")
+            Dim redirectingString As String = String.Format("""{6}"" --defaults-extra-file=""{3}"" -h {0} --port={1} -u {2} {4} < ""{5}""", server, port, username, optionsName, database, filename, mySqlBin)
             Dim batName As String = Path.Combine(_rootPath, "mysqldb.bat")
 
             If File.Exists(batName) Then
                 File.Delete(batName)
             End If
 
+            ' The tool reads the password from its option file (\ and " escaped), so no shell reads it.
+            BELREDOR.Plugin.ModCommon.WriteFile(optionsName, "[client]" & vbCrLf & "password=""" & passw.Replace("\", "\\").Replace("""", "\""") & """" & vbCrLf)
             BELREDOR.Plugin.ModCommon.WriteFile(batName, redirectingString)
 
             ProcessFile(batName)
 
             File.Delete(batName)
+            File.Delete(optionsName)
         Catch ex As Exception
             DebugLog.Write(ex)
         End Try

@@ -110,6 +110,53 @@ Public Class ServerPluginTests
         End Try
     End Sub
 
+    ''' <summary>The Wall's database user (OutputMysql.ini) has a password with a dollar sign and a quote: the set-up's SQL
+    ''' still reaches the database.</summary>
+    <Fact>
+    Public Sub ServerManager_DownloadsTheWall_WithADatabasePasswordOfShellCharacters()
+        Dim dir = NewFolder(), password = "Sun$hine""7"
+        Call Run("mariadb-install-db", $"--no-defaults --datadir={dir}/db --auth-root-authentication-method=normal --skip-test-db").WaitForExit()
+        Dim server = Run("mariadbd", $"--no-defaults --datadir={dir}/db --socket={dir}/s.sock --port=14406 --bind-address=127.0.0.1 --user=root --old-mode=NO_NULL_COLLATION_IDS")
+        Try
+            Dim adminCs = LSDb.MySQLServerConnectionString("127.0.0.1", "14406", "", "root", "")
+            Dim tries = 0
+            While Not LSDb.TestConnection(ServerDatabaseType.MYSQL, adminCs)
+                tries += 1
+                Assert.True(tries < 60, "MariaDB did not start")
+                Threading.Thread.Sleep(500)
+            End While
+            Using con As New MySqlConnection(adminCs)
+                con.Open()
+                Dim create As New MySqlCommand("CREATE DATABASE outputwall; CREATE USER wall@localhost IDENTIFIED BY @p; GRANT ALL ON outputwall.* TO wall@localhost", con)
+                create.Parameters.AddWithValue("@p", password)
+                create.ExecuteNonQuery()
+            End Using
+            Dim repo = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", ".."))
+            Environment.SetEnvironmentVariable("PATH", Path.Combine(repo, "stubs", "WindowsServiceControl") & ":" & Environment.GetEnvironmentVariable("PATH"))
+            Environment.SetEnvironmentVariable("SC_STANDIN_DIR", Path.Combine(dir, "services"))
+
+            Using serverProgram As New ServerProcess(Sub(f)
+                                                         Directory.CreateDirectory(Path.Combine(f, "Plugins", "Output"))
+                                                         File.WriteAllText(Path.Combine(f, "Plugins", "Output", "OutputMysql.ini"), "[DBCONFIG]" & vbCrLf & "DBUsername=wall" & vbCrLf & "DBPassword=" & password & vbCrLf)
+                                                     End Sub), downloads As New Stubs.WallVendorDownload.VendorDownloadServer(14190)
+                serverProgram.RunServerManager("plugins")
+                Dim cfg = Path.Combine(serverProgram.Folder, "BELREDOR.ServerManager.exe.config")
+                File.WriteAllText(cfg, File.ReadAllText(cfg).Replace("</configuration>", "<appSettings>" & String.Concat(System.Configuration.ConfigurationManager.AppSettings.AllKeys.Select(
+                    Function(k) $"<add key=""{k}"" value=""{System.Configuration.ConfigurationManager.AppSettings(k)}"" />")) & "</appSettings></configuration>"))
+
+                Assert.Contains("Output Wall: download done", serverProgram.RunServerManager("plugins", "Output Wall", "download"))
+            End Using
+            Using con As New MySqlConnection(LSDb.MySQLServerConnectionString("127.0.0.1", "14406", "outputwall", "wall", password))
+                con.Open()
+                Assert.Equal("127.0.0.1:14125,127.0.0.1:14125", New MySqlCommand("SELECT domain_url FROM ot_entity_accounts WHERE entity_id = 1", con).ExecuteScalar())
+            End Using
+        Finally
+            server.Kill()
+            server.WaitForExit()
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
     ''' <summary>029's start in the server's folder opens a plug-in's settings (its configuration class) with the server's
     ''' host; once loaded (ready: under Mono the form shows before its Load), save plays the user who saves them.</summary>
     Private Shared Sub Settings(serverProgram As ServerProcess, title As String, ready As Func(Of Form, Boolean), save As Action(Of Form))
