@@ -244,13 +244,16 @@ Public Class OutputServices
     End Sub
     Private Sub CreateBatchFile()
         Try
-            Dim SB As String = String.Format("""{0}\bin\mysqladmin.exe"" --port={1} --user={2} --password={3} shutdown", _pathMySQL, _sqlPort, _localDBUsername, _localDBPassword)
+            ' The tools read the password from their option file (\ and " escaped), so no shell reads it.
+            Dim optionsName As String = Path.Combine(_rootPath, "mysqlclient.cnf")
+            ModCommon.WriteFile(optionsName, "[client]" & vbCrLf & "password=""" & _localDBPassword.Replace("\", "\\").Replace("""", "\""") & """" & vbCrLf)
+            Dim SB As String = String.Format("""{0}\bin\mysqladmin.exe"" --defaults-extra-file=""{3}"" --port={1} --user={2} shutdown", _pathMySQL, _sqlPort, _localDBUsername, optionsName)
             ModCommon.WriteFile(Path.Combine(_rootPath, "mysqlshutdown.bat"), SB)
 
             Dim DB As String = "DEL /F """ & Path.Combine(_pathMySQLData, "ib_logfile0") & """" & vbNewLine
             DB = DB + "DEL /F """ & Path.Combine(_pathMySQLData, "ib_logfile1") & """" & vbNewLine
             DB = DB + "net start " + _services(1, 0) & vbNewLine
-            DB = DB + String.Format("""{0}\bin\mysqlcheck.exe"" --port={1} --user={2} --password={3} {4} > {5}", _pathMySQL, _sqlPort, _localDBUsername, _localDBPassword, _localDBName, """" & Path.Combine(_rootPath, "mysqlfail.log") & """")
+            DB = DB + String.Format("""{0}\bin\mysqlcheck.exe"" --defaults-extra-file=""{3}"" --port={1} --user={2} {4} > {5}", _pathMySQL, _sqlPort, _localDBUsername, optionsName, _localDBName, """" & Path.Combine(_rootPath, "mysqlfail.log") & """")
             ModCommon.WriteFile(Path.Combine(_rootPath, "mysqlfail.bat"), DB)
         Catch ex As Exception
             DebugLog.Write(ex)
@@ -471,14 +474,17 @@ Public Class OutputServices
                 _pathBackup = Me.GetApacheSettings().PathBackup
             End If
             Dim backupFile As String = _pathBackup & "outputtime-backup-" & Now.ToString("yyyy\-MM\-dd\-HH\-mm\-ss\-fff") & ".sql"
+            Dim optionsName As String = Path.Combine(_rootPath, "mysqldump.cnf")
+            ModCommon.WriteFile(optionsName, "[client]" & vbCrLf & "password=""" & _localDBPassword.Replace("\", "\\").Replace("""", "\""") & """" & vbCrLf)
             Using proc = New Process()
                 Dim procStartInfo = New ProcessStartInfo()
                 procStartInfo.WindowStyle = ProcessWindowStyle.Hidden
                 procStartInfo.FileName = Path.Combine(_pathMySQL, "bin\mysqldump.exe")
-                procStartInfo.Arguments = String.Format("--port={0} --user={1} ""--password={2}"" {3} ""--result-file={4}""", _sqlPort, _localDBUsername, _localDBPassword, _localDBName, backupFile)
+                procStartInfo.Arguments = String.Format("""--defaults-extra-file={2}"" --port={0} --user={1} {3} ""--result-file={4}""", _sqlPort, _localDBUsername, optionsName, _localDBName, backupFile)
                 proc.StartInfo = procStartInfo
                 proc.Start()
                 proc.WaitForExit()
+                File.Delete(optionsName)
 
             End Using
         Catch ex As Exception
