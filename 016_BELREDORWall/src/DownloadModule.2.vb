@@ -595,7 +595,7 @@ Partial Public Class DownloadModule
             sContent = ModCommon.ReplaceRegexGroup(sContent, "\['hostname'\]\s*=\s*'(?<server>.*?)';", "server", String.Format("{0}:{1}", server, port))
             sContent = ModCommon.ReplaceRegexGroup(sContent, "\['database'\]\s*=\s*'(?<database>.*?)';", "database", database)
             sContent = ModCommon.ReplaceRegexGroup(sContent, "\['username'\]\s*=\s*'(?<username>.*?)';", "username", username)
-            sContent = ModCommon.ReplaceRegexGroup(sContent, "\['password'\]\s*=\s*'(?<pasw>.*?)';", "pasw", passw)
+            sContent = ModCommon.ReplaceRegexGroup(sContent, "\['password'\]\s*=\s*'(?<pasw>.*?)';", "pasw", passw.Replace("\", "\\").Replace("'", "\'"))
 
             BELREDOR.Plugin.ModCommon.WriteFile(fname, sContent)
 

@@ -110,11 +110,11 @@ Public Class ServerPluginTests
         End Try
     End Sub
 
-    ''' <summary>The Wall's database user (OutputMysql.ini) has a password with a dollar sign and a quote: the set-up's SQL
-    ''' still reaches the database.</summary>
+    ''' <summary>The Wall's database user (OutputMysql.ini) has a password with a dollar sign and quotes: the set-up's SQL
+    ''' still reaches the database, and the Wall's PHP config holds it as a PHP string.</summary>
     <Fact>
     Public Sub ServerManager_DownloadsTheWall_WithADatabasePasswordOfShellCharacters()
-        Dim dir = NewFolder(), password = "Sun$hine""7"
+        Dim dir = NewFolder(), password = "O'Sun$hine""7"
         Call Run("mariadb-install-db", $"--no-defaults --datadir={dir}/db --auth-root-authentication-method=normal --skip-test-db").WaitForExit()
         Dim server = Run("mariadbd", $"--no-defaults --datadir={dir}/db --socket={dir}/s.sock --port=14406 --bind-address=127.0.0.1 --user=root --old-mode=NO_NULL_COLLATION_IDS")
         Try
@@ -145,6 +145,7 @@ Public Class ServerPluginTests
                     Function(k) $"<add key=""{k}"" value=""{System.Configuration.ConfigurationManager.AppSettings(k)}"" />")) & "</appSettings></configuration>"))
 
                 Assert.Contains("Output Wall: download done", serverProgram.RunServerManager("plugins", "Output Wall", "download"))
+                Assert.Contains("['password'] = 'O\'Sun$hine""7';", File.ReadAllText(Path.Combine(serverProgram.Folder, "Plugins", "Output", "www", "output", "application", "config", "client.db.php")))
             End Using
             Using con As New MySqlConnection(LSDb.MySQLServerConnectionString("127.0.0.1", "14406", "outputwall", "wall", password))
                 con.Open()
