@@ -595,7 +595,7 @@ Partial Public Class DownloadModule
             sContent = ModCommon.ReplaceRegexGroup(sContent, "\['hostname'\]\s*=\s*'(?<server>.*?)';", "server", String.Format("{0}:{1}", server, port))
             sContent = ModCommon.ReplaceRegexGroup(sContent, "\['database'\]\s*=\s*'(?<database>.*?)';", "database", database)
             sContent = ModCommon.ReplaceRegexGroup(sContent, "\['username'\]\s*=\s*'(?<username>.*?)';", "username", username)
-            sContent = ModCommon.ReplaceRegexGroup(sContent, "\['password'\]\s*=\s*'(?<pasw>.*?)';", "pasw", passw)
+            sContent = ModCommon.ReplaceRegexGroup(sContent, "\['password'\]\s*=\s*'(?<pasw>.*?)';", "pasw", passw.Replace("\", "\\").Replace("'", "\'"))
 
             BELREDOR.Plugin.ModCommon.WriteFile(fname, sContent)
 
@@ -677,18 +677,22 @@ Partial Public Class DownloadModule
     Private Sub ExecuteSQL(server As String, port As String, database As String, username As String, passw As String, filename As String)
         Try
             Dim mySqlBin As String = Path.Combine(_rootPath, "mysql\bin\mysql.exe")
-            Dim redirectingString As String = String.Format("""{6}"" -h {0} --port={1} -u {2}  --password=""{3}"" {4} < ""{5}""", server, port, username, passw, database, filename, mySqlBin)
+            Dim optionsName As String = Path.Combine(_rootPath, "mysqldb.cnf")
+            Dim redirectingString As String = String.Format("""{6}"" --defaults-extra-file=""{3}"" -h {0} --port={1} -u {2} {4} < ""{5}""", server, port, username, optionsName, database, filename, mySqlBin)
             Dim batName As String = Path.Combine(_rootPath, "mysqldb.bat")
 
             If File.Exists(batName) Then
                 File.Delete(batName)
             End If
 
+            ' The tool reads the password from its option file (\ and " escaped), so no shell reads it.
+            BELREDOR.Plugin.ModCommon.WriteFile(optionsName, "[client]" & vbCrLf & "password=""" & passw.Replace("\", "\\").Replace("""", "\""") & """" & vbCrLf)
             BELREDOR.Plugin.ModCommon.WriteFile(batName, redirectingString)
 
             ProcessFile(batName)
 
             File.Delete(batName)
+            File.Delete(optionsName)
         Catch ex As Exception
             DebugLog.Write(ex)
         End Try
