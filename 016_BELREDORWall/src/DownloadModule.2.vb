@@ -685,8 +685,7 @@ Partial Public Class DownloadModule
                 File.Delete(batName)
             End If
 
-            ' The tool reads the password from its option file (\ and " escaped), so no shell reads it.
-            BELREDOR.Plugin.ModCommon.WriteFile(optionsName, "[client]" & vbCrLf & "password=""" & passw.Replace("\", "\\").Replace("""", "\""") & """" & vbCrLf)
+            BELREDOR.Plugin.ModCommon.WriteMySqlOptionFile(optionsName, passw)
             BELREDOR.Plugin.ModCommon.WriteFile(batName, redirectingString)
 
             ProcessFile(batName)

@@ -52,6 +52,12 @@ Public Module ModCommon
         End Try
     End Sub
 
+    ''' <summary>Writes a MySQL option file with the password (\ and " escaped), which the MySQL tools read when named by
+    ''' --defaults-extra-file, so no shell reads the password.</summary>
+    Public Sub WriteMySqlOptionFile(ByVal file As String, ByVal password As String)
+        WriteFile(file, "[client]" & vbCrLf & "password=""" & password.Replace("\", "\\").Replace("""", "\""") & """" & vbCrLf)
+    End Sub
+
     Public Sub AppendFile(ByVal file As String, ByVal content As String)
         Try
             Using sw As StreamWriter = IO.File.AppendText(file)

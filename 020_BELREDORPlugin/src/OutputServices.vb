@@ -244,9 +244,8 @@ Public Class OutputServices
     End Sub
     Private Sub CreateBatchFile()
         Try
-            ' The tools read the password from their option file (\ and " escaped), so no shell reads it.
             Dim optionsName As String = Path.Combine(_rootPath, "mysqlclient.cnf")
-            ModCommon.WriteFile(optionsName, "[client]" & vbCrLf & "password=""" & _localDBPassword.Replace("\", "\\").Replace("""", "\""") & """" & vbCrLf)
+            ModCommon.WriteMySqlOptionFile(optionsName, _localDBPassword)
             Dim SB As String = String.Format("""{0}\bin\mysqladmin.exe"" --defaults-extra-file=""{3}"" --port={1} --user={2} shutdown", _pathMySQL, _sqlPort, _localDBUsername, optionsName)
             ModCommon.WriteFile(Path.Combine(_rootPath, "mysqlshutdown.bat"), SB)
 
@@ -475,7 +474,7 @@ Public Class OutputServices
             End If
             Dim backupFile As String = _pathBackup & "outputtime-backup-" & Now.ToString("yyyy\-MM\-dd\-HH\-mm\-ss\-fff") & ".sql"
             Dim optionsName As String = Path.Combine(_rootPath, "mysqldump.cnf")
-            ModCommon.WriteFile(optionsName, "[client]" & vbCrLf & "password=""" & _localDBPassword.Replace("\", "\\").Replace("""", "\""") & """" & vbCrLf)
+            ModCommon.WriteMySqlOptionFile(optionsName, _localDBPassword)
             Using proc = New Process()
                 Dim procStartInfo = New ProcessStartInfo()
                 procStartInfo.WindowStyle = ProcessWindowStyle.Hidden
