@@ -53,68 +53,12 @@ Public Class ServerPluginTests
     End Function
 
     ''' <summary>The server manager (029) in the server's folder downloads and sets up the Wall (its IDownloadModule) through
-    ''' the stand-ins, into MariaDB, and stamps the change for the server.</summary>
+    ''' the stand-ins, into MariaDB as the Wall's database user of OutputMysql.ini, whose password has a dollar sign and
+    ''' quotes, and stamps the change for the server.</summary>
     <Fact>
     Public Sub ServerManager_DownloadsTheWall_DeploysAgainstMariaDB()
-        Dim dir = NewFolder()
-        ' The bundle's MySQL answers on 14406 (OutputServices.GetMySQLSettings' default); a private MariaDB stands there.
-        Call Run("mariadb-install-db", $"--no-defaults --datadir={dir}/db --auth-root-authentication-method=normal --skip-test-db").WaitForExit()
-        Dim server = Run("mariadbd", $"--no-defaults --datadir={dir}/db --socket={dir}/s.sock --port=14406 --bind-address=127.0.0.1 --user=root --skip-grant-tables --old-mode=NO_NULL_COLLATION_IDS")
-        Try
-            Dim adminCs = LSDb.MySQLServerConnectionString("127.0.0.1", "14406", "", "root", "")
-            Dim tries = 0
-            While Not LSDb.TestConnection(ServerDatabaseType.MYSQL, adminCs)
-                tries += 1
-                Assert.True(tries < 60, "MariaDB did not start")
-                Threading.Thread.Sleep(500)
-            End While
-            Using con As New MySqlConnection(adminCs)
-                con.Open()
-                Call New MySqlCommand("CREATE DATABASE outputwall", con).ExecuteNonQuery()
-            End Using
-            ' The Windows service control stand-in (stubs/WindowsServiceControl/sc.exe) on the PATH.
-            Dim repo = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", ".."))
-            Environment.SetEnvironmentVariable("PATH", Path.Combine(repo, "stubs", "WindowsServiceControl") & ":" & Environment.GetEnvironmentVariable("PATH"))
-            Environment.SetEnvironmentVariable("SC_STANDIN_DIR", Path.Combine(dir, "services"))
-
-            Using serverProgram As New ServerProcess(), downloads As New Stubs.WallVendorDownload.VendorDownloadServer(14190)
-                serverProgram.RunServerManager("plugins")
-                ' The package addresses (this project's App.config) point 029 at the stand-in download server.
-                Dim cfg = Path.Combine(serverProgram.Folder, "BELREDOR.ServerManager.exe.config")
-                File.WriteAllText(cfg, File.ReadAllText(cfg).Replace("</configuration>", "<appSettings>" & String.Concat(System.Configuration.ConfigurationManager.AppSettings.AllKeys.Select(
-                    Function(k) $"<add key=""{k}"" value=""{System.Configuration.ConfigurationManager.AppSettings(k)}"" />")) & "</appSettings></configuration>"))
-
-                Dim lines = serverProgram.RunServerManager("plugins", "Output Wall", "download")
-
-                Assert.Equal({"Downloading Apache Files", "Downloading MySQL Files", "Downloading Output Wall Files", "Update Config File", "Starting Apache Server", "Starting MySQL Server", "Updating Configuration Files"},
-                             lines.Where(Function(s) s.StartsWith("Downloading") OrElse s.StartsWith("Starting") OrElse s.StartsWith("Updat")).Distinct().ToArray())
-                Assert.Contains("Output Wall: download done", lines)
-                Assert.True(File.Exists(Path.Combine(dir, "services", OutputServiceTypes.APACHE)))
-                Assert.Contains("'localhost:14406'", File.ReadAllText(Path.Combine(serverProgram.Folder, "Plugins", "Output", "www", "output", "application", "config", "client.db.php")))
-                ' The Wall's pages call the server's Web API (ls.cfg's ListenWebAPIServerPort); the Wall itself is on the web server port.
-                Assert.Contains("'http://127.0.0.1:14126/'", File.ReadAllText(Path.Combine(serverProgram.Folder, "Plugins", "Output", "www", "output", "application", "config", "client.php")))
-                ConfigOpt.Initialize(Path.Combine(serverProgram.Folder, "ls.cfg"))
-                Assert.Equal("True", ConfigOpt.GetOption("Downloaded", ""))
-                Assert.Equal("http://127.0.0.1:14125/output/wall/", ConfigOpt.GetOption("URL", ""))
-                Dim serverDb As New LSDb(LSDb.SQLiteConnectionString(Path.Combine(serverProgram.Folder, "DraleZa.db3")))
-                Assert.NotNull(serverDb.GetSettingsByBigType(serverDb.GetFirstCompanyID(), "PluginProcessDate"))
-            End Using
-            Using con As New MySqlConnection(LSDb.MySQLServerConnectionString("127.0.0.1", "14406", "outputwall", "root", ""))
-                con.Open()
-                Assert.Equal("127.0.0.1:14125,127.0.0.1:14125", New MySqlCommand("SELECT domain_url FROM ot_entity_accounts WHERE entity_id = 1", con).ExecuteScalar())
-            End Using
-        Finally
-            server.Kill()
-            server.WaitForExit()
-            Directory.Delete(dir, True)
-        End Try
-    End Sub
-
-    ''' <summary>The Wall's database user (OutputMysql.ini) has a password with a dollar sign and quotes: the set-up's SQL
-    ''' still reaches the database, and the Wall's PHP config holds it as a PHP string.</summary>
-    <Fact>
-    Public Sub ServerManager_DownloadsTheWall_WithADatabasePasswordOfShellCharacters()
         Dim dir = NewFolder(), password = "O'Sun$hine""7"
+        ' The bundle's MySQL answers on 14406 (OutputServices.GetMySQLSettings' default); a private MariaDB stands there.
         Call Run("mariadb-install-db", $"--no-defaults --datadir={dir}/db --auth-root-authentication-method=normal --skip-test-db").WaitForExit()
         Dim server = Run("mariadbd", $"--no-defaults --datadir={dir}/db --socket={dir}/s.sock --port=14406 --bind-address=127.0.0.1 --user=root --old-mode=NO_NULL_COLLATION_IDS")
         Try
@@ -131,6 +75,7 @@ Public Class ServerPluginTests
                 create.Parameters.AddWithValue("@p", password)
                 create.ExecuteNonQuery()
             End Using
+            ' The Windows service control stand-in (stubs/WindowsServiceControl/sc.exe) on the PATH.
             Dim repo = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", ".."))
             Environment.SetEnvironmentVariable("PATH", Path.Combine(repo, "stubs", "WindowsServiceControl") & ":" & Environment.GetEnvironmentVariable("PATH"))
             Environment.SetEnvironmentVariable("SC_STANDIN_DIR", Path.Combine(dir, "services"))
@@ -140,12 +85,27 @@ Public Class ServerPluginTests
                                                          File.WriteAllText(Path.Combine(f, "Plugins", "Output", "OutputMysql.ini"), "[DBCONFIG]" & vbCrLf & "DBUsername=wall" & vbCrLf & "DBPassword=" & password & vbCrLf)
                                                      End Sub), downloads As New Stubs.WallVendorDownload.VendorDownloadServer(14190)
                 serverProgram.RunServerManager("plugins")
+                ' The package addresses (this project's App.config) point 029 at the stand-in download server.
                 Dim cfg = Path.Combine(serverProgram.Folder, "BELREDOR.ServerManager.exe.config")
                 File.WriteAllText(cfg, File.ReadAllText(cfg).Replace("</configuration>", "<appSettings>" & String.Concat(System.Configuration.ConfigurationManager.AppSettings.AllKeys.Select(
                     Function(k) $"<add key=""{k}"" value=""{System.Configuration.ConfigurationManager.AppSettings(k)}"" />")) & "</appSettings></configuration>"))
 
-                Assert.Contains("Output Wall: download done", serverProgram.RunServerManager("plugins", "Output Wall", "download"))
-                Assert.Contains("['password'] = 'O\'Sun$hine""7';", File.ReadAllText(Path.Combine(serverProgram.Folder, "Plugins", "Output", "www", "output", "application", "config", "client.db.php")))
+                Dim lines = serverProgram.RunServerManager("plugins", "Output Wall", "download")
+
+                Assert.Equal({"Downloading Apache Files", "Downloading MySQL Files", "Downloading Output Wall Files", "Update Config File", "Starting Apache Server", "Starting MySQL Server", "Updating Configuration Files"},
+                             lines.Where(Function(s) s.StartsWith("Downloading") OrElse s.StartsWith("Starting") OrElse s.StartsWith("Updat")).Distinct().ToArray())
+                Assert.Contains("Output Wall: download done", lines)
+                Assert.True(File.Exists(Path.Combine(dir, "services", OutputServiceTypes.APACHE)))
+                Dim dbConfig = File.ReadAllText(Path.Combine(serverProgram.Folder, "Plugins", "Output", "www", "output", "application", "config", "client.db.php"))
+                Assert.Contains("'localhost:14406'", dbConfig)
+                Assert.Contains("['password'] = 'O\'Sun$hine""7';", dbConfig)
+                ' The Wall's pages call the server's Web API (ls.cfg's ListenWebAPIServerPort); the Wall itself is on the web server port.
+                Assert.Contains("'http://127.0.0.1:14126/'", File.ReadAllText(Path.Combine(serverProgram.Folder, "Plugins", "Output", "www", "output", "application", "config", "client.php")))
+                ConfigOpt.Initialize(Path.Combine(serverProgram.Folder, "ls.cfg"))
+                Assert.Equal("True", ConfigOpt.GetOption("Downloaded", ""))
+                Assert.Equal("http://127.0.0.1:14125/output/wall/", ConfigOpt.GetOption("URL", ""))
+                Dim serverDb As New LSDb(LSDb.SQLiteConnectionString(Path.Combine(serverProgram.Folder, "DraleZa.db3")))
+                Assert.NotNull(serverDb.GetSettingsByBigType(serverDb.GetFirstCompanyID(), "PluginProcessDate"))
             End Using
             Using con As New MySqlConnection(LSDb.MySQLServerConnectionString("127.0.0.1", "14406", "outputwall", "wall", password))
                 con.Open()
