@@ -140,8 +140,8 @@ Class FileRouter
             End If
 
             ' This handler can be added on top of a forwarding one, so a chunk is both relayed
-            ' live and written to the temp file.
-            If (Not String.IsNullOrEmpty(OfflineUsersKey)) OrElse (String.IsNullOrEmpty(_fileName) AndAlso Not String.IsNullOrEmpty(OnlineUserKey)) Then
+            ' live and written to the temp file. A route with a file name has its own writer.
+            If String.IsNullOrEmpty(_fileName) AndAlso (Not String.IsNullOrEmpty(OfflineUsersKey) OrElse Not String.IsNullOrEmpty(OnlineUserKey)) Then
                 If Not String.IsNullOrEmpty(_tempFileName) Then
                     Dim fileParentPath = IO.Path.GetDirectoryName(_tempFileName)
                     If Not IO.Directory.Exists(fileParentPath) Then

@@ -116,7 +116,9 @@ Friend Class PeerActions
                     c.CloseConnection()
             End Select
         Catch ex As Exception
-
+            ' A payload without its user, name and group fields is refused as another mechanism is.
+            c.Send(New protocol.stream.SASLFailure(protocol.stream.SASLFailureType.temporary_auth_failure))
+            c.CloseConnection()
         End Try
     End Sub
 

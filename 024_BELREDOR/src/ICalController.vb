@@ -141,8 +141,6 @@ Public Class ICalController
                 Dim userList = gLS.GetUserNameList(eTasks.Select(Function(t) t.CreatedBy).Distinct.ToArray)
 
                 For Each task In eTasks
-                    Dim todo As [Event] = calendar.Create(Of [Event])()
-
                     Dim summaryText = String.Empty
 
                     Dim newTaskStart = task.StartDate.ToLocalTime
@@ -192,6 +190,8 @@ Public Class ICalController
                         ' Handle repeat events
                         RepeatEvents(sDate, eDate, task, calendar, settings)
                     Else
+                        Dim todo As [Event] = calendar.Create(Of [Event])()
+
                         todo.Summary = summaryText
                         todo.UID = task.GroupChatKey
                         todo.Description = task.Description

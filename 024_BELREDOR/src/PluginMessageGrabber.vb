@@ -34,8 +34,6 @@ Friend NotInheritable Class PluginMessageGrabber
         If m_grabbing Is Nothing Then Exit Sub
         SyncLock m_grabbing
             m_grabbing.Clear()
-            ' After this, m_grabbing is Nothing, so Remove and OnElement exit early.
-            m_grabbing = Nothing
         End SyncLock
     End Sub
 

@@ -45,8 +45,8 @@ Public Class CalendarServerTests
         End Function
 
         ''' <summary>What the event dialog saves for a meeting with one invitee and a reminder lead time.</summary>
-        Public Sub AddMeeting(name As String, start As Date, invitee As Long, leadMinutes As Long)
-            ReminderActions.AddEvent(New OTProjectTaskArgs With {.Source = "mt", .TaskName = name, .StartDate = start, .FinishDate = start.AddMinutes(30),
+        Public Sub AddMeeting(name As String, start As Date, invitee As Long, leadMinutes As Long, Optional repeat As String = Nothing)
+            ReminderActions.AddEvent(New OTProjectTaskArgs With {.Source = "mt", .TaskName = name, .StartDate = start, .FinishDate = start.AddMinutes(30), .Repeat = repeat,
                                      .TempFollowers = invitee & "||", .AssigneeID = _host.CurrentUser.UserId, .PercentageComplete = leadMinutes, .ReminderDate = New Date(1900, 1, 1)})
         End Sub
 
@@ -319,8 +319,13 @@ Public Class CalendarServerTests
         Both(Sub(ann, annID, ben, benID)
                  ' Yesterday: within the link's months, and not due in another test.
                  ann.SaveSyncedReminder("Pharmacy", Today.AddDays(-1).AddHours(14))
+                 ' A yearly meeting: its day is an event of its own, and it leaves no event without a summary.
+                 ann.AddMeeting("Standup", Today.AddDays(-1).AddHours(9), benID, 0, "3")
                  Dim url = ann.SaveICalLink()
-                 Assert.Contains("SUMMARY:Pharmacy", New Net.WebClient().DownloadString(url))
+                 Dim ics = New Net.WebClient().DownloadString(url)
+                 Assert.Contains("SUMMARY:Pharmacy", ics)
+                 Assert.Contains("SUMMARY:Standup", ics)
+                 Assert.Equal(Split(ics, "BEGIN:VEVENT").Length, Split(ics, "SUMMARY:").Length)
                  Dim otherKey = url.Replace(New Uri(url).Segments(4), Guid.NewGuid().ToString() & "/")
                  Assert.Contains("Invalid key.", New Net.WebClient().DownloadString(otherKey))
              End Sub)

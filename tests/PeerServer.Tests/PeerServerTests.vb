@@ -233,25 +233,30 @@ Public Class PeerServerTests
     End Sub
 
     <Fact>
-    Public Sub ASignInWithAnotherSaslMechanismIsRefused()
-        Using tcp As New TcpClient("127.0.0.1", 15222)
-            tcp.ReceiveTimeout = 10000
-            Dim s = tcp.GetStream()
-            Dim received As New StringBuilder()
-            Dim sendAndRead = Function(xml As String, expected As String) As String
-                                  Dim b As Byte() = Encoding.UTF8.GetBytes(xml)
-                                  s.Write(b, 0, b.Length)
-                                  Dim buf(1023) As Byte
-                                  Dim n As Integer = -1
-                                  While n <> 0 AndAlso Not received.ToString().Contains(expected)
-                                      n = s.Read(buf, 0, buf.Length)
-                                      received.Append(Encoding.UTF8.GetString(buf, 0, n))
-                                  End While
-                                  Return received.ToString()
-                              End Function
-            Assert.Contains("<mechanism>CUSTOM-AUTH</mechanism>", sendAndRead("<stream:stream xmlns:stream=""http://etherx.jabber.org/streams"" xmlns=""jabber:client"" to=""peer"" version=""1.0"">", "</stream:features>"))
-            ' The server closes the connection; it never answers with success.
-            Assert.DoesNotContain("<success", sendAndRead("<auth xmlns=""urn:ietf:params:xml:ns:xmpp-sasl"" mechanism=""ANONYMOUS"">AA==</auth>", "<success"))
-        End Using
+    Public Sub ASignInWithAnotherSaslMechanismOrWithoutItsFieldsIsRefused()
+        ' Another mechanism; then the peer's own one with its address alone, without name and group.
+        For Each auth In {"mechanism=""ANONYMOUS"">AA==", "mechanism=""CUSTOM-AUTH"">" & Convert.ToBase64String(Encoding.UTF8.GetBytes(vbNullChar & "7@peer/om"))}
+            Using tcp As New TcpClient("127.0.0.1", 15222)
+                tcp.ReceiveTimeout = 10000
+                Dim s = tcp.GetStream()
+                Dim received As New StringBuilder()
+                Dim sendAndRead = Function(xml As String, expected As String) As String
+                                      Dim b As Byte() = Encoding.UTF8.GetBytes(xml)
+                                      s.Write(b, 0, b.Length)
+                                      Dim buf(1023) As Byte
+                                      Dim n As Integer = -1
+                                      While n <> 0 AndAlso Not received.ToString().Contains(expected)
+                                          n = s.Read(buf, 0, buf.Length)
+                                          received.Append(Encoding.UTF8.GetString(buf, 0, n))
+                                      End While
+                                      Return received.ToString()
+                                  End Function
+                Assert.Contains("<mechanism>CUSTOM-AUTH</mechanism>", sendAndRead("<stream:stream xmlns:stream=""http://etherx.jabber.org/streams"" xmlns=""jabber:client"" to=""peer"" version=""1.0"">", "</stream:features>"))
+                ' The server answers with a failure and closes the connection; it never answers with success.
+                Dim answer = sendAndRead("<auth xmlns=""urn:ietf:params:xml:ns:xmpp-sasl"" " & auth & "</auth>", "<success")
+                Assert.Contains("<failure", answer)
+                Assert.DoesNotContain("<success", answer)
+            End Using
+        Next
     End Sub
 End Class
