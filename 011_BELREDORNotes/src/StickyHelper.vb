@@ -334,14 +334,14 @@ Public Class WebBrowserExUndo
                 ' Makes AddUndo calls during the body replacement record nothing.
                 ignoreChange = True
                 ' With one entry it is restored and the list empties. With more, the entry before
-                ' the last is restored and removed, and the newest stays. For example [A,B,C]
-                ' restores B and leaves [A,C].
+                ' the last is restored and the newest is removed. For example [A,B,C] restores B
+                ' and leaves [A,B].
                 If storage.Count = 1 Then
                     Me.Document.Body.InnerHtml = storage(storage.Count - 1)
                     storage.RemoveAt(storage.Count - 1)
                 Else
                     Me.Document.Body.InnerHtml = storage(storage.Count - 2)
-                    storage.RemoveAt(storage.Count - 2)
+                    storage.RemoveAt(storage.Count - 1)
                 End If
                 ignoreChange = False
             End If

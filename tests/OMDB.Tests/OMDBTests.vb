@@ -100,6 +100,8 @@ Public Class OMDBTests
                                                           New NotesUser With {.UserID = 6, .Role = "R", .IsActive = True}})
 
         Assert.Equal("v1", repo.GetNoteByMessageID("N1").Description)
+        Assert.Equal(CInt(id), repo.GetNoteidByMessageID("N1"))
+        Assert.Equal(0, repo.GetNoteidByMessageID("none"))
         Assert.Equal({"5:W", "6:R"}, repo.GetNotesUserList(id).Select(Function(u) u.UserID & ":" & u.Role).OrderBy(Function(s) s))
         Assert.Equal("W", repo.GetRoleOfNotes(id, 5, ""))
         Assert.Equal("O", repo.GetRoleOfNotes(id, 3, ""))
@@ -114,6 +116,13 @@ Public Class OMDBTests
 
         repo.DeleteNote("N1", 3)
         Assert.True(repo.GetNote(id).IsDeleted)
+    End Sub
+
+    <Fact>
+    Public Sub NoteByModule_KeepsRemoteServer()
+        Dim repo As New OMRepository(NewDbPath())
+        repo.AddNote(New Notes With {.Title = "Task", .MessageID = "T1", .UserID = 0, .ModuleType = "TR", .ModuleID = 12, .RemoteServerID = 4, .CreatedDate = Now})
+        Assert.Equal(4L, repo.GetNoteByModuleID("TR", 12).RemoteServerID.Value)
     End Sub
 
     <Fact>
@@ -182,6 +191,15 @@ Public Class OMDBTests
         Dim second = repo.AddChatRoom(New ChatRoom With {.ChatRoomKey = "r2@conference", .ChatRoomName = "Two", .UpdatedDate = Now})
         Assert.NotEqual(first, second)
         Assert.Equal({"r1@conference", "r2@conference"}, repo.GetChatRooms().Select(Function(r) r.ChatRoomKey).OrderBy(Function(k) k))
+    End Sub
+
+    <Fact>
+    Public Sub ChatRoomUsers_TrailingSeparator_MembersStayActive()
+        Dim repo As New OMRepository(NewDbPath())
+        Dim room = repo.AddChatRoom(New ChatRoom With {.ChatRoomKey = "r1@conference", .ChatRoomName = "One", .UpdatedDate = Now})
+        Assert.True(repo.AddChatRoomUsers(room, "5|A;9|U"))
+        Assert.True(repo.AddChatRoomUsers(room, "5|A;9|U;"))
+        Assert.Equal({"5:A:True", "9:U:True"}, repo.GetChatRoomUsers(room).Select(Function(u) u.ServerUserID & ":" & u.Role & ":" & u.IsActive).OrderBy(Function(s) s))
     End Sub
 
 End Class

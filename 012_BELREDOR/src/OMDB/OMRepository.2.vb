@@ -167,11 +167,10 @@ Partial Public Class OMRepository
 
     Public Function GetNoteidByMessageID(ByVal messageID As String) As Integer
         Using context = New Entity.OMEntities(_connectionString)
-            ' When no note has this message id, FirstOrDefault gives Nothing and reading NoteID
-            ' throws; nothing here catches it.
-            Return (From n In context.om_notes
+            ' When no note has this message id, FirstOrDefault gives Nothing and the result is 0.
+            Return If((From n In context.om_notes
                     Where n.message_id = messageID
-                    Select New Notes With {.NoteID = n.note_id}).FirstOrDefault.NoteID
+                    Select New Notes With {.NoteID = n.note_id}).FirstOrDefault?.NoteID, 0)
         End Using
     End Function
 

@@ -51,6 +51,7 @@ Namespace OMDB
                                          .ModuleType = n.module_type,
                                          .ModuleID = n.module_id,
                                          .SnoozeTime = n.snooze_time,
+                                         .RemoteServerID = n.remote_server_id,
                                          .INotesUser = CType(n.notesusers, IEnumerable(Of om_notes_user))
                                      }).FirstOrDefault()
                 ReplaceNotesNullValues(note)

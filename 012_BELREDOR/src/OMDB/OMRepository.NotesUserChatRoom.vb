@@ -99,8 +99,9 @@ Partial Public Class OMRepository
 
     Function AddChatRoomUsers(ByVal chatRoomID As Integer, ByVal userIDs As String, Optional isRemoteServer As Boolean = False) As Boolean
         Try
-            ' Entries are separated by ";" and look like "id|role" or "id|role|name". Every entry
-            ' needs at least the id and role parts.
+            ' Entries are separated by ";" and look like "id|role" or "id|role|name". An entry
+            ' without both the id and role parts, such as the empty one after a trailing ";", is
+            ' skipped.
             Dim uRoleIDArr As String() = userIDs.Split(";")
             Dim chatRoomUser As BELREDOR.OMDB.Model.om_chatroom_user
             Dim _3arr() As String
@@ -118,6 +119,7 @@ Partial Public Class OMRepository
                     Dim serverUserId As Long = 0
                     Dim userDisplayName As String = String.Empty
                     _3arr = uid_role_aru.Split("|")
+                    If _3arr.Length < 2 Then Continue For
                     ' An ID that does not parse stays 0. The entry is then kept only when a remote
                     ' server supplies a display name.
                     Long.TryParse(_3arr(0), serverUserId)
