@@ -139,6 +139,8 @@ Public Class CustomDataGridView
             Dim dgrRow As DataGridViewRow = UpateShortCutUserDataGridRow(New DataGridViewRow() With {.Height = height, .Tag = detail.Key}, detail, cellFont, selectionBackColor)
 
             Me.Rows.Add(dgrRow)
+            ' The cell takes its image once it is in the grid: the setter reads the grid's inherited style.
+            If detail.Photo IsNot Nothing Then CType(Me.Rows(Me.Rows.Count - 1).Cells(0), PlainTextAndImageCell).Image = detail.Photo
         Catch ex As Exception
             Func.LogData(ex)
         End Try
@@ -174,6 +176,9 @@ Public Class CustomDataGridView
             Dim dgrRows() As DataGridViewRow = details.Select(Function(u As CustomDataGridViewDetail) UpateShortCutUserDataGridRow(New DataGridViewRow() With {.Height = height, .Tag = u.Key}, u, cellFont, selectionBackColor)).ToArray()
 
             Me.Rows.AddRange(dgrRows)
+            For i As Integer = 0 To dgrRows.Length - 1
+                If details(i).Photo IsNot Nothing Then CType(Me.Rows(i).Cells(0), PlainTextAndImageCell).Image = details(i).Photo
+            Next
         Catch ex As Exception
             Func.LogData(ex)
         End Try

@@ -58,6 +58,32 @@ Public Class SelectUsersTests
         End Using
     End Sub
 
+    ''' <summary> The short user list draws each user's photo at the left of the row, whether added alone or in a list. </summary>
+    <Fact>
+    Public Sub CustomDataGridView_DrawsTheUsersPhotos()
+        UserServices.Init(New TestUserHost())
+        Using f As New Form With {.Size = New Size(300, 200)}, photo As New Bitmap(24, 24)
+            Using g = Graphics.FromImage(photo)
+                g.Clear(Color.Red)
+            End Using
+            Dim grid As New CustomDataGridView With {.Dock = DockStyle.Fill}
+            f.Controls.Add(grid)
+            grid.Init()
+            grid.AddUsers(New List(Of CustomDataGridViewDetail) From {New CustomDataGridViewDetail With {.Key = "bob@srv", .Name = "Bob", .Photo = photo}})
+            grid.AddUser(New CustomDataGridViewDetail With {.Key = "carl@srv", .Name = "Carl", .Photo = photo})
+            grid.ShowMe()
+            f.Show()
+            Application.DoEvents()
+            Using bmp As New Bitmap(grid.Width, grid.Height)
+                grid.DrawToBitmap(bmp, New Rectangle(Point.Empty, bmp.Size))
+                For Each i In {0, 1}
+                    Dim r = grid.GetRowDisplayRectangle(i, False)
+                    Assert.Equal(Color.Red.ToArgb(), bmp.GetPixel(r.X + 14, r.Y + 18).ToArgb())
+                Next
+            End Using
+        End Using
+    End Sub
+
     Private Class TestUserHost
         Implements IUserHost
 
