@@ -11,7 +11,7 @@ Partial Public Class TicketList
 	''' <summary>
 	''' An unmatched tab, or any error, returns 0.
 	''' </summary>
-	Private Function GetSelectedTabTicketCount() As Int16
+	Private Function GetSelectedTabTicketCount() As Integer
 		Try
 
 			Select Case CURRENT_SELECTED_TAB

@@ -264,6 +264,23 @@ Public Class DeskTests
         Assert.Equal({"Invoice copy"}, GridSubjects())
     End Sub
 
+    ''' <summary>A department whose open total is past 32767 lists its first tickets and offers More for the rest.</summary>
+    <Fact>
+    Public Sub ADepartmentOfMoreThan32767OpenTicketsOffersMore()
+        SignIn()
+        SyncLock _server.Store
+            For i = 1 To 32768
+                _server.Store.AddTicket("Bulk " & i, "Text.", "Fay", "fay@example.test", "O", "", "d2")
+            Next
+        End SyncLock
+        Dim menu = CType(GetType(TicketList).GetProperty("mnuDepartments", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(ListForm()), ContextMenuStrip)
+        WaitFor(Function() menu.Items.Count = 4, "the departments")
+        menu.Items(3).PerformClick()
+        WaitFor(Function() Grid().Rows.Count = 20, "Sales' first open tickets")
+        Assert.Equal("Open(32769)", Find(Of Label)("lblOpen").Text)
+        Assert.True(Find(Of Label)("lblMore").Visible)
+    End Sub
+
     ''' <summary>My Tickets (department "0") lists and counts the tickets assigned to the signed-in agent (op1); a ticket of
     ''' no one's (the agent's mention) put to Pending is counted there but stays out of the list.</summary>
     <Fact>
