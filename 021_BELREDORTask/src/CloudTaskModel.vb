@@ -317,7 +317,8 @@ Public Class CloudTask
 
             Dim projectTaskDeletedResponse As New ProjectTaskDeletedResponse
 
-            If Not String.IsNullOrEmpty(result) Then
+            ' The invalid-token reply (raw or as a JSON string, as in GetProjects) is no object to read.
+            If Not String.IsNullOrEmpty(result) AndAlso result <> "Invalid API Token" AndAlso result <> """Invalid API Token""" Then
                 Dim jsonObject = WebAPIHelper.DeserializeStringToObject(result)
                 ' JavaScriptSerializer gives a dictionary for a JSON object, so a missing key
                 ' throws here.
@@ -329,8 +330,8 @@ Public Class CloudTask
                 End If
                 projectTaskDeletedResponse.sync_date = jsonObject("last_updated_date")
             End If
-            ' source is set to "ot" even when the body was empty, leaving task_ids and sync_date
-            ' unset.
+            ' source is set to "ot" even when the body was empty or the invalid-token reply, leaving
+            ' task_ids and sync_date unset.
             projectTaskDeletedResponse.source = "ot"
             result = WebAPIHelper.SerializeObjectToString(projectTaskDeletedResponse)
         End Using
