@@ -146,8 +146,9 @@ Public Class ScreenClipper : Inherits Form
         End Try
     End Function
     ''' <summary>
-    ''' Physical desktop resolution over the screen's bounds, e.g. 3840 / 2560 gives 1.5; the device
-    ''' context is the whole screen's, and only the divisor depends on the argument.
+    ''' Physical desktop resolution over the primary screen's bounds, e.g. 3840 / 2560 gives 1.5; the
+    ''' device context is the whole screen's, whose resolution is the primary screen's, so each screen
+    ''' is given the primary's scale.
     ''' </summary>
     Public Shared Function GetMonitorScale(ByVal screen As Screen) As MonitorScale
         Try
@@ -155,8 +156,8 @@ Public Class ScreenClipper : Inherits Form
             Using d As Graphics = Graphics.FromHwnd(IntPtr.Zero)
                 Dim desktop As IntPtr = d.GetHdc()
                 Try
-                    scale.ScaleX = GetDeviceCaps(desktop, DESKTOPHORZRES) / screen.Bounds.Width
-                    scale.ScaleY = GetDeviceCaps(desktop, DESKTOPVERTRES) / screen.Bounds.Height
+                    scale.ScaleX = GetDeviceCaps(desktop, DESKTOPHORZRES) / Windows.Forms.Screen.PrimaryScreen.Bounds.Width
+                    scale.ScaleY = GetDeviceCaps(desktop, DESKTOPVERTRES) / Windows.Forms.Screen.PrimaryScreen.Bounds.Height
                 Finally
                     ' The handle must be released before the Graphics is disposed, also when gdi32 fails.
                     d.ReleaseHdc(desktop)
@@ -196,7 +197,8 @@ Public Class ScreenClipper : Inherits Form
             Dim yScale As Double = 1
 
             Dim x As Integer = rect.X
-            Dim offset = ScreenClipper.GetScreenOffsetX(parentScreen)
+            ' The primary screen's left edge is 0, so the screens left of it are not counted.
+            Dim offset = ScreenClipper.GetScreenOffsetX(parentScreen) - ScreenClipper.GetScreenOffsetX(Screen.PrimaryScreen)
             If offset > 0 Then
                 x = offset
             End If
