@@ -70,6 +70,7 @@ Public Class DrawableBubble
         Path.AddRectangle(New Rectangle(X1, Y1, X2, Y2))
 
         Me.ttext = ttext1
+        textcolor = textcolor1
         If (FONT_BOLD) Then
             ' FontStyle flags are Bold = 1, Italic = 2, Underline = 4. Each is added at most once,
             ' so the sum equals Or-ing them; bold plus underline gives 5.
@@ -102,7 +103,7 @@ Public Class DrawableBubble
             _textbox.AcceptsTab = True
             _textbox.AcceptsReturn = True
             _textbox.Font = MyFont
-            _textbox.ForeColor = Me.ForeColor
+            _textbox.ForeColor = textcolor
             AddHandler _textbox.LostFocus, AddressOf textBox_LostFocus
             AddHandler _textbox.KeyDown, AddressOf textBox_KeyDown
             _textbox.BorderStyle = BorderStyle.None
@@ -270,7 +271,7 @@ Public Class DrawableBubble
                 New SolidBrush(FillColor)
 
             Dim text_brush As SolidBrush =
-            New SolidBrush(ForeColor)
+            New SolidBrush(textcolor)
 
             Dim fg_pen As Pen =
                 New Pen(ForeColor, LineWidth)
@@ -294,10 +295,10 @@ Public Class DrawableBubble
             Dim TailBaseWidth As Integer = Math.Min(Math.Abs(rect.Width) / 2,
                                          CInt((Math.Abs(rect.Width) + Math.Abs(rect.Height)) / 20))
             TailBaseWidth = Math.Min(Math.Abs(rect.Height) / 2, TailBaseWidth)
-            ' Before rotation the tip is at (0,-r), straight up from the centre in screen
-            ' coordinates.
-            Tailpath.AddLine(-TailBaseWidth, 0, TailBaseWidth, 0)
-            Tailpath.AddLine(TailBaseWidth, 0, 0, -r)
+            ' Before rotation the tip is at (r,0), right of the centre, where AngleToPoint's angles
+            ' start.
+            Tailpath.AddLine(0, -TailBaseWidth, 0, TailBaseWidth)
+            Tailpath.AddLine(0, TailBaseWidth, r, 0)
             Tailpath.CloseFigure()
 
 
@@ -566,12 +567,13 @@ Public Class DrawableBubble
                     Dim newA As Single = AngleToPoint(Center, pt)
                     ' The result is truncated to whole degrees. VB's Mod keeps the dividend's
                     ' sign, so the value lies in (-360,360).
-                    newA = CInt((newA - TailRotation) Mod 360)
+                    newA = CInt(newA Mod 360)
                     TailRotation = newA
                     Dim newPoint As Point
                     If TailRotation >= 360 Then TailRotation -= 360
                     If TailRotation < 0 Then TailRotation -= 360
-                    newPoint = RotatePoint(pt, Center, TailRotation)
+                    ' The handle stays under the pointer, where the tail now points.
+                    newPoint = pt
                     rcRR.X = newPoint.X
                     rcRR.Y = newPoint.Y
                 ElseIf nResizeBL = 1 Then

@@ -433,8 +433,9 @@ Partial Public Class ImageEditor
                 End If
                 MiscGraphics.newcrop = False
                 SetCropConfirmMode(True)
-                ' Copies the croprect area of the picture 1:1 into a new bitmap. Me.Image holds
-                ' this result while confirm mode waits for the user.
+                ' Copies the croprect area of the picture 1:1 into a new bitmap, once croprect is
+                ' cut to the picture. Me.Image holds this result while confirm mode waits for the user.
+                croprect.Intersect(New Rectangle(0, 0, PicImage.Image.Width, PicImage.Image.Height))
                 Me.Image = New Bitmap(croprect.Width, croprect.Height)
                 Using g As Graphics = Graphics.FromImage(Me.Image)
                     g.DrawImage(PicImage.Image, New Rectangle(0, 0, Me.Image.Width, Me.Image.Height),

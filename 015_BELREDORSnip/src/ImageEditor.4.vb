@@ -350,7 +350,8 @@ Partial Public Class ImageEditor
                 SetCropConfirmMode(True)
                 ' The new bitmap is exactly croprect's size, so pixels are copied 1:1. For
                 ' example, croprect (10, 20, 100, 50) gives a 100x50 bitmap taken from x 10..109
-                ' and y 20..69 of the picture.
+                ' and y 20..69 of the picture, once croprect is cut to the picture.
+                croprect.Intersect(New Rectangle(0, 0, PicImage.Image.Width, PicImage.Image.Height))
                 Me.Image = New Bitmap(croprect.Width, croprect.Height)
                 Using g As Graphics = Graphics.FromImage(Me.Image)
                     g.DrawImage(PicImage.Image, New Rectangle(0, 0, Me.Image.Width, Me.Image.Height), croprect, GraphicsUnit.Pixel)

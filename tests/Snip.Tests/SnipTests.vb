@@ -144,6 +144,56 @@ Public Class SnipTests
     End Sub
 
     <Fact>
+    Public Sub Crop_PastThePicturesEdge_KeepsOnlyThePicture()
+        Dim file As String = Nothing
+        Dim ed = OpenEditor(file)
+        Click(ed, "lblCrop")
+        Drag(ed, 150, 20, 250, 80)
+        Click(ed, "lblOk")
+        Dim bmp = Send(ed, file)
+        Assert.Equal(New Size(50, 60), bmp.Size)
+        Assert.Equal(white, bmp.GetPixel(45, 30))
+    End Sub
+
+    ''' <summary>A bubble's text is drawn in its text colour (black), not in its red outline; its tail points where its handle is dragged.</summary>
+    <Fact>
+    Public Sub Bubble_TextInItsTextColour_TailTowardsItsDraggedHandle()
+        Dim file As String = Nothing
+        Dim ed = OpenEditor(file)
+        Click(ed, "lblBubble")
+        Drag(ed, 20, 20, 120, 80)
+        Find(ed, "PicImage").Controls.OfType(Of TextBox)().Single().Text = "WWW"
+        Click(ed, "lblPointer")
+        Dim pic = DirectCast(Find(ed, "PicImage"), PictureBox)
+        Raise(pic, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 70, 50, 0))
+        Raise(pic, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 70, 50, 0))
+        pic.Refresh()
+        ' The tail's handle starts right of the body, at (146,86); it is dragged below the body's centre (70,50).
+        Raise(pic, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 149, 89, 0))
+        For Each p In {New Point(148, 90), New Point(130, 94), New Point(100, 97), New Point(70, 97)}
+            Raise(pic, "OnMouseMove", New MouseEventArgs(MouseButtons.Left, 0, p.X, p.Y, 0))
+        Next
+        Raise(pic, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 70, 97, 0))
+        Dim bmp = Send(ed, file)
+        Dim red = 0, dark = 0, tail = 0
+        For x = 30 To 110
+            For y = 30 To 70
+                Dim c = bmp.GetPixel(x, y)
+                If IsRed(c) Then red += 1
+                If c.R < 90 AndAlso c.G < 90 AndAlso c.B < 90 Then dark += 1
+            Next
+        Next
+        For x = 62 To 78
+            For y = 86 To 99
+                If bmp.GetPixel(x, y).ToArgb() <> Color.Blue.ToArgb() Then tail += 1
+            Next
+        Next
+        Assert.Equal(0, red)
+        Assert.True(dark > 20, "dark text pixels: " & dark)
+        Assert.True(tail > 50, "tail pixels below the body: " & tail)
+    End Sub
+
+    <Fact>
     Public Sub RotateAndGrayScale_ChangeTheWholePicture()
         Dim file As String = Nothing
         Dim ed = OpenEditor(file)
