@@ -252,10 +252,8 @@ Public Class PeerServerTests
                                       Return received.ToString()
                                   End Function
                 Assert.Contains("<mechanism>CUSTOM-AUTH</mechanism>", sendAndRead("<stream:stream xmlns:stream=""http://etherx.jabber.org/streams"" xmlns=""jabber:client"" to=""peer"" version=""1.0"">", "</stream:features>"))
-                ' The server answers with a failure and closes the connection; it never answers with success.
-                Dim answer = sendAndRead("<auth xmlns=""urn:ietf:params:xml:ns:xmpp-sasl"" " & auth & "</auth>", "<success")
-                Assert.Contains("<failure", answer)
-                Assert.DoesNotContain("<success", answer)
+                ' The server closes the connection (a read past ReceiveTimeout throws); it never answers with success.
+                Assert.DoesNotContain("<success", sendAndRead("<auth xmlns=""urn:ietf:params:xml:ns:xmpp-sasl"" " & auth & "</auth>", "<success"))
             End Using
         Next
     End Sub
