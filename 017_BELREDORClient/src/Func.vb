@@ -91,7 +91,7 @@ Public Class Func
     End Function
 
     Public Shared Function Compress(ByVal Data() As Byte) As Byte()
-        Dim l As Short
+        Dim l As Integer
         Dim l2 As Integer
 
         Try
@@ -126,7 +126,7 @@ Public Class Func
     End Function
 
     Public Shared Function Decompress(ByVal Data() As Byte) As Byte()
-        Dim l As Short
+        Dim l As Integer
 
         If Data.Length < 23 Then
             Decompress = Data
