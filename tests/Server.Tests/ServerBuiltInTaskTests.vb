@@ -52,6 +52,21 @@ Public Class ServerBuiltInTaskTests
         Assert.Equal(sick.TaskStatusId, leave.TaskStatusID)
     End Sub
 
+    ''' <summary>A reminder posted to the Web API (api/reminder, ReminderController) with details keeps them.</summary>
+    <Fact>
+    Public Sub AReminderPostedToTheWebApiKeepsItsDetails()
+        Dim db As New LSDb(LSDb.SQLiteConnectionString(Path.Combine(_server.Folder, "DraleZa.db3")))
+        Dim rex = db.GetUser(_run.CompanyUser("rex", "Reminders"))
+        Using ctx As New Entity.ServerDbContext(LSDb.SQLiteConnectionString(Path.Combine(_server.Folder, "DraleZa.db3")))
+            ctx.AddToom_api(New Model.om_api With {.company_id = rex.CompanyID, .name = "reminders", .api_key = "key-rex"})
+            ctx.SaveChanges()
+        End Using
+        Assert.Contains("""success"":true", PostToWebApi("key-rex", "reminder", "{""title"":""Call the bank"",""user"":""rex"",""date"":""2030-03-04T09:00:00Z"",""details"":""Ask for the March statement""}"))
+        Using ctx As New Entity.ServerDbContext(LSDb.SQLiteConnectionString(Path.Combine(_server.Folder, "DraleZa.db3")))
+            Assert.Equal("Ask for the March statement", ctx.om_notes.Single(Function(n) n.title = "Call the bank").description)
+        End Using
+    End Sub
+
     ''' <summary>Posts JSON to the running server's Web API with the company's API key, once its port answers.</summary>
     Private Shared Function PostToWebApi(apiKey As String, route As String, json As String) As String
         Dim until = Date.Now.AddSeconds(60)

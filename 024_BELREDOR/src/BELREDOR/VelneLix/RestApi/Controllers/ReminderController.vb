@@ -87,6 +87,7 @@ Namespace Controllers
             Dim reminderNote As New Notes With {
                 .CreatedDate = modCommon.UTCFormatDate([date]).ToUniversalTime(),
                 .Title = title,
+                .Description = details,
                 .MessageID = messageId,
                 .Type = "R",
                 .Revision = -1,
