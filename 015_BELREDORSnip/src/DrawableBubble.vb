@@ -103,6 +103,7 @@ Public Class DrawableBubble
             _textbox.AcceptsTab = True
             _textbox.AcceptsReturn = True
             _textbox.Font = MyFont
+            _textbox.Text = ttext
             _textbox.ForeColor = textcolor
             AddHandler _textbox.LostFocus, AddressOf textBox_LostFocus
             AddHandler _textbox.KeyDown, AddressOf textBox_KeyDown
@@ -571,7 +572,7 @@ Public Class DrawableBubble
                     TailRotation = newA
                     Dim newPoint As Point
                     If TailRotation >= 360 Then TailRotation -= 360
-                    If TailRotation < 0 Then TailRotation -= 360
+                    If TailRotation < 0 Then TailRotation += 360
                     ' The handle stays under the pointer, where the tail now points.
                     newPoint = pt
                     rcRR.X = newPoint.X

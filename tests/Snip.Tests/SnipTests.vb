@@ -193,6 +193,47 @@ Public Class SnipTests
         Assert.True(tail > 50, "tail pixels below the body: " & tail)
     End Sub
 
+    ''' <summary>A bubble made with a text draws that text.</summary>
+    <Fact>
+    Public Sub Bubble_MadeWithAText_DrawsIt()
+        Dim bubble As New DrawableBubble(Color.Red, Color.White, New PictureBox(), New Panel(), 1, 20, 20, 120, 80, "WWW", textcolor1:=Color.Black)
+        Dim dark = 0
+        Using bmp As New Bitmap(140, 100), g = Graphics.FromImage(bmp)
+            g.Clear(white)
+            bubble.Draw(g)
+            For x = 30 To 110
+                For y = 30 To 70
+                    Dim c = bmp.GetPixel(x, y)
+                    If c.R < 90 AndAlso c.G < 90 AndAlso c.B < 90 Then dark += 1
+                Next
+            Next
+        End Using
+        Assert.True(dark > 20, "dark text pixels: " & dark)
+    End Sub
+
+    ''' <summary>A tail dragged up and left of the body keeps its angle within one turn: 225 degrees, not -495.</summary>
+    <Fact>
+    Public Sub Bubble_TailDraggedAboveItsBody_TakesItsAngleWithinOneTurn()
+        Dim file As String = Nothing
+        Dim ed = OpenEditor(file)
+        Click(ed, "lblBubble")
+        Drag(ed, 20, 20, 120, 80)
+        Dim pic = Find(ed, "PicImage")
+        pic.Controls.OfType(Of TextBox)().Single().Text = "WWW"
+        Click(ed, "lblPointer")
+        Raise(pic, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 70, 50, 0))
+        Raise(pic, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 70, 50, 0))
+        pic.Refresh()
+        ' From its handle at (146,86) the tail is dragged round to the body's top-left, 135 degrees before +X.
+        Raise(pic, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 149, 89, 0))
+        For Each p In {New Point(148, 90), New Point(70, 97), New Point(30, 60), New Point(40, 20)}
+            Raise(pic, "OnMouseMove", New MouseEventArgs(MouseButtons.Left, 0, p.X, p.Y, 0))
+        Next
+        Raise(pic, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 40, 20, 0))
+        Dim marks = DirectCast(GetType(ImageEditor).GetField("m_Picture", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(ed), DrawablePicture)
+        Assert.Equal(225.0F, marks.Drawables.OfType(Of DrawableBubble)().Single().TailRotation)
+    End Sub
+
     <Fact>
     Public Sub RotateAndGrayScale_ChangeTheWholePicture()
         Dim file As String = Nothing
