@@ -75,12 +75,11 @@ Public Class GrabScreen
         Try
 
 
-            ' Only the primary screen or the second entry of AllScreens can be chosen.
+            ' The primary screen, or else the screen under the cursor (or the nearest one).
             If Screen.PrimaryScreen.Bounds.Contains(Cursor.Position) Then
                 Me.Bounds = Screen.PrimaryScreen.Bounds
             Else
-                Dim s() As Screen = Screen.AllScreens
-                Me.Bounds = s(1).Bounds
+                Me.Bounds = Screen.FromPoint(Cursor.Position).Bounds
             End If
 
             ' Load runs before the form is first shown, so the capture does not include this form.
@@ -195,7 +194,7 @@ Public Class GrabScreen
             fileName = _filepath & "\" & Replace(Now.ToString.Replace("/", "-"), ":", ".") & ".png"
             ' The clip is written to disk before the editor opens, because LoadImage receives only
             ' the folder and the file name.
-            Using clip As Image = _sc.CaptureDeskTopRectangle(boundsRect, Me.Left)
+            Using clip As Image = _sc.CaptureDeskTopRectangle(boundsRect, Me.Left, Me.Top)
                 clip.Save(fileName, Imaging.ImageFormat.Png)
             End Using
             Me.Hide()

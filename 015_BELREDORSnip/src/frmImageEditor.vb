@@ -497,7 +497,7 @@ Public Class GrabScreen
 
             ' The PNG is written to disk before the form hides and before the editor is asked
             ' to load it, so LoadImage always finds the file present.
-            Using clip As Image = _sc.CaptureDeskTopRectangle(boundsRect, Me.Left)
+            Using clip As Image = _sc.CaptureDeskTopRectangle(boundsRect, Me.Left, Me.Top)
                 clip.Save(fileName, Imaging.ImageFormat.Png)
             End Using
             Hide()
@@ -562,13 +562,11 @@ Public Class GrabScreen
     Private Sub GrabScreen_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
         Try
             ' The form covers the primary screen when the cursor is on it. For any other
-            ' cursor position it covers the second entry of AllScreens, and a single-screen
-            ' setup has no such entry.
+            ' cursor position it covers the screen under the cursor (or the nearest one).
             If (Screen.PrimaryScreen.Bounds.Contains(Cursor.Position)) Then
                 Me.Bounds = Screen.PrimaryScreen.Bounds
             Else
-                Dim screens() As Screen = Screen.AllScreens()
-                Me.Bounds = screens(1).Bounds
+                Me.Bounds = Screen.FromPoint(Cursor.Position).Bounds
             End If
 
             ' Load runs before the form is first shown, so CopyFromScreen copies the desktop
