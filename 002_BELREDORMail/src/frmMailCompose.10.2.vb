@@ -324,6 +324,7 @@ Partial Public Class frmMailCompose
             SendMail()
         Catch ex As Exception
             Func.LogData(ex)
+            UpdateErrorStatus(ex.Message)
         End Try
     End Sub
     Private Sub OnAfterMailSent(messageID As String, errorMessage As String)

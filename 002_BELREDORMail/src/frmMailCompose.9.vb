@@ -342,6 +342,7 @@ Partial Public Class frmMailCompose
             SendMail()
         Catch ex As Exception
             LogData(ex)
+            UpdateErrorStatus(ex.Message)
         End Try
     End Sub
 

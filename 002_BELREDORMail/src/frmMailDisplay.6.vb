@@ -424,6 +424,7 @@ Partial Public Class frmMailDisplay
             Me.SendMail()
         Catch ex As Exception
             LogData(ex)
+            Me.UpdateErrorStatus(ex.Message)
         End Try
 
     End Sub

@@ -426,6 +426,7 @@ Partial Public Class frmMailDisplay
             SendMail()
         Catch ex As Exception
             LogData(ex)
+            UpdateErrorStatus(ex.Message)
         End Try
     End Sub
 
