@@ -99,18 +99,18 @@ Partial Public Class frmAddMail
                 End If
             Next
 
-            ' Non-numeric names in _tusers are added as unread copied labels. Empty pieces from
-            ' the wrapping semicolons are dropped.
+            ' Non-numeric names in _tusers that the loop gave no copied label are added as unread
+            ' copied labels. Empty pieces from the wrapping semicolons are dropped.
             If isCCExist OrElse Not _tusers.Equals("") Then
-                Dim userList = _tusers.Split(";"c).Where(Function(u) Not IsNumeric(u) AndAlso Not u.Equals(""))
+                Dim userList = _tusers.Split(";"c).Where(Function(u) Not IsNumeric(u) AndAlso Not u.Equals("") AndAlso Not ccLabels.Contains(u) AndAlso Not readccLabels.Contains(u))
                 userList.ToList().ForEach(Sub(user)
                                               ccLabels.Add(user)
                                           End Sub)
             End If
-            ' Non-numeric names in TogUsers become unread direct labels. Numeric ids and empty
-            ' pieces from the wrapping semicolons are skipped.
+            ' Non-numeric names in TogUsers that the loop gave no direct label become unread direct
+            ' labels. Numeric ids and empty pieces from the wrapping semicolons are skipped.
             If isToExist OrElse Not TogUsers.Equals("") Then
-                Dim lUser = TogUsers.Split(";"c).Where(Function(u) Not IsNumeric(u) AndAlso Not u.Equals("") AndAlso (Not dataLabel.Contains(u) AndAlso Not dataLabel.Contains(u + ";")))
+                Dim lUser = TogUsers.Split(";"c).Where(Function(u) Not IsNumeric(u) AndAlso Not u.Equals("") AndAlso Not toLabels.Contains(u) AndAlso (Not dataLabel.Contains(u) AndAlso Not dataLabel.Contains(u + ";")))
                 lUser.ToList().ForEach(Sub(user)
                                            toLabels.Add(user)
                                        End Sub)

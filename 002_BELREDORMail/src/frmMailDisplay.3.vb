@@ -165,18 +165,18 @@ Partial Public Class frmMailDisplay
 
             If flgTo = True OrElse Not _tusers.Equals("") Then
                 Dim toTokens As String() = _tusers.Split(New [Char]() {";"c})
-                ' Only name tokens are kept. Numeric ids and empty pieces are dropped, e.g.
-                ' ";5;Ann;" gives "", "5", "Ann", "" and leaves just "Ann".
-                Dim letToList As List(Of String) = (From str As String In toTokens Where Not IsNumeric(str) AndAlso Not str.Equals("")).ToList()
+                ' Only name tokens without a label from the loop are kept. Numeric ids and empty
+                ' pieces are dropped, e.g. ";5;Ann;" gives "", "5", "Ann", "" and leaves just "Ann".
+                Dim letToList As List(Of String) = (From str As String In toTokens Where Not IsNumeric(str) AndAlso Not str.Equals("") AndAlso Not ToOneUsers.Contains(str) AndAlso Not RToUsers.Contains(str)).ToList()
                 letToList.ForEach(AddressOf AddUserNameToRtoUserName)
             End If
 
             ' After the wrapping above, TogUsers is never "", so this block always runs.
             If flgCC = True OrElse Not Me.TogUsers.Equals("") Then
                 Dim ccTokens As String() = Me.TogUsers.Split(New [Char]() {";"c})
-                ' Only tokens without "|" are passed on. Empty tokens from the wrapping ";"
-                ' are not filtered here, unlike the To list.
-                Dim letCC As List(Of String) = (From str As String In ccTokens Where Not str.Contains("|")).ToList()
+                ' Only tokens without "|" and without a label from the loop are passed on. Empty
+                ' tokens from the wrapping ";" are not filtered here, unlike the To list.
+                Dim letCC As List(Of String) = (From str As String In ccTokens Where Not str.Contains("|") AndAlso Not CCOneUsers.Contains(str) AndAlso Not ToGroupUsers.Contains(str)).ToList()
                 letCC.ForEach(AddressOf AddUserNameToCCUserName)
             End If
 

@@ -307,6 +307,28 @@ Public Class MailTests
         shown.Close()
     End Sub
 
+    ''' <summary>ann's mail to bob, opened from her Sent view: its window names bob once.</summary>
+    <Fact>
+    Public Sub ASentMailsWindowNamesEachRecipientOnce()
+        _host.OpenListForm(Plugin.PluginListClassNames.MAIL)
+        Dim list = CType(_host.GetListForm(), frmMail)
+        list.Show()
+        Dim frm As New frmMailCompose()
+        _host.ShowDetailForm(frm, True)
+        frm.txtMailUsers.Text = "bob;"
+        frm.txtSubject.Text = "Plan"
+        frm.txtMail.Text = "Draft plan"
+        list.mnuSent.PerformClick()
+        ClickLabel(frm.lblSend)
+        _server.NextMessage("8")
+        list.ClickMailToView(0, list.dgvMailSent, False)
+        Dim shown = Application.OpenForms.OfType(Of frmMailDisplay)().Single()
+        Assert.True(Pump(Function() shown.lblSubjd.Text = "Plan"), "the mail was not shown")
+        Assert.Equal({"bob"}, shown.FLPanelUsers.Controls.OfType(Of Label)().Select(Function(l) l.Text).ToArray())
+        shown.Close()
+        list.Close()
+    End Sub
+
     ''' <summary>bob's announcement saved from its window (Save As): the RTF file keeps the text's backslashes and braces
     ''' and closes its groups.</summary>
     <Fact>
