@@ -143,7 +143,7 @@ Partial Public Class frmMailCompose
                         imlfiles.Images.Add("icn" & i, imgIcon)
                         imgIcon.Dispose()
                         imgIcon = Nothing
-                        TrimFile(filename)
+                        lvitem = lsvAttach.Items.Add(filename, TrimFile(filename), "icn" & i)
 
                         lvitem.Tag = fullfile
                         lvitem.Name = filename

@@ -135,8 +135,7 @@ Partial Public Class frmMailCompose : Inherits BELREDOR.Plugin.Details
                         ii.Dispose()
 
 
-                        TrimFile(newFileName)
-                        Dim vi As New ListViewItem()
+                        Dim vi As ListViewItem = lsvAttach.Items.Add(newFileName, TrimFile(newFileName), "icn" & i.ToString)
 
                         vi.Tag = FileToOpen
                         vi.Name = newFileName

@@ -354,6 +354,21 @@ Public Class MailTests
         shown.Close()
     End Sub
 
+    ''' <summary>bob's announcement with plan.txt in the compose window's announcement view: the file is a row of its
+    ''' list, which opens the received copy.</summary>
+    <Fact>
+    Public Sub AnAnnouncementsFileIsListedInTheComposeWindow()
+        Dim received = IO.Path.Combine(_dir, "plan.txt")
+        IO.File.WriteAllText(received, "the plan")
+        Dim frm As New frmMailCompose("A1", "bob", New Jid("9@srv"), New Date(2026, 12, 1), received & ";", "See the plan", "", False, "", Nothing, 0)
+        _host.ShowDetailForm(frm, True)
+        frm.Show()
+        Dim item = frm.lsvAttach.Items.Cast(Of ListViewItem)().Single()
+        Assert.Equal("plan.txt", item.Text)
+        Assert.Equal(received, item.Tag)
+        frm.Dispose()
+    End Sub
+
     <Fact>
     Public Sub TheComposeFormsSpellCheckIsOnFromItsOpeningAndMarksAMisspeltWordWhenTheBodyIsLeft()
         Dim frm As New frmMailCompose()
