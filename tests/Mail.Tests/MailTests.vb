@@ -307,6 +307,28 @@ Public Class MailTests
         shown.Close()
     End Sub
 
+    ''' <summary>ann's mail to bob, opened from her Sent view: its window names bob once.</summary>
+    <Fact>
+    Public Sub ASentMailsWindowNamesEachRecipientOnce()
+        _host.OpenListForm(Plugin.PluginListClassNames.MAIL)
+        Dim list = CType(_host.GetListForm(), frmMail)
+        list.Show()
+        Dim frm As New frmMailCompose()
+        _host.ShowDetailForm(frm, True)
+        frm.txtMailUsers.Text = "bob;"
+        frm.txtSubject.Text = "Plan"
+        frm.txtMail.Text = "Draft plan"
+        list.mnuSent.PerformClick()
+        ClickLabel(frm.lblSend)
+        _server.NextMessage("8")
+        list.ClickMailToView(0, list.dgvMailSent, False)
+        Dim shown = Application.OpenForms.OfType(Of frmMailDisplay)().Single()
+        Assert.True(Pump(Function() shown.lblSubjd.Text = "Plan"), "the mail was not shown")
+        Assert.Equal({"bob"}, shown.FLPanelUsers.Controls.OfType(Of Label)().Select(Function(l) l.Text).ToArray())
+        shown.Close()
+        list.Close()
+    End Sub
+
     ''' <summary>bob's announcement saved from its window (Save As): the RTF file keeps the text's backslashes and braces
     ''' and closes its groups.</summary>
     <Fact>
@@ -330,6 +352,21 @@ Public Class MailTests
         Dim bare = rtf.Replace("\\", "").Replace("\{", "").Replace("\}", "")
         Assert.Equal(bare.Count(Function(c) c = "{"c), bare.Count(Function(c) c = "}"c))
         shown.Close()
+    End Sub
+
+    ''' <summary>bob's announcement with plan.txt in the compose window's announcement view: the file is a row of its
+    ''' list, which opens the received copy.</summary>
+    <Fact>
+    Public Sub AnAnnouncementsFileIsListedInTheComposeWindow()
+        Dim received = IO.Path.Combine(_dir, "plan.txt")
+        IO.File.WriteAllText(received, "the plan")
+        Dim frm As New frmMailCompose("A1", "bob", New Jid("9@srv"), New Date(2026, 12, 1), received & ";", "See the plan", "", False, "", Nothing, 0)
+        _host.ShowDetailForm(frm, True)
+        frm.Show()
+        Dim item = frm.lsvAttach.Items.Cast(Of ListViewItem)().Single()
+        Assert.Equal("plan.txt", item.Text)
+        Assert.Equal(received, item.Tag)
+        frm.Dispose()
     End Sub
 
     <Fact>
