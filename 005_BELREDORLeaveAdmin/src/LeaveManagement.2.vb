@@ -1486,12 +1486,13 @@ Public Class LeaveManagement
 
 
     ''' <summary>
-    ''' Finds the local type id (RemoteServerID 0) whose name equals _leaveType. No match yields 0.
+    ''' Finds the local type id (RemoteServerID 0) whose name equals _leaveType. A name that only
+    ''' another server has yields -1, which no leave on this server has; a name no server has yields 0.
     ''' </summary>
     Private Function GetLeaveType() As String
         Try
 
-            Dim lvTypes As String = _allServersLeaveTypes.Where(Function(lt) lt.Name = _leaveType AndAlso lt.RemoteServerID = 0).Select(Function(lt) lt.Id).FirstOrDefault
+            Dim lvTypes As String = _allServersLeaveTypes.Where(Function(lt) lt.Name = _leaveType AndAlso lt.RemoteServerID = 0).Select(Function(lt) lt.Id).DefaultIfEmpty(If(_allServersLeaveTypes.Any(Function(lt) lt.Name = _leaveType), -1, 0)).First
             Return lvTypes
 
         Catch ex As Exception
@@ -1514,8 +1515,8 @@ Public Class LeaveManagement
 
             webLeave.Document.InvokeScript("togglewaitload", New String() {"1"})
 
-            ' GetLeaveType returns text, which is converted to Long here. No local type with the
-            ' selected name gives 0.
+            ' GetLeaveType returns text, which is converted to Long here. A name that no server
+            ' has gives 0, no type filter.
             Dim leaveID As Long = GetLeaveType()
 
             LeaveActions.GetLeaveSummaryReport("SUMMARYREPORT", _startDate, _endDate, leaveID, _leaveDuration, _leaveStatus, _followerList)

@@ -1509,11 +1509,12 @@ Public Class LeaveManagement
 
     Private Function GetLeaveType() As String
         Try
-            ' Only the local type (RemoteServerID 0) with the selected name counts. With no match,
-            ' FirstOrDefault gives 0, which is returned as "0".
+            ' Only the local type (RemoteServerID 0) with the selected name counts. A name that only
+            ' another server has gives -1, which no leave on this server has; a name no server has ("All")
+            ' gives 0, which the server takes as no type filter.
             Return (From lt In _allServersLeaveTypes
                     Where lt.Name = _leaveType AndAlso lt.RemoteServerID = 0
-                    Select lt.Id).FirstOrDefault()
+                    Select lt.Id).DefaultIfEmpty(If(_allServersLeaveTypes.Any(Function(l) l.Name = _leaveType), -1, 0)).First()
         Catch ex As Exception
             LogData(ex)
         End Try

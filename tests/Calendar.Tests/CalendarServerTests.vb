@@ -85,15 +85,31 @@ Public Class CalendarServerTests
             Return ids
         End Function
 
+        ''' <summary>A partner server's leave types, as its calendar settings are kept here (one setting per server).</summary>
+        Public Sub SetPartnerLeaveTypes(serverID As Long, ParamArray names As String())
+            Dim s As New UserLeaveSettings With {.LeaveTypes = names.Select(Function(n, i) New LeaveTypeArgs With {.Id = i + 1, .Name = n}).ToList()}
+            Call New OTSettings().AddSetting(ModRemind.OTDB, "calendar_user_settings_" & serverID, Newtonsoft.Json.JsonConvert.SerializeObject(s))
+        End Sub
+
         ''' <summary>The leave page's details report of the users' leaves on that day (its page's advanced search, users as the
-        ''' page names them, then the details report): the rows of the server's answer, which the page takes from the same event.</summary>
-        Public Function DetailReportRows(day As Date, users As String) As Integer
+        ''' page names them, then the details report): the rows of the server's answer, which the page takes from the same event.
+        ''' A leave type is chosen by its name, as the page's type list sends it, once the page has its types (from the settings
+        ''' answer that opening the page asks for).</summary>
+        Public Function DetailReportRows(day As Date, users As String, Optional leaveType As String = "") As Integer
             Dim rows = -1
+            Dim settings As Packet.protocol.client.Message = Nothing
             Dim onAnswer As Leave.Admin.LeaveEventHandlers.MessageReceivedEventHandler =
-                Sub(m) If m.GetAttribute("leavemode") = "DETAILREPORT" Then rows = ModRemind.ToClassObject(Of Leave.Admin.LeaveSummaryDetails)(m.Body).LeaveDetailReports.Count
+                Sub(m)
+                    If m.GetAttribute("leavemode") = "SETTINGS" Then settings = m
+                    If m.GetAttribute("leavemode") = "DETAILREPORT" Then rows = ModRemind.ToClassObject(Of Leave.Admin.LeaveSummaryDetails)(m.Body).LeaveDetailReports.Count
+                End Sub
             AddHandler Leave.Admin.LeaveEventHandlers.MessageReceived, onAnswer
             Dim page As New Leave.Admin.LeaveManagement
-            Call New Leave.Admin.LeaveScriptHelper(page).AdvancedSearch(day.ToString("yyyy-MM-dd"), day.ToString("yyyy-MM-dd"), "", "0", "0", users)
+            If leaveType <> "" Then
+                Leave.Admin.LeaveActions.RequestLeaveSettings()
+                page.OnMessageReceived(Until(Function() settings, Function(m) m IsNot Nothing))
+            End If
+            Call New Leave.Admin.LeaveScriptHelper(page).AdvancedSearch(day.ToString("yyyy-MM-dd"), day.ToString("yyyy-MM-dd"), leaveType, "0", "0", users)
             page.LoadLeaveDetailsReport()
             Until(Function() rows, Function(n) n >= 0)
             RemoveHandler Leave.Admin.LeaveEventHandlers.MessageReceived, onAnswer
@@ -244,6 +260,17 @@ Public Class CalendarServerTests
                  ann.ApplyLeave(day, benID)
                  ben.ApprovePending()
                  Assert.Equal(1, ben.DetailReportRows(day, annID & "||"))
+             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ReportOfALeaveTypeOnlyAPartnerServerHasHoldsNoneOfThisServersLeaves()
+        Both(Sub(ann, annID, ben, benID)
+                 ann.SetPartnerLeaveTypes(12, "Study")
+                 Dim day = Today.AddDays(8)
+                 ann.ApplyLeave(day, annID, LeaveStatus.APPROVED)
+                 Assert.Equal(1, ann.DetailReportRows(day, annID & "||", "All"))
+                 Assert.Equal(0, ann.DetailReportRows(day, annID & "||", "Study"))
              End Sub)
     End Sub
 
