@@ -69,6 +69,25 @@ Public Class SnipTests
         Raise(pic, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, x2, y2, 0))
     End Sub
 
+    ''' <summary>Draws a bubble over (20,20)-(120,80) with the text "WWW", selects it and drags its tail's handle, which
+    ''' starts right of the body at (146,86), through the points given.</summary>
+    Private Shared Sub DragBubbleTail(ed As Form, ParamArray points As Point())
+        Click(ed, "lblBubble")
+        Drag(ed, 20, 20, 120, 80)
+        Dim pic = DirectCast(Find(ed, "PicImage"), PictureBox)
+        pic.Controls.OfType(Of TextBox)().Single().Text = "WWW"
+        Click(ed, "lblPointer")
+        Raise(pic, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 70, 50, 0))
+        Raise(pic, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 70, 50, 0))
+        pic.Refresh()
+        Raise(pic, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 149, 89, 0))
+        For Each p In points
+            Raise(pic, "OnMouseMove", New MouseEventArgs(MouseButtons.Left, 0, p.X, p.Y, 0))
+        Next
+        Dim last = points(points.Length - 1)
+        Raise(pic, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, last.X, last.Y, 0))
+    End Sub
+
     ''' <summary>Clicks Send and returns the picture written to the file the SendImage event names.</summary>
     Private Shared Function Send(ed As ImageEditor, file As String) As Bitmap
         Dim sent As String = Nothing
@@ -160,20 +179,8 @@ Public Class SnipTests
     Public Sub Bubble_TextInItsTextColour_TailTowardsItsDraggedHandle()
         Dim file As String = Nothing
         Dim ed = OpenEditor(file)
-        Click(ed, "lblBubble")
-        Drag(ed, 20, 20, 120, 80)
-        Find(ed, "PicImage").Controls.OfType(Of TextBox)().Single().Text = "WWW"
-        Click(ed, "lblPointer")
-        Dim pic = DirectCast(Find(ed, "PicImage"), PictureBox)
-        Raise(pic, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 70, 50, 0))
-        Raise(pic, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 70, 50, 0))
-        pic.Refresh()
-        ' The tail's handle starts right of the body, at (146,86); it is dragged below the body's centre (70,50).
-        Raise(pic, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 149, 89, 0))
-        For Each p In {New Point(148, 90), New Point(130, 94), New Point(100, 97), New Point(70, 97)}
-            Raise(pic, "OnMouseMove", New MouseEventArgs(MouseButtons.Left, 0, p.X, p.Y, 0))
-        Next
-        Raise(pic, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 70, 97, 0))
+        ' The tail is dragged below the body's centre (70,50).
+        DragBubbleTail(ed, New Point(148, 90), New Point(130, 94), New Point(100, 97), New Point(70, 97))
         Dim bmp = Send(ed, file)
         Dim red = 0, dark = 0, tail = 0
         For x = 30 To 110
@@ -216,20 +223,8 @@ Public Class SnipTests
     Public Sub Bubble_TailDraggedAboveItsBody_TakesItsAngleWithinOneTurn()
         Dim file As String = Nothing
         Dim ed = OpenEditor(file)
-        Click(ed, "lblBubble")
-        Drag(ed, 20, 20, 120, 80)
-        Dim pic = Find(ed, "PicImage")
-        pic.Controls.OfType(Of TextBox)().Single().Text = "WWW"
-        Click(ed, "lblPointer")
-        Raise(pic, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 70, 50, 0))
-        Raise(pic, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 70, 50, 0))
-        pic.Refresh()
-        ' From its handle at (146,86) the tail is dragged round to the body's top-left, 135 degrees before +X.
-        Raise(pic, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 149, 89, 0))
-        For Each p In {New Point(148, 90), New Point(70, 97), New Point(30, 60), New Point(40, 20)}
-            Raise(pic, "OnMouseMove", New MouseEventArgs(MouseButtons.Left, 0, p.X, p.Y, 0))
-        Next
-        Raise(pic, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 40, 20, 0))
+        ' The tail is dragged round to the body's top-left, 135 degrees before +X.
+        DragBubbleTail(ed, New Point(148, 90), New Point(70, 97), New Point(30, 60), New Point(40, 20))
         Dim marks = DirectCast(GetType(ImageEditor).GetField("m_Picture", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(ed), DrawablePicture)
         Assert.Equal(225.0F, marks.Drawables.OfType(Of DrawableBubble)().Single().TailRotation)
     End Sub
